@@ -1,0 +1,24 @@
+Public Class VELVATIXEventArgs
+    Inherits System.EventArgs
+
+    Public DataSuccess As Boolean
+    Public Data As String
+    Public DataFunction As String
+    Public DataLength As Double
+    Public DataDuration As Double
+
+    Public Sub New(strData As String, strFunctionName As String, callDuration As Double)
+        ' A reply starting with "!" marks a failed call. Any other reply, the empty string
+        ' included, counts as success.
+        If Mid(strData, 1, 1) <> "!" Then
+            DataSuccess = True
+        Else
+            DataSuccess = False
+        End If
+        Data = strData
+        DataFunction = strFunctionName
+        DataLength = Data.Length()
+        DataDuration = callDuration
+    End Sub
+
+End Class
