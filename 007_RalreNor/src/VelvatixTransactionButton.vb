@@ -295,10 +295,9 @@ Public Class VelvatixTransactionButton
     'Button on Hover
     Private Sub buttonHover()
         ' Each hover overwrites these saved values with the current ones, so a restore is only
-        ' correct if buttonNormal ran since the previous hover. The back colour is read from the
-        ' panel, but buttonNormal writes it back to this control's BackColor.
-        bgColor = btnPanel.BackColor
-        fgColor = btnPanel.ForeColor
+        ' correct if buttonNormal ran since the previous hover.
+        bgColor = MyBase.BackColor
+        fgColor = btnLabel.ForeColor
         bgImage = btnPanel.BackgroundImage
 
         MyBase.BackColor = _hoverBackColor

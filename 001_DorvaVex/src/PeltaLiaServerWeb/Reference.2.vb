@@ -909,26 +909,6 @@ Namespace PeltaLiaServerWeb
 
     '''<remarks/>
     <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "4.8.4084.0")>  _
-    Public Delegate Sub ImportProductsCompletedEventHandler(ByVal sender As Object, ByVal e As ImportProductsCompletedEventArgs)
-
-    '''<remarks/>
-    <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "4.8.4084.0")>  _
-    Public Delegate Sub ReceiveProductSalesCompletedEventHandler(ByVal sender As Object, ByVal e As ReceiveProductSalesCompletedEventArgs)
-
-    '''<remarks/>
-    <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "4.8.4084.0")>  _
-    Public Delegate Sub ReceiveSummarySalesCompletedEventHandler(ByVal sender As Object, ByVal e As ReceiveSummarySalesCompletedEventArgs)
-
-    '''<remarks/>
-    <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "4.8.4084.0")>  _
-    Public Delegate Sub SeekDSXCompletedEventHandler(ByVal sender As Object, ByVal e As SeekDSXCompletedEventArgs)
-
-    '''<remarks/>
-    <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "4.8.4084.0")>  _
-    Public Delegate Sub UpdateCDXCompletedEventHandler(ByVal sender As Object, ByVal e As UpdateCDXCompletedEventArgs)
-
-    '''<remarks/>
-    <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "4.8.4084.0")>  _
     Public Delegate Sub UpdateCustomerInvoiceDXCompletedEventHandler(ByVal sender As Object, ByVal e As UpdateCustomerInvoiceDXCompletedEventArgs)
 
     '''<remarks/>
@@ -941,10 +921,6 @@ Namespace PeltaLiaServerWeb
 
     '''<remarks/>
     <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "4.8.4084.0")>  _
-    Public Delegate Sub UpdateDSCompletedEventHandler(ByVal sender As Object, ByVal e As UpdateDSCompletedEventArgs)
-
-    '''<remarks/>
-    <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "4.8.4084.0")>  _
     Public Delegate Sub UpdateDXCompletedEventHandler(ByVal sender As Object, ByVal e As UpdateDXCompletedEventArgs)
 
     '''<remarks/>
@@ -954,22 +930,6 @@ Namespace PeltaLiaServerWeb
     '''<remarks/>
     <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "4.8.4084.0")>  _
     Public Delegate Sub UpdateF11CompletedEventHandler(ByVal sender As Object, ByVal e As UpdateF11CompletedEventArgs)
-
-    '''<remarks/>
-    <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "4.8.4084.0")>  _
-    Public Delegate Sub UpdateLocationStocktakeCompletedEventHandler(ByVal sender As Object, ByVal e As UpdateLocationStocktakeCompletedEventArgs)
-
-    '''<remarks/>
-    <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "4.8.4084.0")>  _
-    Public Delegate Sub UpdatePBSDataCompletedEventHandler(ByVal sender As Object, ByVal e As UpdatePBSDataCompletedEventArgs)
-
-    '''<remarks/>
-    <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "4.8.4084.0")>  _
-    Public Delegate Sub UpdatePBSSQLCompletedEventHandler(ByVal sender As Object, ByVal e As UpdatePBSSQLCompletedEventArgs)
-
-    '''<remarks/>
-    <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "4.8.4084.0")>  _
-    Public Delegate Sub UpdatePDAStocktakeCompletedEventHandler(ByVal sender As Object, ByVal e As UpdatePDAStocktakeCompletedEventArgs)
 
     '''<remarks/>
     <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "4.8.4084.0")>  _

@@ -8,7 +8,7 @@ Imports System.Web.Services
 Imports System.Web.Services.Protocols
 Imports System.Xml.Serialization
 
-Namespace peltaliawebserver360
+Namespace peachonlinewebserver360
     
     Partial Public Class Online
         Inherits System.Web.Services.Protocols.SoapHttpClientProtocol

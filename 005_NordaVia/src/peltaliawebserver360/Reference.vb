@@ -9,7 +9,7 @@ Imports System.Web.Services
 Imports System.Web.Services.Protocols
 Imports System.Xml.Serialization
 
-Namespace peltaliawebserver360
+Namespace peachonlinewebserver360
     
     ''' <summary>
     ''' Runs when the GetIDX call completes. Check e.Error and e.Cancelled before reading e.Result,
@@ -1057,4 +1057,92 @@ Namespace peltaliawebserver360
         End Property
     End Class
     
+    '''<remarks/>
+    <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "4.8.4084.0")>  _
+    Public Delegate Sub ImportProductsCompletedEventHandler(ByVal sender As Object, ByVal e As ImportProductsCompletedEventArgs)
+
+    '''<remarks/>
+    <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "4.8.4084.0")>  _
+    Public Delegate Sub ReceiveProductSalesCompletedEventHandler(ByVal sender As Object, ByVal e As ReceiveProductSalesCompletedEventArgs)
+
+    '''<remarks/>
+    <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "4.8.4084.0")>  _
+    Public Delegate Sub ReceiveSummarySalesCompletedEventHandler(ByVal sender As Object, ByVal e As ReceiveSummarySalesCompletedEventArgs)
+
+    '''<remarks/>
+    <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "4.8.4084.0")>  _
+    Public Delegate Sub SeekDSXCompletedEventHandler(ByVal sender As Object, ByVal e As SeekDSXCompletedEventArgs)
+
+    '''<remarks/>
+    <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "4.8.4084.0")>  _
+    Public Delegate Sub UpdateCDXCompletedEventHandler(ByVal sender As Object, ByVal e As UpdateCDXCompletedEventArgs)
+
+    '''<remarks/>
+    <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "4.8.4084.0")>  _
+    Public Delegate Sub UpdateDSCompletedEventHandler(ByVal sender As Object, ByVal e As UpdateDSCompletedEventArgs)
+
+    '''<remarks/>
+    <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "4.8.4084.0")>  _
+    Public Delegate Sub UpdateLocationStocktakeCompletedEventHandler(ByVal sender As Object, ByVal e As UpdateLocationStocktakeCompletedEventArgs)
+
+    '''<remarks/>
+    <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "4.8.4084.0")>  _
+    Public Delegate Sub UpdatePBSDataCompletedEventHandler(ByVal sender As Object, ByVal e As UpdatePBSDataCompletedEventArgs)
+
+    '''<remarks/>
+    <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "4.8.4084.0")>  _
+    Public Delegate Sub UpdatePBSSQLCompletedEventHandler(ByVal sender As Object, ByVal e As UpdatePBSSQLCompletedEventArgs)
+
+    '''<remarks/>
+    <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "4.8.4084.0")>  _
+    Public Delegate Sub UpdatePDAStocktakeCompletedEventHandler(ByVal sender As Object, ByVal e As UpdatePDAStocktakeCompletedEventArgs)
+
+    '''<remarks/>
+    <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "4.8.4084.0")>  _
+    Public Delegate Sub UpdateCDSCompletedEventHandler(ByVal sender As Object, ByVal e As UpdateCDSCompletedEventArgs)
+
+    '''<remarks/>
+    <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "4.8.4084.0")>  _
+    Public Delegate Sub UpdateProdLcnDXCompletedEventHandler(ByVal sender As Object, ByVal e As UpdateProdLcnDXCompletedEventArgs)
+
+    '''<remarks/>
+    <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "4.8.4084.0")>  _
+    Public Delegate Sub UpdateSQLDSCompletedEventHandler(ByVal sender As Object, ByVal e As UpdateSQLDSCompletedEventArgs)
+
+    '''<remarks/>
+    <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "4.8.4084.0")>  _
+    Public Delegate Sub dxUpdateCOCompletedEventHandler(ByVal sender As Object, ByVal e As dxUpdateCOCompletedEventArgs)
+
+    '''<remarks/>
+    <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "4.8.4084.0")>  _
+    Public Delegate Sub dxUpdateCRCompletedEventHandler(ByVal sender As Object, ByVal e As dxUpdateCRCompletedEventArgs)
+
+    '''<remarks/>
+    <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "4.8.4084.0")>  _
+    Public Delegate Sub dxUpdateDISCompletedEventHandler(ByVal sender As Object, ByVal e As dxUpdateDISCompletedEventArgs)
+
+    '''<remarks/>
+    <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "4.8.4084.0")>  _
+    Public Delegate Sub dxUpdateGICompletedEventHandler(ByVal sender As Object, ByVal e As dxUpdateGICompletedEventArgs)
+
+    '''<remarks/>
+    <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "4.8.4084.0")>  _
+    Public Delegate Sub dxUpdateGIMCompletedEventHandler(ByVal sender As Object, ByVal e As dxUpdateGIMCompletedEventArgs)
+
+    '''<remarks/>
+    <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "4.8.4084.0")>  _
+    Public Delegate Sub dxUpdateIECompletedEventHandler(ByVal sender As Object, ByVal e As dxUpdateIECompletedEventArgs)
+
+    '''<remarks/>
+    <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "4.8.4084.0")>  _
+    Public Delegate Sub dxUpdatePOSCompletedEventHandler(ByVal sender As Object, ByVal e As dxUpdatePOSCompletedEventArgs)
+
+    '''<remarks/>
+    <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "4.8.4084.0")>  _
+    Public Delegate Sub dxUpdateSOCompletedEventHandler(ByVal sender As Object, ByVal e As dxUpdateSOCompletedEventArgs)
+
+    '''<remarks/>
+    <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "4.8.4084.0")>  _
+    Public Delegate Sub dxUpdateSPCompletedEventHandler(ByVal sender As Object, ByVal e As dxUpdateSPCompletedEventArgs)
+
 End Namespace
