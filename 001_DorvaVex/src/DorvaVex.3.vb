@@ -114,7 +114,7 @@ Partial Public Class DorvaVex
         Try
             Cursor = Cursors.WaitCursor
             ' Quotes are doubled for the SQL literal, e.g. store code AB'1 becomes 'AB''1'.
-            dsCustomerStats = pws.GetCDS("Select * from Customer where StoreCode = '" & Replace(Share.StoreCode & "", "'", "''") & "'", "Customer", WebRefFileLcn, "bradezastats.mdb")
+            dsCustomerStats = pws.GetCDS("Select * from Customer where StoreCode = '" & Strings.Replace(Share.StoreCode & "", "'", "''") & "'", "Customer", WebRefFileLcn, "bradezastats.mdb")
 
             If dsCustomerStats.Tables.Count > 0 Then
                 If dsCustomerStats.Tables(0).Rows.Count > 0 Then
@@ -165,7 +165,7 @@ Partial Public Class DorvaVex
                 If Mid(result, 1, 1) = "!" Then
                     Share.WriteAction(result, True)
                 Else
-                    dsCustomerStats = pws.GetCDS("Select * from Customer where StoreCode = '" & Replace(Share.StoreCode & "", "'", "''") & "'", "Customer", WebRefFileLcn, "bradezastats.mdb")
+                    dsCustomerStats = pws.GetCDS("Select * from Customer where StoreCode = '" & Strings.Replace(Share.StoreCode & "", "'", "''") & "'", "Customer", WebRefFileLcn, "bradezastats.mdb")
                     ' The record is read back and the PeachPro column dropped.
                     dsCustomerStats.Tables(0).Columns.Remove("PeachPro")
                 End If
@@ -436,7 +436,7 @@ Partial Public Class DorvaVex
             ' SELECT INTO builds tables with no indexes, which is why createRefIndexes runs next.
             ' The preferred supplier's RefPart rows are left out, and so are rows with a null
             ' MfgCode, because <> never matches null.
-            refdb.Execute("SELECT * INTO [RefPart] IN '" & Share.DbLocation & "\PBSRef.New' FROM [RefPart] IN '" & Share.DbLocation & "\Pbsref.mdb' where MfgCode <> '" & Replace(txtPrefSupp.Text, "'", "''") & "'")
+            refdb.Execute("SELECT * INTO [RefPart] IN '" & Share.DbLocation & "\PBSRef.New' FROM [RefPart] IN '" & Share.DbLocation & "\Pbsref.mdb' where MfgCode <> '" & Strings.Replace(txtPrefSupp.Text, "'", "''") & "'")
             txtCurrentProcess.Text = "Creating Indexes..."
             Application.DoEvents()
 

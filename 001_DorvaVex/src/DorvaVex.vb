@@ -68,7 +68,7 @@ Partial Class DorvaVex
     Friend WithEvents txtReportStatus As System.Windows.Forms.TextBox
     Friend WithEvents chkStocked As System.Windows.Forms.CheckBox
     Friend WithEvents ToolTip1 As System.Windows.Forms.ToolTip
-    Friend WithEvents picPeachPro As System.Windows.Forms.PictureBox
+    Friend WithEvents picFenroRex As System.Windows.Forms.PictureBox
     Friend WithEvents fraOptions As System.Windows.Forms.Panel
     Friend WithEvents Panel2 As System.Windows.Forms.Panel
     Friend WithEvents PictureBox2 As System.Windows.Forms.PictureBox

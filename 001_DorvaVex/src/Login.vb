@@ -254,7 +254,7 @@ Public Class Login
                         HostIP = txtServerIP.Text
                         SuppCode = txtSuppCode.Text
                         SuppName = result("Name") & ""
-                        CompanyName = ds.Tables(0).Rows(0)("Name") & ""
+                        Share.CompanyName = ds.Tables(0).Rows(0)("Name") & ""
                         StoreCode = Trim(txtStoreCode.Text)
                         StoreName = Trim(txtStoreName.Text)
                         ServerIP = Trim(txtServerIP.Text)

@@ -35,9 +35,9 @@ Public Class FTPZip
         Dim remoteDownload As String = String.Empty
         Try
             Dim wc As WebClient = New WebClient
-            remoteDownload = "http://updates.example/download/prs.zip"
+            remoteDownload = My.Settings.UpdateFileUrl
             filename = remoteDownload.Substring(remoteDownload.LastIndexOf("/") + 1)
-            If Not File.Exists(AppDomain.CurrentDomain.BaseDirectory & filename) Then
+            If File.Exists(AppDomain.CurrentDomain.BaseDirectory & filename) Then
                 File.Delete(AppDomain.CurrentDomain.BaseDirectory & filename)
             End If
             wc.DownloadFile(remoteDownload, AppDomain.CurrentDomain.BaseDirectory & filename)

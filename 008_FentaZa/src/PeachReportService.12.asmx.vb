@@ -482,7 +482,7 @@ Partial Public Class PeachReportService
 
             ElseIf LCase(plist.funcName) = "getcustomers" Then
 
-                returnString = wooGetCustomers(plist).Result
+                returnString = wooGetWooCustomers(plist).Result
 
             ElseIf LCase(plist.funcName) = "updateorders" Then
 

@@ -242,7 +242,7 @@ Partial Public Class PeachReportService
         End If
 
         If Not IsNothing(GenEmailAttachment) Then
-            PdfFile = Text.Encoding.UTF8.GetString(GenEmailAttachment)
+            PdfFile = System.Text.Encoding.UTF8.GetString(GenEmailAttachment)
             If Mid(PdfFile, 1, 1) = "!" Then
                 Return PdfFile & " errorcode(725)"
             End If
@@ -300,7 +300,7 @@ Partial Public Class PeachReportService
             End If
 
             If Not IsNothing(GenEmailAttachment) Then
-                PdfFile = Text.Encoding.UTF8.GetString(GenEmailAttachment)
+                PdfFile = System.Text.Encoding.UTF8.GetString(GenEmailAttachment)
                 If Mid(PdfFile, 1, 1) = "!" Then
                     Return PdfFile
                 End If

@@ -19,7 +19,6 @@ Imports FentaZa.Models
 Partial Public Class PeachReportService
     Inherits System.Web.UI.Page
 
-    Private linkCode As String
 
 #Region "xero"
 
@@ -281,7 +280,7 @@ Partial Public Class PeachReportService
 #End If
         If exportToXero = False Then Return Nothing
 
-        Await XeroPBSAdapter.Create(params, purchaseCollection)
+        Await XeroPBS.Create(params, purchaseCollection)
         Return Nothing
     End Function
 
@@ -689,7 +688,7 @@ Partial Public Class PeachReportService
 
         If exportToXero = False Then Return Nothing
 
-        Await XeroPBSAdapter.Create(params, salesInvoiceCollection)
+        Await XeroPBS.Create(params, salesInvoiceCollection)
 
         Return Nothing
     End Function

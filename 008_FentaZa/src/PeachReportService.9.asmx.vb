@@ -40,12 +40,12 @@ Partial Public Class PeachReportService
         Dim exportVals As String()
         Dim exportFrom As String
         Dim exportTo As String
-        Dim jrnl As Models.Manualjournal
+        Dim jrnl As Models.XeroJournal
         Dim serialJrnl As String
         Dim controlCodes As DataSet
         Dim crossoverCodes As Dictionary(Of String, String)
         Dim codesCheck As String
-        Dim xJournals As List(Of Models.Manualjournal)
+        Dim xJournals As List(Of Models.XeroJournal)
         Dim myObj As New XeroPBS(params)
         Dim infoFields As DataSet
         Dim dxExported As String
@@ -60,12 +60,12 @@ Partial Public Class PeachReportService
         Dim jml As String
         Dim vojml As String()
         Dim tracking As List(Of Models.TrackingCategory)
-        Dim lineItem As Models.LineItem
-        Dim bidLineItem As Models.LineItem
-        Dim salesCreditNoteLineItem As Models.LineItem
-        Dim salesQTYReturnedLineItem As Models.LineItem
-        Dim portionBalanceCreditNoteLineItem As Models.LineItem
-        Dim subContractCreditNoteLineItem As Models.LineItem
+        Dim lineItem As Models.XeroLineItem
+        Dim bidLineItem As Models.XeroLineItem
+        Dim salesCreditNoteLineItem As Models.XeroLineItem
+        Dim salesQTYReturnedLineItem As Models.XeroLineItem
+        Dim portionBalanceCreditNoteLineItem As Models.XeroLineItem
+        Dim subContractCreditNoteLineItem As Models.XeroLineItem
         Dim isControlCode As Boolean
 
         Dim op As String
@@ -405,12 +405,12 @@ registerJournalsAsExported:
         Dim exportVals As String()
         Dim exportFrom As String
         Dim exportTo As String
-        Dim jrnl As Models.Manualjournal
+        Dim jrnl As Models.XeroJournal
         Dim serialJrnl As String
         Dim controlCodes As DataSet
         Dim crossoverCodes As Dictionary(Of String, String)
         Dim codesCheck As String
-        Dim xJournals As List(Of Models.Manualjournal)
+        Dim xJournals As List(Of Models.XeroJournal)
         Dim myObj As New XeroPBS(params)
         Dim infoFields As DataSet
         Dim exportCIFromDateDX As String
@@ -438,7 +438,7 @@ registerJournalsAsExported:
             End If
 
 
-            sjml = getCIJournals(params, controlCodes, infoFields)
+            sjml = Serialize(New Models.XeroManualJournal With {.manualJournals = buildJournals(params, getCIJournals(params, controlCodes, infoFields), controlCodes, crossoverCodes, infoFields)})
 
             msg = ""
             If sjml <> "" Then
@@ -482,12 +482,12 @@ registerJournalsAsExported:
         Dim exportVals As String()
         Dim exportFrom As String
         Dim exportTo As String
-        Dim jrnl As Models.Manualjournal
+        Dim jrnl As Models.XeroJournal
         Dim serialJrnl As String
         Dim controlCodes As DataSet
         Dim crossoverCodes As Dictionary(Of String, String)
         Dim codesCheck As String
-        Dim xJournals As List(Of Models.Manualjournal)
+        Dim xJournals As List(Of Models.XeroJournal)
         Dim myObj As New XeroPBS(params)
         Dim infoFields As DataSet
         Dim exportCIFromDateDX As String
@@ -515,7 +515,7 @@ registerJournalsAsExported:
             End If
 
 
-            sjml = getGIMJournals(params, controlCodes, infoFields)
+            sjml = Serialize(New Models.XeroManualJournal With {.manualJournals = buildJournals(params, getGIMJournals(params, controlCodes, infoFields), controlCodes, crossoverCodes, infoFields)})
 
             msg = ""
             If sjml <> "" Then
@@ -562,13 +562,13 @@ registerJournalsAsExported:
         Dim exportVals As String()
         Dim exportFrom As String
         Dim exportTo As String
-        Dim jrnl As Models.Manualjournal
+        Dim jrnl As Models.XeroJournal
         Dim serialJrnl As String
         Dim controlCodes As DataSet
         Dim crossoverCodes As Dictionary(Of String, String)
         Dim codesCheck As String
-        Dim xJournals As List(Of Models.Manualjournal)
-        Dim xInvoice As Models.Invoice
+        Dim xJournals As List(Of Models.XeroJournal)
+        Dim xInvoice As Models.XeroInvoice
         Dim myObj As New XeroPBS(params)
         Dim infoFields As DataSet
         Dim exportCIFromDateDX As String
@@ -650,12 +650,12 @@ registerJournalsAsExported:
         Dim exportVals As String()
         Dim exportFrom As String
         Dim exportTo As String
-        Dim jrnl As Models.Manualjournal
+        Dim jrnl As Models.XeroJournal
         Dim serialJrnl As String
         Dim controlCodes As DataSet
         Dim crossoverCodes As Dictionary(Of String, String)
         Dim codesCheck As String
-        Dim xJournals As List(Of Models.Manualjournal)
+        Dim xJournals As List(Of Models.XeroJournal)
         Dim myObj As New XeroPBS(params)
         Dim infoFields As DataSet
         Dim exportCIFromDateDX As String
@@ -912,7 +912,7 @@ registerJournalsAsExported:
                 Next
 
                 ' The cache file is written only after the contacts were posted without error.
-                msg = xeroPostContacts(xContacts)
+                msg = xeroPostContacts(pbsparams, xContacts)
                 If msg <> "Success" Then
                     Return msg
                 End If
@@ -947,12 +947,12 @@ registerJournalsAsExported:
         Dim exportVals As String()
         Dim exportFrom As String
         Dim exportTo As String
-        Dim jrnl As Models.Manualjournal
+        Dim jrnl As Models.XeroJournal
         Dim serialJrnl As String
         Dim controlCodes As DataSet
         Dim crossoverCodes As Dictionary(Of String, String)
         Dim codesCheck As String
-        Dim xJournals As List(Of Models.Manualjournal)
+        Dim xJournals As List(Of Models.XeroJournal)
         Dim myObj As New XeroPBS(params)
         Dim infoFields As DataSet
         Dim exportCIFromDateDX As String

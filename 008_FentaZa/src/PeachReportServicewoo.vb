@@ -143,7 +143,7 @@ Partial Public Class PeachReportService
             Loop
             addToIntegrationLogFile("#Stage 2.6: hit " & serfrq.funcName)
             For Each order As Models.WooOrder In wooOrders
-                For Each itm As Models.WooOrderLine In order.orderlineitems
+                For Each itm As Models.WooLineItem In order.orderlineitems
                     If itm.linesku = "" Then itm.linesku = serfrq.wooMiscPart
                 Next
             Next

@@ -462,7 +462,7 @@ Partial Public Class PeachReportService
         End Try
     End Function
 
-    Private Async Function xeroCreateJournals(genRequest As Models.SerializableGenRequest, manualJournals As List(Of Models.XeroManualJournal)) As Task(Of Models.XeroJournalErrorResponse)
+    Private Async Function xeroCreateJournals(genRequest As Models.SerializableGenRequest, manualJournals As List(Of Models.XeroJournal)) As Task(Of Models.XeroJournalErrorResponse)
         Dim errorObj As New Models.XeroJournalErrorResponse
 
         Dim tmpBody As New Models.XeroManualJournal
@@ -599,7 +599,7 @@ Partial Public Class PeachReportService
     End Function
 
     Private Async Function xeroCreateInvoicePayments(genRequest As Models.SerializableGenRequest, invoiceList As List(Of Models.XeroInvoice), controlDs As DataSet, crossOverType As String) As Task(Of Models.XeroCreatePaymentResponse)
-        Dim crossOverCode As String = getCrossOverCode(xTrim(controlDs.Tables(0).Rows(0).Item("BankCtrl5")), crossOverType)
+        Dim crossOverCode As String = getCrossOverCode(xTrim(controlDs.Tables(0).Rows(0).Item("BankCtrl5")), getCrossOverCodes(genRequest))
         Dim paymentList As New List(Of Models.XeroPayment)
         For Each inv As Models.XeroInvoice In invoiceList
             Dim payment As New Models.XeroPayment

@@ -192,7 +192,7 @@ Partial Public Class WelriNia
             ws3.Close()
             Return ResultsString
         Catch ex As Exception
-            VELVATIX.LogError(Me.GetType().Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod.Name, ex.Message & " " & strSQL)
+            PBS.LogError(Me.GetType().Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod.Name, ex.Message & " " & strSQL)
             Return "!" & ex.Message
         End Try
     End Function

@@ -10,7 +10,6 @@ Imports Microsoft.Office.Interop
 
 Partial Public Class WelriNia
 
-    Dim strUpdate As String
 
 #Region "Product FUnctions"
 

@@ -8,7 +8,6 @@ Imports System.IO.Compression
 Imports System.Data.OleDb
 Imports GemBox.Spreadsheet
 Partial Public Class WelriNia
-    Private test As Boolean
     Private Function getCountSQL(ByVal sql As String) As String
         Dim colNames As String
         Dim pos0 As String

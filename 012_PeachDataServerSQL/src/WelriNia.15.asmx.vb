@@ -33,7 +33,6 @@ Imports System.Xml
 Partial Public Class WelriNia
     Inherits System.Web.Services.WebService
 
-    Dim dtThreadResult As DataTable
 
 #Region "Search"
     ''' <summary>

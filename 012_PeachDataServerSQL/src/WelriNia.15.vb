@@ -5,10 +5,6 @@ Imports System.IO.Compression
 Partial Public Class WelriNia
     Inherits System.Web.Services.WebService
 
-    Dim CustomerDisc As String
-    Dim CustomerPLvl As String
-    Dim QtyPriceLevels As String
-    Dim CRefPrice As Double
 
     Friend Function GetSpecificProductPriceDX(ByVal srchPart As String, ByVal WHArea As String, ByVal DBLocation As String, ByVal CustCode As String, ByVal SuppCode As String, ByVal RebateYN As Boolean, ByVal PricingQty As Single, Optional ByVal PricingDate As String = "", Optional ByVal FuturePricing As Boolean = False) As String
 

@@ -11,7 +11,6 @@ Imports System.IO.Compression
 Partial Public Class WelriNia
         Inherits System.Web.Services.WebService
 
-    Property userIP As String
     Friend Function UpdateTransactionDX(ByVal dx As String, ByVal TrnType As String, ByVal dbLocation As String, Optional ByVal dxDataUpdate As String = "") As String
         'dxDataUpdate is only used if PBSdata is to be updated
         Dim UpdTrnDX As String = ""

@@ -1,9 +1,6 @@
 Imports Microsoft.Office.Interop.Access.Dao
 
 Partial Public Class WelriNia
-    Dim QtyPriceList As ArrayList
-    Dim QtyPriceStatus As String
-    Dim basePrice As Double
 
     ''' <summary>
     ''' Returns the customer's unit price for the item in ps. It also sets CRefPrice, basePrice,

@@ -1,5 +1,4 @@
 Imports System.Data.OleDb
-Imports System.String
 Imports GemBoxSS = GemBox.Spreadsheet
 Imports Microsoft.Office.Interop
 Imports System.IO.Compression

@@ -5,7 +5,6 @@ Imports Microsoft.Office.Interop.Access.Dao
 
 Partial Public Class WelriNia
 
-    Private strCon As String
 
 #Region " Stock Replenishment / Purchase Strategy "
 

@@ -65,7 +65,7 @@ Partial Public Class WelriNia
 			For ct As Int32 = 0 To aSingleTableData.Length - 1
 				tblCurrentUpdate = dbCurrentUpdate.OpenRecordset(aAllTables(ct))
 				tblCurrentUpdate.Index = aAllIndices(ct)
-				Dim KeyArrayNow(tblCurrentUpdate.Indexes(aAllIndices(ct)).Fields.count - 1) As Int32
+				Dim KeyArrayNow(dbCurrentUpdate.TableDefs(aAllTables(ct)).Indexes(aAllIndices(ct)).Fields.count - 1) As Int32
 				Dim startFieldIX As Int32 = -1
 				aRowData = aSingleTableData(ct).Split(swRow)
 				fieldsX = 0
@@ -77,8 +77,8 @@ Partial Public Class WelriNia
 					If LCase(sKeyFields(sotnr)) = "uid" Then startFieldIX = sotnr
 				Next
 				Dim cfln As String = ""
-				For KeysforIndex = 0 To tblCurrentUpdate.Indexes(aAllIndices(ct)).Fields.count - 1
-					cfln = LCase(tblCurrentUpdate.Indexes(aAllIndices(ct)).Fields(KeysforIndex).Name)
+				For KeysforIndex = 0 To dbCurrentUpdate.TableDefs(aAllTables(ct)).Indexes(aAllIndices(ct)).Fields.count - 1
+					cfln = LCase(dbCurrentUpdate.TableDefs(aAllTables(ct)).Indexes(aAllIndices(ct)).Fields(KeysforIndex).Name)
 					For fieldid As Int32 = 0 To fieldsX
 						If cfln = sKeyFields(fieldid) Then
 							KeyArrayNow(KeysforIndex) = fieldid

@@ -3,9 +3,6 @@ Imports System.Security.Cryptography
 
 Partial Public Class WelriNia
 
-    Dim Reference As Long
-    Dim dbPwd As String
-    Dim DBEngine As Microsoft.Office.Interop.Access.Dao.DBEngine
    
 
     ''' <summary>

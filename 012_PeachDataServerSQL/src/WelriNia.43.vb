@@ -13,7 +13,6 @@ Imports System.IO.Compression
 Imports System
 
 Partial Public Class WelriNia
-    Dim recBatchNumber As Double
 
     ''' <summary>
     ''' This overwrites FleName. Any exception is caught and not reported, so callers cannot tell

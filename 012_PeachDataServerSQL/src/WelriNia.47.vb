@@ -1,6 +1,5 @@
 Imports System.Data.Odbc
 Imports GemBox.Spreadsheet
-Imports System.IO.FileInfo
 Imports System.Data.OleDb
 
 

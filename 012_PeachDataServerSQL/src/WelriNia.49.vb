@@ -17,14 +17,6 @@ Imports Microsoft.Reporting.WebForms
 
 Partial Public Class WelriNia
 
-    Friend threadResult As String
-    Private doubleThreadResult As Double
-    Private rennezaUser As Integer
-    Private rennezaPwd As String
-    Private rennezaAccount As String
-    Private rennezaRefIP As Object
-    Private rennezaRefLocation As Object
-    Private rennezaRefDB As Object
 
     Friend Function generateFormula(sValue As String) As Double
         Dim errorAt As String = ""

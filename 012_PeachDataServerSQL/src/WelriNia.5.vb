@@ -1,7 +1,6 @@
 Imports System.IO
 
 Partial Public Class WelriNia
-    Dim sqldb As SQLDBConn
     ''' <summary>
     ''' Rules, in order: "." becomes the app base folder, and "./x/y" becomes the base folder plus
     ''' "x\y". A bare name with no backslash becomes a folder: "pbs" gives "\pbs\" and "a.b" gives

@@ -8,7 +8,6 @@ Imports System.Math
 Imports System.Net.Mail
 Imports System.Runtime.InteropServices
 Partial Public Class WelriNia
-    Dim SQLServer As Boolean
 
 #Region "merged code from Dim code in xxformsubs"
 

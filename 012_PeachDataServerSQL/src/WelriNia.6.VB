@@ -3,7 +3,6 @@ Imports System.Data
 Imports Microsoft.Office.Interop
 Imports Microsoft.Office.Interop.Access.Dao
 Partial Public Class WelriNia
-    Dim i As Integer
 
     Friend Function RefreshDB(ByVal fromDB As String, ByVal toDB As String) As String
         Try

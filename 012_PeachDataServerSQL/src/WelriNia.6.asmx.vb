@@ -486,7 +486,7 @@ Partial Public Class WelriNia
             Return OutPutString
 
         Catch ex As Exception
-            PBS.LogError(Me.GetType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message & " " & SrchProductSQL)
+            LogError(Me.GetType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message & " " & SrchProductSQL)
             Return "!" & ex.Message
         End Try
     End Function

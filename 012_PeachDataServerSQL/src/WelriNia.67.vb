@@ -4,7 +4,6 @@ Imports System.Net
 Imports System.Text
 
 Partial Public Class WelriNia
-    Dim AccessDB As Integer
 
     Friend Function UpdatePBSDataCDX(ByVal dx As String, ByVal dxTable As String, ByVal dbLocation As String, ByVal db As String, Optional ByVal remoteServerIP As String = "", Optional ByVal ownerLock As Boolean = False) As String
         Dim j As Integer = 0

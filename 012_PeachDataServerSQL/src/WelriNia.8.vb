@@ -7,7 +7,6 @@ Imports System.Data.DataTable
 Imports System.Data.SqlClient
 Imports Microsoft.Office.Interop
 Imports System.Data.OleDb
-Imports System.String
 Imports System.Math
 Imports System.IO.Compression
 Imports GemBox.Spreadsheet

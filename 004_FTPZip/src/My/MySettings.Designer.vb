@@ -43,5 +43,30 @@ Namespace My
                 Return defaultInstance
             End Get
         End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(), _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(), _
+         Global.System.Configuration.DefaultSettingValueAttribute("http://127.0.0.1:8080/updates/prs.zip")> _
+        Public ReadOnly Property UpdateFileUrl() As String
+            Get
+                Return CType(Me("UpdateFileUrl"), String)
+            End Get
+        End Property
     End Class
+End Namespace
+
+Namespace My
+
+    <Global.Microsoft.VisualBasic.HideModuleNameAttribute(), _
+     Global.System.Diagnostics.DebuggerNonUserCodeAttribute(), _
+     Global.System.Runtime.CompilerServices.CompilerGeneratedAttribute()> _
+    Friend Module MySettingsProperty
+
+        <Global.System.ComponentModel.Design.HelpKeywordAttribute("My.Settings")> _
+        Friend ReadOnly Property Settings() As Global.FTPZip.My.MySettings
+            Get
+                Return Global.FTPZip.My.MySettings.Default
+            End Get
+        End Property
+    End Module
 End Namespace

@@ -15,7 +15,7 @@ Namespace drarilor
      System.SerializableAttribute(),  _
      System.Xml.Serialization.XmlTypeAttribute([Namespace]:="http://teltenix.com.au/"),  _
      System.ComponentModel.DesignerCategoryAttribute("code")>  _
-    Public Class ThumbnailResults
+    Public Class ThumbnailResultsClass
 
         ''' <summary>
         ''' Stays Nothing when the response has no ResponseStatus element, so test it before reading

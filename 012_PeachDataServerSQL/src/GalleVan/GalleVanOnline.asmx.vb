@@ -11,11 +11,9 @@ Imports System.IO
 Imports System.IO.Compression
 
 
-Namespace Global.GalleVan
 Partial Public Class WelriNia
     Inherits System.Web.Services.WebService
 
-    Public Property userIP As String
 
     Friend Function updateuserlog(ByVal dbLocation As String, ByVal computerid As String, ByVal username As String, ByVal signin As Boolean) As String
 
@@ -426,4 +424,3 @@ Partial Public Class WelriNia
     End Function
 
 End Class
-End Namespace

@@ -14,8 +14,6 @@ Imports System.ServiceModel
 Imports Microsoft.Office.Interop.Word
 Imports System.Security.Cryptography
 Imports System.Web.HttpServerUtility
-Imports GalleVan.WelriNia
-Namespace Global.GalleVan
 Partial Public Class WelriNia
     Inherits System.Web.Services.WebService
 
@@ -113,4 +111,3 @@ Partial Public Class WelriNia
     End Function
 
 End Class
-End Namespace

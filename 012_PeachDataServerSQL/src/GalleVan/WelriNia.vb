@@ -1,5 +1,4 @@
 Imports PeachDataServerSQL
-Namespace Global.GalleVan
 Partial Public Class WelriNia
     Private Reference As Long
     Private test As Boolean = False
@@ -182,4 +181,3 @@ Partial Public Class WelriNia
         Return strString
     End Function
 End Class
-End Namespace

@@ -191,9 +191,9 @@ Public Class Reports
 
                 ' set up a dataset 
                 Dim rptLocal As New Microsoft.Reporting.WebForms.LocalReport()
-                rptLocal.ReportPath = strLoadReportsPath & "PeachReports\" & rptName & ".rdl"
+                rptLocal.ReportPath = strLoadReportsPath & "PeachReports/" & rptName & ".rdl"
                 Dim rpt4Data As New XmlDocument()
-                rpt4Data.Load(strLoadReportsPath & "PeachReports\" & rptName & ".rdl")
+                rpt4Data.Load(strLoadReportsPath & "PeachReports/" & rptName & ".rdl")
                 Dim commandList As XmlNodeList = rpt4Data.GetElementsByTagName("CommandText")
 
                 For Each cmSQL In commandList
@@ -271,13 +271,13 @@ Public Class Reports
 
         Dim mMail As New System.Net.Mail.MailMessage("orders@company.example", "orders@company.example", "Testing", "This is a test mail")
 
-        Dim sPOPpwd As String = " mailuser@company.example"
-        Dim sMailuser As String = "YOUR-SMTP-PASSWORD"
+        Dim sPOPpwd As String = "YOUR-SMTP-PASSWORD"
+        Dim sMailuser As String = " mailuser@company.example"
 
         Try
 
             Dim client As New System.Net.Mail.SmtpClient()
-            Dim ajsAuth As New System.Net.NetworkCredential(sPOPpwd, sMailuser)
+            Dim ajsAuth As New System.Net.NetworkCredential(sMailuser, sPOPpwd)
             client.Host = " smtp.company.example"
             client.UseDefaultCredentials = False
             client.Credentials = ajsAuth
@@ -346,9 +346,9 @@ Public Class Reports
 
             ' set up a dataset 
             Dim rptLocal As New Microsoft.Reporting.WebForms.LocalReport()
-            rptLocal.ReportPath = strLoadReportsPath & "PeachReports\" & rptName & ".rdl"
+            rptLocal.ReportPath = strLoadReportsPath & "PeachReports/" & rptName & ".rdl"
             Dim rpt4Data As New XmlDocument()
-            rpt4Data.Load(strLoadReportsPath & "PeachReports\" & rptName & ".rdl")
+            rpt4Data.Load(strLoadReportsPath & "PeachReports/" & rptName & ".rdl")
             Dim commandList As XmlNodeList = rpt4Data.GetElementsByTagName("CommandText")
 
             For Each cmSQL In commandList
@@ -396,7 +396,7 @@ Public Class Reports
             Return poData.GetPBSData(strSQL, SrchTbl, DBLocation, db, maxRecords, TypedData, remoteServerIP, pageField, ownerLock,
                                      key)
         Else
-            Dim poData As New PelleDex.JalneRio
+            Dim poData As New QuasaNo.JalneRio
             Return poData.GetPBSData(strSQL, SrchTbl, DBLocation, db, maxRecords, TypedData, remoteServerIP, pageField, ownerLock,
                                      key)
         End If

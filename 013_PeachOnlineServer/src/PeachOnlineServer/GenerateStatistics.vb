@@ -68,7 +68,7 @@ Public Class GenerateStatistics
             Dim genStats As New QuasaNo.GenerateStatistics
             Return genStats.GenerateCustomerStatistics(dbLocation, NewPeriodYN, fromItem, toItem, maxRecords, currDate, stat24, rebuildGraphs)
         Else
-            Dim genStats As New PelleDex.GenerateStatistics
+            Dim genStats As New QuasaNo.GenerateStatistics
             Return genStats.GenerateCustomerStatistics(dbLocation, NewPeriodYN, fromItem, toItem, maxRecords, currDate, stat24, rebuildGraphs)
         End If
 
@@ -96,7 +96,7 @@ Public Class GenerateStatistics
             Dim genStats As New QuasaNo.GenerateStatistics
             Return genStats.GenerateSupplierStatistics(dbLocation, NewPeriodYN, fromItem, toItem, maxRecords, currDate, rebuildGraphs)
         Else
-            Dim genStats As New PelleDex.GenerateStatistics
+            Dim genStats As New QuasaNo.GenerateStatistics
             Return genStats.GenerateSupplierStatistics(dbLocation, NewPeriodYN, fromItem, toItem, maxRecords, currDate, rebuildGraphs)
         End If
 
@@ -124,7 +124,7 @@ Public Class GenerateStatistics
             Dim genStats As New QuasaNo.GenerateStatistics
             Return genStats.GenerateProductStatistics(dbLocation, NewPeriodYN, fromItem, toItem, maxRecords, currDate, stat24, rebuildGraphs)
         Else
-            Dim genStats As New PelleDex.GenerateStatistics
+            Dim genStats As New QuasaNo.GenerateStatistics
             Return genStats.GenerateProductStatistics(dbLocation, NewPeriodYN, fromItem, toItem, maxRecords, currDate, stat24, rebuildGraphs)
         End If
 
@@ -148,7 +148,7 @@ Public Class GenerateStatistics
             Dim genStats As New QuasaNo.GenerateStatistics
             Return genStats.GenerateProdStat24(dbLocation, NewPeriodYN, fromItem, toItem, maxRecords, currDate)
         Else
-            Dim genStats As New PelleDex.GenerateStatistics
+            Dim genStats As New QuasaNo.GenerateStatistics
             Return genStats.GenerateProdStat24(dbLocation, NewPeriodYN, fromItem, toItem, maxRecords, currDate)
         End If
 
@@ -172,7 +172,7 @@ Public Class GenerateStatistics
             Dim genStats As New QuasaNo.GenerateStatistics
             Return genStats.GenerateCsgnStat24(dbLocation, NewPeriodYN, fromItem, toItem, maxRecords, currDate)
         Else
-            Dim genStats As New PelleDex.GenerateStatistics
+            Dim genStats As New QuasaNo.GenerateStatistics
             Return genStats.GenerateCsgnStat24(dbLocation, NewPeriodYN, fromItem, toItem, maxRecords, currDate)
         End If
 
@@ -200,7 +200,7 @@ Public Class GenerateStatistics
             Dim genStats As New QuasaNo.GenerateStatistics
             Return genStats.GenerateProductAreaStatistics(dbLocation, NewPeriodYN, fromItem, toItem, maxRecords, currDate, stat24, rebuildGraphs)
         Else
-            Dim genStats As New PelleDex.GenerateStatistics
+            Dim genStats As New QuasaNo.GenerateStatistics
             Return genStats.GenerateProductAreaStatistics(dbLocation, NewPeriodYN, fromItem, toItem, maxRecords, currDate, stat24, rebuildGraphs)
         End If
 
@@ -225,7 +225,7 @@ Public Class GenerateStatistics
             Dim genStats As New QuasaNo.GenerateStatistics
             Return genStats.GenerateCustomerBalances(dbLocation, NewPeriodYN, fromItem, toItem, maxRecords, currDate)
         Else
-            Dim genStats As New PelleDex.GenerateStatistics
+            Dim genStats As New QuasaNo.GenerateStatistics
             Return genStats.GenerateCustomerBalances(dbLocation, NewPeriodYN, fromItem, toItem, maxRecords, currDate)
         End If
 
@@ -251,7 +251,7 @@ Public Class GenerateStatistics
             Dim genStats As New QuasaNo.GenerateStatistics
             Return genStats.GenerateCustStat24(dbLocation, NewPeriodYN, fromItem, toItem, maxRecords, currDate)
         Else
-            Dim genStats As New PelleDex.GenerateStatistics
+            Dim genStats As New QuasaNo.GenerateStatistics
             Return genStats.GenerateCustStat24(dbLocation, NewPeriodYN, fromItem, toItem, maxRecords, currDate)
         End If
 
@@ -276,7 +276,7 @@ Public Class GenerateStatistics
             Dim genStats As New QuasaNo.GenerateStatistics
             Return genStats.GenerateSupplierBalances(dbLocation, NewPeriodYN, fromItem, toItem, maxRecords, currDate)
         Else
-            Dim genStats As New PelleDex.GenerateStatistics
+            Dim genStats As New QuasaNo.GenerateStatistics
             Return genStats.GenerateSupplierBalances(dbLocation, NewPeriodYN, fromItem, toItem, maxRecords, currDate)
         End If
 
@@ -300,7 +300,7 @@ Public Class GenerateStatistics
             Dim genStats As New QuasaNo.GenerateStatistics
             Return genStats.GenerateProductOrders(dbLocation, NewPeriodYN, fromItem, toItem, maxRecords, currDate)
         Else
-            Dim genStats As New PelleDex.GenerateStatistics
+            Dim genStats As New QuasaNo.GenerateStatistics
             Return genStats.GenerateProductOrders(dbLocation, NewPeriodYN, fromItem, toItem, maxRecords, currDate)
         End If
 
@@ -320,7 +320,7 @@ Public Class GenerateStatistics
             Dim genStats As New QuasaNo.GenerateStatistics
             Return genStats.generateBranchTransfers(DBLocation)
         Else
-            Dim genStats As New PelleDex.GenerateStatistics
+            Dim genStats As New QuasaNo.GenerateStatistics
             Return genStats.generateBranchTransfers(DBLocation)
         End If
 
@@ -336,10 +336,10 @@ Public Class GenerateStatistics
             ' On the SQL back end the caller receives "!Not Activated" and no builder is called.
             Return "!Not Activated"
         ElseIf accessVersion() = 12 Then
-            Dim genStats As New PelleDex.GenerateStatistics
+            Dim genStats As New QuasaNo.GenerateStatistics
             Return genStats.generateCustGrp(DBLocation, fromItem, toItem, maxRecords, currDate)
         Else
-            Dim genStats As New PelleDex.GenerateStatistics
+            Dim genStats As New QuasaNo.GenerateStatistics
             Return genStats.generateCustGrp(DBLocation, fromItem, toItem, maxRecords, currDate)
         End If
 
@@ -360,7 +360,7 @@ Public Class GenerateStatistics
             Dim genStats As New QuasaNo.GenerateStatistics
             Return genStats.SetNewPeriod(dblocation)
         Else
-            Dim genStats As New PelleDex.GenerateStatistics
+            Dim genStats As New QuasaNo.GenerateStatistics
             Return genStats.SetNewPeriod(dblocation)
         End If
 
@@ -385,7 +385,7 @@ Public Class GenerateStatistics
             Dim genStats As New QuasaNo.GenerateStatistics
             Return genStats.GenerateProductAreaOrders(dbLocation, NewPeriodYN, fromItem, toItem, maxRecords, currDate)
         Else
-            Dim genStats As New PelleDex.GenerateStatistics
+            Dim genStats As New QuasaNo.GenerateStatistics
             Return genStats.GenerateProductAreaOrders(dbLocation, NewPeriodYN, fromItem, toItem, maxRecords, currDate)
         End If
 
@@ -409,7 +409,7 @@ Public Class GenerateStatistics
             Dim genStats As New QuasaNo.GenerateStatistics
             Return genStats.GenerateProductAreaQty(dbLocation, NewPeriodYN, fromItem, toItem, maxRecords, currDate)
         Else
-            Dim genStats As New PelleDex.GenerateStatistics
+            Dim genStats As New QuasaNo.GenerateStatistics
             Return genStats.GenerateProductAreaQty(dbLocation, NewPeriodYN, fromItem, toItem, maxRecords, currDate)
         End If
     End Function
@@ -432,7 +432,7 @@ Public Class GenerateStatistics
             Dim genStats As New QuasaNo.GenerateStatistics
             Return genStats.buildstatsql(startmtd, monthno, stattbl, statfld, grphtbl, grphfld, SalesIncludeUsage)
         Else
-            Dim genStats As New PelleDex.GenerateStatistics
+            Dim genStats As New QuasaNo.GenerateStatistics
             Return genStats.buildstatsql(startmtd, monthno, stattbl, statfld, grphtbl, grphfld, SalesIncludeUsage)
         End If
 
@@ -458,7 +458,7 @@ Public Class GenerateStatistics
             Dim genStats As New QuasaNo.GenerateStatistics
             Return genStats.GenerateCustomerEOM(dbLocation, NewPeriodYN, fromItem, toItem, maxRecords, currDate)
         Else
-            Dim genStats As New PelleDex.GenerateStatistics
+            Dim genStats As New QuasaNo.GenerateStatistics
             Return genStats.GenerateCustomerEOM(dbLocation, NewPeriodYN, fromItem, toItem, maxRecords, currDate)
         End If
 
@@ -484,7 +484,7 @@ Public Class GenerateStatistics
             Dim genStats As New QuasaNo.GenerateStatistics
             Return genStats.GenerateSupplierEOM(dbLocation, NewPeriodYN, fromItem, toItem, maxRecords, currDate)
         Else
-            Dim genStats As New PelleDex.GenerateStatistics
+            Dim genStats As New QuasaNo.GenerateStatistics
             Return genStats.GenerateSupplierEOM(dbLocation, NewPeriodYN, fromItem, toItem, maxRecords, currDate)
         End If
 
@@ -510,7 +510,7 @@ Public Class GenerateStatistics
             Dim genStats As New QuasaNo.GenerateStatistics
             Return genStats.GenerateProductEOM(dbLocation, NewPeriodYN, fromItem, toItem, maxRecords, currDate)
         Else
-            Dim genStats As New PelleDex.GenerateStatistics
+            Dim genStats As New QuasaNo.GenerateStatistics
             Return genStats.GenerateProductEOM(dbLocation, NewPeriodYN, fromItem, toItem, maxRecords, currDate)
         End If
 
@@ -536,7 +536,7 @@ Public Class GenerateStatistics
             Dim genStats As New QuasaNo.GenerateStatistics
             Return genStats.GenerateProdCsgnEOM(dbLocation, NewPeriodYN, fromItem, toItem, maxRecords, currDate)
         Else
-            Dim genStats As New PelleDex.GenerateStatistics
+            Dim genStats As New QuasaNo.GenerateStatistics
             Return genStats.GenerateProdCsgnEOM(dbLocation, NewPeriodYN, fromItem, toItem, maxRecords, currDate)
         End If
 
@@ -557,7 +557,7 @@ Public Class GenerateStatistics
             Dim genStats As New QuasaNo.GenerateStatistics
             Return genStats.generateEOMSummary(dbLocation)
         Else
-            Dim genStats As New PelleDex.GenerateStatistics
+            Dim genStats As New QuasaNo.GenerateStatistics
             Return genStats.generateEOMSummary(dbLocation)
         End If
 

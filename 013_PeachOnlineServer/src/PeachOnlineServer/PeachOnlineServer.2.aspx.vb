@@ -55,7 +55,7 @@ Partial Public Class PeachOnlineServer
             Dim F_ConString As String
 
             F_ConString = "Provider=Microsoft.JET.OLEDB.4.0;data source=" & DBLocation & db & ";Jet OLEDB:Database Password=DB_PASSWORD_PLACEHOLDER;Mode = Read;"
-            If IO.File.Exists(AppDomain.CurrentDomain.BaseDirectory & "dbVersion12.ini") Then
+            If IO.File.Exists(AppDomain.CurrentDomain.BaseDirectory & "DBVersion12.ini") Then
                 F_ConString = "Provider=Microsoft.ACE.OLEDB.12.0;data source=" & DBLocation & db & ";Jet OLEDB:Database Password=DB_PASSWORD_PLACEHOLDER;Mode = Read;"
             End If
             Dim F_OleDbConnection As New OleDbConnection(F_ConString)
@@ -160,7 +160,7 @@ Partial Public Class PeachOnlineServer
                     ppData = New QuasaNo.JalneRio
                     result = ppData.getMobileUserPDX(dbLoc, username, pwd, userType)
                 Else
-                    Dim dbData As New PelleDex.JalneRio
+                    Dim dbData As New QuasaNo.JalneRio
                     result = dbData.getMobileUserPDX(dbLoc, username, pwd, userType)
                 End If
             Else
@@ -270,8 +270,8 @@ Partial Public Class PeachOnlineServer
         Try
             folderName = folderName.Replace("./", AppDomain.CurrentDomain.BaseDirectory)
 
-            If File.Exists(folderName & "\" & fileName) Then
-                Dim fileData As String = File.ReadAllText(folderName & "\" & fileName)
+            If File.Exists(folderName & "/" & fileName) Then
+                Dim fileData As String = File.ReadAllText(folderName & "/" & fileName)
 
                 Return fileData
             Else
@@ -291,8 +291,8 @@ Partial Public Class PeachOnlineServer
     Friend Function getbinarydata(ByVal foldername As String, ByVal filename As String, ByVal startPos As Double, ByVal bufferLen As Double, Optional ByVal compressData As Boolean = False) As Byte()
         Try
             foldername = foldername.Replace("./", AppDomain.CurrentDomain.BaseDirectory)
-            If File.Exists(foldername & "\" & filename) Then
-                Dim fs As New FileStream(foldername & "\" & filename, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
+            If File.Exists(foldername & "/" & filename) Then
+                Dim fs As New FileStream(foldername & "/" & filename, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
                 Dim br() As Byte
                 Dim s As Double
                 Using fs

@@ -17,7 +17,7 @@ Partial Public Class PeachOnlineServer
             Dim AddPOLDX12 = New QuasaNo.JalneRio
             Return AddPOLDX12.UpdatePBSDataDX(CStr(s(0)), CStr(s(1)), CStr(s(2)), CStr(s(3)), CStr(s(4)), CBool(s(5)), CStr(s(6)), False)
         Else
-            Dim AddPOLDX = New PelleDex.JalneRio
+            Dim AddPOLDX = New QuasaNo.JalneRio
             Return AddPOLDX.UpdatePBSDataDX(CStr(s(0)), CStr(s(1)), CStr(s(2)), CStr(s(3)), CStr(s(4)), CBool(s(5)), CStr(s(6)), False)
         End If
     End Function
@@ -36,7 +36,7 @@ Partial Public Class PeachOnlineServer
                 Dim PODX12 = New QuasaNo.JalneRio
                 Return PODX12.UpdateTransactionDX(CStr(s(0)), CStr(s(1)), CStr(s(2)), s3)
             Else
-                Dim PODX = New PelleDex.JalneRio
+                Dim PODX = New QuasaNo.JalneRio
                 Return PODX.UpdateTransactionDX(CStr(s(0)), CStr(s(1)), CStr(s(2)), s3)
             End If
         End If
@@ -49,7 +49,7 @@ Partial Public Class PeachOnlineServer
             Dim pod12 = New QuasaNo.JalneRio
             Return pod12.GetProductPriceDS(CStr(s(0)), CStr(s(1)), CStr(s(2)), CStr(s(3)), CInt(s(4)))
         Else
-            Dim pod = New PelleDex.JalneRio
+            Dim pod = New QuasaNo.JalneRio
             Return pod.GetProductPriceDS(CStr(s(0)), CStr(s(1)), CStr(s(2)), CStr(s(3)), CInt(s(4)))
         End If
 
@@ -61,7 +61,7 @@ Partial Public Class PeachOnlineServer
             Dim pod12 = New QuasaNo.JalneRio
             Return CStr(pod12.GenerateProductShipDates(CStr(s(0)), CInt(s(1)), CStr(s(2))))
         Else
-            Dim pod = New PelleDex.JalneRio
+            Dim pod = New QuasaNo.JalneRio
             Return CStr(pod.GenerateProductShipDates(CStr(s(0)), CInt(s(1)), CStr(s(2))))
         End If
     End Function
@@ -75,7 +75,7 @@ Partial Public Class PeachOnlineServer
                 Dim PRSDX12 = New QuasaNo.JalneRio
                 Return PRSDX12.prsupdatereportdx(CStr(s(0)), CStr(s(1)), CStr(s(2)), CStr(s(3)))
             Else
-                Dim PRSDX = New PelleDex.JalneRio
+                Dim PRSDX = New QuasaNo.JalneRio
                 Return PRSDX.prsupdatereportdx(CStr(s(0)), CStr(s(1)), CStr(s(2)), CStr(s(3)))
             End If
         End If
@@ -87,7 +87,7 @@ Partial Public Class PeachOnlineServer
             Dim PODX = New QuasaNo.JalneRio
             Return PODX.UpdateKeyValues(CStr(s(0)), CStr(s(1)), CStr(s(2)), CStr(s(3)), CStr(s(4)), CStr(s(5)), CStr(s(6)))
         Else
-            Dim PODX = New PelleDex.JalneRio
+            Dim PODX = New QuasaNo.JalneRio
             Return PODX.UpdateKeyValues(CStr(s(0)), CStr(s(1)), CStr(s(2)), CStr(s(3)), CStr(s(4)), CStr(s(5)), CStr(s(6)))
         End If
     End Function
@@ -98,7 +98,7 @@ Partial Public Class PeachOnlineServer
             Dim AddPOLDX = New QuasaNo.JalneRio
             Return AddPOLDX.AddProductsFromRefFile(CStr(s(0)), CStr(s(1)))
         Else
-            Dim AddPOLDX = New PelleDex.JalneRio
+            Dim AddPOLDX = New QuasaNo.JalneRio
             Return AddPOLDX.AddProductsFromRefFile(CStr(s(0)), CStr(s(1)))
         End If
     End Function
@@ -109,7 +109,7 @@ Partial Public Class PeachOnlineServer
             Dim POD = New QuasaNo.JalneRio
             Return POD.changePartNumber(CStr(s(0)), CStr(s(1)), CBool(s(2)), CStr(s(3)))
         Else
-            Dim POD = New PelleDex.JalneRio
+            Dim POD = New QuasaNo.JalneRio
             Return POD.changePartNumber(CStr(s(0)), CStr(s(1)), CBool(s(2)), CStr(s(3)))
         End If
     End Function

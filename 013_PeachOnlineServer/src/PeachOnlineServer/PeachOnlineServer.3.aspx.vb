@@ -27,7 +27,7 @@ Partial Public Class PeachOnlineServer
                 Dim lResults As String = ""
 
                 Dim lTask As Task
-                Dim lClass As New WorkerClass(Function() Task.Run(Sub() lResults = simpleServerQuery("f=getbinarydata&folder=" & fromFolderName & " & filename =" & fromFileName & " & startPos =" & startPos & " & bufferLen =" & bufferLen & " & compressData =" & compressData, serverIP & "/peachonline/peachonlineserver.aspx")))
+                Dim lClass As New WorkerClass(Function() Task.Run(Sub() lResults = simpleServerQuery("f=getbinarydata&folder=" & fromFolderName & "&filename=" & fromFileName & "&startPos=" & startPos & "&bufferLen=" & bufferLen & "&compressData=" & compressData, serverIP & "/peachonline/peachonlineserver.aspx")))
                 lTask = lClass.DoWork
                 If Not lTask.Wait(90000) Then
                     Throw New Exception("No response from Server...")
@@ -48,7 +48,7 @@ Partial Public Class PeachOnlineServer
                 dataByte = DecompressByteArrayData(dataByte)
             End If
             a = dataByte.Length
-            Using fstream As New FileStream(toFolderName & "\" & toFileName, FileMode.OpenOrCreate, FileAccess.Write, FileShare.ReadWrite)
+            Using fstream As New FileStream(toFolderName & "/" & toFileName, FileMode.OpenOrCreate, FileAccess.Write, FileShare.ReadWrite)
                 Using writer As New BinaryWriter(fstream)
                     writer.Seek(CInt(startPos), SeekOrigin.Begin)
                     writer.Write(dataByte, 0, CInt(a))
@@ -86,13 +86,13 @@ Partial Public Class PeachOnlineServer
         Dim mErrorHappened As String = ""
         Dim filesToZipUp As String() = Directory.GetFiles(remoteFolder, remoteFiles)
         Try
-            If File.Exists(remoteFolder & "\" & zipfilename) Then
-                mErrorHappened = "Deleting:" & remoteFolder & "\" & zipfilename
-                File.Delete(remoteFolder & "\" & zipfilename)
+            If File.Exists(remoteFolder & "/" & zipfilename) Then
+                mErrorHappened = "Deleting:" & remoteFolder & "/" & zipfilename
+                File.Delete(remoteFolder & "/" & zipfilename)
             End If
 
-            mErrorHappened = "Opening:" & remoteFolder & "\" & zipfilename
-            Using zip As ZipArchive = ZipFile.Open(remoteFolder & "\" & zipfilename, ZipArchiveMode.Create)
+            mErrorHappened = "Opening:" & remoteFolder & "/" & zipfilename
+            Using zip As ZipArchive = ZipFile.Open(remoteFolder & "/" & zipfilename, ZipArchiveMode.Create)
                 For Each fl As String In filesToZipUp
                     mErrorHappened = "Creating:" & fl & "-" & Path.GetFileName(fl)
                     zip.CreateEntryFromFile(fl, Path.GetFileName(fl))
@@ -100,8 +100,8 @@ Partial Public Class PeachOnlineServer
 
             End Using
 
-            mErrorHappened = "ReadAllBytes:" & remoteFolder & "\" & zipfilename
-            Return File.ReadAllBytes(remoteFolder & "\" & zipfilename)
+            mErrorHappened = "ReadAllBytes:" & remoteFolder & "/" & zipfilename
+            Return File.ReadAllBytes(remoteFolder & "/" & zipfilename)
 
         Catch ex As Exception
             LogError(Me.GetType.Name & " : " & MethodBase.GetCurrentMethod().Name, mErrorHappened & ":" & ex.Message)
@@ -134,10 +134,10 @@ Partial Public Class PeachOnlineServer
                     Throw New Exception(responseStr)
                 End If
             End If
-            If File.Exists(LocalFolder & "\" & zipFileName) Then File.Delete(LocalFolder & "\" & zipFileName)
-            File.WriteAllBytes(LocalFolder & "\" & zipFileName, mZipCopy)
+            If File.Exists(LocalFolder & "/" & zipFileName) Then File.Delete(LocalFolder & "/" & zipFileName)
+            File.WriteAllBytes(LocalFolder & "/" & zipFileName, mZipCopy)
             If extractYN = True Then
-                Using zip As ZipArchive = ZipFile.Open(LocalFolder & "\" & zipFileName, ZipArchiveMode.Read)
+                Using zip As ZipArchive = ZipFile.Open(LocalFolder & "/" & zipFileName, ZipArchiveMode.Read)
                     Dim extractRoot As String = Path.GetFullPath(Directory.CreateDirectory(LocalFolder).FullName)
                     If Not extractRoot.EndsWith(Path.DirectorySeparatorChar.ToString()) Then
                         extractRoot &= Path.DirectorySeparatorChar
@@ -171,7 +171,7 @@ Partial Public Class PeachOnlineServer
             Dim mPBSDataX = New QuasaNo.JalneRio
             lockDataBaseOBJ = mPBSDataX.lockDatabase(CStr(s(0)), CStr(s(1)), CStr(s(2)), CInt(s(3)))
         Else
-            Dim mPBSDataX = New PelleDex.JalneRio
+            Dim mPBSDataX = New QuasaNo.JalneRio
             lockDataBaseOBJ = mPBSDataX.lockDatabase(CStr(s(0)), CStr(s(1)), CStr(s(2)), CInt(s(3)))
         End If
     End Function
@@ -183,7 +183,7 @@ Partial Public Class PeachOnlineServer
             Dim mPBSDataX = New QuasaNo.JalneRio
             UnlockDataBaseOBJ = mPBSDataX.unlockDatabase(CStr(s(0)))
         Else
-            Dim mPBSDataX = New PelleDex.JalneRio
+            Dim mPBSDataX = New QuasaNo.JalneRio
             UnlockDataBaseOBJ = mPBSDataX.unlockDatabase(CStr(s(0)))
         End If
     End Function
@@ -195,7 +195,7 @@ Partial Public Class PeachOnlineServer
             Dim mPBSDataX = New QuasaNo.JalneRio
             updatev12licenceOBJ = mPBSDataX.updatev12Licence(CStr(s(0)), CStr(s(1)))
         Else
-            Dim mPBSDataX = New PelleDex.JalneRio
+            Dim mPBSDataX = New QuasaNo.JalneRio
             updatev12licenceOBJ = mPBSDataX.updatev12Licence(CStr(s(0)), CStr(s(1)))
         End If
     End Function
@@ -207,7 +207,7 @@ Partial Public Class PeachOnlineServer
             Dim mPBSDataX = New QuasaNo.JalneRio
             SetNewPeriodOBJ = mPBSDataX.setNewPeriod(CStr(s(0)))
         Else
-            Dim mPBSDataX = New PelleDex.JalneRio
+            Dim mPBSDataX = New QuasaNo.JalneRio
             SetNewPeriodOBJ = mPBSDataX.setNewPeriod(CStr(s(0)))
         End If
     End Function
@@ -219,7 +219,7 @@ Partial Public Class PeachOnlineServer
             Dim mPBSDataX = New QuasaNo.JalneRio
             UpdateInfoFieldOBJ = mPBSDataX.updateInfoField(CStr(s(0)), CStr(s(1)), CStr(s(2)), CStr(s(3)))
         Else
-            Dim mPBSDataX = New PelleDex.JalneRio
+            Dim mPBSDataX = New QuasaNo.JalneRio
             UpdateInfoFieldOBJ = mPBSDataX.updateInfoField(CStr(s(0)), CStr(s(1)), CStr(s(2)), CStr(s(3)))
         End If
     End Function
@@ -250,7 +250,7 @@ Partial Public Class PeachOnlineServer
             Dim mPBSDataX = New QuasaNo.JalneRio
             InitialiseDatabasesOBJ = mPBSDataX.initialiseDatabases(CStr(s(0)), CInt(s(1)))
         Else
-            Dim mPBSDataX = New PelleDex.JalneRio
+            Dim mPBSDataX = New QuasaNo.JalneRio
             InitialiseDatabasesOBJ = mPBSDataX.initialiseDatabases(CStr(s(0)), CInt(s(1)))
         End If
     End Function
@@ -262,7 +262,7 @@ Partial Public Class PeachOnlineServer
             Dim mPBSDataX = New QuasaNo.JalneRio
             RepairDataBaseOBJ = mPBSDataX.RepairDatabase(CStr(s(0)), CStr(s(1)))
         Else
-            Dim mPBSDataX = New PelleDex.JalneRio
+            Dim mPBSDataX = New QuasaNo.JalneRio
             RepairDataBaseOBJ = mPBSDataX.RepairDatabase(CStr(s(0)), CStr(s(1)))
         End If
     End Function
@@ -286,7 +286,7 @@ Partial Public Class PeachOnlineServer
             Dim mPBSDataX = New QuasaNo.JalneRio
             CreatePBSTablesOBJ = mPBSDataX.CreatePBSTables(CStr(s(0)), CStr(s(1)))
         Else
-            Dim mPBSDataX = New PelleDex.JalneRio
+            Dim mPBSDataX = New QuasaNo.JalneRio
             CreatePBSTablesOBJ = mPBSDataX.CreatePBSTables(CStr(s(0)), CStr(s(1)))
         End If
     End Function
@@ -301,7 +301,7 @@ Partial Public Class PeachOnlineServer
             Dim mPBSDataX = New QuasaNo.JalneRio
             GetPBSDataObj = mPBSDataX.GetPBSData(CStr(s(0)), CStr(s(1)), CStr(s(2)), CStr(s(3)), CInt(s(4)), CBool(s(5)), CStr(s(6)), CStr(s(7)), CBool(s(8)), CStr(s(9)))
         Else
-            Dim mPBSDataX = New PelleDex.JalneRio
+            Dim mPBSDataX = New QuasaNo.JalneRio
             GetPBSDataObj = mPBSDataX.GetPBSData(CStr(s(0)), CStr(s(1)), CStr(s(2)), CStr(s(3)), CInt(s(4)), CBool(s(5)), CStr(s(6)), CStr(s(7)), CBool(s(8)), CStr(s(9)))
         End If
     End Function
@@ -312,7 +312,7 @@ Partial Public Class PeachOnlineServer
             Dim mPBSDataX = New QuasaNo.JalneRio
             RefreshPbsDateObj = mPBSDataX.refreshPbsDate(CStr(s(0)))
         Else
-            Dim mPBSDataX = New PelleDex.JalneRio
+            Dim mPBSDataX = New QuasaNo.JalneRio
             RefreshPbsDateObj = mPBSDataX.refreshPbsDate(CStr(s(0)))
         End If
     End Function
@@ -327,7 +327,7 @@ Partial Public Class PeachOnlineServer
             Dim mPBSDataX = New QuasaNo.JalneRio
             GetPBSDataSQLObj = mPBSDataX.GetPBSDataSQL(CStr(s(0)), CStr(s(1)), CStr(s(2)), CInt(s(3)))
         Else
-            Dim mPBSDataX = New PelleDex.JalneRio
+            Dim mPBSDataX = New QuasaNo.JalneRio
             GetPBSDataSQLObj = mPBSDataX.GetPBSDataSQL(CStr(s(0)), CStr(s(1)), CStr(s(2)), CInt(s(3)))
         End If
     End Function
@@ -342,7 +342,7 @@ Partial Public Class PeachOnlineServer
             Dim mPBSDataX = New QuasaNo.JalneRio
             createGLOBObj = mPBSDataX.CreateGLOB(CStr(s(0)), CStr(s(1)))
         Else
-            Dim mPBSDataX = New PelleDex.JalneRio
+            Dim mPBSDataX = New QuasaNo.JalneRio
             createGLOBObj = mPBSDataX.CreateGLOB(CStr(s(0)), CStr(s(1)))
         End If
     End Function
@@ -356,7 +356,7 @@ Partial Public Class PeachOnlineServer
             Dim mGetPBSData = New QuasaNo.JalneRio
             updateFileDataDelimitedOBJ = mGetPBSData.updateFileDataDelimited(CStr(s(0)), CStr(s(1)), CStr(s(2)), CStr(s(3)), CBool(s(4)))
         Else
-            Dim mGetPBSData = New PelleDex.JalneRio
+            Dim mGetPBSData = New QuasaNo.JalneRio
             updateFileDataDelimitedOBJ = mGetPBSData.updateFileDataDelimited(CStr(s(0)), CStr(s(1)), CStr(s(2)), CStr(s(3)), CBool(s(4)))
         End If
     End Function

@@ -222,7 +222,7 @@ Partial Public Class PeachOnlineServer
                         sPBSPerfLogfn = "PbsDebug.log"
                         sFnStartTime = Now.ToString("dd/MMM/yy HH:mm:ss.ffff")
                         sPBSPerfLogrecord = sFnStartTime & "," & "      " & ", " & spv(0) & ", " & sPrevFn
-                        updatePBSPerfLog(AppDomain.CurrentDomain.BaseDirectory & sPBSPerfLogfn, sPBSPerfLogrecord)
+                        updateVELVATIXPerfLog(AppDomain.CurrentDomain.BaseDirectory & sPBSPerfLogfn, sPBSPerfLogrecord)
                     End If
 
                     If Not bServerRead Then
@@ -335,10 +335,10 @@ Partial Public Class PeachOnlineServer
 
                     If LCase(sPBSPerfLogfn) = "pbsdebug.log" Then
                         sPBSPerfLogrecord = sFnStartTime & ", " & strElapsedTime & ", " & errorMsg & ", " & perfContent
-                        updatePBSPerfLog(AppDomain.CurrentDomain.BaseDirectory & sPBSPerfLogfn, sPBSPerfLogrecord)
+                        updateVELVATIXPerfLog(AppDomain.CurrentDomain.BaseDirectory & sPBSPerfLogfn, sPBSPerfLogrecord)
                     Else
                         sPBSPerfLogrecord = Now.ToString("dd/MMM/yy HH:mm:ss") & ", " & strElapsedTime & ", " & userIP & ", " & spv(0) & ", " & perfContent & ", " & errorMsg
-                        updatePBSPerfLog(AppDomain.CurrentDomain.BaseDirectory & sPBSPerfLogfn, sPBSPerfLogrecord)
+                        updateVELVATIXPerfLog(AppDomain.CurrentDomain.BaseDirectory & sPBSPerfLogfn, sPBSPerfLogrecord)
                     End If
 
                     Response.ContentType = "text/plain"
@@ -394,7 +394,7 @@ Partial Public Class PeachOnlineServer
                             End If
                             DBConnection = objPeachDataServer.GetPBSDataDX("Select Name,PbsDate from Info", DBConn, strConn, 0, False, "", "", False, "")
                         Else
-                            Dim objPeachDataServer As New PelleDex.JalneRio
+                            Dim objPeachDataServer As New QuasaNo.JalneRio
                             dbVersion2 = " DBVersion2"
                             Dim strConn As String = "pbs.mdb"
                             If DBConn = "" Then
@@ -482,7 +482,7 @@ Partial Public Class PeachOnlineServer
                     objPeachDataServer.userIP = userIP
                     strResult = objPeachDataServer.getFunction(rp)
                 Else
-                    Dim objPeachDataServer As New PelleDex.JalneRio
+                    Dim objPeachDataServer As New QuasaNo.JalneRio
                     objPeachDataServer.userIP = userIP
                     strResult = objPeachDataServer.getFunction(rp)
                 End If

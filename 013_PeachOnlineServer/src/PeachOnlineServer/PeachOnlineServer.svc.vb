@@ -21,7 +21,7 @@ Namespace PeachOnlineServer
                 Dim xyz As New QuasaNo.JalneRio
                 Return xyz.insertMultiTableData(s(0), s(1), s(2), s(3))
             Else
-                Dim xyz As New PelleDex.JalneRio
+                Dim xyz As New QuasaNo.JalneRio
                 Return xyz.insertMultiTableData(s(0), s(1), s(2), s(3))
             End If
         End Function
@@ -34,7 +34,7 @@ Namespace PeachOnlineServer
                 Dim xyz As New QuasaNo.JalneRio
                 Return xyz.insertUIDTableData(s(0), s(1), s(2), s(3), s(4), s(5), s(6), s(7))
             Else
-                Dim xyz As New PelleDex.JalneRio
+                Dim xyz As New QuasaNo.JalneRio
                 Return xyz.insertUIDTableData(s(0), s(1), s(2), s(3), s(4), s(5), s(6), s(7))
             End If
         End Function
@@ -78,8 +78,8 @@ Namespace PeachOnlineServer
             lLoc = 0
 
             Dim textFile As Byte()
-            If IsInsideFolder(foldername, foldername & "\" & filename) AndAlso File.Exists(foldername & "\" & filename) = True Then
-                Using fss As New System.IO.FileStream(foldername & "\" & filename, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.ReadWrite)
+            If IsInsideFolder(foldername, foldername & "/" & filename) AndAlso File.Exists(foldername & "/" & filename) = True Then
+                Using fss As New System.IO.FileStream(foldername & "/" & filename, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.ReadWrite)
                     Do While True
                         Try
                             ReDim textFile(bufferLen - 1)
@@ -109,9 +109,9 @@ Namespace PeachOnlineServer
         End Function
         Private Function IsInsideFolder(ByVal folder As String, ByVal filePath As String) As Boolean
             Try
-                Dim root As String = IO.Path.GetFullPath(folder & "\")
-                If Not root.EndsWith("\") Then
-                    root = root & "\"
+                Dim root As String = IO.Path.GetFullPath(folder & "/")
+                If Not root.EndsWith(IO.Path.DirectorySeparatorChar) Then
+                    root = root & IO.Path.DirectorySeparatorChar
                 End If
                 Return IO.Path.GetFullPath(filePath).StartsWith(root, StringComparison.OrdinalIgnoreCase)
             Catch
@@ -251,7 +251,7 @@ Namespace PeachOnlineServer
                 Dim updBal As New QuasaNo.JalneRio
                 Return updBal.UpdateGLBalance(s(0), s(1))
             Else
-                Dim updBal As New PelleDex.JalneRio
+                Dim updBal As New QuasaNo.JalneRio
                 Return updBal.UpdateGLBalance(s(0), s(1))
             End If
         End Function
@@ -264,7 +264,7 @@ Namespace PeachOnlineServer
                 Dim updPBS As New QuasaNo.JalneRio
                 Return updPBS.CreatePBSTables(s(0), s(1))
             Else
-                Dim updPBS As New PelleDex.JalneRio
+                Dim updPBS As New QuasaNo.JalneRio
                 Return updPBS.CreatePBSTables(s(0), s(1))
             End If
         End Function
@@ -277,7 +277,7 @@ Namespace PeachOnlineServer
                 Dim updPBS As New QuasaNo.JalneRio
                 Return updPBS.GetDataByMonth(s(0), s(1), s(2), s(3), s(4), s(5))
             Else
-                Dim updPBS As New PelleDex.JalneRio
+                Dim updPBS As New QuasaNo.JalneRio
                 Return updPBS.GetDataByMonth(s(0), s(1), s(2), s(3), s(4), s(5))
             End If
 
@@ -291,7 +291,7 @@ Namespace PeachOnlineServer
                 Dim updPBS As New QuasaNo.JalneRio
                 Return updPBS.GetXDS(s(0), s(1), s(2), s(3), s(4))
             Else
-                Dim updPBS As New PelleDex.JalneRio
+                Dim updPBS As New QuasaNo.JalneRio
                 Return updPBS.GetXDS(s(0), s(1), s(2), s(3), s(4))
             End If
         End Function
@@ -304,7 +304,7 @@ Namespace PeachOnlineServer
                 Dim updPBS As New QuasaNo.JalneRio
                 Return updPBS.GetPBSDataDS(s(0), s(1), s(2), s(3), s(4), s(5), s(6), s(7), s(8))
             Else
-                Dim updPBS As New PelleDex.JalneRio
+                Dim updPBS As New QuasaNo.JalneRio
                 Return updPBS.GetPBSDataDS(s(0), s(1), s(2), s(3), s(4), s(5), s(6), s(7), s(8))
             End If
         End Function
@@ -317,7 +317,7 @@ Namespace PeachOnlineServer
                     Dim updPBS As New QuasaNo.JalneRio
                     Return updPBS.GetFieldsDX(s(0), s(1), s(2))
                 Else
-                    Dim updPBS As New PelleDex.JalneRio
+                    Dim updPBS As New QuasaNo.JalneRio
                     Return updPBS.GetFieldsDX(s(0), s(1), s(2))
                 End If
             End If
@@ -341,7 +341,7 @@ Namespace PeachOnlineServer
 
         Private Function callDXFunction(ByVal rp() As String) As String
             Dim retString As String = ""
-            Dim myThread As New System.Threading.Thread(AddressOf startSTAThread)
+            Dim myThread As New System.Threading.Thread(AddressOf callPeachDataServer)
             myThread.SetApartmentState(System.Threading.ApartmentState.STA)
             myThread.CurrentCulture = New System.Globalization.CultureInfo("en-AU")
             myThread.CurrentUICulture = New System.Globalization.CultureInfo("en-AU")
@@ -379,7 +379,7 @@ Namespace PeachOnlineServer
                 Dim decDat As New QuasaNo.JalneRio
                 Return decDat.encryptDatabase(s(0), s(1))
             Else
-                Dim decDat As New PelleDex.JalneRio
+                Dim decDat As New QuasaNo.JalneRio
                 Return decDat.encryptDatabase(s(0), s(1))
             End If
         End Function
@@ -392,7 +392,7 @@ Namespace PeachOnlineServer
                 Dim decDat As New QuasaNo.JalneRio
                 Return decDat.decryptDatabase(s(0), s(1))
             Else
-                Dim decDat As New PelleDex.JalneRio
+                Dim decDat As New QuasaNo.JalneRio
                 Return decDat.decryptDatabase(s(0), s(1))
             End If
         End Function

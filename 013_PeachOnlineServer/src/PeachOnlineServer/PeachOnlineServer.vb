@@ -115,7 +115,7 @@ Partial Public Class PeachOnlineServer
             Dim existingToken As String = ""
             Dim aa As DateTime
             If File.Exists(AppDomain.CurrentDomain.BaseDirectory & "key.pbs") Then
-                Using md As New FileStream(AppDomain.CurrentDomain.BaseDirectory & "key.PBS", FileMode.OpenOrCreate, FileAccess.ReadWrite,
+                Using md As New FileStream(AppDomain.CurrentDomain.BaseDirectory & "key.pbs", FileMode.OpenOrCreate, FileAccess.ReadWrite,
                                                 FileShare.ReadWrite)
                     Using sr As StreamReader = New StreamReader(md)
                         existingToken = sr.ReadLine
@@ -129,7 +129,7 @@ Partial Public Class PeachOnlineServer
                 aa = DateTime.FromFileTime(existingToken)
                 If DateDiff(DateInterval.Day, Now, aa) <> 0 Then
                     existingToken = Now.ToFileTime
-                    Using mb As New FileStream(AppDomain.CurrentDomain.BaseDirectory & "key.PBS",
+                    Using mb As New FileStream(AppDomain.CurrentDomain.BaseDirectory & "key.pbs",
                                          FileMode.OpenOrCreate, FileAccess.ReadWrite, FileShare.ReadWrite)
                         Using sw As StreamWriter = New StreamWriter(mb)
                             sw.WriteLine(existingToken)
@@ -243,7 +243,7 @@ Partial Public Class PeachOnlineServer
             End If
             If Right(DBLocation, 1) <> "\" Then DBLocation &= "\"
             connStr = "Provider=Microsoft.JET.OLEDB.4.0;data source=" & DBLocation & db & ";Jet OLEDB:Database Password=YOUR_DB_PASSWORD;Mode = Read;"
-            If File.Exists(AppDomain.CurrentDomain.BaseDirectory & "dbVersion12.ini") Then
+            If File.Exists(AppDomain.CurrentDomain.BaseDirectory & "DBVersion12.ini") Then
                 connStr = "Provider=Microsoft.ACE.OLEDB.12.0;data source=" & DBLocation & db & ";Jet OLEDB:Database Password=YOUR_DB_PASSWORD;Mode = Read;"
             End If
             conn = New OleDbConnection(connStr)
@@ -386,7 +386,7 @@ Partial Public Class PeachOnlineServer
             End If
             If Right(DBLocation, 1) <> "\" Then DBLocation &= "\"
             connStr = "Provider=Microsoft.JET.OLEDB.4.0;data source=" & DBLocation & db & ";Jet OLEDB:Database Password=YOUR_DB_PASSWORD;Mode = Read;"
-            If File.Exists(AppDomain.CurrentDomain.BaseDirectory & "dbVersion12.ini") Then
+            If File.Exists(AppDomain.CurrentDomain.BaseDirectory & "DBVersion12.ini") Then
                 connStr = "Provider=Microsoft.ACE.OLEDB.12.0;data source=" & DBLocation & db & ";Jet OLEDB:Database Password=YOUR_DB_PASSWORD;Mode = Read;"
             End If
             conn = New OleDbConnection(connStr)

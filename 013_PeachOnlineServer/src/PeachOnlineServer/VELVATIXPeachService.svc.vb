@@ -125,10 +125,10 @@ Partial Public Class PeachOnlineServer
             Dim fileName As String = Mid(WebURI, WebURI.LastIndexOf("/") + 2, 100)
 
 
-            Client.DownloadFile(WebURI, folderName & "\" & fileName)
+            Client.DownloadFile(WebURI, folderName & "/" & fileName)
             Dim extractedResult As String
             If Trim(extractToFolder) > "" Then
-                extractedResult = extractZipFile(folderName & "\" & fileName, extractToFolder, "")
+                extractedResult = extractZipFile(folderName & "/" & fileName, extractToFolder, "")
                 If Mid(extractedResult, 1, 1) = "!" Then Return extractedResult
             End If
 
@@ -210,7 +210,7 @@ Partial Public Class PeachOnlineServer
             If Mid(foldername, Len(foldername), 1) = "\" Then foldername = Mid(foldername, 1, Len(foldername) - 1)
             Dim binaryData As Byte()
             binaryData = Convert.FromBase64String(base64Image)
-            File.WriteAllBytes(foldername + "\" + fileName, binaryData)
+            File.WriteAllBytes(foldername + "/" + fileName, binaryData)
             Return "Success:"
         Catch ex As Exception
             LogError(Me.GetType().Name + " : " + System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
@@ -226,7 +226,7 @@ Partial Public Class PeachOnlineServer
             End If
             If Mid(foldername, Len(foldername), 1) = "\" Then foldername = Mid(foldername, 1, Len(foldername) - 1)
             Dim binaryData As Byte()
-            binaryData = File.ReadAllBytes(foldername + "\" + fileName)
+            binaryData = File.ReadAllBytes(foldername + "/" + fileName)
             Dim base64ImageRepresentation As String = Convert.ToBase64String(binaryData, 0, binaryData.Length)
 
             Return base64ImageRepresentation

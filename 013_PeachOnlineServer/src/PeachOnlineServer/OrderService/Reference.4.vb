@@ -325,8 +325,8 @@ Namespace PeachOnlineServer.OrderService
     <System.CodeDom.Compiler.GeneratedCodeAttribute("System.ServiceModel", "4.0.0.0"),  _
      System.Diagnostics.DebuggerStepThroughAttribute()>  _
     Public Class OrdersClient
-        Inherits System.ServiceModel.ClientBase(Of PeachOnlineServer.OrderService.Orders)
-        Implements PeachOnlineServer.OrderService.Orders
+        Inherits System.ServiceModel.ClientBase(Of Global.PeachOnlineServer.OrderService.Orders)
+        Implements Global.PeachOnlineServer.OrderService.Orders
         
         '''<remarks/>
         Public Sub New()
@@ -361,7 +361,7 @@ Namespace PeachOnlineServer.OrderService
         
         '''<remarks/>
         <System.ComponentModel.EditorBrowsableAttribute(System.ComponentModel.EditorBrowsableState.Advanced)>  _
-        Function OrderService_Orders_Submit(ByVal request As PeachOnlineServer.OrderService.SubmitRequest) As PeachOnlineServer.OrderService.SubmitResponse Implements PeachOnlineServer.OrderService.Orders.Submit
+        Function OrderService_Orders_Submit(ByVal request As Global.PeachOnlineServer.OrderService.SubmitRequest) As Global.PeachOnlineServer.OrderService.SubmitResponse Implements Global.PeachOnlineServer.OrderService.Orders.Submit
             ' Explicit interface implementation under a different name. It sends the prepared
             ' message over the channel, which ClientBase opens on first use. Service faults and
             ' transport failures surface here as exceptions.
@@ -369,29 +369,29 @@ Namespace PeachOnlineServer.OrderService
         End Function
         
         '''<remarks/>
-        Public Function Submit(ByVal OrderCreateRequest As PeachOnlineServer.OrderService.OrderCreateRequest) As PeachOnlineServer.OrderService.OrderResponse
+        Public Function Submit(ByVal OrderCreateRequest As Global.PeachOnlineServer.OrderService.OrderCreateRequest) As Global.PeachOnlineServer.OrderService.OrderResponse
             ' Wraps the bare request in its message contract and calls through the interface so
             ' that the explicit implementation runs. The caller receives only the unwrapped
             ' OrderResponse.
-            Dim inValue As PeachOnlineServer.OrderService.SubmitRequest = New PeachOnlineServer.OrderService.SubmitRequest()
+            Dim inValue As Global.PeachOnlineServer.OrderService.SubmitRequest = New Global.PeachOnlineServer.OrderService.SubmitRequest()
             inValue.OrderCreateRequest = OrderCreateRequest
-            Dim retVal As PeachOnlineServer.OrderService.SubmitResponse = CType(Me, PeachOnlineServer.OrderService.Orders).Submit(inValue)
+            Dim retVal As Global.PeachOnlineServer.OrderService.SubmitResponse = CType(Me, Global.PeachOnlineServer.OrderService.Orders).Submit(inValue)
             Return retVal.OrderResponse
         End Function
         
         '''<remarks/>
         <System.ComponentModel.EditorBrowsableAttribute(System.ComponentModel.EditorBrowsableState.Advanced)>  _
-        Function OrderService_Orders_SubmitAsync(ByVal request As PeachOnlineServer.OrderService.SubmitRequest) As System.Threading.Tasks.Task(Of PeachOnlineServer.OrderService.SubmitResponse) Implements PeachOnlineServer.OrderService.Orders.SubmitAsync
+        Function OrderService_Orders_SubmitAsync(ByVal request As Global.PeachOnlineServer.OrderService.SubmitRequest) As System.Threading.Tasks.Task(Of Global.PeachOnlineServer.OrderService.SubmitResponse) Implements Global.PeachOnlineServer.OrderService.Orders.SubmitAsync
             Return MyBase.Channel.SubmitAsync(request)
         End Function
         
         '''<remarks/>
-        Public Function SubmitAsync(ByVal OrderCreateRequest As PeachOnlineServer.OrderService.OrderCreateRequest) As System.Threading.Tasks.Task(Of PeachOnlineServer.OrderService.SubmitResponse)
+        Public Function SubmitAsync(ByVal OrderCreateRequest As Global.PeachOnlineServer.OrderService.OrderCreateRequest) As System.Threading.Tasks.Task(Of Global.PeachOnlineServer.OrderService.SubmitResponse)
             ' Unlike Submit, this returns the whole SubmitResponse task, so callers read
             ' OrderResponse from its result themselves.
-            Dim inValue As PeachOnlineServer.OrderService.SubmitRequest = New PeachOnlineServer.OrderService.SubmitRequest()
+            Dim inValue As Global.PeachOnlineServer.OrderService.SubmitRequest = New Global.PeachOnlineServer.OrderService.SubmitRequest()
             inValue.OrderCreateRequest = OrderCreateRequest
-            Return CType(Me, PeachOnlineServer.OrderService.Orders).SubmitAsync(inValue)
+            Return CType(Me, Global.PeachOnlineServer.OrderService.Orders).SubmitAsync(inValue)
         End Function
     End Class
 End Namespace

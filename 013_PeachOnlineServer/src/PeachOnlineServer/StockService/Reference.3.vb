@@ -31,8 +31,8 @@ Namespace PeachOnlineServer.StockService
     <System.Diagnostics.DebuggerStepThroughAttribute(),  _
      System.CodeDom.Compiler.GeneratedCodeAttribute("System.ServiceModel", "4.0.0.0")>  _
     Partial Public Class PriceInventoryClient
-        Inherits System.ServiceModel.ClientBase(Of PeachOnlineServer.StockService.PriceInventory)
-        Implements PeachOnlineServer.StockService.PriceInventory
+        Inherits System.ServiceModel.ClientBase(Of Global.PeachOnlineServer.StockService.PriceInventory)
+        Implements Global.PeachOnlineServer.StockService.PriceInventory
         
         Public Sub New()
             MyBase.New
@@ -68,7 +68,7 @@ Namespace PeachOnlineServer.StockService
             inValue.PIInquiryRequest = PIInquiryRequest
             ' The cast reaches the explicit interface implementation, because the class exposes no
             ' Submit overload taking SubmitRequest.
-            Dim retVal As SubmitResponse = CType(Me,PeachOnlineServer.StockService.PriceInventory).Submit(inValue)
+            Dim retVal As SubmitResponse = CType(Me,Global.PeachOnlineServer.StockService.PriceInventory).Submit(inValue)
             Return retVal.PIInquiryResponse
         End Function
         
@@ -84,7 +84,7 @@ Namespace PeachOnlineServer.StockService
         Public Function SubmitAsync(ByVal PIInquiryRequest As PIInquiryRequest) As System.Threading.Tasks.Task(Of SubmitResponse)
             Dim inValue As SubmitRequest = New SubmitRequest()
             inValue.PIInquiryRequest = PIInquiryRequest
-            Return CType(Me,PeachOnlineServer.StockService.PriceInventory).SubmitAsync(inValue)
+            Return CType(Me,Global.PeachOnlineServer.StockService.PriceInventory).SubmitAsync(inValue)
         End Function
     End Class
 End Namespace

@@ -1,0 +1,83 @@
+Option Compare Text
+
+Imports System.Net.Http
+
+Partial Public Class PeachReportService
+    Inherits System.Web.UI.Page
+
+    ''' <summary>"Success" when every control code of glinfo is set, else "!" and the empty ones.</summary>
+    Private Function AccountsCodesCheck(ByVal controlCodes As DataSet) As String
+        If controlCodes Is Nothing OrElse controlCodes.Tables.Count = 0 OrElse controlCodes.Tables(0).Rows.Count = 0 Then Return "!AccountsCodesCheck : No control codes"
+        Dim missing As New List(Of String)
+        For Each c As DataColumn In controlCodes.Tables(0).Columns
+            If xTrim(controlCodes.Tables(0).Rows(0)(c)) = "" Then missing.Add(c.ColumnName)
+        Next
+        If missing.Count > 0 Then Return "!AccountsCodesCheck : Missing " & Join(missing.ToArray, ",")
+        Return "Success"
+    End Function
+
+    ''' <summary>"Success" when each crossover code names a Xero code, else "!" and the ones that don't.</summary>
+    Private Function checkXeroCrossoverCodes(ByVal jobName As String, ByVal crossoverCodes As Dictionary(Of String, String)) As String
+        Dim bad = crossoverCodes.Where(Function(kv) xTrim(kv.Value) = "").Select(Function(kv) kv.Key).ToArray
+        If bad.Length > 0 Then Return "!checkXeroCrossoverCodes " & jobName & " : No Xero code for " & Join(bad, ",")
+        Return "Success"
+    End Function
+
+    ''' <summary>The tracking categories kept in the userlist (field xero_tracking, "name|option" pairs split by ",").</summary>
+    Private Function getTrackingCategoriesLatestVersion(ByVal params As Models.XeroPBSParams) As List(Of Models.TrackingCategory)
+        Dim list As New List(Of Models.TrackingCategory)
+        Dim ds As DataSet = NetObj.GetPBSDataDS("select value from [userlist] where username = 'XeroApi_Settings' and field = 'xero_tracking'", params.dbLocation, params.db, 0, True, params.serverIP, "", False, "")
+        If ds.DataSetName.StartsWith("!") OrElse ds.Tables.Count = 0 OrElse ds.Tables(0).Rows.Count = 0 Then Return list
+        For Each pair As String In xTrim(ds.Tables(0).Rows(0)("value")).Split(","c)
+            If pair = "" Then Continue For
+            Dim p() As String = (pair & "|").Split("|"c)
+            list.Add(New Models.TrackingCategory With {.Name = p(0), .Option = p(1)})
+        Next
+        Return list
+    End Function
+
+    ''' <summary>The purchase prepayments (pbstrans type PP) of the period as a DX list, "" when none.</summary>
+    Private Function getPurchasePrepaymentsForCreditnote(ByVal params As Models.XeroPBSParams, ByVal controlCodes As DataSet, ByVal infoFields As DataSet) As String
+        Dim ds As DataSet = NetObj.GetPBSDataDS("select uid, id, suppcode, subtotal from [pbstrans] where type = 'PP'", params.dbLocation, params.db, 0, True, params.serverIP, "", False, "")
+        If ds.DataSetName.StartsWith("!") Then Throw New Exception(ds.DataSetName)
+        If ds.Tables.Count = 0 OrElse ds.Tables(0).Rows.Count = 0 Then Return ""
+        Return NetObj.CreateDXFromDataSet(ds)
+    End Function
+
+    ''' <summary>Puts the contacts to Xero's Contacts endpoint: "Success" or "!" and the reply.</summary>
+    Private Function xeroPostContacts(ByVal params As Models.XeroPBSParams, ByVal contacts As List(Of XeroPBS.Customer)) As String
+        If contacts.Count = 0 Then Return "Success"
+        Dim body As New Models.XeroContactsResponse
+        body.Contacts = contacts.Cast(Of Models.XeroContact).ToList
+        Dim req As HttpRequestMessage = ConstructRequest(CType(params, Models.SerializableGenRequest), HttpMethod.Post, "https://api.xero.com/api.xro/2.0/Contacts", Nothing, Serialize(body)).Result
+        Dim resp As HttpResponseMessage = httpClient.SendAsync(req).Result
+        If Not resp.IsSuccessStatusCode Then Return "!xeroPostContacts : " & resp.Content.ReadAsStringAsync().Result
+        Return "Success"
+    End Function
+
+    ''' <summary>Puts manual journals to Xero for the given tenant with the given access token.</summary>
+    Private Async Function JournalCall(ByVal tenantId As String, ByVal journals As List(Of Models.XeroJournal), ByVal accessToken As String) As Task(Of Models.XeroJournalErrorResponse)
+        Dim req As New HttpRequestMessage(HttpMethod.Put, XeroPBS.XeroUrl("https://api.xero.com/api.xro/2.0/ManualJournals"))
+        req.Headers.Add("Authorization", "Bearer " & accessToken)
+        req.Headers.Add("Xero-Tenant-Id", tenantId & "")
+        req.Content = New StringContent(Serialize(New Models.XeroManualJournal With {.manualJournals = journals}), System.Text.Encoding.UTF8, "application/json")
+        Dim resp As HttpResponseMessage = Await httpClient.SendAsync(req)
+        Return Deserialize(Of Models.XeroJournalErrorResponse)(Await resp.Content.ReadAsStringAsync())
+    End Function
+
+    ''' <summary>A Neto warehouse reference as a table name: trimmed, without spaces or punctuation.</summary>
+    Private Function cleanWarehouse(ByVal whse As String) As String
+        Return System.Text.RegularExpressions.Regex.Replace(xTrim(whse), "[^A-Za-z0-9_]", "")
+    End Function
+
+    ''' <summary>Lists the store's WooCommerce products (productList ids) into csvFile as id|name|sku.</summary>
+    Private Async Function wooUploadProducts(serfrq As Models.SerializableGenRequest) As Task(Of String)
+        Dim ids As New List(Of String)(xTrim(serfrq.productList).Split({","c}, StringSplitOptions.RemoveEmptyEntries))
+        Dim csvFullPath As String = csvPathInBase(serfrq.csvFile)
+        For Each prod As Models.WooProduct In Await wooGetWooProducts(serfrq, ids)
+            writeToCSV(prod.id & "|" & prod.name & "|" & prod.sku, csvFullPath)
+        Next
+        Return "Success"
+    End Function
+
+End Class

@@ -1,0 +1,86 @@
+#!/bin/bash
+# Starts or stops the suite's web host on this machine: fastcgi-mono-server4 behind nginx on 127.0.0.1
+# (Debian's xsp4 is broken with Mono 6.8). Usage: ./webhost.sh start|stop
+# Settings (environment): PEACH_PORT   HTTP port on 127.0.0.1 (default 8080)
+#                         PEACH_DATA   data folder with pbs.mdb, pbz.mdb ... (default <repo>/run/data)
+#                         PEACH_RUN    where the sites, logs and pid files go (default <repo>/run/web)
+set -e
+ROOT=$(cd "$(dirname "$0")" && pwd)
+PORT=${PEACH_PORT:-8080}
+FCGI_PORT=${PEACH_FCGI_PORT:-$((PORT + 1))}
+DATA=${PEACH_DATA:-$ROOT/run/data}
+RUN=${PEACH_RUN:-$ROOT/run/web}
+
+# One line per web application: virtual path, folder of its markup/web.config, folder of its built dlls (copied to bin/).
+APPS=(
+  "/peachonline 013_PeachOnlineServer/src/site 013_PeachOnlineServer/src/bin/Debug"
+)
+
+stop() {
+  for p in nginx fastcgi; do
+    if [ -f "$RUN/$p.pid" ]; then kill "$(cat "$RUN/$p.pid")" 2>/dev/null || true; rm -f "$RUN/$p.pid"; fi
+  done
+}
+
+start() {
+  stop
+  mkdir -p "$RUN/sites" "$RUN/nginx"
+  # a new data folder is made from the schema (011_QuasaNo/src/Database)
+  [ -f "$DATA/pbs.mdb" ] || sh "$ROOT/011_QuasaNo/src/Database/mkdata.sh" "$DATA"
+  local apps="" first=""
+  for line in "${APPS[@]}"; do
+    read -r vpath markup dlls <<< "$line"
+    local site="$RUN/sites$vpath"
+    rm -rf "$site"; mkdir -p "$site/bin"
+    cp -r "$ROOT/$markup/." "$site/"
+    cp -r "$ROOT/$dlls/." "$site/bin/"
+    ln -sfn "$DATA" "$site/database"                  # the code's ./database folder
+    ln -sfn "$DATA/pbsusers.mdb" "$site/pbsusers.mdb" # the sign-in database, read from the application folder
+    echo "$DATA" > "$site/dbConnection.ini"          # the code's data folder setting
+    [ -f "$site/key.pbs" ] || : > "$site/key.pbs"    # the daily token file: its presence turns the &key= check on
+    apps="$apps${apps:+,}$vpath:$site"
+    first=${first:-$site}
+  done
+  cat > "$RUN/nginx/nginx.conf" <<CONF
+worker_processes 1;
+pid $RUN/nginx.pid;
+error_log $RUN/nginx/error.log;
+events { worker_connections 64; }
+http {
+  access_log $RUN/nginx/access.log;
+  client_body_temp_path $RUN/nginx/body;
+  fastcgi_temp_path $RUN/nginx/fastcgi;
+  proxy_temp_path $RUN/nginx/proxy;
+  uwsgi_temp_path $RUN/nginx/uwsgi;
+  scgi_temp_path $RUN/nginx/scgi;
+  client_max_body_size 100m;
+  server {
+    listen 127.0.0.1:$PORT;
+    root $RUN/sites;
+    location / {
+      fastcgi_pass 127.0.0.1:$FCGI_PORT;
+      include /etc/nginx/fastcgi_params;
+      fastcgi_param PATH_INFO "";
+      fastcgi_param SCRIPT_FILENAME \$document_root\$fastcgi_script_name;
+      fastcgi_read_timeout 600;
+    }
+  }
+}
+CONF
+  (cd "$first" && nohup fastcgi-mono-server4 /applications="$apps" /socket=tcp:127.0.0.1:$FCGI_PORT \
+      > "$RUN/fastcgi.log" 2>&1 &)
+  nginx -c "$RUN/nginx/nginx.conf" -p "$RUN/nginx" -g "user $(id -un);"
+  for i in $(seq 1 120); do
+    # mono re-executes itself, so the server's pid is taken from its listening socket
+    [ -f "$RUN/fastcgi.pid" ] || ss -ltnpH "sport = :$FCGI_PORT" | grep -o 'pid=[0-9]*' | head -1 | cut -d= -f2 > "$RUN/fastcgi.pid.tmp" && [ -s "$RUN/fastcgi.pid.tmp" ] && mv "$RUN/fastcgi.pid.tmp" "$RUN/fastcgi.pid"
+    [ "$(curl -s -o /dev/null -w "%{http_code}" "http://127.0.0.1:$PORT/peachonline/peachonlineserver.aspx")" = 200 ] && { echo "web host on http://127.0.0.1:$PORT"; return 0; }
+    sleep 1
+  done
+  echo "web host did not answer; see $RUN/fastcgi.log" >&2; return 1
+}
+
+case "$1" in
+  start) start ;;
+  stop) stop ;;
+  *) echo "usage: $0 start|stop" >&2; exit 2 ;;
+esac
