@@ -14,6 +14,7 @@ RUN=${PEACH_RUN:-$ROOT/run/web}
 # One line per web application: virtual path, folder of its markup/web.config, folder of its built dlls (copied to bin/).
 APPS=(
   "/peachonline 013_PeachOnlineServer/src/site 013_PeachOnlineServer/src/bin/Debug"
+  "/peachreport 008_FentaZa/src/site 008_FentaZa/src/bin/Debug"
 )
 
 stop() {

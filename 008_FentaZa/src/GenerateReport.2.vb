@@ -33,9 +33,9 @@ Partial Public Class GenerateReport
             sw.Start()
             rptFile = LCase(rptFile)
             If InStr(rptFile, ".rdl", CompareMethod.Text) > 0 Then
-                xmldoc.Load(basedir + "Reports\" & rptFile)
+                xmldoc.Load(basedir + "Reports/" & rptFile)
             Else
-                xmldoc.Load(basedir + "Reports\" & rptFile & ".rdl")
+                xmldoc.Load(basedir + "Reports/" & rptFile & ".rdl")
             End If
             If InStr(WhereSQL, "prodcsgn.area", CompareMethod.Text) > 0 Or InStr(WhereSQL, "pbstrans.area", CompareMethod.Text) > 0 Or InStr(WhereSQL, "stktrans.area", CompareMethod.Text) > 0 Then
                 areaCriteria = True

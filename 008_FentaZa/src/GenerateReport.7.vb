@@ -47,9 +47,9 @@ Partial Public Class GenerateReport
                 xDoc.Load(rptFile)
             Else
                 If (InStr(LCase(rptFile), ".rdl")) > 0 Then
-                    xDoc.Load(appPath & "Reports\" & rptFile)
+                    xDoc.Load(appPath & "Reports/" & rptFile)
                 Else
-                    xDoc.Load(appPath & "Reports\" & rptFile & ".rdl")
+                    xDoc.Load(appPath & "Reports/" & rptFile & ".rdl")
                 End If
             End If
 

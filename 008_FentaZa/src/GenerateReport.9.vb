@@ -76,8 +76,8 @@ Partial Public Class GenerateReport
                     Exit Function
                 End If
             Else
-                If File.Exists(basePath & "Reports\" & stmtFile) Then
-                    xDoc.Load(basePath & "Reports\" & stmtFile)
+                If File.Exists(basePath & "Reports/" & stmtFile) Then
+                    xDoc.Load(basePath & "Reports/" & stmtFile)
                 Else
                     ds.DataSetName = "!File: " & stmtFile & " - doesn't exist..."
                     GenerateStatement = ds

@@ -229,9 +229,9 @@ Public Class PeachReportServer
             RptXMLDoc = New XmlDocument()
             RptXMLDoc.XmlResolver = Nothing
             If InStr(LCase(rptFile), ".rdl") > 0 Then
-                RptXMLDoc.Load(DBName & "Reports\" & rptFile)
+                RptXMLDoc.Load(DBName & "Reports/" & rptFile)
             Else
-                RptXMLDoc.Load(DBName & "Reports\" & rptFile & ".rdl")
+                RptXMLDoc.Load(DBName & "Reports/" & rptFile & ".rdl")
             End If
             'get the columndefinition collection
             ColDefs = RptXMLDoc.GetElementsByTagName("TablixColumn")
@@ -465,7 +465,7 @@ Public Class PeachReportServer
             Response.Flush()
             Response.Close()
             Dim ErrXMLDoc = New XmlDocument()
-            ErrXMLDoc.Load(AppDomain.CurrentDomain.BaseDirectory & "Reports\PBSError.rdl")
+            ErrXMLDoc.Load(AppDomain.CurrentDomain.BaseDirectory & "Reports/PBSError.rdl")
             ReportViewer1.Visible = True
             Dim RptSourceStr As MemoryStream
             ReportViewer1.LocalReport.DataSources.Clear()
@@ -533,9 +533,9 @@ Public Class PeachReportServer
             Dim RptXMLDoc = New XmlDocument
             RptXMLDoc.XmlResolver = Nothing
             If InStr(LCase(rptFile), ".rdl") > 0 Then
-                RptXMLDoc.Load(DBName & "Reports\" & rptFile)
+                RptXMLDoc.Load(DBName & "Reports/" & rptFile)
             Else
-                RptXMLDoc.Load(DBName & "Reports\" & rptFile & ".rdl")
+                RptXMLDoc.Load(DBName & "Reports/" & rptFile & ".rdl")
             End If
             divname = RptXMLDoc.GetElementsByTagName("InteractiveHeight")
 

@@ -92,7 +92,7 @@ Partial Public Class PeachReportService
             Dim LocalReport As New Microsoft.Reporting.WebForms.LocalReport()
             Dim xmldoc As New XmlDocument()
             Dim reportDir As String = "collreport.rdl"
-            xmldoc.Load(CurPath & "Reports\" & reportDir)
+            xmldoc.Load(CurPath & "Reports/" & reportDir)
             Dim bytesXML As Byte() = System.Text.Encoding.UTF8.GetBytes(xmldoc.OuterXml)
             Dim streamXML As New System.IO.MemoryStream(bytesXML)
             Dim DirPath As String = ""

@@ -481,7 +481,7 @@ Partial Public Class PeachReportService
             Dim rv1 As Microsoft.Reporting.WebForms.LocalReport = New Microsoft.Reporting.WebForms.LocalReport()
             Dim rptXML As XmlDocument = New XmlDocument()
             Dim rptFile As String = "colldiary.rdl"
-            rptXML.Load(outputFolder & "Reports\" & rptFile)
+            rptXML.Load(outputFolder & "Reports/" & rptFile)
             Dim byteArray As Byte() = System.Text.Encoding.UTF8.GetBytes(rptXML.OuterXml)
             Dim stream As MemoryStream = New MemoryStream(byteArray)
             Dim ReportPath As String = ""
@@ -520,7 +520,7 @@ Partial Public Class PeachReportService
     ''' result lies outside it.
     ''' </summary>
     Private Function prs_reportFilePath(ByVal outputFolder As String, ByVal rdlFile As String) As String
-        Dim baseDir As String = Path.GetFullPath(outputFolder & "Reports\")
+        Dim baseDir As String = Path.GetFullPath(outputFolder & "Reports/")
         Dim fullPath As String = Path.GetFullPath(Path.Combine(baseDir, rdlFile))
         ' baseDir ends in "\", so a sibling folder such as "ReportsOld\x.rdl" fails this prefix
         ' test. So does "..\x.rdl", and so does a rooted rdlFile, which Path.Combine returns

@@ -189,7 +189,7 @@ Partial Public Class PeachReportService
         'Just for the generation of PDF
         If CustomerCode > "" Then
 
-            Dim subdir As String = System.AppDomain.CurrentDomain.BaseDirectory & "PeachReports\"
+            Dim subdir As String = System.AppDomain.CurrentDomain.BaseDirectory & "PeachReports/"
             If InStr(LCase(rpType), "customerorders") > 0 Or InStr(LCase(rpType), "polinvoice") > 0 Then
                 attachmentPtn = subdir & rpType
                 If Not File.Exists(attachmentPtn) Then

@@ -412,10 +412,10 @@ getfromDataSet:
                 End If
                 doc.Load(stmtFile)
             Else
-                If File.Exists(SetupDir + "Reports\" + stmtFile) Then
-                    doc.Load(SetupDir + "Reports\" + stmtFile)
+                If File.Exists(SetupDir + "Reports/" + stmtFile) Then
+                    doc.Load(SetupDir + "Reports/" + stmtFile)
                 Else
-                    ErrorMsgFromGenStmt = "!" + SetupDir + "Reports\" + stmtFile + " - doesn't exist.."
+                    ErrorMsgFromGenStmt = "!" + SetupDir + "Reports/" + stmtFile + " - doesn't exist.."
                     Return Nothing
                 End If
 

@@ -292,7 +292,7 @@ Partial Public Class PeachReportService
         Try
             xSubject = emailMessage
 
-            Dim emailSettingsFile As String = System.AppDomain.CurrentDomain.BaseDirectory() & "\bin\emailSettings.ini"
+            Dim emailSettingsFile As String = System.AppDomain.CurrentDomain.BaseDirectory() & "bin/emailSettings.ini"
             If Not File.Exists(emailSettingsFile) Then Return "!Email Settings file not found"
 
             Dim fs As System.IO.FileStream = New FileStream(emailSettingsFile, FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite)
@@ -321,7 +321,7 @@ Partial Public Class PeachReportService
                 Return "!" & ex.Message
             End Try
 
-            result = emailReportBytes(attchs, xSmtpServer, xPort, xAuthName, xReportOutputType, rptPassword, xAuthPassword, xSenderEmail, xReceiverEmail, xCC, xSubject, "", strEmailType, "0", cyOEX, cySSL, cyFZ, False, "", "")
+            result = emailReportBytes(attchs, xReceiverEmail, xCC, "", xSenderEmail, xSenderEmail, xSmtpServer, xAuthName, xAuthPassword, "0", xSubject, "", strEmailType, xReportOutputType, Val(xPort), cySSL, cyFZ, False, "", "")
             Return result
         Catch ex As Exception
             Return "!" & ex.Message

@@ -209,7 +209,7 @@ Partial Public Class PeachReportService
             dtDX0 = dxRow.createDataTablefromSmsResult
 
             Dim rxl As String = NetObj.CreateDXFromDataTable(dtDX0, 0)
-            Return rtn
+            Return rxl
         End If
     End Function
     Private Function smsGetAccountInfo(ByVal params As String) As String

@@ -1214,7 +1214,7 @@ registerJournalsAsExported:
             formContent.Add(New KeyValuePair(Of [String], [String])("grant_type", "refresh_token"))
             formContent.Add(New KeyValuePair(Of [String], [String])("refresh_token", myObj.refreshToken))
 
-            Dim result = Await client.PostAsync("https://identity.xero.com/connect/token", New FormUrlEncodedContent(formContent))
+            Dim result = Await client.PostAsync(XeroPBS.XeroUrl("https://identity.xero.com/connect/token"), New FormUrlEncodedContent(formContent))
             response = Await result.Content.ReadAsStringAsync()
 
             xeroResult = jsonSerialiser.Deserialize(Of XeroPBS.refreshAccessTokenResult)(response)
@@ -1243,7 +1243,7 @@ registerJournalsAsExported:
         request.Method = method
 
         ' Build request uri
-        Dim builder = New UriBuilder(requestUri)
+        Dim builder = New UriBuilder(XeroPBS.XeroUrl(requestUri))
 
         ' Destructively convert querystring to appended encoded text
         If queryParams IsNot Nothing Then

@@ -39,9 +39,9 @@ Partial Public Class PeachReportService
 
             Dim Xml As New XmlDocument
             If InStr(LCase(rptFile), ".rdl") > 0 Then
-                Xml.Load(RootDirectory & "Reports\" & rptFile)
+                Xml.Load(RootDirectory & "Reports/" & rptFile)
             Else
-                Xml.Load(RootDirectory & "Reports\" & rptFile & ".rdl")
+                Xml.Load(RootDirectory & "Reports/" & rptFile & ".rdl")
             End If
 
             Dim colColumn As XmlNodeList = Xml.GetElementsByTagName("TablixColumn")
@@ -178,9 +178,9 @@ Partial Public Class PeachReportService
                 Xml.Load(rptFile)
             Else
                 If InStr(LCase(rptFile), ".rdl") > 0 Then
-                    Xml.Load(RootDirectory & "Reports\" & rptFile)
+                    Xml.Load(RootDirectory & "Reports/" & rptFile)
                 Else
-                    Xml.Load(RootDirectory & "Reports\" & rptFile & ".rdl")
+                    Xml.Load(RootDirectory & "Reports/" & rptFile & ".rdl")
                 End If
             End If
 

@@ -25,7 +25,7 @@ Partial Public Class PeachReportService
             bodyFields.Add("redirect_uri", genRequest.redirectUri)
 
             req.Method = HttpMethod.Post
-            req.RequestUri = New Uri("https://identity.xero.com/connect/token")
+            req.RequestUri = New Uri(XeroPBS.XeroUrl("https://identity.xero.com/connect/token"))
 
             req.Content = New FormUrlEncodedContent(bodyFields)
 
@@ -319,7 +319,7 @@ Partial Public Class PeachReportService
             bodyFields.Add("client_id", genRequest.xeroClientId)
             bodyFields.Add("client_secret", genRequest.xeroClientSecret)
             Dim req As New HttpRequestMessage
-            req.RequestUri = New Uri("https://identity.xero.com/connect/token")
+            req.RequestUri = New Uri(XeroPBS.XeroUrl("https://identity.xero.com/connect/token"))
             req.Method = HttpMethod.Post
             req.Content = New FormUrlEncodedContent(bodyFields)
 
@@ -436,7 +436,7 @@ Partial Public Class PeachReportService
             req.Headers.Add("Xero-Tenant-Id", genRequest.xeroTenantId)
             req.Headers.Add("Accept", "application/json")
 
-            req.RequestUri = New Uri(uri)
+            req.RequestUri = New Uri(XeroPBS.XeroUrl(uri))
 
             If Not String.IsNullOrEmpty(jsonBody) Then
                 req.Content = New StringContent(jsonBody, System.Text.Encoding.UTF8, "application/json")

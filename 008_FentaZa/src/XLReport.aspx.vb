@@ -108,7 +108,7 @@ Partial Public Class XLReport
                 RptFormat = 2
                 If QueryParams.Length >= 6 Then
                     RptFormat = Val(QueryParams(5))
-                    ServerIP = QueryParams(6)
+                    If QueryParams.Length >= 7 Then ServerIP = QueryParams(6)
                 End If
 
             ElseIf UCase(xRptType) = "MOBILEREPORT" Then

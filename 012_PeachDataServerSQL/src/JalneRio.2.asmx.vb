@@ -30,7 +30,7 @@ Imports System.Text.Encoding
 
 
 Partial Public Class WelriNia
-    Inherits System.Web.Services.WebService
+    Inherits QuasaNo.JalneRio
 #Region "Declarations"
 #End Region
     ''' <summary>

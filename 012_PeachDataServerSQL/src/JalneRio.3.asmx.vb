@@ -16,7 +16,7 @@ Imports Microsoft.Office.Interop.Access
 Imports Microsoft.Office.Interop
 
 Partial Public Class WelriNia
-    Inherits System.Web.Services.WebService
+    Inherits QuasaNo.JalneRio
 
 
     '*******************   UpdateOLEDBSQL     *****************

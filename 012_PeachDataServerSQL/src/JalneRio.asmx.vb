@@ -8,7 +8,7 @@ Imports Microsoft.Office.Interop.Access
 
 
 Partial Public Class WelriNia
-    Inherits System.Web.Services.WebService
+    Inherits QuasaNo.JalneRio
 
     Private Function GenerateFillOrders(orderO() As String, WHArea As String, DBLocation As String) As String
         Dim picPath As String

@@ -9,7 +9,7 @@ Imports System.Xml.Serialization
 Imports GemBox
 
 Partial Public Class WelriNia
-    Inherits System.Web.Services.WebService
+    Inherits QuasaNo.JalneRio
 
     Friend Function GetProductPriceRefDX(ByVal strSQL As String, ByVal WHArea As String, ByVal DBLocation As String, ByVal SearchRecords As Integer, ByVal CustCode As String, ByVal RebateYN As Boolean, ByVal PricingQty As Single) As String
         Dim sLockStatus As String = getLockStatus(DBLocation, "READ", "")

@@ -20,7 +20,7 @@ Imports System.Web.UI
 Imports System.Drawing.Imaging
 
 Partial Public Class WelriNia
-    Inherits System.Web.Services.WebService
+    Inherits QuasaNo.JalneRio
 
 #Region "Business Transfer Stock Adjustments"
     Private Function GenerateBTReplaceSales(ByVal orderO() As String, ByVal fromArea As String, ByVal toArea As String, ByVal DBLocation As String) As String

@@ -11,7 +11,7 @@ Imports System.Web.Configuration
 Imports System.Security.Cryptography
 
 Partial Public Class WelriNia
-    Inherits System.Web.Services.WebService
+    Inherits QuasaNo.JalneRio
 
 #Region "SQLPublicFunctions"
     Friend Function GenerateCOFromBO(ByVal dxGenerate As String, ByVal dbLocation As String, ByVal csgnArea As String,

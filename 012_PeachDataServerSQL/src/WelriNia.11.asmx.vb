@@ -12,7 +12,7 @@ Imports System.Text.RegularExpressions
 Imports System.Math
 
 Partial Public Class WelriNia
-    Inherits System.Web.Services.WebService
+    Inherits QuasaNo.JalneRio
 
 #Region " status calls "
     Friend Function GetProductStatus(ByVal dx As String, ByVal WHArea As String, CustCode As String, ByVal DBLocation As String, ByVal RebateYN As Boolean) As String

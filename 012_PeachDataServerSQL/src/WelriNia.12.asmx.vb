@@ -4,7 +4,7 @@ Imports System.Data.OleDb
 Imports Microsoft.Office.Interop
 Imports Microsoft.Office.Interop.Access.Dao
 Partial Public Class WelriNia
-    Inherits System.Web.Services.WebService
+    Inherits QuasaNo.JalneRio
 
     Friend Function CalcProductReconciliation(ByVal dxDate As String, ByVal dbLocation As String) As String
         'FB1165 Reported by phone 4 May 2015

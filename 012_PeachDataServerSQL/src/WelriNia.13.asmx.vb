@@ -9,7 +9,7 @@ Imports System.Reflection
 Imports GemBox.Spreadsheet
 
 Partial Public Class WelriNia
-    Inherits System.Web.Services.WebService
+    Inherits QuasaNo.JalneRio
 
     Private Function GenerateMinMaxOrder(ByVal orderO() As String, ByVal WHArea As String, ByVal DBLocation As String) As String
         Dim returnstr As String = ""

@@ -16,7 +16,7 @@ Imports Microsoft.Reporting.WebForms
 
 
 Partial Public Class WelriNia
-    Inherits System.Web.Services.WebService
+    Inherits QuasaNo.JalneRio
 
 
 #Region "POS - OldCode"

@@ -31,7 +31,7 @@ Imports System.CodeDom.Compiler
 Imports System.Xml
 
 Partial Public Class WelriNia
-    Inherits System.Web.Services.WebService
+    Inherits QuasaNo.JalneRio
 
 
 #Region "Search"

@@ -3,7 +3,7 @@ Imports System.Web.Services
 Imports PeachDataServerSQL.PBS
 Imports System.IO.Compression
 Partial Public Class WelriNia
-    Inherits System.Web.Services.WebService
+    Inherits QuasaNo.JalneRio
 
 
     Friend Function GetSpecificProductPriceDX(ByVal srchPart As String, ByVal WHArea As String, ByVal DBLocation As String, ByVal CustCode As String, ByVal SuppCode As String, ByVal RebateYN As Boolean, ByVal PricingQty As Single, Optional ByVal PricingDate As String = "", Optional ByVal FuturePricing As Boolean = False) As String

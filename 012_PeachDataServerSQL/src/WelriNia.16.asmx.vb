@@ -14,7 +14,7 @@ Imports System.Data.SqlClient
 Imports PeachDataServerSQL.PBS
 
 Partial Public Class WelriNia
-    Inherits System.Web.Services.WebService
+    Inherits QuasaNo.JalneRio
     'dao 
 
     Friend Function UpdatePartListDX(dx As String, DBLocation As String) As String

@@ -11,7 +11,7 @@ Imports System.IO.Compression
 
 
 Partial Public Class WelriNia
-    Inherits System.Web.Services.WebService
+    Inherits QuasaNo.JalneRio
 
 #Region "Customer Subs"
 

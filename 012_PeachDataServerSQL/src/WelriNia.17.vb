@@ -5,7 +5,7 @@ Imports PDTCommon.PBSB
 
 
 Partial Public Class WelriNia
-    Inherits System.Web.Services.WebService
+    Inherits QuasaNo.JalneRio
 
 #Region "getStktransProductSQLDX"
     ''' <summary>

@@ -20,7 +20,7 @@ Imports System.Linq
 
 Imports System.Diagnostics
 Partial Public Class WelriNia
-    Inherits System.Web.Services.WebService
+    Inherits QuasaNo.JalneRio
 
 #Region "Lock Functions"
 

@@ -9,7 +9,7 @@ Imports Microsoft.VisualBasic.FileIO
 Imports System.IO.Compression
 
 Partial Public Class WelriNia
-        Inherits System.Web.Services.WebService
+        Inherits QuasaNo.JalneRio
 
     Friend Function UpdateTransactionDX(ByVal dx As String, ByVal TrnType As String, ByVal dbLocation As String, Optional ByVal dxDataUpdate As String = "") As String
         'dxDataUpdate is only used if PBSdata is to be updated

@@ -14,7 +14,7 @@ Imports Microsoft.Reporting.WebForms
 Imports Access = Microsoft.Office.Interop.Access.Dao
 
 Partial Public Class WelriNia
-    Inherits System.Web.Services.WebService
+    Inherits QuasaNo.JalneRio
 
     Friend Function getGIPricesDX(ByVal srchPart As String, ByVal newCost As Double, ByVal MUCode As String, _
                                   ByVal MarkupYN As Boolean, ByVal RCTC As Boolean, maintainMargin As Boolean, ByVal SuppCode As String, ByVal WHArea As String, ByVal DBLocation As String) As String

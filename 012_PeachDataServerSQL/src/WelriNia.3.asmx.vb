@@ -8,7 +8,7 @@ Imports System.IO.Compression
 Imports System.Web
 
 Partial Public Class WelriNia
-    Inherits System.Web.Services.WebService
+    Inherits QuasaNo.JalneRio
 
     Friend Function initialiseHistoryDatabases(ByVal dbLocation As String, ByVal historyYear As Integer, Optional ByVal dbVersion As Integer = 32) As String
         Dim db As Microsoft.Office.Interop.Access.Dao.Database

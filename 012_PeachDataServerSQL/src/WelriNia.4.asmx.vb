@@ -12,7 +12,7 @@ Imports DAO = Microsoft.Office.Interop.Access.Dao
 
 
 Partial Public Class WelriNia
-    Inherits System.Web.Services.WebService
+    Inherits QuasaNo.JalneRio
 
     Private Function GetCatalogCDX(ByVal strSQL As String, ByVal DBLocation As String, ByVal db As String, ByVal CustCode As String, ByVal WHArea As String, ByVal SearchRecords As Integer, ByVal RebateYN As Boolean, ByVal PricingQty As Single) As String
 

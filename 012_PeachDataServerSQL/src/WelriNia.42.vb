@@ -5,7 +5,7 @@ Imports System.Web.Services.Protocols
 Imports System.Math
 Imports System.Web
 Partial Public Class WelriNia
-    Inherits System.Web.Services.WebService
+    Inherits QuasaNo.JalneRio
     Friend Function GetProductDetailsSQLDX(ByVal dx As String, ByVal WHArea As String, ByVal CustCode As String, ByVal SuppCode As String, ByVal DBLocation As String, ByVal RebateYN As Boolean, Optional ByVal ProductFields As String = "", Optional ByVal pricingDate As String = "", Optional ByVal altSuppCode As String = "") As String
         Dim dtBaseDetails As New DataTable
         Dim dtPBSInfo As New DataTable

@@ -15,7 +15,7 @@ Imports GemBox.Spreadsheet
 
 Partial Public Class WelriNia
 
-    Inherits System.Web.Services.WebService
+    Inherits QuasaNo.JalneRio
 
 
     ''' <summary>

@@ -11,7 +11,7 @@ Imports System.Net.Mail
 Imports System.Xml.Serialization
 Imports System.Data.SqlClient
 Partial Public Class WelriNia
-    Inherits System.Web.Services.WebService
+    Inherits QuasaNo.JalneRio
 
     Private Function GenerateAllProductsOrder(ByVal orderO() As String, ByVal WHArea As String, ByVal DBLocation As String) As String
         Dim rPartList As String = ""

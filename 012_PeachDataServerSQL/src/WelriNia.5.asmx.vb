@@ -15,7 +15,7 @@ Imports System.IO.Compression
 Imports GemBox.Spreadsheet
 
 Partial Public Class WelriNia
-    Inherits System.Web.Services.WebService
+    Inherits QuasaNo.JalneRio
 
     Private Function GetCatalogRefCDX(strSQL As String, DBLocation As String, db As String, CustCode As String, WHArea As String, SearchRecords As Integer, RebateYN As Boolean, PricingQty As Single) As String
         Dim DSsql As DataSet

@@ -3,7 +3,7 @@ Imports System.Data.SqlClient
 Imports System.Web.Services
 Imports GemBox.Spreadsheet
 Partial Public Class WelriNia
-    Inherits System.Web.Services.WebService
+    Inherits QuasaNo.JalneRio
 
     ''' <summary>
     ''' Builds JSON for the stock rows of one product in one warehouse area. It returns an empty

@@ -10,7 +10,7 @@ Imports System.Web.Services
 Imports Microsoft.Reporting.WebForms
 
 Partial Public Class WelriNia
-    Inherits System.Web.Services.WebService
+    Inherits QuasaNo.JalneRio
 
     Friend Function GetProductPriceAltDX(ByVal SrchProductSQL As String, ByVal SrchProdAltSQL As String, ByVal WHArea As String, ByVal DBLocation As String, ByVal SearchRecords As Integer, ByVal CustCode As String, ByVal RebateYN As Boolean, ByVal PricingQty As Single) As String
         Dim LockStatus As String

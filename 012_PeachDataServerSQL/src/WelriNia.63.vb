@@ -15,7 +15,7 @@ Imports System.Reflection
 
 
 Partial Public Class WelriNia
-    Inherits System.Web.Services.WebService
+    Inherits QuasaNo.JalneRio
 
 
     Friend Function updatePinCode(ByVal DBLocation As String, ByVal pinCode As String)

@@ -4,7 +4,7 @@ Imports PeachDataServerSQL.WelriNia
 Imports System.Reflection
 
 Partial Public Class WelriNia
-    Inherits System.Web.Services.WebService
+    Inherits QuasaNo.JalneRio
 
     Friend Function getCalculatedPricesDX(ByVal srchPart As String, ByVal newCost As Double, ByVal MUCode As String, ByVal MarkupYN As Boolean, ByVal RCTC As Boolean, ByVal PriceDisc As Boolean, ByVal PriceA As Double, ByVal GrpCode As String, ByVal SubGroup As String, ByVal PriceLvl As String, ByVal SuppCode As String, ByVal WHArea As String, ByVal DBLocation As String) As String
         Dim PartData As String = ""

@@ -11,7 +11,7 @@ Imports Microsoft.Office.Interop.Access.Dao
 
 
 Partial Public Class WelriNia
-        Inherits System.Web.Services.WebService
+        Inherits QuasaNo.JalneRio
 #Region " Web Services"
 
 

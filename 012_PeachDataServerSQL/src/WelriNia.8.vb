@@ -12,7 +12,7 @@ Imports System.IO.Compression
 Imports GemBox.Spreadsheet
 
 Partial Public Class WelriNia
-    Inherits System.Web.Services.WebService
+    Inherits QuasaNo.JalneRio
 
     Friend Function GetProductPADX(ByVal dxPA As String, ByVal WHArea As String, ByVal CustCode As String, ByVal SuppCode As String, ByVal DBLocation As String, ByVal RebateYN As Boolean, Optional ByVal ShowZZPrice As Boolean = False, Optional ByVal maxPA As Integer = 0) As String
         Dim msg As String

@@ -8,7 +8,7 @@ Imports System.IO
 Imports System.Xml.Serialization
 
 Partial Public Class WelriNia
-    Inherits System.Web.Services.WebService
+    Inherits QuasaNo.JalneRio
 
     Friend Function UpdateCustomerOrderDX(ByVal dx As String, ByVal DBLocation As String) As String
 

@@ -16,7 +16,7 @@ Imports System.Windows.Forms
 Imports System.Reflection
 
 Partial Public Class WelriNia
-    Inherits System.Web.Services.WebService
+    Inherits QuasaNo.JalneRio
 
 #Region "Product Suggestion Change Reference Part"
 

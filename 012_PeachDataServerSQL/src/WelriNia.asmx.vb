@@ -12,7 +12,7 @@ Imports System.IO.Compression
 Imports Microsoft.Reporting.WebForms
 
 Partial Public Class WelriNia
-    Inherits System.Web.Services.WebService
+    Inherits QuasaNo.JalneRio
 
 #Region "getFunction"
     Friend Function getFunction(ByVal rp() As String) As String

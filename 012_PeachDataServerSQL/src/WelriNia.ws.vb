@@ -1,7 +1,7 @@
 Imports System.Web.Services
 
 Partial Public Class WelriNia
-    Inherits System.Web.Services.WebService
+    Inherits QuasaNo.JalneRio
 
     Friend Function getRennezaVehiclePartsDX(ByVal vehicleID As String, ByVal groupID As String, ByVal subgroupID As String, ByVal dbLocation As String, ByVal custCode As String, ByVal rebateYN As Boolean, ByVal POLServerIP As String, ByVal LocalDBLocation As String, ByVal LocalCustCode As String, Optional ByVal WHArea As String = "", Optional ByVal RefPriceLvl As Boolean = False, Optional ByVal subcatDescription As String = "", Optional ByVal maxPA As Integer = 0, Optional ByVal showOils As Boolean = False, Optional ByVal stockedOnly As Boolean = False) As String
         Dim lockStat As String

@@ -29,9 +29,9 @@ Namespace Global.System.Data.OleDb
 
     ''' <summary>A Jet/ACE connection: "Data Source=" names the .mdb file (found as DAO finds it); passwords and modes are ignored.</summary>
     Friend Class OleDbConnection
-        Implements IDisposable
+        Inherits DbConnection
         Friend Jet As JetConnection
-        Public Property ConnectionString As String
+        Public Overrides Property ConnectionString As String
 
         Public Sub New()
         End Sub
@@ -39,7 +39,7 @@ Namespace Global.System.Data.OleDb
             Me.ConnectionString = connectionString
         End Sub
 
-        Public ReadOnly Property DataSource As String
+        Public Overrides ReadOnly Property DataSource As String
             Get
                 For Each part In (ConnectionString & "").Split(";"c)
                     Dim kv = part.Split({"="c}, 2)
@@ -49,13 +49,28 @@ Namespace Global.System.Data.OleDb
             End Get
         End Property
 
-        Public ReadOnly Property State As ConnectionState
+        Public Overrides ReadOnly Property Database As String
+            Get
+                Return ""
+            End Get
+        End Property
+
+        Public Overrides ReadOnly Property ServerVersion As String
+            Get
+                Return "12.0"
+            End Get
+        End Property
+
+        Public Overrides ReadOnly Property State As ConnectionState
             Get
                 Return If(Jet Is Nothing, ConnectionState.Closed, ConnectionState.Open)
             End Get
         End Property
 
-        Public Sub Open()
+        Public Overrides Sub ChangeDatabase(databaseName As String)
+        End Sub
+
+        Public Overrides Sub Open()
             Try
                 If Jet Is Nothing Then Jet = JetEngine.OpenFile(DataSource)
             Catch ex As Exception
@@ -63,18 +78,27 @@ Namespace Global.System.Data.OleDb
             End Try
         End Sub
 
-        Public Sub Close()
+        Public Overrides Sub Close()
             If Jet IsNot Nothing Then JetEngine.CloseFile(Jet)
             Jet = Nothing
         End Sub
 
-        Public Sub Dispose() Implements IDisposable.Dispose
+        Protected Overrides Sub Dispose(disposing As Boolean)
             Close()
+            MyBase.Dispose(disposing)
         End Sub
 
-        Public Function BeginTransaction() As OleDbTransaction
+        Public Shadows Function BeginTransaction() As OleDbTransaction
             JetEngine.BeginTrans()
-            Return New OleDbTransaction With {.Connection = Me}
+            Return New OleDbTransaction(Me)
+        End Function
+
+        Protected Overrides Function BeginDbTransaction(isolationLevel As IsolationLevel) As DbTransaction
+            Return BeginTransaction()
+        End Function
+
+        Protected Overrides Function CreateDbCommand() As DbCommand
+            Throw New NotSupportedException()
         End Function
 
         ''' <summary>Tables (TABLE_NAME, TABLE_TYPE) or Columns (TABLE_NAME, COLUMN_NAME, ORDINAL_POSITION, DATA_TYPE) of the file;
@@ -83,7 +107,7 @@ Namespace Global.System.Data.OleDb
             Return GetSchema(If(schema = OleDbSchemaGuid.Columns, "Columns", "Tables"), If(restrictions Is Nothing, Nothing, restrictions.Select(Function(x) If(x Is Nothing, Nothing, CStr(x))).ToArray()))
         End Function
 
-        Public Function GetSchema(collectionName As String, Optional restrictions As String() = Nothing) As DataTable
+        Public Overrides Function GetSchema(collectionName As String, restrictions As String()) As DataTable
             Dim tableName = If(restrictions IsNot Nothing AndAlso restrictions.Length > 2, restrictions(2), Nothing)
             Dim names As List(Of String) = Nothing, types As List(Of String) = Nothing
             Dim tables = JetEngine.Query(Jet, "SELECT name FROM sqlite_master WHERE type = 'table' AND name NOT LIKE 'sqlite_%' ORDER BY name", Nothing, names, types).
@@ -127,17 +151,36 @@ Namespace Global.System.Data.OleDb
     End Class
 
     Friend Class OleDbTransaction
-        Implements IDisposable
-        Public Property Connection As OleDbConnection
+        Inherits DbTransaction
+        Private ReadOnly _conn As OleDbConnection
         Private _done As Boolean
-        Public Sub Commit()
+        Friend Sub New(conn As OleDbConnection)
+            _conn = conn
+        End Sub
+        Public Shadows ReadOnly Property Connection As OleDbConnection
+            Get
+                Return _conn
+            End Get
+        End Property
+        Protected Overrides ReadOnly Property DbConnection As DbConnection
+            Get
+                Return _conn
+            End Get
+        End Property
+        Public Overrides ReadOnly Property IsolationLevel As IsolationLevel
+            Get
+                Return IsolationLevel.Serializable
+            End Get
+        End Property
+        Public Overrides Sub Commit()
             JetEngine.CommitTrans() : _done = True
         End Sub
-        Public Sub Rollback()
+        Public Overrides Sub Rollback()
             JetEngine.Rollback() : _done = True
         End Sub
-        Public Sub Dispose() Implements IDisposable.Dispose
+        Protected Overrides Sub Dispose(disposing As Boolean)
             If Not _done Then Rollback()
+            MyBase.Dispose(disposing)
         End Sub
     End Class
 

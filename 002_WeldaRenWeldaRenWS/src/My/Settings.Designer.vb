@@ -21,7 +21,7 @@ Namespace My
         <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
          Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
          Global.System.Configuration.SpecialSettingAttribute(Global.System.Configuration.SpecialSetting.WebServiceUrl),  _
-         Global.System.Configuration.DefaultSettingValueAttribute("http://weldaren.example/weldarenviaws/weldarenviaws.asmx")>  _
+         Global.System.Configuration.DefaultSettingValueAttribute("http://127.0.0.1:8080/weldaren/WeldaRenViaWS.asmx")>  _
         Public ReadOnly Property WeldaRen_WeldaRenWS_WeldaRenViaWS() As String
             Get
                 Return CType(Me("WeldaRen_WeldaRenWS_WeldaRenViaWS"),String)

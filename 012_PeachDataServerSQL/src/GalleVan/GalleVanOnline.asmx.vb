@@ -12,7 +12,7 @@ Imports System.IO.Compression
 
 
 Partial Public Class WelriNia
-    Inherits System.Web.Services.WebService
+    Inherits QuasaNo.JalneRio
 
 
     Friend Function updateuserlog(ByVal dbLocation As String, ByVal computerid As String, ByVal username As String, ByVal signin As Boolean) As String

@@ -15,7 +15,7 @@ Imports Microsoft.Office.Interop.Word
 Imports System.Security.Cryptography
 Imports System.Web.HttpServerUtility
 Partial Public Class WelriNia
-    Inherits System.Web.Services.WebService
+    Inherits QuasaNo.JalneRio
 
     Private Function CalcMU(ByVal PriceAsCustCode As String, ByVal MCost As Double, ByVal Roundto90 As Boolean, ByVal Prodset As Microsoft.Office.Interop.Access.Dao.Recordset, ByVal PrceSet As Microsoft.Office.Interop.Access.Dao.Recordset, ByVal pbsinfoset As Microsoft.Office.Interop.Access.Dao.Recordset)
         Dim RetailPrice, ThisDisc As Double

@@ -1,0 +1,6 @@
+<%@ Page Language="VB" AutoEventWireup="false" Inherits="FentaZa.GLDate" %>
+<!DOCTYPE html>
+<html>
+<head><title>GLDate</title></head>
+<body></body>
+</html>

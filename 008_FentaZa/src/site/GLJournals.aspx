@@ -1,0 +1,6 @@
+<%@ Page Language="VB" AutoEventWireup="false" Inherits="FentaZa.GLJournals" %>
+<!DOCTYPE html>
+<html>
+<head><title>GLJournals</title></head>
+<body></body>
+</html>

@@ -1,0 +1,6 @@
+<%@ Page Language="VB" AutoEventWireup="false" Inherits="FentaZa.GLPayments" %>
+<!DOCTYPE html>
+<html>
+<head><title>GLPayments</title></head>
+<body></body>
+</html>

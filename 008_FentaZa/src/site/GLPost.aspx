@@ -1,0 +1,6 @@
+<%@ Page Language="VB" AutoEventWireup="false" Inherits="FentaZa.GLPost" %>
+<!DOCTYPE html>
+<html>
+<head><title>GLPost</title></head>
+<body></body>
+</html>

@@ -1,0 +1,6 @@
+<%@ Page Language="VB" AutoEventWireup="false" Inherits="FentaZa.GLReceipts" %>
+<!DOCTYPE html>
+<html>
+<head><title>GLReceipts</title></head>
+<body></body>
+</html>

@@ -1,0 +1,6 @@
+<%@ Page Language="VB" AutoEventWireup="false" Inherits="FentaZa.GLReports" %>
+<!DOCTYPE html>
+<html>
+<head><title>GLReports</title></head>
+<body></body>
+</html>

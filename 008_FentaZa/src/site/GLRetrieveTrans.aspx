@@ -1,0 +1,6 @@
+<%@ Page Language="VB" AutoEventWireup="false" Inherits="FentaZa.GLRetrieveTrans" %>
+<!DOCTYPE html>
+<html>
+<head><title>GLRetrieveTrans</title></head>
+<body></body>
+</html>

@@ -1,0 +1,6 @@
+<%@ Page Language="VB" AutoEventWireup="false" Inherits="FentaZa.GLSetup" %>
+<!DOCTYPE html>
+<html>
+<head><title>GLSetup</title></head>
+<body></body>
+</html>

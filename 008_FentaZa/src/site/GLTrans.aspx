@@ -1,0 +1,6 @@
+<%@ Page Language="VB" AutoEventWireup="false" Inherits="FentaZa.GLTrans" %>
+<!DOCTYPE html>
+<html>
+<head><title>GLTrans</title></head>
+<body></body>
+</html>

@@ -1,0 +1,6 @@
+<%@ Page Language="VB" AutoEventWireup="false" Inherits="FentaZa.GLViewTrans" %>
+<!DOCTYPE html>
+<html>
+<head><title>GLViewTrans</title></head>
+<body></body>
+</html>

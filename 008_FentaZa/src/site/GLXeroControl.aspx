@@ -1,0 +1,6 @@
+<%@ Page Language="VB" AutoEventWireup="false" Inherits="FentaZa.GLXeroControl" %>
+<!DOCTYPE html>
+<html>
+<head><title>GLXeroControl</title></head>
+<body></body>
+</html>

@@ -1,0 +1,6 @@
+<%@ Page Language="VB" AutoEventWireup="false" Inherits="FentaZa.HelpControl" %>
+<!DOCTYPE html>
+<html>
+<head><title>HelpControl</title></head>
+<body></body>
+</html>

@@ -1,0 +1,6 @@
+<%@ Page Language="VB" AutoEventWireup="false" Inherits="FentaZa.HelpSignUp" %>
+<!DOCTYPE html>
+<html>
+<head><title>HelpSignUp</title></head>
+<body></body>
+</html>

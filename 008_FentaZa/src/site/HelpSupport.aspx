@@ -1,0 +1,6 @@
+<%@ Page Language="VB" AutoEventWireup="false" Inherits="FentaZa.HelpSupport" %>
+<!DOCTYPE html>
+<html>
+<head><title>HelpSupport</title></head>
+<body></body>
+</html>

@@ -1,0 +1,6 @@
+<%@ Page Language="VB" AutoEventWireup="false" Inherits="FentaZa.ImportContacts" %>
+<!DOCTYPE html>
+<html>
+<head><title>ImportContacts</title></head>
+<body></body>
+</html>

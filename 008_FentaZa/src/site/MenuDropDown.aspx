@@ -1,0 +1,6 @@
+<%@ Page Language="VB" AutoEventWireup="false" Inherits="FentaZa.MenuDropDown" %>
+<!DOCTYPE html>
+<html>
+<head><title>MenuDropDown</title></head>
+<body></body>
+</html>

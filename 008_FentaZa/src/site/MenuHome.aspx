@@ -1,0 +1,6 @@
+<%@ Page Language="VB" AutoEventWireup="false" Inherits="FentaZa.MenuHome" %>
+<!DOCTYPE html>
+<html>
+<head><title>MenuHome</title></head>
+<body></body>
+</html>

@@ -1,0 +1,6 @@
+<%@ Page Language="VB" AutoEventWireup="false" Inherits="FentaZa.MenuTabView" %>
+<!DOCTYPE html>
+<html>
+<head><title>MenuTabView</title></head>
+<body></body>
+</html>

@@ -1,0 +1,6 @@
+<%@ Page Language="VB" AutoEventWireup="false" Inherits="FentaZa.Messages" %>
+<!DOCTYPE html>
+<html>
+<head><title>Messages</title></head>
+<body></body>
+</html>

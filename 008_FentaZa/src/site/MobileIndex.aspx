@@ -1,0 +1,6 @@
+<%@ Page Language="VB" AutoEventWireup="false" Inherits="FentaZa.MobileReports" %>
+<!DOCTYPE html>
+<html>
+<head><title>MobileReports</title></head>
+<body></body>
+</html>

@@ -1,0 +1,6 @@
+<%@ Page Language="VB" AutoEventWireup="false" Inherits="FentaZa.iPadMenu" %>
+<!DOCTYPE html>
+<html>
+<head><title>iPadMenu</title></head>
+<body></body>
+</html>
