@@ -15,6 +15,10 @@ RUN=${PEACH_RUN:-$ROOT/run/web}
 APPS=(
   "/peachonline 013_PeachOnlineServer/src/site 013_PeachOnlineServer/src/bin/Debug"
   "/peachreport 008_FentaZa/src/site 008_FentaZa/src/bin/Debug"
+  "/peachonlineserver stubs/SyncServer/site stubs/SyncServer/bin/Debug"
+  "/weldaren stubs/WeldaRenServer/site stubs/WeldaRenServer/bin/Debug"
+  "/ftpzip 004_FTPZip/src/site 004_FTPZip/src/bin/Debug"
+  "/updates stubs/UpdateServer stubs/UpdateServer"
 )
 
 stop() {
@@ -42,6 +46,8 @@ start() {
     apps="$apps${apps:+,}$vpath:$site"
     first=${first:-$site}
   done
+  # 001 downloads http://{HostIP}/peachonline/data/peachpro.zip from the sync server's data folder
+  ln -sfn "$ROOT/stubs/SyncServer/data" "$RUN/sites/peachonline/data"
   cat > "$RUN/nginx/nginx.conf" <<CONF
 worker_processes 1;
 pid $RUN/nginx.pid;

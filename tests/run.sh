@@ -1,12 +1,14 @@
 #!/bin/bash
 # Builds the whole suite and runs every test under Mono (WinForms tests need a display: Xvfb).
-set -o pipefail
+# Tests that need the web host start it (webhost.sh, port $PEACH_PORT); it is stopped at the end.
 cd "$(dirname "$0")/.."
 dotnet build Suite.sln -nologo -v:q -clp:NoSummary || exit 1
 runner=$(ls ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe)
 out=$(mktemp)
-xvfb-run -a mono "$runner" tests/Tests/bin/Debug/Tests.dll -noshadow "$@" 2>&1 | tee "$out"
-rc=${PIPESTATUS[0]}
+xvfb-run -a mono "$runner" tests/Tests/bin/Debug/Tests.dll -noshadow -parallel none "$@" > "$out" 2>&1
+rc=$?
+cat "$out"
+bash webhost.sh stop > /dev/null 2>&1
 line=$(grep -E "Total: [0-9]+" "$out" | tail -1)
 total=$(sed -E 's/.*Total: ([0-9]+).*/\1/' <<<"$line"); failed=$(sed -E 's/.*Failed: ([0-9]+).*/\1/' <<<"$line")
 errors=$(sed -E 's/.*Errors: ([0-9]+).*/\1/' <<<"$line"); skipped=$(sed -E 's/.*Skipped: ([0-9]+).*/\1/' <<<"$line")

@@ -347,7 +347,7 @@ Partial Public Class DorvaVex
         ' DBEngine field.
         Dim ABDbEngineClass As New Guid("CD7791B9-43FD-42C5-AE42-8DD2811F0419")
         Dim ABDBEngine As DBEngine
-        ABDBEngine = CType(Activator.CreateInstance(Marshal.GetTypeFromCLSID(ABDbEngineClass)), DBEngine)
+        ABDBEngine = New DBEngine()
 
         ' First table for Table Name
         Dim dt1 As New DataTable("ServerMessage")

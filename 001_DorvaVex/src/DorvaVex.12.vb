@@ -210,7 +210,7 @@ Partial Public Class DorvaVex
 
 #End Region
 
-    Private Sub btnAssignPriceF_Click(sender As Object, e As EventArgs)
+    Private Sub btnAssignPriceF_Click(sender As Object, e As EventArgs) Handles btnAssignPriceF.Click
         PriceF.ShowDialog()
 
     End Sub
@@ -230,7 +230,7 @@ Partial Public Class DorvaVex
     End Sub
     Private Function downloadSyncData() As String
 
-        Dim downloadHost As String = " http://" & Share.HostIP & "/peachonline/data/"
+        Dim downloadHost As String = "http://" & Share.HostIP & "/peachonline/data/"
         Dim downloadFile As String = "peachpro.zip"
         Dim path As String = downloadHost & downloadFile
         Dim myWebClient As New WebClient()
@@ -249,7 +249,7 @@ Partial Public Class DorvaVex
 
     Private Function downloadASyncData() As String
 
-        Dim downloadHost As String = " http://" & Share.HostIP & "/peachonline/data/"
+        Dim downloadHost As String = "http://" & Share.HostIP & "/peachonline/data/"
         Dim downloadFile As String = "peachpro.zip"
         Dim path As String = downloadHost & downloadFile
         Dim myWebClient As New WebClient()
@@ -291,7 +291,7 @@ Partial Public Class DorvaVex
         txtCurrentProcess.Text = "Extracting Products ..."
         Application.DoEvents()
 
-        If ExtractZipFile(Share.DbLocation & "\PeachPro.zip", Share.DbLocation) = "Success" Then
+        If ExtractZipFile(Share.DbLocation & "\peachpro.zip", Share.DbLocation) = "Success" Then
             Call ProcessUpdate(True)
         Else
 

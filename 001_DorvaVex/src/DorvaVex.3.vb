@@ -356,6 +356,15 @@ Partial Public Class DorvaVex
 
         End Try
     End Sub
+    ''' <summary>
+    ''' Auto mode: two seconds after the form is up, runs once the jobs whose tabs Load kept, the
+    ''' sales send and then the product sync (ProcessUpdate follows when its download completes).
+    ''' </summary>
+    Private Sub Timer1_Tick(ByVal sender As Object, ByVal e As System.EventArgs) Handles Timer1.Tick
+        Timer1.Stop()
+        If btnSendSales.TopLevelControl Is Me Then btnSendSales_Click(btnSendSales, EventArgs.Empty)
+        If btnUpdate.TopLevelControl Is Me Then btnUpdate_Click(btnUpdate, EventArgs.Empty)
+    End Sub
     Private Sub btnUpdate_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnUpdate.Click
         If Not newTermsHaveBeenRead Then
             pnlTerms.Visible = True
@@ -499,7 +508,7 @@ Partial Public Class DorvaVex
                     If idxFound = False Then
                         idxCount = idxCount + 1
                         Dim iid As New Guid("8D4F994C-EBBE-4F8D-BA4B-AE20CD36E72D")
-                        idx = Activator.CreateInstance(System.Runtime.InteropServices.Marshal.GetTypeFromCLSID(iid))
+                        idx = refnewdb.TableDefs(tTable).CreateIndex()
                         idx.Name = refdb.TableDefs(tTable).Indexes(tCnt).Name
                         idx.Fields = refdb.TableDefs(tTable).Indexes(tCnt).Fields
                         idx.Unique = refdb.TableDefs(tTable).Indexes(tCnt).Unique

@@ -57,7 +57,7 @@ Partial Public Class DorvaVex
 
 
         ' The first pass only counts lines to set the progress bar maximum.
-        SVB = File.OpenText(Share.DbLocation & "\PeachPro.txt")
+        SVB = File.OpenText(Share.DbLocation & "/PeachPro.txt")
         Counter = 0
         Do While Valid
             If lineStr Is Nothing Then Exit Do
@@ -65,7 +65,7 @@ Partial Public Class DorvaVex
             lineStr = SVB.ReadLine()
         Loop
         SVB.Close()
-        SVB = File.OpenText(Share.DbLocation & "\PeachPro.txt")
+        SVB = File.OpenText(Share.DbLocation & "/PeachPro.txt")
 
         SyncDate = Now.Date.ToShortDateString
 

@@ -46,6 +46,7 @@ Partial Class DorvaVex
         Me.chkCurrCost = New System.Windows.Forms.CheckBox()
         Me.chkDescr = New System.Windows.Forms.CheckBox()
         Me.chkPriceF = New System.Windows.Forms.CheckBox()
+        Me.btnAssignPriceF = New System.Windows.Forms.Button()
         Me.chkUpdateRefFile = New System.Windows.Forms.CheckBox()
         Me.chkUpdateAltF7 = New System.Windows.Forms.CheckBox()
         Me.chkBrand = New System.Windows.Forms.CheckBox()
@@ -385,6 +386,7 @@ Partial Class DorvaVex
         Me.fraOptions.Controls.Add(Me.chkCurrCost)
         Me.fraOptions.Controls.Add(Me.chkDescr)
         Me.fraOptions.Controls.Add(Me.chkPriceF)
+        Me.fraOptions.Controls.Add(Me.btnAssignPriceF)
         Me.fraOptions.Controls.Add(Me.chkUpdateRefFile)
         Me.fraOptions.Controls.Add(Me.chkUpdateAltF7)
         Me.fraOptions.Controls.Add(Me.chkBrand)
@@ -646,6 +648,15 @@ Partial Class DorvaVex
         Me.chkPriceF.TabIndex = 192
         Me.chkPriceF.Text = "Update Product Price F with RRP "
         Me.chkPriceF.UseVisualStyleBackColor = True
+        '
+        'btnAssignPriceF
+        '
+        Me.btnAssignPriceF.Font = New System.Drawing.Font("Segoe UI", 9.0!)
+        Me.btnAssignPriceF.Location = New System.Drawing.Point(533, 224)
+        Me.btnAssignPriceF.Name = "btnAssignPriceF"
+        Me.btnAssignPriceF.Size = New System.Drawing.Size(70, 26)
+        Me.btnAssignPriceF.Text = "Assign"
+        Me.btnAssignPriceF.UseVisualStyleBackColor = True
         '
         'chkUpdateRefFile
         '

@@ -94,6 +94,7 @@ Partial Class DorvaVex
     Friend WithEvents chkCurrCost As System.Windows.Forms.CheckBox
     Friend WithEvents chkDescr As System.Windows.Forms.CheckBox
     Friend WithEvents chkPriceF As System.Windows.Forms.CheckBox
+    Friend WithEvents btnAssignPriceF As System.Windows.Forms.Button
     Friend WithEvents chkPrefSuppALL As System.Windows.Forms.CheckBox
     Friend WithEvents chkUpdateRefFile As System.Windows.Forms.CheckBox
     Friend WithEvents chkUpdateAltF7 As System.Windows.Forms.CheckBox

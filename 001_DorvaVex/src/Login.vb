@@ -325,29 +325,29 @@ Public Class Login
         End If
     End Sub
 
-    Private Sub txtPassword_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs)
+    Private Sub txtPassword_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles txtPassword.KeyDown
         If e.KeyCode = Keys.Enter Then Connect()
     End Sub
 
-    Private Sub btnStopTimer_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub btnStopTimer_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnStopTimer.Click
         Timer1.Enabled = False
         lblTimer.Visible = False
         btnStopTimer.Visible = False
     End Sub
 
-    Private Sub txtMDBLocation_GotFocus(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub txtMDBLocation_GotFocus(ByVal sender As Object, ByVal e As System.EventArgs) Handles txtMDBLocation.GotFocus
         Timer1.Enabled = False
         lblTimer.Visible = False
         btnStopTimer.Visible = False
     End Sub
 
-    Private Sub txtSuppCode_GotFocus(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub txtSuppCode_GotFocus(ByVal sender As Object, ByVal e As System.EventArgs) Handles txtSuppCode.GotFocus
         Timer1.Enabled = False
         lblTimer.Visible = False
         btnStopTimer.Visible = False
     End Sub
 
-    Private Sub txtSuppCode_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs)
+    Private Sub txtSuppCode_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles txtSuppCode.KeyDown
         If e.KeyCode = Keys.Enter Then Connect()
     End Sub
 

@@ -6,22 +6,21 @@ Public Class ControlPanel
     ''' The four views are created once and only hidden or shown, so each keeps its state between
     ''' switches.
     ''' </summary>
-    Dim GenStats As New GenerateStats
+    Private WithEvents GenStats As New GenerateStats
     Dim OptDB As New Optimise
     Dim OptSetup As New Options
     Dim NewPD As New NewPeriod
     Dim pol As New PeachOnlineServer.PeachOnlineServer
     Dim parentParams As String = ""
     Public Event CPEvents(ByVal Status As String)
-    Private WithEvents gs As New GenerateStats
 
     Public Sub CallParentForm(ByVal s As String)
         RaiseEvent CPEvents(s)
     End Sub
     ''' <summary>
-    ''' Status text raised by gs is passed unchanged to the host through CPEvents.
+    ''' Status text raised by GenStats is passed unchanged to the host through CPEvents.
     ''' </summary>
-    Public Sub DataCallResult(ByVal status As String) Handles gs.GSEvents
+    Public Sub DataCallResult(ByVal status As String) Handles GenStats.GSEvents
         CallParentForm(status)
     End Sub
 
@@ -58,6 +57,8 @@ Public Class ControlPanel
         share.share_serverIP = s(1)
         share.share_dbLocation = s(2)
         Me.lblDBLcn.Text = share.share_dbLocation
+        GenStats.serverIP = share.share_serverIP
+        GenStats.dbLocation = share.share_dbLocation
         ' Matching ignores case. BACKUP has no view of its own and opens Setup Options, and any
         ' unknown name falls back to Generate Stats.
         Select Case UCase(s(3))

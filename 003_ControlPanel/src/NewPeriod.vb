@@ -166,6 +166,45 @@ Public Class NewPeriod
 
     End Sub
 
+    ''' <summary>
+    ''' Starts the first section still ticked on its own thread; each section's "completed" clears
+    ''' its box and calls this again. With none left, the lock taken in generateStats is released.
+    ''' </summary>
+    Private Sub runNextProcess()
+        asyncGS.dbLocation = share_dbLocation
+        asyncGS.serverIP = share_serverIP
+        asyncGS.newPeriod = runNewPeriod
+        asyncGS.csgnYN = CsgnYN
+        asyncGS.cancelProcess = False
+        If chkCustomerStatistics.Checked Then
+            tProcess = New Threading.Thread(AddressOf asyncGS.generateCustomerStatistics)
+        ElseIf chkSupplierStatistics.Checked Then
+            tProcess = New Threading.Thread(AddressOf asyncGS.generateSupplierStatistics)
+        ElseIf chkProductStatistics.Checked Then
+            tProcess = New Threading.Thread(AddressOf asyncGS.generateProductStatistics)
+        ElseIf chkOrderStatistics.Checked Then
+            tProcess = New Threading.Thread(AddressOf asyncGS.generateOrderStatistics)
+        Else
+            If share_serverIP = "" Then
+                result = pol.UnLockDatabase(share_dbLocation)
+            Else
+                result = pol.getServerDataDX(share_serverIP, "f=unlockdatabase&lcn=" & share_dbLocation)
+            End If
+            If Mid(result, 1, 1) = "!" Then MsgBox(result, MsgBoxStyle.Exclamation)
+            lblFinish.Text = Now.ToShortTimeString
+            lblStatus.Text = "Completed..."
+            btnStart.Enabled = True
+            btnCancel.Enabled = False
+            share_processIsRunning = False
+            cmbBackupFolder.Enabled = True
+            txtPwd.Enabled = True
+            Return
+        End If
+        share_processIsRunning = True
+        tProcess.CurrentCulture = New System.Globalization.CultureInfo("en-AU")
+        tProcess.Start()
+    End Sub
+
     Private Sub DataCallResult(ByVal status As String) Handles asyncGS.GenStatsEvent
 
         ' Status has the form "action:property:value", for example
@@ -183,7 +222,7 @@ Public Class NewPeriod
             ' back to the operator.
             If v = "cancel" Then
                 Dim sql As String = "f=unlockdatabase&lcn=" & share_dbLocation
-                result = pol.getServerDataDX(share_serverIP, sql)
+                If share_serverIP = "" Then result = pol.UnLockDatabase(share_dbLocation) Else result = pol.getServerDataDX(share_serverIP, sql)
                 If Mid(result, 1, 1) = "!" Then
                     MsgBox(result, MsgBoxStyle.Exclamation)
                 End If
@@ -196,7 +235,7 @@ Public Class NewPeriod
                 Return
             ElseIf v = "error" Then
                 Dim sql As String = "f=unlockdatabase&lcn=" & share_dbLocation
-                result = pol.getServerDataDX(share_serverIP, sql)
+                If share_serverIP = "" Then result = pol.UnLockDatabase(share_dbLocation) Else result = pol.getServerDataDX(share_serverIP, sql)
                 If Mid(result, 1, 1) = "!" Then
                     MsgBox(result, MsgBoxStyle.Exclamation)
                 End If

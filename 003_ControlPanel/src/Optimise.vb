@@ -66,6 +66,41 @@ Public Class Optimise
 
     End Sub
 
+    Private Sub btnRebuildDB_Click(ByVal sender As Object, ByVal e As EventArgs)
+        If InStr(LCase(txtPassWord.Text), "pbsadmin") = 0 And InStr(LCase(txtPassWord.Text), "pbsundo") = 0 Then
+            MsgBox("Please enter a valid password first ...")
+            Exit Sub
+        End If
+        If MsgBox("Optimise Database? (All database access will be locked while process runs.)", MsgBoxStyle.YesNo, "Confirm...") = MsgBoxResult.No Then
+            Exit Sub
+        End If
+        ' Items 1 to 3 keep 5, 4 or 3 years before the system date; item 0 keeps everything.
+        GLHistoryYear = 0
+        If cmbGLHistory.SelectedIndex > 0 Then GLHistoryYear = 6 - cmbGLHistory.SelectedIndex
+        GLHistoryDate = DateAdd(DateInterval.Year, -GLHistoryYear, PbsDate).ToString("MM/dd/yyyy")
+        GraphHistoryYear = 0
+        If cmbGraphHistory.SelectedIndex > 0 Then GraphHistoryYear = Year(PbsDate) - (6 - cmbGraphHistory.SelectedIndex)
+
+        btnConnect.Enabled = False
+        cmdRebuild.Enabled = False
+        txtPassWord.Enabled = False
+        optDB.DatabaseLocation = share_dbLocation
+        optDB.WebServerIP = share_serverIP
+        optDB.OptimiseDB = chkOptimise.Checked
+        optDB.Activated999 = Activated999
+        optDB.Use999 = chk999.Checked
+        optDB.UnDo999 = chkUNDO999.Checked
+        optDB.sortBatch = chkDueDate.Checked
+        optDB.Post24Months = False
+        optDB.GLHistoryYear = GLHistoryYear
+        optDB.GLHistoryDate = GLHistoryDate
+        optDB.GraphHistoryYear = GraphHistoryYear
+        tProcess = New Thread(AddressOf optDB.ReBuildDB)
+        tProcess.SetApartmentState(ApartmentState.STA)
+        tProcess.CurrentCulture = New System.Globalization.CultureInfo("en-AU")
+        tProcess.Start()
+    End Sub
+
     Private Sub DataCallResult(ByVal status As String) Handles optDB.OptimiseDBEvent
         lblStatus.Text = status
     End Sub
@@ -126,6 +161,7 @@ Public Class Optimise
                 Throw New Exception(fi.DataSetName)
             End If
 
+            PbsDate = fi.Tables(0).Rows(0)("PbsDate")
             ' Reset before reading so a previous connection's value does not carry over.
             Activated999 = False
             If fi.Tables(0).Rows(0)("OptimiseDB") = True Then

@@ -138,7 +138,7 @@ Public Class OptimiseDatabase
                 ' on any thrown error.
                 dxResult = pol.LockDatabase(_DBLocation, "LOCKREAD", "OptimiseDatabase", 900)
             Else
-                Dim myString As String = "f=lockdatabase&lcn=" & _DBLocation & "&lockstatus=LOCKREAD&lockreason=OptimiseDatabase"
+                Dim myString As String = "f=lockdatabase&lcn=" & _DBLocation & "&status=LOCKREAD&reason=OptimiseDatabase&seconds=900"
                 dxResult = pol.getServerDataDX(_ServerIP, myString)
             End If
             RaiseEvent OptimiseDBEvent("Initialising Databases... Please Wait...")

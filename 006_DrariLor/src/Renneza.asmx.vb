@@ -39,13 +39,13 @@ Partial Friend Class RennezaData12
         partsavailabilityTable = availabilityds.Tables.Add("PartsResponseTable")
 
         rnd = New Random
-        logFName = AppDomain.CurrentDomain.BaseDirectory & "Logs\Renneza\LogXML.ini"
+        logFName = AppDomain.CurrentDomain.BaseDirectory & "Logs/Renneza/LogXML.ini"
         ' The log file name combines a timestamp, ticks and a random offset to keep concurrent
         ' requests apart. A name that already exists still gets more ticks appended before
         ' writing.
         Dim xfp As String = Format(Now, "yyyyMMdd_HHmmssffff_") & (Now.Ticks + rnd.Next(1, 2000)) & ".xml"
-        Dim xrp As String = System.IO.Path.GetDirectoryName(logFName) & "\Request"
-        Dim xsp As String = System.IO.Path.GetDirectoryName(logFName) & "\Response"
+        Dim xrp As String = System.IO.Path.GetDirectoryName(logFName) & "/Request"
+        Dim xsp As String = System.IO.Path.GetDirectoryName(logFName) & "/Response"
         ' Request and response logging is switched on by the mere presence of LogXML.ini. Its
         ' contents are not read.
         If System.IO.File.Exists(logFName) Then
@@ -91,7 +91,7 @@ Partial Friend Class RennezaData12
                 ' request.
                 Try
                     If System.IO.File.Exists(logFName) Then
-                        Dim req As String = xrp & "\Req_" & xfp
+                        Dim req As String = xrp & "/Req_" & xfp
                         If System.IO.File.Exists(req) Then
                             req = req.Replace(".xml", "_" & Now.Ticks & ".xml")
                         End If
@@ -562,7 +562,7 @@ Partial Friend Class RennezaData12
 
             Try
                 If System.IO.File.Exists(logFName) Then
-                    Dim rsp As String = xsp & "\Resp_" & xfp
+                    Dim rsp As String = xsp & "/Resp_" & xfp
                     If System.IO.File.Exists(rsp) Then
                         rsp = rsp.Replace(".xml", "_" & Now.Ticks & ".xml")
                     End If

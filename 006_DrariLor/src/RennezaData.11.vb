@@ -656,7 +656,7 @@ STARTDELETE:
                 Exit Do
             End If
             Try
-                Using fs As New FileStream(DBLocation & "\PBSPost.LOG", FileMode.Append, FileAccess.Write, FileShare.Read)
+                Using fs As New FileStream(DBLocation & "/PBSPost.LOG", FileMode.Append, FileAccess.Write, FileShare.Read)
                     Dim sw As New StreamWriter(fs)
                     sw.WriteLine(dxData)
                     sw.Flush()
@@ -670,7 +670,7 @@ STARTDELETE:
         updatePBSPostLog = True
 
     End Function
-    Private Function updatePBSPerfLog(ByVal logFile As String, ByVal dxData As String) As Boolean
+    Friend Shared Function updatePBSPerfLog(ByVal logFile As String, ByVal dxData As String) As Boolean
 
         Dim c As Int32 = 0
         Do
@@ -694,7 +694,7 @@ STARTDELETE:
 
     End Function
 
-    Public Function xTrim(ByVal s As Object) As String
+    Public Shared Function xTrim(ByVal s As Object) As String
         xTrim = Trim(s & "")
     End Function
 

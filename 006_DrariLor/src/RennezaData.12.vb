@@ -2,7 +2,7 @@ Imports System.Data.SqlClient
 Partial Class RennezaData
 
 
-    Public Function fnVal(ByVal v As String) As Double
+    Public Shared Function fnVal(ByVal v As String) As Double
         If IsDBNull(v) Then
             Return 0
         End If
@@ -14,7 +14,7 @@ Partial Class RennezaData
         Return Val(v)
     End Function
 
-    Public Function fnTrue(ByVal value As Object) As Boolean
+    Public Shared Function fnTrue(ByVal value As Object) As Boolean
         If TypeOf (value) Is Boolean Then Return value
         value = Trim(value & "")
         ' "-1" counts as true, the numeric value of True.

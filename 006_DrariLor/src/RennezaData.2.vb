@@ -785,7 +785,7 @@ Partial Friend Class RennezaData
             End Try
             Try
                 ' FileShare.ReadWrite lets the log be appended while other processes hold it open.
-                Using fs As New FileStream(dbLcn & "\DrariLor.LOG", FileMode.Append, FileAccess.Write, FileShare.ReadWrite)
+                Using fs As New FileStream(dbLcn & "/DrariLor.LOG", FileMode.Append, FileAccess.Write, FileShare.ReadWrite)
 
                     Dim sw As StreamWriter
 
@@ -802,15 +802,15 @@ Partial Friend Class RennezaData
                 ' The order copy is written only when LogXML.ini exists. The copy is named after
                 ' the slip number, and an existing file gets a tick-count suffix instead of being
                 ' overwritten.
-                Dim origFpFile As String = System.AppDomain.CurrentDomain.BaseDirectory & "Logs\Renneza\LogXML.ini"
+                Dim origFpFile As String = System.AppDomain.CurrentDomain.BaseDirectory & "Logs/Renneza/LogXML.ini"
                 Dim origXmlFile As String = PbsNo & ".xml"
-                Dim fpDir As String = Path.GetDirectoryName(origFpFile) & "\Orders"
+                Dim fpDir As String = Path.GetDirectoryName(origFpFile) & "/Orders"
                 If File.Exists(origFpFile) Then
                     If Not Directory.Exists(fpDir) Then
                         Directory.CreateDirectory(fpDir)
                     End If
 
-                    Dim pdAddr As String = fpDir & "\" & origXmlFile
+                    Dim pdAddr As String = fpDir & "/" & origXmlFile
 
                     If (File.Exists(pdAddr)) Then
                         pdAddr = pdAddr.Replace(".xml", "_" & Now.Ticks & ".xml")

@@ -24,12 +24,12 @@ Partial Class RennezaData
         ra = New Random
         ' The presence of LogXML.ini switches request and response XML logging on; its contents
         ' are not read here.
-        ResponseFile = AppDomain.CurrentDomain.BaseDirectory & "Logs\Renneza\LogXML.ini"
+        ResponseFile = AppDomain.CurrentDomain.BaseDirectory & "Logs/Renneza/LogXML.ini"
         ' The log name combines a timestamp with ticks plus a random 1 to 1999, so that concurrent
         ' requests rarely share a file name.
         Dim strLogXml As String = Format(Now, "yyyyMMdd_HHmmssffff_") & CStr(Now.Ticks + ra.Next(1, 2000)) & ".xml"
-        Dim ReqFileDir As String = Path.GetDirectoryName(ResponseFile) & "\Request"
-        Dim RespFileDir As String = Path.GetDirectoryName(ResponseFile) & "\Response"
+        Dim ReqFileDir As String = Path.GetDirectoryName(ResponseFile) & "/Request"
+        Dim RespFileDir As String = Path.GetDirectoryName(ResponseFile) & "/Response"
         Dim ResFile As String
         If File.Exists(ResponseFile) Then
             If Not Directory.Exists(ReqFileDir) Then Directory.CreateDirectory(ReqFileDir)
@@ -66,7 +66,7 @@ Partial Class RennezaData
                 End If
                 Try
                     If File.Exists(ResponseFile) Then
-                        ResFile = ReqFileDir & "\Req_" & strLogXml
+                        ResFile = ReqFileDir & "/Req_" & strLogXml
                         If File.Exists(ResFile) Then
                             ' If the generated name already exists, the current ticks are appended
                             ' rather than overwriting the earlier log.
@@ -503,7 +503,7 @@ Partial Class RennezaData
             ' Response logging errors are swallowed so that logging can never change the reply.
             Try
                 If File.Exists(ResponseFile) Then
-                    ResFile = RespFileDir & "\Resp_" & strLogXml
+                    ResFile = RespFileDir & "/Resp_" & strLogXml
                     If File.Exists(ResFile) Then
                         ResFile = ResFile.Replace(".xml", "_" & Now.Ticks & ".xml")
                     End If

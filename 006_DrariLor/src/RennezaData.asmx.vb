@@ -705,7 +705,7 @@ Partial Friend Class RennezaData12
          End Try
 
          Try
-            Using fs As New FileStream(dbLcn & "\DrariLor.LOG", FileMode.Append, FileAccess.Write, FileShare.ReadWrite)
+            Using fs As New FileStream(dbLcn & "/DrariLor.LOG", FileMode.Append, FileAccess.Write, FileShare.ReadWrite)
                sw = New StreamWriter(fs)
                sw.WriteLine(Now.ToString("dd/MM/yyyy hh:mm") & " OWS_GeneratePeachOnlineOrder: " & CustomerID & " - " & CustomerName)
                sw.Flush()
@@ -715,15 +715,15 @@ Partial Friend Class RennezaData12
          End Try
 
          Try
-            LogXMLIni = AppDomain.CurrentDomain.BaseDirectory & "Logs\Renneza\LogXML.ini"
+            LogXMLIni = AppDomain.CurrentDomain.BaseDirectory & "Logs/Renneza/LogXML.ini"
             xmlName = CStr(PackSlipNo) & ".xml"
-            xmlDir = Path.GetDirectoryName(LogXMLIni) & "\Orders"
+            xmlDir = Path.GetDirectoryName(LogXMLIni) & "/Orders"
             ' The order dataset is saved as XML only while LogXML.ini exists. If a file with
             ' the same name already exists, the new one gets a tick-count suffix instead of
             ' overwriting it.
             If File.Exists(LogXMLIni) Then
                If Not Directory.Exists(xmlDir) Then Directory.CreateDirectory(xmlDir)
-               xmlFile = xmlDir & "\" & xmlName
+               xmlFile = xmlDir & "/" & xmlName
                If File.Exists(xmlFile) Then xmlFile = xmlFile.Replace(".xml", "_" & CStr(Now.Ticks) & ".xml")
                ProdDS.WriteXml(xmlFile)
             End If

@@ -7,7 +7,7 @@ Imports System.Xml.Serialization
 Imports System.IO
 Imports System.Reflection
 Imports System.Threading.Thread
-Imports DAO
+Imports Microsoft.Office.Interop.Access.Dao
 
 Partial Friend Class RennezaData
     Dim ShortTimeout As Boolean
@@ -28,7 +28,7 @@ Partial Friend Class RennezaData
 
 #Region "PBS Declarations"
     Dim dbPwd As String = "DB_PASSWORD_PLACEHOLDER"
-    Dim dbLcn As String = "c:\pbsvb"
+    Dim dbLcn As String = If(File.Exists(AppDomain.CurrentDomain.BaseDirectory & "renneza.ini"), File.ReadAllLines(AppDomain.CurrentDomain.BaseDirectory & "renneza.ini")(0), "c:\pbsvb")
     Dim dbOpen As Boolean = False
     Dim promoLine As Boolean = False
     Dim specialPrice As Boolean = False

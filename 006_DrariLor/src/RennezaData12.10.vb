@@ -41,7 +41,7 @@ Partial Friend Class RennezaData12
         Dim ErrMsg As String
 
         Dim clsid As New Guid("CD7791B9-43FD-42C5-AE42-8DD2811F0419")
-        Dim dbe As DAO.DBEngine = Activator.CreateInstance(Runtime.InteropServices.Marshal.GetTypeFromCLSID(clsid))
+        Dim dbe As DAO.DBEngine = New DAO.DBEngine()
         SPBSDataTable = New DataTable("ServerMessage")
         successColumn = New DataColumn("Success", GetType(Boolean))
         noteColumn = New DataColumn("Note", GetType(String))
@@ -142,7 +142,7 @@ Partial Friend Class RennezaData12
     Friend Function UpdatePartList(ByVal dx As String, ByVal DBLocation As String) As String
 
         Dim clsid As New Guid("CD7791B9-43FD-42C5-AE42-8DD2811F0419")
-        Dim dbe As DAO.DBEngine = Activator.CreateInstance(Runtime.InteropServices.Marshal.GetTypeFromCLSID(clsid))
+        Dim dbe As DAO.DBEngine = New DAO.DBEngine()
 
         Dim isTransactStarted As Boolean
         Dim idx As Integer
@@ -650,7 +650,7 @@ Partial Friend Class RennezaData12
                 Exit While
             End If
             Try
-                Using fs As System.IO.FileStream = New System.IO.FileStream(DBLocation + "\PBSPost.LOG", IO.FileMode.Append, IO.FileAccess.Write, IO.FileShare.Read)
+                Using fs As System.IO.FileStream = New System.IO.FileStream(DBLocation + "/PBSPost.LOG", IO.FileMode.Append, IO.FileAccess.Write, IO.FileShare.Read)
                     Dim sw As System.IO.StreamWriter
                     sw = New System.IO.StreamWriter(CType(fs, System.IO.Stream))
                     sw.WriteLine(dxData)

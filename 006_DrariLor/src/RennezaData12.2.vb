@@ -24,4 +24,8 @@ Partial Class RennezaData12
 
     End Function
 
+    Private Sub GetAvailability_Thread(ByVal reqds As Object)
+        dsThreadResult = availabilityrequestOWS(reqds)
+    End Sub
+
 End Class

@@ -18,7 +18,7 @@ Partial Friend Class RennezaData12
   Private errorMessage As String = ""
   Private CustomerEmail As String = ""
   Dim dbPwd As String = "YOUR_DB_PASSWORD"
-  Dim dbLcn As String = "c:\pbsvb"
+  Dim dbLcn As String = If(File.Exists(AppDomain.CurrentDomain.BaseDirectory & "renneza.ini"), File.ReadAllLines(AppDomain.CurrentDomain.BaseDirectory & "renneza.ini")(0), "c:\pbsvb")
   Private dbOpen As Boolean = False
   Private promoLine As Boolean = False
   Private specialPrice As Boolean = False
@@ -176,7 +176,7 @@ Partial Friend Class RennezaData12
     'Create PartList Order
 
     Dim GuidAccess As New Guid("CD7791B9-43FD-42C5-AE42-8DD2811F0419") 'Dao.DBEngine
-    Dim oDaoEngine As Dao.DBEngine = Activator.CreateInstance(Runtime.InteropServices.Marshal.GetTypeFromCLSID(GuidAccess))
+    Dim oDaoEngine As Dao.DBEngine = New Dao.DBEngine()
 
     Dim rs As Dao.Recordset
     Dim dbs As Dao.Database

@@ -29,4 +29,8 @@ Partial Friend Class RennezaData
 
     End Function
 
+    Private Sub letsperform(ByVal reqds As Object)
+        dsThreadResult = availabilityrequestOWS(reqds)
+    End Sub
+
 End Class

@@ -36,9 +36,9 @@ Partial Public Class PeachReportService
         Return list
     End Function
 
-    ''' <summary>The purchase prepayments (pbstrans type PP) of the period as a DX list, "" when none.</summary>
+    ''' <summary>The open purchase prepayments (pbstrans ID GIPrePay) as a DX list, "" when none.</summary>
     Private Function getPurchasePrepaymentsForCreditnote(ByVal params As Models.XeroPBSParams, ByVal controlCodes As DataSet, ByVal infoFields As DataSet) As String
-        Dim ds As DataSet = NetObj.GetPBSDataDS("select uid, id, suppcode, subtotal from [pbstrans] where type = 'PP'", params.dbLocation, params.db, 0, True, params.serverIP, "", False, "")
+        Dim ds As DataSet = NetObj.GetPBSDataDS("select uid, id, suppcode, subtotal, unpaid from [pbstrans] where id = 'GIPrePay' and unpaid <> 0", params.dbLocation, params.db, 0, True, params.serverIP, "", False, "")
         If ds.DataSetName.StartsWith("!") Then Throw New Exception(ds.DataSetName)
         If ds.Tables.Count = 0 OrElse ds.Tables(0).Rows.Count = 0 Then Return ""
         Return NetObj.CreateDXFromDataSet(ds)

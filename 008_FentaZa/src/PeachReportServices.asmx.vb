@@ -178,7 +178,7 @@ Partial Public Class PeachReportService
 
     Private Function postNetoWebClientCall(netoWebStore As String, netoAction As String, netoAPIKey As String, params As String) As String
         Try
-            Dim apiURL As String = "https://" & netoWebStore & "/do/WS/NetoAPI"
+            Dim apiURL As String = If(WebConfig.GetParameter("NetoApiUrl") > "", WebConfig.GetParameter("NetoApiUrl"), "https://" & netoWebStore & "/do/WS/NetoAPI")
             Dim response As String = ""
 
             Using client As New System.Net.WebClient()

@@ -128,10 +128,10 @@ Friend Class XeroPBS
             For Each r As DataRow In t.Select("id = '" & Replace(id("id") & "", "'", "''") & "'")
                 Dim ln As New Models.XeroJournalLine
                 ln.accountCode = Trim(r("glcode") & "")
-                ln.description = Trim(If(t.Columns.Contains("linetext"), r("linetext") & "", jr.narration))
-                ln.lineAmount = Val(r("amount") & "")
+                ln.description = Trim(r("reference") & "")
+                ln.lineAmount = Val(r("debit") & "") - Val(r("credit") & "")
                 jr.journalLines.Add(ln)
-                If t.Columns.Contains("date") AndAlso IsDate(r("date")) Then jr.date = CDate(r("date")).ToString("yyyy-MM-dd")
+                If IsDate(r("duedate")) Then jr.date = CDate(r("duedate")).ToString("yyyy-MM-dd")
             Next
             journals.Add(jr)
         Next
@@ -193,18 +193,57 @@ Friend Class XeroPBS
         Return Await x.xeroPost(params, ToJson(body), "BILLS")
     End Function
 
-    Public Function postPurchasePrepaymentCheques(ByVal params As Models.XeroPBSParams) As String
-        Return "Success"
+    ''' <summary>The supplier prepayments not yet exported (pbstrans ID GIPrePay) and the glinfo bank and prepayment codes.</summary>
+    Private Function prepayments(ByVal params As Models.XeroPBSParams, ByRef bank As String, ByRef prepaid As String) As DataTable
+        Dim gl As DataSet = NetObj.GetPBSDataDS("select top 1 bankctrl5, papayablectrl from [glinfo]", params.dbLocation, params.db, 0, True, params.serverIP, "", False, "")
+        If gl.DataSetName.StartsWith("!") Then Throw New Exception(gl.DataSetName)
+        bank = Trim(gl.Tables(0).Rows(0)("bankctrl5") & "") : prepaid = Trim(gl.Tables(0).Rows(0)("papayablectrl") & "")
+        Dim ds As DataSet = NetObj.GetPBSDataDS("select uid, suppcode, invno, [date], total, unpaid from [pbstrans] where id = 'GIPrePay' and exported = false", params.dbLocation, params.db, 0, True, params.serverIP, "", False, "")
+        If ds.DataSetName.StartsWith("!") Then Throw New Exception(ds.DataSetName)
+        Return ds.Tables(0)
     End Function
 
+    ''' <summary>Posts each prepayment paid to a supplier as a Xero SPEND-PREPAYMENT bank transaction: "Success" or "!".</summary>
+    Public Function postPurchasePrepaymentCheques(ByVal params As Models.XeroPBSParams) As String
+        Try
+            Dim bank As String = "", prepaid As String = ""
+            Dim items As New List(Of Object)
+            For Each r As DataRow In prepayments(params, bank, prepaid).Rows
+                items.Add(New With {.Type = "SPEND-PREPAYMENT", .Contact = New With {.Name = Trim(r("suppcode") & "")}, .Date = CDate(r("date")).ToString("yyyy-MM-dd"),
+                          .Reference = "PrePay " & r("uid"), .BankAccount = New With {.Code = bank}, .LineAmountTypes = "Inclusive",
+                          .LineItems = {New With {.Description = "Prepayment " & Trim(r("invno") & ""), .Quantity = 1, .UnitAmount = Val(r("total") & ""), .AccountCode = prepaid}}})
+            Next
+            If items.Count = 0 Then Return "Success"
+            Dim res As String = send(HttpMethod.Put, "https://api.xero.com/api.xro/2.0/BankTransactions", New JavaScriptSerializer().Serialize(New With {.BankTransactions = items})).Result
+            Return If(res.StartsWith("!"), res, "Success")
+        Catch ex As Exception
+            Return "!postPurchasePrepaymentCheques : " & ex.Message
+        End Try
+    End Function
+
+    ''' <summary>Posts the part of each prepayment applied to supplier invoices (total less unpaid) as a Xero ACCPAYCREDIT credit note: "Success" or "!".</summary>
     Public Function postPurchasePrepaymentsOrders(ByVal params As Models.XeroPBSParams) As String
-        Return "Success"
+        Try
+            Dim bank As String = "", prepaid As String = ""
+            Dim notes As New List(Of Object)
+            For Each r As DataRow In prepayments(params, bank, prepaid).Rows
+                Dim applied As Double = Val(r("total") & "") - Val(r("unpaid") & "")
+                If applied = 0 Then Continue For
+                notes.Add(New With {.Type = "ACCPAYCREDIT", .Contact = New With {.Name = Trim(r("suppcode") & "")}, .Date = CDate(r("date")).ToString("yyyy-MM-dd"),
+                          .CreditNoteNumber = "PrePay " & r("uid"), .LineAmountTypes = "Inclusive",
+                          .LineItems = {New With {.Description = "Prepayment applied " & Trim(r("invno") & ""), .Quantity = 1, .UnitAmount = applied, .AccountCode = prepaid}}})
+            Next
+            If notes.Count = 0 Then Return "Success"
+            Return xeroPost(params, New JavaScriptSerializer().Serialize(New With {.CreditNotes = notes}), "CREDITNOTES").Result
+        Catch ex As Exception
+            Return "!postPurchasePrepaymentsOrders : " & ex.Message
+        End Try
     End Function
 
     ''' <summary>The sales invoices of the period as Invoices bodies, one per sale (pbstrans, type SL).</summary>
     Public Function getSalesJsons(ByVal params As Models.XeroPBSParams, ByVal filter As String) As List(Of String)
         Dim list As New List(Of String)
-        Dim ds As DataSet = NetObj.GetPBSDataDS("select uid, id, custcode, duedate, subtotal from [pbstrans] where type = 'SL'" & filter, params.dbLocation, params.db, 0, True, params.serverIP, "", False, "")
+        Dim ds As DataSet = NetObj.GetPBSDataDS("select uid, id, custcode, duedate, subtotal from [pbstrans] where trntype = 'CI'" & filter, params.dbLocation, params.db, 0, True, params.serverIP, "", False, "")
         If ds.Tables.Count = 0 Then Return list
         For Each r As DataRow In ds.Tables(0).Rows
             Dim inv As New Models.XeroInvoice

@@ -1,6 +1,5 @@
 Option Compare Text
 Imports System.IO
-Imports FentaZa.NetObj
 Imports Microsoft.Reporting.WinForms
 Imports System.Xml
 

@@ -178,6 +178,43 @@ Public Class GenerateStats
     End Sub
 
     ''' <summary>
+    ''' Starts the first ticked area whose bar is still enabled (customer, supplier, product, order) on
+    ''' its own thread; each area's "completed" disables its bar and calls this again. With none left
+    ''' the lock taken in startGenerateStats is released and the run ends.
+    ''' </summary>
+    Private Sub runNextProcess()
+        asyncGS.dbLocation = dbLocation
+        asyncGS.serverIP = serverIP
+        asyncGS.cancelProcess = False
+        asyncGS.rebuildGraphs = chkRebuildGraphs.Checked
+        If chkCustomerStatistics.Checked And prgCustomerStatistics.Enabled Then
+            tProcess = New Thread(AddressOf asyncGS.generateCustomerStatistics)
+        ElseIf chkSupplierStatistics.Checked And prgSupplierStatistics.Enabled Then
+            tProcess = New Thread(AddressOf asyncGS.generateSupplierStatistics)
+        ElseIf chkProductStatistics.Checked And prgProductStatistics.Enabled Then
+            tProcess = New Thread(AddressOf asyncGS.generateProductStatistics)
+        ElseIf chkOrderStatistics.Checked And prgOrderStatistics.Enabled Then
+            tProcess = New Thread(AddressOf asyncGS.generateOrderStatistics)
+        Else
+            If serverIP = "" Or LCase(serverIP) = "localhost" Then
+                result = NetObj.UnLockDatabase(dbLocation)
+            Else
+                result = NetObj.GetServerDataDX(serverIP, GlobalSettings.fnKey("f=unlockdatabase&lcn=" & dbLocation))
+            End If
+            If Mid(result, 1, 1) = "!" Then MsgBox(result, vbExclamation)
+            ChangeText(lblStatus, "Completed...")
+            ChangeText(lblFinish, Now.ToString("hh:mm:ss tt"))
+            Me.ParentForm.Tag = ""
+            ChangeText(btnStart, "Close")
+            ChangeEnabled(btnStart, True)
+            ChangeEnabled(btnCancel, False)
+            Exit Sub
+        End If
+        tProcess.CurrentCulture = New System.Globalization.CultureInfo("en-AU")
+        tProcess.Start()
+    End Sub
+
+    ''' <summary>
     ''' Status strings have the form "stage:property:value", for example
     ''' "customerstatistics:maximum:250", which sets the customer bar's Maximum to 250. Strings with
     ''' fewer than three colon-separated parts are ignored.

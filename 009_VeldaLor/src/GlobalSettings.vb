@@ -68,6 +68,11 @@ Module GlobalSettings
 
         Return True
     End Function
+    ' The optimiser's working database (full path), its system date and the name stem of the work
+    ' files (<state>.mdb/.cex/.seq) a rebuild leaves beside the databases.
+    Public dbName As String = ""
+    Public SystemDate As Date = Today
+    Public SystemRunState As String = "optimise"
     Public GlobalPDFDocLicenseKey As String = "YOUR_PDF_LICENSE_KEY"
 
 End Module

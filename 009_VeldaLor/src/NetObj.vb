@@ -155,7 +155,7 @@ Module NetObj
     Public Function GetPBSDataDX(SrchSQL As String, DBLocation As String, db As String, Optional maxRecords As Integer = 0, Optional TypedData As Boolean = False, Optional remoteServerIP As String = "", Optional pageField As String = "",
                                  Optional ownerLock As Boolean = False, Optional key As String = "") As String
         Dim errorMessage As String = ""
-        Dim keys() As Object = {SrchSQL, DBLocation, db, maxRecords, TypedData, remoteServerIP, pageField, ownerLock, key, Nothing}
+        Dim keys() As Object = {SrchSQL, "", DBLocation, db, maxRecords, TypedData, pageField, ownerLock, key, Nothing}
         Return pbsServer.GetPBSDataDXObj(keys)
     End Function
 
@@ -611,6 +611,50 @@ Module NetObj
         If TypeOf value Is Boolean Then Return value
         value = Trim(value & "")
         Return Val(value) = -1 Or LCase(value) = "true" Or LCase(value) = "t" Or LCase(value) = "y" Or LCase(value) = "yes"
+    End Function
+
+    ''' <summary>
+    ''' The table names of a field list (first column of the DX rows, each once), joined by "/".
+    ''' </summary>
+    Public Function ParseFieldList(dx As String) As String
+        If Mid(dx, 1, 1) = "!" Then Throw New Exception(dx)
+        Dim tables As New List(Of String)
+        For Each row As DataRow In CreateDataTableFromDX(dx).Rows
+            Dim t As String = Trim(row(0) & "")
+            If t > "" And Not tables.Contains(t) Then tables.Add(t)
+        Next
+        Return String.Join("/", tables)
+    End Function
+
+    ''' <summary>
+    ''' Copies the records of fromDB into a new database named fileName beside toDB.
+    ''' </summary>
+    Public Function copyDBrecords(drive As String, fromDB As String, toDB As String, fileName As String) As String
+        Return copyFile(drive, fromDB, IO.Path.GetDirectoryName(toDB) & "\" & fileName, True)
+    End Function
+
+    ''' <summary>
+    ''' Sends a local file to remoteFolder on the web host (f=uploadfile, the bytes as base64).
+    ''' </summary>
+    Public Async Function POSTFTPFileDX(serverIP As String, localFile As String, remoteFolder As String, fileName As String, uploadURL As String) As Task(Of String)
+        Dim data As String = Convert.ToBase64String(IO.File.ReadAllBytes(localFile))
+        Using wc As New WTWebClient
+            Dim result As String = Await wc.UploadStringTaskAsync(uploadURL, GlobalSettings.fnKey("f=uploadfile&pd=" & remoteFolder & "&fn=" & fileName & "&data=" & data))
+            If Mid(result, 1, 1) = "!" Then Throw New Exception(result)
+            Return result
+        End Using
+    End Function
+
+    ''' <summary>
+    ''' Fetches remoteFolder\fileName from the web host (f=downloadfile, base64) into localFile.
+    ''' </summary>
+    Public Async Function GETFTPFileDX(serverIP As String, remoteFolder As String, fileName As String, localFile As String, downloadURL As String) As Task(Of String)
+        Using wc As New WTWebClient
+            Dim result As String = Await wc.UploadStringTaskAsync(downloadURL, GlobalSettings.fnKey("f=downloadfile&pd=" & remoteFolder & "&fn=" & fileName))
+            If Mid(result, 1, 1) = "!" Then Throw New Exception(result)
+            IO.File.WriteAllBytes(localFile, Convert.FromBase64String(result))
+            Return "Success:"
+        End Using
     End Function
 
 End Module

@@ -248,6 +248,47 @@ Public Class NewPeriod
         End Try
     End Sub
 
+    ''' <summary>
+    ''' Starts the first step whose bar is still enabled (EOM summary, copy database, customer, supplier,
+    ''' product and order statistics) on its own thread; each step's "completed" disables its bar and
+    ''' calls this again. With none left the lock taken in processNewPeriod is released and the
+    ''' database is re-indexed (or the run ends when ReIndex is unticked).
+    ''' </summary>
+    Private Sub runNextProcess()
+        asyncGS.dbLocation = dbLocation
+        asyncGS.serverIP = serverIP
+        asyncGS.backupFolder = backupFolder
+        asyncGS.isNewPeriod = True
+        asyncGS.cancelProcess = False
+        If prgGenerateEOMSummary.Enabled Then
+            tProcess = New Thread(AddressOf asyncGS.generateEOMSummary)
+        ElseIf prgCopyDatabase.Enabled Then
+            tProcess = New Thread(AddressOf asyncGS.copyDatabase)
+        ElseIf prgCustomerStatistics.Enabled Then
+            tProcess = New Thread(AddressOf asyncGS.generateCustomerStatistics)
+        ElseIf prgSupplierStatistics.Enabled Then
+            tProcess = New Thread(AddressOf asyncGS.generateSupplierStatistics)
+        ElseIf prgProductStatistics.Enabled Then
+            tProcess = New Thread(AddressOf asyncGS.generateProductStatistics)
+        ElseIf prgOrderStatistics.Enabled Then
+            tProcess = New Thread(AddressOf asyncGS.generateOrderStatistics)
+        Else
+            If serverIP = "" Or LCase(serverIP) = "localhost" Then
+                result = UnLockDatabase(dbLocation)
+            Else
+                result = GetServerDataDX(serverIP, GlobalSettings.fnKey("f=unlockdatabase&lcn=" & dbLocation))
+            End If
+            If Mid(result, 1, 1) = "!" Then MsgBox(result, MsgBoxStyle.Exclamation)
+            If chkReIndexDB.Checked Then ReIndexDatabase() Else ReIndexResult("completed")
+            Exit Sub
+        End If
+        If prgGenerateEOMSummary.Enabled Or prgCopyDatabase.Enabled Then
+            ChangeStyle(If(prgGenerateEOMSummary.Enabled, prgGenerateEOMSummary, prgCopyDatabase), ProgressBarStyle.Marquee)
+        End If
+        tProcess.CurrentCulture = New System.Globalization.CultureInfo("en-AU")
+        tProcess.Start()
+    End Sub
+
     Private Sub DataCallResult(status As String) Handles asyncGS.GenStatsEvent
         Try
             ' Status text is "process:property:value", and messages with fewer than three parts

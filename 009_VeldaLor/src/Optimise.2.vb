@@ -643,23 +643,26 @@ Partial Public Class Optimise
     End Function
 
 
-End Class
-
-
-
-
-Public Class WTWebClient
-    Inherits System.Net.WebClient
-    Public Property Timeout As Integer
-
-    Protected Overrides Function GetWebRequest(ByVal address As System.Uri) As System.Net.WebRequest
-        Dim result = MyBase.GetWebRequest(address)
-        result.Timeout = Me.Timeout
-        Return result
+    ''' <summary>
+    ''' Copies the rows of NewTable (the fields named, all when none; those whereSQL keeps) from fromDB
+    ''' into toDB, creating the table there when it is missing. False when the copy fails.
+    ''' </summary>
+    Public Function InsertData(fromDB As String, toDB As String, NewTable As String, Optional fields As String = "", Optional whereSQL As String = "") As Boolean
+        If fields = "" Then fields = "*"
+        Dim source As String = " FROM " & NewTable & " IN '" & fromDB & "'" & If(whereSQL = "", "", " WHERE " & whereSQL)
+        Try
+            Using cn As New System.Data.OleDb.OleDbConnection("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & toDB)
+                cn.Open()
+                If cn.GetSchema("Tables", {Nothing, Nothing, NewTable}).Rows.Count = 0 Then
+                    Call New System.Data.OleDb.OleDbCommand("SELECT " & fields & " INTO " & NewTable & source, cn).ExecuteNonQuery()
+                Else
+                    Call New System.Data.OleDb.OleDbCommand("INSERT INTO " & NewTable & " SELECT " & fields & source, cn).ExecuteNonQuery()
+                End If
+            End Using
+            Return True
+        Catch ex As Exception
+            Return False
+        End Try
     End Function
 
-    Public Sub New()
-        MyBase.New()
-        Me.Timeout = 60000
-    End Sub
 End Class

@@ -923,18 +923,6 @@ Public Class Optimise
         Await t
         ChangeText(lblStatus, "Analysis file finished...")
     End Sub
-    Private Async Function getAsyncDataSetData(ByVal param As String, ByVal uploadURL As String) As Task(Of String)
-        Dim dxResult As String = NetObj.GetServerDataDX(serverIP, fnKey(param))
-        If dxResult.Length > 1 Then
-            If Mid(dxResult, 1, 1) = "!" Then
-                Throw New Exception(dxResult)
-            Else
-            End If
-        Else
-            Throw New Exception("Server not available")
-        End If
-        Return dxResult
-    End Function
 
 
     Private Sub picCaption_Click(sender As Object, e As EventArgs) Handles picCaption.Click

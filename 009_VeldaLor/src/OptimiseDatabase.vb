@@ -91,6 +91,7 @@ Public Class OptimiseDatabase
         End Get
         Set(value As String)
             DBLocation = value
+            GlobalSettings.dbName = value & "\pbs.mdb"
         End Set
     End Property
 
@@ -458,19 +459,19 @@ Public Class OptimiseDatabase
         End With
 
         'JUST ADD ID COLUMN AS WELL AS ALWAYS BLANK IN 7.10 MAKES JOIN COMPATIBLE WITH 7.13
-        uidStatus = Await rebuildUID(DatabaseLocation, "VeldaLor.MDB", "ProdLcn")
+        uidStatus = Await rebuildUIDTable(DatabaseLocation, "VeldaLor.MDB", "ProdLcn")
 
         If uidStatus = "Failed" Then
             Return "Failed"
         End If
 
-        uidStatus = Await rebuildUID(DatabaseLocation, "VeldaLor.MDB", "Customers")
+        uidStatus = Await rebuildUIDTable(DatabaseLocation, "VeldaLor.MDB", "Customers")
 
         If uidStatus = "Failed" Then
             Return "Failed"
         End If
 
-        uidStatus = Await rebuildUID(DatabaseLocation, "VeldaLor.MDB", "VhclGrph", True)
+        uidStatus = Await rebuildUIDTable(DatabaseLocation, "VeldaLor.MDB", "VhclGrph", True)
 
         If uidStatus = "Failed" Then
             Return "Failed"
@@ -485,7 +486,7 @@ Public Class OptimiseDatabase
     ''' Copies optimiseTable from optimiseLocation\optimiseDB into GlobalSettings.dbName. When the
     ''' source is the working database itself, it returns OK without copying.
     ''' </summary>
-    Private Async Function rebuildUID(optimiseLocation As String, optimiseDB As String, optimiseTable As String, Optional duedateOnly As Boolean = False) As Task(Of String)
+    Private Async Function rebuildUIDTable(optimiseLocation As String, optimiseDB As String, optimiseTable As String, Optional duedateOnly As Boolean = False) As Task(Of String)
         '   You get to a situation where there is data in the new table but you need to update incrementally
         '   Migrate the data from the old table leaving the ID blank but create an identity column as the primary key
         '   Select from the old table making dates valid and having null ID field

@@ -6,9 +6,6 @@ Imports System.IO
 Partial Public Class PBSImport
     Inherits System.Windows.Forms.UserControl
 
-    Public Property DBLocation As String
-    Public Property ServerIP As String
-
     Public Function checkDataIndex(dt As DataTable) As Boolean
         lblStatus.Text = "Checking Blank And Duplicate Records..."
         displayFloatingMessage(True, "Checking Data...", "")

@@ -77,7 +77,7 @@ Module PRSGate
 
     Function prs_checkPSLOK() As String
         Try
-            Dim prSess As New FentaZa.PaymentMethods
+            Dim prSess As New FentaZa.PaymentSourceListing
         Catch ex As Exception
             Return "False"
         End Try

@@ -52,7 +52,7 @@ Partial Public Class Pbs2WebNew
     ''' <summary>
     ''' No connection is created here, so neoConnect stays Nothing until something assigns it.
     ''' </summary>
-    Public neoConnect As OleDbConnection
+    Friend neoConnect As OleDbConnection
     Public serverIP As String = ""
 
     Public optionsUID As Integer = 0

@@ -238,7 +238,7 @@ Partial Public Class Pbs2WebNew
                             If LCase(cboOrderDef.Text) = "magneto" Or LCase(cboOrderDef.Text) = "magento" Then importMagnetoOrder(OrderFile)
                             If LCase(cboOrderDef.Text) = "foxweb" Then importFoxWebOrder(OrderFile)
                             If LCase(cboOrderDef.Text) = "oapweb" Then importISWOrder(OrderFile)
-                            If LCase(cboOrderDef.Text) = "tbweb" Then importLantaLiaOrder(OrderFile)
+                            If LCase(cboOrderDef.Text) = "tbweb" Then importToolBarnOrder(OrderFile)
                             If LCase(cboOrderDef.Text) = "channeladvisor" Then importChannelAdvisorOrder(OrderFile)
 
                             ' Counts every file handed to an importer, including duplicates and
@@ -311,7 +311,7 @@ Partial Public Class Pbs2WebNew
                                 If UCase(cboOrderDef.Text) = "NETO" Then packslipNum = importNetoInvoice()
                                 If UCase(cboOrderDef.Text) = "NETOMAN" Then packslipNum = importNetoInvoice()
                                 If UCase(cboOrderDef.Text) = "OAPWEB" Then packslipNum = importISWInvoice()
-                                If UCase(cboOrderDef.Text) = "TBWEB" Then packslipNum = importLantaLiaInvoice()
+                                If UCase(cboOrderDef.Text) = "TBWEB" Then packslipNum = importToolBarnInvoice()
                                 If UCase(cboOrderDef.Text) = "4WDWEB" Then packslipNum = import4WDInvoice()
                                 If UCase(cboOrderDef.Text) = "MAGNETO" Or UCase(cboOrderDef.Text) = "MAGENTO" Then packslipNum = importMagnetoInvoice()
                                 If UCase(cboOrderDef.Text) = "CHANNELADVISOR" Then packslipNum = importChannelAdvisorInvoice()

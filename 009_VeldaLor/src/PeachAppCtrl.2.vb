@@ -30,8 +30,6 @@ Partial Public Class PeachAppCtrl
     Dim listTabs As New List(Of Panel)
     Dim lastKeyData As Keys = Keys.None
 
-    Dim jsNetBridge As New jsBridge
-
     Public Sub New()
         MyBase.New()
 
@@ -54,7 +52,7 @@ Partial Public Class PeachAppCtrl
             BrowserPreferences.SetChromiumSwitches(arguments)
         End If
 
-        SetProcessDPIAware()
+        FloatingTab.SetProcessDPIAware()
         InitializeComponent()
     End Sub
 
@@ -158,7 +156,7 @@ Partial Public Class PeachAppCtrl
             MsgBox(errMessage)
         End Try
 
-        AddHandler browserView1.Browser.FinishLoadingFrameEvent, AddressOf OnPageLoaded
+        AddHandler browserView1.Browser.FinishLoadingFrameEvent, Sub(s, ev) OnPageLoaded(ev)
         AddHandler browserView1.KeyDown, AddressOf OnBrowserKeyDown
 
         browserView1.Browser.LoadURL(GlobalSettings.PBSv12URL)
@@ -586,7 +584,7 @@ Begin:
 
             If lastClear = clearAsAtFlag Then Return False
             Dim cacheStore As CacheStorage = Me.Browser1.CacheStorage
-            cacheStore.ClearCache(AddressOf cacheClearedAction)
+            cacheStore.ClearCache(AddressOf afterCacheClearedAction)
 
             Return True
 

@@ -484,7 +484,7 @@ Partial Public Class PeachAppCtrl
 
 
 #Region "                        Options - Go Dark,Go White "
-    Private Sub pnlNewTab_MouseClick(sender As Object, e As MouseEventArgs)
+    Private Sub pnlNewTab_MouseClick(sender As Object, e As MouseEventArgs) Handles lblNewTab.MouseClick
         Me.addNewTab()
     End Sub
 

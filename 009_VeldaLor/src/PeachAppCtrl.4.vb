@@ -231,11 +231,11 @@ Partial Public Class PeachAppCtrl
         picTabClose4.Image = My.Resources.navigate_gray_16
     End Sub
 
-    Private Sub picTabClose5_MouseEnter(sender As Object, e As EventArgs) Handles picTabClose4.MouseEnter
+    Private Sub picTabClose5_MouseEnter(sender As Object, e As EventArgs) Handles picTabClose5.MouseEnter
 
     End Sub
 
-    Private Sub picTabClose5_MouseLeave(sender As Object, e As EventArgs) Handles picTabClose4.MouseLeave
+    Private Sub picTabClose5_MouseLeave(sender As Object, e As EventArgs) Handles picTabClose5.MouseLeave
 
     End Sub
 
@@ -617,7 +617,7 @@ Partial Public Class PeachAppCtrl
         End If
 
         If LCase(GlobalSettings.strFct(3)) = "options" Then
-            setupCtrl.options((GlobalSettings.strFct))
+            setupCtrl.options()
         End If
         If LCase(GlobalSettings.strFct(3)) = "genstats" Then
             setupCtrl.genstats((GlobalSettings.strFct))
@@ -637,7 +637,7 @@ Partial Public Class PeachAppCtrl
         setupCtrl.Dispose()
     End Sub
 
-    Function processFunction(fnName As String, fnParams As String, Optional browserID As String = "")
+    Function processFunction(fnName As String, fnParams As String, Optional browserID As String = "") Handles jsNetBridge.jsBridgeEvent
 
         ' Name and parameters are joined with "~", so "print" and "a" become "print~a".
         Dim pbsFunctionCall As String = fnName & "~" & fnParams

@@ -262,7 +262,7 @@ Partial Public Class PeachAppCtrl
             ' controlPanel takes no arguments, so the command goes through GlobalSettings.strFct.
             ' It must be set before Invoke, and glexport and pbsimport work the same way.
             GlobalSettings.strFct = commandArray
-            Me.Invoke(New ProcessCapricornPostProcess(AddressOf controlPanel))
+            Me.Invoke(New ProcessCapricornPostProcess(Sub() imgControlPanel_Click(Nothing, Nothing)))
         ElseIf LCase(commandArray(0)) = "emailreport" Then
             Dim returnStr As String = PRSGate.emailReport(commandArray)
             Return returnStr
@@ -411,10 +411,10 @@ Partial Public Class PeachAppCtrl
             Return str
         ElseIf LCase(commandArray(0)) = "glexport" Then
             GlobalSettings.strFct = commandArray
-            Me.Invoke(New ProcessCapricornPostProcess(AddressOf glexport))
+            Me.Invoke(New ProcessCapricornPostProcess(Sub() imgGLExport_Click(Nothing, Nothing)))
         ElseIf LCase(commandArray(0)) = "pbsimport" Then
             GlobalSettings.strFct = commandArray
-            Me.Invoke(New ProcessCapricornPostProcess(AddressOf pbsimport))
+            Me.Invoke(New ProcessCapricornPostProcess(Sub() imgPBSImport_Click(Nothing, Nothing)))
         ElseIf LCase(commandArray(0)) = "getcomputername" Then
             Return System.Environment.MachineName
         ElseIf LCase(commandArray(0)) = "storetoken" Then

@@ -41,14 +41,14 @@ Partial Public Class PeachAppCtrl
                 Dim currentCulture As New CultureInfo("en-AU")
                 Thread.CurrentThread.CurrentCulture = currentCulture
                 Thread.CurrentThread.CurrentUICulture = currentCulture
-                System.Threading.ThreadPool.QueueUserWorkItem(New System.Threading.WaitCallback(AddressOf labelPrintRDL.printLabel), separatedDBfields)
+                System.Threading.ThreadPool.QueueUserWorkItem(New System.Threading.WaitCallback(AddressOf labelPrintRDL.printRDL), separatedDBfields)
             ElseIf separatedDBfields(0) = "printcartonlabel" Then
                 showVBMessage("Print Queue :" & printingList.Count)
                 Application.DoEvents()
                 Dim currentCulture As New CultureInfo("en-AU")
                 Thread.CurrentThread.CurrentCulture = currentCulture
                 Thread.CurrentThread.CurrentUICulture = currentCulture
-                System.Threading.ThreadPool.QueueUserWorkItem(New System.Threading.WaitCallback(AddressOf catronlabelPrintRDL.printLabel), separatedDBfields)
+                System.Threading.ThreadPool.QueueUserWorkItem(New System.Threading.WaitCallback(AddressOf catronlabelPrintRDL.printRDL), separatedDBfields)
             End If
         End If
     End Sub

@@ -166,12 +166,7 @@ Partial Public Class PeachAppCtrl
         Return True
     End Function
 
-    Public Delegate Sub ChangeVisibilityDelegate(ctrl As Control, bool As Boolean)
-    Public Delegate Sub ChangeTextDelegate(ctrl As Control, text As String)
-    Public Delegate Sub ChangeBackgroundimageDelegate(ctrl As Control, res As Object)
     Public Delegate Sub ChangePBSLabelTextDelegate(ctrl As RalreNor.PBSLabel, text As String)
-    Public Delegate Sub AddControlDelegate(ctr1 As Control, ctrl2 As Control)
-    Public Delegate Sub openURLDelegate(ctrl As Object, pdfContent() As Byte)
 
     Private Sub Display()
         If Me.InvokeRequired Then

@@ -52,7 +52,7 @@ Partial Public Class PeachAppCtrl
     ''' currently holds. Assigning Nothing or a new object unhooks the previous instance, so its
     ''' later events reach no handler here.
     ''' </summary>
-    Dim WithEvents jsNetBridge As jsBridge
+    Dim WithEvents jsNetBridge As New jsBridge
     ''' <summary>
     ''' Elapsed from this System.Timers.Timer runs on a thread-pool thread unless
     ''' SynchronizingObject is set, so its handlers must marshal to the UI thread before touching

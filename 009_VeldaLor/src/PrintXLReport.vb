@@ -483,7 +483,7 @@ Public Class PrintXLReport
     ''' A failed or "!" result shows a message box and raises no event. Otherwise the event text is
     ''' "progress~label~step".
     ''' </summary>
-    Private Sub DataCallResult(ByVal sender As Object, ByVal e As PBSEventArgs) Handles GenXLRpt.Report_Progress
+    Private Sub DataCallResult(ByVal sender As Object, ByVal e As FentaZa.PBSEventArgs) Handles GenXLRpt.Report_Progress
 
         If Not e.DataSuccess Or Mid(e.Data, 1, 1) = "!" Then
             MsgBox("Error:" & e.DataFunction & " : " & e.Data)

@@ -989,5 +989,19 @@ Partial Class RemoteFileManager
     Friend WithEvents picRefreshLocal As System.Windows.Forms.PictureBox
     Friend WithEvents lblRemoteFilesFound As System.Windows.Forms.Label
     Friend WithEvents lblLocalFilesFound As System.Windows.Forms.Label
+    Friend WithEvents lblLocalFolderPath As System.Windows.Forms.TextBox
+    Friend WithEvents Label4 As System.Windows.Forms.Label
+    Friend WithEvents lblStatus As System.Windows.Forms.Label
+    Friend WithEvents prgFileManager As System.Windows.Forms.ProgressBar
+    Friend WithEvents RemoteFileName As System.Windows.Forms.DataGridViewTextBoxColumn
+    Friend WithEvents RemoteFileSize As System.Windows.Forms.DataGridViewTextBoxColumn
+    Friend WithEvents RemoteFileSelected As System.Windows.Forms.DataGridViewCheckBoxColumn
+    Friend WithEvents btnDownLoad As System.Windows.Forms.Button
+    Friend WithEvents btnUpload As System.Windows.Forms.Button
+    Friend WithEvents LocalFileName As System.Windows.Forms.DataGridViewTextBoxColumn
+    Friend WithEvents LocalFileSize As System.Windows.Forms.DataGridViewTextBoxColumn
+    Friend WithEvents LocalFileSelected As System.Windows.Forms.DataGridViewCheckBoxColumn
+    Friend WithEvents Label3 As System.Windows.Forms.Label
+    Friend WithEvents Panel1 As System.Windows.Forms.Panel
 
 End Class

@@ -70,7 +70,7 @@ Partial Public Class GenerateStatistics
             ' transactions must already be at zero.
             sqlSting = "update prodcsgn set custordqty=0,custordval=0,suppordqty=0,suppordval=0,bkordqty=0,bkordval=0,jcordqty=0,jcordval=0"
             sqlSting = sqlSting & " where part >='" & Replace(firstItem, "'", "''") & "' and part <='" & Replace(lastItem, "'", "''") & "'"
-            If UpdateSQL(sqlSting, dbLocation) <> "Success" Then
+            If UpdateSQL(sqlSting, dbLocation, "pbs.mdb", "", True, "") <> "Success" Then
                 Return errorMessage
             End If
 
@@ -126,7 +126,7 @@ Partial Public Class GenerateStatistics
 
             sqlSting = sqlSting & " GROUP BY stktrans.part, stktrans.fromarea"
 
-            If UpdateSQL(sqlSting, dbLocation) <> "Success" Then
+            If UpdateSQL(sqlSting, dbLocation, "pbs.mdb", "", True, "") <> "Success" Then
                 Return errorMessage
             End If
             ' Rows are matched on both part and area. A tmpProduct group with no prodcsgn row is
@@ -142,7 +142,7 @@ Partial Public Class GenerateStatistics
             sqlSting = sqlSting & ", prodcsgn.[jcordval]=iif(isnull(tmpProduct.[jcordval]),0,tmpProduct.[jcordval])"
             sqlSting = sqlSting & " where prodcsgn.part >='" & Replace(firstItem, "'", "''") & "' and prodcsgn.part <='" & Replace(lastItem, "'", "''") & "'"
 
-            If UpdateSQL(sqlSting, dbLocation) <> "Success" Then
+            If UpdateSQL(sqlSting, dbLocation, "pbs.mdb", "", True, "") <> "Success" Then
                 Return errorMessage
             End If
 

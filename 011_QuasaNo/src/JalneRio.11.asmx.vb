@@ -4,7 +4,6 @@ Imports System.Web
 Imports System.Web.Script.Serialization
 Imports System.Web.Script.Services
 Imports Microsoft.office.interop
-Imports System.String
 
 Partial Public Class JalneRio
     Inherits System.Web.Services.WebService

@@ -8,7 +8,6 @@ Imports System.Xml.XPath
 Imports System.Web
 Imports System.Web.Mail.SmtpMail
 Imports System.Web.Mail
-Imports Microsoft.SqlServer.Server
 Imports System.Data.SqlClient
 Imports System.IO
 Imports System.Runtime.InteropServices

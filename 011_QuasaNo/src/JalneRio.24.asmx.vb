@@ -16,7 +16,7 @@ Imports System.Drawing.Printing
 Partial Public Class JalneRio
     Inherits System.Web.Services.WebService
 
-    Private Class CookieAwareWebClient
+    Friend Class CookieAwareWebClient
         Inherits WebClient
 
         Private cc As CookieContainer
@@ -106,7 +106,7 @@ Partial Public Class JalneRio
     Friend Function getFileSize(ByVal dblocation As String, fle As String) As String
         Try
             Dim file As FileInfo
-            file = New FileInfo(dblocation & "\" & fle)
+            file = New FileInfo(dblocation & "/" & fle)
             If file.Exists Then
                 Return file.Length.ToString
             Else
@@ -261,7 +261,7 @@ Partial Public Class JalneRio
         Return False
     End Function
 
-    Private Function UpdateRec(ByRef tbl As Access.Dao.Recordset) As Object
+    Friend Function UpdateRec(ByRef tbl As Access.Dao.Recordset) As Object
         Dim error_count As Integer = 0
         errorMessage = ""
         Do
@@ -279,7 +279,7 @@ Partial Public Class JalneRio
             error_count = error_count + 1
         Loop
     End Function
-    Private Function AddNewRec(ByRef tbl As Access.Dao.Recordset) As Object
+    Friend Function AddNewRec(ByRef tbl As Access.Dao.Recordset) As Object
         Dim error_count As Integer = 0
         errorMessage = ""
         Do
@@ -297,7 +297,7 @@ Partial Public Class JalneRio
             error_count = error_count + 1
         Loop
     End Function
-    Private Function EditRec(ByRef tbl As Access.Dao.Recordset) As Object
+    Friend Function EditRec(ByRef tbl As Access.Dao.Recordset) As Object
         Dim error_count As Integer = 0
         errorMessage = ""
         Do
@@ -316,7 +316,7 @@ Partial Public Class JalneRio
         Loop
     End Function
 
-    Private Function DeleteRec(ByRef tbl As Access.Dao.Recordset) As Object
+    Friend Function DeleteRec(ByRef tbl As Access.Dao.Recordset) As Object
         Dim error_count As Integer = 0
         errorMessage = ""
         Do
@@ -334,7 +334,7 @@ Partial Public Class JalneRio
             error_count = error_count + 1
         Loop
     End Function
-    Private Sub Delay()
+    Friend Sub Delay()
         Dim num As Integer
         wait(1)
         num = Now.TimeOfDay.TotalSeconds

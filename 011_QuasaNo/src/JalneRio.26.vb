@@ -2,7 +2,7 @@ Imports Microsoft.Office.Interop
 
 Partial Public Class JalneRio
     Private Function isSpecialPrice(Infoset As Access.Dao.Recordset, ps As Access.Dao.Recordset, pbsinfoset As Access.Dao.Recordset _
-                                    , businfoset As Access.Dao.Recordset, custprceset, cRows As Integer) As Boolean
+                                    , businfoset As Access.Dao.Recordset, custprceset As Object, cRows As Integer) As Boolean
         Dim k As Integer, r1 As Integer, r2 As Integer, r3 As Integer, rUseDate As Integer, r4 As Integer
         ' custprceset is indexed (column, row). These name its columns; k1 walks the rows.
         k = 0 : r1 = 1 : r2 = 2 : r3 = 3 : rUseDate = 4 : r4 = 5

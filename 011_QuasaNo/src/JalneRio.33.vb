@@ -27,7 +27,7 @@ Partial Public Class JalneRio
             strRefPart = CreateDXFromDataTable(dtRefPart, 0)
             Return strRefPart
         Catch ex As Exception
-            Call VELVATIX.LogError(Me.GetType.Name & " : " & Reflection.MethodInfo.GetCurrentMethod.Name, ex.Message)
+            Call PBS.LogError(Me.GetType.Name & " : " & Reflection.MethodInfo.GetCurrentMethod.Name, ex.Message)
             Return "!" & ex.Message
         End Try
     End Function
@@ -173,7 +173,7 @@ Partial Public Class JalneRio
             Return dtRefPart
 
         Catch ex As Exception
-            Call VELVATIX.LogError(Me.GetType.Name & "  " & Reflection.MethodInfo.GetCurrentMethod.Name, ex.Message)
+            Call PBS.LogError(Me.GetType.Name & "  " & Reflection.MethodInfo.GetCurrentMethod.Name, ex.Message)
             dtRefPart.TableName = ex.Message
             Return dtRefPart
         End Try
@@ -263,7 +263,7 @@ Partial Public Class JalneRio
 
             Return Result
         Catch ex As Exception
-            Call VELVATIX.LogError(Me.GetType.Name & " : " & Reflection.MethodInfo.GetCurrentMethod.Name, ex.Message)
+            Call PBS.LogError(Me.GetType.Name & " : " & Reflection.MethodInfo.GetCurrentMethod.Name, ex.Message)
             Dim errMsg As String = "!" & ex.Message
             Return errMsg
         End Try
@@ -313,9 +313,9 @@ Partial Public Class JalneRio
                 Else
                     'uid is a field in all tables. can also check for ModDate, but some tables do not have that field.
                     If Mid(LCase(fieldList), 1, 3) = "uid" Then
-                        multipleSQL = "Select " & fieldList & " INTO [" & VELVATIX.fnULCase(tableNm) & "] IN '" & dbLoc & "\" & toDB & "' FROM [" & tableNm & "] where UID =-1"
+                        multipleSQL = "Select " & fieldList & " INTO [" & PBS.fnULCase(tableNm) & "] IN '" & dbLoc & "\" & toDB & "' FROM [" & tableNm & "] where UID =-1"
                     Else
-                        multipleSQL = "Select " & fieldList & " INTO [" & VELVATIX.fnULCase(tableNm) & "] IN '" & dbLoc & "\" & toDB & "' FROM [" & tableNm & "] "
+                        multipleSQL = "Select " & fieldList & " INTO [" & PBS.fnULCase(tableNm) & "] IN '" & dbLoc & "\" & toDB & "' FROM [" & tableNm & "] "
                     End If
 
                     strSQL = UpdateSQL(multipleSQL, dbLoc, fromDB, "", True, "")
@@ -347,7 +347,7 @@ Partial Public Class JalneRio
                             CurrentTableName = Mid(fieldList, 5, Len(fieldList) - 4)
                         End If
 
-                        strSQL2 = "Insert  INTO [" & VELVATIX.fnULCase(tableNm) & "] IN '" & dbLoc & "\" & toDB & "'  Select " & CurrentTableName & " FROM [" & tableNm & "]"
+                        strSQL2 = "Insert  INTO [" & PBS.fnULCase(tableNm) & "] IN '" & dbLoc & "\" & toDB & "'  Select " & CurrentTableName & " FROM [" & tableNm & "]"
                         strSQL = UpdateSQL(strSQL2, dbLoc, fromDB, "", True, "")
                         If Mid(strSQL, 1, 1) = "!" Then
                             Throw New Exception(strSQL)
@@ -359,7 +359,7 @@ Partial Public Class JalneRio
             Return strSQL
         Catch ex As Exception
             Dim errMsg As String = ex.Message & " - Tablename: " & TableNameOf
-            Call VELVATIX.LogError(Me.GetType.Name & " : " & Reflection.MethodInfo.GetCurrentMethod.Name, errMsg)
+            Call PBS.LogError(Me.GetType.Name & " : " & Reflection.MethodInfo.GetCurrentMethod.Name, errMsg)
             errorMessage = "!" & errMsg
             Return errorMessage
         End Try

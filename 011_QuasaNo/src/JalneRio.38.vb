@@ -58,7 +58,7 @@ Partial Public Class JalneRio
             For rec = 0 To arDx.Length - 1
                 Re = db2.OpenRecordset(arDxTable(rec))
                 Re.Index = arDxIndex(rec)
-                ReDim indexFields(Re.Indexes(arDxIndex(rec)).Fields.count - 1)
+                ReDim indexFields(db2.TableDefs(arDxTable(rec)).Indexes(arDxIndex(rec)).Fields.count - 1)
                 Dim uidIdx As Integer = -1
                 Dim tmpFields() As String = arDx(rec).Split(bsep)
                 Dim thisUpper As Integer = 0
@@ -70,8 +70,8 @@ Partial Public Class JalneRio
                     If LCase(fldLCase([lib])) = "uid" Then uidIdx = [lib]
                 Next
                 key = ""
-                For k = 0 To Re.Indexes(arDxIndex(rec)).Fields.count - 1
-                    key = LCase(Re.Indexes(arDxIndex(rec)).Fields(k).name)
+                For k = 0 To db2.TableDefs(arDxTable(rec)).Indexes(arDxIndex(rec)).Fields.count - 1
+                    key = LCase(db2.TableDefs(arDxTable(rec)).Indexes(arDxIndex(rec)).Fields(k).name)
                     For i = 0 To thisUpper
                         If key = fldLCase(i) Then indexFields(k) = i
                     Next

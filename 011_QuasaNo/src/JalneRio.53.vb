@@ -261,7 +261,7 @@ Partial Public Class JalneRio
         Try
             Dim lineUID As Double = 0
             Dim recCount As Double = 0
-            Dim PBSLogStream As StreamReader = File.OpenText(dbLocation & "\" & fileName)
+            Dim PBSLogStream As StreamReader = File.OpenText(dbLocation & "/" & fileName)
             Dim logtext As New StringBuilder("")
             Dim textLine As String
             Do While PBSLogStream.Peek() >= 0

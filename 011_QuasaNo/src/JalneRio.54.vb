@@ -21,11 +21,11 @@ Partial Public Class JalneRio
 
             If System.IO.Directory.Exists(backupFolder) = False Then System.IO.Directory.CreateDirectory(backupFolder)
             ' If either database is missing, nothing is fetched and the result is "Success:0".
-            If System.IO.File.Exists(backupFolder & "\Pbs.mdb") = False Or System.IO.File.Exists(backupFolder & "\Pbo.mdb") = False Then Return "Success:0"
+            If System.IO.File.Exists(backupFolder & "/pbs.mdb") = False Or System.IO.File.Exists(backupFolder & "/pbo.mdb") = False Then Return "Success:0"
 
             Dim tAll As Double = 0
-            If System.IO.File.Exists(backupFolder & "\PbsPost.log") Then
-                Dim tFile1 As IO.StreamReader = IO.File.OpenText(backupFolder & "\PbsPost.log")
+            If System.IO.File.Exists(backupFolder & "/PBSPost.LOG") Then
+                Dim tFile1 As IO.StreamReader = IO.File.OpenText(backupFolder & "/PBSPost.LOG")
                 Dim tStr1 As String
                 Do While tFile1.Peek >= 0
                     tStr1 = tFile1.ReadLine
@@ -39,11 +39,11 @@ Partial Public Class JalneRio
 
             If serverIP > "" Then
                 Dim tServerName As String = setProtocol(serverIP) & "/peachonline/peachonlineserver.aspx"
-                tQuery = "f=getpbspostdata&folderName=" & serverFolder & "&fileName=pbspost.log&fromuid=" & Str(tfromuid + 1) & "&maxrecords=" & maxRec
+                tQuery = "f=getpbspostdata&folderName=" & serverFolder & "&fileName=PBSPost.LOG&fromuid=" & Str(tfromuid + 1) & "&maxrecords=" & maxRec
                 tDatas = Task.Run(Sub() tData = Me.getServerData(tServerName, tQuery, tResponse))
                 If tDatas.Wait(TimeSpan.FromMilliseconds(30000)) = False Then Throw New Exception("No response from Server...")
             Else
-                tData = Me.getPbsPostData(serverFolder, "pbsPost.log", tfromuid + 1, CInt(maxRec))
+                tData = Me.getPbsPostData(serverFolder, "PBSPost.LOG", tfromuid + 1, CInt(maxRec))
             End If
 
             ' A leading "!" marks an error text from either source.
@@ -56,7 +56,7 @@ Partial Public Class JalneRio
             Dim tCount As Integer = 0
             If tData > "" Then
                 If tStrArray.Length > 0 Then
-                    Using tFile As New System.IO.FileStream(backupFolder & "\PbsPost.log", FileMode.Append, FileAccess.Write, FileShare.ReadWrite)
+                    Using tFile As New System.IO.FileStream(backupFolder & "/PBSPost.LOG", FileMode.Append, FileAccess.Write, FileShare.ReadWrite)
                         Dim SW As StreamWriter = New StreamWriter(tFile)
                         tStr = ""
                         For tCount = 0 To tStrArray.Length - 1

@@ -50,7 +50,7 @@ Partial Public Class JalneRio
             lastPstUID = Trim(Str(Val(rs.Fields("LastPostingUID").Value & "")) + 1)
             rs.Close()
             db.Close()
-            streamRead = System.IO.File.OpenText(dbLocation & "\PBSPost.log")
+            streamRead = System.IO.File.OpenText(dbLocation & "/PBSPost.LOG")
             readingPostLog = True
             ' Reads to the end of the log unless the maxRec limit stops the loop first.
             While streamRead.Peek >= 0

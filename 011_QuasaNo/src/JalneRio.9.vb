@@ -39,7 +39,7 @@ Partial Public Class JalneRio
         timer1.Start()
         Try
 
-            PartDB = DBEngine.OpenDatabase(DBLocation & "\VELVATIXRef.Mdb", False, True, ";pwd=" & dbPwd)
+            PartDB = DBEngine.OpenDatabase(DBLocation & "\PBSRef.Mdb", False, True, ";pwd=" & dbPwd)
             p1rs = PartDB.OpenRecordset("RefPart")
             p1rs.Index = "Part"
             Dim cmd As New OleDbCommand

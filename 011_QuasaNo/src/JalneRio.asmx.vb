@@ -3,7 +3,6 @@ Imports System.Web.Services.Protocols
 Imports System.Data
 Imports System.Data.OleDb
 Imports System.IO
-Imports System.String
 Imports System.Xml.XPath
 Imports QuasaNo.PBS
 Imports System.Web

@@ -2,7 +2,6 @@ Imports Microsoft.VisualBasic
 Imports Microsoft.Office.Interop.Access.Dao
 Partial Class UpdateCustomerOrder
     'Totals
-    Private Note As String
 
     Private Sub UpdateCustomerOrderDAO()
         'This updates the Customer Order to PBS DB, Prodcsgn, scrtrans, prodcsgntrn ans stkup 

@@ -252,7 +252,7 @@ Partial Class UpdateCustomerOrder
 
             ' Every line's UID is reset to "0" first, because "0" marks a line as still free to be
             ' matched. Index 0 is never touched.
-            For s = 1 To stkO.Length - 1
+            For s As Integer = 1 To stkO.Length - 1
                 PBS.putO(stkO, s, "UID", "0")
             Next
 
@@ -268,7 +268,7 @@ Partial Class UpdateCustomerOrder
                     ' Rows arrive in lne order, and each goes to the first free line with the same
                     ' part. With repeated parts, the nth transaction lands on the nth such line. A
                     ' transaction with no free line is dropped.
-                    For s = 1 To stkO.Length - 1
+                    For s As Integer = 1 To stkO.Length - 1
                         If Trim(PBS.getO(stkO, s, "StoredPart")) = Trim(tmptable.Fields("Part").Value & "") And Val(PBS.getO(stkO, s, "UID")) = 0 Then
                             ' record UID of the matched stock transaction to avoid matching it twice
                             PBS.putO(stkO, s, "UID", Trim(Val(tmptable.Fields("UID").Value & "")))

@@ -18,7 +18,7 @@ Imports System.Security.AccessControl
 
 Partial Class UpdateCustomerOrder
     '----------------------------------------------------------------------------------------------------------------------------------
-    Public Event StatusChanged(ByVal Status As String)
+    Public Event StatusChanged As StatusChangedEventHandler
     Dim DBEngine As New DAO.DBEngine
     Private _dbLocation As String
     Private _dxTransaction As String

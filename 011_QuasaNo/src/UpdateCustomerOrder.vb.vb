@@ -108,7 +108,7 @@ Partial Friend Class UpdateCustomerOrder
 
                             ' When bins are allocated, an unchanged line keeps the bin it was
                             ' saved with.
-                            If fnTrue(getO(velvatixO, 1, "AllocateBinLocations")) Then LocationX = Trim(StkOrderSet.Fields("Location").Value & "")
+                            If fnTrue(getO(pbsO, 1, "AllocateBinLocations")) Then LocationX = Trim(StkOrderSet.Fields("Location").Value & "")
 
                             ' An order line saved earlier is reversed and reapplied only when its
                             ' part, quantity, price or area changed, or when it was saved as a
@@ -176,7 +176,7 @@ Partial Friend Class UpdateCustomerOrder
                                             ' A negative quantity releases the bin allocation made
                                             ' when the line was saved. The saved line location is
                                             ' passed as the bin to release.
-                                            If fnTrue(getO(velvatixO, 1, "AllocateBinLocations")) Then LocationX = updateLcnDAO(Part, "", Trim(Prodset.Fields("Location").Value & ""), (-Val(StkOrderSet.Fields("Ord").Value & "")), Trim(StkOrderSet.Fields("Location").Value & ""))
+                                            If fnTrue(getO(pbsO, 1, "AllocateBinLocations")) Then LocationX = updateLcnDAO(Part, "", Trim(Prodset.Fields("Location").Value & ""), (-Val(StkOrderSet.Fields("Ord").Value & "")), Trim(StkOrderSet.Fields("Location").Value & ""))
                                         End If
 
 
@@ -184,7 +184,7 @@ Partial Friend Class UpdateCustomerOrder
 
 
                                     ' Dates are stored as text in day/month-name/year form.
-                                    Prodset.Fields("LastModified").Value = VELVATIXDateDT.ToString("dd/MMM/yyyy")
+                                    Prodset.Fields("LastModified").Value = PBSDateDT.ToString("dd/MMM/yyyy")
                                     ' When ActivePartsOnly is set, ordering a part marks it active
                                     ' again.
                                     If Pbsinfoset.Fields("ActivePartsOnly").Value = True Then Prodset.Fields("Active").Value = True
@@ -229,7 +229,7 @@ Partial Friend Class UpdateCustomerOrder
                                                             CsgnSet.Fields("Location").Value = "TBA"
                                                         End If
                                                     End If
-                                                    If fnTrue(getO(velvatixO, 1, "AllocateBinLocations")) Then LocationX = updateLcnDAO(Part, Trim(CsgnList), Trim(CsgnSet.Fields("Location").Value & ""), (-Val(StkOrderSet.Fields("Ord").Value & "")), Trim(StkOrderSet.Fields("Location").Value & ""))
+                                                    If fnTrue(getO(pbsO, 1, "AllocateBinLocations")) Then LocationX = updateLcnDAO(Part, Trim(CsgnList), Trim(CsgnSet.Fields("Location").Value & ""), (-Val(StkOrderSet.Fields("Ord").Value & "")), Trim(StkOrderSet.Fields("Location").Value & ""))
                                                 End If
 
 
@@ -293,12 +293,12 @@ Partial Friend Class UpdateCustomerOrder
                                     If Businfoset.Fields("SyncLocationQty").Value = True Then
                                         If Trim(Prodset.Fields("Location").Value & "") = "" Then Prodset.Fields("Location").Value = "TBA"
                                         If Not CsgnYN Then
-                                            If fnTrue(getO(velvatixO, 1, "AllocateBinLocations")) Then LocationX = updateLcnDAO(Part, "", Trim(Prodset.Fields("Location").Value & ""), OrderQty, "")
+                                            If fnTrue(getO(pbsO, 1, "AllocateBinLocations")) Then LocationX = updateLcnDAO(Part, "", Trim(Prodset.Fields("Location").Value & ""), OrderQty, "")
                                         End If
 
                                     End If
 
-                                    Prodset.Fields("LastModified").Value = VELVATIXDateDT.ToString("dd/MMM/yyyy")
+                                    Prodset.Fields("LastModified").Value = PBSDateDT.ToString("dd/MMM/yyyy")
                                     If Pbsinfoset.Fields("ActivePartsOnly").Value = True Then Prodset.Fields("Active").Value = True
 
                                     If UpdateRec(Prodset) = False Then
@@ -334,7 +334,7 @@ Partial Friend Class UpdateCustomerOrder
                                                     CsgnSet.Fields("Location").Value = "TBA"
                                                 End If
                                             End If
-                                            If fnTrue(getO(velvatixO, 1, "AllocateBinLocations")) Then LocationX = updateLcnDAO(Part, Trim(CsgnList), Trim(CsgnSet.Fields("Location").Value & ""), OrderQty, "")
+                                            If fnTrue(getO(pbsO, 1, "AllocateBinLocations")) Then LocationX = updateLcnDAO(Part, Trim(CsgnList), Trim(CsgnSet.Fields("Location").Value & ""), OrderQty, "")
                                         End If
 
                                         If UpdateRec(CsgnSet) = False Then
@@ -378,12 +378,12 @@ Partial Friend Class UpdateCustomerOrder
                                 If Businfoset.Fields("SyncLocationQty").Value = True Then
                                     If Trim(Prodset.Fields("Location").Value & "") = "" Then Prodset.Fields("Location").Value = "TBA"
                                     If Not CsgnYN Then
-                                        If fnTrue(getO(velvatixO, 1, "AllocateBinLocations")) Then LocationX = updateLcnDAO(Part, "", Trim(Prodset.Fields("Location").Value & ""), OrderQty, "")
+                                        If fnTrue(getO(pbsO, 1, "AllocateBinLocations")) Then LocationX = updateLcnDAO(Part, "", Trim(Prodset.Fields("Location").Value & ""), OrderQty, "")
                                     End If
 
                                 End If
 
-                                Prodset.Fields("LastModified").Value = VELVATIXDateDT.ToString("dd/MMM/yyyy")
+                                Prodset.Fields("LastModified").Value = PBSDateDT.ToString("dd/MMM/yyyy")
                                 If Pbsinfoset.Fields("ActivePartsOnly").Value = True Then Prodset.Fields("Active").Value = True
 
 
@@ -416,7 +416,7 @@ Partial Friend Class UpdateCustomerOrder
                                                 CsgnSet.Fields("Location").Value = "TBA"
                                             End If
                                         End If
-                                        If fnTrue(getO(velvatixO, 1, "AllocateBinLocations")) Then LocationX = updateLcnDAO(Part, Trim(CsgnList), Trim(CsgnSet.Fields("Location").Value & ""), OrderQty, "")
+                                        If fnTrue(getO(pbsO, 1, "AllocateBinLocations")) Then LocationX = updateLcnDAO(Part, Trim(CsgnList), Trim(CsgnSet.Fields("Location").Value & ""), OrderQty, "")
                                     End If
 
 
@@ -523,11 +523,11 @@ Partial Friend Class UpdateCustomerOrder
                     StkOrderSet.Fields("PackSlip").Value = Left(PackSlipNo & "", StkOrderSet.Fields("PackSlip").Size)
                     ' DueDate is set only on first save, so an edited line keeps its original
                     ' date. ShipDate is rewritten on every save.
-                    If IsDBNull(StkOrderSet.Fields("DueDate").Value) Then StkOrderSet.Fields("DueDate").Value = VELVATIXDateDT.ToString("dd/MMM/yyyy")
+                    If IsDBNull(StkOrderSet.Fields("DueDate").Value) Then StkOrderSet.Fields("DueDate").Value = PBSDateDT.ToString("dd/MMM/yyyy")
                     StkOrderSet.Fields("ShipDate").Value = DueDateDT.ToString("dd/MMM/yyyy")
-                    If VELVATIXUser > "" Then StkOrderSet.Fields("UserID").Value = Left(VELVATIXUser, StkOrderSet.Fields("UserID").Size)
-                    StkOrderSet.Fields("LastModified").Value = VELVATIXDateDT.ToString("dd/MMM/yyyy")
-                    If Trim(getO(velvatixO, 1, "SalesMan")) > "" Then StkOrderSet.Fields("SalesMan").Value = Left(Trim(getO(velvatixO, 1, "SalesMan")), StkOrderSet.Fields("SalesMan").Size)
+                    If PBSUser > "" Then StkOrderSet.Fields("UserID").Value = Left(PBSUser, StkOrderSet.Fields("UserID").Size)
+                    StkOrderSet.Fields("LastModified").Value = PBSDateDT.ToString("dd/MMM/yyyy")
+                    If Trim(getO(pbsO, 1, "SalesMan")) > "" Then StkOrderSet.Fields("SalesMan").Value = Left(Trim(getO(pbsO, 1, "SalesMan")), StkOrderSet.Fields("SalesMan").Size)
                     If Part > "" Then StkOrderSet.Fields("Part").Value = Left(Part, StkOrderSet.Fields("Part").Size)
 
 
@@ -659,10 +659,10 @@ Partial Friend Class UpdateCustomerOrder
                                     AddNewRec(SerialSet)
                                     SerialSet.Fields("SerialNumber").Value = tNewSerial
                                     SerialSet.Fields("Part").Value = Trim(getO(stkO, i, "Part"))
-                                    SerialSet.Fields("CustCode").Value = getO(velvatixO, 1, "CustCode")
+                                    SerialSet.Fields("CustCode").Value = getO(pbsO, 1, "CustCode")
                                     SerialSet.Fields("SaleDate").Value = DueDateDT.ToString("dd/MMM/yyyy")
-                                    SerialSet.Fields("Reference").Value = getO(velvatixO, 1, "OrderNo")
-                                    SerialSet.Fields("SaleInvoice").Value = getO(velvatixO, 1, "PackSlipNo")
+                                    SerialSet.Fields("Reference").Value = getO(pbsO, 1, "OrderNo")
+                                    SerialSet.Fields("SaleInvoice").Value = getO(pbsO, 1, "PackSlipNo")
                                     UpdateRec(SerialSet)
                                     tNewSerial = ""
                                 Else

@@ -2,8 +2,6 @@ Imports QuasaNo.PBS
 Imports QuasaNo.Common
 Partial Class UpdateGL
 
-    Public Property dbLocation As String
-
     ''' <summary>
     ''' Posts every stock line with ID starting KM, entered from KM and still at GLStatus PBS to the
     ''' journal. Returns "Success", "!" followed by the error message on failure, or an empty string

@@ -1,6 +1,5 @@
 Imports QuasaNo.PDS
 Partial Class UpdateGL
-    Public Property dbLocation As String
 
     Public Sub FPUpdate(exrate As Single, Optional ByVal trnid As String = "")
         Dim glpostdoc, linetype, refdoc, refdoc1 As String

@@ -1,9 +1,6 @@
 Imports System.Data.SqlClient
 Partial Friend Class UpdateGoodsin
-    Dim Suppset As Microsoft.Office.Interop.Access.Dao.Recordset
-    Dim SGrphset As Microsoft.Office.Interop.Access.Dao.Recordset
-    Dim GLInfoset As Microsoft.Office.Interop.Access.Dao.Recordset
-    Dim Mth As Integer, Yr As Integer, DueDate As String, SupplierCode As String
+    Dim Mth As Integer, Yr As Integer
     '
     ' UPDATE SUPPLIER and GL FIGURES
     Public Function SuppUpdateDAO() As Boolean

@@ -6,13 +6,6 @@ Partial Friend Class UpdateGoodsin
 	
 	'-----------------------------------------------------------------------------
 	' Variables for keeping information between invocations of individual methods.
-	Private Businfoset As Microsoft.Office.Interop.Access.Dao.Recordset
-	Private PbsSet As Microsoft.Office.Interop.Access.Dao.Recordset
-	Private PboSet As Microsoft.Office.Interop.Access.Dao.Recordset
-	Private InvPmtSet As Microsoft.Office.Interop.Access.Dao.Recordset
-	Private CsgnList As String
-	Private Recall As String
-	Private PBSUser As String
 	Private Items As Integer
 	Private NSCogs As Double
 	Private PostingID As String

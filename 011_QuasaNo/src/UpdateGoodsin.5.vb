@@ -2,11 +2,6 @@ Imports QuasaNo.PBS
 
 Partial Class UpdateGoodsin
 
-    Private Prodset As Microsoft.Office.Interop.Access.dao.Recordset
-
-    Private CsgnSet As Microsoft.Office.Interop.Access.dao.Recordset
-
-    Private StkOrderSet As Microsoft.Office.Interop.Access.dao.Recordset
 
 
     ''' <summary>

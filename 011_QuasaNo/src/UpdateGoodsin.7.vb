@@ -2,9 +2,6 @@ Imports Microsoft.Office.Interop
 
 Partial Friend Class UpdateGoodsin
 
-    Private Pbsinfoset As Access.Dao.Recordset
-    Private csgnareaset As Access.Dao.Recordset
-    Private CsgnFrom As String
 
 #Region "Batchno"
     Public Function NextBatchNoDAO(UpdateCounter As Integer) As Long

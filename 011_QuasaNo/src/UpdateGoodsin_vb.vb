@@ -59,14 +59,7 @@ Partial Friend Class UpdateGoodsin
 
     Dim DBEngine As New Microsoft.Office.Interop.Access.Dao.DBEngine
 
-    Dim PGrphSet As Recordset
-    Dim CsgnGrphSet As Recordset
-    Dim GIStkSet As Recordset
-    Dim KitInvSet As Recordset
-    Dim Altset As Recordset
-    Dim SOInvSet As Recordset
 
-    Dim CsgnGI As String
     Dim CsgnIE As String
     Dim CsgnIEFrom As String
     Dim AuthCode As String

@@ -3,13 +3,11 @@ Imports Microsoft.Office.Interop.Access.Dao
 Partial Class UpdateInvoice
 
     'data sets
-    Private Businfoset As Recordset, Prodset As Recordset, Custset As Recordset,
-        CGrphset As Recordset, CsgnSet As Recordset, COrderSet As Recordset
+    Private Businfoset As Recordset
 
     'General
 
-    Private SubTotal As Double, Total As Double, InvPaid As Double, InvProfit As Double,
-        InvType As String, LastRODate As String, LastROInvoice As String, SalesTaxInc As Single
+    Private SubTotal As Double
 
     ''' <summary>
     ''' Removes the order rows listed in DeletedRows and takes their quantities and values off

@@ -7,7 +7,7 @@ Imports System.Data.OleDb
 Partial Friend Class UpdateInvoice
     Private DBEngine As New Microsoft.Office.Interop.Access.Dao.DBEngine
 
-    Public Event StatusChanged(ByVal Status As String)
+    Public Event StatusChanged As StatusChangedEventHandler
     Private _dbLocation As String
     Public Property dbLocation() As String
         Get

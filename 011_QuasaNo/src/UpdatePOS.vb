@@ -253,7 +253,7 @@ Partial Friend Class UpdatePOS
                 pbsO = dxLines(0).Split(PBS.splitRows)
                 stkO = dxLines(1).Split(PBS.splitRows)
 
-                t()
+                Post()
             Else
                 Status = "Empty dxTransaction ..."
             End If

@@ -28,7 +28,7 @@ Partial Friend Class UpdateWorkShop
         MatchOrdersDAO = False
         Try
             'clear uids
-            For s = 1 To stkO.Length - 1
+            For s As Integer = 1 To stkO.Length - 1
                 PBS.putO(stkO, s, "UID", "0")
             Next
             ' Quotes in the ID are doubled so the value stays inside the SQL literal.
@@ -37,7 +37,7 @@ Partial Friend Class UpdateWorkShop
             If lines.RecordCount > 0 Then
                 lines.MoveFirst()
                 Do While Not lines.EOF
-                    For s = 1 To stkO.Length - 1
+                    For s As Integer = 1 To stkO.Length - 1
                         ' Each transaction line claims the first free stored line with the same
                         ' part. Two stored lines for one part pair up with that part's stktrans
                         ' lines in lne order.

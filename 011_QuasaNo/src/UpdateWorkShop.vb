@@ -13,7 +13,7 @@ Imports System.Runtime
 
 
 Partial Friend Class UpdateWorkShop
-    Public Event StatusChanged(newStatus As String)
+    Public Event StatusChanged As StatusChangedEventHandler
     ' now raise the Status changed even :)
     Private _Status As String
     Public Property Status As String

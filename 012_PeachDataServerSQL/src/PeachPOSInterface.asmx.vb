@@ -99,7 +99,7 @@ Partial Public Class WelriNia
                 Else
                     strBarcode = ""
                 End If
-                strCompressedPart = xCompressPart(strPart)
+                strCompressedPart = getCompressedPart(strPart)
                 ' CompressedPart is kept only when compression changes the part. Otherwise it
                 ' stays empty, so lookups on it never duplicate Part.
                 If strCompressedPart = strPart Then strCompressedPart = ""

@@ -116,7 +116,7 @@ Public Class SQLDBConn
                     End If
                     myMessage = myMessage.Replace("database = ", "database=")
                     myMessage = replaceC(myMessage, "database=pbs", "database=" & folder)
-                    dateFormat = "yyyy/MM/dd"
+                    PBS.dateFormat = "yyyy/MM/dd"
                     isMYSQL = True
                     cs = "mysql#" & myMessage
                     Return cs

@@ -345,7 +345,7 @@ Partial Public Class WelriNia
                 Dim url As String = setProtocol(serverIP) & "/peachonline/peachonlineserver.aspx"
                 retStr = "f=getbinarydata&folder=" & fromFolderName & " & filename =" & fromFileName & " & startPos =" & startPos & " & bufferLen =" & bufferLen & " & compressData =" & compressData
                 getDataTask = Task.Run(Sub()
-                                           retChunkStr = send(url, retStr)
+                                           retChunkStr = ReadHTTPPostText(url, retStr)
                                            dataChunk = System.Text.Encoding.ASCII.GetBytes(retChunkStr)
                                        End Sub)
                 If getDataTask.Wait(TimeSpan.FromMilliseconds(90000)) = False Then Throw New Exception("No response from Server...")
@@ -421,7 +421,7 @@ Partial Public Class WelriNia
                 postData = "f=zipcopy" & "&remoteFolder=" & remoteFolder & "&remoteFiles=" & remoteFiles &
                                            "&localFolder=" & LocalFolder & "&zipfilename=" & zipFileName
                 getDataTask = Task.Run(Sub()
-                                           returnedData = System.Text.Encoding.ASCII.GetBytes(send(url, postData))
+                                           returnedData = System.Text.Encoding.ASCII.GetBytes(ReadHTTPPostText(url, postData))
                                        End Sub)
                 If getDataTask.Wait(TimeSpan.FromMilliseconds(60000)) = False Then Throw New Exception("No response from Server...")
             Else
@@ -488,7 +488,7 @@ Partial Public Class WelriNia
                 postData = "f=getpbspostdata" & "&folderName=" & serverFolder & "&fileName=pbspost.log" &
                                            "&fromuid=" & Str(retlen + 1) & "&maxrecords=" & maxRec
                 getDataTask = Task.Run(Sub()
-                                           retstr = send(url, postData)
+                                           retstr = ReadHTTPPostText(url, postData)
                                        End Sub)
                 If getDataTask.Wait(TimeSpan.FromMilliseconds(30000)) = False Then Throw New Exception("No response from Server...")
             Else

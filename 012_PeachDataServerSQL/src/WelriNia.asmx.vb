@@ -1561,7 +1561,7 @@ Partial Public Class WelriNia
                     If PBS.fnTrue(rp(11)) Then periodend = True Else periodend = False
                     fix = Val(rp(12))
                     If datatype = "p" Then datatype = "c:\pbsvb"
-                    MyResult = GetProductMultiSearchSQLDX(searchstring1, searchstring2, searchfirst, searchsecond, searchboth, suppliercode, datatype, nextperiod, catcode, productname, periodend, fix)
+                    MyResult = GetProductMultiSearchDX(searchstring1, searchstring2, searchfirst, searchsecond, searchboth, suppliercode, datatype, nextperiod, catcode, productname, periodend, fix)
                     threadResult = MyResult
                     getFunction = MyResult
                     Exit Function

@@ -209,7 +209,11 @@ Namespace Microsoft.Office.Interop.Access.Dao
                 Try
                     Return r.GetString(i)
                 Catch ex2 As Exception
-                    Return DBNull.Value
+                    ' A value its declared type can't hold (text in a DATETIME column): the stored text, as SQLite keeps it.
+                    Dim flags = Global.System.Reflection.BindingFlags.Instance Or Global.System.Reflection.BindingFlags.NonPublic
+                    Dim st = GetType(SqliteDataReader).GetFields(flags).First(Function(f) f.FieldType.Name = "SqliteStatement").GetValue(r)
+                    Dim eng = st.GetType().GetField("_sql", flags).GetValue(st)
+                    Return eng.GetType().GetMethod("GetText", flags Or Global.System.Reflection.BindingFlags.Public).Invoke(eng, {st, i})
                 End Try
             End Try
         End Function

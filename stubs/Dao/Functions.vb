@@ -67,6 +67,7 @@ Namespace Microsoft.Office.Interop.Access.Dao
     <SqliteFunction(Name:="JetDateSerial", Arguments:=-1, FuncType:=FunctionType.Scalar)> Friend Class FDateSerial : Inherits JetScalar : End Class
     <SqliteFunction(Name:="JetDateValue", Arguments:=-1, FuncType:=FunctionType.Scalar)> Friend Class FDateValue : Inherits JetScalar : End Class
     <SqliteFunction(Name:="JetStr", Arguments:=-1, FuncType:=FunctionType.Scalar)> Friend Class FStr : Inherits JetScalar : End Class
+    <SqliteFunction(Name:="JetConcat", Arguments:=-1, FuncType:=FunctionType.Scalar)> Friend Class FConcat : Inherits JetScalar : End Class
 
     Friend NotInheritable Class JetFunctions
         ''' <summary>Jet function names the SQL translation rewrites to "Jet" + name.</summary>
@@ -105,6 +106,9 @@ Namespace Microsoft.Office.Interop.Access.Dao
                     Return If(args.Length > 1, args(1), CObj(0))
                 Case "NOW" : Return JetEngine.ToStorage(Now)
                 Case "DATE" : Return JetEngine.ToStorage(Today)
+                Case "CONCAT"
+                    If args.All(Function(x) TypeOf x Is DBNull) Then Return DBNull.Value
+                    Return String.Concat(args.Select(Function(x) If(TypeOf x Is DBNull, "", CStr(x))))
             End Select
             If TypeOf a0 Is DBNull Then
                 If name = "CSTR" OrElse name = "VAL" Then Return If(name = "VAL", CObj(0), DBNull.Value)

@@ -120,7 +120,8 @@ Namespace Microsoft.Office.Interop.Access.Dao
         End Function
 
         ''' <summary>Rewrites one Jet statement to SQLite. paramNames gets the PARAMETERS names (bound as @p0, @p1 …).</summary>
-        Public Shared Function Translate(c As JetConnection, sql As String, Optional paramNames As List(Of String) = Nothing) As String
+        ''' ansi: OleDb's ANSI-92 mode, where "*" and "?" in LIKE are plain characters.
+        Public Shared Function Translate(c As JetConnection, sql As String, Optional paramNames As List(Of String) = Nothing, Optional ansi As Boolean = False) As String
             Dim t = Words(sql)
             While t.Count > 0 AndAlso t.Last.IsOp(";")
                 t.RemoveAt(t.Count - 1)
@@ -153,8 +154,6 @@ Namespace Microsoft.Office.Interop.Access.Dao
                 Dim afterDot = prv IsNot Nothing AndAlso prv.IsOp(".")
                 If x.Kind = "d"c Then
                     t(i2) = New Tok("s"c, DateLiteral(x.Text))
-                ElseIf x.IsOp("&") Then
-                    t(i2) = New Tok("o"c, "||")
                 ElseIf paramNames IsNot Nothing AndAlso (x.Kind = "w"c OrElse x.Kind = "b"c) AndAlso Not afterDot AndAlso paramNames.FindIndex(Function(p) String.Equals(p, x.Name, StringComparison.OrdinalIgnoreCase)) >= 0 Then
                     t(i2) = New Tok("w"c, "@p" & paramNames.FindIndex(Function(p) String.Equals(p, x.Name, StringComparison.OrdinalIgnoreCase)))
                 ElseIf x.Kind = "w"c AndAlso Not afterDot AndAlso nxt IsNot Nothing AndAlso nxt.IsOp("(") AndAlso JetFunctions.Names.Contains(x.Text) Then
@@ -167,7 +166,7 @@ Namespace Microsoft.Office.Interop.Access.Dao
                     t(i2) = New Tok("o"c, "%")
                 ElseIf x.IsWord("DISTINCTROW") Then
                     t.RemoveAt(i2) : Continue While
-                ElseIf x.IsWord("LIKE") Then
+                ElseIf x.IsWord("LIKE") AndAlso Not ansi Then
                     Dim depth = 0
                     For k = i2 + 1 To t.Count - 1
                         If t(k).IsOp("(") Then depth += 1
@@ -199,10 +198,27 @@ Namespace Microsoft.Office.Interop.Access.Dao
                 i2 += 1
             End While
             Top(t)
+            Concat(t)
             If t(0).IsWord("DELETE") Then Return Delete(t)
             If t(0).IsWord("UPDATE") Then Return Update(t)
+            If t(0).IsWord("INSERT") Then InsertColumns(c, t)
             Return Text(t)
         End Function
+
+        ''' <summary>INSERT INTO t SELECT … without a column list: Jet fills the fields named as the SELECT's columns.</summary>
+        Private Shared Sub InsertColumns(c As JetConnection, t As List(Of Tok))
+            Dim s = FindWord(t, 0, "SELECT")
+            If s < 3 OrElse Not t(1).IsWord("INTO") OrElse t.GetRange(2, s - 2).Any(Function(x) x.IsOp("(")) Then Return
+            Dim cols As New List(Of String)
+            Using cmd = JetEngine.MakeCommand(c, "SELECT * FROM (" & Text(t, s) & ") LIMIT 0", Nothing)
+                Using r = cmd.ExecuteReader()
+                    For i = 0 To r.FieldCount - 1
+                        cols.Add(JetEngine.Quote(r.GetName(i)))
+                    Next
+                End Using
+            End Using
+            t.Insert(s, New Tok("w"c, "(" & String.Join(", ", cols) & ")"))
+        End Sub
 
         ''' <summary>SELECT TOP n … → SELECT … LIMIT n (also inside subqueries).</summary>
         Private Shared Sub Top(t As List(Of Tok))
@@ -220,6 +236,48 @@ Namespace Microsoft.Office.Interop.Access.Dao
                 End While
                 t.Insert(k, New Tok("w"c, "LIMIT " & n))
             Next
+        End Sub
+
+        ''' <summary>a &amp; b &amp; c → JetConcat(a, b, c): Jet's &amp; binds looser than arithmetic and takes Null as "".</summary>
+        Private Shared Sub Concat(t As List(Of Tok))
+            Dim stops = Function(x As Tok) x.IsOp("=") OrElse x.IsOp("<>") OrElse x.IsOp("<") OrElse x.IsOp(">") OrElse x.IsOp("<=") OrElse x.IsOp(">=") OrElse
+                            x.IsOp(",") OrElse x.IsOp(";") OrElse x.IsWord("AND", "OR", "NOT", "SELECT", "DISTINCT", "FROM", "WHERE", "SET", "THEN", "ELSE", "WHEN", "END", "CASE", "ON", "AS",
+                            "LIKE", "BETWEEN", "IN", "IS", "ORDER", "GROUP", "BY", "HAVING", "UNION", "JOIN", "INTO", "VALUES", "LIMIT", "ASC", "DESC")
+            Dim i = t.FindIndex(Function(x) x.IsOp("&"))
+            While i >= 0
+                Dim st = i, depth = 0
+                While st > 0
+                    Dim x = t(st - 1)
+                    If x.IsOp(")") Then depth += 1
+                    If x.IsOp("(") Then
+                        If depth = 0 Then Exit While
+                        depth -= 1
+                    End If
+                    If depth = 0 AndAlso stops(x) Then Exit While
+                    st -= 1
+                End While
+                Dim args As New List(Of Tok)
+                Dim k = st, opStart = st
+                depth = 0
+                Do
+                    Dim x = If(k < t.Count, t(k), Nothing)
+                    If x IsNot Nothing AndAlso x.IsOp("(") Then depth += 1
+                    If x IsNot Nothing AndAlso x.IsOp(")") Then depth -= 1
+                    If x Is Nothing OrElse depth < 0 OrElse (depth = 0 AndAlso (x.IsOp("&") OrElse stops(x))) Then
+                        If args.Count > 0 Then args.Add(New Tok("o"c, ","))
+                        args.AddRange(t.GetRange(opStart, k - opStart))
+                        If x Is Nothing OrElse Not x.IsOp("&") OrElse depth < 0 Then Exit Do
+                        opStart = k + 1
+                    End If
+                    k += 1
+                Loop
+                t.RemoveRange(st, k - st)
+                args.Insert(0, New Tok("o"c, "("))
+                args.Insert(0, New Tok("w"c, "JetConcat"))
+                args.Add(New Tok("o"c, ")"))
+                t.InsertRange(st, args)
+                i = t.FindIndex(Function(x) x.IsOp("&"))
+            End While
         End Sub
 
         Private Shared Function FindWord(t As List(Of Tok), from As Integer, ParamArray w() As String) As Integer

@@ -95,6 +95,12 @@ Namespace Microsoft.Office.Interop.Access.Dao
                 Me.Names = names.Skip(skip).ToList()
                 Me.Decls = types.Skip(skip).ToList()
                 If skip = 0 Then rows = rows.Select(Function(r) (New Object() {-1L}).Concat(r).ToArray()).ToList()
+                ' A computed column has no declared type: Jet types it by its values (text, number, date, Yes/No).
+                For i = 0 To Decls.Count - 1
+                    If Decls(i) <> "" Then Continue For
+                    Dim v = rows.Select(Function(r) r(i + 1)).FirstOrDefault(Function(x) Not TypeOf x Is DBNull)
+                    Decls(i) = If(TypeOf v Is String, "TEXT", If(TypeOf v Is Integer, "LONG", If(TypeOf v Is Double, "DOUBLE", If(TypeOf v Is Date, "DATETIME", If(TypeOf v Is Boolean, "YESNO", "")))))
+                Next
             End If
             _rows = rows.Select(Function(r) New RsRow With {.RowId = If(TypeOf r(0) Is DBNull, -1L, Convert.ToInt64(r(0))), .Values = r.Skip(1).ToArray()}).ToList()
             _loadedAt = _db.C.ChangeCount
@@ -191,12 +197,12 @@ Namespace Microsoft.Office.Interop.Access.Dao
         End Property
 
         ''' <summary>Seek on the current index with "=", "&gt;=", "&gt;", "&lt;=", "&lt;" and 1 … n keys (a prefix of the index).</summary>
-        Public Sub Seek(Comparison As String, Key1 As Object, Optional Key2 As Object = Nothing, Optional Key3 As Object = Nothing, Optional Key4 As Object = Nothing, Optional Key5 As Object = Nothing, Optional Key6 As Object = Nothing, Optional Key7 As Object = Nothing)
+        Public Sub Seek(Comparison As String, Key1 As Object, Optional Key2 As Object = Nothing, Optional Key3 As Object = Nothing, Optional Key4 As Object = Nothing, Optional Key5 As Object = Nothing, Optional Key6 As Object = Nothing, Optional Key7 As Object = Nothing, Optional Key8 As Object = Nothing, Optional Key9 As Object = Nothing, Optional Key10 As Object = Nothing, Optional Key11 As Object = Nothing, Optional Key12 As Object = Nothing, Optional Key13 As Object = Nothing)
             If _keyCols.Count = 0 Then Throw New JetException(3019, "Operation invalid without a current index.")
             CheckEdit()
             Refresh()
             Dim keys As New List(Of Object)
-            For Each k In {Key1, Key2, Key3, Key4, Key5, Key6, Key7}
+            For Each k In {Key1, Key2, Key3, Key4, Key5, Key6, Key7, Key8, Key9, Key10, Key11, Key12, Key13}
                 If k Is Nothing OrElse TypeOf k Is Global.System.Reflection.Missing OrElse keys.Count >= _keyCols.Count Then Exit For
                 If TypeOf k Is Field Then k = DirectCast(k, Field).Value
                 keys.Add(k)
@@ -378,6 +384,19 @@ Namespace Microsoft.Office.Interop.Access.Dao
             ReDim _buffer(Names.Count - 1)
             For i = 0 To _buffer.Length - 1 : _buffer(i) = DBNull.Value : Next
             ReDim _changed(Names.Count - 1)
+            ' Jet gives an AutoNumber its value at AddNew, so the new row's counter can be read before Update.
+            Dim p = _table.IndexOf("."c)
+            Dim schema = If(p > 0 AndAlso Not _isTable, _table.Substring(0, p), "")
+            Dim tbl = If(schema = "", _table, _table.Substring(p + 1))
+            For Each col In JetEngine.Columns(_db.C, schema, tbl)
+                Dim ci = Names.FindIndex(Function(nm) String.Equals(nm, col(0), StringComparison.OrdinalIgnoreCase))
+                If col(2) <> "1" OrElse Not col(1).Equals("INTEGER", StringComparison.OrdinalIgnoreCase) OrElse ci < 0 Then Continue For
+                Dim nms As List(Of String) = Nothing, types As List(Of String) = Nothing
+                Dim seqTable = If(schema = "", "", schema & ".") & "sqlite_sequence"
+                Dim hasSeq = JetEngine.Query(_db.C, "SELECT 1 FROM " & If(schema = "", "", schema & ".") & "sqlite_master WHERE name = 'sqlite_sequence'", Nothing, nms, types).Count > 0
+                Dim nxt = JetEngine.Query(_db.C, "SELECT max(" & If(hasSeq, "ifnull((SELECT seq FROM " & seqTable & " WHERE name = @p0), 0)", "0") & ", ifnull((SELECT max(rowid) FROM " & TableRef() & "), 0)) + 1", {tbl}, nms, types)
+                _buffer(ci) = CInt(nxt(0)(0))
+            Next
         End Sub
 
         Public Sub Edit()

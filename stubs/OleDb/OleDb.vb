@@ -264,7 +264,7 @@ Namespace Global.System.Data.OleDb
                 End If
             Next
             Dim sql = Text.RegularExpressions.Regex.Replace(sb.ToString(), "(?<![\w@])@(?!p\d)\w+", Function(m) "@p" & Threading.Interlocked.Increment(n) - 1)
-            Return JetSql.Translate(Connection.Jet, sql)
+            Return JetSql.Translate(Connection.Jet, sql, Nothing, True)
         End Function
 
         Friend Function Args() As Object()

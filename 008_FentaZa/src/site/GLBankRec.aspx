@@ -1,4 +1,4 @@
-<%@ Page Language="VB" AutoEventWireup="false" Inherits="FentaZa.GLBankRec" %>
+<%@ Page Language="C#" AutoEventWireup="false" Inherits="FentaZa.GLBankRec" %>
 <!DOCTYPE html>
 <html>
 <head runat="server"><title>GLBankRec</title></head>

@@ -1,4 +1,4 @@
-<%@ Page Language="VB" AutoEventWireup="false" Inherits="FentaZa.GLBudgets" %>
+<%@ Page Language="C#" AutoEventWireup="false" Inherits="FentaZa.GLBudgets" %>
 <!DOCTYPE html>
 <html>
 <head runat="server"><title>GLBudgets</title></head>

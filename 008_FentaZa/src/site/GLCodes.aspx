@@ -1,4 +1,4 @@
-<%@ Page Language="VB" AutoEventWireup="false" Inherits="FentaZa.GLCodes" %>
+<%@ Page Language="C#" AutoEventWireup="false" Inherits="FentaZa.GLCodes" %>
 <!DOCTYPE html>
 <html>
 <head runat="server"><title>GLCodes</title></head>

@@ -1,4 +1,4 @@
-<%@ Page Language="VB" AutoEventWireup="false" Inherits="FentaZa.GLControl" %>
+<%@ Page Language="C#" AutoEventWireup="false" Inherits="FentaZa.GLControl" %>
 <!DOCTYPE html>
 <html>
 <head runat="server"><title>GLControl</title></head>

@@ -1,4 +1,4 @@
-<%@ Page Language="VB" AutoEventWireup="false" Inherits="FentaZa.GLDate" %>
+<%@ Page Language="C#" AutoEventWireup="false" Inherits="FentaZa.GLDate" %>
 <!DOCTYPE html>
 <html>
 <head><title>GLDate</title></head>

@@ -1,4 +1,4 @@
-<%@ Page Language="VB" AutoEventWireup="false" Inherits="FentaZa.GLJournals" %>
+<%@ Page Language="C#" AutoEventWireup="false" Inherits="FentaZa.GLJournals" %>
 <!DOCTYPE html>
 <html>
 <head><title>GLJournals</title></head>

@@ -1,4 +1,4 @@
-<%@ Page Language="VB" AutoEventWireup="false" Inherits="FentaZa.GLPayments" %>
+<%@ Page Language="C#" AutoEventWireup="false" Inherits="FentaZa.GLPayments" %>
 <!DOCTYPE html>
 <html>
 <head><title>GLPayments</title></head>

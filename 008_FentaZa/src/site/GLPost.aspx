@@ -1,4 +1,4 @@
-<%@ Page Language="VB" AutoEventWireup="false" Inherits="FentaZa.GLPost" %>
+<%@ Page Language="C#" AutoEventWireup="false" Inherits="FentaZa.GLPost" %>
 <!DOCTYPE html>
 <html>
 <head><title>GLPost</title></head>

@@ -1,4 +1,4 @@
-<%@ Page Language="VB" AutoEventWireup="false" Inherits="FentaZa.GLReceipts" %>
+<%@ Page Language="C#" AutoEventWireup="false" Inherits="FentaZa.GLReceipts" %>
 <!DOCTYPE html>
 <html>
 <head><title>GLReceipts</title></head>

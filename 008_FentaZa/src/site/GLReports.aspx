@@ -1,4 +1,4 @@
-<%@ Page Language="VB" AutoEventWireup="false" Inherits="FentaZa.GLReports" %>
+<%@ Page Language="C#" AutoEventWireup="false" Inherits="FentaZa.GLReports" %>
 <!DOCTYPE html>
 <html>
 <head><title>GLReports</title></head>

@@ -1,4 +1,4 @@
-<%@ Page Language="VB" AutoEventWireup="false" Inherits="FentaZa.GLRetrieveTrans" %>
+<%@ Page Language="C#" AutoEventWireup="false" Inherits="FentaZa.GLRetrieveTrans" %>
 <!DOCTYPE html>
 <html>
 <head><title>GLRetrieveTrans</title></head>

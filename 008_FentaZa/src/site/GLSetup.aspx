@@ -1,4 +1,4 @@
-<%@ Page Language="VB" AutoEventWireup="false" Inherits="FentaZa.GLSetup" %>
+<%@ Page Language="C#" AutoEventWireup="false" Inherits="FentaZa.GLSetup" %>
 <!DOCTYPE html>
 <html>
 <head><title>GLSetup</title></head>

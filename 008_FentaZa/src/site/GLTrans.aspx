@@ -1,4 +1,4 @@
-<%@ Page Language="VB" AutoEventWireup="false" Inherits="FentaZa.GLTrans" %>
+<%@ Page Language="C#" AutoEventWireup="false" Inherits="FentaZa.GLTrans" %>
 <!DOCTYPE html>
 <html>
 <head><title>GLTrans</title></head>

@@ -1,4 +1,4 @@
-<%@ Page Language="VB" AutoEventWireup="false" Inherits="FentaZa.GLViewTrans" %>
+<%@ Page Language="C#" AutoEventWireup="false" Inherits="FentaZa.GLViewTrans" %>
 <!DOCTYPE html>
 <html>
 <head><title>GLViewTrans</title></head>

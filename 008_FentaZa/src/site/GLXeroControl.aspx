@@ -1,4 +1,4 @@
-<%@ Page Language="VB" AutoEventWireup="false" Inherits="FentaZa.GLXeroControl" %>
+<%@ Page Language="C#" AutoEventWireup="false" Inherits="FentaZa.GLXeroControl" %>
 <!DOCTYPE html>
 <html>
 <head><title>GLXeroControl</title></head>

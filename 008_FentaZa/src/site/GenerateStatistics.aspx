@@ -1,4 +1,4 @@
-<%@ Page Language="VB" AutoEventWireup="false" Inherits="FentaZa.GenerateStatistics" %>
+<%@ Page Language="C#" AutoEventWireup="false" Inherits="FentaZa.GenerateStatistics" %>
 <!DOCTYPE html>
 <html>
 <head runat="server"><title>GenerateStatistics</title></head>

@@ -1,4 +1,4 @@
-<%@ Page Language="VB" AutoEventWireup="false" Inherits="FentaZa.HelpControl" %>
+<%@ Page Language="C#" AutoEventWireup="false" Inherits="FentaZa.HelpControl" %>
 <!DOCTYPE html>
 <html>
 <head><title>HelpControl</title></head>

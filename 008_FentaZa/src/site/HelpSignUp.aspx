@@ -1,4 +1,4 @@
-<%@ Page Language="VB" AutoEventWireup="false" Inherits="FentaZa.HelpSignUp" %>
+<%@ Page Language="C#" AutoEventWireup="false" Inherits="FentaZa.HelpSignUp" %>
 <!DOCTYPE html>
 <html>
 <head><title>HelpSignUp</title></head>

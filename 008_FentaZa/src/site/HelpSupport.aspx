@@ -1,4 +1,4 @@
-<%@ Page Language="VB" AutoEventWireup="false" Inherits="FentaZa.HelpSupport" %>
+<%@ Page Language="C#" AutoEventWireup="false" Inherits="FentaZa.HelpSupport" %>
 <!DOCTYPE html>
 <html>
 <head><title>HelpSupport</title></head>

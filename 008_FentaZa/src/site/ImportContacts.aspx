@@ -1,4 +1,4 @@
-<%@ Page Language="VB" AutoEventWireup="false" Inherits="FentaZa.ImportContacts" %>
+<%@ Page Language="C#" AutoEventWireup="false" Inherits="FentaZa.ImportContacts" %>
 <!DOCTYPE html>
 <html>
 <head><title>ImportContacts</title></head>

@@ -1,4 +1,4 @@
-<%@ Page Language="VB" AutoEventWireup="false" Inherits="FentaZa.MenuDropDown" %>
+<%@ Page Language="C#" AutoEventWireup="false" Inherits="FentaZa.MenuDropDown" %>
 <!DOCTYPE html>
 <html>
 <head><title>MenuDropDown</title></head>

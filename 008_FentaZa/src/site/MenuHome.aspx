@@ -1,4 +1,4 @@
-<%@ Page Language="VB" AutoEventWireup="false" Inherits="FentaZa.MenuHome" %>
+<%@ Page Language="C#" AutoEventWireup="false" Inherits="FentaZa.MenuHome" %>
 <!DOCTYPE html>
 <html>
 <head><title>MenuHome</title></head>

@@ -1,4 +1,4 @@
-<%@ Page Language="VB" AutoEventWireup="false" Inherits="FentaZa.MenuTabView" %>
+<%@ Page Language="C#" AutoEventWireup="false" Inherits="FentaZa.MenuTabView" %>
 <!DOCTYPE html>
 <html>
 <head><title>MenuTabView</title></head>

@@ -1,4 +1,4 @@
-<%@ Page Language="VB" AutoEventWireup="false" Inherits="FentaZa.Messages" %>
+<%@ Page Language="C#" AutoEventWireup="false" Inherits="FentaZa.Messages" %>
 <!DOCTYPE html>
 <html>
 <head><title>Messages</title></head>

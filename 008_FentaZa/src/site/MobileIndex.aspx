@@ -1,4 +1,4 @@
-<%@ Page Language="VB" AutoEventWireup="false" Inherits="FentaZa.MobileReports" %>
+<%@ Page Language="C#" AutoEventWireup="false" Inherits="FentaZa.MobileReports" %>
 <!DOCTYPE html>
 <html>
 <head><title>MobileReports</title></head>

@@ -1,4 +1,4 @@
-<%@ Page Language="VB" AutoEventWireup="false" Inherits="FentaZa.PeachReportServer" %>
+<%@ Page Language="C#" AutoEventWireup="false" Inherits="FentaZa.PeachReportServer" %>
 <%@ Register Assembly="ReportViewer" Namespace="Microsoft.Reporting.WebForms" TagPrefix="rsweb" %>
 <!DOCTYPE html>
 <html>

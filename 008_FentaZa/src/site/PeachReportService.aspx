@@ -1,1 +1,1 @@
-<%@ Page Language="VB" AutoEventWireup="false" Inherits="FentaZa.PeachReportService" %>
+<%@ Page Language="C#" AutoEventWireup="false" Inherits="FentaZa.PeachReportService" %>

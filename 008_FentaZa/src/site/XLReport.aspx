@@ -1,4 +1,4 @@
-<%@ Page Language="VB" AutoEventWireup="false" Inherits="FentaZa.XLReport" %>
+<%@ Page Language="C#" AutoEventWireup="false" Inherits="FentaZa.XLReport" %>
 <!DOCTYPE html>
 <html>
 <head id="Head1" runat="server"><title>Report</title></head>

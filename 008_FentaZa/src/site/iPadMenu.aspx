@@ -1,4 +1,4 @@
-<%@ Page Language="VB" AutoEventWireup="false" Inherits="FentaZa.iPadMenu" %>
+<%@ Page Language="C#" AutoEventWireup="false" Inherits="FentaZa.iPadMenu" %>
 <!DOCTYPE html>
 <html>
 <head><title>iPadMenu</title></head>

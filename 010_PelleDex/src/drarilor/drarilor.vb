@@ -51,7 +51,7 @@ Namespace drarilor
     End Class
 
     ''' <summary>
-    ''' Status block used by ThumbnailResults and IndividualResultsClass.
+    ''' Status block used by ThumbnailResultsClass and IndividualResultsClass.
     ''' </summary>
     <System.Diagnostics.DebuggerStepThroughAttribute(),  _
      System.CodeDom.Compiler.GeneratedCodeAttribute("System.Xml", "4.8.4084.0"),  _
@@ -502,7 +502,7 @@ Namespace drarilor
     End Class
 
     ''' <summary>
-    ''' One SKU and thumbnail path pair inside ThumbnailResults.
+    ''' One SKU and thumbnail path pair inside ThumbnailResultsClass.
     ''' </summary>
     <System.Diagnostics.DebuggerStepThroughAttribute(),  _
      System.CodeDom.Compiler.GeneratedCodeAttribute("System.Xml", "4.8.4084.0"),  _

@@ -60,7 +60,7 @@ Public Class GenerateStatistics
         'V12 Code
         If isSQLConnection() Then
             'MS SQL Code
-            Dim genStats As New PeachDataServerSQL.GenerateStatistics
+            Dim genStats As New QuasaNo.GenerateStatistics
             ' The SQL method takes no stat24 or rebuildGraphs argument, so those flags have no
             ' effect on this path.
             Return genStats.GenerateCustomerStatisticsSQL(dbLocation, NewPeriodYN, fromItem, toItem, maxRecords, currDate)
@@ -89,7 +89,7 @@ Public Class GenerateStatistics
         'V12 Code
         If isSQLConnection() Then
             'MS SQL Code
-            Dim genStats As New PeachDataServerSQL.GenerateStatistics
+            Dim genStats As New QuasaNo.GenerateStatistics
             ' rebuildGraphs is not passed on the SQL path.
             Return genStats.GenerateSupplierStatisticsSQL(dbLocation, NewPeriodYN, fromItem, toItem, maxRecords, currDate)
         ElseIf accessVersion() = 12 Then
@@ -117,7 +117,7 @@ Public Class GenerateStatistics
         'V12 Code
         If isSQLConnection() Then
             'MS SQL Code
-            Dim genStats As New PeachDataServerSQL.GenerateStatistics
+            Dim genStats As New QuasaNo.GenerateStatistics
             ' stat24 and rebuildGraphs are not passed on the SQL path.
             Return genStats.GenerateProductStatisticsSQL(dbLocation, NewPeriodYN, fromItem, toItem, maxRecords, currDate)
         ElseIf accessVersion() = 12 Then
@@ -193,7 +193,7 @@ Public Class GenerateStatistics
         'V12 Code
         If isSQLConnection() Then
             'MS SQL Code
-            Dim genStats As New PeachDataServerSQL.GenerateStatistics
+            Dim genStats As New QuasaNo.GenerateStatistics
             ' stat24 and rebuildGraphs are not passed on the SQL path.
             Return genStats.GenerateProductAreaStatisticsSQL(dbLocation, NewPeriodYN, fromItem, toItem, maxRecords, currDate)
         ElseIf accessVersion() = 12 Then
@@ -219,7 +219,7 @@ Public Class GenerateStatistics
         'V12 Code
         If isSQLConnection() Then
             'MS SQL Code
-            Dim genStats As New PeachDataServerSQL.GenerateStatistics
+            Dim genStats As New QuasaNo.GenerateStatistics
             Return genStats.GenerateCustomerBalancesSQL(dbLocation, NewPeriodYN, fromItem, toItem, maxRecords, currDate)
         ElseIf accessVersion() = 12 Then
             Dim genStats As New QuasaNo.GenerateStatistics
@@ -270,7 +270,7 @@ Public Class GenerateStatistics
         'V12 Code
         If isSQLConnection() Then
             'MS SQL Code
-            Dim genStats As New PeachDataServerSQL.GenerateStatistics
+            Dim genStats As New QuasaNo.GenerateStatistics
             Return genStats.GenerateSupplierBalancesSQL(dbLocation, NewPeriodYN, fromItem, toItem, maxRecords, currDate)
         ElseIf accessVersion() = 12 Then
             Dim genStats As New QuasaNo.GenerateStatistics
@@ -294,7 +294,7 @@ Public Class GenerateStatistics
 
         'V12 Code
         If isSQLConnection() Then
-            Dim genStats As New PeachDataServerSQL.GenerateStatistics
+            Dim genStats As New QuasaNo.GenerateStatistics
             Return genStats.GenerateProductOrdersSQL(dbLocation, NewPeriodYN, fromItem, toItem, maxRecords, currDate)
         ElseIf accessVersion() = 12 Then
             Dim genStats As New QuasaNo.GenerateStatistics
@@ -314,7 +314,7 @@ Public Class GenerateStatistics
 
         'V12 Code
         If isSQLConnection() Then
-            Dim genStats As New PeachDataServerSQL.GenerateStatistics
+            Dim genStats As New QuasaNo.GenerateStatistics
             Return genStats.generateBranchTransfersSQL(DBLocation)
         ElseIf accessVersion() = 12 Then
             Dim genStats As New QuasaNo.GenerateStatistics
@@ -354,7 +354,7 @@ Public Class GenerateStatistics
         'V12 Code
         If isSQLConnection() Then
             'MS SQL Code
-            Dim genStats As New PeachDataServerSQL.GenerateStatistics
+            Dim genStats As New QuasaNo.GenerateStatistics
             Return genStats.SetNewPeriod(dblocation)
         ElseIf accessVersion() = 12 Then
             Dim genStats As New QuasaNo.GenerateStatistics
@@ -379,7 +379,7 @@ Public Class GenerateStatistics
         'V12 Code
         If isSQLConnection() Then
             'MS SQL Code
-            Dim genStats As New PeachDataServerSQL.GenerateStatistics
+            Dim genStats As New QuasaNo.GenerateStatistics
             Return genStats.GenerateProductAreaOrdersSQL(dbLocation, NewPeriodYN, fromItem, toItem, maxRecords, currDate)
         ElseIf accessVersion() = 12 Then
             Dim genStats As New QuasaNo.GenerateStatistics
@@ -403,7 +403,7 @@ Public Class GenerateStatistics
         'V12 Code
         If isSQLConnection() Then
             'MS SQL Code
-            Dim genStats As New PeachDataServerSQL.GenerateStatistics
+            Dim genStats As New QuasaNo.GenerateStatistics
             Return genStats.GenerateProductStatisticsSQL(dbLocation, NewPeriodYN, fromItem, toItem, maxRecords, currDate)
         ElseIf accessVersion() = 12 Then
             Dim genStats As New QuasaNo.GenerateStatistics
@@ -452,7 +452,7 @@ Public Class GenerateStatistics
         'V12 Code
         If isSQLConnection() Then
             'MS SQL Code
-            Dim genStats As New PeachDataServerSQL.GenerateStatistics
+            Dim genStats As New QuasaNo.GenerateStatistics
             Return genStats.GenerateProductStatisticsSQL(dbLocation, NewPeriodYN, fromItem, toItem, maxRecords, currDate)
         ElseIf accessVersion() = 12 Then
             Dim genStats As New QuasaNo.GenerateStatistics
@@ -478,7 +478,7 @@ Public Class GenerateStatistics
         'V12 Code
         If isSQLConnection() Then
             'MS SQL Code
-            Dim genStats As New PeachDataServerSQL.GenerateStatistics
+            Dim genStats As New QuasaNo.GenerateStatistics
             Return genStats.GenerateProductStatisticsSQL(dbLocation, NewPeriodYN, fromItem, toItem, maxRecords, currDate)
         ElseIf accessVersion() = 12 Then
             Dim genStats As New QuasaNo.GenerateStatistics
@@ -504,7 +504,7 @@ Public Class GenerateStatistics
         'V12 Code
         If isSQLConnection() Then
             'MS SQL Code
-            Dim genStats As New PeachDataServerSQL.GenerateStatistics
+            Dim genStats As New QuasaNo.GenerateStatistics
             Return genStats.GenerateProductStatisticsSQL(dbLocation, NewPeriodYN, fromItem, toItem, maxRecords, currDate)
         ElseIf accessVersion() = 12 Then
             Dim genStats As New QuasaNo.GenerateStatistics
@@ -530,7 +530,7 @@ Public Class GenerateStatistics
         'V12 Code
         If isSQLConnection() Then
             'MS SQL Code
-            Dim genStats As New PeachDataServerSQL.GenerateStatistics
+            Dim genStats As New QuasaNo.GenerateStatistics
             Return genStats.GenerateProductStatisticsSQL(dbLocation, NewPeriodYN, fromItem, toItem, maxRecords, currDate)
         ElseIf accessVersion() = 12 Then
             Dim genStats As New QuasaNo.GenerateStatistics
@@ -551,7 +551,7 @@ Public Class GenerateStatistics
         'V12 Code
         If isSQLConnection() Then
             'MS SQL Code
-            Dim genStats As New PeachDataServerSQL.GenerateStatistics
+            Dim genStats As New QuasaNo.GenerateStatistics
             Return genStats.generateEOMSummary(dbLocation)
         ElseIf accessVersion() = 12 Then
             Dim genStats As New QuasaNo.GenerateStatistics

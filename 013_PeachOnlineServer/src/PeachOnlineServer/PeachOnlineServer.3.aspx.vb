@@ -33,7 +33,7 @@ Partial Public Class PeachOnlineServer
                     Throw New Exception("No response from Server...")
                 End If
 
-                dataByte = CType(System.Text.Encoding.ASCII.GetBytes(lResults), Byte())
+                dataByte = Convert.FromBase64String(lResults)
                 serverMessage = System.Text.Encoding.ASCII.GetString(dataByte)
             Else
                 dataByte = getbinarydata(fromFolderName, fromFileName, startPos, bufferLen, compressData)

@@ -47,6 +47,11 @@ Partial Public Class PeachOnlineServer
         Return New QuasaNo.JalneRio().GetCustomerPricingDT(CType(s(0), DataTable), CStr(s(1)), CStr(s(2)), CBool(s(3)), CBool(s(4)), CBool(s(5)), CStr(s(6)), CBool(s(7)), CStr(s(8)), CBool(s(9)))
     End Function
 
+    Public Function GetProductDetailsDXObj(ByVal s() As Object) As String
+        Thread.CurrentThread.CurrentCulture = New CultureInfo("en-AU")
+        Return New QuasaNo.JalneRio().GetProductDetailsDX(CStr(s(0)), CStr(s(1)), CStr(s(2)), CStr(s(3)), CStr(s(4)), CBool(s(5)), CStr(s(6)), CStr(s(7)), CBool(s(8)), CStr(s(9)))
+    End Function
+
     Public Function GetCustomerRefPricingDTObj(ByVal s() As Object) As DataTable
         Thread.CurrentThread.CurrentCulture = New CultureInfo("en-AU")
         If isSQLConnection() Then

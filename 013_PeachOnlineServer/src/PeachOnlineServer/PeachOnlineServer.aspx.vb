@@ -370,8 +370,8 @@ Partial Public Class PeachOnlineServer
                         DBConn = readFile(dbConnection2)
                         If DBConn > "" Then
                             DBConn = Trim(DBConn).Replace(Chr(10), "").Replace(Chr(13), "")
-                            If Not Right(DBConn, 1) = "\" Then
-                                DBConn = DBConn & "\"
+                            If Not Right(DBConn, 1) = Path.DirectorySeparatorChar Then
+                                DBConn = DBConn & Path.DirectorySeparatorChar
                             End If
                             If Not System.IO.File.Exists(DBConn & "pbs.mdb") Then
                                 DBConn = ""

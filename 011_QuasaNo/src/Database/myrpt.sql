@@ -1,0 +1,15 @@
+-- Database schema (SQLite DDL in Jet type names) worked out from the code's own use; see mkdata.sh.
+CREATE TABLE MyRpt (
+  UID INTEGER PRIMARY KEY AUTOINCREMENT,
+  RptName TEXT(255) COLLATE NOCASE,
+  rptType TEXT(255) COLLATE NOCASE
+);
+CREATE UNIQUE INDEX "MyRpt.UID" ON MyRpt (UID);
+
+CREATE TABLE RptParam (
+  UID INTEGER PRIMARY KEY AUTOINCREMENT,
+  RptName TEXT(255) COLLATE NOCASE,
+  rptType TEXT(255) COLLATE NOCASE
+);
+CREATE UNIQUE INDEX "RptParam.UID" ON RptParam (UID);
+

@@ -1,0 +1,46 @@
+Imports System.IO
+
+' 012's engine as 013 starts it when SQLConnection.ini names oledb, on a data folder made like 011's (QuasaNoStore).
+' The ini is read from the application's base folder, so the engine runs in an application domain of its own whose
+' base folder holds it; put beside the tests, it would turn every other part's engine to its SQL branches.
+Public Class SqlEditionStore
+    Inherits QuasaNoStore
+
+    Private Shared engine As SqlEditionEngine
+
+    ' The SQL edition's getFunction on this store's data.
+    Public Function S(ParamArray rp() As String) As String
+        SyncLock GetType(SqlEditionStore)
+            If engine Is Nothing Then
+                Dim appBase As String = Path.Combine(Path.GetTempPath(), "peachsql-" & Guid.NewGuid().ToString("N"))
+                Directory.CreateDirectory(appBase)
+                File.WriteAllText(Path.Combine(appBase, "SQLConnection.ini"), "Provider=Microsoft.ACE.OLEDB.12.0;Data Source=c:\pbsvb\pbs.mdb;Persist Security Info=False;" & vbLf)
+                Dim dom As AppDomain = AppDomain.CreateDomain("PeachDataServerSQL", Nothing, New AppDomainSetup With {.ApplicationBase = appBase & "/"})
+                engine = CType(dom.CreateInstanceFromAndUnwrap(GetType(SqlEditionEngine).Assembly.Location, GetType(SqlEditionEngine).FullName), SqlEditionEngine)
+            End If
+        End SyncLock
+        Return engine.F(rp)
+    End Function
+End Class
+
+Public Class SqlEditionEngine
+    Inherits MarshalByRefObject
+
+    Public Sub New()
+        Dim bin As String = Path.GetDirectoryName(GetType(SqlEditionEngine).Assembly.Location)
+        AddHandler AppDomain.CurrentDomain.AssemblyResolve,
+            Function(o, e)
+                Dim f As String = Path.Combine(bin, New Reflection.AssemblyName(e.Name).Name & ".dll")
+                Return If(File.Exists(f), Reflection.Assembly.LoadFrom(f), Nothing)
+            End Function
+    End Sub
+
+    Public Function F(rp() As String) As String
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-GB")
+        Return New PeachDataServerSQL.WelriNia().getFunction(rp)
+    End Function
+
+    Public Overrides Function InitializeLifetimeService() As Object
+        Return Nothing
+    End Function
+End Class
