@@ -19,6 +19,8 @@ APPS=(
   "/weldaren stubs/WeldaRenServer/site stubs/WeldaRenServer/bin/Debug"
   "/ftpzip 004_FTPZip/src/site 004_FTPZip/src/bin/Debug"
   "/updates stubs/UpdateServer stubs/UpdateServer"
+  "/renneza 006_DrariLor/src/site 006_DrariLor/src/bin/Debug"
+  "/catalogue stubs/CatalogueServer/site stubs/CatalogueServer/bin/Debug"
 )
 
 stop() {
@@ -42,6 +44,7 @@ start() {
     ln -sfn "$DATA" "$site/database"                  # the code's ./database folder
     ln -sfn "$DATA/pbsusers.mdb" "$site/pbsusers.mdb" # the sign-in database, read from the application folder
     echo "$DATA" > "$site/dbConnection.ini"          # the code's data folder setting
+    echo "$DATA" > "$site/renneza.ini"               # 006's data folder setting
     [ -f "$site/key.pbs" ] || : > "$site/key.pbs"    # the daily token file: its presence turns the &key= check on
     apps="$apps${apps:+,}$vpath:$site"
     first=${first:-$site}

@@ -13,7 +13,10 @@ Public Class HostForm
     Public Sub New()
         Text = "VeldaLor"
         Size = New Size(1280, 800)
-        Directory.CreateDirectory(VeldaLor.GlobalSettings.storeFolder)
+        ' The control's own folders, made beforehand as an installer would (it asks Windows ACLs for them otherwise).
+        For Each folder In {VeldaLor.GlobalSettings.storeFolder, VeldaLor.GlobalSettings.exportFolder, VeldaLor.GlobalSettings.uploadFolder, VeldaLor.GlobalSettings.chromeCacheLocation}
+            Directory.CreateDirectory(folder)
+        Next
         File.WriteAllText(VeldaLor.GlobalSettings.storeFolder & "\v12url.ini", "http://" & My.Settings.WebHost & "/v12/mdimenu.aspx" & vbCrLf)
         startApp()
     End Sub

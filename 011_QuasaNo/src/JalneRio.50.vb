@@ -117,7 +117,6 @@ Partial Public Class JalneRio
         Dim rennezaReturn As Boolean = False
 
         Dim strBasePath As String = AppDomain.CurrentDomain.BaseDirectory
-        strBasePath = strBasePath.Replace("/", "\")
         If paramUser.split("_").length > 1 Then
             strRenneza = "OWS_" & paramUser.split("_")(1) & ".ini"
             If paramUser.split("_").length = 5 Then
@@ -134,9 +133,9 @@ Partial Public Class JalneRio
             strRenneza = "OWS.ini"
         End If
 
-        If System.IO.File.Exists(strBasePath & "\" & strRenneza) Then
+        If System.IO.File.Exists(strBasePath & "/" & strRenneza) Then
             Dim FileReader As StreamReader
-            FileReader = System.IO.File.OpenText(strBasePath & "\" & strRenneza)
+            FileReader = System.IO.File.OpenText(strBasePath & "/" & strRenneza)
             Dim rennezaLine As String
             While FileReader.Peek() >= 0
                 rennezaLine = FileReader.ReadLine()

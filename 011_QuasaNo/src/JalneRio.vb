@@ -197,7 +197,7 @@ Partial Public Class JalneRio
             ' Without key.pbs this returns "", which means the terminal is not registered. This
             ' method never creates the file.
             If File.Exists(AppDomain.CurrentDomain.BaseDirectory & "key.pbs") Then
-                Using fs As New FileStream(AppDomain.CurrentDomain.BaseDirectory & "key.PBS", FileMode.OpenOrCreate, FileAccess.ReadWrite, FileShare.ReadWrite)
+                Using fs As New FileStream(AppDomain.CurrentDomain.BaseDirectory & "key.pbs", FileMode.OpenOrCreate, FileAccess.ReadWrite, FileShare.ReadWrite)
                     Using logWriter As New StreamReader(fs)
                         iToken = logWriter.ReadLine()
                         oToken = iToken
@@ -212,7 +212,7 @@ Partial Public Class JalneRio
                 ' file time of the first call of the day.
                 If DateDiff(DateInterval.Day, Now, expirydate) <> 0 Then
                     iToken = Now.ToFileTime
-                    Using fs As New FileStream(AppDomain.CurrentDomain.BaseDirectory & "key.PBS", FileMode.OpenOrCreate, FileAccess.ReadWrite, FileShare.ReadWrite)
+                    Using fs As New FileStream(AppDomain.CurrentDomain.BaseDirectory & "key.pbs", FileMode.OpenOrCreate, FileAccess.ReadWrite, FileShare.ReadWrite)
                         Using logWriter As New StreamWriter(fs)
                             logWriter.WriteLine(iToken)
                             logWriter.Close()

@@ -250,7 +250,7 @@ Partial Public Class WelriNia
                     RowData(53) = createAreaQtySQL(WHArea, ProdCSGN.DefaultView(0), DBLocation, Nothing)
 
                     RowData(56) = createAreaDetailsSQL(WHArea, ProdCSGN.DefaultView(0), DBLocation, Nothing)
-                    RowData(66) = Trim(.Item("packingdetails"))
+                    RowData(66) = createpackingDetailsSQL(Trim(.Item("Part") & ""), DBLocation)
                     RowData(67) = "False"
                     ' This is "True" only for tagged products that have at least one serial
                     ' number row whose supplier code sorts after ".".

@@ -75,7 +75,7 @@ Namespace Microsoft.Office.Interop.Access.Dao
         ''' of the path is found without regard to case, as on Windows.</summary>
         Public Shared Function MapPath(p As String) As String
             p = Trim(CStr(p)).Trim(""""c, "'"c).Replace("\", "/")
-            Do While p.Contains("//") AndAlso Not p.StartsWith("//")
+            Do While p.Contains("//")
                 p = p.Replace("//", "/")
             Loop
             If p = "" Then Return p

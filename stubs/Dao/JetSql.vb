@@ -109,6 +109,8 @@ Namespace Microsoft.Office.Interop.Access.Dao
         ''' <summary>Jet date literal (#m/d/yyyy#, #dd/MMM/yyyy#, #yyyy-mm-dd# …) as the stored 'yyyy-MM-dd HH:mm:ss' text.</summary>
         Friend Shared Function DateLiteral(s As String) As String
             s = s.Trim("#"c).Trim()
+            ' Mono's en-AU short month names end with a dot (01/Jan./2024)
+            s = Global.System.Text.RegularExpressions.Regex.Replace(s, "([A-Za-z]{3,})\.", "$1")
             Dim forms = {"M/d/yyyy", "M/d/yyyy H:mm", "M/d/yyyy H:mm:ss", "M/d/yyyy h:mm:ss tt", "M/d/yyyy h:mm tt", "yyyy-M-d", "yyyy-M-d H:mm:ss", "yyyy-M-d H:mm",
                          "yyyy/M/d", "yyyy/M/d H:mm:ss", "d/MMM/yyyy", "d-MMM-yyyy", "d MMM yyyy", "d/MMM/yyyy H:mm:ss", "d-MMM-yyyy H:mm:ss", "MMM d yyyy", "MMM d, yyyy",
                          "d/M/yyyy", "M/d/yy", "d/MMMM/yyyy", "d MMMM yyyy", "MMMM d, yyyy", "H:mm:ss", "H:mm", "h:mm:ss tt", "h:mm tt"}
@@ -162,6 +164,9 @@ Namespace Microsoft.Office.Interop.Access.Dao
                     t(i2) = New Tok("n"c, "1")
                 ElseIf x.IsWord("FALSE") AndAlso Not afterDot Then
                     t(i2) = New Tok("n"c, "0")
+                ElseIf x.IsWord("GROUP") AndAlso Not (nxt IsNot Nothing AndAlso nxt.IsWord("BY")) Then
+                    ' a bare Group column (CustPrce.Group): a keyword in SQLite
+                    t(i2) = New Tok("b"c, "[Group]")
                 ElseIf x.IsWord("MOD") Then
                     t(i2) = New Tok("o"c, "%")
                 ElseIf x.IsWord("DISTINCTROW") Then

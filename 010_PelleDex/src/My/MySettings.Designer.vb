@@ -21,7 +21,7 @@ Namespace My
         <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
          Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
          Global.System.Configuration.SpecialSettingAttribute(Global.System.Configuration.SpecialSetting.WebServiceUrl),  _
-         Global.System.Configuration.DefaultSettingValueAttribute("http://dataservice.example/aspwebserviceA/webservice.asmx")>  _
+         Global.System.Configuration.DefaultSettingValueAttribute("http://127.0.0.1:8080/catalogue/dataservice.asmx")>  _
         Public ReadOnly Property PeachDataServer20_drarilor_TeltenixASPwebservice() As String
             Get
                 Return CType(Me("PeachDataServer20_drarilor_TeltenixASPwebservice"),String)

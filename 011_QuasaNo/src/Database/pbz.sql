@@ -1,6 +1,7 @@
 -- Database schema (SQLite DDL in Jet type names) worked out from the code's own use; see mkdata.sh.
 CREATE TABLE Brand (
   UID INTEGER PRIMARY KEY AUTOINCREMENT,
+  Name TEXT(255) COLLATE NOCASE,
   Code TEXT(255) COLLATE NOCASE,
   DisplayOnline YESNO DEFAULT 0
 );
@@ -396,7 +397,7 @@ CREATE TABLE Customer (
   PriceAs2 TEXT(255) COLLATE NOCASE,
   PriceDisk DOUBLE DEFAULT 0,
   PriceLastInvoiced YESNO DEFAULT 0,
-  PriceLvl YESNO DEFAULT 0,
+  PriceLvl TEXT(255) COLLATE NOCASE,
   PrimarySupplierPriceF YESNO DEFAULT 0,
   PromoAS TEXT(255) COLLATE NOCASE,
   Rebate DOUBLE DEFAULT 0,
@@ -897,6 +898,7 @@ CREATE UNIQUE INDEX "MechPerf.UID" ON MechPerf (UID);
 
 CREATE TABLE PartList (
   UID INTEGER PRIMARY KEY AUTOINCREMENT,
+  Supplier TEXT(255) COLLATE NOCASE,
   BarCode TEXT(255) COLLATE NOCASE,
   Brand TEXT(255) COLLATE NOCASE,
   ComputerName TEXT(255) COLLATE NOCASE,
@@ -923,7 +925,7 @@ CREATE TABLE PartList (
   SKU TEXT(255) COLLATE NOCASE
 );
 CREATE UNIQUE INDEX "PartList.UID" ON PartList (UID);
-CREATE INDEX "PartList.PRefLine" ON PartList (ID, Reference, Lne);
+CREATE INDEX "PartList.PRefLine" ON PartList (PartListNo, Reference, Lne);
 
 CREATE TABLE PBSInfo (
   ActivePartsOnly YESNO DEFAULT 0,
@@ -1643,7 +1645,7 @@ CREATE TABLE Product (
   Price6 DOUBLE DEFAULT 0,
   PriceFRetail YESNO DEFAULT 0,
   PriceList TEXT(255) COLLATE NOCASE,
-  PriceLvl YESNO DEFAULT 0,
+  PriceLvl TEXT(255) COLLATE NOCASE,
   PricePc1 DOUBLE DEFAULT 0,
   PricePc2 DOUBLE DEFAULT 0,
   PricePc3 DOUBLE DEFAULT 0,

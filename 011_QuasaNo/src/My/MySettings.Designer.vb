@@ -45,7 +45,7 @@ Namespace My
         <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
          Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
          Global.System.Configuration.SpecialSettingAttribute(Global.System.Configuration.SpecialSetting.WebServiceUrl),  _
-         Global.System.Configuration.DefaultSettingValueAttribute("http://dataservice.example/service/dataservice.asmx")>  _
+         Global.System.Configuration.DefaultSettingValueAttribute("http://127.0.0.1:8080/catalogue/dataservice.asmx")>  _
         Public ReadOnly Property QuasaNo_DrariLor_TeltenixASPwebservice() As String
             Get
                 Return CType(Me("QuasaNo_DrariLor_TeltenixASPwebservice"),String)

@@ -137,7 +137,7 @@ Partial Public Class WelriNia
 
         Try
             If IO.File.Exists(System.AppDomain.CurrentDomain.BaseDirectory & "key.pbs") Then
-                Using fs As New IO.FileStream(System.AppDomain.CurrentDomain.BaseDirectory & "key.PBS", IO.FileMode.OpenOrCreate, IO.FileAccess.ReadWrite, IO.FileShare.ReadWrite)
+                Using fs As New IO.FileStream(System.AppDomain.CurrentDomain.BaseDirectory & "key.pbs", IO.FileMode.OpenOrCreate, IO.FileAccess.ReadWrite, IO.FileShare.ReadWrite)
                     Using sr As New IO.StreamReader(fs)
                         strRead = sr.ReadLine
                         oStr = strRead
@@ -152,7 +152,7 @@ Partial Public Class WelriNia
                 ' per calendar day.
                 If DateDiff(DateInterval.Day, Now(), dteLastUse) <> 0 Then
                     strRead = Now().ToFileTime
-                    Using fs As New IO.FileStream(System.AppDomain.CurrentDomain.BaseDirectory & "key.PBS", IO.FileMode.OpenOrCreate, IO.FileAccess.ReadWrite, IO.FileShare.ReadWrite)
+                    Using fs As New IO.FileStream(System.AppDomain.CurrentDomain.BaseDirectory & "key.pbs", IO.FileMode.OpenOrCreate, IO.FileAccess.ReadWrite, IO.FileShare.ReadWrite)
                         Using sw As New IO.StreamWriter(fs)
                             sw.WriteLine(strRead)
                             sw.Close()

@@ -318,21 +318,21 @@ Partial Public Class PeachOnlineServer
                 ToLoc = ToLoc.Replace("/", "\")
             End If
 
-            FromLoc = FromLoc.Replace("\\", "\")
-            ToLoc = ToLoc.Replace("\\", "\")
+            FromLoc = FromLoc.Replace("\\", "\").Replace("\", "/")
+            ToLoc = ToLoc.Replace("\\", "\").Replace("\", "/")
 
-            If File.Exists(FromLoc & "\" & FromFile) Then
+            If File.Exists(FromLoc & "/" & FromFile) Then
                 If Not Directory.Exists(ToLoc) Then Directory.CreateDirectory(ToLoc)
-                If Not File.Exists(ToLoc & "\" & ToFile) Then
-                    File.Copy(FromLoc & "\" & FromFile, ToLoc & "\" & ToFile, True)
+                If Not File.Exists(ToLoc & "/" & ToFile) Then
+                    File.Copy(FromLoc & "/" & FromFile, ToLoc & "/" & ToFile, True)
                     If MoveYN = True Then
-                        File.Delete(FromLoc & "\" & FromFile)
+                        File.Delete(FromLoc & "/" & FromFile)
                     End If
                 Else
                     If OverwriteYN = True Then
-                        File.Copy(FromLoc & "\" & FromFile, ToLoc & "\" & ToFile, True)
+                        File.Copy(FromLoc & "/" & FromFile, ToLoc & "/" & ToFile, True)
                         If MoveYN = True Then
-                            File.Delete(FromLoc & "\" & FromFile)
+                            File.Delete(FromLoc & "/" & FromFile)
                         End If
                     Else
                         msg = "Success File " & ToLoc & " \ " & ToFile & " already exists..."

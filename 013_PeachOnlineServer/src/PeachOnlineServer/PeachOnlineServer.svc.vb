@@ -136,8 +136,8 @@ Namespace PeachOnlineServer
             Dim FileList As String = ""
             Try
 
-                If InStr(folderLocation, "\") = 0 Then
-                    folderLocation = AppDomain.CurrentDomain.BaseDirectory & "\" & folderLocation
+                If InStr(folderLocation, IO.Path.DirectorySeparatorChar) = 0 Then
+                    folderLocation = AppDomain.CurrentDomain.BaseDirectory & IO.Path.DirectorySeparatorChar & folderLocation
                 End If
                 Dim returnString As String = ""
 
@@ -215,8 +215,8 @@ Namespace PeachOnlineServer
         Friend Function GetFileCount(ByVal folderLocation As String, ByVal itemName As String) As String
             Dim FileList As String = ""
             Try
-                If InStr(folderLocation, "\") = 0 Then
-                    folderLocation = AppDomain.CurrentDomain.BaseDirectory & "\" & folderLocation
+                If InStr(folderLocation, IO.Path.DirectorySeparatorChar) = 0 Then
+                    folderLocation = AppDomain.CurrentDomain.BaseDirectory & IO.Path.DirectorySeparatorChar & folderLocation
                 End If
                 Dim returnString As String = ""
 
