@@ -165,7 +165,7 @@ Public Class CartonLabels
         pbsDB = DBLocation & "\Pbs.mdb"
         pboDB = DBLocation & "\Pbo.mdb"
         Dim rptss As XmlDocument = New XmlDocument
-        rptss.Load(reportFileName)
+        rptss.LoadXml(IO.File.ReadAllText(reportFileName))
         Dim i As Integer
         Dim elemList As XmlNodeList = rptss.GetElementsByTagName("CommandText")
         Dim DataSourceName As XmlNodeList = rptss.GetElementsByTagName("DataSourceName")

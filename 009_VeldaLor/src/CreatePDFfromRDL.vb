@@ -97,7 +97,7 @@ Public Class CreatePDFfromRDL
     Public Function savePDF(ByVal ds As DataSet, ByVal reportFileName As String, ByVal previewYN As Boolean)
         '   \\\ Get print layout RDL - make temp copy. Avoids file lock if accessed elsewhere \\\\\\
         Dim xmlBatchSelection As New XmlDocument
-        xmlBatchSelection.Load(reportFileName)
+        xmlBatchSelection.LoadXml(IO.File.ReadAllText(reportFileName))
         Dim inXML1 As String = "=Switch(First(Fields!pmtmethod.Value, 'pbstrans') = '1','Cash', First(Fields!pmtmethod.Value, 'pbstrans') = '2','EFTPos', First(Fields!pmtmethod.Value, 'pbstrans') = '3','BankCard', First(Fields!pmtmethod.Value, 'pbstrans') = '4','MasterCard', First(Fields!pmtmethod.Value, 'pbstrans') = '5','Visa', First(Fields!pmtmethod.Value, 'pbstrans') = '6', 'Amex/Other', First(Fields!pmtmethod.Value, 'pbstrans')  = '7','Direct Payment', First(Fields!pmtmethod.Value, 'pbstrans') = '8', 'Cheque',  First(Fields!pmtmethod.Value, 'pbstrans') = '9', 'Account')".Replace("'", """")
         Dim inXML2 As String = "=Switch(First(Fields!pmtmethod.Value, 'pbstrans') = '1', 'Cash', First(Fields!pmtmethod.Value, 'pbstrans') = '2', 'EFTPos', First(Fields!pmtmethod.Value, 'pbstrans') = '3', 'BankCard', First(Fields!pmtmethod.Value, 'pbstrans') = '4', 'MasterCard', First(Fields!pmtmethod.Value, 'pbstrans') = '5', 'Visa', First(Fields!pmtmethod.Value, 'pbstrans') = '6', 'Amex/Other', First(Fields!pmtmethod.Value, 'pbstrans') = '7', 'Direct Payment', First(Fields!pmtmethod.Value, 'pbstrans') = '8', 'Cheque', First(Fields!pmtmethod.Value, 'pbstrans') = '9', 'Account')".Replace("'", """")
         Dim outXML As String = "=First(Fields!pmtmethod.Value, 'pbstrans')".Replace("'", """")
@@ -143,7 +143,7 @@ Public Class CreatePDFfromRDL
         pboDB = PbsvbFolder & "\Pbo.mdb"
         '\\\\\\ Open RDL to get commandtext \\\\\\\\\\\\\\\\\
         Dim xmlPrintLines As New XmlDocument
-        xmlPrintLines.Load(reportFileName)
+        xmlPrintLines.LoadXml(IO.File.ReadAllText(reportFileName))
 
         '\\\\ Identify table names needed \\\\
         Dim nl As XmlNodeList = xmlPrintLines.GetElementsByTagName("CommandText")

@@ -256,7 +256,7 @@ Public Class LabelPrinting
 
         Dim xd As Xml.XmlDocument = New Xml.XmlDocument()
 
-        xd.Load(reportFileName)
+        xd.LoadXml(IO.File.ReadAllText(reportFileName))
         Dim xeList As Xml.XmlNodeList = xd.GetElementsByTagName("CommandText")
         Dim xeList2 As Xml.XmlNodeList = xd.GetElementsByTagName("DataSourceName")
 
@@ -751,7 +751,7 @@ Public Class LabelPrinting
         Dim doc As Xml.XmlDocument
         Dim rptDataTable As New DataTable
         doc = New Xml.XmlDocument()
-        doc.Load(reportFileName)
+        doc.LoadXml(IO.File.ReadAllText(reportFileName))
 
         Dim i = 0
         For i = 0 To ds.Tables.Count - 1

@@ -584,7 +584,7 @@ Begin:
 
             If lastClear = clearAsAtFlag Then Return False
             Dim cacheStore As CacheStorage = Me.Browser1.CacheStorage
-            cacheStore.ClearCache(AddressOf afterCacheClearedAction)
+            cacheStore.ClearCache(Sub() afterCacheClearedAction(clearAsAtFlag))
 
             Return True
 

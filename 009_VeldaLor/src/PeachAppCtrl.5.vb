@@ -7,7 +7,7 @@ Partial Public Class PeachAppCtrl
     Inherits System.Windows.Forms.UserControl
 
     Private Browser1 As DotNetBrowser.Browser
-    Private printingList As List(Of String)
+    Private printingList As New List(Of String)
     Private returnResults As String
 
     Private activeServerURL As String

@@ -67,35 +67,35 @@ Partial Public Class PeachAppCtrl
     'SILENT PRINTING EVENTS
 #Region " Silent Printing Events"
 
-    Dim WithEvents silentPrintRDL As SilentPrinting    'Create a new instance of the .net report class so we can print or export to pdf from rdl files
+    Dim WithEvents silentPrintRDL As New SilentPrinting    'Create a new instance of the .net report class so we can print or export to pdf from rdl files
 
 #End Region
 
-    Private WithEvents xlReport As PrintXLReport
+    Private WithEvents xlReport As New PrintXLReport
 
 #Region "PreviewRDLasPDF"
 
-    Private WithEvents previewPDF As CreatePDFfromRDL
+    Private WithEvents previewPDF As New CreatePDFfromRDL
 
 #End Region
 
 #Region "PrintSpecialPDFReport"
 
-    Private WithEvents previewSpecialPDF As PrintDoc
+    Private WithEvents previewSpecialPDF As New PrintDoc
 
 #End Region
 
     'DOWNLOAD THE RDLS
 #Region "Download the Rdls"
-    Private WithEvents downloadFiles As DownloadRDLs
+    Private WithEvents downloadFiles As New DownloadRDLs
 #End Region
 
 #Region "RDL Statement"
-    Private WithEvents previewStatement As Statements
+    Private WithEvents previewStatement As New Statements
 #End Region
 
-    Private WithEvents labelPrintRDL As LabelPrinting    'Create a new instance of the .net report class so we can print or export to pdf from rdl files
+    Private WithEvents labelPrintRDL As New LabelPrinting    'Create a new instance of the .net report class so we can print or export to pdf from rdl files
 
-    Private WithEvents catronlabelPrintRDL As CartonLabels
+    Private WithEvents catronlabelPrintRDL As New CartonLabels
 
 End Class

@@ -117,7 +117,7 @@ Public Class PrintDoc
         pbsDB = PbsvbFolder & "\Pbs.mdb"
         pboDB = PbsvbFolder & "\Pbo.mdb"
         Dim doc As XmlDocument = New XmlDocument
-        doc.Load(reportFileName)
+        doc.LoadXml(IO.File.ReadAllText(reportFileName))
         Dim nodeList As XmlNodeList = doc.GetElementsByTagName("CommandText")
         Dim dbFieldNodeList As XmlNodeList = doc.GetElementsByTagName("DataSourceName")
         Dim PageHeight As XmlNodeList = doc.GetElementsByTagName("PageHeight")

@@ -183,7 +183,7 @@ Public Class SilentPrinting
 
         Dim BatchNo As Integer = 0
         Dim doc As New XmlDocument()
-        doc.Load(reportFileName)
+        doc.LoadXml(IO.File.ReadAllText(reportFileName))
         UpToStepNo = "Creating Document: #2"
         Dim nodeListCMD As XmlNodeList = doc.GetElementsByTagName("CommandText")
         Dim nodeListDBName As XmlNodeList = doc.GetElementsByTagName("DataSourceName")
@@ -674,7 +674,7 @@ Public Class SilentPrinting
     ''' </summary>
     Public Function loadReportDef(ByVal reportFileName As String) As System.IO.MemoryStream
         Dim doc As New XmlDocument()
-        doc.Load(reportFileName)
+        doc.LoadXml(IO.File.ReadAllText(reportFileName))
 
         Dim oldPmth As String = "=Switch(First(Fields!pmtmethod.Value, 'pbstrans') = '1','Cash', First(Fields!pmtmethod.Value, 'pbstrans') = '2','EFTPos', First(Fields!pmtmethod.Value, 'pbstrans') = '3','BankCard', First(Fields!pmtmethod.Value, 'pbstrans') = '4','MasterCard', First(Fields!pmtmethod.Value, 'pbstrans') = '5','Visa', First(Fields!pmtmethod.Value, 'pbstrans') = '6', 'Amex/Other', First(Fields!pmtmethod.Value, 'pbstrans')  = '7','Direct Payment', First(Fields!pmtmethod.Value, 'pbstrans') = '8', 'Cheque',  First(Fields!pmtmethod.Value, 'pbstrans') = '9', 'Account')".Replace("'", """")
         Dim oldPmth1 As String = "=Switch(First(Fields!pmtmethod.Value, 'pbstrans') = '1', 'Cash', First(Fields!pmtmethod.Value, 'pbstrans') = '2', 'EFTPos', First(Fields!pmtmethod.Value, 'pbstrans') = '3', 'BankCard', First(Fields!pmtmethod.Value, 'pbstrans') = '4', 'MasterCard', First(Fields!pmtmethod.Value, 'pbstrans') = '5', 'Visa', First(Fields!pmtmethod.Value, 'pbstrans') = '6', 'Amex/Other', First(Fields!pmtmethod.Value, 'pbstrans') = '7', 'Direct Payment', First(Fields!pmtmethod.Value, 'pbstrans') = '8', 'Cheque', First(Fields!pmtmethod.Value, 'pbstrans') = '9', 'Account')".Replace("'", """")

@@ -814,7 +814,7 @@ Class DeleteRFC
         Else
             If UpdateCounter = -1 Then
                 writeD("Update Info set RecBatchNo=RecBatchNo + 1")
-                writeD("Update Info set LastPostingUID=LastPostingUID + 1")
+                writeD("Update BusInfo set LastPostingUID=LastPostingUID + 1")
                 recBatchNo = Val(getD("Select RecBatchNo from Info", dbLocation, "").Tables(0).Rows(0).Item("RecBatchNo"))
             Else
                 recBatchNo = Val(getD("Select RecBatchNo from Info", dbLocation, "").Tables(0).Rows(0).Item("RecBatchNo")) + 1

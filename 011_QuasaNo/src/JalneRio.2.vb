@@ -474,7 +474,7 @@ Partial Public Class JalneRio
                 Dim str As String = rp(2)
                 Dim sh As String = ""
                 If av > 3 Then sh = rp(3)
-                s = saveExcelFileDX(fln, str, sh)
+                s = saveExcelFileDX(str, fln, sh)
                 threadResult = s
                 Return s
             End If

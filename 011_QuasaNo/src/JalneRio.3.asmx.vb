@@ -75,20 +75,20 @@ Partial Public Class JalneRio
             End If
             fromLocation = fromLocation.Replace("\\", "\")
             toLocation = toLocation.Replace("\\", "\")
-            If System.IO.File.Exists(fromLocation + "\" + FromFile) Then
+            If System.IO.File.Exists(fromLocation + "/" + FromFile) Then
                 If Not (System.IO.Directory.Exists(toLocation)) Then
                     System.IO.Directory.CreateDirectory(toLocation)
                 End If
-                If Not (System.IO.File.Exists(toLocation + "\" + ToFile)) Then
-                    System.IO.File.Copy(fromLocation + "\" + FromFile, toLocation + "\" + ToFile, True)
+                If Not (System.IO.File.Exists(toLocation + "/" + ToFile)) Then
+                    System.IO.File.Copy(fromLocation + "/" + FromFile, toLocation + "/" + ToFile, True)
                     If MoveYN = True Then
-                        System.IO.File.Delete(fromLocation + "\" + FromFile)
+                        System.IO.File.Delete(fromLocation + "/" + FromFile)
                     End If
                 Else
                     If OverwriteYN = True Then
-                        System.IO.File.Copy(fromLocation + "\" + FromFile, toLocation + "\" + ToFile, True)
+                        System.IO.File.Copy(fromLocation + "/" + FromFile, toLocation + "/" + ToFile, True)
                         If MoveYN = True Then
-                            System.IO.File.Delete(fromLocation + "\" + FromFile)
+                            System.IO.File.Delete(fromLocation + "/" + FromFile)
                         End If
                     Else
                         result = "Success File " & toLocation & " \ " & ToFile & " already exists..."

@@ -662,7 +662,7 @@ Partial Public Class JalneRio
                 '
                 ' Attempt to obtain excusive LOCK....
                 '
-                Using _LOCK As New FileStream(DBLocation & "/PBSPost.LOG", FileMode.Append, FileAccess.Write, FileShare.Read)
+                Using _LOCK As New FileStream(DBLocation.Replace("\", "/") & "/PBSPost.LOG", FileMode.Append, FileAccess.Write, FileShare.Read)
                     ' The line is flushed and the writer closed before leaving, so it is on disk
                     ' before the stream and its lock are released.
                     Dim _File As New StreamWriter(_LOCK)

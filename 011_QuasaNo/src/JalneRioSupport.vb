@@ -8,7 +8,7 @@ Partial Public Class JalneRio
     Friend Function GetFileListDX(folderLocation As String, itemName As String, Optional showProperties As Boolean = True, Optional diskdata As Boolean = False) As String
         Dim result As String = ""
         Try
-            If InStr(folderLocation, "\") = 0 Then folderLocation = System.AppDomain.CurrentDomain.BaseDirectory & "\" & folderLocation
+            If InStr(folderLocation.Replace("/", "\"), "\") = 0 Then folderLocation = System.AppDomain.CurrentDomain.BaseDirectory & "\" & folderLocation
             Dim dir As New IO.DirectoryInfo(folderLocation)
             Dim files As New List(Of IO.FileInfo)
             Dim items() As String = itemName.Replace("/", "").Replace("\", "").Split(","c)
@@ -64,7 +64,7 @@ Partial Public Class JalneRio
 
     Friend Function GetFileCount(folderLocation As String, itemName As String) As String
         Try
-            If InStr(folderLocation, "\") = 0 Then folderLocation = System.AppDomain.CurrentDomain.BaseDirectory & "\" & folderLocation
+            If InStr(folderLocation.Replace("/", "\"), "\") = 0 Then folderLocation = System.AppDomain.CurrentDomain.BaseDirectory & "\" & folderLocation
             Dim dir As New IO.DirectoryInfo(folderLocation)
             Dim pattern As String = "*"
             If itemName.Length > 0 Then pattern = itemName

@@ -144,10 +144,10 @@ Partial Public Class JalneRio
 
             Dim appPath0 As String = System.AppDomain.CurrentDomain.BaseDirectory
             Dim report1 As LocalReport = New LocalReport()
-            report1.ReportPath = appPath0 & "PeachReports\" & reportName & ".rdl"
+            report1.ReportPath = appPath0 & "PeachReports/" & reportName & ".rdl"
             Dim doc As New XmlDocument
             doc.XmlResolver = Nothing
-            doc.Load(appPath0 & "PeachReports\" & reportName & ".rdl")
+            doc.Load(appPath0 & "PeachReports/" & reportName & ".rdl")
             Dim xmlNL As XmlNodeList = doc.GetElementsByTagName("CommandText")
             Dim thisNode As Object
             Dim query As String

@@ -146,12 +146,19 @@ Namespace Microsoft.Office.Interop.Access.Dao
         End Sub
 
         Private Shared Sub EndTrans(sql As String)
-            For Each c In OpenFiles.Values.ToList()
-                If c.TransDepth >= _depth Then
-                    Run(c, sql)
+            ' A connection that read another file through ATTACH holds it until its own transaction ends, so the files
+            ' are ended in the order that frees each other: those that can end at once first, then the rest.
+            Dim pending = OpenFiles.Values.Where(Function(x) x.TransDepth >= _depth).ToList()
+            Do While pending.Count > 0
+                Dim done = pending.Where(Function(x) TryRun(x, sql)).ToList()
+                If done.Count = 0 Then Run(pending(0), sql) : done.Add(pending(0))
+                For Each c In done
                     c.TransDepth = _depth - 1
                     c.Touch()
-                End If
+                    pending.Remove(c)
+                Next
+            Loop
+            For Each c In OpenFiles.Values.ToList()
                 If c.Users <= 0 AndAlso c.TransDepth = 0 Then
                     c.Users = 1
                     CloseFile(c)
@@ -159,6 +166,22 @@ Namespace Microsoft.Office.Interop.Access.Dao
             Next
             _depth -= 1
         End Sub
+
+        ''' <summary>Runs a statement that must not wait for a lock: False when another connection holds the file.</summary>
+        Private Shared Function TryRun(c As JetConnection, sql As String) As Boolean
+            Run(c, "PRAGMA busy_timeout=0")
+            Try
+                Using cmd = MakeCommand(c, sql, Nothing)
+                    cmd.CommandTimeout = 0
+                    cmd.ExecuteNonQuery()
+                End Using
+                Return True
+            Catch ex As SqliteException When ex.ErrorCode = SQLiteErrorCode.Busy OrElse ex.ErrorCode = SQLiteErrorCode.Locked
+                Return False
+            Finally
+                Run(c, "PRAGMA busy_timeout=30000")
+            End Try
+        End Function
 
         Public Shared Function Run(c As JetConnection, sql As String, ParamArray args() As Object) As Integer
             Using cmd = MakeCommand(c, sql, args)

@@ -179,6 +179,10 @@ Namespace Microsoft.Office.Interop.Access.Dao
                         If depth < 0 OrElse (depth = 0 AndAlso (t(k).IsWord("AND", "OR", "ORDER", "GROUP", "HAVING", "WHERE", "UNION") OrElse t(k).IsOp(","))) Then Exit For
                         If t(k).Kind = "s"c Then t(k) = New Tok("s"c, t(k).Text.Replace("*", "%").Replace("?", "_"))
                     Next
+                ElseIf (x.Kind = "w"c OrElse x.Kind = "b"c) AndAlso nxt IsNot Nothing AndAlso nxt.IsWord("IN") AndAlso i2 + 4 < t.Count AndAlso t(i2 + 2).Kind = "w"c AndAlso t(i2 + 3).IsOp(".") AndAlso t(i2 + 4).IsWord("mdb") Then
+                    ' table IN name.mdb, unquoted: Jet finds it from the current folder
+                    t(i2 + 2) = New Tok("s"c, "'" & t(i2 + 2).Text & ".mdb'")
+                    t.RemoveRange(i2 + 3, 2) : Continue While
                 ElseIf (x.Kind = "w"c OrElse x.Kind = "b"c) AndAlso nxt IsNot Nothing AndAlso nxt.IsWord("IN") AndAlso i2 + 2 < t.Count AndAlso t(i2 + 2).Kind = "s"c Then
                     ' table IN 'file' → alias.table
                     Dim file = t(i2 + 2).Name

@@ -19,6 +19,7 @@ Namespace Microsoft.Office.Interop.Access.Dao
         Friend Decls As New List(Of String)
         Private _rows As List(Of RsRow)
         Private _pos As Integer
+        Private _deleted As Boolean   ' the current row was deleted: the next MoveNext may reach EOF without error, as in DAO
         Private _loadedAt As Integer = -1
         Private _index As String = ""
         Private _keyCols As New List(Of Integer)
@@ -295,7 +296,8 @@ Namespace Microsoft.Office.Interop.Access.Dao
         End Sub
         Public Sub MoveNext()
             CheckEdit()
-            If EOF Then Throw New JetException(3021, "No current record.")
+            If EOF AndAlso Not _deleted Then Throw New JetException(3021, "No current record.")
+            _deleted = False
             _pos += 1
         End Sub
         Public Sub MovePrevious()
@@ -482,6 +484,7 @@ Namespace Microsoft.Office.Interop.Access.Dao
             ' DAO: the deleted row stays current (and invalid) until the next move; here the next row moves into its place.
             _rows.RemoveAt(_pos)
             _pos -= 1
+            _deleted = True
             _db.C.Touch()
             If _isTable Then _loadedAt = _db.C.ChangeCount
         End Sub

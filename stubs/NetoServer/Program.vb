@@ -3,7 +3,7 @@
 ' Add<Entity> to put records in. It keeps what it is sent: Get<Entity> lists the records whose fields match the Filter
 ' (a value or a list of values; DatePlacedFrom/To on DatePlaced), Update<Entity> sets the fields sent on the record of
 ' the same key (OrderID, SKU, Username, WarehouseID) or adds it.
-' Usage: mono NetoServer.exe [port] [apikey]   (default 8093 neto_local; the setting NetoApiUrl points at it)
+' Usage: mono NetoServer.exe [port] [apikey]   (default 8193 neto_local; the setting NetoApiUrl points at it)
 Imports System.IO
 Imports System.Net
 Imports System.Web.Script.Serialization
@@ -15,7 +15,7 @@ Module Program
     Private apiKey As String = "neto_local"
 
     Sub Main(args As String())
-        Dim port As String = If(args.Length > 0, args(0), "8093")
+        Dim port As String = If(args.Length > 0, args(0), "8193")
         If args.Length > 1 Then apiKey = args(1)
         Dim listener As New HttpListener
         listener.Prefixes.Add("http://127.0.0.1:" & port & "/")

@@ -84,7 +84,7 @@ Namespace Global.System.Data.OleDb
         End Sub
 
         Protected Overrides Sub Dispose(disposing As Boolean)
-            Close()
+            If disposing Then Close()
             MyBase.Dispose(disposing)
         End Sub
 

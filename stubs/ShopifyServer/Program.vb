@@ -3,7 +3,7 @@
 ' location_ids, inventory_item_ids; paged by limit with a Link rel="next" header), <resource>/count.json, and GraphQL
 ' tagsAdd on orders. It keeps what is posted to it (POST <resource>.json {"order": {...}} creates an order) and answers
 ' from it; tags added by tagsAdd are kept on the order.
-' Usage: mono ShopifyServer.exe [port] [username] [password]   (default 8094 shop_user shop_pass; the store URL
+' Usage: mono ShopifyServer.exe [port] [username] [password]   (default 8194 shop_user shop_pass; the store URL
 ' shopifyServerURL of a request is http://127.0.0.1:<port>/admin/api/2023-01; GraphQL takes the password as token)
 Imports System.IO
 Imports System.Net
@@ -17,7 +17,7 @@ Module Program
     Private lastId As Long = 1000
 
     Sub Main(args As String())
-        Dim port As String = If(args.Length > 0, args(0), "8094")
+        Dim port As String = If(args.Length > 0, args(0), "8194")
         If args.Length > 2 Then user = args(1) : pass = args(2)
         Dim listener As New HttpListener
         listener.Prefixes.Add("http://127.0.0.1:" & port & "/")

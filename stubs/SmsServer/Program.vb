@@ -2,7 +2,7 @@
 ' POST /sms/send and /sms/price (a "messages" list of body/to/from/custom_string), GET /statistics/sms and /account.
 ' It prices each message by its 160-character parts, keeps the messages sent, takes their price off the account
 ' balance and counts them in the statistics; a number that is not digits (with an optional +) is refused.
-' Usage: mono SmsServer.exe [port] [username] [api_key] [balance]   (default 8095 sms_user sms_key 10.00; the API
+' Usage: mono SmsServer.exe [port] [username] [api_key] [balance]   (default 8195 sms_user sms_key 10.00; the API
 ' address of a request is http://127.0.0.1:<port>)
 Imports System.IO
 Imports System.Net
@@ -17,7 +17,7 @@ Module Program
     Private balance As Decimal = 10D
 
     Sub Main(args As String())
-        Dim port As String = If(args.Length > 0, args(0), "8095")
+        Dim port As String = If(args.Length > 0, args(0), "8195")
         If args.Length > 2 Then user = args(1) : apiKey = args(2)
         If args.Length > 3 Then balance = CDec(args(3))
         Dim listener As New HttpListener

@@ -24,7 +24,11 @@ Public Class Online
     Private Shared Function OpenDb(path As String) As DAO.Database
         Dim isStats As Boolean = IO.Path.GetFileName(path.Replace("\", "/")).ToLower() = "bradezastats.mdb"
         Dim db As DAO.Database
-        If isStats AndAlso Not IO.File.Exists(path.Replace("\", "/")) Then
+        Dim file As String = path.Replace("\", "/")
+        Dim dir As String = IO.Path.GetDirectoryName(file)
+        ' the file is found without regard to case, as the engine finds it
+        Dim exists As Boolean = IO.Directory.Exists(dir) AndAlso IO.Directory.GetFiles(dir).Any(Function(x) String.Equals(IO.Path.GetFileName(x), IO.Path.GetFileName(file), StringComparison.OrdinalIgnoreCase))
+        If isStats AndAlso Not exists Then
             db = Engine.CreateDatabase(path, ";LANGID=0x0409;CP=1252;COUNTRY=0")
             For Each ddl As String In StatsTables
                 db.Execute(ddl)

@@ -2,7 +2,7 @@
 ' (system_status, orders, customers, products, orders/batch). It keeps what is posted to it (orders, customers and
 ' products are created with POST /<resource>) and answers from it: lists filtered by include/status/after/before and
 ' paged by page/per_page; a batch update sets the status and meta_data of the orders it names.
-' Usage: mono WooServer.exe [port] [consumer_key] [consumer_secret]   (default 8092 ck_local cs_local; the store URL
+' Usage: mono WooServer.exe [port] [consumer_key] [consumer_secret]   (default 8192 ck_local cs_local; the store URL
 ' wooServerURL of a request is http://127.0.0.1:<port>/wp-json/wc/v3)
 Imports System.IO
 Imports System.Net
@@ -15,7 +15,7 @@ Module Program
     Private lastId As Integer = 100
 
     Sub Main(args As String())
-        Dim port As String = If(args.Length > 0, args(0), "8092")
+        Dim port As String = If(args.Length > 0, args(0), "8192")
         If args.Length > 2 Then key = args(1) : secret = args(2)
         Dim listener As New HttpListener
         listener.Prefixes.Add("http://127.0.0.1:" & port & "/")
@@ -91,8 +91,26 @@ Module Program
         If Not o.ContainsKey("date_created") Then o("date_created") = Now.ToString("s")
         If Not o.ContainsKey("status") Then o("status") = "pending"
         If Not o.ContainsKey("meta_data") Then o("meta_data") = New Object() {}
+        ' Like the store, an order carries every address and line field ("" when not given) and ids on its lines.
+        If items Is List("orders") Then
+            o("billing") = Complete(o, "billing", "first_name,last_name,company,address_1,address_2,city,state,postcode,country,email,phone")
+            o("shipping") = Complete(o, "shipping", "first_name,last_name,company,address_1,address_2,city,state,postcode,country,phone")
+            Dim lines As Object() = If(o.ContainsKey("line_items"), CType(o("line_items"), Object()), New Object() {})
+            o("line_items") = lines.Select(Function(l) Complete(New Dictionary(Of String, Object) From {{"l", l}}, "l", "id,name,product_id,variation_id,quantity,tax_class,subtotal,subtotal_tax,total,total_tax,sku,price")).ToArray
+            For Each l As Dictionary(Of String, Object) In CType(o("line_items"), Object())
+                lastId += 1 : l("id") = lastId
+            Next
+        End If
         items.Add(o)
         Return o
+    End Function
+
+    Private Function Complete(o As Dictionary(Of String, Object), name As String, fields As String) As Dictionary(Of String, Object)
+        Dim d As Dictionary(Of String, Object) = If(o.ContainsKey(name), CType(o(name), Dictionary(Of String, Object)), New Dictionary(Of String, Object))
+        For Each f In fields.Split(","c)
+            If Not d.ContainsKey(f) OrElse d(f) Is Nothing Then d(f) = ""
+        Next
+        Return d
     End Function
 
     ' Sets the fields sent on the item with the same id; meta_data entries replace those of the same key.
@@ -104,6 +122,7 @@ Module Program
                 Dim meta = CType(found("meta_data"), Object()).Cast(Of Dictionary(Of String, Object)).ToList
                 For Each m As Dictionary(Of String, Object) In CType(kv.Value, Object())
                     meta.RemoveAll(Function(x) x("key") & "" = m("key") & "")
+                    lastId += 1 : m("id") = lastId
                     meta.Add(m)
                 Next
                 found("meta_data") = meta.ToArray

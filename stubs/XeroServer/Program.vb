@@ -1,7 +1,7 @@
 ' Stand-in for the Xero API (api.xero.com) and sign-in (identity.xero.com) servers, answering on 127.0.0.1 only the
 ' endpoints 008 PeachReportService calls: it keeps what is put to it (ManualJournals, Invoices, CreditNotes, Payments,
 ' Contacts, Accounts) and lists it back, and issues tokens for the code and refresh-token grants.
-' Usage: mono XeroServer.exe [port]   (default 8091; settings XeroApiUrl/XeroIdentityUrl point at it)
+' Usage: mono XeroServer.exe [port]   (default 8191; settings XeroApiUrl/XeroIdentityUrl point at it)
 Imports System.IO
 Imports System.Net
 Imports System.Web.Script.Serialization
@@ -12,7 +12,7 @@ Module Program
     Private tokenNo As Integer
 
     Sub Main(args As String())
-        Dim port As String = If(args.Length > 0, args(0), "8091")
+        Dim port As String = If(args.Length > 0, args(0), "8191")
         Dim listener As New HttpListener
         listener.Prefixes.Add("http://127.0.0.1:" & port & "/")
         listener.Start()

@@ -35,9 +35,15 @@ Public Class SqlEditionEngine
             End Function
     End Sub
 
+    ' Engines are kept: a connection a job leaves open would otherwise be closed by the OleDb stand-in's
+    ' finalizer, on the finalizer thread, while later jobs use the same file.
+    Private ReadOnly engines As New List(Of Object)
+
     Public Function F(rp() As String) As String
         Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-GB")
-        Return New PeachDataServerSQL.WelriNia().getFunction(rp)
+        Dim w As New PeachDataServerSQL.WelriNia()
+        engines.Add(w)
+        Return w.getFunction(rp)
     End Function
 
     Public Overrides Function InitializeLifetimeService() As Object

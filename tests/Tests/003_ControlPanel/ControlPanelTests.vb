@@ -1,0 +1,133 @@
+Imports System.Reflection
+
+' 003: the control panel's views placed on a form, on a data folder made from the schema.
+<Collection("001 and 003 forms")>
+Public Class ControlPanelTests
+
+    ' The view as ControlPanel places it: the data folder and server handed on through share.
+    Private Shared Function Open(Of T As {Control, New})(dir As String, Optional server As String = "") As T
+        ControlPanel.share.share_dbLocation = dir
+        ControlPanel.share.share_serverIP = server
+        Dim v As New T
+        Dim f As New Form With {.ClientSize = v.Size}
+        f.Controls.Add(v)
+        f.Show()
+        Application.DoEvents()
+        Return v
+    End Function
+
+    Private Shared Sub Click(c As Control)
+        GetType(Control).GetMethod("OnClick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(c, {EventArgs.Empty})
+    End Sub
+
+    ' The setup options read by getInfoFields: the SetupOpt rows of the template in \pbsvb.
+    Private Shared Function Store() As String
+        Dim dir As String = DataFolder.Make()
+        IO.Directory.CreateDirectory("/pbsvb")
+        IO.File.Copy(dir & "/pbz.mdb", "/pbsvb/pbz.mdb", True)
+        Try
+            DataFolder.Exec("/pbsvb/pbz.mdb", "ALTER TABLE SetupOpt ADD COLUMN DataField TEXT(50)")
+        Catch ex As Exception ' the schema holds it already
+        End Try
+        DataFolder.Exec("/pbsvb/pbz.mdb", "INSERT INTO SetupOpt (Category, Description, SortOrder, DataField) VALUES ('Business', 'Business Name', '1', 'Name')")
+        DataFolder.Exec(dir & "/pbs.mdb", "UPDATE Info SET Name = 'Old Name', PbsDate = #15/Jun/2024#, ConsolidateMinMax = False")
+        Return dir
+    End Function
+
+    <Fact>
+    Public Sub Options_EditedBusinessNameIsSavedAndReadsBack()
+        Dim dir As String = Store()
+        Dim opt = Open(Of ControlPanel.Options)(dir)
+        Assert.True(Dialogs.Until(Function() opt.dgOptions.Rows.Count > 0))
+        Assert.Equal("Old Name", CStr(opt.dgOptions(2, 0).Value))
+        Click(opt.chkEdit)
+        opt.dgOptions(2, 0).Value = "New Name"
+        Using d As New Dialogs()
+            opt.btnStart.PerformClick()
+            Assert.Equal({"Update ALL Changes? ", "All changes have been updated...."}, d.Texts)
+        End Using
+        Assert.Equal("New Name", CStr(StoreData.Rows(dir & "/pbs.mdb", "SELECT Name FROM Info")(0)(0)))
+        Assert.Equal("New Name", CStr(opt.dgOptions(2, 0).Value))
+    End Sub
+
+    <Fact>
+    Public Sub NewPeriod_WithoutTheTypedWord_IsRefused()
+        Dim dir As String = Store()
+        Dim np = Open(Of ControlPanel.NewPeriod)(dir)
+        Assert.True(Dialogs.Until(Function() np.cmbBackupFolder.SelectedIndex > 0))
+        Assert.Equal("June", np.cmbBackupFolder.Text)
+        np.txtPwd.Text = "NEWPERIO"
+        np.btnStart.PerformClick()
+        Assert.True(np.btnStart.Enabled)
+        Assert.Equal("", np.lblStart.Text)
+        Assert.False(IO.File.Exists(dir & "\Lock.PBS"))
+    End Sub
+
+    <Fact>
+    Public Sub NewPeriod_LocksRunsTheTickedStagesAndUnlocks()
+        Dim dir As String = Store()
+        DataFolder.Exec(dir & "/pbs.mdb", "INSERT INTO Customer (CustCode, Name) VALUES ('C1', 'One')", "INSERT INTO Supplier (SuppCode, Name) VALUES ('S1', 'One')", "INSERT INTO Product (Part, Descr) VALUES ('P1', 'Part')")
+        Dim np = Open(Of ControlPanel.NewPeriod)(dir)
+        Assert.True(Dialogs.Until(Function() np.cmbBackupFolder.SelectedIndex > 0))
+        np.txtPwd.Text = "NEWPERIOD"
+        np.chkSupplierStatistics.Checked = False
+        np.chkProductStatistics.Checked = False
+        np.chkOrderStatistics.Checked = False
+        Using d As New Dialogs()
+            np.btnStart.PerformClick()
+            Assert.True(Dialogs.Until(Function() np.btnStart.Enabled, 120), np.lblStatus.Text)
+        End Using
+        Assert.Equal("Completed...", np.lblStatus.Text)
+        Assert.False(np.chkCustomerStatistics.Checked)
+        Assert.False(IO.File.Exists(dir & "\Lock.PBS"))
+    End Sub
+
+    <Fact>
+    Public Sub Optimise_TypedWordsUnlockHiddenOptionsInOrder()
+        Dim opt = Open(Of ControlPanel.Optimise)(Store())
+        opt.txtPassWord.Text = "pbsundo999"
+        Assert.False(opt.chkUNDO999.Visible)
+        opt.txtPassWord.Text = "PBSADMIN999"
+        Assert.True(opt.chk999.Visible)
+        opt.chk999.Checked = True
+        opt.txtPassWord.Text = "pbsundo999"
+        Assert.True(opt.chkUNDO999.Visible And opt.chkUNDO999.Checked)
+    End Sub
+
+    <Fact>
+    Public Sub Statistics_RunInBatchesOfMaxItems()
+        Dim dir As String = Store()
+        DataFolder.Exec(dir & "/pbs.mdb", "INSERT INTO Customer (CustCode, Name) VALUES ('C1', 'One')", "INSERT INTO Customer (CustCode, Name) VALUES ('C2', 'Two')", "INSERT INTO Customer (CustCode, Name) VALUES ('C3', 'Three')")
+        Dim gs As New ControlPanel.GenStatsAsync With {.dbLocation = dir, .serverIP = "", .maxItems = 2}
+        Dim events As New List(Of String)
+        AddHandler gs.GenStatsEvent, Sub(s) events.Add(s.Replace(" ", ""))
+        gs.generateCustomerStatistics()
+        Assert.Equal("customerbalances:maximum:3", events(0))
+        Assert.Equal(2, events.Where(Function(e) e = "customerstatistics:increment:2").Count)
+        Assert.Equal({"customerstatistics:value:3", "customerstatistics:completed:"}, events.Skip(events.Count - 2))
+    End Sub
+    <Fact>
+    Public Sub Optimise_ConnectThroughTheWebHost_ShowsDatabaseFileSizes()
+        WebHost.EnsureStarted()
+        Dim dir As String = Store()
+        Dim opt = Open(Of ControlPanel.Optimise)(dir, WebHost.Address)
+        opt.txtDB.Text = dir
+        opt.btnConnect.PerformClick()
+        Assert.Equal("", opt.lblStatus.Text)
+        Assert.Equal(New IO.FileInfo(dir & "/pbs.mdb").Length.ToString("##,###,###,###"), opt.txtPBSFileSize.Text)
+        Assert.True(opt.cmdRebuild.Enabled)
+    End Sub
+
+    <Fact>
+    Public Sub Optimise_RebuildWithoutAValidPassword_IsRefused()
+        Dim dir As String = Store()
+        Dim opt = Open(Of ControlPanel.Optimise)(dir)
+        opt.txtPassWord.Text = "optimise"
+        Using d As New Dialogs()
+            opt.cmdRebuild.Enabled = True
+            opt.cmdRebuild.PerformClick()
+            Assert.Equal({"Please enter a valid password first ..."}, d.Texts)
+        End Using
+        Assert.False(IO.File.Exists(dir & "\Lock.PBS"))
+    End Sub
+End Class

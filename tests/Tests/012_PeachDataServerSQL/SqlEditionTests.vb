@@ -1,0 +1,87 @@
+' Jobs of 012's getFunction on its OleDb branch (SQLConnection.ini naming oledb), as 013 forwards them.
+Public Class SqlEditionTests
+
+    ' One field of a dx answer: rows split on "~|", fields on "~_".
+    Private Shared Function Cell(dx As String, row As Integer, col As Integer) As String
+        Return dx.Split({"~|"}, StringSplitOptions.None)(row).Split({"~_"}, StringSplitOptions.None)(col)
+    End Function
+
+    <Fact>
+    Public Sub GenericWriteThenReadGoThroughTheConnection()
+        Dim st As New SqlEditionStore()
+        Assert.Equal("Success", st.S("updatepbsdatadx", "UID~_CustCode~_Phone~|0~_C3~_555~|2~_C2~_777", "Customer", st.Dir, "p"))
+        Assert.Equal("2~_CustCode~_Phone~|1~_C2~_777~|2~_C3~_555", st.S("getpbsdatadx", "select CustCode, Phone from Customer where CustCode>'C1' order by CustCode", st.Dir, "p"))
+    End Sub
+
+    <Fact>
+    Public Sub InvoiceAfterGoodsInShowsInStktransAndProduct()
+        Dim st As New SqlEditionStore()
+        ' The OleDb branch reads every table from pbs.mdb (OleDBSingleDB), so the data is not split into pbo.mdb.
+        st.Sql("update BusInfo set Activated999=false")
+        Assert.Equal("GI1", st.S("updatetransactiondx", QuasaNoStore.Dx(
+            "TransactionType~_SuppCode~_DueDate~_PbsDate~_InvNo~_SubTotal~_SalesTax~_Total~_PBSUser~_BatchID",
+            "GI~_SUP1~_10/03/2026~_10/03/2026~_INV100~_50~_5~_55~_admin~_1",
+            "Part~_Desc~_Supp~_Ord~_Nett~_PreTax~_SalesTax~_Price1~_UID",
+            "P1~_Part P1~_5~_5~_10~_50~_5~_20~_0"), "GI", st.Dir))
+        Assert.Equal("IE1", st.S("updatetransactiondx", QuasaNoStore.Dx(
+            "TransactionType~_CustCode~_DueDate~_PbsDate~_PackSlip~_SubTotal~_SalesTax~_Total~_PbsUser~_BatchID~_InvType~_Paymethod~_InvPaid~_AdjustStock",
+            "IE~_C1~_10/03/2026~_10/03/2026~_A100~_40~_4~_44~_admin~_7~_I~_0~_0~_1",
+            "Part~_Desc~_Supp~_Ord~_Nett~_Price~_UnitCost~_TaxCode~_UID",
+            "P1~_Part P1~_2~_2~_40~_20~_10~_G~_0"), "IE", st.Dir))
+        Assert.Equal("3", Cell(st.S("getpbsdatadx", "select InStkQty from Product where Part='P1'", st.Dir, "p"), 1, 1))
+        Dim trans As String = st.S("getpbsdatadx", "select Id, Supp from Stktrans order by UID", st.Dir, "p")
+        Assert.Equal({"2", "GI1", "5", "IE1", "2"}, {Cell(trans, 0, 0), Cell(trans, 1, 1), Cell(trans, 1, 2), Cell(trans, 2, 1), Cell(trans, 2, 2)})
+    End Sub
+
+    <Fact>
+    Public Sub ProductLookupGivesPriceAndPackingDetails()
+        Dim st As New SqlEditionStore()
+        st.Sql("insert into ProdPack (Part, UnitQty, OuterQty) values ('P1', 1, 12)")
+        Dim dx As String = st.S("getspecificproductdx", "P1", "", st.Dir, "C1", "", "false", "1")
+        Assert.Equal("P1", Cell(dx, 1, 1))
+        Assert.Equal("20.00", Cell(dx, 1, 22))
+        Assert.StartsWith("{", Cell(dx, 1, 66))
+        Assert.Contains("12", Cell(dx, 1, 66))
+    End Sub
+
+    <Fact>
+    Public Sub SpecialPriceGoesToItsCustomerOnly()
+        Dim st As New SqlEditionStore()
+        st.Sql("insert into CustPrce (CustCode, Part, Price) values ('C1', 'P1', 15)")
+        Assert.Equal("15.00", Cell(st.S("getproductpricedx", "Product.Part = 'P1'", "", st.Dir, "10", "C1", "false", "1"), 1, 8))
+        Assert.Equal("20.00", Cell(st.S("getproductpricedx", "Product.Part = 'P1'", "", st.Dir, "10", "C2", "false", "1"), 1, 8))
+    End Sub
+
+    <Fact>
+    Public Sub SupplierOrderFillsUpToTheChosenLevel()
+        Dim st As New SqlEditionStore()
+        st.Sql("update Product set MinLvlQty=4, MaxLvlQty=10, PrefSupp='SUP1', InStkQty=1 where Part='P1'")
+        Assert.Equal("3", Cell(st.S("generateorderdx", "GenerateType~_SuppCode~_UpToMin~|1~_SUP1~_True", "", st.Dir), 1, 42))
+        Assert.Equal("9", Cell(st.S("generateorderdx", "GenerateType~_SuppCode~_UpToMax~|1~_SUP1~_True", "", st.Dir), 1, 42))
+    End Sub
+
+    <Fact>
+    Public Sub NewPeriodMovesTheDateAndMarksTheLastTransaction()
+        Dim st As New SqlEditionStore()
+        st.Sql("insert into Stktrans (Part, TrnType) values ('P1', 'GI')")
+        Assert.Equal("Success", st.S("setnewperiod", st.Dir))
+        Dim info As String = st.S("getpbsdatadx", "select PbsDate, PeriodNo from Info", st.Dir, "p")
+        Assert.Equal({"01/04/2026", "4"}, {Cell(info, 1, 1), Cell(info, 1, 2)})
+        Assert.Equal(st.Value("select max(UID) from Stktrans"), st.Value("select LastMthUID from BusInfo"))
+    End Sub
+
+    <Fact>
+    Public Sub LicenceCheckRefusesUnlicensedData()
+        Dim st As New SqlEditionStore()
+        Assert.Equal("!Incorrect licence number", st.S("checkv12licence", st.Dir, "pc1", "user1"))
+    End Sub
+
+    <Fact>
+    Public Sub NextInvoiceNumberFollowsTheStoredOne()
+        Dim st As New SqlEditionStore()
+        st.Sql("update Info set InvoiceNo=41")
+        st.Sql("update BusInfo set Prefix='INV'")
+        Assert.Equal("INV42", st.S("getnextnumberseriesdx", "IE", "", st.Dir))
+    End Sub
+
+End Class
