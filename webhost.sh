@@ -40,6 +40,8 @@ start() {
     local site="$RUN/sites$vpath"
     rm -rf "$site"; mkdir -p "$site/bin"
     cp -r "$ROOT/$markup/." "$site/"
+    # the report pages read ./reports/peachrpt.mdb (the site's Reports folder)
+    [ -d "$site/Reports" ] && [ ! -f "$site/Reports/peachrpt.mdb" ] && sqlite3 "$site/Reports/peachrpt.mdb" < "$ROOT/011_QuasaNo/src/Database/peachrpt.sql"
     cp -r "$ROOT/$dlls/." "$site/bin/"
     ln -sfn "$DATA" "$site/database"                  # the code's ./database folder
     ln -sfn "$DATA/pbsusers.mdb" "$site/pbsusers.mdb" # the sign-in database, read from the application folder
@@ -77,6 +79,7 @@ http {
   }
 }
 CONF
+  export PATH="$ROOT/stubs/Vbnc:$PATH"   # vbnc for 011's checkformuladx (Mono's VB CodeDom)
   (cd "$first" && nohup fastcgi-mono-server4 /applications="$apps" /socket=tcp:127.0.0.1:$FCGI_PORT \
       > "$RUN/fastcgi.log" 2>&1 &)
   nginx -c "$RUN/nginx/nginx.conf" -p "$RUN/nginx" -g "user $(id -un);"

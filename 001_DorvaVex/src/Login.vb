@@ -39,7 +39,7 @@ Public Class Login
             Try  'Startup File Routines
                 ' Any non-empty code passes this test.
                 If txtSuppCode.Text > "" Then
-                    If File.Exists(txtMDBLocation.Text & "\Pbs.mdb") = True Then
+                    If File.Exists(txtMDBLocation.Text & "/pbs.mdb") = True Then
                         Dim dsSupp As New DataSet
                         Dim strSQL As String
                         ' Single quotes are doubled so the code can sit inside the SQL literal.
@@ -150,8 +150,8 @@ Public Class Login
         Me.Cursor = Cursors.WaitCursor
         Application.DoEvents()
         ' Pbz.mdb is demanded only when Pbs.mdb is present in the same folder.
-        If File.Exists(txtMDBLocation.Text & "\Pbs.mdb") Then
-            If Not File.Exists(txtMDBLocation.Text & "\Pbz.mdb") Then
+        If File.Exists(txtMDBLocation.Text & "/pbs.mdb") Then
+            If Not File.Exists(txtMDBLocation.Text & "/pbz.mdb") Then
                 WriteAction(txtMDBLocation.Text & "\Pbz.mdb is missing...", True)
                 Me.Cursor = Cursors.Default
                 Exit Sub

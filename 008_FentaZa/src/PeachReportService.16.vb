@@ -48,7 +48,7 @@ Partial Public Class PeachReportService
     Private Function xeroPostContacts(ByVal params As Models.XeroPBSParams, ByVal contacts As List(Of XeroPBS.Customer)) As String
         If contacts.Count = 0 Then Return "Success"
         Dim body As New Models.XeroContactsResponse
-        body.Contacts = contacts.Cast(Of Models.XeroContact).ToList
+        body.Contacts = contacts.Select(Function(c) New Models.XeroContact With {.ContactNumber = c.ContactNumber, .Name = c.Name, .EmailAddress = c.EmailAddress, .IsCustomer = c.IsCustomer, .IsSupplier = c.IsSupplier}).ToList
         Dim req As HttpRequestMessage = ConstructRequest(CType(params, Models.SerializableGenRequest), HttpMethod.Post, "https://api.xero.com/api.xro/2.0/Contacts", Nothing, Serialize(body)).Result
         Dim resp As HttpResponseMessage = httpClient.SendAsync(req).Result
         If Not resp.IsSuccessStatusCode Then Return "!xeroPostContacts : " & resp.Content.ReadAsStringAsync().Result
@@ -70,14 +70,31 @@ Partial Public Class PeachReportService
         Return System.Text.RegularExpressions.Regex.Replace(xTrim(whse), "[^A-Za-z0-9_]", "")
     End Function
 
-    ''' <summary>Lists the store's WooCommerce products (productList ids) into csvFile as id|name|sku.</summary>
+    ''' <summary>
+    ''' Uploads the store's products named in productList (part numbers, comma separated) to WooCommerce: a part whose SKU the
+    ''' store lacks is created when addNewProducts is set, one it has is updated when updateProducts is set (name and price).
+    ''' "Success~created~updated" or "!" and the reason.
+    ''' </summary>
     Private Async Function wooUploadProducts(serfrq As Models.SerializableGenRequest) As Task(Of String)
-        Dim ids As New List(Of String)(xTrim(serfrq.productList).Split({","c}, StringSplitOptions.RemoveEmptyEntries))
-        Dim csvFullPath As String = csvPathInBase(serfrq.csvFile)
-        For Each prod As Models.WooProduct In Await wooGetWooProducts(serfrq, ids)
-            writeToCSV(prod.id & "|" & prod.name & "|" & prod.sku, csvFullPath)
+        Dim parts As String() = xTrim(serfrq.productList).Split({","c}, StringSplitOptions.RemoveEmptyEntries)
+        If parts.Length = 0 Then Return "Success~0~0"
+        Dim ds As DataSet = NetObj.GetPBSDataDS("select part, descr, price1 from [product] where part in ('" & Join(parts.Select(Function(p) xTrim(p).Replace("'", "''")).ToArray, "','") & "')", serfrq.dbLocation, serfrq.db, 0, True, serfrq.serverIP)
+        If ds.DataSetName.StartsWith("!") Then Return ds.DataSetName
+        Dim batch As New Models.WooProductBatch
+        For Each r As DataRow In ds.Tables(0).Rows
+            Dim prod As New Models.WooProduct With {.sku = xTrim(r("part")), .name = xTrim(r("descr")), .regular_price = xVal(r("price1")).ToString("0.00", Globalization.CultureInfo.InvariantCulture)}
+            Dim req As HttpRequestMessage = wooConstructRequest(serfrq, HttpMethod.Get, serfrq.wooServerURL & "/products", New Dictionary(Of String, String) From {{"sku", Uri.EscapeDataString(prod.sku)}}, Nothing)
+            Dim resp As HttpResponseMessage = Await httpClient.SendAsync(req)
+            If Not resp.IsSuccessStatusCode Then Return "!wooUploadProducts : " & resp.ReasonPhrase
+            Dim found As List(Of Models.WooProduct) = DeserializeDC(Of List(Of Models.WooProduct))(Await resp.Content.ReadAsStringAsync)
+            If found.Count = 0 AndAlso serfrq.addNewProducts Then batch.create.Add(prod)
+            If found.Count > 0 AndAlso serfrq.updateProducts Then prod.id = found(0).id : batch.update.Add(prod)
         Next
-        Return "Success"
+        If batch.create.Count + batch.update.Count > 0 Then
+            Dim resp As HttpResponseMessage = Await httpClient.SendAsync(wooConstructRequest(serfrq, HttpMethod.Post, serfrq.wooServerURL & "/products/batch", Nothing, Serialize(batch)))
+            If Not resp.IsSuccessStatusCode Then Return "!wooUploadProducts : " & resp.ReasonPhrase
+        End If
+        Return "Success~" & batch.create.Count & "~" & batch.update.Count
     End Function
 
 End Class

@@ -293,7 +293,7 @@ Partial Public Class PeachReportService
 
             GenEmailAttachment = GenerateTransaction(servicedb, TransactionTitle, CustomerCode, TransactionCount, NameDS, False, TransactionType)
 
-            If InStr(AdHocAttachments, "\") > 0 Then
+            If InStr(AdHocAttachments, "\") > 0 OrElse InStr(AdHocAttachments, "/") > 0 Then
                 If Not Directory.Exists(AdHocAttachments) Then
                     Directory.CreateDirectory(AdHocAttachments)
                 End If
@@ -306,8 +306,8 @@ Partial Public Class PeachReportService
                 End If
             End If
 
-            Dim PdfFilePath As String = AdHocAttachments & "\" & TransactionTitle & ".pdf"
-            Dim PdfFolder As String = Path.GetFullPath(AdHocAttachments & "\")
+            Dim PdfFilePath As String = Path.Combine(AdHocAttachments, TransactionTitle & ".pdf")
+            Dim PdfFolder As String = Path.GetFullPath(AdHocAttachments).TrimEnd(Path.DirectorySeparatorChar) & Path.DirectorySeparatorChar
             If Not Path.GetFullPath(PdfFilePath).StartsWith(PdfFolder, StringComparison.OrdinalIgnoreCase) Then
                 Throw New Exception("Invalid transaction title")
             End If

@@ -21,7 +21,7 @@ Partial Public Class PeachReportService
         Dim lcn As String = params(7)
         If params.Length > 8 Then exportFolder = params(8)
         If exportFolder = "" Then exportFolder = AppDomain.CurrentDomain.BaseDirectory
-        If Right(exportFolder, 1) <> "\" Then exportFolder &= "\"
+        If Right(exportFolder, 1) <> "\" AndAlso Right(exportFolder, 1) <> "/" Then exportFolder &= "/"
 
         whereClause = whereClause.Replace("^~", "~~")
         whereClause = whereClause.Replace("^_", "~_")
@@ -44,7 +44,7 @@ Partial Public Class PeachReportService
                 filename = Mid$(filename, 1, 4) & Mid$(filename, 7, 2)
                 filename &= ".aba"
             End If
-            Dim fpath As String = (exportFolder & "\" & filename)
+            Dim fpath As String = Path.Combine(exportFolder, filename)
             Dim sw As System.IO.StreamWriter
 
             Dim strHeader As String
@@ -188,7 +188,7 @@ Partial Public Class PeachReportService
                 sw.Flush()
                 sw.Close()
             End Using
-            Process.Start(Path.GetDirectoryName(fpath))
+            If Environment.OSVersion.Platform = PlatformID.Win32NT Then Process.Start(Path.GetDirectoryName(fpath)) ' no file manager to show it on a server here
             db = "Success~" & fpath
         Catch ex As Exception
             db = "!" & ex.Message

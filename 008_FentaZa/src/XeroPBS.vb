@@ -266,13 +266,13 @@ Friend Class XeroPBS
     ''' <summary>The store's customers as Xero contacts (customer table), Status "OK" when read.</summary>
     Public Function getContactsCache(ByVal params As Models.XeroPBSParams) As Contacts
         Dim c As New Contacts
-        Dim ds As DataSet = NetObj.GetPBSDataDS("select custcode, name, email from [customer]", params.dbLocation, params.db, 0, True, params.serverIP, "", False, "")
+        Dim ds As DataSet = NetObj.GetPBSDataDS("select custcode, name, accountsemail from [customer]", params.dbLocation, params.db, 0, True, params.serverIP, "", False, "")
         If ds.DataSetName.StartsWith("!") OrElse ds.Tables.Count = 0 Then Return Nothing
         For Each r As DataRow In ds.Tables(0).Rows
             Dim cu As New Customer
             cu.ContactNumber = Trim(r("custcode") & "")
             cu.Name = Trim(r("name") & "")
-            cu.EmailAddress = Trim(r("email") & "")
+            cu.EmailAddress = Trim(r("accountsemail") & "")
             cu.IsCustomer = True
             c.Contacts.Add(cu)
         Next

@@ -10,6 +10,7 @@ Imports System.Threading
 ''' </summary>
 Public Class GenerateStats
     Dim WithEvents asyncGS As New GenStatsAsync
+    Public Event GSEvents(ByVal Status As String)
     Dim cancelProcess As Boolean = False
     Dim tProcess As Thread
     Private _dbLocation As String = "c:\pbsvb"
@@ -220,6 +221,7 @@ Public Class GenerateStats
     ''' fewer than three colon-separated parts are ignored.
     ''' </summary>
     Private Sub DataCallResult(status As String) Handles asyncGS.GenStatsEvent
+        RaiseEvent GSEvents(status)
         Dim sb As String = status
         Dim sp As String
         Dim statusMsg As String

@@ -259,7 +259,7 @@ Partial Public Class PBSImport
 
 
             Dim dsInfo As New DataSet
-            dsInfo = GetPBSDataDS("Select name, pbsdate from info", DBLocation, "pbs", 0, True, ServerIP, "", False, "")
+            dsInfo = GetPBSDataDS("Select name, pbsdate from info", DBLocation, "pbs.mdb", 0, True, ServerIP, "", False, "")
             ' A DataSetName starting with "!" carries an error text instead of data. It is raised
             ' so the Catch below reports it.
             If Mid(dsInfo.DataSetName, 1, 1) = "!" Then

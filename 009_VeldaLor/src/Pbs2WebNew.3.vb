@@ -27,7 +27,7 @@ Partial Public Class Pbs2WebNew
 
             sql = "Select info.name, gstincprice, posfreightincgst, taxrateg, salesctrl, CsgnYn, CsgnWH, Activated999 from info, pbsinfo, businfo, glinfo"
 
-            mySet = NetObj.GetPBSDataDS(sql, DBLcn, "pbs", 0, True, serverIP, "", False, "")
+            mySet = NetObj.GetPBSDataDS(sql, DBLcn, "pbs.mdb", 0, True, serverIP, "", False, "")
             ' The data helper reports failure by starting DataSetName with "!" rather than
             ' throwing.
             If Mid(mySet.DataSetName, 1, 1) = "!" Then
@@ -40,7 +40,7 @@ Partial Public Class Pbs2WebNew
             End If
 
             sql = "Select GLCode from GLedger"
-            dsGLCodes = NetObj.GetPBSDataDS(sql, DBLcn, "pbs", 0, True, serverIP, "", False, "")
+            dsGLCodes = NetObj.GetPBSDataDS(sql, DBLcn, "pbs.mdb", 0, True, serverIP, "", False, "")
             If Mid(dsGLCodes.DataSetName, 1, 1) = "!" Then
                 Throw New Exception("GLCodes: " & dsGLCodes.DataSetName)
             End If

@@ -443,7 +443,7 @@ Public Class RemoteFileManager
                     If files > "" Then files += ","
                     fileName = dgvLocalFiles.Rows(i).Cells("localFileName").Value
                     files = files & fileName
-                    Await NetObj.POSTFTPFileDX(serverIP, lblLocalFolderPath.Text & "\" & fileName, remoteFolder, fileName, My.Settings.FileUploadUrl)
+                    Await NetObj.POSTFTPFileDX(serverIP, Path.Combine(lblLocalFolderPath.Text, fileName), remoteFolder, fileName, My.Settings.FileUploadUrl)
                 End If
             End If
         Next
@@ -459,9 +459,9 @@ Public Class RemoteFileManager
                 If files > "" Then files += ","
                 files = dgvRemoteFiles.Rows(i).Cells("RemoteFileName").Value
 
-                If Not isPathInsideFolder(lblLocalFolderPath.Text, lblLocalFolderPath.Text & "\" & files) Then Continue For
+                If Not isPathInsideFolder(lblLocalFolderPath.Text, Path.Combine(lblLocalFolderPath.Text, files)) Then Continue For
 
-                Await NetObj.GETFTPFileDX(serverIP, remoteFolder, files, lblLocalFolderPath.Text & "\" & files, My.Settings.FileDownloadUrl)
+                Await NetObj.GETFTPFileDX(serverIP, remoteFolder, files, Path.Combine(lblLocalFolderPath.Text, files), My.Settings.FileDownloadUrl)
 
             End If
         Next
@@ -537,7 +537,7 @@ Public Class RemoteFileManager
                 For i = 0 To dgvLocalFiles.Rows.Count - 1
                     If NetObj.fnTrue(dgvLocalFiles.Rows(i).Cells("LocalFileSelected").Value) Then
                         'delete this local file
-                        File.Delete(lblLocalFolderPath.Text & "\" & dgvLocalFiles.Rows(i).Cells("localFileName").Value)
+                        File.Delete(Path.Combine(lblLocalFolderPath.Text, dgvLocalFiles.Rows(i).Cells("localFileName").Value))
                     End If
                 Next
 

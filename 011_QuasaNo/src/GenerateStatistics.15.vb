@@ -17,7 +17,7 @@ Partial Public Class GenerateStatistics
             Dim ok As String = copytmpFile(dbLocation, "pbzsql.mdb", "pbssql.mdb")
             If (ok <> "Success") Then Return PBS.errorMessage
 
-            Dim InfoRow As DataRow = GetPBSData("Select pbsdate, activated999, CsgnYN, BOMonths, COMonths, SOMonths,IndustryStyle,YearEndMth from info,businfo", "Info", dbLocation, "", 0, False, "", "", False, "").Tables(0).Rows(0)
+            Dim InfoRow As DataRow = GetPBSData("Select pbsdate, activated999, CsgnYN, BOMonths, COMonths, SOMonths,IndustryStyle,YearEndMth from info,pbsinfo,businfo", "Info", dbLocation, "", 0, False, "", "", False, "").Tables(0).Rows(0)
             dateto = InfoRow("PbsDate")
 
             If NewPeriodYN Then

@@ -20,7 +20,7 @@ Partial Public Class GenerateStatistics
 
     Friend Function copytmpFile(ByVal dbLocation As String, ByVal fromFile As String, ByVal ToFile As String) As String
         Try
-            File.Copy(dbLocation & "\" & fromFile, dbLocation & "\" & ToFile, True)
+            File.Copy(dbLocation & "/" & fromFile, dbLocation & "/" & ToFile, True)
             Return "Success"
         Catch e As Exception
             PBS.LogError("DataAccess : " & System.Reflection.MethodBase.GetCurrentMethod().Name, e.Message)

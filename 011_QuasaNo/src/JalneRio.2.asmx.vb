@@ -89,11 +89,11 @@ Partial Public Class JalneRio
             End If
             fromLcn = setDBLcn(fromLcn)
             If Right(fromLcn, 1) <> "\" Then fromLcn &= "\"
-            If Not File.Exists(fromLcn & "pbz.mdb") Then
+            If Not File.Exists((fromLcn & "pbz.mdb").Replace("\", "/")) Then
                 Return "!" & fromLcn & "\pbz.mdb Not found."
             End If
 
-            If Not File.Exists(toLcn & "\pbs.mdb") Then
+            If Not File.Exists(toLcn & "/pbs.mdb") Then
                 Return "!" & toLcn & "\pbs.mdb Not found."
             End If
             Dim pbssp As Dao.Database = DBEngine.OpenDatabase(fromLcn & "pbz.mdb", False, True, ";pwd=" & dbPwd)

@@ -126,7 +126,7 @@ Partial Public Class JalneRio
             Dim UIDStr As String = ""
 
             REM: --> If Path not found....
-            fileName = DBLocation & "\PeachAPI\PeachAPIConn.txt"
+            fileName = DBLocation & "/PeachAPI/PeachAPIConn.txt"
             fileName = fileName.Replace("\\", "\")
             If Not File.Exists(fileName) Then Return errStr0 & "[ER150]"
 
@@ -166,7 +166,7 @@ Partial Public Class JalneRio
             Dim logoStr As String = "MobileLogo_" & cKey & ".png"
             Dim testLocation As String = DBLocation
             If InStr(testLocation, "\testsystem") > 0 Then testLocation = LCase(testLocation).Replace("\testsystem", "")
-            Dim imgName As String = testLocation & "\peachonline\logos\" & logoStr
+            Dim imgName As String = testLocation & "/peachonline/logos/" & logoStr
             Dim imgUrl As String = ""
             If File.Exists(imgName) Then
                 Dim mfi As New FileInfo(imgName)

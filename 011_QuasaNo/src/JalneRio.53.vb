@@ -286,10 +286,10 @@ Partial Public Class JalneRio
     Friend Function getFileData(ByVal folderName As String, fileName As String) As String
         Try
             folderName = folderName.Replace("./", AppDomain.CurrentDomain.BaseDirectory)
-            If File.Exists(folderName & "\" & fileName) = False Then
+            If File.Exists(folderName & "/" & fileName) = False Then
                 Return ""
             End If
-            Dim fileData As String = File.ReadAllText(folderName & "\" & fileName)
+            Dim fileData As String = File.ReadAllText(folderName & "/" & fileName)
             Return (fileData)
         Catch ex As Exception
             PBS.LogError(Me.GetType().Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
@@ -303,14 +303,14 @@ Partial Public Class JalneRio
 
         Try
             foldername = foldername.Replace("./", AppDomain.CurrentDomain.BaseDirectory)
-            If File.Exists(foldername & "\" & filename) = False Then
+            If File.Exists(foldername & "/" & filename) = False Then
                 Return System.Text.Encoding.ASCII.GetBytes("!File not found")
             End If
             Dim byteCount As Double
             Dim byteData() As Byte
             Dim returnData() As Byte
 
-            Using binaryStream As New System.IO.FileStream(foldername & "\" & filename,
+            Using binaryStream As New System.IO.FileStream(foldername & "/" & filename,
                                 System.IO.FileMode.Open,
                                 System.IO.FileAccess.Read,
                                 System.IO.FileShare.ReadWrite)
@@ -361,7 +361,7 @@ Partial Public Class JalneRio
                            "&startPos=" & startPos & "&bufferLen=" & bufferLen &
                            "&compressData=" & compressData
                 Dim getdataAction = Sub()
-                                        returnData = ReadHTTPPostText(server, postData)
+                                        fileData = ReadHTTPPostBinary(server, postData) : returnData = System.Text.Encoding.ASCII.GetString(fileData)
                                     End Sub
                 Dim task1 As Task = Task.Run(getdataAction)
                 If task1.Wait(TimeSpan.FromMilliseconds(90000)) = False Then
@@ -382,7 +382,7 @@ Partial Public Class JalneRio
             End If
 
             byteCount = fileData.Length
-            Using binaryStream As New FileStream(toFolderName & "\" & toFileName,
+            Using binaryStream As New FileStream(toFolderName & "/" & toFileName,
                                     FileMode.OpenOrCreate,
                                     FileAccess.Write, FileShare.ReadWrite)
                 Using bw As New BinaryWriter(binaryStream)
@@ -406,13 +406,13 @@ Partial Public Class JalneRio
         Dim fileList As String() = Directory.GetFiles(remoteFolder, remoteFiles)
 
         Try
-            If File.Exists(remoteFolder & "\" & zipfilename) Then
+            If File.Exists(remoteFolder & "/" & zipfilename) Then
                 sss = "Deleting:" & remoteFolder & "\" & zipfilename
-                File.Delete(remoteFolder & "\" & zipfilename)
+                File.Delete(remoteFolder & "/" & zipfilename)
             End If
             sss = "Opening:" & remoteFolder & "\" & zipfilename
 
-            Using zip As ZipArchive = ZipFile.Open(remoteFolder & "\" & zipfilename, ZipArchiveMode.Create)
+            Using zip As ZipArchive = ZipFile.Open(remoteFolder & "/" & zipfilename, ZipArchiveMode.Create)
                 For Each fileName As String In fileList
                     sss = "Creating:" & fileName & "-" & Path.GetFileName(fileName)
                     zip.CreateEntryFromFile(fileName, Path.GetFileName(fileName))
@@ -420,7 +420,7 @@ Partial Public Class JalneRio
             End Using
 
             sss = "ReadAllBytes:" & remoteFolder & "\" & zipfilename
-            Dim zipContents As Byte() = File.ReadAllBytes(remoteFolder & "\" & zipfilename)
+            Dim zipContents As Byte() = File.ReadAllBytes(remoteFolder & "/" & zipfilename)
 
             Return zipContents
         Catch ex As Exception
@@ -462,12 +462,12 @@ Partial Public Class JalneRio
                     Throw New Exception(returnStr)
                 End If
             End If
-            If File.Exists(LocalFolder & "\" & zipFileName) = True Then
-                File.Delete(LocalFolder & "\" & zipFileName)
+            If File.Exists(LocalFolder & "/" & zipFileName) = True Then
+                File.Delete(LocalFolder & "/" & zipFileName)
             End If
-            File.WriteAllBytes(LocalFolder & "\" & zipFileName, zipContents)
+            File.WriteAllBytes(LocalFolder & "/" & zipFileName, zipContents)
             If extractYN = True Then
-                Using zip As ZipArchive = ZipFile.Open(LocalFolder & "\" & zipFileName, ZipArchiveMode.Read)
+                Using zip As ZipArchive = ZipFile.Open(LocalFolder & "/" & zipFileName, ZipArchiveMode.Read)
                     zip.ExtractToDirectory(LocalFolder)
                 End Using
             End If

@@ -76,8 +76,8 @@ Partial Public Class JalneRio
         Dim retBytes() As Byte
         Dim retString As String = ""
         Dim fileStart As Double = 0
-        If File.Exists(foldername & "\" & filename) AndAlso isFileInFolder(foldername, filename) Then
-            Dim myreadstream As New FileStream(foldername & "\" & filename, System.IO.FileMode.Open, System.IO.FileAccess.Read, System.IO.FileShare.ReadWrite)
+        If File.Exists(foldername & "/" & filename) AndAlso isFileInFolder(foldername, filename) Then
+            Dim myreadstream As New FileStream(foldername & "/" & filename, System.IO.FileMode.Open, System.IO.FileAccess.Read, System.IO.FileShare.ReadWrite)
             Try
                 Do
                     Try
@@ -159,7 +159,7 @@ Partial Public Class JalneRio
             If Not isFileInFolder(foldername, filename) Then
                 Throw New Exception(filename & " must be inside " & foldername & "...")
             End If
-            If Not File.Exists(foldername & "\" & filename) Then
+            If Not File.Exists(foldername & "/" & filename) Then
                 Throw New Exception(foldername & "\" & filename & " Not found...")
             End If
             ' LCase lowercases the whole target name, and every ".mdb" in it is replaced.
@@ -167,10 +167,10 @@ Partial Public Class JalneRio
             If InStr(LCase(filename), ".mdb") = 0 Then
                 Throw New Exception("filename To encrypt must have an .mdb extension...")
             End If
-            If File.Exists(foldername & "\" & toFilename) Then
+            If File.Exists(foldername & "/" & toFilename) Then
                 Throw New Exception(foldername & "\" & toFilename & " already exists In this folder...")
             End If
-            Dim myreadstream As New FileStream(foldername & "\" & filename, System.IO.FileMode.Open, System.IO.FileAccess.ReadWrite, System.IO.FileShare.ReadWrite)
+            Dim myreadstream As New FileStream(foldername & "/" & filename, System.IO.FileMode.Open, System.IO.FileAccess.ReadWrite, System.IO.FileShare.ReadWrite)
             Try
                 ReDim retBytes(0 To bufferLen - 1)
                 myreadstream.Seek(fileStart, System.IO.SeekOrigin.Begin)
@@ -185,7 +185,7 @@ Partial Public Class JalneRio
                 ' file.
                 myreadstream.Close()
                 myreadstream.Dispose()
-                File.Move(foldername & "\" & filename, foldername & "\" & toFilename)
+                File.Move(foldername & "/" & filename, foldername & "/" & toFilename)
             Finally
                 If Not myreadstream Is Nothing Then
                     DirectCast(myreadstream, IDisposable).Dispose()
@@ -210,7 +210,7 @@ Partial Public Class JalneRio
             If Not isFileInFolder(foldername, filename) Then
                 Throw New Exception(filename & " must be inside " & foldername & "...")
             End If
-            If Not File.Exists(foldername & "\" & filename) Then
+            If Not File.Exists(foldername & "/" & filename) Then
                 Throw New Exception(foldername & "\" & filename & " Not found...")
             End If
             ' LCase lowercases the whole target name, and every ".edb" in it is replaced.
@@ -218,10 +218,10 @@ Partial Public Class JalneRio
             If InStr(LCase(filename), ".edb") = 0 Then
                 Throw New Exception("filename To decrypt must have an .edb extension")
             End If
-            If File.Exists(foldername & "\" & toFilename) Then
+            If File.Exists(foldername & "/" & toFilename) Then
                 Throw New Exception(foldername & "\" & toFilename & " already exists In this folder...")
             End If
-            Dim myreadstream As New FileStream(foldername & "\" & filename, System.IO.FileMode.Open, System.IO.FileAccess.ReadWrite, System.IO.FileShare.ReadWrite)
+            Dim myreadstream As New FileStream(foldername & "/" & filename, System.IO.FileMode.Open, System.IO.FileAccess.ReadWrite, System.IO.FileShare.ReadWrite)
             Try
                 ReDim retBytes(0 To bufferLen - 1)
                 myreadstream.Seek(fileStart, System.IO.SeekOrigin.Begin)
@@ -232,7 +232,7 @@ Partial Public Class JalneRio
                 myreadstream.Flush()
                 myreadstream.Close()
                 myreadstream.Dispose()
-                File.Move(foldername & "\" & filename, foldername & "\" & toFilename)
+                File.Move(foldername & "/" & filename, foldername & "/" & toFilename)
             Finally
                 If Not myreadstream Is Nothing Then
                     DirectCast(myreadstream, IDisposable).Dispose()

@@ -179,19 +179,19 @@ Partial Public Class JalneRio
             ' A lock status starting with "!" is returned before any file is touched.
             If Mid(lockStatus, 1, 1) = "!" Then Return lockStatus
             Dim tday As String = Now.ToString("ddMMMyy")
-            If Not Directory.Exists(dblocation & "\Optimise") Then Directory.CreateDirectory(dblocation & "\Optimise")
-            If Not File.Exists(dblocation & "\PBS.mdb") Then
-                If File.Exists(dblocation & "\Optimise\PBS" & tday & ".mdb") Then
+            If Not Directory.Exists(dblocation & "/Optimise") Then Directory.CreateDirectory(dblocation & "/Optimise")
+            If Not File.Exists(dblocation & "/pbs.mdb") Then
+                If File.Exists(dblocation & "/Optimise/PBS" & tday & ".mdb") Then
                     ' PBS is restored before PBO is looked at. If PBO then has no copy, the
                     ' restored PBS stays and an error is returned.
-                    File.Copy(dblocation & "\Optimise\PBS" & tday & ".mdb", dblocation & "\PBS.mdb", True)
+                    File.Copy(dblocation & "/Optimise/PBS" & tday & ".mdb", dblocation & "/pbs.mdb", True)
                 Else
                     Return "!Missing Database:PBS (Optimise copy not available)"
                 End If
             End If
-            If Not File.Exists(dblocation & "\PBO.mdb") Then
-                If File.Exists(dblocation & "\Optimise\PBO" & tday & ".mdb") Then
-                    File.Copy(dblocation & "\Optimise\PBO" & tday & ".mdb", dblocation & "\PBO.mdb", True)
+            If Not File.Exists(dblocation & "/pbo.mdb") Then
+                If File.Exists(dblocation & "/Optimise/PBO" & tday & ".mdb") Then
+                    File.Copy(dblocation & "/Optimise/PBO" & tday & ".mdb", dblocation & "/pbo.mdb", True)
                 Else
                     Return "!Missing Database:PBO  (Optimise copy not available)"
                 End If
@@ -211,7 +211,7 @@ Partial Public Class JalneRio
     Friend Function initialiseDatabases(ByVal dbLocation As String, Optional ByVal dbVersion As Integer = 32) As String
         Dim tday As String = Now.ToString("ddMMMyy")
         Try
-            If Not File.Exists(dbLocation & "\PBS.MDB") Or Not File.Exists(dbLocation & "\PBO.MDB") Then
+            If Not File.Exists(dbLocation & "/pbs.mdb") Or Not File.Exists(dbLocation & "/pbo.mdb") Then
                 If Mid(recoverDatabases(dbLocation), 1, 1) = "!" Then Throw New Exception("Primary databases Not available.")
             End If
             Dim mydbe As Microsoft.Office.Interop.Access.Dao.Database, mydbe2 As Microsoft.Office.Interop.Access.Dao.Database
@@ -226,37 +226,37 @@ Partial Public Class JalneRio
                 Throw New Exception("First make sure all users have closed their connections To the database:" & ex.Message)
             End Try
             Try
-                If File.Exists(dbLocation & "\PBS.OLD") Then File.Delete(dbLocation & "\PBS.OLD")
-                If File.Exists(dbLocation & "\PBO.OLD") Then File.Delete(dbLocation & "\PBO.OLD")
+                If File.Exists(dbLocation & "/PBS.OLD") Then File.Delete(dbLocation & "/PBS.OLD")
+                If File.Exists(dbLocation & "/PBO.OLD") Then File.Delete(dbLocation & "/PBO.OLD")
             Catch ex As Exception
                 ' we can ignore
             End Try
             Try
-                If Not Directory.Exists(dbLocation & "\Optimise") Then Directory.CreateDirectory(dbLocation & "\Optimise")
+                If Not Directory.Exists(dbLocation & "/Optimise") Then Directory.CreateDirectory(dbLocation & "/Optimise")
                 ' A copy already made today is deleted first, because File.Move throws when the
                 ' destination exists.
-                If File.Exists(dbLocation & "\Optimise\PBS" & tday & ".mdb") Then File.Delete(dbLocation & "\Optimise\PBS" & tday & ".mdb")
-                If File.Exists(dbLocation & "\Optimise\PBO" & tday & ".mdb") Then File.Delete(dbLocation & "\Optimise\PBO" & tday & ".mdb")
+                If File.Exists(dbLocation & "/Optimise/PBS" & tday & ".mdb") Then File.Delete(dbLocation & "/Optimise/PBS" & tday & ".mdb")
+                If File.Exists(dbLocation & "/Optimise/PBO" & tday & ".mdb") Then File.Delete(dbLocation & "/Optimise/PBO" & tday & ".mdb")
                 Try
-                    File.Move(dbLocation & "\PBS.MDB", dbLocation & "\Optimise\PBS" & tday & ".mdb")
+                    File.Move(dbLocation & "/pbs.mdb", dbLocation & "/Optimise/PBS" & tday & ".mdb")
                 Catch exp As Exception
                     Throw New Exception(exp.Message)
                 End Try
                 Try
-                    File.Move(dbLocation & "\PBO.MDB", dbLocation & "\Optimise\PBO" & tday & ".mdb")
+                    File.Move(dbLocation & "/pbo.mdb", dbLocation & "/Optimise/PBO" & tday & ".mdb")
                 Catch ex As Exception
                     ' If PBO cannot be moved, PBS is moved back so both main files stay together.
-                    File.Move(dbLocation & "\Optimise\PBS" & tday & ".mdb", dbLocation & "\PBS.MDB")
+                    File.Move(dbLocation & "/Optimise/PBS" & tday & ".mdb", dbLocation & "/pbs.mdb")
                     Throw New Exception(ex.Message)
                 End Try
             Catch exc As Exception
                 Throw New Exception(exc.Message)
             End Try
             Try
-                If Not Directory.Exists(dbLocation & "\Optimise") Then Directory.CreateDirectory(dbLocation & "\Optimise")
+                If Not Directory.Exists(dbLocation & "/Optimise") Then Directory.CreateDirectory(dbLocation & "/Optimise")
                 ' PBSold and PBOold are overwritten on every run.
-                File.Copy(dbLocation & "\Optimise\PBS" & tday & ".mdb", dbLocation & "\Optimise\PBSold.mdb", True)
-                File.Copy(dbLocation & "\Optimise\PBO" & tday & ".mdb", dbLocation & "\Optimise\PBOold.mdb", True)
+                File.Copy(dbLocation & "/Optimise/PBS" & tday & ".mdb", dbLocation & "/Optimise/PBSold.mdb", True)
+                File.Copy(dbLocation & "/Optimise/PBO" & tday & ".mdb", dbLocation & "/Optimise/PBOold.mdb", True)
             Catch ex As Exception
                 Throw New Exception(ex.Message)
             End Try
@@ -264,8 +264,8 @@ Partial Public Class JalneRio
 
             Try
 
-                If File.Exists(dbLocation & "\Optimise\PBSNEW.MDB") Then File.Delete(dbLocation & "\Optimise\PBSNEW.mdb")
-                If File.Exists(dbLocation & "\Optimise\PBONEW.MDB") Then File.Delete(dbLocation & "\Optimise\PBONEW.mdb")
+                If File.Exists(dbLocation & "/Optimise/PBSNEW.MDB") Then File.Delete(dbLocation & "/Optimise/PBSNEW.MDB")
+                If File.Exists(dbLocation & "/Optimise/PBONEW.MDB") Then File.Delete(dbLocation & "/Optimise/PBONEW.MDB")
                 ' Below 64 the version goes to CreateDatabase. From 64 up, both files are copied
                 ' from the pbs40.mdb template in the application's Database folder.
                 If dbVersion < 64 Then
@@ -274,8 +274,8 @@ Partial Public Class JalneRio
                     mydbe.Close()
                     mydbe2.Close()
                 Else
-                    File.Copy(System.AppDomain.CurrentDomain.BaseDirectory & "Database\pbs40.mdb", dbLocation & "\Optimise\PBSNEW.MDB", True)
-                    File.Copy(System.AppDomain.CurrentDomain.BaseDirectory & "Database\pbs40.mdb", dbLocation & "\Optimise\PBONEW.MDB", True)
+                    File.Copy(System.AppDomain.CurrentDomain.BaseDirectory & "Database/pbs40.mdb", dbLocation & "/Optimise/PBSNEW.MDB", True)
+                    File.Copy(System.AppDomain.CurrentDomain.BaseDirectory & "Database/pbs40.mdb", dbLocation & "/Optimise/PBONEW.MDB", True)
                 End If
             Catch ex As Exception
                 Throw New Exception(ex.Message)
@@ -304,20 +304,20 @@ Partial Public Class JalneRio
             ' "Pbst12.mdb".
             Dim db As String = "Pbst" & Trim(Str(historyYear)) & ".mdb"
             Dim db2 As String = dbLocation & "\Optimise\Pbst" & Trim(Str(historyYear)) & ".New"
-            If Not Directory.Exists(dbLocation & "\Optimise") Then Directory.CreateDirectory(dbLocation & "\Optimise")
-            If File.Exists(dbLocation & "\optimise\Pbst" & Trim(Str(historyYear)) & ".old") Then File.Delete(dbLocation & "\optimise\Pbst" & Trim(Str(historyYear)) & ".old")
-            If File.Exists(db2) Then File.Delete(db2)
-            If File.Exists(dbLocation & "\" & db) Then
+            If Not Directory.Exists(dbLocation & "/Optimise") Then Directory.CreateDirectory(dbLocation & "/Optimise")
+            If File.Exists(dbLocation & "/Optimise/Pbst" & Trim(Str(historyYear)) & ".old") Then File.Delete(dbLocation & "/Optimise/Pbst" & Trim(Str(historyYear)) & ".old")
+            If File.Exists(db2.Replace("\", "/")) Then File.Delete(db2.Replace("\", "/"))
+            If File.Exists(dbLocation & "/" & db) Then
                 ' The .old copy is taken before the working copy, so the original file itself is
                 ' never changed here.
-                File.Copy(dbLocation & "\" & db, dbLocation & "\optimise\Pbst" & Trim(Str(historyYear)) & ".old", True)
-                File.Copy(dbLocation & "\" & db, db2, True)
+                File.Copy(dbLocation & "/" & db, dbLocation & "/Optimise/Pbst" & Trim(Str(historyYear)) & ".old", True)
+                File.Copy(dbLocation & "/" & db, db2.Replace("\", "/"), True)
             Else
                 If dbVersion < 64 Then
                     mydbe = DBEngine.CreateDatabase(dbLocation & "\Optimise\Pbst" & Trim(Str(historyYear)) & ".New", options, dbVersion)
                     mydbe.Close()
                 Else
-                    File.Copy(System.AppDomain.CurrentDomain.BaseDirectory & "Database\pbs40.mdb", dbLocation & "\Optimise\Pbst" & Trim(Str(historyYear)) & ".New", True)
+                    File.Copy(System.AppDomain.CurrentDomain.BaseDirectory & "Database/pbs40.mdb", dbLocation & "/Optimise/Pbst" & Trim(Str(historyYear)) & ".New", True)
                 End If
 
                 ' Single quotes are doubled so that a path containing an apostrophe stays inside
@@ -378,20 +378,20 @@ Partial Public Class JalneRio
     Friend Function resetDatabases(ByVal dbLocation As String) As String
         Try
 
-            If File.Exists(dbLocation & "\PBSold.mdb") Then
-                If Not File.Exists(dbLocation & "\PBS.MDB") Then
+            If File.Exists(dbLocation & "/PBSold.mdb") Then
+                If Not File.Exists(dbLocation & "/pbs.mdb") Then
                     Try
                         ' The target is deleted first in the other branches because Rename fails
                         ' when the new name already exists.
-                        Rename(dbLocation & "\PBSold.mdb", dbLocation & "\PBS.MDB")
+                        Rename(dbLocation & "/PBSold.mdb", dbLocation & "/pbs.mdb")
                     Catch ex As Exception
                         Return "!Reset Database" & ex.Message
                     End Try
                 Else
-                    If Val(getFileSize(dbLocation, "PBS.MDB")) < 90000 Then
+                    If Val(getFileSize(dbLocation, "pbs.mdb")) < 90000 Then
                         Try
-                            File.Delete(dbLocation & "\PBS.MDB")
-                            Rename(dbLocation & "\PBSold.mdb", dbLocation & "\PBS.MDB")
+                            File.Delete(dbLocation & "/pbs.mdb")
+                            Rename(dbLocation & "/PBSold.mdb", dbLocation & "/pbs.mdb")
                         Catch ex As Exception
                             Return "!Reset Database" & ex.Message
                         End Try
@@ -402,8 +402,8 @@ Partial Public Class JalneRio
                         If Mid(ret, 1, 1) = "!" Then Return ret
                         If Val(ret) = 0 Then
                             Try
-                                File.Delete(dbLocation & "\PBS.MDB")
-                                Rename(dbLocation & "\PBSold.mdb", dbLocation & "\PBS.MDB")
+                                File.Delete(dbLocation & "/pbs.mdb")
+                                Rename(dbLocation & "/PBSold.mdb", dbLocation & "/pbs.mdb")
                             Catch ex As Exception
                                 Return "!Reset Database" & ex.Message
                             End Try
@@ -413,18 +413,18 @@ Partial Public Class JalneRio
             End If
             ' PBO is handled the same way as PBS. A PBS rollback already done stays in place if
             ' this part fails.
-            If File.Exists(dbLocation & "\PBOold.mdb") Then
-                If Not File.Exists(dbLocation & "\PBO.MDB") Then
+            If File.Exists(dbLocation & "/PBOold.mdb") Then
+                If Not File.Exists(dbLocation & "/pbo.mdb") Then
                     Try
-                        Rename(dbLocation & "\PBOold.mdb", dbLocation & "\PBO.MDB")
+                        Rename(dbLocation & "/PBOold.mdb", dbLocation & "/pbo.mdb")
                     Catch ex As Exception
                         Return "!Reset Database" & ex.Message
                     End Try
                 Else
-                    If Val(getFileSize(dbLocation, "PBO.MDB")) < 90000 Then
+                    If Val(getFileSize(dbLocation, "pbo.mdb")) < 90000 Then
                         Try
-                            File.Delete(dbLocation & "\PBO.MDB")
-                            Rename(dbLocation & "\PBOold.mdb", dbLocation & "\PBO.MDB")
+                            File.Delete(dbLocation & "/pbo.mdb")
+                            Rename(dbLocation & "/PBOold.mdb", dbLocation & "/pbo.mdb")
                         Catch ex As Exception
                             Return "!Reset Database" & ex.Message
                         End Try
@@ -433,8 +433,8 @@ Partial Public Class JalneRio
                         If Mid(ret, 1, 1) = "!" Then Return ret
                         If Val(ret) = 0 Then
                             Try
-                                File.Delete(dbLocation & "\PBO.MDB")
-                                Rename(dbLocation & "\PBOold.mdb", dbLocation & "\PBO.MDB")
+                                File.Delete(dbLocation & "/pbo.mdb")
+                                Rename(dbLocation & "/PBOold.mdb", dbLocation & "/pbo.mdb")
                             Catch ex As Exception
                                 Return "!Reset Database" & ex.Message
                             End Try

@@ -194,7 +194,7 @@ Partial Public Class JalneRio
     Friend Function getRDLFile(ByVal reportName As String) As String
         Try
             Dim rdlfile As String = reportName
-            rdlfile = rdlfile.Replace("./", System.AppDomain.CurrentDomain.BaseDirectory).Replace("/", "\")
+            rdlfile = rdlfile.Replace("./", System.AppDomain.CurrentDomain.BaseDirectory).Replace("\", "/")
             If InStr(LCase(rdlfile), ".rdl") = 0 Then rdlfile = rdlfile & ".rdl"
             Dim fs As New FileStream(rdlfile, FileMode.Open)
             Dim sr As New StreamReader(fs)
@@ -227,7 +227,7 @@ Partial Public Class JalneRio
     Friend Function getRDLFileList(ByVal fileFolder As String) As String
         Try
             Dim rdllist As String
-            fileFolder = fileFolder.Replace("./", System.AppDomain.CurrentDomain.BaseDirectory).Replace("/", "\")
+            fileFolder = fileFolder.Replace("./", System.AppDomain.CurrentDomain.BaseDirectory).Replace("\", "/")
             Dim rdlFiles As String = ""
             Dim di As New DirectoryInfo(fileFolder)
             Dim aryFi As FileInfo() = di.GetFiles("*.rdl")
@@ -295,8 +295,8 @@ Partial Public Class JalneRio
         Try
             Dim dt As DataTable
             Dim drNew As DataRow
-            fileFolder = fileFolder.Replace("./", System.AppDomain.CurrentDomain.BaseDirectory).Replace("/", "\")
-            If Not Right(fileFolder, 1) = "\" Then fileFolder = fileFolder & "\"
+            fileFolder = fileFolder.Replace("./", System.AppDomain.CurrentDomain.BaseDirectory).Replace("\", "/")
+            If Not Right(fileFolder, 1) = "/" Then fileFolder = fileFolder & "/"
             Dim arr As List(Of String) = New List(Of String)
             If fileName = "" Then
                 arr.AddRange(Directory.GetFiles(fileFolder))

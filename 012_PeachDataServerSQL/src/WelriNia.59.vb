@@ -353,7 +353,7 @@ Partial Public Class WelriNia
             Dim rline As String = ""
             Dim arr As String()
 
-            Dim txtfile As String = DBLocation & "\PeachAPI\PeachAPIConn.txt"
+            Dim txtfile As String = DBLocation & "/PeachAPI/PeachAPIConn.txt"
             txtfile = txtfile.Replace("\\", "\")
             If Not File.Exists(txtfile) Then Return st1 & "[ER105]"
             Dim lines As New List(Of String)

@@ -571,7 +571,7 @@ Partial Public Class WelriNia
                     Dim filedata As String = rp(2)
                     Dim readmode As String = ""
                     If parameterCount > 3 Then readmode = rp(3)
-                    MyResult = saveExcelFileDX(filename, filedata, readmode)
+                    MyResult = saveExcelFileDX(filedata, filename, readmode)
                     threadResult = MyResult
                     getFunction = MyResult
                     Exit Function

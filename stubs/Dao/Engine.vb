@@ -404,7 +404,7 @@ Namespace Microsoft.Office.Interop.Access.Dao
             Dim names As List(Of String) = Nothing, types As List(Of String) = Nothing
             Dim sql = "PRAGMA " & If(schema = "", "", schema & ".") & "table_info(" & Quote(table) & ")"
             For Each r In Query(c, sql, Nothing, names, types)
-                res.Add({CStr(r(1)), CStr(If(TypeOf r(2) Is DBNull, "", r(2))), CStr(r(5))})
+                res.Add({CStr(r(1)), CStr(If(TypeOf r(2) Is DBNull, "", r(2))), CStr(r(5)), If(TypeOf r(4) Is DBNull, Nothing, CStr(r(4)))})
             Next
             Return res
         End Function

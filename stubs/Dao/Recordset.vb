@@ -392,6 +392,15 @@ Namespace Microsoft.Office.Interop.Access.Dao
             Dim tbl = If(schema = "", _table, _table.Substring(p + 1))
             For Each col In JetEngine.Columns(_db.C, schema, tbl)
                 Dim ci = Names.FindIndex(Function(nm) String.Equals(nm, col(0), StringComparison.OrdinalIgnoreCase))
+                ' A new row starts with each field's default value, as in Jet (Yes/No fields default to No).
+                If ci >= 0 AndAlso col(3) IsNot Nothing Then
+                    Dim dv = col(3).Trim()
+                    If dv.StartsWith("'") Then
+                        _buffer(ci) = dv.Trim("'"c).Replace("''", "'")
+                    ElseIf IsNumeric(dv) Then
+                        _buffer(ci) = CDbl(Val(dv))
+                    End If
+                End If
                 If col(2) <> "1" OrElse Not col(1).Equals("INTEGER", StringComparison.OrdinalIgnoreCase) OrElse ci < 0 Then Continue For
                 Dim nms As List(Of String) = Nothing, types As List(Of String) = Nothing
                 Dim seqTable = If(schema = "", "", schema & ".") & "sqlite_sequence"
@@ -807,7 +816,7 @@ Namespace Microsoft.Office.Interop.Access.Dao
             Get
                 If TypeOf Index Is Field Then Index = DirectCast(Index, Field).Value
                 If TypeOf Index Is String Then
-                    Dim nm = CStr(Index)
+                    Dim nm = CStr(Index).Trim("["c, "]"c)
                     Dim f = List.FirstOrDefault(Function(x) String.Equals(x.Name, nm, StringComparison.OrdinalIgnoreCase))
                     If f Is Nothing Then Throw New JetException(3265, "Item not found in this collection.")
                     Return f

@@ -17,33 +17,47 @@ Module Program
     Private balance As Decimal = 10D
 
     Sub Main(args As String())
-        Dim port As String = If(args.Length > 0, args(0), "8195")
+        Dim port As Integer = If(args.Length > 0, CInt(args(0)), 8195)
         If args.Length > 2 Then user = args(1) : apiKey = args(2)
         If args.Length > 3 Then balance = CDec(args(3))
-        Dim listener As New HttpListener
-        listener.Prefixes.Add("http://127.0.0.1:" & port & "/")
+        ' A plain HTTP server on a socket: the client names the gateway's own host in its Host header, which an
+        ' HttpListener bound to 127.0.0.1 would refuse.
+        Dim listener As New Net.Sockets.TcpListener(IPAddress.Loopback, port)
         listener.Start()
         Console.WriteLine("SMS gateway stand-in on http://127.0.0.1:" & port)
         Do
-            Dim ctx As HttpListenerContext = listener.GetContext()
-            Dim status As Integer = 200
-            Dim answer As Object
-            If ctx.Request.Headers("Authorization") <> "Basic " & Convert.ToBase64String(Text.Encoding.UTF8.GetBytes(user & ":" & apiKey)) Then
-                status = 401
-                answer = Result(401, "INVALID_CREDENTIALS", "Your Username or Unique Key is incorrect.", Nothing)
-            Else
-                Try
-                    answer = Act(ctx.Request.Url.AbsolutePath.TrimEnd("/"c), New StreamReader(ctx.Request.InputStream).ReadToEnd())
-                Catch ex As Exception
-                    status = 400
-                    answer = Result(400, "MISSING_REQUIRED_FIELDS", ex.Message, Nothing)
-                End Try
-            End If
-            Dim b As Byte() = Text.Encoding.UTF8.GetBytes(json.Serialize(answer))
-            ctx.Response.StatusCode = status
-            ctx.Response.ContentType = "application/json"
-            ctx.Response.OutputStream.Write(b, 0, b.Length)
-            ctx.Response.Close()
+            Using client As Net.Sockets.TcpClient = listener.AcceptTcpClient(), stream As Net.Sockets.NetworkStream = client.GetStream()
+                Dim reader As New StreamReader(stream, Text.Encoding.ASCII)
+                Dim line As String = reader.ReadLine()
+                If line Is Nothing Then Continue Do
+                Dim request As String() = line.Split(" "c)
+                Dim headers As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
+                Do
+                    Dim h As String = reader.ReadLine()
+                    If String.IsNullOrEmpty(h) Then Exit Do
+                    headers(h.Substring(0, h.IndexOf(":"c))) = h.Substring(h.IndexOf(":"c) + 1).Trim
+                Loop
+                Dim body(If(headers.ContainsKey("Content-Length"), CInt(headers("Content-Length")), 0) - 1) As Char
+                If body.Length > 0 Then reader.ReadBlock(body, 0, body.Length)
+                Dim status As Integer = 200
+                Dim answer As Object
+                If Not headers.ContainsKey("Authorization") OrElse headers("Authorization") <> "Basic " & Convert.ToBase64String(Text.Encoding.UTF8.GetBytes(user & ":" & apiKey)) Then
+                    status = 401
+                    answer = Result(401, "INVALID_CREDENTIALS", "Your Username or Unique Key is incorrect.", Nothing)
+                Else
+                    Try
+                        answer = Act(request(1).Split("?"c)(0).TrimEnd("/"c), New String(body))
+                    Catch ex As Exception
+                        status = 400
+                        answer = Result(400, "MISSING_REQUIRED_FIELDS", ex.Message, Nothing)
+                    End Try
+                End If
+                Dim b As Byte() = Text.Encoding.UTF8.GetBytes(json.Serialize(answer))
+                Dim head As Byte() = Text.Encoding.ASCII.GetBytes("HTTP/1.1 " & status & If(status = 200, " OK", " Error") & vbCrLf & "Content-Type: application/json" & vbCrLf &
+                                                                   "Content-Length: " & b.Length & vbCrLf & "Connection: close" & vbCrLf & vbCrLf)
+                stream.Write(head, 0, head.Length)
+                stream.Write(b, 0, b.Length)
+            End Using
         Loop
     End Sub
 

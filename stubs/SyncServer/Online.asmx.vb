@@ -157,6 +157,15 @@ Public Class Online
         End Try
     End Function
 
+    ' The stores write their dates day first, as the Australian client formats them.
+    Private Shared ReadOnly StoreCulture As Globalization.CultureInfo = Globalization.CultureInfo.GetCultureInfo("en-AU")
+
+    Private Shared Function StoreDate(s As String) As Date
+        Dim d As Date
+        If Date.TryParse(s, StoreCulture, Globalization.DateTimeStyles.None, d) Then Return d
+        Return CDate(s)
+    End Function
+
     Private Shared Sub WriteRow(pdb As DAO.Database, table As String, uid As Double, names As List(Of String), values As List(Of Object))
         Dim rs As DAO.Recordset
         If uid = 0 Then
@@ -170,7 +179,7 @@ Public Class Online
             Dim f As DAO.Field = rs.Fields(names(i))
             Dim v As Object = values(i)
             If TypeOf v Is String AndAlso f.Type <> DAO.DataTypeEnum.dbText AndAlso f.Type <> DAO.DataTypeEnum.dbMemo Then
-                If v = "" Then v = DBNull.Value Else If f.Type = DAO.DataTypeEnum.dbDate Then v = CDate(v) Else If f.Type = DAO.DataTypeEnum.dbBoolean Then v = CBool(v) Else v = Val(v)
+                If v = "" Then v = DBNull.Value Else If f.Type = DAO.DataTypeEnum.dbDate Then v = StoreDate(v) Else If f.Type = DAO.DataTypeEnum.dbBoolean Then v = CBool(v) Else v = Val(v)
             End If
             f.Value = v
         Next

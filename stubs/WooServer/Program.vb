@@ -1,6 +1,6 @@
 ' Stand-in for a WooCommerce store's REST API (wc/v3), answering on 127.0.0.1 the endpoints 008 PeachReportService calls
 ' (system_status, orders, customers, products, orders/batch). It keeps what is posted to it (orders, customers and
-' products are created with POST /<resource>) and answers from it: lists filtered by include/status/after/before and
+' products are created with POST /<resource>) and answers from it: lists filtered by include/sku/status/after/before and
 ' paged by page/per_page; a batch update sets the status and meta_data of the orders it names.
 ' Usage: mono WooServer.exe [port] [consumer_key] [consumer_secret]   (default 8192 ck_local cs_local; the store URL
 ' wooServerURL of a request is http://127.0.0.1:<port>/wp-json/wc/v3)
@@ -75,6 +75,7 @@ Module Program
                 Dim ids = q("include").Split(","c)
                 rows = rows.Where(Function(o) ids.Contains(o("id").ToString))
             End If
+            If q("sku") > "" Then rows = rows.Where(Function(o) String.Equals(o("sku") & "", q("sku"), StringComparison.OrdinalIgnoreCase))
             If q("status") > "" AndAlso q("status") <> "any" Then rows = rows.Where(Function(o) String.Equals(o("status") & "", q("status"), StringComparison.OrdinalIgnoreCase))
             If q("after") > "" Then rows = rows.Where(Function(o) CDate(o("date_created")) > CDate(q("after")))
             If q("before") > "" Then rows = rows.Where(Function(o) CDate(o("date_created")) < CDate(q("before")))
@@ -92,6 +93,10 @@ Module Program
         If Not o.ContainsKey("status") Then o("status") = "pending"
         If Not o.ContainsKey("meta_data") Then o("meta_data") = New Object() {}
         ' Like the store, an order carries every address and line field ("" when not given) and ids on its lines.
+        If items Is List("customers") Then
+            o("billing") = Complete(o, "billing", "first_name,last_name,company,address_1,address_2,city,state,postcode,country,email,phone")
+            o("shipping") = Complete(o, "shipping", "first_name,last_name,company,address_1,address_2,city,state,postcode,country,phone")
+        End If
         If items Is List("orders") Then
             o("billing") = Complete(o, "billing", "first_name,last_name,company,address_1,address_2,city,state,postcode,country,email,phone")
             o("shipping") = Complete(o, "shipping", "first_name,last_name,company,address_1,address_2,city,state,postcode,country,phone")

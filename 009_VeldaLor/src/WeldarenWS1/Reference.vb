@@ -13,7 +13,7 @@ Namespace WeldarenWS1
     <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "4.7.3056.0"),  _
      System.Diagnostics.DebuggerStepThroughAttribute(),  _
      System.ComponentModel.DesignerCategoryAttribute("code"),  _
-     System.Web.Services.WebServiceBindingAttribute(Name:="WeldaRenViaWSSoap", [Namespace]:="http://ag1.anthemsoftware.net/AnthemServices/WeldaRenViaWS/ns/")>  _
+     System.Web.Services.WebServiceBindingAttribute(Name:="WeldaRenViaWSSoap", [Namespace]:="http://ag1.example/WeldaRenServices/WeldaRenViaWS/ns/")>  _
     Public Class WeldaRenViaWS
         Inherits System.Web.Services.Protocols.SoapHttpClientProtocol
         
@@ -106,7 +106,7 @@ Namespace WeldarenWS1
         Public Event PostCustomDocCompleted As PostCustomDocCompletedEventHandler
         
         '''<remarks/>
-        <System.Web.Services.Protocols.SoapDocumentMethodAttribute("http://ag1.anthemsoftware.net/AnthemServices/WeldaRenViaWS/ns/PreAuth", RequestNamespace:="http://ag1.anthemsoftware.net/AnthemServices/WeldaRenViaWS/ns/", ResponseNamespace:="http://ag1.anthemsoftware.net/AnthemServices/WeldaRenViaWS/ns/", Use:=System.Web.Services.Description.SoapBindingUse.Literal, ParameterStyle:=System.Web.Services.Protocols.SoapParameterStyle.Wrapped)>  _
+        <System.Web.Services.Protocols.SoapDocumentMethodAttribute("http://ag1.example/WeldaRenServices/WeldaRenViaWS/ns/PreAuth", RequestNamespace:="http://ag1.example/WeldaRenServices/WeldaRenViaWS/ns/", ResponseNamespace:="http://ag1.example/WeldaRenServices/WeldaRenViaWS/ns/", Use:=System.Web.Services.Description.SoapBindingUse.Literal, ParameterStyle:=System.Web.Services.Protocols.SoapParameterStyle.Wrapped)>  _
         Public Function PreAuth(ByVal strReq As String, ByVal blnStandAloneTesting As Boolean, ByRef strFailReason As String) As Boolean
             ' The array order must match the contract. results(0) is the return value and
             ' results(1) replaces strFailReason with the service's reply.
@@ -147,7 +147,7 @@ Namespace WeldarenWS1
         End Sub
         
         '''<remarks/>
-        <System.Web.Services.Protocols.SoapDocumentMethodAttribute("http://ag1.anthemsoftware.net/AnthemServices/WeldaRenViaWS/ns/AuthRequest", RequestNamespace:="http://ag1.anthemsoftware.net/AnthemServices/WeldaRenViaWS/ns/", ResponseNamespace:="http://ag1.anthemsoftware.net/AnthemServices/WeldaRenViaWS/ns/", Use:=System.Web.Services.Description.SoapBindingUse.Literal, ParameterStyle:=System.Web.Services.Protocols.SoapParameterStyle.Wrapped)>  _
+        <System.Web.Services.Protocols.SoapDocumentMethodAttribute("http://ag1.example/WeldaRenServices/WeldaRenViaWS/ns/AuthRequest", RequestNamespace:="http://ag1.example/WeldaRenServices/WeldaRenViaWS/ns/", ResponseNamespace:="http://ag1.example/WeldaRenServices/WeldaRenViaWS/ns/", Use:=System.Web.Services.Description.SoapBindingUse.Literal, ParameterStyle:=System.Web.Services.Protocols.SoapParameterStyle.Wrapped)>  _
         Public Function AuthRequest(ByVal strReq As String, ByVal blnStandAloneTesting As Boolean, ByRef strRtn As String) As Integer
             ' results(1) replaces strRtn, and results(0) is the Integer status the service
             ' returns.
@@ -178,7 +178,7 @@ Namespace WeldarenWS1
         End Sub
         
         '''<remarks/>
-        <System.Web.Services.Protocols.SoapDocumentMethodAttribute("http://ag1.anthemsoftware.net/AnthemServices/WeldaRenViaWS/ns/PostDoc", RequestNamespace:="http://ag1.anthemsoftware.net/AnthemServices/WeldaRenViaWS/ns/", ResponseNamespace:="http://ag1.anthemsoftware.net/AnthemServices/WeldaRenViaWS/ns/", Use:=System.Web.Services.Description.SoapBindingUse.Literal, ParameterStyle:=System.Web.Services.Protocols.SoapParameterStyle.Wrapped)>  _
+        <System.Web.Services.Protocols.SoapDocumentMethodAttribute("http://ag1.example/WeldaRenServices/WeldaRenViaWS/ns/PostDoc", RequestNamespace:="http://ag1.example/WeldaRenServices/WeldaRenViaWS/ns/", ResponseNamespace:="http://ag1.example/WeldaRenServices/WeldaRenViaWS/ns/", Use:=System.Web.Services.Description.SoapBindingUse.Literal, ParameterStyle:=System.Web.Services.Protocols.SoapParameterStyle.Wrapped)>  _
         Public Function PostDoc(ByVal strNodDoc As String, ByVal blnStandAloneTesting As Boolean) As String
             ' No by-reference values come back, so results holds only the returned string.
             Dim results() As Object = Me.Invoke("PostDoc", New Object() {strNodDoc, blnStandAloneTesting})
@@ -206,7 +206,7 @@ Namespace WeldarenWS1
         End Sub
         
         '''<remarks/>
-        <System.Web.Services.Protocols.SoapDocumentMethodAttribute("http://ag1.anthemsoftware.net/AnthemServices/WeldaRenViaWS/ns/ProcessRequest", RequestNamespace:="http://ag1.anthemsoftware.net/AnthemServices/WeldaRenViaWS/ns/", ResponseNamespace:="http://ag1.anthemsoftware.net/AnthemServices/WeldaRenViaWS/ns/", Use:=System.Web.Services.Description.SoapBindingUse.Literal, ParameterStyle:=System.Web.Services.Protocols.SoapParameterStyle.Wrapped)>  _
+        <System.Web.Services.Protocols.SoapDocumentMethodAttribute("http://ag1.example/WeldaRenServices/WeldaRenViaWS/ns/ProcessRequest", RequestNamespace:="http://ag1.example/WeldaRenServices/WeldaRenViaWS/ns/", ResponseNamespace:="http://ag1.example/WeldaRenServices/WeldaRenViaWS/ns/", Use:=System.Web.Services.Description.SoapBindingUse.Literal, ParameterStyle:=System.Web.Services.Protocols.SoapParameterStyle.Wrapped)>  _
         Public Function ProcessRequest(ByVal strNodReq As String, ByVal blnStandAloneTesting As Boolean) As String
             ' Blocks until the service replies or the protocol timeout ends the call with an
             ' exception.
@@ -235,7 +235,7 @@ Namespace WeldarenWS1
         End Sub
         
         '''<remarks/>
-        <System.Web.Services.Protocols.SoapDocumentMethodAttribute("http://ag1.anthemsoftware.net/AnthemServices/WeldaRenViaWS/ns/WriteAuthReqXML", RequestNamespace:="http://ag1.anthemsoftware.net/AnthemServices/WeldaRenViaWS/ns/", ResponseNamespace:="http://ag1.anthemsoftware.net/AnthemServices/WeldaRenViaWS/ns/", Use:=System.Web.Services.Description.SoapBindingUse.Literal, ParameterStyle:=System.Web.Services.Protocols.SoapParameterStyle.Wrapped)>  _
+        <System.Web.Services.Protocols.SoapDocumentMethodAttribute("http://ag1.example/WeldaRenServices/WeldaRenViaWS/ns/WriteAuthReqXML", RequestNamespace:="http://ag1.example/WeldaRenServices/WeldaRenViaWS/ns/", ResponseNamespace:="http://ag1.example/WeldaRenServices/WeldaRenViaWS/ns/", Use:=System.Web.Services.Description.SoapBindingUse.Literal, ParameterStyle:=System.Web.Services.Protocols.SoapParameterStyle.Wrapped)>  _
         Public Function WriteAuthReqXML(ByVal strRefID As String, ByVal strSupplierID As String, ByVal strMemberID As String, ByVal intDocType As Integer, ByVal strBSDocNum As String, ByVal dblAuthAmt As Double) As String
             ' The six values go out in this order; reordering them breaks the wrapped message.
             Dim results() As Object = Me.Invoke("WriteAuthReqXML", New Object() {strRefID, strSupplierID, strMemberID, intDocType, strBSDocNum, dblAuthAmt})
@@ -263,7 +263,7 @@ Namespace WeldarenWS1
         End Sub
         
         '''<remarks/>
-        <System.Web.Services.Protocols.SoapDocumentMethodAttribute("http://ag1.anthemsoftware.net/AnthemServices/WeldaRenViaWS/ns/WriteAuthReqXMLwithPoints", RequestNamespace:="http://ag1.anthemsoftware.net/AnthemServices/WeldaRenViaWS/ns/", ResponseNamespace:="http://ag1.anthemsoftware.net/AnthemServices/WeldaRenViaWS/ns/", Use:=System.Web.Services.Description.SoapBindingUse.Literal, ParameterStyle:=System.Web.Services.Protocols.SoapParameterStyle.Wrapped)>  _
+        <System.Web.Services.Protocols.SoapDocumentMethodAttribute("http://ag1.example/WeldaRenServices/WeldaRenViaWS/ns/WriteAuthReqXMLwithPoints", RequestNamespace:="http://ag1.example/WeldaRenServices/WeldaRenViaWS/ns/", ResponseNamespace:="http://ag1.example/WeldaRenServices/WeldaRenViaWS/ns/", Use:=System.Web.Services.Description.SoapBindingUse.Literal, ParameterStyle:=System.Web.Services.Protocols.SoapParameterStyle.Wrapped)>  _
         Public Function WriteAuthReqXMLwithPoints(ByVal strRefID As String, ByVal strSupplierID As String, ByVal strMemberID As String, ByVal intDocType As Integer, ByVal strBSDocNum As String, ByVal dblAuthAmt As Double, ByVal blnPreAuth As Boolean, ByVal strPtsType As String, ByVal strLogin As String, ByVal strPwd As String) As String
             ' The login and password travel in the request body along with the other nine values,
             ' in this order.
@@ -292,7 +292,7 @@ Namespace WeldarenWS1
         End Sub
         
         '''<remarks/>
-        <System.Web.Services.Protocols.SoapDocumentMethodAttribute("http://ag1.anthemsoftware.net/AnthemServices/WeldaRenViaWS/ns/PostCustomDoc", RequestNamespace:="http://ag1.anthemsoftware.net/AnthemServices/WeldaRenViaWS/ns/", ResponseNamespace:="http://ag1.anthemsoftware.net/AnthemServices/WeldaRenViaWS/ns/", Use:=System.Web.Services.Description.SoapBindingUse.Literal, ParameterStyle:=System.Web.Services.Protocols.SoapParameterStyle.Wrapped)>  _
+        <System.Web.Services.Protocols.SoapDocumentMethodAttribute("http://ag1.example/WeldaRenServices/WeldaRenViaWS/ns/PostCustomDoc", RequestNamespace:="http://ag1.example/WeldaRenServices/WeldaRenViaWS/ns/", ResponseNamespace:="http://ag1.example/WeldaRenServices/WeldaRenViaWS/ns/", Use:=System.Web.Services.Description.SoapBindingUse.Literal, ParameterStyle:=System.Web.Services.Protocols.SoapParameterStyle.Wrapped)>  _
         Public Function PostCustomDoc(ByVal strNodDoc As String, ByVal strSuppID As String, ByVal blnStandAloneTesting As Boolean) As String
             Dim results() As Object = Me.Invoke("PostCustomDoc", New Object() {strNodDoc, strSuppID, blnStandAloneTesting})
             Return CType(results(0),String)

@@ -1,8 +1,10 @@
-' Answers the message boxes a job shows, as its user would, and keeps their texts (001 and 003 tests).
+' Answers the message and input boxes a job shows, as its user would, and keeps their texts (001 and 003 tests).
 Public Class Dialogs
     Implements IDisposable
 
     Public ReadOnly Texts As New List(Of String)
+    ' What the user types into an input box.
+    Public Typed As String = ""
     Private ReadOnly answer As DialogResult
     Private WithEvents tick As New Timer With {.Interval = 50}
 
@@ -17,6 +19,10 @@ Public Class Dialogs
                 Texts.Add(CStr(f.GetType.GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(f)))
                 f.DialogResult = answer
                 f.Close()
+            ElseIf f.GetType Is GetType(Form) AndAlso f.AcceptButton IsNot Nothing AndAlso f.Visible Then ' an input box
+                Texts.Add(f.Text)
+                f.Controls.OfType(Of TextBox)().First().Text = Typed
+                f.AcceptButton.PerformClick()
             End If
         Next
     End Sub

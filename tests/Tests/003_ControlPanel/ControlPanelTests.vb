@@ -130,4 +130,15 @@ Public Class ControlPanelTests
         End Using
         Assert.False(IO.File.Exists(dir & "\Lock.PBS"))
     End Sub
+    <Fact>
+    Public Sub ControlPanel_OpensOnTheChosenView_AndSwitches()
+        Dim cp As New ControlPanel.ControlPanel("x~~" & Store() & "~eom")
+        Dim f As New Form With {.ClientSize = cp.Size}
+        f.Controls.Add(cp) : f.Show() : Application.DoEvents()
+        Assert.True(cp.pnlMain.Controls.OfType(Of ControlPanel.NewPeriod)().First().Visible)
+        Click(cp.lblOptimiseDB)
+        Assert.True(cp.pnlMain.Controls.OfType(Of ControlPanel.Optimise)().First().Visible)
+        Assert.False(cp.pnlMain.Controls.OfType(Of ControlPanel.NewPeriod)().First().Visible)
+    End Sub
+
 End Class

@@ -15,10 +15,11 @@ Public Class QuasaNoJobTests
     End Sub
 
     <Fact>
-    Public Sub GenericWriteThenRead()
+    Public Sub RecordsAreUpdatedByUidAndAddedWithUidZero()
         Dim st As New QuasaNoStore()
-        st.Sql("update Customer set Phone='0299990000' where CustCode='C2'")
-        Assert.Equal("0299990000", st.Value("select Phone from Customer where CustCode='C2'"))
+        Assert.Equal("Success", st.F("updatepbsdatadx", "UID~_Phone~|1~_0299", "Customer", st.Dir, "pbs.mdb"))
+        Assert.Equal("Success", st.F("updatepbsdatadx", "UID~_CustCode~_Phone~|0~_C9~_0288", "Customer", st.Dir, "pbs.mdb"))
+        Assert.Equal("3~_CustCode~_Phone~|1~_C1~_0299~|2~_C2~_~|3~_C9~_0288", st.F("getdx", "select CustCode, Phone from Customer order by CustCode", st.Dir, "p"))
         Assert.StartsWith("!", st.F("updatesql", "update NoSuchTable set x=1", st.Dir, "p"))
     End Sub
 
@@ -32,20 +33,164 @@ Public Class QuasaNoJobTests
     End Sub
 
     <Fact>
+    Public Sub OutOfDateDatabaseIsRefreshedFromTheTemplate()
+        Dim st As New QuasaNoStore()
+        st.Sql("update Info set LastDate=#01/Jan/2023#")
+        st.Sql("drop index CustCode on Customer")
+        Assert.Equal("RefreshDB Required", st.F("checkpbs", st.Dir, st.Dir))
+        Assert.Equal("Success", st.F("refreshpbs", st.Dir, st.Dir))
+        Assert.Equal("CustCode,UID", st.F("getindexnames", st.Dir, "pbs.mdb", "Customer"))
+        Assert.Equal("No RefreshDB Required", st.F("checkpbs", st.Dir, st.Dir))
+    End Sub
+
+    <Fact>
+    Public Sub EncryptedDatabaseIsUnreadableUntilDecrypted()
+        Dim st As New QuasaNoStore()
+        Assert.Equal("Success", st.F("encryptdatabase", st.Dir, "pbs.mdb"))
+        Assert.StartsWith("!", st.F("getdx", "select Name from Info", st.Dir, "p"))
+        Assert.Equal("Success", st.F("decryptdatabase", st.Dir, "pbs.edb"))
+        Assert.Equal("Acme Parts", st.Value("select Name from Info"))
+    End Sub
+
+    <Fact>
     Public Sub RefreshDateReadsTheServerDate()
         Dim st As New QuasaNoStore()
         Assert.Equal("10/03/2026", st.F("refreshpbsdate", st.Dir))
     End Sub
 
     <Fact>
-    Public Sub FileSizeOfTheData()
+    Public Sub FileIsCopiedButNotOverwritten()
         Dim st As New QuasaNoStore()
-        Assert.Equal(New IO.FileInfo(IO.Path.Combine(st.Dir, "pbs.mdb")).Length.ToString(), st.F("getfilesize", st.Dir, "pbs.mdb"))
+        Assert.Equal("Success", st.F("copyfile", st.Dir, "pbz.mdb", "pbz2.mdb", "0"))
+        Assert.Equal(New IO.FileInfo(IO.Path.Combine(st.Dir, "pbz.mdb")).Length.ToString(), st.F("getfilesize", st.Dir, "pbz2.mdb"))
+        Assert.StartsWith("Success File ", st.F("copyfile", st.Dir, "pbs.mdb", "pbz2.mdb", "0"))
     End Sub
 
     <Fact>
     Public Sub NoOldVersionRunning()
         Assert.Equal("False", New QuasaNoStore().F("detectv9process"))
+    End Sub
+
+    <Fact>
+    Public Sub UserSignsInOnlyWithThePassword()
+        Dim st As New QuasaNoStore()
+        st.Sql("insert into userlist (username, field, [value]) values ('acme_admin', 'password', 'pw1')")
+        Assert.False(st.F("verifyuser", st.Dir, "pbs.mdb", "acme_admin", "pw1").StartsWith("!"))
+        Assert.Equal("!Invalid Username and password ...", st.F("verifyuser", st.Dir, "pbs.mdb", "acme_admin", "pw2"))
+    End Sub
+
+    <Fact>
+    Public Sub PriceSetByPercentOfCost()
+        Dim st As New QuasaNoStore()
+        Assert.Equal("Success", st.F("updatepercpricechangedx", st.Dir, "select * from Product where Part='P1'",
+                                     "Price A~_150~_CurrCost~_0", "x~|0~_1~_0~_0~_0~_0~_0~_0~_0~_~_~_"))
+        Assert.Equal("15", st.Value("select Price1 from Product where Part='P1'"))
+        Assert.Equal("20", st.Value("select Price1 from Product where Part='P2'"))
+    End Sub
+
+    <Fact>
+    Public Sub ReferencePartBecomesAProduct()
+        Dim st As New QuasaNoStore()
+        st.Sql("insert into RefPart (Part, [Desc]) values ('R100', 'Ref part')", "pbsref.mdb")
+        Assert.StartsWith("1~_refuid~_part~_partuid~_~|1~_1~_R100~_", st.F("addproductsfromreffile", "1", st.Dir))
+        Assert.Equal("R100", st.Value("select Part from Product where Part='R100'"))
+    End Sub
+
+    <Fact>
+    Public Sub ProductTakesCostAndPriceFromTheReference()
+        Dim st As New QuasaNoStore()
+        st.Sql("update Product set PrefSupp='SUP1' where Part='P1'")
+        st.Sql("insert into RefPart (MfgCode, Part, Cost, PriceA) values ('SUP1', 'P1', 12, 30)", "pbsref.mdb")
+        Assert.Equal("", st.F("updateproductfromreferencedx", st.Dir, "100", "", "SUP1", "UpdatePriceA~_UpdateCurrCost~|1~_1"))
+        Assert.Equal("12", st.Value("select CurrCost from Product where Part='P1'"))
+        Assert.Equal("30", st.Value("select Price1 from Product where Part='P1'"))
+    End Sub
+
+    <Fact>
+    Public Sub PartNumbersAndCodesAreKeptUnique()
+        Dim st As New QuasaNoStore()
+        Assert.Equal("P9", st.F("addpartnumber", st.Dir, "P9", "0"))
+        Assert.Equal("!Product:P1 already exists.", st.F("addpartnumber", st.Dir, "P1", "0"))
+        Assert.Equal("!Part:  not found...", st.F("changepartnumber", "", "P4", "0", st.Dir))
+        Assert.Equal("Success", st.F("changecustcode", "C2", "C3", "0", st.Dir))
+        Assert.Equal("C3", st.Value("select CustCode from Customer where [Name]='Bay Garage'"))
+    End Sub
+
+    <Fact>
+    Public Sub SupplierOrderFillsUpToMaximum()
+        Dim st As New QuasaNoStore()
+        st.Sql("update Product set PrefSupp='SUP1', MinLvlQty=4, MaxLvlQty=10, InStkQty=1 where Part='P1'")
+        Dim rows() As String = st.F("generateorderdx", "GenerateType~_SuppCode~_UpToMax~|1~_SUP1~_1", "", st.Dir).Split({"~|"}, StringSplitOptions.None)
+        Dim head As List(Of String) = rows(0).Split({"~_"}, StringSplitOptions.None).ToList()
+        Assert.Equal(2, rows.Length)
+        Assert.Equal("9", rows(1).Split({"~_"}, StringSplitOptions.None)(head.IndexOf("orderqty")))
+    End Sub
+
+    <Fact>
+    Public Sub NewPeriodMovesToTheNextMonth()
+        Dim st As New QuasaNoStore()
+        Assert.Equal("Success", st.F("setnewperiod", st.Dir))
+        Assert.Equal("01/04/2026", st.Value("select PbsDate from Info"))
+    End Sub
+
+    <Fact>
+    Public Sub CustomerBalancesAgeTheUnpaidInvoices()
+        Dim st As New QuasaNoStore()
+        st.Sql("insert into Pbstrans (ID, CustCode, BillTo, DueDate, Total, Unpaid) values ('IE1', 'C1', 'C1', #10/Mar/2026#, 44, 44)", "o")
+        st.Sql("update Info set PbsDate=#10/Apr/2026#")
+        Assert.Equal("", st.F("generatecustomerbalances", st.Dir, "false", "", "", "100"))
+        Assert.Equal("1~_Current~_ThirtyDays~|1~_0~_44", st.F("getdx", "select [Current], ThirtyDays from Customer where CustCode='C1'", st.Dir, "p"))
+    End Sub
+
+    <Fact>
+    Public Sub LedgerOpeningBalancesFillTheYear()
+        Dim st As New QuasaNoStore()
+        st.Sql("update GLInfo set YearStartDate=#01/Jul/2025#, GLDate=#10/Mar/2026#")
+        st.Sql("insert into GLedger (GLCode, [Name], OBalYtd) values ('100', 'Bank', 50)")
+        Assert.Equal("Success", st.F("createglob", st.Dir, ""))
+        Assert.Equal("24", st.Value("select count(*) from GLGrph where GLCode='100'"))
+        Assert.Equal("50", st.F("calcglbalance", st.Dir, "100", "10/03/2026", "0"))
+    End Sub
+
+    <Fact>
+    Public Sub SpreadsheetSavedAndReadBack()
+        Dim st As New QuasaNoStore(), xl As String = IO.Path.Combine(st.Dir, "x.xlsx")
+        Assert.Equal("Success", st.F("saveexcelfiledx", xl, "Part~_Qty~|P1~_2", "Sheet1"))
+        Assert.Equal("Part~_Qty~|P1~_2", st.F("readexcelfiledx", xl, "Sheet1"))
+    End Sub
+
+    <Fact>
+    Public Sub FormulaIsCompiledToCheckIt()
+        Dim st As New QuasaNoStore()
+        Environment.SetEnvironmentVariable("PATH", IO.Path.Combine(st.Root, "stubs/Vbnc") & ":" & Environment.GetEnvironmentVariable("PATH"))
+        Assert.Equal("Success", st.F("checkformuladx", "if {Product.Price1} > 10 then {Product.Price1} else 3", st.Dir))
+        Assert.Equal("!!Error in formula: Syntax Error.", st.F("checkformuladx", "{Product.Price1} *+", st.Dir))
+    End Sub
+
+    <Fact>
+    Public Sub InvoiceReportIsMailedAsPdf()
+        Dim st As New QuasaNoStore(), mail As String = IO.Path.Combine(st.Dir, "mail")
+        ' The code reads reports from BaseDirectory & "PeachReports/" (the web host's BaseDirectory ends with "/").
+        Dim rdl As String = AppDomain.CurrentDomain.BaseDirectory & "PeachReports/Q" & IO.Path.GetFileName(st.Dir) & ".rdl"
+        IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(rdl))
+        IO.File.WriteAllText(rdl, "<Report><DataSets><DataSet Name=""pbstrans""><Query><CommandText>select ID, Total from pbo.Pbstrans</CommandText></Query>" &
+                             "<Fields><Field Name=""ID""><DataField>ID</DataField></Field></Fields></DataSet></DataSets></Report>")
+        Assert.Contains("~_" & IO.Path.GetFileName(rdl) & "~_", st.F("getrdlfilelist", IO.Path.GetDirectoryName(rdl)))
+        st.Sql("update Info set EmailHost='127.0.0.1', EmailFrom='Acme Parts@', EmailName='shop@acme.example'")
+        st.Sql("insert into Pbstrans (ID, TrnType, Total) values ('IE7', 'IE', 44)", "o")
+        ' The SMTP stand-in listens where the code's SmtpClient sends: port 25 unless mailSettings say otherwise.
+        Dim port As Integer = New Net.Mail.SmtpClient().Port
+        Dim sink As Process = Process.Start("mono", IO.Path.Combine(st.Root, "stubs/SmtpSink/bin/Debug/SmtpSink.exe") & " " & port & " " & mail)
+        Try
+            Threading.Thread.Sleep(1500)
+            Assert.Equal("Success", st.F("emaildx", "IE7", IO.Path.GetFileNameWithoutExtension(rdl), st.Dir, "jo@example.com", "", "Thanks"))
+            Dim sent As String = IO.File.ReadAllText(IO.Directory.GetFiles(mail, "*.eml").Single())
+            Assert.Contains("Subject: Transaction IE7 attached from Acme Parts@", sent)
+            Assert.Contains("IE7.pdf", sent)
+        Finally
+            sink.Kill()
+            IO.Directory.Delete(IO.Path.GetDirectoryName(rdl), True)
+        End Try
     End Sub
 
 End Class

@@ -20,19 +20,33 @@ Public Class QuasaNoPostingTests
         Assert.Equal("5", st.Value("select PurchQty from ProdGrph where Part='P1'"))
     End Sub
 
+    Private Shared Function Invoice(st As QuasaNoStore) As String
+        Return st.F("updatetransactiondx", QuasaNoStore.Dx(
+            "TransactionType~_CustCode~_BillTo~_DueDate~_PbsDate~_PackSlip~_SubTotal~_SalesTax~_Total~_PbsUser~_BatchID~_InvType~_Paymethod~_InvPaid~_AdjustStock",
+            "IE~_C1~_C1~_10/03/2026~_10/03/2026~_A100~_40~_4~_44~_admin~_7~_I~_0~_0~_1",
+            "Part~_Desc~_Supp~_Ord~_Nett~_Price~_UnitCost~_TaxCode~_UID",
+            "P1~_Part P1~_2~_2~_40~_20~_10~_G~_0"), "IE", st.Dir)
+    End Function
+
     <Fact>
     Public Sub InvoiceTakesStockAndChargesTheCustomer()
         Dim st As New QuasaNoStore()
         GoodsIn(st)
-        Dim r = st.F("updatetransactiondx", QuasaNoStore.Dx(
-            "TransactionType~_CustCode~_DueDate~_PbsDate~_PackSlip~_SubTotal~_SalesTax~_Total~_PbsUser~_BatchID~_InvType~_Paymethod~_InvPaid~_AdjustStock",
-            "IE~_C1~_10/03/2026~_10/03/2026~_A100~_40~_4~_44~_admin~_7~_I~_0~_0~_1",
-            "Part~_Desc~_Supp~_Ord~_Nett~_Price~_UnitCost~_TaxCode~_UID",
-            "P1~_Part P1~_2~_2~_40~_20~_10~_G~_0"), "IE", st.Dir)
-        Assert.Equal("IE1", r)
+        Assert.Equal("IE1", Invoice(st))
         Assert.Equal("3", st.Value("select InStkQty from Product where Part='P1'"))
         Assert.Equal("44", st.Value("select Total from Customer where CustCode='C1'"))
         Assert.Equal("40", st.Value("select SalesVal from CustGrph where CustCode='C1'"))
+    End Sub
+
+    <Fact>
+    Public Sub ReceiptPaysPartOfTheInvoice()
+        Dim st As New QuasaNoStore()
+        Invoice(st)
+        Assert.Equal("CR2", st.F("updatetransactiondx", QuasaNoStore.Dx(
+            "TransactionType~_CustCode~_DueDate~_PbsDate~_Received~_Discount~_PmtType~_PBSUser~_BatchID",
+            "CR~_C1~_10/03/2026~_10/03/2026~_30~_0~_1~_admin~_3", "ID~_Amount~_Apply~_UID", "IE1~_0~_30~_1"), "CR", st.Dir))
+        Assert.Equal("14", st.Value("select Unpaid from Pbstrans where ID='IE1'", "o"))
+        Assert.Equal("30", st.Value("select LastPdAmt from Customer where CustCode='C1'"))
     End Sub
 
     <Fact>
@@ -46,6 +60,79 @@ Public Class QuasaNoPostingTests
         Assert.Equal("IE1", r)
         Assert.Equal("-1", st.Value("select InStkQty from Product where Part='P2'"))
         Assert.Equal("0", st.Value("select Total from Customer where CustCode='C2'"))
+    End Sub
+
+    <Fact>
+    Public Sub ReturnToSupplierTakesStockBack()
+        Dim st As New QuasaNoStore()
+        GoodsIn(st)
+        Assert.Equal("GIR1", st.F("updatetransactiondx", QuasaNoStore.Dx(
+            "TransactionType~_SuppCode~_DueDate~_PbsDate~_RFCNo~_SubTotal~_SalesTax~_Total~_PBSUser~_BatchID~_AdjustStock",
+            "RFC~_SUP1~_10/03/2026~_10/03/2026~_R1~_20~_2~_22~_admin~_2~_1",
+            "Part~_Desc~_Supp~_Ord~_Nett~_PreTax~_SalesTax~_UID",
+            "P1~_Part P1~_2~_2~_10~_20~_2~_0"), "RFC", st.Dir))
+        Assert.Equal("3", st.Value("select InStkQty from Product where Part='P1'"))
+        Assert.Equal("88", st.Value("select Total from Supplier where SuppCode='SUP1'"))
+    End Sub
+
+    <Fact>
+    Public Sub LedgerJournalDebitsOneAccountAndCreditsTheOther()
+        Dim st As New QuasaNoStore()
+        st.Sql("update GLInfo set GLDate=#10/Mar/2026#, YearStartDate=#01/Jul/2025#, YearEndDate=#30/Jun/2026#, DateLocked=#28/Feb/2026#")
+        st.Sql("insert into GLType (GLType, Debit) values ('A', true)")
+        st.Sql("insert into GLedger (GLCode, [Name], Type) values ('100', 'Bank', 'A')")
+        st.Sql("insert into GLedger (GLCode, [Name], Type) values ('200', 'Sales', 'A')")
+        Assert.Equal("1", st.F("updatetransactiondx", "GLCode~_Debit~_Credit~_DueDate~_Reference~_GLID~|" &
+                               "100~_10~_0~_10/03/2026~_J1~_1~|200~_0~_10~_10/03/2026~_J1~_1", "GLJ", st.Dir))
+        Assert.Equal("10", st.F("calcglbalance", st.Dir, "100", "10/03/2026", "1"))
+        Assert.Equal("-10", st.F("calcglbalance", st.Dir, "200", "10/03/2026", "1"))
+    End Sub
+
+    <Fact>
+    Public Sub SupplierOrderIsRaisedThenDeleted()
+        Dim st As New QuasaNoStore()
+        Assert.Equal("SO1", st.F("updatetransactiondx", QuasaNoStore.Dx(
+            "TransactionType~_SuppCode~_DueDate~_PbsDate~_SubTotal~_SalesTax~_Total~_PBSUser~_BatchID",
+            "SO~_SUP1~_10/03/2026~_10/03/2026~_100~_10~_110~_admin~_12", "Part~_Desc~_Supp~_Ord~_Nett~_UID", "P2~_Part P2~_4~_4~_40~_0"), "SO", st.Dir))
+        Assert.Equal("4", st.Value("select SuppOrdQty from Product where Part='P2'"))
+        Assert.Equal("SO1", st.F("updatetransactiondx", "SO1", "SOX", st.Dir))
+        Assert.Equal("0", st.Value("select SuppOrdQty from Product where Part='P2'"))
+    End Sub
+
+    <Fact>
+    Public Sub ConsignmentGoodsInAddsStock()
+        Dim st As New QuasaNoStore()
+        Assert.Equal("SC1", st.F("updatetransactiondx", QuasaNoStore.Dx(
+            "TransactionType~_SuppCode~_DueDate~_PbsDate~_InvNo~_SubTotal~_SalesTax~_Total~_PBSUser~_BatchID",
+            "SC~_SUP1~_10/03/2026~_10/03/2026~_INV9~_10~_1~_11~_admin~_14",
+            "Part~_Desc~_Supp~_Ord~_Nett~_PreTax~_SalesTax~_UID", "P1~_Part P1~_1~_1~_10~_10~_1~_0"), "SC", st.Dir))
+        Assert.Equal("1", st.Value("select InStkQty from Product where Part='P1'"))
+    End Sub
+
+    <Fact>
+    Public Sub KitIsBuiltFromItsParts()
+        Dim st As New QuasaNoStore()
+        st.Sql("update Product set InStkQty=5 where Part='P1'")
+        Assert.Equal("KM1", st.F("updatetransactiondx", QuasaNoStore.Dx(
+            "TransactionType~_KitPart~_KitQty~_DueDate~_PbsDate~_PBSUser", "KM~_P3~_1~_10/03/2026~_10/03/2026~_admin",
+            "Part~_Desc~_Qty~_UID", "P1~_Part P1~_2~_0"), "KM", st.Dir))
+        Assert.Equal("3", st.Value("select InStkQty from Product where Part='P1'"))
+        Assert.Equal("1", st.Value("select InStkQty from Product where Part='P3'"))
+    End Sub
+
+    <Fact>
+    Public Sub JobCardReservesStockUntilDeleted()
+        Dim st As New QuasaNoStore()
+        st.Sql("insert into Vehicle (Rego, Billto) values ('C1', 'C1')")
+        Assert.Equal("JC1", st.F("updatetransactiondx", QuasaNoStore.Dx(
+            "TransactionType~_CustCode~_BillTo~_DueDate~_PbsDate~_SubTotal~_SalesTax~_Total~_PbsUser~_BatchID~_InvType",
+            "WT~_C1~_C1~_10/03/2026~_10/03/2026~_40~_4~_44~_admin~_8~_J",
+            "Part~_Desc~_Supp~_Ord~_Nett~_Price~_UnitCost~_TaxCode~_PartsLabour~_UID",
+            "P2~_Part P2~_2~_2~_40~_20~_10~_G~_P~_0"), "WT", st.Dir))
+        Assert.Equal("2", st.Value("select JCOrdQty from Product where Part='P2'"))
+        Assert.Equal("JC1", st.F("updatetransactiondx", "JC1", "JCX", st.Dir))
+        Assert.Equal("0", st.Value("select JCOrdQty from Product where Part='P2'"))
+        Assert.Equal("0", st.Value("select count(*) from Pbstrans where ID='JC1'", "o"))
     End Sub
 
     <Fact>

@@ -4,15 +4,15 @@ Imports QuasaNo
 ' A data folder made from 011's schema (src/Database/mkdata.sh) holding made-up store data:
 ' two customers, three products and a supplier. The engine is called as 013 calls it.
 Public Class QuasaNoStore
-    Public ReadOnly Dir As String
+    Public ReadOnly Dir As String, Root As String
 
     Public Sub New()
         Dir = Path.Combine(Path.GetTempPath(), "quasano-" & Guid.NewGuid().ToString("N"))
-        Dim root As String = AppDomain.CurrentDomain.BaseDirectory
-        Do Until File.Exists(Path.Combine(root, "011_QuasaNo/src/Database/mkdata.sh"))
-            root = Path.GetDirectoryName(root.TrimEnd("/"c))
+        Root = AppDomain.CurrentDomain.BaseDirectory
+        Do Until File.Exists(Path.Combine(Root, "011_QuasaNo/src/Database/mkdata.sh"))
+            Root = Path.GetDirectoryName(Root.TrimEnd("/"c))
         Loop
-        Process.Start("sh", Path.Combine(root, "011_QuasaNo/src/Database/mkdata.sh") & " " & Dir).WaitForExit()
+        Process.Start("sh", Path.Combine(Root, "011_QuasaNo/src/Database/mkdata.sh") & " " & Dir).WaitForExit()
         Sql("update Info set Name='Acme Parts', PbsDate=#10/Mar/2026#, LicDate=#10/Mar/2027#, Licence=12345678")
         Sql("update GLInfo set GLDirectUpdate=false")
         Sql("insert into Supplier (SuppCode, [Name]) values ('SUP1', 'Parts Wholesale')")

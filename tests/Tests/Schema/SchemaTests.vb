@@ -1,11 +1,14 @@
 ' The schema: 011 copies its tables from the pbz template, and master data entered through it reads back typed.
 Public Class SchemaTests
     <Fact>
-    Public Sub CreatePbsTables_CopiesTheTemplateTables()
+    Public Sub InitialiseThenCreatePbsTables_CopiesTheTemplateTables()
         Dim st As New QuasaNoStore()
-        IO.File.Copy(st.Dir & "/pbs40.mdb", st.Dir & "/pbsnew.mdb")
-        Assert.Equal("Success", st.F("createpbstables", st.Dir & "\pbz.mdb", st.Dir & "\pbsnew.mdb"))
-        Assert.Equal("0~_Part~_Price1", st.F("getpbsdatadx", "SELECT Part, Price1 FROM Product", st.Dir, "pbsnew.mdb"))
+        Assert.Equal("Success", st.F("initialisedatabases", st.Dir))
+        Assert.False(IO.File.Exists(st.Dir & "/pbs.mdb"))
+        Assert.Equal("Success", st.F("createpbstables", st.Dir & "\pbz.mdb", st.Dir & "\Optimise\PBSNEW.MDB"))
+        Assert.Equal("0~_Part~_Price1", st.F("getpbsdatadx", "SELECT Part, Price1 FROM Product", st.Dir & "\Optimise", "PBSNEW.MDB"))
+        Assert.Equal("Success", st.F("recoverdatabases", st.Dir))
+        Assert.True(IO.File.Exists(st.Dir & "/pbs.mdb"))
     End Sub
 
     <Fact>

@@ -1,0 +1,198 @@
+Imports System.Reflection
+
+' 001: the sync program from its login form, against the sync server stand-in on the web host.
+<Collection("001 and 003 forms")>
+Public Class DorvaVexTests
+
+    Private Shared Sub Click(c As Control)
+        GetType(Control).GetMethod("OnClick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(c, {EventArgs.Empty})
+    End Sub
+
+    ' Logs in to a new store and returns the main form (its first-start hint answered).
+    Private Shared Function Open(dir As String) As DorvaVex.DorvaVex
+        Using d As New Dialogs()
+            SyncStore.Login(dir)
+        End Using
+        Return DorvaVex.My.MyProject.Forms.DorvaVex
+    End Function
+
+    <Fact>
+    Public Sub Login_ConnectsAndOpensTheStore()
+        Dim dir As String = SyncStore.Make()
+        Dim f = Open(dir)
+        Assert.True(f.Visible)
+        Assert.Equal("S1 - Test Store", f.txtCompanyName.Text)
+        Assert.Equal("S1", CStr(StoreData.Rows(dir & "/bradezastats.mdb", "SELECT StoreCode FROM Customer")(0)(0)))
+        f.Close()
+    End Sub
+
+    <Fact>
+    Public Sub Login_WrongAccessPassword_IsRefused()
+        Using d As New Dialogs()
+            Dim l = SyncStore.Login(SyncStore.Make(), "wrong")
+            Assert.Equal({"Bing Bong... wrong password..."}, d.Texts)
+            Assert.True(l.Visible)
+            l.Close()
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub FullSync_DownloadsTheReferenceFileAndImportsItsCoreParts()
+        Dim dir As String = SyncStore.Make()
+        Dim f = Open(dir)
+        f.radFullSync.Checked = True
+        f.chkOptimise.Checked = False
+        Using d As New Dialogs()
+            Click(f.btnUpdate)
+            Assert.True(f.pnlTerms.Visible)
+            f.chkTerms.Checked = True
+            Click(f.btnTermsUpdate)
+            Assert.True(Dialogs.Until(Function() f.txtCurrentProcess.Text.Contains("Completed") Or f.txtCurrentProcess.Text.StartsWith("!"), 60), f.txtCurrentProcess.Text)
+        End Using
+        Assert.Equal(" Completed...", f.txtCurrentProcess.Text)
+        Assert.Equal(3, StoreData.Rows(dir & "/pbsref.mdb", "SELECT Part FROM RefPart WHERE MfgCode = 'AB'").Count)
+        Assert.Equal({"HOSE-10", "SPADE-1", "TAP-12"}, StoreData.Rows(dir & "/pbs.mdb", "SELECT Part FROM Product ORDER BY Part").Select(Function(r) CStr(r(0))))
+        f.Close()
+    End Sub
+
+    <Fact>
+    Public Sub SendSales_TwoDaysArriveAtTheSyncServer()
+        Dim dir As String = SyncStore.Make()
+        StoreData.AddSale(dir, "IE100", "10/Mar/2024", 1, "T1", 120, 45, 2, 50)
+        StoreData.AddSale(dir, "IE101", "11/Mar/2024", 2, "CASH", 30, 10, 1, 25)
+        Dim f = Open(dir)
+        f.radReportPeriod.Checked = True
+        f.pckFromDate.Value = #3/1/2024#
+        f.pckToDate.Value = #3/31/2024#
+        Click(f.btnSendSales)
+        Assert.Contains(">>>> Completed Process...", f.txtStatus.Text)
+        Dim sent = StoreData.Rows(dir & "/bradezastats.mdb", "SELECT InvNo, [Date] FROM DetailTrans ORDER BY InvNo")
+        Assert.Equal({"IE100", "IE101"}, sent.Select(Function(r) CStr(r(0))))
+        Assert.Equal(#3/10/2024#, CDate(sent(0)(1)))
+        f.Close()
+    End Sub
+
+    <Fact>
+    Public Sub Options_SavedOnCloseAndLoadedOnStart()
+        Dim dir As String = SyncStore.Make()
+        Dim f = Open(dir)
+        Assert.True(f.chkPriceF.Checked)
+        f.chkPriceF.Checked = False
+        f.Close()
+        f = Open(dir)
+        Assert.False(f.chkPriceF.Checked)
+        f.Close()
+    End Sub
+
+    ' Clicks the control; once the dialog it opens is up, reads it and closes it.
+    Private Shared Function Shown(Of T As Form)(c As Control, read As Func(Of T, String)) As String
+        Dim seen As String = Nothing
+        Dim tick As New Timer With {.Interval = 100}
+        AddHandler tick.Tick, Sub()
+                                  Dim dlg As T = Application.OpenForms.OfType(Of T)().FirstOrDefault()
+                                  If dlg IsNot Nothing AndAlso dlg.Visible Then
+                                      tick.Stop()
+                                      seen = read(dlg)
+                                      dlg.Close()
+                                  End If
+                              End Sub
+        tick.Start()
+        Click(c)
+        tick.Stop()
+        Return seen
+    End Function
+
+    <Fact>
+    Public Sub PriceF_IsReachedFromItsButton_AndAboutShowsTheVersion()
+        Dim f = Open(SyncStore.Make())
+        Assert.Equal("Update", Shown(Of DorvaVex.PriceF)(f.btnAssignPriceF, Function(p) p.btnUpdatePriceFTick.Text))
+        Assert.Equal(DorvaVex.Share.Version, Shown(Of DorvaVex.AboutBox)(f.PictureBox1, Function(a) a.lblVersionDate.Text))
+        f.Close()
+    End Sub
+
+    <Fact>
+    Public Sub ServerSettings_UnlockOnlyWithTheTypedWord()
+        Dim l As DorvaVex.Login = DorvaVex.My.MyProject.Forms.Login
+        l.Show()
+        l.txtPwd.Text = "pbsadmi"
+        Assert.False(l.gbServerSettings.Enabled)
+        l.txtPwd.Text = "PBSADMIN"
+        Assert.True(l.gbServerSettings.Enabled)
+        l.Close()
+    End Sub
+    <Fact>
+    Public Sub PickAStore_FillsTheLoginFromMultistoreIni()
+        Dim dir As String = SyncStore.Make()
+        SyncStore.Prepare(dir)
+        IO.File.WriteAllLines("C:\Pbsvb\ABSync\multistore.ini", {"North|N1|/srv/north|AB", "South|S2|" & dir & "|ab"})
+        Dim l As DorvaVex.Login = DorvaVex.My.MyProject.Forms.Login
+        l.Show()
+        Application.DoEvents()
+        Assert.True(l.pnlMulti.Visible)
+        l.cboMultiStore.SelectedIndex = 1
+        Assert.Equal({"South", "S2", dir, "ab"}, {l.txtStoreName.Text, l.txtStoreCode.Text, l.txtMDBLocation.Text, l.txtSuppCode.Text})
+        l.Close()
+    End Sub
+
+    ' The sync server's parts file, in the folder the server location names.
+    Private Shared Sub PartsFile(dir As String, ParamArray sql As String())
+        Dim eng As New Microsoft.Office.Interop.Access.Dao.DBEngine
+        eng.CreateDatabase(dir & "/bradezaparts.mdb", ";LANGID=0x0409").Close()
+        DataFolder.Exec(dir & "/bradezaparts.mdb", sql)
+    End Sub
+
+    <Fact>
+    Public Sub ImportSuppliers_AddsOnlyTheSyncServersNewSuppliers()
+        Dim dir As String = SyncStore.Make()
+        PartsFile(dir, "CREATE TABLE Supplier (SuppCode TEXT(10), Name TEXT(50), ShortCode TEXT(10))",
+                        "INSERT INTO Supplier VALUES ('AB', 'Other Name', 'ON')", "INSERT INTO Supplier VALUES ('ZZ', 'Zed Tools', 'ZT')")
+        Dim f = Open(dir)
+        Using d As New Dialogs()
+            Click(f.btnImportSuppliers)
+        End Using
+        Assert.Equal({"AB Supplies", "Zed Tools (ZT)"}, StoreData.Rows(dir & "/pbs.mdb", "SELECT Name FROM Supplier ORDER BY SuppCode").Select(Function(r) CStr(r(0))))
+        f.Close()
+    End Sub
+
+    <Fact>
+    Public Sub CatalogueOrderExport_WritesATabFile()
+        Dim dir As String = SyncStore.Make()
+        Dim f = Open(dir)
+        Using d As New Dialogs()
+            Click(f.btnCatOrdForm)
+            Assert.StartsWith("Catalogue Order Export Completed.", d.Texts(0))
+        End Using
+        Dim lines As String() = IO.File.ReadAllLines(dir & "/C:\APCatalogExport\Catalogue Order Report.txt")
+        Assert.Equal("SI" & vbTab & "Barcode" & vbTab & "SOH" & vbTab & "AvgMthSale", lines(0))
+        Assert.StartsWith("OEM100" & vbTab, lines(1))
+        f.Close()
+    End Sub
+    <Fact>
+    Public Sub PostDownloadedChangesOnly_AfterTheTypedWord()
+        Dim dir As String = SyncStore.Make()
+        DataFolder.Exec(dir & "/pbsref.mdb", "INSERT INTO RefPart (MfgCode, OEM, Part, Profile, Status) VALUES ('AB', 'OEM101', 'TAP-12', 'CORE', 'STK')")
+        Dim f = Open(dir)
+        Using d As New Dialogs() With {.Typed = "skip"}
+            GetType(Control).GetMethod("OnDoubleClick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(f.PictureBox2, {EventArgs.Empty})
+            Assert.StartsWith("This process will only post the changes", d.Texts(1))
+        End Using
+        Assert.Equal(" Completed...", f.txtCurrentProcess.Text)
+        Assert.Equal({"HOSE-10", "TAP-12"}, StoreData.Rows(dir & "/pbs.mdb", "SELECT Part FROM Product ORDER BY Part").Select(Function(r) CStr(r(0))))
+        f.Close()
+    End Sub
+    <Fact>
+    Public Sub ImportGroupsAndSubgroups_FromTheSyncServersParts()
+        Dim dir As String = SyncStore.Make()
+        PartsFile(dir, "CREATE TABLE Product (ReportGroup TEXT(10), ReportGroupName TEXT(50), ProductGroup TEXT(10), ProductGroupName TEXT(50))",
+                  "INSERT INTO Product VALUES ('g1', 'GARDEN', 'hose', 'HOSES')", "INSERT INTO Product VALUES ('G2', 'TOOLS', '', 'NONE')")
+        Dim f = Open(dir)
+        f.radGrpAndSubgroup.Checked = True
+        f.chkMatrix.Checked = False
+        Using d As New Dialogs()
+            Click(f.btnImportGroups)
+        End Using
+        Assert.Equal({"G1|Garden"}, StoreData.Rows(dir & "/pbs.mdb", "SELECT Code, Name FROM [Group]").Select(Function(r) r(0) & "|" & r(1)))
+        Assert.Equal({"HOSE|Hoses"}, StoreData.Rows(dir & "/pbs.mdb", "SELECT Code, Name FROM SubGroup").Select(Function(r) r(0) & "|" & r(1)))
+        f.Close()
+    End Sub
+End Class

@@ -1,0 +1,62 @@
+Imports System.IO
+Imports VeldaLor
+
+Namespace VeldaLorTests
+    ' Excel import into PBS tables from its screen (PBSImportPanel, as the bridge's pbsimport opens it).
+    Public Class ImportTests
+        <Fact>
+        Public Sub ThreeRowSpreadsheetImportsIntoProduct()
+            Dim store As String = ReportServiceHost.NewStore("update Info set Name='Acme Parts', PbsDate=#10/Mar/2026#")
+            Dim sheet As String = Path.Combine(Path.GetTempPath(), "import-" & Guid.NewGuid.ToString("N") & ".xlsx")
+            Dim ef As New GemBox.Spreadsheet.ExcelFile
+            Dim ws = ef.Worksheets.Add("Product")
+            Dim rows = {({"Part", "Descr", "Price1"}), ({"N1", "Wiper blade", "9.5"}), ({"N2", "Spark plug", "6"}), ({"N3", "Fuel filter", "22"})}
+            For r As Integer = 0 To 3
+                For c As Integer = 0 To 2
+                    ws.Cells(r, c).Value = If(r > 0 And c = 2, CObj(CDbl(rows(r)(c))), rows(r)(c))
+                Next
+            Next
+            ef.Save(sheet)
+
+            WebHost.EnsureStarted()
+            Using c As New Net.WebClient
+                GlobalSettings.mToken = c.UploadString("http://" & WebHost.Address & "/peachonline/peachonlineserver.aspx", "f=getservertoken")
+            End Using
+            Dim panel As New PBSImportPanel
+            panel.readCommand({"pbsimport", store, WebHost.Address, "", "joe"})
+            panel.Show()
+            Dim screen As PBSImport = panel.Controls.OfType(Of PBSImport).First()
+            screen.cboType.SelectedItem = "Product"
+            ' The file dialog and the closing message are answered as a user would: the file name typed, then Open; then OK.
+            Dim answer As New Timer With {.Interval = 300}
+            AddHandler answer.Tick, Sub()
+                                        Dim flags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance
+                                        Dim name = CType(GetType(FileDialog).GetField("fileNameComboBox", flags).GetValue(screen.OpenFileDialog1), ComboBox)
+                                        If name IsNot Nothing AndAlso name.Visible AndAlso name.Text = "" Then
+                                            name.Text = sheet
+                                            CType(GetType(FileDialog).GetField("openSaveButton", flags).GetValue(screen.OpenFileDialog1), Button).PerformClick()
+                                        End If
+                                        For Each box In Application.OpenForms.Cast(Of Form).Where(Function(f) f.GetType().Name = "MessageBoxForm").ToList()
+                                            box.Close()
+                                        Next
+                                    End Sub
+            answer.Start()
+            GetType(LinkLabel).GetMethod("OnLinkClicked", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).
+                Invoke(screen.lnkLoadXLS, {New LinkLabelLinkClickedEventArgs(screen.lnkLoadXLS.Links(0))})
+            screen.btnUpdate.PerformClick()
+            screen.btnAll.PerformClick()
+            answer.Stop()
+            panel.Dispose()
+
+            Dim db = New Microsoft.Office.Interop.Access.Dao.DBEngine().OpenDatabase(store & "/pbs.mdb")
+            Dim rs = db.OpenRecordset("select Part, Descr from Product where Part like 'N*' order by Part")
+            Dim found As New List(Of String)
+            Do Until rs.EOF
+                found.Add(rs.Fields("Part").Value & " " & rs.Fields("Descr").Value)
+                rs.MoveNext()
+            Loop
+            db.Close()
+            Assert.Equal({"N1 Wiper blade", "N2 Spark plug", "N3 Fuel filter"}, found)
+        End Sub
+    End Class
+End Namespace
