@@ -44,7 +44,7 @@ Partial Public Class GenerateReport
             Dim localReport As Microsoft.Reporting.WebForms.LocalReport = New Microsoft.Reporting.WebForms.LocalReport
 
             If (InStr(rptFile, "\")) > 0 Then
-                xDoc.Load(rptFile)
+                xDoc.LoadXml(File.ReadAllText(rptFile))
             Else
                 If (InStr(LCase(rptFile), ".rdl")) > 0 Then
                     xDoc.Load(appPath & "Reports/" & rptFile)

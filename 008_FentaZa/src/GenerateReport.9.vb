@@ -69,7 +69,7 @@ Partial Public Class GenerateReport
 
             If InStr(stmtFile, "\") > 0 Then
                 If File.Exists(stmtFile) Then
-                    xDoc.Load(stmtFile)
+                    xDoc.LoadXml(File.ReadAllText(stmtFile))
                 Else
                     ds.DataSetName = "!File: " & stmtFile & " - doesn't exist..."
                     GenerateStatement = ds

@@ -8,10 +8,10 @@ Namespace Microsoft.Office.Interop.Access.Dao
         Private ReadOnly _ws As New Workspace()
 
         Public Function OpenDatabase(Name As String, Optional Options As Object = Nothing, Optional [ReadOnly] As Object = Nothing, Optional Connect As Object = Nothing) As Database
-            Return New Database(JetEngine.OpenFile(Name))
+            Return New Database(Name, False)
         End Function
         Public Function CreateDatabase(Name As String, Locale As String, Optional [Option] As Object = Nothing) As Database
-            Return New Database(JetEngine.OpenFile(Name, True))
+            Return New Database(Name, True)
         End Function
         Public Sub BeginTrans()
             JetEngine.BeginTrans()
@@ -29,15 +29,13 @@ Namespace Microsoft.Office.Interop.Access.Dao
             Dim dst = JetEngine.MapPath(DstName)
             If File.Exists(dst) Then Throw New JetException(3204, "Database already exists.")
             File.Copy(src, dst)
-            Dim c = JetEngine.OpenFile(dst)
-            JetEngine.Run(c, "VACUUM")
-            JetEngine.CloseFile(c)
+            JetEngine.Vacuum(dst)
         End Sub
         ''' <summary>Checks the file and compacts it in place.</summary>
         Public Sub RepairDatabase(Name As String)
-            Dim c = JetEngine.OpenFile(Name)
-            JetEngine.Run(c, "VACUUM")
-            JetEngine.CloseFile(c)
+            Dim full = JetEngine.MapPath(Name)
+            If Not File.Exists(full) Then Throw New JetException(3024, "Could not find file '" & Name & "'.")
+            JetEngine.Vacuum(full)
         End Sub
         ''' <summary>Jet tuning options: SQLite has nothing to tune.</summary>
         Public Sub SetOption([Option] As Object, Value As Object)
@@ -61,10 +59,10 @@ Namespace Microsoft.Office.Interop.Access.Dao
 
     Public Class Workspace
         Public Function OpenDatabase(Name As String, Optional Options As Object = Nothing, Optional [ReadOnly] As Object = Nothing, Optional Connect As Object = Nothing) As Database
-            Return New Database(JetEngine.OpenFile(Name))
+            Return New Database(Name, False)
         End Function
         Public Function CreateDatabase(Name As String, Locale As String, Optional [Option] As Object = Nothing) As Database
-            Return New Database(JetEngine.OpenFile(Name, True))
+            Return New Database(Name, True)
         End Function
         Public Sub BeginTrans()
             JetEngine.BeginTrans()
@@ -90,8 +88,8 @@ Namespace Microsoft.Office.Interop.Access.Dao
         Private _closed As Boolean
         Private _affected As Integer
 
-        Friend Sub New(c As JetConnection)
-            Conn = c
+        Friend Sub New(name As String, create As Boolean)
+            Conn = JetEngine.OpenFile(name, Me, create)
         End Sub
 
         Friend ReadOnly Property C As JetConnection
@@ -136,7 +134,7 @@ Namespace Microsoft.Office.Interop.Access.Dao
             If Not sql.Contains(" ") OrElse (sql.StartsWith("[") AndAlso sql.EndsWith("]")) Then tbl = JetEngine.TableName(C, "", sql.Trim("["c, "]"c))
             If tbl IsNot Nothing Then
                 If type IsNot Nothing AndAlso Not TypeOf type Is Global.System.Reflection.Missing AndAlso IsNumeric(type) AndAlso CInt(type) <> RecordsetTypeEnum.dbOpenTable Then
-                    Return New Recordset(Me, "SELECT rowid AS __rid, * FROM " & JetEngine.Quote(tbl), Nothing, tbl, False)
+                    Return New Recordset(Me, "SELECT rowid AS __rid, * FROM " & C.Q(tbl), Nothing, tbl, False)
                 End If
                 Return New Recordset(Me, Nothing, Nothing, tbl, True)
             End If
@@ -166,15 +164,16 @@ Namespace Microsoft.Office.Interop.Access.Dao
                 Dim pn = If(paramNames, New List(Of String))
                 Dim target As String = Nothing
                 Dim sel = JetSql.SplitSelectInto(sql, target)
-                Dim n As Integer
+                Dim n As Integer, q As String
                 If sel IsNot Nothing Then
-                    n = SelectInto(cn, JetSql.TargetName(cn, target), JetSql.Translate(cn, sel, pn), args)
+                    q = JetSql.TargetName(cn, target)
+                    n = SelectInto(cn, q, JetSql.Translate(cn, sel, pn), args)
                 Else
-                    Dim q = JetSql.Translate(cn, sql, pn)
+                    q = JetSql.Translate(cn, sql, pn)
                     If q.StartsWith("SELECT", StringComparison.OrdinalIgnoreCase) Then Throw New JetException(3065, "Cannot execute a select query.")
                     n = JetEngine.Run(cn, q, args)
                 End If
-                cn.Touch()
+                cn.Touch(q)
                 Return n
             Catch ex As JetException
                 Throw
@@ -227,7 +226,7 @@ Namespace Microsoft.Office.Interop.Access.Dao
         Public Sub Close()
             If _closed Then Return
             _closed = True
-            JetEngine.CloseFile(Conn)
+            JetEngine.CloseFile(Conn, Me)
         End Sub
     End Class
 

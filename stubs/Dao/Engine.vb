@@ -1,5 +1,6 @@
 ' Stand-in for the Jet/ACE database engine under DAO: opens .mdb files as SQLite files (Mono.Data.Sqlite), maps paths,
-' shares one connection per file and thread, runs engine-level transactions and converts values between Jet and SQLite.
+' attaches every file a thread opens to that thread's one SQLite connection (so one transaction spans them all and each
+' reads the others' uncommitted writes), runs engine-level transactions and converts values between Jet and SQLite.
 ' Public so that the OleDb stand-in (stubs/OleDb) runs on the same engine.
 Imports System.Globalization
 Imports System.IO
@@ -8,44 +9,158 @@ Imports Mono.Data.Sqlite
 
 Namespace Microsoft.Office.Interop.Access.Dao
 
-    ''' <summary>One open SQLite file shared by every Database of one thread that opened the same path.</summary>
+    ''' <summary>One .mdb file as a thread sees it: an ATTACHed schema of the thread's session, shared by every Database of
+    ''' the thread that opened the same path and by the SQL that reaches the file (IN 'file', pbs./pbo. prefixes).</summary>
     Public Class JetConnection
         Public ReadOnly Path As String
-        Public ReadOnly Connection As SqliteConnection
-        Friend Users As Integer
+        Public ReadOnly Session As JetSession
+        ''' <summary>The schema name the file is attached under: SQL names its tables Schema."Table".</summary>
+        Public ReadOnly Schema As String
+        Friend ReadOnly Owners As New List(Of WeakReference)
+        Friend Reached As Boolean     ' SQL of another file named it: it stays attached while the session lives
         Friend ChangeCount As Integer
-        Friend Attached As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
-        Friend TransDepth As Integer
-        Friend RecordsAffected As Integer
+        Private _tables As HashSet(Of String)
 
-        Friend Sub New(path As String)
-            Me.Path = path
-            Connection = New SqliteConnection("Data Source=" & path & ";Version=3;")
-            Connection.Open()
-            JetEngine.Run(Me, "PRAGMA busy_timeout=30000")
+        Friend Sub New(path As String, session As JetSession, schema As String)
+            Me.Path = path : Me.Session = session : Me.Schema = schema
         End Sub
 
-        ''' <summary>A write happened: recordsets loaded before it reload at their next Seek/MoveFirst.</summary>
-        Public Sub Touch()
+        Public ReadOnly Property Connection As SqliteConnection
+            Get
+                Return Session.Connection
+            End Get
+        End Property
+
+        ''' <summary>Databases (and OleDb connections) holding the file open.</summary>
+        Friend ReadOnly Property Users As Integer
+            Get
+                Return Owners.Count
+            End Get
+        End Property
+
+        ''' <summary>A write happened: recordsets loaded before it reload at their next Seek/MoveFirst. Files that the
+        ''' written SQL names by their schema are touched too.</summary>
+        Public Sub Touch(Optional sql As String = Nothing)
             ChangeCount += 1
+            _tables = Nothing
+            If sql Is Nothing Then Return
+            For Each f In Session.Files.Values
+                If f IsNot Me AndAlso sql.Contains(f.Schema & ".") Then f.ChangeCount += 1 : f._tables = Nothing
+            Next
         End Sub
 
-        ''' <summary>Attaches another .mdb file to this connection, once, and returns the schema alias to name it with.</summary>
+        ''' <summary>The table (or view) is in this file (the list is read again after each write).</summary>
+        Friend Function HasTable(name As String) As Boolean
+            If _tables Is Nothing Then
+                Dim names As List(Of String) = Nothing, types As List(Of String) = Nothing
+                _tables = New HashSet(Of String)(JetEngine.Query(Me, "SELECT name FROM " & Schema & ".sqlite_master WHERE type IN ('table','view')", Nothing, names, types).Select(Function(r) CStr(r(0))), StringComparer.OrdinalIgnoreCase)
+            End If
+            Return _tables.Contains(name)
+        End Function
+
+        ''' <summary>A table of this file as SQL names it: Schema."Table".</summary>
+        Public Function Q(table As String) As String
+            Return Schema & "." & JetEngine.Quote(table)
+        End Function
+
+        ''' <summary>Attaches another .mdb file to this file's session, once, and returns the schema to name it with.</summary>
         Public Function Attach(file As String) As String
             Dim full = JetEngine.MapPath(file)
-            If String.Equals(full, Path, StringComparison.OrdinalIgnoreCase) Then Return "main"
-            Dim alias1 As String = Nothing
-            If Attached.TryGetValue(full, alias1) Then Return alias1
-            If Not System.IO.File.Exists(full) Then Throw New JetException(3024, "Could not find file '" & file & "'.")
-            alias1 = "db" & (Attached.Count + 1)
+            If String.Equals(full, Path, StringComparison.OrdinalIgnoreCase) Then Return Schema
+            Dim c As JetConnection = Nothing
+            If Not Session.Files.TryGetValue(full, c) Then
+                If Not System.IO.File.Exists(full) Then Throw New JetException(3024, "Could not find file '" & file & "'.")
+                If Not Session.HasRoom() Then Throw New JetException(3048, "Cannot open any more databases.")
+                c = Session.Add(full)
+            End If
+            c.Reached = True
+            Return c.Schema
+        End Function
+    End Class
+
+    ''' <summary>The SQLite connection of one thread: its main is an empty in-memory database and each file is ATTACHed to
+    ''' it. SQLite attaches at most 10 files (SQLITE_MAX_ATTACHED of Debian's libsqlite3); a thread that holds more files
+    ''' open at once gets a further session for the rest.</summary>
+    Public Class JetSession
+        Public Const MaxAttached As Integer = 10
+        Public ReadOnly Connection As SqliteConnection
+        Friend ReadOnly Files As New Dictionary(Of String, JetConnection)(StringComparer.OrdinalIgnoreCase)
+        ' the schema name each path was given, kept after DETACH so SQL already translated still names the file
+        Private ReadOnly _schemas As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
+        Friend TransDepth As Integer
+        Friend ReadOnly Thread As List(Of JetSession)
+
+        Friend Sub New(thread As List(Of JetSession), depth As Integer)
+            Me.Thread = thread
+            Connection = New SqliteConnection("Data Source=:memory:;Version=3;")
+            Connection.Open()
+            Exec("PRAGMA busy_timeout=30000")
+            For d = 1 To depth
+                Exec("SAVEPOINT t" & d)
+            Next
+            TransDepth = depth
+        End Sub
+
+        Friend Sub Exec(sql As String, Optional file As String = Nothing)
             Using cmd = Connection.CreateCommand()
-                cmd.CommandText = "ATTACH DATABASE @f AS " & alias1
-                cmd.Parameters.AddWithValue("@f", full)
+                cmd.CommandText = sql
+                If file IsNot Nothing Then cmd.Parameters.AddWithValue("@f", file)
                 cmd.ExecuteNonQuery()
             End Using
-            Attached(full) = alias1
-            Return alias1
+        End Sub
+
+        Friend Function Add(full As String) As JetConnection
+            Dim schema As String = Nothing
+            If Not _schemas.TryGetValue(full, schema) Then
+                schema = "db" & (_schemas.Count + 1)
+                _schemas(full) = schema
+            End If
+            Exec("ATTACH DATABASE @f AS " & schema, full)
+            Dim c As New JetConnection(full, Me, schema)
+            Files(full) = c
+            Return c
         End Function
+
+        ''' <summary>Room for one more file: a free slot, or one freed from a file no Database holds any more (closed, or
+        ''' dropped without Close and collected).</summary>
+        Friend Function HasRoom(Optional collect As Boolean = True) As Boolean
+            If Files.Count < MaxAttached Then Return True
+            For pass = 0 To If(collect, 1, 0)
+                If pass = 1 Then
+                    GC.Collect()
+                    GC.WaitForPendingFinalizers()
+                End If
+                For Each c In Files.Values.ToList()
+                    c.Owners.RemoveAll(Function(w) Not w.IsAlive)
+                    If c.Users = 0 AndAlso Detach(c) Then Return True
+                Next
+            Next
+            Return False
+        End Function
+
+        ''' <summary>Detaches a file; False when SQLite refuses (a transaction still holds it).</summary>
+        Friend Function Detach(c As JetConnection) As Boolean
+            Try
+                Exec("DETACH DATABASE " & c.Schema)
+            Catch ex As SqliteException
+                Return False
+            End Try
+            Files.Remove(c.Path)
+            Return True
+        End Function
+
+        ''' <summary>Files no Database holds are detached (those other files' SQL reached stay while the session lives);
+        ''' the session closes when no file is held.</summary>
+        Friend Sub Release()
+            If TransDepth > 0 Then Return
+            For Each c In Files.Values.ToList()
+                If c.Users = 0 AndAlso Not c.Reached Then Detach(c)
+            Next
+            If Files.Values.Any(Function(x) x.Users > 0) Then Return
+            Connection.Close()
+            Files.Clear()
+            Thread.Remove(Me)
+        End Sub
     End Class
 
     ''' <summary>A DAO/Jet error: Number is the Jet error number the callers may test.</summary>
@@ -58,16 +173,16 @@ Namespace Microsoft.Office.Interop.Access.Dao
         End Sub
     End Class
 
-    ''' <summary>Engine state: connections and transactions of the current thread (DAO's DBEngine is one per process and apartment).</summary>
+    ''' <summary>Engine state: sessions and transactions of the current thread (DAO's DBEngine is one per process and apartment).</summary>
     Public NotInheritable Class JetEngine
-        <ThreadStatic> Private Shared _open As Dictionary(Of String, JetConnection)
+        <ThreadStatic> Private Shared _sessions As List(Of JetSession)
         <ThreadStatic> Private Shared _depth As Integer
         Private Shared _registered As Boolean
 
-        Private Shared ReadOnly Property OpenFiles As Dictionary(Of String, JetConnection)
+        Private Shared ReadOnly Property Sessions As List(Of JetSession)
             Get
-                If _open Is Nothing Then _open = New Dictionary(Of String, JetConnection)(StringComparer.OrdinalIgnoreCase)
-                Return _open
+                If _sessions Is Nothing Then _sessions = New List(Of JetSession)
+                Return _sessions
             End Get
         End Property
 
@@ -96,8 +211,9 @@ Namespace Microsoft.Office.Interop.Access.Dao
             Return cur
         End Function
 
-        ''' <summary>Opens (or shares) the connection of a database file; the file must exist unless create is set.</summary>
-        Public Shared Function OpenFile(name As String, Optional create As Boolean = False) As JetConnection
+        ''' <summary>Opens (or shares) a database file for its owner (a Database or an OleDb connection); the file must exist
+        ''' unless create is set. A file already open or reached on this thread is the same attachment.</summary>
+        Public Shared Function OpenFile(name As String, owner As Object, Optional create As Boolean = False) As JetConnection
             RegisterFunctions()
             Dim full = MapPath(name)
             If create Then
@@ -106,32 +222,33 @@ Namespace Microsoft.Office.Interop.Access.Dao
                 Throw New JetException(3024, "Could not find file '" & name & "'.")
             End If
             Dim c As JetConnection = Nothing
-            If Not OpenFiles.TryGetValue(full, c) Then
-                c = New JetConnection(full)
-                OpenFiles(full) = c
-                For d = 1 To _depth
-                    Run(c, "SAVEPOINT t" & d)
-                Next
-                c.TransDepth = _depth
+            For Each s In Sessions
+                If s.Files.TryGetValue(full, c) Then Exit For
+            Next
+            If c Is Nothing Then
+                Dim s = If(Sessions.FirstOrDefault(Function(x) x.HasRoom(False)), Sessions.FirstOrDefault(Function(x) x.HasRoom(True)))
+                If s Is Nothing Then
+                    s = New JetSession(Sessions, _depth)
+                    Sessions.Add(s)
+                End If
+                c = s.Add(full)
             End If
-            c.Users += 1
+            c.Owners.Add(New WeakReference(owner))
             Return c
         End Function
 
-        ''' <summary>One user of the connection is done; the file closes when none is left and no transaction holds it.</summary>
-        Public Shared Sub CloseFile(c As JetConnection)
-            c.Users -= 1
-            If c.Users <= 0 AndAlso c.TransDepth = 0 Then
-                If OpenFiles.ContainsKey(c.Path) AndAlso OpenFiles(c.Path) Is c Then OpenFiles.Remove(c.Path)
-                c.Connection.Close()
-            End If
+        ''' <summary>The owner is done with the file: it is detached when nobody holds it and no transaction is open.</summary>
+        Public Shared Sub CloseFile(c As JetConnection, owner As Object)
+            Dim i = c.Owners.FindIndex(Function(w) w.Target Is owner)
+            If i >= 0 Then c.Owners.RemoveAt(i)
+            If c.Users = 0 Then c.Session.Release()
         End Sub
 
         Public Shared Sub BeginTrans()
             _depth += 1
-            For Each c In OpenFiles.Values.ToList()
-                Run(c, "SAVEPOINT t" & _depth)
-                c.TransDepth = _depth
+            For Each s In Sessions.ToList()
+                s.Exec("SAVEPOINT t" & _depth)
+                s.TransDepth = _depth
             Next
         End Sub
 
@@ -146,42 +263,52 @@ Namespace Microsoft.Office.Interop.Access.Dao
         End Sub
 
         Private Shared Sub EndTrans(sql As String)
-            ' A connection that read another file through ATTACH holds it until its own transaction ends, so the files
-            ' are ended in the order that frees each other: those that can end at once first, then the rest.
-            Dim pending = OpenFiles.Values.Where(Function(x) x.TransDepth >= _depth).ToList()
+            ' Sessions of one thread (more than one only past SQLite's attach limit) may hold each other's files until their
+            ' transactions end, so they are ended in the order that frees each other: those that can end at once first.
+            Dim pending = Sessions.Where(Function(x) x.TransDepth >= _depth).ToList()
             Do While pending.Count > 0
                 Dim done = pending.Where(Function(x) TryRun(x, sql)).ToList()
-                If done.Count = 0 Then Run(pending(0), sql) : done.Add(pending(0))
-                For Each c In done
-                    c.TransDepth = _depth - 1
-                    c.Touch()
-                    pending.Remove(c)
+                If done.Count = 0 Then pending(0).Exec(sql) : done.Add(pending(0))
+                For Each s In done
+                    s.TransDepth = _depth - 1
+                    For Each f In s.Files.Values
+                        f.Touch()
+                    Next
+                    pending.Remove(s)
                 Next
             Loop
-            For Each c In OpenFiles.Values.ToList()
-                If c.Users <= 0 AndAlso c.TransDepth = 0 Then
-                    c.Users = 1
-                    CloseFile(c)
-                End If
-            Next
             _depth -= 1
+            If _depth = 0 Then
+                For Each s In Sessions.ToList()
+                    s.Release()
+                Next
+            End If
         End Sub
 
-        ''' <summary>Runs a statement that must not wait for a lock: False when another connection holds the file.</summary>
-        Private Shared Function TryRun(c As JetConnection, sql As String) As Boolean
-            Run(c, "PRAGMA busy_timeout=0")
+        ''' <summary>Runs a statement that must not wait for a lock: False when another connection holds a file.</summary>
+        Private Shared Function TryRun(s As JetSession, sql As String) As Boolean
+            If Sessions.Count = 1 Then s.Exec(sql) : Return True
+            s.Exec("PRAGMA busy_timeout=0")
             Try
-                Using cmd = MakeCommand(c, sql, Nothing)
-                    cmd.CommandTimeout = 0
-                    cmd.ExecuteNonQuery()
-                End Using
+                s.Exec(sql)
                 Return True
             Catch ex As SqliteException When ex.ErrorCode = SQLiteErrorCode.Busy OrElse ex.ErrorCode = SQLiteErrorCode.Locked
                 Return False
             Finally
-                Run(c, "PRAGMA busy_timeout=30000")
+                s.Exec("PRAGMA busy_timeout=30000")
             End Try
         End Function
+
+        ''' <summary>Compacts a file on a connection of its own (VACUUM runs outside any transaction).</summary>
+        Public Shared Sub Vacuum(full As String)
+            Using cn As New SqliteConnection("Data Source=" & full & ";Version=3;")
+                cn.Open()
+                Using cmd = cn.CreateCommand()
+                    cmd.CommandText = "PRAGMA busy_timeout=30000; VACUUM"
+                    cmd.ExecuteNonQuery()
+                End Using
+            End Using
+        End Sub
 
         Public Shared Function Run(c As JetConnection, sql As String, ParamArray args() As Object) As Integer
             Using cmd = MakeCommand(c, sql, args)
@@ -402,7 +529,7 @@ Namespace Microsoft.Office.Interop.Access.Dao
         Public Shared Function Columns(c As JetConnection, schema As String, table As String) As List(Of String())
             Dim res As New List(Of String())
             Dim names As List(Of String) = Nothing, types As List(Of String) = Nothing
-            Dim sql = "PRAGMA " & If(schema = "", "", schema & ".") & "table_info(" & Quote(table) & ")"
+            Dim sql = "PRAGMA " & If(schema = "", c.Schema, schema) & ".table_info(" & Quote(table) & ")"
             For Each r In Query(c, sql, Nothing, names, types)
                 res.Add({CStr(r(1)), CStr(If(TypeOf r(2) Is DBNull, "", r(2))), CStr(r(5)), If(TypeOf r(4) Is DBNull, Nothing, CStr(r(4)))})
             Next
@@ -412,7 +539,7 @@ Namespace Microsoft.Office.Interop.Access.Dao
         ''' <summary>Real name of a table of the database (found without regard to case), or Nothing.</summary>
         Public Shared Function TableName(c As JetConnection, schema As String, name As String) As String
             Dim names As List(Of String) = Nothing, types As List(Of String) = Nothing
-            Dim rows = Query(c, "SELECT name FROM " & If(schema = "", "", schema & ".") & "sqlite_master WHERE type IN ('table','view') AND name = @p0 COLLATE NOCASE", {name}, names, types)
+            Dim rows = Query(c, "SELECT name FROM " & If(schema = "", c.Schema, schema) & ".sqlite_master WHERE type IN ('table','view') AND name = @p0 COLLATE NOCASE", {name}, names, types)
             If rows.Count = 0 Then Return Nothing
             Return CStr(rows(0)(0))
         End Function
@@ -421,7 +548,7 @@ Namespace Microsoft.Office.Interop.Access.Dao
         Public Shared Function Indexes(c As JetConnection, table As String) As List(Of Index)
             Dim res As New List(Of Index)
             Dim names As List(Of String) = Nothing, types As List(Of String) = Nothing
-            For Each r In Query(c, "PRAGMA index_list(" & Quote(table) & ")", Nothing, names, types)
+            For Each r In Query(c, "PRAGMA " & c.Schema & ".index_list(" & Quote(table) & ")", Nothing, names, types)
                 Dim iname = CStr(r(1))
                 If Not iname.StartsWith(table & ".", StringComparison.OrdinalIgnoreCase) Then Continue For
                 Dim idx As New Index()
@@ -429,7 +556,7 @@ Namespace Microsoft.Office.Interop.Access.Dao
                 idx.Unique = CInt(r(2)) <> 0
                 idx.Primary = String.Equals(idx.Name, "PrimaryKey", StringComparison.OrdinalIgnoreCase)
                 Dim cols As New List(Of String)
-                For Each x In Query(c, "PRAGMA index_xinfo(" & Quote(iname) & ")", Nothing, names, types)
+                For Each x In Query(c, "PRAGMA " & c.Schema & ".index_xinfo(" & Quote(iname) & ")", Nothing, names, types)
                     If CInt(x(5)) = 0 OrElse TypeOf x(2) Is DBNull Then Continue For
                     cols.Add(If(CInt(x(3)) <> 0, "-", "+") & CStr(x(2)))
                 Next

@@ -147,7 +147,6 @@ Namespace Microsoft.Office.Interop.Access.Dao
             If t.Count = 0 Then Return ""
             If t(0).IsWord("CREATE", "DROP", "ALTER") Then Return Ddl(c, t)
 
-            Dim main = IO.Path.GetFileNameWithoutExtension(c.Path)
             Dim i2 = 0
             While i2 < t.Count
                 Dim x = t(i2)
@@ -198,20 +197,58 @@ Namespace Microsoft.Office.Interop.Access.Dao
                     t(i2) = New Tok("w"c, c.Attach(m.Groups(1).Value))
                 ElseIf x.IsWord("pbs", "pbo") AndAlso Not afterDot AndAlso nxt IsNot Nothing AndAlso nxt.IsOp(".") AndAlso
                        Not t.Any(Function(y) y IsNot x AndAlso y.IsWord(x.Text) AndAlso t.IndexOf(y) + 1 < t.Count AndAlso Not t(t.IndexOf(y) + 1).IsOp(".")) Then
-                    If String.Equals(main, x.Text, StringComparison.OrdinalIgnoreCase) Then
-                        t(i2) = New Tok("w"c, "main")
-                    Else
-                        t(i2) = New Tok("w"c, c.Attach(IO.Path.Combine(IO.Path.GetDirectoryName(c.Path), x.Text & ".mdb")))
-                    End If
+                    t(i2) = New Tok("w"c, c.Attach(IO.Path.Combine(IO.Path.GetDirectoryName(c.Path), x.Text & ".mdb")))
                 End If
                 i2 += 1
             End While
+            Qualify(c, t)
             Top(t)
             Concat(t)
             If t(0).IsWord("DELETE") Then Return Delete(t)
             If t(0).IsWord("UPDATE") Then Return Update(t)
             If t(0).IsWord("INSERT") Then InsertColumns(c, t)
             Return Text(t)
+        End Function
+
+        ''' <summary>Names the tables the statement reads or writes (after FROM, JOIN, UPDATE, INTO and in FROM lists) by
+        ''' the schema of their file, as every file of a thread is attached to one SQLite connection. Names no file of the
+        ''' session holds (aliases, subquery names) stay as they are.</summary>
+        Private Shared Sub Qualify(c As JetConnection, t As List(Of Tok))
+            Dim i = 0
+            While i < t.Count
+                Dim x = t(i)
+                If (x.Kind = "w"c OrElse x.Kind = "b"c) AndAlso Not (i > 0 AndAlso t(i - 1).IsOp(".")) AndAlso Not (i + 1 < t.Count AndAlso t(i + 1).IsOp(".")) AndAlso
+                   IsTablePlace(t, i) AndAlso (c.HasTable(x.Name) OrElse c.Session.Files.Values.Any(Function(f) f.HasTable(x.Name))) Then
+                    t.Insert(i, New Tok("w"c, c.Schema))
+                    t.Insert(i + 1, New Tok("o"c, "."))
+                    i += 2
+                End If
+                i += 1
+            End While
+        End Sub
+
+        Private Shared Function IsTablePlace(t As List(Of Tok), i As Integer) As Boolean
+            Dim k = i - 1
+            While k >= 0 AndAlso t(k).IsOp("(")
+                k -= 1
+            End While
+            If k < 0 Then Return False
+            If t(k).IsWord("FROM", "JOIN") Then Return True
+            If k < i - 1 Then Return False
+            If t(k).IsWord("UPDATE", "INTO") Then Return True
+            If Not t(k).IsOp(",") Then Return False
+            ' after a comma: a table when the comma is in a FROM list
+            Dim depth = 0
+            For j = k - 1 To 0 Step -1
+                If t(j).IsOp(")") Then depth += 1
+                If t(j).IsOp("(") Then
+                    If depth = 0 Then Return False
+                    depth -= 1
+                End If
+                If depth = 0 AndAlso t(j).IsWord("FROM") Then Return True
+                If depth = 0 AndAlso t(j).IsWord("SELECT", "WHERE", "SET", "ON", "BY", "HAVING", "VALUES", "JOIN") Then Return False
+            Next
+            Return False
         End Function
 
         ''' <summary>INSERT INTO t SELECT … without a column list: Jet fills the fields named as the SELECT's columns.</summary>
@@ -398,14 +435,14 @@ Namespace Microsoft.Office.Interop.Access.Dao
             Dim u = Function(i As Integer) If(i < t.Count, t(i).Text.ToUpperInvariant(), "")
             If u(0) = "DROP" AndAlso u(1) = "INDEX" Then
                 ' DROP INDEX i ON t
-                Return "DROP INDEX " & JetEngine.Quote(t(4).Name & "." & t(2).Name)
+                Return "DROP INDEX " & c.Q(t(4).Name & "." & t(2).Name)
             End If
             If u(0) = "CREATE" AndAlso (u(1) = "INDEX" OrElse (u(1) = "UNIQUE" AndAlso u(2) = "INDEX")) Then
                 Dim p = If(u(1) = "UNIQUE", 3, 2)
                 Dim unique = u(1) = "UNIQUE" OrElse t.Any(Function(x) x.IsWord("PRIMARY"))
                 Dim tbl = t(p + 2).Name
                 Dim close = t.FindIndex(Function(x) x.IsOp(")"))
-                Return "CREATE " & If(unique, "UNIQUE ", "") & "INDEX " & JetEngine.Quote(tbl & "." & t(p).Name) & " ON " & JetEngine.Quote(tbl) & " " & Text(t, p + 3, close + 1)
+                Return "CREATE " & If(unique, "UNIQUE ", "") & "INDEX " & c.Q(tbl & "." & t(p).Name) & " ON " & JetEngine.Quote(tbl) & " " & Text(t, p + 3, close + 1)
             End If
             If u(0) = "CREATE" AndAlso u(1) = "TABLE" Then
                 Dim tbl = t(2).Name
@@ -420,7 +457,7 @@ Namespace Microsoft.Office.Interop.Access.Dao
                         i += If(t(i).IsWord("PRIMARY"), 2, 1)
                         Dim st = i
                         While Not t(i).IsOp(")") : i += 1 : End While
-                        extra.Add("CREATE UNIQUE INDEX " & JetEngine.Quote(tbl & "." & If(cons, "PrimaryKey")) & " ON " & JetEngine.Quote(tbl) & " " & Text(t, st, i + 1))
+                        extra.Add("CREATE UNIQUE INDEX " & c.Q(tbl & "." & If(cons, "PrimaryKey")) & " ON " & JetEngine.Quote(tbl) & " " & Text(t, st, i + 1))
                         i += 1
                     Else
                         Dim col = t(i).Text : i += 1
@@ -430,13 +467,13 @@ Namespace Microsoft.Office.Interop.Access.Dao
                             If t(i).IsWord("CONSTRAINT") Then
                                 Dim cn = t(i + 1).Name : i += 2
                                 If t(i).IsWord("PRIMARY", "UNIQUE") Then
-                                    If Not decl.Contains("PRIMARY KEY") Then extra.Add("CREATE UNIQUE INDEX " & JetEngine.Quote(tbl & "." & cn) & " ON " & JetEngine.Quote(tbl) & " (" & col & ")")
+                                    If Not decl.Contains("PRIMARY KEY") Then extra.Add("CREATE UNIQUE INDEX " & c.Q(tbl & "." & cn) & " ON " & JetEngine.Quote(tbl) & " (" & col & ")")
                                     i += If(t(i).IsWord("PRIMARY"), 2, 1)
                                 Else
                                     While i < t.Count AndAlso Not t(i).IsOp(",") AndAlso Not (t(i).IsOp(")") AndAlso i = t.Count - 1) : i += 1 : End While
                                 End If
                             ElseIf t(i).IsWord("PRIMARY") Then
-                                If Not decl.Contains("PRIMARY KEY") Then extra.Add("CREATE UNIQUE INDEX " & JetEngine.Quote(tbl & ".PrimaryKey") & " ON " & JetEngine.Quote(tbl) & " (" & col & ")")
+                                If Not decl.Contains("PRIMARY KEY") Then extra.Add("CREATE UNIQUE INDEX " & c.Q(tbl & ".PrimaryKey") & " ON " & JetEngine.Quote(tbl) & " (" & col & ")")
                                 i += 2
                             ElseIf t(i).IsWord("NOT", "NULL", "DEFAULT") OrElse t(i).Kind = "n"c OrElse t(i).Kind = "s"c OrElse t(i).IsOp("-") Then
                                 more.Append(" " & t(i).Text) : i += 1
@@ -448,7 +485,7 @@ Namespace Microsoft.Office.Interop.Access.Dao
                     End If
                     If i < t.Count AndAlso t(i).IsOp(",") Then i += 1
                 End While
-                Return "CREATE TABLE " & JetEngine.Quote(tbl) & " (" & String.Join(", ", cols) & ")" & If(extra.Count > 0, "; " & String.Join("; ", extra), "")
+                Return "CREATE TABLE " & c.Q(tbl) & " (" & String.Join(", ", cols) & ")" & If(extra.Count > 0, "; " & String.Join("; ", extra), "")
             End If
             If u(0) = "ALTER" AndAlso u(1) = "TABLE" Then
                 Dim tbl = t(2).Name
@@ -456,18 +493,22 @@ Namespace Microsoft.Office.Interop.Access.Dao
                 If t(i).IsWord("COLUMN") Then i += 1
                 If u(3) = "ADD" AndAlso t(i).IsWord("CONSTRAINT") Then
                     Dim st = t.FindIndex(Function(x) x.IsOp("("))
-                    Return "CREATE UNIQUE INDEX " & JetEngine.Quote(tbl & "." & t(i + 1).Name) & " ON " & JetEngine.Quote(tbl) & " " & Text(t, st)
+                    Return "CREATE UNIQUE INDEX " & c.Q(tbl & "." & t(i + 1).Name) & " ON " & JetEngine.Quote(tbl) & " " & Text(t, st)
                 End If
                 If u(3) = "ADD" Then
                     Dim col = t(i).Text : i += 1
                     Dim decl = DdlType(t, i)
                     If decl.Contains("PRIMARY KEY") Then decl = "LONG"
-                    Return "ALTER TABLE " & JetEngine.Quote(tbl) & " ADD COLUMN " & col & " " & decl & " " & Text(t, i)
+                    Return "ALTER TABLE " & c.Q(tbl) & " ADD COLUMN " & col & " " & decl & " " & Text(t, i)
                 End If
                 If u(3) = "DROP" Then
-                    If t(i).IsWord("CONSTRAINT") Then Return "DROP INDEX " & JetEngine.Quote(tbl & "." & t(i + 1).Name)
-                    Return "ALTER TABLE " & JetEngine.Quote(tbl) & " DROP COLUMN " & t(i).Text
+                    If t(i).IsWord("CONSTRAINT") Then Return "DROP INDEX " & c.Q(tbl & "." & t(i + 1).Name)
+                    Return "ALTER TABLE " & c.Q(tbl) & " DROP COLUMN " & t(i).Text
                 End If
+            End If
+            If u(0) = "DROP" AndAlso u(1) = "TABLE" Then
+                Dim k = If(u(2) = "IF", 4, 2)
+                Return "DROP TABLE " & If(k = 4, "IF EXISTS ", "") & c.Q(t(k).Name)
             End If
             Return Text(t)
         End Function
@@ -563,8 +604,11 @@ Namespace Microsoft.Office.Interop.Access.Dao
             Dim t = Words(target)
             Dim name = t(0).Name
             If t.Count >= 3 AndAlso t(1).IsWord("IN") AndAlso t(2).Kind = "s"c AndAlso t(2).Name <> "" Then Return c.Attach(t(2).Name) & "." & JetEngine.Quote(name)
-            If t.Count >= 3 AndAlso t(1).IsOp(".") Then Return Text(t)
-            Return JetEngine.Quote(name)
+            If t.Count >= 3 AndAlso t(1).IsOp(".") Then
+                If t(0).IsWord("pbs", "pbo") Then Return c.Attach(IO.Path.Combine(IO.Path.GetDirectoryName(c.Path), t(0).Text & ".mdb")) & "." & JetEngine.Quote(t(2).Name)
+                Return Text(t)
+            End If
+            Return c.Q(name)
         End Function
 
     End Class

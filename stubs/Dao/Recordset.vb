@@ -73,11 +73,19 @@ Namespace Microsoft.Office.Interop.Access.Dao
             End Try
         End Function
 
-        ''' <summary>The written table as SQL names it: "Table" or alias."Table" for an attached file.</summary>
+        ''' <summary>The written table as SQL names it: schema."Table", the schema of its file.</summary>
         Private Function TableRef() As String
+            Return TableSchema() & "." & JetEngine.Quote(TablePart())
+        End Function
+
+        Private Function TableSchema() As String
             Dim p = _table.IndexOf("."c)
-            If p > 0 AndAlso Not _isTable Then Return _table.Substring(0, p + 1) & JetEngine.Quote(_table.Substring(p + 1))
-            Return JetEngine.Quote(_table)
+            Return If(p > 0 AndAlso Not _isTable, _table.Substring(0, p), _db.C.Schema)
+        End Function
+
+        Private Function TablePart() As String
+            Dim p = _table.IndexOf("."c)
+            Return If(p > 0 AndAlso Not _isTable, _table.Substring(p + 1), _table)
         End Function
 
         Private Sub Load()
@@ -350,7 +358,7 @@ Namespace Microsoft.Office.Interop.Access.Dao
             Dim names As List(Of String) = Nothing, types As List(Of String) = Nothing
             Dim byValue As List(Of Object()) = Nothing
             If _table IsNot Nothing Then
-                For Each r In JetEngine.Query(_db.C, JetSql.Translate(_db.C, "SELECT rowid FROM [" & _table & "] WHERE " & criteria), Nothing, names, types)
+                For Each r In JetEngine.Query(_db.C, JetSql.Translate(_db.C, "SELECT rowid FROM " & TableSchema() & ".[" & TablePart() & "] WHERE " & criteria), Nothing, names, types)
                     hits.Add(Convert.ToInt64(r(0)))
                 Next
             Else
@@ -387,9 +395,8 @@ Namespace Microsoft.Office.Interop.Access.Dao
             For i = 0 To _buffer.Length - 1 : _buffer(i) = DBNull.Value : Next
             ReDim _changed(Names.Count - 1)
             ' Jet gives an AutoNumber its value at AddNew, so the new row's counter can be read before Update.
-            Dim p = _table.IndexOf("."c)
-            Dim schema = If(p > 0 AndAlso Not _isTable, _table.Substring(0, p), "")
-            Dim tbl = If(schema = "", _table, _table.Substring(p + 1))
+            Dim schema = TableSchema()
+            Dim tbl = TablePart()
             For Each col In JetEngine.Columns(_db.C, schema, tbl)
                 Dim ci = Names.FindIndex(Function(nm) String.Equals(nm, col(0), StringComparison.OrdinalIgnoreCase))
                 ' A new row starts with each field's default value, as in Jet (Yes/No fields default to No).
@@ -403,8 +410,8 @@ Namespace Microsoft.Office.Interop.Access.Dao
                 End If
                 If col(2) <> "1" OrElse Not col(1).Equals("INTEGER", StringComparison.OrdinalIgnoreCase) OrElse ci < 0 Then Continue For
                 Dim nms As List(Of String) = Nothing, types As List(Of String) = Nothing
-                Dim seqTable = If(schema = "", "", schema & ".") & "sqlite_sequence"
-                Dim hasSeq = JetEngine.Query(_db.C, "SELECT 1 FROM " & If(schema = "", "", schema & ".") & "sqlite_master WHERE name = 'sqlite_sequence'", Nothing, nms, types).Count > 0
+                Dim seqTable = schema & ".sqlite_sequence"
+                Dim hasSeq = JetEngine.Query(_db.C, "SELECT 1 FROM " & schema & ".sqlite_master WHERE name = 'sqlite_sequence'", Nothing, nms, types).Count > 0
                 Dim nxt = JetEngine.Query(_db.C, "SELECT max(" & If(hasSeq, "ifnull((SELECT seq FROM " & seqTable & " WHERE name = @p0), 0)", "0") & ", ifnull((SELECT max(rowid) FROM " & TableRef() & "), 0)) + 1", {tbl}, nms, types)
                 _buffer(ci) = CInt(nxt(0)(0))
             Next
@@ -470,7 +477,7 @@ Namespace Microsoft.Office.Interop.Access.Dao
                 Throw New JetException(3000, ex.Message, ex)
             End Try
             _edit = 0
-            c.Touch()
+            c.Touch(TableRef())
             If _isTable Then _loadedAt = c.ChangeCount
         End Sub
 
@@ -494,7 +501,7 @@ Namespace Microsoft.Office.Interop.Access.Dao
             _rows.RemoveAt(_pos)
             _pos -= 1
             _deleted = True
-            _db.C.Touch()
+            _db.C.Touch(TableRef())
             If _isTable Then _loadedAt = _db.C.ChangeCount
         End Sub
 

@@ -33,7 +33,7 @@ Namespace Microsoft.Office.Interop.Access.Dao
         Public Sub Append(obj As Object)
             Dim td = DirectCast(obj, TableDef)
             Dim cols = td.Fields.List.Select(Function(f) JetEngine.Quote(f.Name) & " " & If((f.Attributes And FieldAttributeEnum.dbAutoIncrField) <> 0, "INTEGER PRIMARY KEY AUTOINCREMENT", JetEngine.DeclOfType(f.Type, f.Size)))
-            JetEngine.Run(_db.C, "CREATE TABLE " & JetEngine.Quote(td.Name) & " (" & String.Join(", ", cols) & ")")
+            JetEngine.Run(_db.C, "CREATE TABLE " & _db.C.Q(td.Name) & " (" & String.Join(", ", cols) & ")")
             td.Created = True
             For Each idx In td.PendingIndexes
                 td.CreateIndexNow(idx)
@@ -43,14 +43,14 @@ Namespace Microsoft.Office.Interop.Access.Dao
         End Sub
 
         Public Sub Delete(Name As String)
-            JetEngine.Run(_db.C, "DROP TABLE " & JetEngine.Quote(Name))
+            JetEngine.Run(_db.C, "DROP TABLE " & _db.C.Q(Name))
             _db.C.Touch()
             Refresh()
         End Sub
 
         Public Sub Refresh()
             Dim names As List(Of String) = Nothing, types As List(Of String) = Nothing
-            _list = JetEngine.Query(_db.C, "SELECT name FROM sqlite_master WHERE type = 'table' AND name NOT LIKE 'sqlite_%' ORDER BY name", Nothing, names, types).
+            _list = JetEngine.Query(_db.C, "SELECT name FROM " & _db.C.Schema & ".sqlite_master WHERE type = 'table' AND name NOT LIKE 'sqlite_%' ORDER BY name", Nothing, names, types).
                 Select(Function(r) New TableDef(_db, CStr(r(0)), True)).ToList()
         End Sub
 
@@ -75,7 +75,7 @@ Namespace Microsoft.Office.Interop.Access.Dao
                 Return _name
             End Get
             Set(value As String)
-                If Created AndAlso Not String.Equals(value, _name, StringComparison.Ordinal) Then JetEngine.Run(_db.C, "ALTER TABLE " & JetEngine.Quote(_name) & " RENAME TO " & JetEngine.Quote(value))
+                If Created AndAlso Not String.Equals(value, _name, StringComparison.Ordinal) Then JetEngine.Run(_db.C, "ALTER TABLE " & _db.C.Q(_name) & " RENAME TO " & JetEngine.Quote(value))
                 _name = value
             End Set
         End Property
@@ -106,7 +106,7 @@ Namespace Microsoft.Office.Interop.Access.Dao
         Public ReadOnly Property RecordCount As Integer
             Get
                 If Not Created Then Return 0
-                Using cmd = JetEngine.MakeCommand(_db.C, "SELECT COUNT(*) FROM " & JetEngine.Quote(_name), Nothing)
+                Using cmd = JetEngine.MakeCommand(_db.C, "SELECT COUNT(*) FROM " & _db.C.Q(_name), Nothing)
                     Return CInt(cmd.ExecuteScalar())
                 End Using
             End Get
@@ -131,24 +131,24 @@ Namespace Microsoft.Office.Interop.Access.Dao
         Friend Sub AddField(f As Field)
             If Not Created Then Return
             Dim decl = If((f.Attributes And FieldAttributeEnum.dbAutoIncrField) <> 0, "LONG", JetEngine.DeclOfType(f.Type, f.Size))
-            JetEngine.Run(_db.C, "ALTER TABLE " & JetEngine.Quote(_name) & " ADD COLUMN " & JetEngine.Quote(f.Name) & " " & decl)
+            JetEngine.Run(_db.C, "ALTER TABLE " & _db.C.Q(_name) & " ADD COLUMN " & JetEngine.Quote(f.Name) & " " & decl)
             _db.C.Touch()
         End Sub
 
         Friend Sub DropField(name As String)
             If Not Created Then Return
-            JetEngine.Run(_db.C, "ALTER TABLE " & JetEngine.Quote(_name) & " DROP COLUMN " & JetEngine.Quote(name))
+            JetEngine.Run(_db.C, "ALTER TABLE " & _db.C.Q(_name) & " DROP COLUMN " & JetEngine.Quote(name))
             _db.C.Touch()
         End Sub
 
         Friend Sub CreateIndexNow(idx As Index)
             Dim cols = idx.Cols.Where(Function(x) x.Trim() <> "").Select(Function(x) JetEngine.Quote(x.Trim().TrimStart("+"c, "-"c)) & If(x.Trim().StartsWith("-"), " DESC", ""))
-            JetEngine.Run(_db.C, "CREATE " & If(idx.Unique OrElse idx.Primary, "UNIQUE ", "") & "INDEX " & JetEngine.Quote(_name & "." & idx.Name) & " ON " & JetEngine.Quote(_name) & " (" & String.Join(", ", cols) & ")")
+            JetEngine.Run(_db.C, "CREATE " & If(idx.Unique OrElse idx.Primary, "UNIQUE ", "") & "INDEX " & _db.C.Q(_name & "." & idx.Name) & " ON " & JetEngine.Quote(_name) & " (" & String.Join(", ", cols) & ")")
             idx.Created = True
         End Sub
 
         Friend Sub DropIndex(name As String)
-            JetEngine.Run(_db.C, "DROP INDEX " & JetEngine.Quote(_name & "." & name))
+            JetEngine.Run(_db.C, "DROP INDEX " & _db.C.Q(_name & "." & name))
         End Sub
     End Class
 

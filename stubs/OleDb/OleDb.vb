@@ -72,14 +72,14 @@ Namespace Global.System.Data.OleDb
 
         Public Overrides Sub Open()
             Try
-                If Jet Is Nothing Then Jet = JetEngine.OpenFile(DataSource)
+                If Jet Is Nothing Then Jet = JetEngine.OpenFile(DataSource, Me)
             Catch ex As Exception
                 Throw New OleDbException(ex.Message, ex)
             End Try
         End Sub
 
         Public Overrides Sub Close()
-            If Jet IsNot Nothing Then JetEngine.CloseFile(Jet)
+            If Jet IsNot Nothing Then JetEngine.CloseFile(Jet, Me)
             Jet = Nothing
         End Sub
 
@@ -110,7 +110,7 @@ Namespace Global.System.Data.OleDb
         Public Overrides Function GetSchema(collectionName As String, restrictions As String()) As DataTable
             Dim tableName = If(restrictions IsNot Nothing AndAlso restrictions.Length > 2, restrictions(2), Nothing)
             Dim names As List(Of String) = Nothing, types As List(Of String) = Nothing
-            Dim tables = JetEngine.Query(Jet, "SELECT name FROM sqlite_master WHERE type = 'table' AND name NOT LIKE 'sqlite_%' ORDER BY name", Nothing, names, types).
+            Dim tables = JetEngine.Query(Jet, "SELECT name FROM " & Jet.Schema & ".sqlite_master WHERE type = 'table' AND name NOT LIKE 'sqlite_%' ORDER BY name", Nothing, names, types).
                 Select(Function(r) CStr(r(0))).Where(Function(n) tableName Is Nothing OrElse n.Equals(tableName, StringComparison.OrdinalIgnoreCase)).ToList()
             Dim dt As New DataTable(collectionName)
             dt.Columns.Add("TABLE_CATALOG") : dt.Columns.Add("TABLE_SCHEMA") : dt.Columns.Add("TABLE_NAME")
@@ -273,8 +273,9 @@ Namespace Global.System.Data.OleDb
 
         Public Function ExecuteNonQuery() As Integer
             Try
-                Dim n = JetEngine.Run(Connection.Jet, Prepared(), Args())
-                Connection.Jet.Touch()
+                Dim q = Prepared()
+                Dim n = JetEngine.Run(Connection.Jet, q, Args())
+                Connection.Jet.Touch(q)
                 Return n
             Catch ex As Exception
                 Throw New OleDbException(ex.Message, ex)

@@ -31,7 +31,7 @@ Namespace Microsoft.Reporting
         End Sub
 
         Protected Function Definition_() As XDocument
-            If definition Is Nothing AndAlso ReportPath > "" Then definition = XDocument.Load(ReportPath)
+            If definition Is Nothing AndAlso ReportPath > "" Then definition = XDocument.Load(File.OpenRead(ReportPath))
             Return definition
         End Function
 

@@ -48,8 +48,9 @@ Public Module ReportServiceHost
     Public Sub Stub(name As String, port As Integer, ParamArray args() As String)
         If Answers(port) Then Return
         SyncLock started
-            If started.Count = 0 Then AddHandler AppDomain.CurrentDomain.ProcessExit, Sub() started.ForEach(Sub(p) If Not p.HasExited Then p.Kill())
-            started.Add(Process.Start(New ProcessStartInfo("mono", String.Join(" ", {Root & "/stubs/" & name & "/bin/Debug/" & name & ".exe", port.ToString}.Concat(args))) With {.UseShellExecute = False}))
+            If started.Count = 0 Then AddHandler AppDomain.CurrentDomain.DomainUnload, Sub() started.ForEach(Sub(p) If Not p.HasExited Then p.Kill())
+            started.Add(Process.Start(New ProcessStartInfo("mono", String.Join(" ", {Root & "/stubs/" & name & "/bin/Debug/" & name & ".exe", port.ToString}.Concat(args))) With {
+                        .UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True}))
         End SyncLock
         For i As Integer = 1 To 50
             If Answers(port) Then Return

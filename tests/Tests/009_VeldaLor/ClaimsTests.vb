@@ -3,6 +3,7 @@ Imports VeldaLor
 
 Namespace VeldaLorTests
     ' Claims pre-authorisation from its screen (Capricorn, as the bridge's weldarenprocess opens it) against the WeldaRen stand-in.
+    <Collection("VeldaLor screens")>
     Public Class ClaimsTests
         <Fact>
         Public Sub PreAuthorisationIsApproved()

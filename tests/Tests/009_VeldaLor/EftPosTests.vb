@@ -1,5 +1,6 @@
 Namespace VeldaLorTests
     ' The bridge's tyroprocess job: the EftPos screen runs the payment on the terminal and keeps its answer.
+    <Collection("VeldaLor screens")>
     Public Class EftPosTests
         Private Function Pay(amount As String) As String
             Dim screen As New VeldaLor.EftPos

@@ -3,6 +3,7 @@ Imports VeldaLor
 
 Namespace VeldaLorTests
     ' GL export to MYOB from its screen (GLMYOB, as GLExport places it), on made-up postings in GLTrn.
+    <Collection("VeldaLor screens")>
     Public Class GLExportTests
         <Fact>
         Public Sub MyobJournalsListTheMonthsInvoices()

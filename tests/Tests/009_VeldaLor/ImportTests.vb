@@ -3,6 +3,7 @@ Imports VeldaLor
 
 Namespace VeldaLorTests
     ' Excel import into PBS tables from its screen (PBSImportPanel, as the bridge's pbsimport opens it).
+    <Collection("VeldaLor screens")>
     Public Class ImportTests
         <Fact>
         Public Sub ThreeRowSpreadsheetImportsIntoProduct()

@@ -31,6 +31,7 @@ Namespace VeldaLorTests
     End Class
 
     ' The v12 shell's jobs, through the control's bridge (processFunction) or its own buttons.
+    <Collection("VeldaLor screens")>
     Public Class ShellTests
         Implements IClassFixture(Of ShellFixture)
 

@@ -47,6 +47,18 @@ Public Class QuasaNoPostingTests
             "CR~_C1~_10/03/2026~_10/03/2026~_30~_0~_1~_admin~_3", "ID~_Amount~_Apply~_UID", "IE1~_0~_30~_1"), "CR", st.Dir))
         Assert.Equal("14", st.Value("select Unpaid from Pbstrans where ID='IE1'", "o"))
         Assert.Equal("30", st.Value("select LastPdAmt from Customer where CustCode='C1'"))
+        Assert.Equal("14", st.Value("select Total from Customer where CustCode='C1'"))
+    End Sub
+
+    <Fact>
+    Public Sub SupplierPaymentLowersTheSupplierTotal()
+        Dim st As New QuasaNoStore()
+        GoodsIn(st)
+        Assert.Equal("SP2", st.F("updatetransactiondx", QuasaNoStore.Dx(
+            "TransactionType~_SuppCode~_DueDate~_PbsDate~_Received~_Discount~_Presented~_PBSUser~_BatchID",
+            "SP~_SUP1~_10/03/2026~_10/03/2026~_30~_0~_0~_admin~_3", "ID~_Amount~_Apply~_UID", "GI1~_0~_30~_1"), "SP", st.Dir))
+        Assert.Equal("80", st.Value("select Unpaid from Pbstrans where ID='GI1'", "o"))
+        Assert.Equal("80", st.Value("select Total from Supplier where SuppCode='SUP1'"))
     End Sub
 
     <Fact>
@@ -133,6 +145,18 @@ Public Class QuasaNoPostingTests
         Assert.Equal("JC1", st.F("updatetransactiondx", "JC1", "JCX", st.Dir))
         Assert.Equal("0", st.Value("select JCOrdQty from Product where Part='P2'"))
         Assert.Equal("0", st.Value("select count(*) from Pbstrans where ID='JC1'", "o"))
+    End Sub
+
+    <Fact>
+    Public Sub BranchTransferIsCancelledWithItsLines()
+        Dim st As New QuasaNoStore()
+        Assert.Equal("BT1", st.F("updatetransactiondx", QuasaNoStore.Dx(
+            "TransactionType~_FromArea~_ToArea~_Status~_DueDate~_PbsDate~_UserID", "BT~_A~_B~_T~_10/03/2026~_10/03/2026~_admin",
+            "Part~_Desc~_Qty~_Lne~_UID", "P1~_Part P1~_2~_1~_0"), "BT", st.Dir).Trim())
+        Assert.Equal("1", st.Value("select count(*) from Stktrans where ID='BT1'", "o"))
+        Assert.Equal("BT1", st.F("updatetransactiondx", "BT1", "BTX", st.Dir))
+        Assert.Equal("0", st.Value("select count(*) from Stktrans where ID='BT1'", "o"))
+        Assert.Equal("0", st.Value("select count(*) from Pbstrans where ID='BT1'", "o"))
     End Sub
 
     <Fact>

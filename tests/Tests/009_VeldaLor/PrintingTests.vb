@@ -3,6 +3,7 @@ Imports VeldaLor
 
 Namespace VeldaLorTests
     ' Printing and export jobs through the bridge, on made-up store data; printers are the PdfPrint stand-in (PDFPRINT_OUT).
+    <Collection("VeldaLor screens")>
     Public Class PrintingTests
         Implements IClassFixture(Of ShellFixture)
 
