@@ -405,8 +405,8 @@ Partial Public Class DorvaVex
             Application.DoEvents()
             ' The backup is only made when none exists, so the first backup survives later
             ' optimise runs.
-            If IO.File.Exists(Share.DbLocation + "\Pbsref.cpy") = False Then
-                Copy(Share.DbLocation + "\PbsRef.mdb", Share.DbLocation + "\Pbsref.cpy")
+            If IO.File.Exists(Share.DbLocation + "/Pbsref.cpy") = False Then
+                Copy(Share.DbLocation + "/pbsref.mdb", Share.DbLocation + "/Pbsref.cpy")
             End If
         Catch ex As Exception
             MsgBox(ex.Message)
@@ -416,8 +416,8 @@ Partial Public Class DorvaVex
         Try
             ' A leftover file from an earlier run is removed first, because CreateDatabase fails
             ' when the target already exists.
-            If IO.File.Exists(Share.DbLocation + "\Pbsref.new") Then
-                IO.File.Delete(Share.DbLocation + "\Pbsref.new")
+            If IO.File.Exists(Share.DbLocation + "/PBSRef.NEW") Then
+                IO.File.Delete(Share.DbLocation + "/PBSRef.NEW")
             End If
             ' Below version 12 an empty database is created. Otherwise the pbs40.mdb template is
             ' copied, and its absence aborts the optimise.
@@ -425,10 +425,10 @@ Partial Public Class DorvaVex
                 errString = ";LANGID=0x0809;CP=1252;COUNTRY=0"
                 refnewdb = DBEngine.CreateDatabase(Share.DbLocation + "\PBSRef.NEW", errString, 16)
             Else
-                fromFileName = Share.DbLocation + "\PeachOnline\Database\pbs40.mdb"
+                fromFileName = Share.DbLocation + "/PeachOnline/Database/pbs40.mdb"
 
                 If File.Exists(fromFileName) Then
-                    Copy(fromFileName, Share.DbLocation + "\PBSRef.new", True)
+                    Copy(fromFileName, Share.DbLocation + "/PBSRef.NEW", True)
                     refnewdb = DBEngine.OpenDatabase(Share.DbLocation + "\PBSRef.new", True, False, "")
                 Else
                     Throw New Exception("File not found: " + fromFileName)
@@ -456,7 +456,7 @@ Partial Public Class DorvaVex
                 refnewdb.Close()
                 txtCurrentProcess.Text = "Copying File..."
                 Application.DoEvents()
-                Copy(Share.DbLocation + "\PBSRef.New", Share.DbLocation + "\PBSRef.mdb", True)
+                Copy(Share.DbLocation + "/PBSRef.NEW", Share.DbLocation + "/pbsref.mdb", True)
             Else
                 refdb.Close()
                 refnewdb.Close()

@@ -154,6 +154,7 @@ Namespace Microsoft.Office.Interop.Access.Dao
         Friend Sub Release()
             If TransDepth > 0 Then Return
             For Each c In Files.Values.ToList()
+                c.Owners.RemoveAll(Function(w) Not w.IsAlive)
                 If c.Users = 0 AndAlso Not c.Reached Then Detach(c)
             Next
             If Files.Values.Any(Function(x) x.Users > 0) Then Return
@@ -225,6 +226,11 @@ Namespace Microsoft.Office.Interop.Access.Dao
             For Each s In Sessions
                 If s.Files.TryGetValue(full, c) Then Exit For
             Next
+            ' a file only reached by SQL so far is attached afresh (outside a transaction), as a new open finds it on disk
+            If c IsNot Nothing AndAlso c.Users = 0 AndAlso c.Session.Detach(c) Then
+                c = c.Session.Add(full)
+                c.Reached = True
+            End If
             If c Is Nothing Then
                 Dim s = If(Sessions.FirstOrDefault(Function(x) x.HasRoom(False)), Sessions.FirstOrDefault(Function(x) x.HasRoom(True)))
                 If s Is Nothing Then

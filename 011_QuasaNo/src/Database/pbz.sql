@@ -19,7 +19,7 @@ CREATE TABLE BusInfo (
   Csgnstats YESNO DEFAULT 0,
   CsgnTfrCO YESNO DEFAULT 0,
   CurrCostOnlyPrefSupp YESNO DEFAULT 0,
-  defaulttax DOUBLE DEFAULT 0,
+  defaulttax TEXT(255) COLLATE NOCASE,
   DiscountReducesProfit YESNO DEFAULT 0,
   fixedLocationLength DOUBLE DEFAULT 0,
   FixedPriceUsePriceLvl YESNO DEFAULT 0,

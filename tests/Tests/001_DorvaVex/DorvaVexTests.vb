@@ -37,11 +37,13 @@ Public Class DorvaVexTests
     End Sub
 
     <Fact>
-    Public Sub FullSync_DownloadsTheReferenceFileAndImportsItsCoreParts()
+    Public Sub FullSync_OptimisesAndDownloadsTheReferenceFile_AndImportsItsCoreParts()
         Dim dir As String = SyncStore.Make()
+        ' A store's reference file without the warehouse table; the rebuild drops the store's own supplier's rows.
+        DataFolder.Exec(dir & "/pbsref.mdb", "DROP TABLE WHStock", "INSERT INTO RefPart (Part, MfgCode) VALUES ('OLD-1', 'AB')", "INSERT INTO RefPart (Part, MfgCode) VALUES ('ZZ-1', 'ZZ')")
         Dim f = Open(dir)
         f.radFullSync.Checked = True
-        f.chkOptimise.Checked = False
+        f.chkOptimise.Checked = True
         Using d As New Dialogs()
             Click(f.btnUpdate)
             Assert.True(f.pnlTerms.Visible)
@@ -51,6 +53,8 @@ Public Class DorvaVexTests
         End Using
         Assert.Equal(" Completed...", f.txtCurrentProcess.Text)
         Assert.Equal(3, StoreData.Rows(dir & "/pbsref.mdb", "SELECT Part FROM RefPart WHERE MfgCode = 'AB'").Count)
+        Assert.Equal(1, StoreData.Rows(dir & "/pbsref.mdb", "SELECT Part FROM RefPart WHERE Part = 'ZZ-1'").Count)
+        Assert.True(IO.File.Exists(dir & "/Pbsref.cpy"))
         Assert.Equal({"HOSE-10", "SPADE-1", "TAP-12"}, StoreData.Rows(dir & "/pbs.mdb", "SELECT Part FROM Product ORDER BY Part").Select(Function(r) CStr(r(0))))
         f.Close()
     End Sub

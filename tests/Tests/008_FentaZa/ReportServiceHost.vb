@@ -6,6 +6,11 @@ Public Module ReportServiceHost
     Public ReadOnly Root As String = IO.Path.GetFullPath(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../.."))
     Public ReadOnly MailFolder As String = IO.Path.Combine(Root, "run/mail")
     Private ReadOnly started As New List(Of Process)
+    ' The store stand-ins the requests name go on ports beside this run's web host, apart from other runs' (Xero's, Neto's and
+    ' the mail server's are settings: 008's web.config and bin/emailSettings.ini).
+    Public ReadOnly StubPort As Integer = CInt(If(Environment.GetEnvironmentVariable("PEACH_PORT"), "8080")) + 50
+    Public ReadOnly SmtpPort As Integer = StubPort
+
 
     Public Function PageUrl(page As String) As String
         Return "http://" & WebHost.Address & "/peachreport/" & page
@@ -37,6 +42,12 @@ Public Module ReportServiceHost
         Exec(dir & "/pbs.mdb", sql)
         Return dir
     End Function
+
+    ' Leaves a report snapshot in the site's Reports/peachrpt.mdb (PeachRpt.Store), as the till leaves it for the report pages.
+    Public Sub Snapshot(reportText As String)
+        WebHost.EnsureStarted()
+        Exec(If(Environment.GetEnvironmentVariable("PEACH_RUN"), Root & "/run/web") & "/sites/peachreport/Reports/peachrpt.mdb", "INSERT INTO Store (ReportText) VALUES ('" & reportText & "')")
+    End Sub
 
     Public Sub Exec(file As String, ParamArray sql() As String)
         Dim db As DAO.Database = New DAO.DBEngine().OpenDatabase(file)

@@ -31,8 +31,9 @@ Public Class ReportServiceTests
         Return ""
     End Function
 
-    Private Shared Function Smtp() As String
-        ReportServiceHost.Stub("SmtpSink", 2525, ReportServiceHost.MailFolder)
+    ' The mail server on this run's port, or on bin/emailSettings.ini's 2525 for the mails that setting sends.
+    Private Shared Function Smtp(Optional port As Integer = 0) As String
+        ReportServiceHost.Stub("SmtpSink", If(port = 0, ReportServiceHost.SmtpPort, port), ReportServiceHost.MailFolder)
         Return Guid.NewGuid.ToString("N")
     End Function
 
@@ -72,7 +73,7 @@ Public Class ReportServiceTests
     Public Sub SendEmail_MessageOnly_ArrivesAtTheMailServer()
         Dim subject As String = Smtp()
         Dim r As String = ReportServiceHost.Post("prs_sendemail", ReportServiceHost.Alpha(
-            "msgonly~x~buyer@client.local~~~sales@store.local~Local Store~127.0.0.1~user~pwd~false~Your order is ready~~" & subject & "~~2525~false~~~~"))
+            "msgonly~x~buyer@client.local~~~sales@store.local~Local Store~127.0.0.1~user~pwd~false~Your order is ready~~" & subject & "~~" & ReportServiceHost.SmtpPort & "~false~~~~"))
         Assert.Equal("Success", r)
         Dim m As String = MailWith("Subject: " & subject)
         Assert.Contains("To: buyer@client.local", m) : Assert.Contains("Your order is ready", m)
@@ -82,7 +83,7 @@ Public Class ReportServiceTests
     Public Sub EmailStatement_SendsTheCustomersStatementAsPdf()
         Dim subject As String = Smtp()
         Dim r As String = ReportServiceHost.Post("prs_emailstatement", ReportServiceHost.Alpha(
-            "c_stmt~T1~buyer@client.local~" & Store & "~false~true~false~false~~~sales@store.local~Local Store~127.0.0.1~u~p~false~Your statement~Stmt_T1.pdf~" & subject & "~2525~false~~~false~~false"))
+            "c_stmt~T1~buyer@client.local~" & Store & "~false~true~false~false~~~sales@store.local~Local Store~127.0.0.1~u~p~false~Your statement~Stmt_T1.pdf~" & subject & "~" & ReportServiceHost.SmtpPort & "~false~~~false~~false"))
         Assert.Equal("Success", r)
         Assert.Contains("filename=Stmt_T1.pdf", MailWith("Subject: " & subject))
     End Sub
@@ -103,7 +104,7 @@ Public Class ReportServiceTests
 
     <Fact>
     Public Sub EmailSupportDesk_SendsTheMessageToTheHelpDesk()
-        Dim subject As String = Smtp()
+        Dim subject As String = Smtp(2525)
         Assert.Equal("", ReportServiceHost.Post("prs_emailsupportdesk", "Till 2 will not print " & subject))
         Dim m As String = MailWith(subject)
         Assert.Contains("To: helpdesk@store.local", m) : Assert.Contains("Subject: Support request", m)
@@ -176,7 +177,7 @@ Public Class ReportServiceTests
     Public Sub SendEmail_TransactionMode_MailsTheInvoicePdf()
         Dim subject As String = Smtp()
         Assert.Equal("Success", ReportServiceHost.Post("prs_sendemail", ReportServiceHost.Alpha(
-            "rdltrans~invoice~IE100~T1~1~" & Store & "~buyer@client.local~~~sales@store.local~Local Store~127.0.0.1~u~p~false~Your invoice~IE100.pdf~" & subject & "~false~2525~false~~~")))
+            "rdltrans~invoice~IE100~T1~1~" & Store & "~buyer@client.local~~~sales@store.local~Local Store~127.0.0.1~u~p~false~Your invoice~IE100.pdf~" & subject & "~false~" & ReportServiceHost.SmtpPort & "~false~~~")))
         Assert.Contains("filename=IE100.pdf", MailWith("Subject: " & subject))
     End Sub
 
@@ -184,7 +185,7 @@ Public Class ReportServiceTests
     Public Sub SendEmail_SpreadsheetMode_MailsTheReportWorkbook()
         Dim subject As String = Smtp()
         Assert.Equal("Success", ReportServiceHost.Post("prs_sendemail", ReportServiceHost.Alpha(
-            "xlsreport~false~Customer List~select custcode, name from customer~" & Store & "~2~~~false~false~~false~false~false~false~false~~~~buyer@client.local~~~sales@store.local~Local Store~127.0.0.1~u~p~false~Your report~Customers.xlsx~" & subject & "~~2525~false~~~~")))
+            "xlsreport~false~Customer List~select custcode, name from customer~" & Store & "~2~~~false~false~~false~false~false~false~false~~~~buyer@client.local~~~sales@store.local~Local Store~127.0.0.1~u~p~false~Your report~Customers.xlsx~" & subject & "~~" & ReportServiceHost.SmtpPort & "~false~~~~")))
         Assert.Contains("filename=Customers.xlsx", MailWith("Subject: " & subject))
     End Sub
     <Fact>
@@ -218,5 +219,31 @@ Public Class ReportServiceTests
             Next
             Assert.Contains("Customer Invoices Parts Sold", cells) : Assert.Contains("IE102", cells) : Assert.Contains("Cash", cells)
         End Using
+    End Sub
+
+    <Fact>
+    Public Sub TillSummariesAndCashDrawer_RenderTheTillsSnapshotAsPdf()
+        ReportServiceHost.Snapshot("info_ReportTxt|x_Trading day?!stats_sales_gp|x_1500_300!graph_dtemth_dteyr_value|x_3_2024_1500")
+        Assert.Contains("(Trading day)", Text.Encoding.GetEncoding(1252).GetString(ReportServiceHost.PostBytes("prs_printtradingsummary", "", "Sales by month", "t_trdsum.rdl")))
+        ReportServiceHost.Snapshot("info_ReportTxt|x_POS day!stats_sales_pmtArray|x_120_C;Cash;100;20;120")
+        Assert.Contains("Cash | 100 | 20 | 120", Text.Encoding.GetEncoding(1252).GetString(ReportServiceHost.PostBytes("prs_printpossummary", "", "possum.rdl")))
+        ReportServiceHost.Snapshot("stats_docket_pmtArray|x_7_E;Eftpos;70")
+        Assert.Contains("E | Eftpos | 70", Text.Encoding.GetEncoding(1252).GetString(ReportServiceHost.PostBytes("prs_printdktsummary", "", "dktsum.rdl")))
+        ReportServiceHost.Snapshot("stats_till_float|x_1_200")
+        Assert.Contains("(1 | 200)", Text.Encoding.GetEncoding(1252).GetString(ReportServiceHost.PostBytes("prs_opencashdrawer", "", "cashdrawer.rdl")))
+        Assert.Equal("!!Cannot find all information to generate report...", ReportServiceHost.Post("prs_opencashdrawer", "", "cashdrawer.rdl"))
+    End Sub
+
+    <Fact>
+    Public Sub CalendarAndDxReports_ComeBackAsWorkbooksOfTheirRows()
+        Dim cells = Function(b As Byte())
+                        Dim ws = GemBox.Spreadsheet.ExcelFile.Load(New IO.MemoryStream(b), GemBox.Spreadsheet.LoadOptions.XlsxDefault).Worksheets.Item(0)
+                        Return (From r In Enumerable.Range(0, 20) From k In Enumerable.Range(0, 10) Select CStr(ws.Cells(r, k).Value & "")).ToList
+                    End Function
+        ReportServiceHost.Snapshot(Convert.ToBase64String(Text.Encoding.ASCII.GetBytes(
+            "Calendar~~Local Store~~15/03/2024~~March~~false~~select CollAction as taskdate, CollNote as tasksumm, CollCust as taskdetail, CollCust as username from Collect~~ ~~ ")))
+        Assert.Contains("Promised to pay Friday", cells(ReportServiceHost.PostBytes("prs_opencalendarreport", "", Store)))
+        ReportServiceHost.Snapshot(Convert.ToBase64String(Text.Encoding.ASCII.GetBytes("Stock List~~Local Store~~15/03/2024~~All parts~~ ~~x~_Part~_Descr~|x~_P1~_Widget")))
+        Assert.Contains("Widget", cells(ReportServiceHost.PostBytes("prs_convertdxtodsandexportxls", "", "")))
     End Sub
 End Class

@@ -1,15 +1,18 @@
 ' 008: the online-store, SMS and Xero jobs (issue 12) over HTTP on the web host, against the outside-server stand-ins.
 Public Class StoreServiceTests
-    Private Const Woo As String = "http://127.0.0.1:8192/wp-json/wc/v3"
-    Private Const Shop As String = "http://127.0.0.1:8194/admin/api/2023-01"
+    Private Shared ReadOnly Woo As String = "http://127.0.0.1:" & ReportServiceHost.StubPort + 2 & "/wp-json/wc/v3"
+    Private Shared ReadOnly Shop As String = "http://127.0.0.1:" & ReportServiceHost.StubPort + 4 & "/admin/api/2023-01"
     Private Shared ReadOnly Store As String = ReportServiceHost.NewStore(
         "INSERT INTO Product (Part, Descr, Price1) VALUES ('P1', 'Widget', 12.5)", "INSERT INTO Product (Part, Descr, Price1) VALUES ('P2', 'Gadget', 3)",
         "INSERT INTO Customer (CustCode, Name, Accountsemail) VALUES ('T1', 'Trade One', 'ann@client.local')",
-        "INSERT INTO Supplier (SuppCode, Name, Total, [Current]) VALUES ('S1', 'Supplies Ltd', 40, 40)")
+        "INSERT INTO Supplier (SuppCode, Name, Total, [Current]) VALUES ('S1', 'Supplies Ltd', 40, 40)",
+        "UPDATE GLInfo SET DateLocked = #01/Jan/2024#, CustCtrl = '1-1100', GSTPayableCtrl = '2-2100', GSTInputCtrl = '2-2200'", "UPDATE BusInfo SET defaulttax = 'A'", "UPDATE PbsInfo SET TaxRateA = 10",
+        "INSERT INTO GLTrn (ID, DueDate, Reference, GLCode, Debit, Credit, TrnType) VALUES ('5', #10/Mar/2024#, 'Daily Sales', '1-1100', 110, 0, 'GL')",
+        "INSERT INTO GLTrn (ID, DueDate, Reference, GLCode, Debit, Credit, TrnType) VALUES ('5', #10/Mar/2024#, 'Daily Sales', '4-1000', 0, 110, 'GL')")
 
     Shared Sub New()
-        ReportServiceHost.Stub("WooServer", 8192) : ReportServiceHost.Stub("ShopifyServer", 8194) : ReportServiceHost.Stub("NetoServer", 8193)
-        ReportServiceHost.Stub("SmsServer", 8195) : ReportServiceHost.Stub("XeroServer", 8191)
+        ReportServiceHost.Stub("WooServer", ReportServiceHost.StubPort + 2) : ReportServiceHost.Stub("ShopifyServer", ReportServiceHost.StubPort + 4)
+        ReportServiceHost.Stub("NetoServer", 8193) : ReportServiceHost.Stub("SmsServer", ReportServiceHost.StubPort + 5) : ReportServiceHost.Stub("XeroServer", 8191)
     End Sub
 
     ' Puts a record on a stand-in as the store's own site would (the service's REST create call).
@@ -133,7 +136,7 @@ Public Class StoreServiceTests
 
     <Fact>
     Public Sub Sms_SendPriceBalanceAndStats()
-        Dim sms As String = "http://127.0.0.1:8195"
+        Dim sms As String = "http://127.0.0.1:" & ReportServiceHost.StubPort + 5
         Dim before As Double = Val(Call_("prs_smswebservice", "getbalance~" & sms & "~sms_user~sms_key").Split("~"c).Last.TrimStart("_"c))
         Assert.Contains("~_0.0770~_", Call_("prs_smswebservice", "getprice~" & sms & "~sms_user~sms_key~0400000001~d~STORE~Hi~c~~u1"))
         Dim sent As String = Call_("prs_smswebservice", "sendsms~" & sms & "~sms_user~sms_key~0400000001,0400000002~d~STORE~Your order is ready~c~~u2")
@@ -156,5 +159,20 @@ Public Class StoreServiceTests
         End Using
         Assert.Equal("Success", XeroCall("resetsupplierbalances", ""))
         Assert.Equal(0.0, CDbl(StoreData.Rows(Store & "/pbs.mdb", "SELECT Total FROM Supplier")(0)(0)))
+    End Sub
+
+    <Fact>
+    Public Sub Xero_MonthsJournalsArePostedToTheStandIn_AndMarkedExported()
+        Assert.Equal("Success", XeroCall("tokenexchange", ",""code"":""abc"",""redirectUri"":""http://127.0.0.1/cb"""))
+        Dim month As String = ",""fromUID"":""0"",""toUID"":""9999"",""fromDate"":""2024-03-01"",""toDate"":""2024-03-31"""
+        Assert.Equal("Success", XeroCall("xeropostjournals", month))
+        Using c As New Net.WebClient
+            c.Headers(Net.HttpRequestHeader.Authorization) = "Bearer test"
+            Assert.Contains("""journalLines"":[{""accountCode"":""1-1100"",""description"":""Daily Sales"",""lineAmount"":110,""taxType"":null},{""accountCode"":""4-1000"",""description"":""Daily Sales"",""lineAmount"":-110",
+                            c.DownloadString("http://127.0.0.1:8191/api.xro/2.0/ManualJournals"))
+        End Using
+        Assert.All(StoreData.Rows(Store & "/pbs.mdb", "SELECT Exported FROM GLTrn"), Sub(r) Assert.True(CBool(r(0))))
+        Assert.Equal("Success", XeroCall("xeropostcijournals", month)) : Assert.Equal("Success", XeroCall("xeropostgimjournals", month))
+        Assert.StartsWith("[{""idCount"":0,", XeroCall("getuidarray", month))
     End Sub
 End Class
