@@ -31,6 +31,18 @@ Namespace VeldaLorTests
             Return String.Concat(Directory.GetFiles(Path.Combine(printed, printer)).Select(Function(f) File.ReadAllText(f)))
         End Function
 
+        ' Message boxes answered as a user closes them; their texts kept.
+        Private ReadOnly boxes As New List(Of String)
+        Private Function AnswerBoxes() As Timer
+            Dim answer As New Timer With {.Interval = 300}
+            AddHandler answer.Tick, Sub() Application.OpenForms.Cast(Of Form).Where(Function(f) f.GetType().Name = "MessageBoxForm").ToList().ForEach(Sub(f)
+                                                                                                                                               boxes.Add(String.Concat(f.Controls.Cast(Of Control).Select(Function(c) c.Text)))
+                                                                                                                                               f.Close()
+                                                                                                                                           End Sub)
+            answer.Start()
+            Return answer
+        End Function
+
         ' As the v12 page does after sign-in: the server's token goes to the control through the bridge.
         Private Sub SignIn()
             WebHost.EnsureStarted()
@@ -57,6 +69,90 @@ Namespace VeldaLorTests
             Dim pdf As String = PrintedText("Labels")
             Assert.Contains("P1 | Oil filter", pdf)
             Assert.Contains("P2 | Brake pad", pdf)
+        End Sub
+
+        <Fact>
+        Public Sub CheckRdlFilesDownloadsNewLayouts()
+            Dim reports As String = Path.Combine(Path.GetTempPath(), "veldalor-rdl-" & Guid.NewGuid.ToString("N"))
+            Directory.CreateDirectory(reports)
+            File.WriteAllText(reports & "/Docket.rdl", "<Report>docket</Report>")
+            File.WriteAllText(reports & "/P_Own.rdl", "<Report>own</Report>")
+            File.Delete(GlobalSettings.storeFolder & "\Docket.rdl")
+            SignIn()
+            ' As on the program's UI thread, the downloads' replies come back through its message loop.
+            Threading.SynchronizationContext.SetSynchronizationContext(New WindowsFormsSynchronizationContext())
+            Dim answer As Timer = AnswerBoxes()
+            app.processFunction("checkrdlfiles", WebHost.Address & "~~" & reports)
+            For i As Integer = 1 To 100
+                If File.Exists(GlobalSettings.storeFolder & "\Docket.rdl") Then Exit For
+                Threading.Thread.Sleep(100)
+                Application.DoEvents()
+            Next
+            answer.Stop()
+            Assert.True(File.Exists(GlobalSettings.storeFolder & "\Docket.rdl"), String.Join(" / ", boxes))
+            Assert.Equal("<Report>docket</Report>", File.ReadAllText(GlobalSettings.storeFolder & "\Docket.rdl"))
+            Assert.False(File.Exists(GlobalSettings.storeFolder & "\P_Own.rdl"))
+        End Sub
+
+        <Fact>
+        Public Sub CashDrawerOpensOnPosPrinter()
+            Dim reports As String = AppDomain.CurrentDomain.BaseDirectory & "reports"
+            Directory.CreateDirectory(reports)
+            File.Copy(store & "/reports/peachrpt.mdb", reports & "/peachrpt.mdb", True)
+            ReportServiceHost.Exec(reports & "/peachrpt.mdb", "insert into Store ([desc], ReportText) values ('CD', '1_Drawer|1_Open')")
+            File.Copy(ReportServiceHost.Root & "/008_FentaZa/src/site/Reports/cashdrawer.rdl", GlobalSettings.storeFolder & "\cashdrawer.rdl", True)
+            File.WriteAllText(GlobalSettings.storeFolder & "\pbsprint.ini", "POS|Receipt|Till")
+            Assert.Equal("Success", app.processFunction("opencashdrawer", "~cashdrawer.rdl"))
+            File.Delete(GlobalSettings.storeFolder & "\pbsprint.ini")
+            Assert.Contains("Open", PrintedText("Till"))
+        End Sub
+
+        <Fact>
+        Public Sub CollectionsDiaryListsDueCustomers()
+            ReportServiceHost.Exec(store & "/pbs.mdb", "insert into Collect (collcust, colldate, collnote, collaction, colldone) values ('C1', #01/Mar/2026#, 'Call about invoice 1001', #12/Mar/2026#, False)")
+            File.Delete(GlobalSettings.exportFolder & "\diary.pdf")
+            File.Copy(ReportServiceHost.Root & "/008_FentaZa/src/site/Reports/colldiary.rdl", GlobalSettings.storeFolder & "\colldiary.rdl", True)
+            ' The viewer's update question that follows the preview is answered No.
+            Dim answer As Timer = AnswerBoxes()
+            Assert.Equal("Success", app.processFunction("opencollectiondiary", "diary~2026-03-01~2026-03-31~Due in March~" & store & "~"))
+            answer.Stop()
+            Dim pdf As String = File.ReadAllText(GlobalSettings.exportFolder & "\diary.pdf")
+            Assert.Contains("Jo Smith", pdf)
+            Assert.Contains("Call about invoice 1001", pdf)
+        End Sub
+
+        <Fact>
+        Public Sub AbaFileHoldsThePayments()
+            ReportServiceHost.Exec(store & "/pbs.mdb", "update GLInfo set ABABankcode = 'NAB', ABABank = '083-001', ABABranch = '123456789', ABAUserID = '301500', ABAUserName = 'Acme Parts', ABADescription = 'SUPPLIERS', ABARemitter = 'ACME'")
+            File.Copy(store & "/pbs.mdb", store & "/velvatix.mdb", True)
+            File.Delete(GlobalSettings.exportFolder & "/pay.aba")
+            SignIn()
+            Dim payments As String = "1^_SuppBSB^_SuppBranch^_SuppAmount^_SuppPayee^_ChequeNo^|1^_062-000^_12345678^_150.25^_Supplies Ltd^_CHQ1"
+            Assert.Equal("Success~" & GlobalSettings.exportFolder & "/pay.aba", app.processFunction("generateaba", payments & "~07/03/2026~150.25~false~pay.aba~" & WebHost.Address & "~" & store & "~"))
+            Dim lines As String() = File.ReadAllLines(GlobalSettings.exportFolder & "/pay.aba")
+            Assert.StartsWith("1062-000012345678 500000015025Supplies Ltd", lines(1))
+        End Sub
+
+        <Fact>
+        Public Sub EmailReportArrivesAtTheMailServer()
+            Dim port As String = CStr(ReportServiceHost.SmtpPort)
+            ReportServiceHost.Stub("SmtpSink", CInt(port), ReportServiceHost.MailFolder)
+            Dim subject As String = Guid.NewGuid.ToString("N")
+            Assert.Equal("Success", app.processFunction("emailreport", "msgonly~x~buyer@client.local~~~sales@store.local~Acme Parts~127.0.0.1~user~pwd~false~Your parts are in~~" & subject & "~~" & port & "~false~~~~"))
+            Dim mail As String = ""
+            For i As Integer = 1 To 50
+                mail = Directory.GetFiles(ReportServiceHost.MailFolder, "*.eml").Select(AddressOf File.ReadAllText).FirstOrDefault(Function(m) m.Contains(subject))
+                If mail IsNot Nothing Then Exit For
+                Threading.Thread.Sleep(100)
+            Next
+            Assert.Contains("Your parts are in", mail)
+        End Sub
+
+        <Fact>
+        Public Sub SmsIsSentThroughTheGateway()
+            ReportServiceHost.Stub("SmsServer", ReportServiceHost.SmtpPort + 5)
+            Dim sms As String = "sendsms~http://127.0.0.1:" & ReportServiceHost.SmtpPort + 5 & "~sms_user~sms_key~0400000001~d~ACME~Your parts are in~c~~u1"
+            Assert.Contains("0400000001:SUCCESS", app.processFunction("sendsms", ReportServiceHost.Alpha(sms)))
         End Sub
     End Class
 End Namespace
