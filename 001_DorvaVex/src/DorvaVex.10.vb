@@ -23,14 +23,14 @@ Partial Public Class DorvaVex
             ' Later checks overwrite earlier ones, so the last checked option wins. Slow Moving
             ' and Cleanse share one layout, and so do the two Part Diff reports. Any other option
             ' falls back to ABSyncResults.rdl.
-            Dim ReportFile As String = Application.StartupPath & "\ABSyncResults.rdl"
-            If optCoreAddRem.Checked = True Then ReportFile = Application.StartupPath & "\ABSyncCoreStatus.rdl"
-            If radCorePartDiff.Checked = True Then ReportFile = Application.StartupPath & "\ABSyncPartDiff.rdl"
-            If radPrimaryPartDiff.Checked = True Then ReportFile = Application.StartupPath & "\ABSyncPartDiff.rdl"
-            If radCorePartMatch.Checked = True Then ReportFile = Application.StartupPath & "\ABSyncCorePartMatches.rdl"
-            If radSuperSession.Checked = True Then ReportFile = Application.StartupPath & "\ABSyncSuperSession.rdl"
-            If optSlowMoving.Checked = True Then ReportFile = Application.StartupPath & "\ABSyncSlowMoving.rdl"
-            If optCleanse.Checked = True Then ReportFile = Application.StartupPath & "\ABSyncSlowMoving.rdl"
+            Dim ReportFile As String = Application.StartupPath & "/ABSyncResults.rdl"
+            If optCoreAddRem.Checked = True Then ReportFile = Application.StartupPath & "/ABSyncCoreStatus.rdl"
+            If radCorePartDiff.Checked = True Then ReportFile = Application.StartupPath & "/ABSyncPartDiff.rdl"
+            If radPrimaryPartDiff.Checked = True Then ReportFile = Application.StartupPath & "/ABSyncPartDiff.rdl"
+            If radCorePartMatch.Checked = True Then ReportFile = Application.StartupPath & "/ABSyncCorePartMatches.rdl"
+            If radSuperSession.Checked = True Then ReportFile = Application.StartupPath & "/ABSyncSuperSession.rdl"
+            If optSlowMoving.Checked = True Then ReportFile = Application.StartupPath & "/ABSyncSlowMoving.rdl"
+            If optCleanse.Checked = True Then ReportFile = Application.StartupPath & "/ABSyncSlowMoving.rdl"
 
             txtReportStatus.Text = "Gathering Data ... "
             Application.DoEvents()

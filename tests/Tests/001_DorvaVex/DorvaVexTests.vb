@@ -199,4 +199,24 @@ Public Class DorvaVexTests
         Assert.Equal({"HOSE|Hoses"}, StoreData.Rows(dir & "/pbs.mdb", "SELECT Code, Name FROM SubGroup").Select(Function(r) r(0) & "|" & r(1)))
         f.Close()
     End Sub
+    <Fact>
+    Public Sub Report_ShowsThePreferredSuppliersProductsInTheViewer()
+        Dim f = Open(SyncStore.Make())
+        ' The layouts sit beside the program; under test the program is the test runner.
+        Dim rdl As String = Application.StartupPath & "/ABSyncResults.rdl"
+        Dim copied As Boolean = Not IO.File.Exists(rdl)
+        If copied Then IO.File.Copy(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "ABSyncResults.rdl"), rdl)
+        Try
+            f.optPrefSupp.Checked = True
+            Using d As New Dialogs()
+                Click(f.btnReport)
+                Assert.Empty(d.Texts)
+            End Using
+            Dim pdf As Byte() = DorvaVex.My.MyProject.Forms.ViewRpt.ReportViewer1.LocalReport.Render("PDF", Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+            Assert.Contains("(HOSE-10 | ", Text.Encoding.GetEncoding(1252).GetString(pdf))
+        Finally
+            If copied Then IO.File.Delete(rdl)
+        End Try
+        f.Close()
+    End Sub
 End Class

@@ -134,6 +134,16 @@ Namespace VeldaLorTests
         End Sub
 
         <Fact>
+        Public Sub CsvExportHoldsTheTransactionRows()
+            ' The store's BusInfo.Activated999 puts the transaction lines in pbo.mdb.
+            ReportServiceHost.Exec(store & "/pbs.mdb", "insert into CSVDEF (CustCode, csvLayout, csvHeader, csvSep, IncludeHeader) values ('C1', 'part,ord,price', 'Part,Qty,Price', ',', True)")
+            ReportServiceHost.Exec(store & "/pbo.mdb", "insert into Stktrans (ID, Lne, Part, Ord, Price) values ('IE1', 1, 'P1', 3, 12.5)")
+            File.Delete(GlobalSettings.exportFolder & "\IE1.csv")
+            Assert.Equal("", app.processFunction("exporttranstocsv", "IE1~C1~" & store & "~"))
+            Assert.Equal("Part,Qty,Price" & vbCrLf & "P1,3,12.5", File.ReadAllText(GlobalSettings.exportFolder & "\IE1.csv"))
+        End Sub
+
+        <Fact>
         Public Sub EmailReportArrivesAtTheMailServer()
             Dim port As String = CStr(ReportServiceHost.SmtpPort)
             ReportServiceHost.Stub("SmtpSink", CInt(port), ReportServiceHost.MailFolder)
