@@ -164,6 +164,21 @@ Public Class OptimiseDatabase
 
             End If
 
+            ' The server leaves the old copies (PBSold/PBOold) and the new empty files (PBSNEW/PBONEW) in
+            ' its Optimise folder; the build below reads pbsold/pboold and writes PBS/PBO in the data folder
+            ' (where resetdatabases looks for PBSold/PBOold).
+            Dim opt As String = _DBLocation & "/Optimise/"
+            Dim copyfiledx As String = _DBLocation & "/pbs.mdb_" & opt & "PBSNEW.MDB_" & opt & "PBSold.mdb," & _DBLocation & "/pbo.mdb_" & opt & "PBONEW.MDB_" & opt & "PBOold.mdb,"
+            copyfiledx &= _DBLocation & "/PBSold.mdb_" & opt & "PBSold.mdb_," & _DBLocation & "/PBOold.mdb_" & opt & "PBOold.mdb_"
+            If _ServerIP = "" Then
+                dxResult = pol.copyfileswithfallbackOBJ({copyfiledx})
+            Else
+                dxResult = pol.getServerDataDX(_ServerIP, "f=copyfileswithfallback&copyfiledx=" & copyfiledx)
+            End If
+            If Mid(dxResult, 1, 1) = "!" Then
+                Throw New System.Exception(dxResult)
+            End If
+
             MDBExists = True
             If MDBExists = False Then
                 RaiseEvent OptimiseDBEvent("Re-Indexing PBS. Please Wait...")
@@ -266,7 +281,7 @@ Public Class OptimiseDatabase
 
             End If
 
-            If Mid(dxResult, 1, 1) = "!" Then
+            If Mid(dxResult, 1, 1) <> "!" Then
 
                 If _ServerIP = "" Then
                     dxResult = pol.UnLockDatabase(_DBLocation)

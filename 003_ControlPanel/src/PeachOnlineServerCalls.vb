@@ -25,14 +25,16 @@ Friend Module PeachOnlineServerCalls
         Return pol.RepairDataBaseOBJ({DBLocation, db, Nothing})
     End Function
 
+    ' The control panel reads and writes the databases under the lock its own rebuild holds, so it
+    ' passes ownerLock as 009's Optimise does (NetObj.GetPBSDataDS/UpdateSQL ..., True, "").
     <Extension()>
     Function UpdateSQL(pol As PeachOnlineServer.PeachOnlineServer, strSQL As String, dbLocation As String, db As String, Optional RemoteServerIP As String = "") As String
-        Return pol.UpdateSQLObj({strSQL, dbLocation, db, RemoteServerIP, False, "", Nothing})
+        Return pol.UpdateSQLObj({strSQL, dbLocation, db, RemoteServerIP, True, "", Nothing})
     End Function
 
     <Extension()>
     Function GetPBSDataDS(pol As PeachOnlineServer.PeachOnlineServer, SrchSQL As String, DBLocation As String, db As String, maxRecords As Integer, TypedData As Boolean, RemoteServerIP As String, pageField As String) As DataSet
-        Return pol.GetPBSDataDSObj({SrchSQL, DBLocation, db, maxRecords, TypedData, RemoteServerIP, pageField, False, "", Nothing})
+        Return pol.GetPBSDataDSObj({SrchSQL, DBLocation, db, maxRecords, TypedData, RemoteServerIP, pageField, True, "", Nothing})
     End Function
 
     <Extension()>

@@ -175,7 +175,7 @@ Partial Public Class PeachReportService
 
             Dim Xml As New XmlDocument
             If InStr(rptFile, "\") > 0 Then
-                Xml.Load(rptFile)
+                Xml.LoadXml(File.ReadAllText(rptFile))
             Else
                 If InStr(LCase(rptFile), ".rdl") > 0 Then
                     Xml.Load(RootDirectory & "Reports/" & rptFile)

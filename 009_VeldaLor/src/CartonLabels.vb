@@ -43,7 +43,7 @@ Public Class CartonLabels
             Dim storeBase As String = Path.GetFullPath(GlobalSettings.storeFolder & "\")
             ' The trailing separator stops a sibling folder such as "store2" from passing the
             ' prefix test for "store".
-            If Not storeBase.EndsWith(Path.DirectorySeparatorChar.ToString()) Then storeBase = storeBase & Path.DirectorySeparatorChar
+            If Not storeBase.EndsWith("\") Then storeBase = storeBase & Path.DirectorySeparatorChar
             Dim rdlFullPath As String = Path.GetFullPath(rdlFile)
             ' Both paths are resolved first, so a name containing ".." cannot reach outside the
             ' store folder.

@@ -297,8 +297,8 @@ Public Class ClientFromServerCopy
             Else
                 currentFolder = _localBackupFolder
             End If
-            If Not Directory.Exists(currentFolder & "\PBS_Backup") Then
-                Directory.CreateDirectory(currentFolder & "\PBS_Backup")
+            If Not Directory.Exists(Path.Combine(currentFolder, "PBS_Backup")) Then
+                Directory.CreateDirectory(Path.Combine(currentFolder, "PBS_Backup"))
             End If
             Dim daysOfWeek = "Sun,Mon,Tues,Wed,Thurs,Fri,Sat"
             ' DayOfWeek runs from 0 (Sunday) and indexes this list. It uses the PBS date, not
@@ -312,7 +312,7 @@ Public Class ClientFromServerCopy
             Me._localfolderName = System.Text.RegularExpressions.Regex.Replace(_localfolderName, "[^a-zA-Z0-9 ]", "").Replace(" ", "_")
             ' Final path is <folder>\PBS_Backup\<name>\<Day>_Data, for example
             ' ...\c_pbsvb_test_co\Mon_Data.
-            Me._localfolderName = currentFolder & "\PBS_Backup\" & _localfolderName & "\" & dayName
+            Me._localfolderName = Path.Combine(currentFolder, "PBS_Backup", _localfolderName, dayName)
             If Not Directory.Exists(_localfolderName) Then
                 Directory.CreateDirectory(_localfolderName)
             End If

@@ -461,7 +461,7 @@ Public Class CreatePDFfromRDL
     Private Function pathInFolder(ByVal folder As String, ByVal name As String) As String
         Dim combined As String = folder & "\" & name
         Dim basePath As String = Path.GetFullPath(folder & "\")
-        If Not basePath.EndsWith(Path.DirectorySeparatorChar) Then basePath = basePath & Path.DirectorySeparatorChar
+        If Not basePath.EndsWith("\") Then basePath = basePath & Path.DirectorySeparatorChar
         Dim fullPath As String = Path.GetFullPath(combined)
         ' This rejects names that resolve outside the folder, such as "..\x.rdl". The trailing
         ' separator stops "C:\store" from accepting "C:\storeX". The unresolved combined path is

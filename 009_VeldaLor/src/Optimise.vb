@@ -392,13 +392,13 @@ Public Class Optimise
         ChangeValue(prgOptimise, 100)
         ChangeStyle(prgOptimise, ProgressBarStyle.Marquee)
         If _ServerIP = "" Or LCase(_ServerIP) = "localhost" Then
-            tProcess = New System.Threading.Thread(New ParameterizedThreadStart(Sub(pValue) optDB.ReBuildDB(pValue)))
+            tProcess = New System.Threading.Thread(New ParameterizedThreadStart(Sub(pValue) optDB.BuildDatabase(pValue)))
             tProcess.SetApartmentState(ApartmentState.STA)
             tProcess.CurrentCulture = New CultureInfo("en-AU")
             ParentForm.Tag = "Processing"
             tProcess.Start(dbVersion)
         Else
-            optDB.ReBuildDB(dbVersion)
+            optDB.BuildDatabase(dbVersion)
 
         End If
     End Sub

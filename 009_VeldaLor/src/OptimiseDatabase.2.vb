@@ -95,14 +95,14 @@ Partial Public Class OptimiseDatabase
 
             RaiseEvent OptimiseDBEvent("Creating Tables... ")
             result = ""
-            result = Await BuildDatabaseTables()
+            result = Await optimiseDatabaseDX()
             If Mid(result, 1, 1) = "!" Then
                 Throw New System.Exception(result)
             End If
 
             RaiseEvent OptimiseDBEvent("Create New PBS Tables... ")
             RaiseEvent OptimiseDBEvent("Creating Indexes... ")
-            result = Await BuildDatabaseIndexes()
+            result = Await optimiseDatabase()
             If Mid(result, 1, 1) = "!" Then
                 Throw New System.Exception(result)
             End If
@@ -116,16 +116,17 @@ Partial Public Class OptimiseDatabase
             Dim copyfiledx As String = ""
             copyfiledx = ""
             ' The copy spec is a comma-separated list. Each entry joins three paths with "_": live
-            ' file, new file, old file. For example, DBLocation "C:\d" gives
-            ' "C:\d\pbs.mdb_C:\d\optimise\pbsnew.mdb_C:\d\optimise\pbsold.mdb".
-            copyfiledx += DBLocation & "\pbs.mdb" & "_" & DBLocation & "\optimise\pbsnew.mdb_" & DBLocation & "\optimise\pbsold.mdb"
-            copyfiledx += "," & DBLocation & "\pbo.mdb" & "_" & DBLocation & "\optimise\pbonew.mdb_" & DBLocation & "\optimise\pboold.mdb"
+            ' file, new file, old file, named as initialiseDatabases made them (a plain file copy finds
+            ' no other case). For example, DBLocation "C:\d" gives
+            ' "C:\d/pbs.mdb_C:\d/Optimise/PBSNEW.MDB_C:\d/Optimise/PBSold.mdb".
+            copyfiledx += DBLocation & "/pbs.mdb" & "_" & DBLocation & "/Optimise/PBSNEW.MDB_" & DBLocation & "/Optimise/PBSold.mdb"
+            copyfiledx += "," & DBLocation & "/pbo.mdb" & "_" & DBLocation & "/Optimise/PBONEW.MDB_" & DBLocation & "/Optimise/PBOold.mdb"
             If FileHistoryDate > "" Then
                 Dim fn As String = ""
                 For Each fn In historyFileList
                     ' History files use ".New" and ".old" extensions rather than the new/old name
                     ' suffix.
-                    copyfiledx += "," & DBLocation & "\" & fn & ".mdb" & "_" & DBLocation & "\optimise\" & fn & ".New" & "_" & DBLocation & "\optimise\" & fn & ".old"
+                    copyfiledx += "," & DBLocation & "/" & fn & ".mdb" & "_" & DBLocation & "/Optimise/" & fn & ".New" & "_" & DBLocation & "/Optimise/" & fn & ".old"
                 Next
             End If
             If Mid(dxResult, 1, 1) = "!" Then
@@ -138,8 +139,8 @@ Partial Public Class OptimiseDatabase
                 param = "f=copyfileswithfallback&copyfiledx=" & copyfiledx
                 s = Await getAsyncDXData(param, _uploadURL)
             End If
-            If Mid(dxResult, 1, 1) = "!" Then
-                Throw New System.Exception(dxResult)
+            If Mid(s, 1, 1) = "!" Then
+                Throw New System.Exception(s)
             End If
 
             RaiseEvent OptimiseDBEvent("Checking Version... ")

@@ -398,4 +398,20 @@ Partial Public Class OptimiseDatabase
                 End Try
             End Function)
     End Function
+
+    ''' <summary>
+    ''' Copies the rows of a table that whereSQL keeps (a Where or join clause, or "") from fromDB
+    ''' into the same table, made new, in toDB, both in the optimise folder. False, with the server's
+    ''' reply in errorMessage, when the copy fails.
+    ''' </summary>
+    Private Async Function insertData(fromDB As String, toDB As String, table As String, whereSQL As String, maxitems As Integer) As Task(Of Boolean)
+        Dim folder As String = DBLocation & "\optimise"
+        Dim sql As String = "SELECT [" & table & "].* INTO [" & table & "] IN '" & folder & "\" & toDB & "' FROM [" & table & "] " & whereSQL
+        If localServer Then
+            errorMessage = NetObj.UpdateSQL(sql, folder, fromDB, "", True, "")
+        Else
+            errorMessage = Await getAsyncDXData("f=updatesql&sql=" & sql & "&lcn=" & folder & "&db=" & fromDB & "&serverip=&ownerlock=true", _uploadURL)
+        End If
+        Return Mid(errorMessage, 1, 1) <> "!"
+    End Function
 End Class

@@ -22,8 +22,9 @@ Partial Public Class OptimiseDatabase
         ' "Success" returns.
         For i = Year(_dbdate) - 5 To Year(_FileHistoryDate)
             If Not Await FileHistoryYears(i, taskState) Then Return errorMessage
-            ' Str gives a leading space for positive numbers; Trim removes it, e.g. "PbsT2019".
-            historyFileList.Add("PbsT" & Trim(Str(i)))
+            ' Str gives a leading space for positive numbers; Trim removes it, e.g. "Pbst2019", the
+            ' name initialiseHistoryDatabases gives the year's file.
+            historyFileList.Add("Pbst" & Trim(Str(i)))
         Next i
 
         Return "Success"

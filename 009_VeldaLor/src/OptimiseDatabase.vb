@@ -516,7 +516,7 @@ Public Class OptimiseDatabase
         ' VeldaLor.MDB whatever optimiseDB holds, and every caller here passes that name.
         If optimiseLocation + "\VeldaLor.MDB" <> GlobalSettings.dbName Then
 
-            result = Await insertData(optimiseLocation + "\" + optimiseDB, GlobalSettings.dbName, optimiseTable, whereSQL, 0)
+            result = Await insertDataTable(optimiseLocation + "\" + optimiseDB, GlobalSettings.dbName, optimiseTable, whereSQL, 0)
 
             If result = False Then
                 Return "Failed"
@@ -539,7 +539,7 @@ Public Class OptimiseDatabase
     ''' Reads the source column list in column order and copies the rows with the id column set to
     ''' NULL.
     ''' </summary>
-    Private Async Function insertData(fromDB As String, toDB As String, NewTable As String, whereSQL As String, maxitems As Integer) As Task(Of Boolean)
+    Private Async Function insertDataTable(fromDB As String, toDB As String, NewTable As String, whereSQL As String, maxitems As Integer) As Task(Of Boolean)
 
         Dim result As Boolean
         Dim fields As String
@@ -725,12 +725,13 @@ Public Class OptimiseDatabase
     End Function
 
     Private Async Function FileHistory(dbVersion As Integer) As Task(Of String)
-
+        ' The years up to the history date, each into its Pbst<year> file (OptimiseDatabase.9.vb).
+        Return Await AddHistoryTables(dbVersion)
     End Function
 
     Private Async Function FileHistoryYears(historyYear As Integer, dbVersion As Integer) As Task(Of Boolean)
-
-
+        ' One year's finished records into Pbst<year>.New (OptimiseDatabase.10.vb).
+        Return Await DoOptimise(historyYear, dbVersion)
     End Function
 
     ''' <summary>
@@ -941,7 +942,7 @@ Public Class OptimiseDatabase
     Private Async Function getAsyncDXData(param As String, uploadURL As String) As Task(Of String)
         ' Task.Run keeps the blocking upload off the calling thread. ASCII decoding turns bytes
         ' above 127 into '?'.
-        Return System.Text.Encoding.ASCII.GetString(Await Task.Run(Function() getWData(param, uploadURL)))
+        Return System.Text.Encoding.ASCII.GetString(Await Task.Run(Function() getWData(GlobalSettings.fnKey(param), uploadURL)))
     End Function
 
     Private Async Function getAsyncBinaryData(param As String, uploadURL As String) As Task(Of Byte())

@@ -65,6 +65,7 @@ Public Class Options
         systemPrinterNames = getInstalledPrinters()
         storedPrinterNames = getStoredPrinters()
         printerList.Clear()
+        dgPrinters.Rows.Clear()
         printerList.Add("IE|Customer Invoice")
         printerList.Add("POS|POS Docket")
         printerList.Add("CO|Customer Order")

@@ -429,7 +429,7 @@ Partial Public Class Pbs2WebNew
 
                 If CurrOrder > "" Then
                     ' keep the local order file inside the import folder
-                    Dim importFolder As String = Path.GetFullPath(xtrim(txtOrderImportLocation.Text) & "\")
+                    Dim importFolder As String = Path.GetFullPath(xtrim(txtOrderImportLocation.Text) & Path.DirectorySeparatorChar)
                     Dim localOrderFile As String = Path.GetFullPath(importFolder & CurrOrder)
                     If Not localOrderFile.StartsWith(importFolder, StringComparison.OrdinalIgnoreCase) OrElse localOrderFile.Length <= importFolder.Length Then
                         txtOrderStatus.AppendText(">>> Skipping Order: " & CurrOrder & vbNewLine)

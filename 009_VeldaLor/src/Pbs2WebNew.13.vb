@@ -158,7 +158,7 @@ Partial Public Class Pbs2WebNew
                             ' Output names start with "neto_", which the filename filter above
                             ' does not match. The file list was also read before this loop, so
                             ' these files are never split again.
-                            fc = New IO.FileStream(xtrim(txtOrderImportLocation.Text) & "\neto_" & salesOrg & "_" & curOrderNo & ".csv", IO.FileMode.Create, IO.FileAccess.ReadWrite, IO.FileShare.ReadWrite)
+                            fc = New IO.FileStream(xtrim(txtOrderImportLocation.Text) & Path.DirectorySeparatorChar & "neto_" & salesOrg & "_" & curOrderNo & ".csv", IO.FileMode.Create, IO.FileAccess.ReadWrite, IO.FileShare.ReadWrite)
                             sw = New IO.StreamWriter(fc)
                             sw.WriteLine(thisOrder)
                             sw.Close()
@@ -179,7 +179,7 @@ Partial Public Class Pbs2WebNew
                         ' file holding only the header row writes nothing.
                         If x = neworderDT.Rows.Count - 1 Then
 
-                            fc = New IO.FileStream(xtrim(txtOrderImportLocation.Text) & "\neto_" & salesOrg & "_" & curOrderNo & ".csv", IO.FileMode.Create, IO.FileAccess.ReadWrite, IO.FileShare.ReadWrite)
+                            fc = New IO.FileStream(xtrim(txtOrderImportLocation.Text) & Path.DirectorySeparatorChar & "neto_" & salesOrg & "_" & curOrderNo & ".csv", IO.FileMode.Create, IO.FileAccess.ReadWrite, IO.FileShare.ReadWrite)
                             sw = New IO.StreamWriter(fc)
                             sw.WriteLine(thisOrder)
                             sw.Close()

@@ -277,7 +277,7 @@ Partial Public Class PeachAppCtrl
 
             Dim ClientVersion As String = ""
             Dim ClientRevision As String = ""
-            Dim Clientversiontxt As String = Application.StartupPath & "\v12update\Version.v12"
+            Dim Clientversiontxt As String = Application.StartupPath & "/v12update/Version.v12"
             If File.Exists(Clientversiontxt) Then
                 Dim ClientReadFile As New FileStream(Clientversiontxt, FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite)
                 Dim ReadReader As New StreamReader(ClientReadFile)
@@ -334,10 +334,10 @@ Partial Public Class PeachAppCtrl
                     Dim ReplaceTheseFiles As String()
                     Dim foundFiles As String
                     Try
-                        ReplaceTheseFiles = Directory.GetFiles(pathToExtractTo & "\bin")
+                        ReplaceTheseFiles = Directory.GetFiles(pathToExtractTo & "/bin")
                         For i = 0 To ReplaceTheseFiles.Length - 1
-                            Dim tmp As String() = ReplaceTheseFiles(i).Split(New Char() {"\"c})
-                            foundFiles = pathToExtractTo & "\" & tmp(tmp.Count - 1)
+                            Dim tmp As String() = ReplaceTheseFiles(i).Split(New Char() {"\"c, "/"c})
+                            foundFiles = pathToExtractTo & "/" & tmp(tmp.Count - 1)
                             If InStr(LCase(foundFiles), "veldalor") > 0 Then
                                 If File.Exists(foundFiles.Replace(".dll", "_New.dll")) Then File.Delete(foundFiles.Replace(".dll", "_New.dll"))
                                 File.Copy(ReplaceTheseFiles(i), foundFiles.Replace(".dll", "_New.dll"))
@@ -349,10 +349,10 @@ Partial Public Class PeachAppCtrl
                             End If
                             If logFound Then GlobalSettings.share_addToLogFile("Check Version Step 10 Replaced: " & foundFiles)
                         Next
-                        ReplaceTheseFiles = Directory.GetFiles(pathToExtractTo & "\app")
+                        ReplaceTheseFiles = Directory.GetFiles(pathToExtractTo & "/app")
                         If ReplaceTheseFiles.Length > 0 Then
-                            Dim tmp As String() = ReplaceTheseFiles(0).Split(New Char() {"\"c})
-                            foundFiles = pathToExtractTo & "\" & tmp(tmp.Count - 1)
+                            Dim tmp As String() = ReplaceTheseFiles(0).Split(New Char() {"\"c, "/"c})
+                            foundFiles = pathToExtractTo & "/" & tmp(tmp.Count - 1)
 
                             Dim sourceFile As String = ReplaceTheseFiles(0)
                             Dim destinationFile As String = foundFiles

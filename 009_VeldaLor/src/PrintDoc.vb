@@ -347,7 +347,7 @@ Public Class PrintDoc
     Private Sub showCollectionsReport(cmd() As String)
         RaiseEvent CreateSpecialPDFFromRDLEvent("progress~Preparing: Collections Report")
         Dim filter1 As String = String.Join("~", cmd, 3, cmd.Length - 3)
-        rdlFile = GlobalSettings.storeFolder & "\collReport.rdl"
+        rdlFile = GlobalSettings.storeFolder & "\collreport.rdl"
         If IO.File.Exists(rdlFile) = False Then
             Throw New ArgumentException("!Report File Not Found: " & rdlFile)
         End If

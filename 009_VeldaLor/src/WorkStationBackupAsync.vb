@@ -4,9 +4,10 @@ Imports System.Threading
 
 ''' <summary>
 ''' Copies one database file of the server to this workstation in blocks of bufferLength bytes
-''' (NetObj.getbinarydata), then to the USB drive when one is named. Progress goes out through
-''' WorkStationBackupEvent as "type:property:value", type from the file: primary (pbs.mdb),
-''' transaction (pbo.mdb), reference (pbsref.mdb), custom (any other).
+''' (appendBinarydata), encrypts the copy (.mdb to .edb) when asked, then copies it to the USB drive
+''' when one is named. Progress goes out through WorkStationBackupEvent as "type:property:value", one
+''' increment a block, type from the file: primary (pbs.mdb), transaction (pbo.mdb), reference
+''' (pbsref.mdb), custom (any other).
 ''' </summary>
 Public Class WorkStationBackupAsync
     Public Event WorkStationBackupEvent(ByVal status As String)
@@ -45,24 +46,33 @@ Public Class WorkStationBackupAsync
         Try
             Directory.CreateDirectory(localFolderName)
             Dim target As String = Path.Combine(localFolderName, localFileName)
+            File.Delete(target)
             Dim block As Double = If(bufferLength > 0, bufferLength, 1048576)
-            Using fs As New FileStream(target, FileMode.Create, FileAccess.Write)
-                Dim pos As Double = 0
-                Do While pos < localFileSize
-                    If cancelProcess Then
-                        RaiseEvent WorkStationBackupEvent(type & ":cancel:0")
-                        Exit Sub
-                    End If
-                    Dim data As Byte() = NetObj.getbinarydata(serverFolderName, serverFileName, pos, block, compressData)
-                    If compressData AndAlso data IsNot Nothing Then data = NetObj.DecompressByteArrayData(data)
-                    If data Is Nothing OrElse data.Length = 0 Then Exit Do
-                    fs.Write(data, 0, data.Length)
-                    pos += data.Length
-                    RaiseEvent WorkStationBackupEvent(type & ":increment:" & data.Length)
-                Loop
+            Dim pbsServer As New PeachOnlineServer.PeachOnlineServer
+            Dim pos As Double = 0
+            Do While pos < localFileSize
+                If cancelProcess Then
+                    RaiseEvent WorkStationBackupEvent(type & ":cancel:0")
+                    Exit Sub
+                End If
+                Dim result As String = pbsServer.appendBinarydata(serverIP, serverFolderName, serverFileName, localFolderName, localFileName, pos, block, compressData)
+                If Mid(result, 1, 1) = "!" Then Throw New Exception(result)
+                pos += block
+                RaiseEvent WorkStationBackupEvent(type & ":increment:1")
+            Loop
+            ' A compressed last block comes back padded to the block size: the copy is cut back to the server file's size.
+            Using fs As New FileStream(target, FileMode.OpenOrCreate)
+                fs.SetLength(CLng(localFileSize))
             End Using
-            If USBDrive > "" Then File.Copy(target, Path.Combine(USBDrive, localFileName), True)
-            RaiseEvent WorkStationBackupEvent(type & ":completed:" & localFileName)
+            Dim savedName As String = localFileName
+            If encryptLocalFile Then
+                savedName = LCase(localFileName).Replace(".mdb", ".edb")
+                File.Delete(Path.Combine(localFolderName, savedName))
+                Dim result As String = pbsServer.encryptDatabaseObj({localFolderName, localFileName})
+                If Mid(result, 1, 1) = "!" Then Throw New Exception(result)
+            End If
+            If USBDrive > "" Then File.Copy(Path.Combine(localFolderName, savedName), Path.Combine(USBDrive, savedName), True)
+            RaiseEvent WorkStationBackupEvent(type & ":completed:" & savedName)
         Catch ex As Exception
             RaiseEvent WorkStationBackupEvent(type & ":error:" & ex.Message.Replace(":", " "))
         End Try

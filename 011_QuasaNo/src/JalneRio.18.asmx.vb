@@ -36,7 +36,7 @@ Partial Public Class JalneRio
             ' Tables starting with "MS" in any case are skipped, which also skips user tables such
             ' as "Msgs". A table in the source but not in the target makes TableDefs(name) throw,
             ' and the whole call returns the "!" message.
-            Dim catFromdb As Microsoft.Office.Interop.Access.Dao.Database = DBEngine.OpenDatabase(setDBLcn(fromDB), False, False, ";pwd=" & dbPwd)
+            Dim catFromdb As Microsoft.Office.Interop.Access.Dao.Database = DBEngine.OpenDatabase(fromDB, False, False, ";pwd=" & dbPwd)
             Dim catTodb As Microsoft.Office.Interop.Access.Dao.Database = DBEngine.OpenDatabase(toDB, False, False, ";pwd=" & dbPwd)
             Dim name As String
             Dim numberOftables As Integer

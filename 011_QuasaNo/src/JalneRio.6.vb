@@ -274,8 +274,8 @@ Partial Public Class JalneRio
                     mydbe.Close()
                     mydbe2.Close()
                 Else
-                    File.Copy(System.AppDomain.CurrentDomain.BaseDirectory & "Database/pbs40.mdb", dbLocation & "/Optimise/PBSNEW.MDB", True)
-                    File.Copy(System.AppDomain.CurrentDomain.BaseDirectory & "Database/pbs40.mdb", dbLocation & "/Optimise/PBONEW.MDB", True)
+                    File.Copy(System.AppDomain.CurrentDomain.BaseDirectory & "database/pbs40.mdb", dbLocation & "/Optimise/PBSNEW.MDB", True)
+                    File.Copy(System.AppDomain.CurrentDomain.BaseDirectory & "database/pbs40.mdb", dbLocation & "/Optimise/PBONEW.MDB", True)
                 End If
             Catch ex As Exception
                 Throw New Exception(ex.Message)
@@ -297,7 +297,7 @@ Partial Public Class JalneRio
         Dim mydbe As Microsoft.Office.Interop.Access.Dao.Database
         Dim serverLcn As String
         Dim retStr As String = ""
-        serverLcn = System.AppDomain.CurrentDomain.BaseDirectory & "Database\"
+        serverLcn = System.AppDomain.CurrentDomain.BaseDirectory & "database\"
         serverLcn = setDBLcn(serverLcn)
         Try
             ' Str puts a leading space before a positive number and Trim removes it, so 12 gives
@@ -317,7 +317,7 @@ Partial Public Class JalneRio
                     mydbe = DBEngine.CreateDatabase(dbLocation & "\Optimise\Pbst" & Trim(Str(historyYear)) & ".New", options, dbVersion)
                     mydbe.Close()
                 Else
-                    File.Copy(System.AppDomain.CurrentDomain.BaseDirectory & "Database/pbs40.mdb", dbLocation & "/Optimise/Pbst" & Trim(Str(historyYear)) & ".New", True)
+                    File.Copy(System.AppDomain.CurrentDomain.BaseDirectory & "database/pbs40.mdb", dbLocation & "/Optimise/Pbst" & Trim(Str(historyYear)) & ".New", True)
                 End If
 
                 ' Single quotes are doubled so that a path containing an apostrophe stays inside

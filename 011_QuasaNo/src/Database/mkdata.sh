@@ -1,10 +1,10 @@
 #!/bin/sh
 # Makes a data folder DIR with every .mdb (SQLite file) the jobs open, from the DDL files here.
-# Usage: mkdata.sh DIR   (files there of the same names are replaced; the templates go in DIR and DIR/Database)
+# Usage: mkdata.sh DIR   (files there of the same names are replaced; the templates go in DIR, DIR/Database and DIR/12, the Access 12 folder)
 set -e
 here=$(cd "$(dirname "$0")" && pwd)
 dir=${1:?usage: mkdata.sh DIR}
-mkdir -p "$dir/Database" "$dir/reports"
+mkdir -p "$dir/Database" "$dir/12" "$dir/reports"
 mk() { rm -f "$2"; { echo "PRAGMA synchronous = OFF;"; cat "$here/$1"; } | sqlite3 "$2"; }
 mk pbz.sql "$dir/pbz.mdb"
 mk pbsref.sql "$dir/pbsref.mdb"
@@ -13,7 +13,7 @@ mk pbsusers.sql "$dir/pbsusers.mdb"
 mk peachrpt.sql "$dir/reports/peachrpt.mdb"
 rm -f "$dir/pbs40.mdb"; sqlite3 "$dir/pbs40.mdb" "PRAGMA user_version = 0; VACUUM;"
 cp "$dir/pbz.mdb" "$dir/pbs.mdb"
-for d in "$dir" "$dir/Database"; do
+for d in "$dir" "$dir/Database" "$dir/12"; do
   [ "$d" = "$dir" ] || cp "$dir/pbz.mdb" "$dir/pbs40.mdb" "$d/"
   cp "$dir/pbsref.mdb" "$d/pbzref.mdb"; cp "$dir/myrpt.mdb" "$d/myrptz.mdb"
 done

@@ -119,6 +119,27 @@ Public Class ControlPanelTests
     End Sub
 
     <Fact>
+    Public Sub Optimise_Rebuild_KeepsProductsAndDropsGLHistoryOlderThanTheCutOff()
+        WebHost.EnsureStarted()
+        Dim dir As String = Store()
+        DataFolder.Exec(dir & "/pbs.mdb", "INSERT INTO Product (Part, Descr) VALUES ('P1', 'Part')",
+                        "INSERT INTO GLTrn (GLCode, DueDate) VALUES ('OLD', #01/Jan/2020#)", "INSERT INTO GLTrn (GLCode, DueDate) VALUES ('NEW', #01/Jan/2024#)")
+        Dim opt = Open(Of ControlPanel.Optimise)(dir, WebHost.Address)
+        opt.txtDB.Text = dir
+        opt.btnConnect.PerformClick()
+        opt.cmbGLHistory.SelectedIndex = 3 ' 3 years before 15/Jun/2024
+        opt.txtPassWord.Text = "pbsadmin"
+        Using d As New Dialogs()
+            opt.cmdRebuild.PerformClick()
+            ' completed, then unlocked
+            Assert.True(Dialogs.Until(Function() opt.lblStatus.Text = "Completed..." AndAlso Not IO.File.Exists(dir & "\Lock.PBS"), 120), opt.lblStatus.Text & String.Join("|", d.Texts))
+            Assert.Equal(1, d.Texts.Count)
+        End Using
+        Assert.Equal("P1", CStr(StoreData.Rows(dir & "/pbs.mdb", "SELECT Part FROM Product")(0)(0)))
+        Assert.Equal({"NEW"}, StoreData.Rows(dir & "/pbs.mdb", "SELECT GLCode FROM GLTrn").Select(Function(r) CStr(r(0))))
+    End Sub
+
+    <Fact>
     Public Sub Optimise_RebuildWithoutAValidPassword_IsRefused()
         Dim dir As String = Store()
         Dim opt = Open(Of ControlPanel.Optimise)(dir)
