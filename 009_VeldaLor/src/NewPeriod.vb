@@ -681,15 +681,15 @@ Public Class NewPeriod
         ChangeStyle(prgReIndexDB, ProgressBarStyle.Marquee)
 
         ' Locally the repair runs on its own STA thread with en-AU culture, and this call returns
-        ' at once. Remotely repairDB runs on the calling thread until it ends.
+        ' at once. Remotely ReIndexDatabase runs on the calling thread until it ends.
         If _serverIP = "" Or LCase(_serverIP) = "localhost" Then
-            tProcess = New Thread(AddressOf optDB.repairDB)
+            tProcess = New Thread(AddressOf optDB.ReIndexDatabase)
             tProcess.SetApartmentState(ApartmentState.STA)
             tProcess.CurrentCulture = New System.Globalization.CultureInfo("en-AU")
             Me.ParentForm.Tag = "Processing"
             tProcess.Start(dbVersion)
         Else
-            optDB.repairDB(dbVersion)
+            optDB.ReIndexDatabase(dbVersion)
         End If
 
 

@@ -602,13 +602,13 @@ Public Class Optimise
         ChangeValue(prgOptimise, 100)
         ChangeStyle(prgOptimise, ProgressBarStyle.Marquee)
         If _ServerIP = "" Or LCase(_ServerIP) = "localhost" Then
-            tProcess = New System.Threading.Thread(New ParameterizedThreadStart(Sub(pValue) optDB.repairDB(pValue)))
+            tProcess = New System.Threading.Thread(New ParameterizedThreadStart(Sub(pValue) optDB.ReIndexDatabase(pValue)))
             tProcess.SetApartmentState(ApartmentState.STA)
             tProcess.CurrentCulture = New CultureInfo("en-AU")
             ParentForm.Tag = "Processing"
             tProcess.Start(dbVersion)
         Else
-            optDB.repairDB(dbVersion)
+            optDB.ReIndexDatabase(dbVersion)
 
         End If
 

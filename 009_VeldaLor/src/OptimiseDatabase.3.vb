@@ -5,7 +5,7 @@ Partial Public Class OptimiseDatabase
     ''' Async Sub, so callers cannot await it or catch its errors; success and failure are reported
     ''' only through OptimiseDBEvent.
     ''' </summary>
-    Public Async Sub OptimiseDB(_dbVersion As Integer)
+    Public Async Sub ReIndexDatabase(_dbVersion As Integer)
         Dim iInterval As Integer = 300
         Dim dt As Date
 
@@ -63,9 +63,9 @@ Partial Public Class OptimiseDatabase
             sRepairResult = ""
             If localServer = True Then
                 ' The repair works on pbsold.mdb in the optimise folder, not on the live pbs.mdb.
-                sRepairResult = NetObj.RepairDataBase(DBLocation & "\optimise", "pbsold.mdb")
+                sRepairResult = NetObj.RepairDataBase(DBLocation & "/Optimise", "PBSold.mdb")
             Else
-                param = "f=repairdatabase&lcn=" & DBLocation & "\optimise&db=pbsold.mdb"
+                param = "f=repairdatabase&lcn=" & DBLocation & "/Optimise&db=PBSold.mdb"
                 sRepairResult = Await getAsyncDXData(param, _uploadURL)
             End If
             If Mid(sRepairResult, 1, 1) = "!" Then
@@ -73,9 +73,9 @@ Partial Public Class OptimiseDatabase
             End If
             RaiseEvent OptimiseDBEvent("Re-Indexing PBO. Please Wait...")
             If localServer = True Then
-                sRepairResult = NetObj.RepairDataBase(DBLocation & "\optimise", "pboold.mdb")
+                sRepairResult = NetObj.RepairDataBase(DBLocation & "/Optimise", "PBOold.mdb")
             Else
-                param = "f=repairdatabase&lcn=" & DBLocation & "\optimise&db=pboold.mdb"
+                param = "f=repairdatabase&lcn=" & DBLocation & "/Optimise&db=PBOold.mdb"
                 sRepairResult = Await getAsyncDXData(param, _uploadURL)
             End If
             If Mid(sRepairResult, 1, 1) = "!" Then
@@ -86,17 +86,17 @@ Partial Public Class OptimiseDatabase
                 ' From version 64 up, the repaired file is taken from optimise\compact; below
                 ' that, from optimise directly.
                 If _dbVersion >= 64 Then
-                    sCopyPBS = NetObj.copyFile(DBLocation, DBLocation & "\optimise\compact\pbsold.mdb", DBLocation & "\pbs.mdb", True, False)
+                    sCopyPBS = NetObj.copyFile(DBLocation, DBLocation & "\Optimise\compact\PBSold.mdb", DBLocation & "\pbs.mdb", True, False)
                 Else
-                    sCopyPBS = NetObj.copyFile(DBLocation, DBLocation & "\optimise\pbsold.mdb", DBLocation & "\pbs.mdb", True, False)
+                    sCopyPBS = NetObj.copyFile(DBLocation, DBLocation & "\Optimise\PBSold.mdb", DBLocation & "\pbs.mdb", True, False)
                 End If
 
             Else
                 If _dbVersion >= 64 Then
-                    param = "f=copyfile&db=" & DBLocation & "&fromfile=" & DBLocation & "\optimise\compact\pbsold.mdb&toFile=" & DBLocation & "\pbs.mdb&overwrite=true"
+                    param = "f=copyfile&db=" & DBLocation & "&fromfile=" & DBLocation & "\Optimise\compact\PBSold.mdb&toFile=" & DBLocation & "\pbs.mdb&overwrite=true"
                     sCopyPBS = Await getAsyncDXData(param, _uploadURL)
                 Else
-                    param = "f=copyfile&db=" & DBLocation & "&fromfile=" & DBLocation & "\optimise\pbsold.mdb&toFile=" & DBLocation & "\pbs.mdb&overwrite=true"
+                    param = "f=copyfile&db=" & DBLocation & "&fromfile=" & DBLocation & "\Optimise\PBSold.mdb&toFile=" & DBLocation & "\pbs.mdb&overwrite=true"
                     sCopyPBS = Await getAsyncDXData(param, _uploadURL)
                 End If
             End If
@@ -107,16 +107,16 @@ Partial Public Class OptimiseDatabase
             RaiseEvent OptimiseDBEvent("Copying PBO ... ")
             If localServer = True Then
                 If _dbVersion >= 64 Then
-                    sCopyPBO = NetObj.copyFile(DBLocation, DBLocation & "\optimise\compact\pboold.mdb", DBLocation & "\pbo.mdb", True, False)
+                    sCopyPBO = NetObj.copyFile(DBLocation, DBLocation & "\Optimise\compact\PBOold.mdb", DBLocation & "\pbo.mdb", True, False)
                 Else
-                    sCopyPBO = NetObj.copyFile(DBLocation, DBLocation & "\optimise\pboold.mdb", DBLocation & "\pbo.mdb", True, False)
+                    sCopyPBO = NetObj.copyFile(DBLocation, DBLocation & "\Optimise\PBOold.mdb", DBLocation & "\pbo.mdb", True, False)
                 End If
             Else
                 If _dbVersion >= 64 Then
-                    param = "f=copyfile&db=" & DBLocation & "&fromfile=" & DBLocation & "\optimise\compact\pboold.mdb&toFile=" & DBLocation & "\pbo.mdb&overwrite=true"
+                    param = "f=copyfile&db=" & DBLocation & "&fromfile=" & DBLocation & "\Optimise\compact\PBOold.mdb&toFile=" & DBLocation & "\pbo.mdb&overwrite=true"
                     sCopyPBO = Await getAsyncDXData(param, _uploadURL)
                 Else
-                    param = "f=copyfile&db=" & DBLocation & "&fromfile=" & DBLocation & "\optimise\pboold.mdb&toFile=" & DBLocation & "\pbo.mdb&overwrite=true"
+                    param = "f=copyfile&db=" & DBLocation & "&fromfile=" & DBLocation & "\Optimise\PBOold.mdb&toFile=" & DBLocation & "\pbo.mdb&overwrite=true"
                     sCopyPBO = Await getAsyncDXData(param, _uploadURL)
                 End If
             End If

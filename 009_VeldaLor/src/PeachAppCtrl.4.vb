@@ -609,6 +609,7 @@ Partial Public Class PeachAppCtrl
 
     Sub imgControlPanel_Click(sender As Object, e As EventArgs) Handles imgControlPanel.Click
         Dim setupCtrl As New CtrlPanel
+        AddHandler setupCtrl.CtrlPanelEvents, AddressOf ctrlPanelEvent
 
         ' strFct must hold at least four entries. Its fourth entry picks the control-panel page,
         ' and the dialog is shown even when nothing matches.

@@ -73,8 +73,8 @@ Partial Public Class JalneRio
                 toLocation = System.AppDomain.CurrentDomain.BaseDirectory & Mid(toLocation, 3, Len(toLocation) - 2)
                 toLocation = toLocation.Replace("/", "\")
             End If
-            fromLocation = fromLocation.Replace("\\", "\")
-            toLocation = toLocation.Replace("\\", "\")
+            fromLocation = fromLocation.Replace("\\", "\").Replace("\", "/")
+            toLocation = toLocation.Replace("\\", "\").Replace("\", "/")
             If System.IO.File.Exists(fromLocation + "/" + FromFile) Then
                 If Not (System.IO.Directory.Exists(toLocation)) Then
                     System.IO.Directory.CreateDirectory(toLocation)
@@ -250,7 +250,7 @@ Partial Public Class JalneRio
                 foldername = Mid(foldername, 1, Len(foldername) - 1)
             End If
             bytes = Convert.FromBase64String(base64Image)
-            System.IO.File.WriteAllBytes(foldername + "\" + fileName, bytes)
+            System.IO.File.WriteAllBytes((foldername + "\" + fileName).Replace("\", "/"), bytes)
             Return "Success:"
         Catch ex As Exception
             LogError(Me.GetType().Name + " : " + System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
@@ -269,7 +269,7 @@ Partial Public Class JalneRio
             If Mid(foldername, Len(foldername), 1) = "\" Then
                 foldername = Mid(foldername, 1, Len(foldername) - 1)
             End If
-            bytes = System.IO.File.ReadAllBytes(foldername + "\" + fileName)
+            bytes = System.IO.File.ReadAllBytes((foldername + "\" + fileName).Replace("\", "/"))
 
             bsOut = Convert.ToBase64String(bytes, 0, bytes.Length)
             Return bsOut

@@ -17,14 +17,14 @@ Partial Public Class JalneRio
         Try
             If AccessDB = 0 Then AccessDB = accessVersion()
             If AccessDB = 12 Then
-                If Not Directory.Exists(dbLocation & "\compact") Then Directory.CreateDirectory(dbLocation & "\compact")
+                If Not Directory.Exists(dbLocation & "/compact") Then Directory.CreateDirectory(dbLocation & "/compact")
                 ' DAO CompactDatabase fails if the destination file already exists, so any earlier
                 ' compacted copy is removed first.
-                If File.Exists(dbLocation & "\compact\" & db) Then File.Delete(dbLocation & "\compact\" & db)
+                If File.Exists(dbLocation & "/compact/" & db) Then File.Delete(dbLocation & "/compact/" & db)
                 DBEngine.CompactDatabase(dbLocation & "\" & db, dbLocation & "\compact\" & db)
                 ' The original is overwritten only after the compact has succeeded. If the compact
                 ' throws, the original is left as it was.
-                File.Copy(dbLocation & "\compact\" & db, dbLocation & "\" & db, True)
+                File.Copy(dbLocation & "/compact/" & db, dbLocation & "/" & db, True)
             Else
                 DBEngine.RepairDatabase(dbLocation & "\" & db)
             End If

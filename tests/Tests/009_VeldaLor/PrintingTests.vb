@@ -164,5 +164,203 @@ Namespace VeldaLorTests
             Dim sms As String = "sendsms~http://127.0.0.1:" & ReportServiceHost.SmtpPort + 5 & "~sms_user~sms_key~0400000001~d~ACME~Your parts are in~c~~u1"
             Assert.Contains("0400000001:SUCCESS", app.processFunction("sendsms", ReportServiceHost.Alpha(sms)))
         End Sub
+
+        ' A transaction layout in its plainest form: the invoice header, then its customer (filtered by the header's code).
+        Private Const InvoiceRdl As String = "<Report><DataSets><DataSet Name=""pbstrans""><Query><DataSourceName>pbs</DataSourceName><CommandText>select id, custcode, total from pbstrans</CommandText></Query></DataSet>" &
+            "<DataSet Name=""customer""><Query><DataSourceName>pbs</DataSourceName><CommandText>select custcode, name from customer</CommandText></Query></DataSet></DataSets><PageHeight>11in</PageHeight><PageWidth>8in</PageWidth></Report>"
+
+        ' Invoice IE1 of the store, where its BusInfo.Activated999 keeps the transactions: pbo.mdb.
+        Private Sub InvoiceInPbo()
+            ReportServiceHost.Exec(store & "/pbo.mdb", "insert into Pbstrans (ID, CustCode, Billto, DueDate, InvNo, Total, UnPaid, TrnType, PmtMethod) values ('IE1', 'C1', 'C1', #05/Mar/2026#, '1001', 150, 150, 'IE', '1')")
+        End Sub
+
+        ' The cells of a workbook's first sheet, row by row.
+        Private Shared Function Cells(file As String) As String
+            Dim ws = GemBox.Spreadsheet.ExcelFile.Load(file).Worksheets.Item(0)
+            Return String.Join("|", Enumerable.Range(0, 20).SelectMany(Function(r) Enumerable.Range(0, 6).Select(Function(k) CStr(ws.Cells(r, k).Value & ""))))
+        End Function
+
+        <Fact>
+        Public Sub PrintTransPrintsTheInvoiceAndItsCustomer()
+            InvoiceInPbo()
+            File.WriteAllText(GlobalSettings.storeFolder & "\inv.rdl", InvoiceRdl)
+            SignIn()
+            Assert.Equal("", app.processFunction("printtrans", "Office copy~" & store & "~IE1~inv~False~Office~1~" & WebHost.Address))
+            Dim pdf As String = PrintedText("Office")
+            Assert.Contains("IE1 | C1 | 150", pdf)
+            Assert.Contains("C1 | Jo Smith", pdf)
+        End Sub
+
+        <Fact>
+        Public Sub PrintTransPreviewWritesThePdf()
+            InvoiceInPbo()
+            File.WriteAllText(GlobalSettings.storeFolder & "\inv.rdl", InvoiceRdl)
+            File.Delete(GlobalSettings.exportFolder & "\IE1.pdf")
+            SignIn()
+            Dim answer As Timer = AnswerBoxes()
+            Assert.Equal("", app.processFunction("printtrans", "~" & store & "~IE1~inv.rdl~True~~1~" & WebHost.Address))
+            answer.Stop()
+            Assert.Contains("C1 | Jo Smith", File.ReadAllText(GlobalSettings.exportFolder & "\IE1.pdf"))
+        End Sub
+
+        <Fact>
+        Public Sub CreateRdlPdfWritesTheTransactionIntoTheExportFolder()
+            InvoiceInPbo()
+            File.WriteAllText(GlobalSettings.storeFolder & "\inv.rdl", InvoiceRdl)
+            Dim answer As Timer = AnswerBoxes()
+            Assert.Equal(GlobalSettings.exportFolder & "/IE1.pdf", app.processFunction("createrdlpdf", "inv.rdl~IE1~C1~" & store & "~~"))
+            answer.Stop()
+            Assert.Contains("IE1 | C1 | 150", File.ReadAllText(GlobalSettings.exportFolder & "/IE1.pdf"))
+        End Sub
+
+        <Fact>
+        Public Sub CartonLabelsPrintOneLabelACarton()
+            InvoiceInPbo()
+            File.WriteAllText(GlobalSettings.storeFolder & "\carton.rdl", "<Report><DataSets><DataSet Name=""pbstrans""><Query><DataSourceName>pbs</DataSourceName><CommandText>select id, custcode from pbstrans</CommandText></Query></DataSet></DataSets><PageHeight>4in</PageHeight><PageWidth>6in</PageWidth></Report>")
+            SignIn()
+            Assert.Equal("", app.processFunction("printcartonlabel", store & "~Cartons~carton.rdl~IE1~2~" & WebHost.Address))
+            Dim pdf As String = PrintedText("Cartons")
+            Assert.Contains("IE1 | C1 | 1 | 2", pdf)
+            Assert.Contains("IE1 | C1 | 2 | 2", pdf)
+        End Sub
+
+        <Fact>
+        Public Sub PrintReportPreviewsTheFilteredRows()
+            InvoiceInPbo()
+            Directory.CreateDirectory(AppDomain.CurrentDomain.BaseDirectory & "Reports")
+            For Each f In {AppDomain.CurrentDomain.BaseDirectory & "Reports/salesreport.rdl", GlobalSettings.storeFolder & "\salesreport.rdl"}
+                File.Copy(ReportServiceHost.Root & "/008_FentaZa/src/site/Reports/salesreport.rdl", f, True)
+            Next
+            app.processFunction("printreport", "salesreport.rdl~ where pbstrans.id = 'IE1'~" & store & "~1~~~false~false~")
+            Dim viewer As PrintReport = Application.OpenForms.OfType(Of PrintReport).Last()
+            Dim rv = viewer.Controls.OfType(Of Microsoft.Reporting.WinForms.ReportViewer).Single()
+            Dim pdf As String = Text.Encoding.GetEncoding(1252).GetString(rv.LocalReport.Render("PDF", "", Nothing, Nothing, Nothing, Nothing, Nothing))
+            viewer.Close()
+            Assert.Contains("IE1 | C1", pdf)
+        End Sub
+
+        <Fact>
+        Public Sub PrintXlsReportExportsTheRowsToAWorkbook()
+            File.Delete(GlobalSettings.exportFolder & "\Stock.xlsx")
+            Dim answer As Timer = AnswerBoxes()
+            Assert.Equal("", app.processFunction("printxlsreport", "false~x|Stock~select part, descr from product~" & store & "~2~~~false~false~~false~false~false~false~false~Stock~~"))
+            answer.Stop()
+            Assert.Contains("P2|Brake pad", Cells(GlobalSettings.exportFolder & "\Stock.xlsx"))
+        End Sub
+
+        <Fact>
+        Public Sub SqlOutputExportsTheQueryToAWorkbook()
+            ReportServiceHost.Exec(store & "/pbs.mdb", "insert into UserList (username, field, [value]) values ('V12Global', 'option_reportpincode', '1234')")
+            File.Delete(GlobalSettings.exportFolder & "\Customers.xlsx")
+            Dim answer As Timer = AnswerBoxes()
+            app.processFunction("sql_output", "x|Customers~select custcode, name from customer~" & store & "~false~2~@AcmeParts@1234")
+            answer.Stop()
+            Assert.Contains("C1|Jo Smith", Cells(GlobalSettings.exportFolder & "\Customers.xlsx"))
+        End Sub
+
+        <Fact>
+        Public Sub MobileReportListsTheMonthsInvoices()
+            InvoiceInPbo()
+            ReportServiceHost.Exec(store & "/pbo.mdb", "insert into Stktrans (ID, Part, Supp, PreTaxPrice, DueDate, TrnType) values ('IE1', 'P1', 2, 12.5, #05/Mar/2026#, 'IE')")
+            File.Delete(GlobalSettings.exportFolder & "\Customer Invoices Parts Sold.xls")
+            Dim answer As Timer = AnswerBoxes()
+            app.processFunction("mobilereport", "1~2026-03-01~2026-03-31~~false~" & WebHost.Address & "~" & store)
+            answer.Stop()
+            Assert.Contains("IE1", Cells(GlobalSettings.exportFolder & "\Customer Invoices Parts Sold.xls"))
+        End Sub
+
+        <Fact>
+        Public Sub TradingAndPosSummariesPreviewTheTillsSnapshot()
+            Dim reports As String = AppDomain.CurrentDomain.BaseDirectory & "reports"
+            Directory.CreateDirectory(reports)
+            File.Copy(store & "/reports/peachrpt.mdb", reports & "/peachrpt.mdb", True)
+            For Each f In {"t_trdsum.rdl", "possum.rdl"}
+                File.Copy(ReportServiceHost.Root & "/008_FentaZa/src/site/Reports/" & f, GlobalSettings.storeFolder & "\" & f, True)
+            Next
+            Dim answer As Timer = AnswerBoxes()
+            ReportServiceHost.Exec(reports & "/peachrpt.mdb", "insert into Store (ReportText) values ('info_ReportTxt|x_Trading day?!stats_sales_gp|x_1500_300!graph_dtemth_dteyr_value|x_3_2026_1500')")
+            Assert.Equal("Success", app.processFunction("printtradingsummary", "~Sales by month~t_trdsum.rdl"))
+            ReportServiceHost.Exec(reports & "/peachrpt.mdb", "insert into Store (ReportText) values ('info_ReportTxt|x_POS day!stats_sales_pmtArray|x_120_C;Cash;100;20;120')")
+            Assert.Equal("Success", app.processFunction("printpossummary", "~possum.rdl"))
+            answer.Stop()
+            Assert.Contains("(Trading day)", File.ReadAllText(GlobalSettings.exportFolder & "\t_trdsum.pdf"))
+            Assert.Contains("Cash | 100 | 20 | 120", File.ReadAllText(GlobalSettings.exportFolder & "\possum.pdf"))
+        End Sub
+
+        <Fact>
+        Public Sub CollectionsReportListsTheOpenNotes()
+            ReportServiceHost.Exec(store & "/pbs.mdb", "insert into Collect (collcust, colldate, collnote, collaction, colldone) values ('C1', #01/Mar/2026#, 'Promised to pay Friday', #12/Mar/2026#, False)")
+            File.Delete(GlobalSettings.exportFolder & "\overdue.pdf")
+            File.Copy(ReportServiceHost.Root & "/008_FentaZa/src/site/Reports/collreport.rdl", GlobalSettings.storeFolder & "\collreport.rdl", True)
+            Dim answer As Timer = AnswerBoxes()
+            Assert.Equal("Success", app.processFunction("opencollectionsreport", "overdue~all~Overdue accounts~" & store & "~"))
+            answer.Stop()
+            Assert.Contains("Promised to pay Friday", File.ReadAllText(GlobalSettings.exportFolder & "\overdue.pdf"))
+        End Sub
+
+        <Fact>
+        Public Sub UploadStoresTheFileOnTheReportService()
+            Dim name As String = Guid.NewGuid.ToString("N") & ".txt"
+            Assert.Equal("Success", app.processFunction("copyfilestream", name & ";base64," & Convert.ToBase64String(Text.Encoding.UTF8.GetBytes("stock take"))))
+            Assert.Equal("stock take", File.ReadAllText(AppDomain.CurrentDomain.BaseDirectory & "\Upload\" & name))
+            File.Delete(AppDomain.CurrentDomain.BaseDirectory & "\Upload\" & name)
+        End Sub
+
+        ' The check replaces files in the program folder (Application.StartupPath, the running program's folder). Under the
+        ' test runner that is the runner's own folder, so the test runs itself again in a copy of the runner placed in a
+        ' program folder of its own, where the check fetches version 12.5 from the web host's peachonline site.
+        <Fact>
+        Public Sub VersionCheckUpdatesTheProgramFolder()
+            Dim program As String = Environment.GetEnvironmentVariable("PEACHAPP_PROGRAM")
+            If program Is Nothing Then
+                program = Path.Combine(Path.GetTempPath(), "peachapp-" & Guid.NewGuid.ToString("N"))
+                Directory.CreateDirectory(program)
+                For Each f In Directory.GetFiles(Application.StartupPath) : File.Copy(f, Path.Combine(program, Path.GetFileName(f))) : Next
+                Dim psi As New ProcessStartInfo("mono", program & "/xunit.console.exe " & GetType(PrintingTests).Assembly.Location & " -noshadow -method " & GetType(PrintingTests).FullName & ".VersionCheckUpdatesTheProgramFolder") With {.UseShellExecute = False, .RedirectStandardOutput = True}
+                psi.EnvironmentVariables("PEACHAPP_PROGRAM") = program
+                Dim output As New Text.StringBuilder
+                Using child As Process = Process.Start(psi)
+                    AddHandler child.OutputDataReceived, Sub(o, e)
+                                                             SyncLock output
+                                                                 output.AppendLine(e.Data)
+                                                             End SyncLock
+                                                         End Sub
+                    child.BeginOutputReadLine()
+                    ' Mono may stay in its timer thread after the runner has printed its totals.
+                    For i As Integer = 1 To 1200
+                        If child.HasExited OrElse output.ToString.Contains("Total: ") Then Exit For
+                        Threading.Thread.Sleep(100)
+                    Next
+                    If Not child.HasExited Then child.Kill()
+                End Using
+                File.Delete(program & "\v12Update.zip")
+                Directory.Delete(program, True)
+                Assert.True(output.ToString.Contains("Total: 1, Errors: 0, Failed: 0"), output.ToString)
+                Return
+            End If
+            Dim site As String = If(Environment.GetEnvironmentVariable("PEACH_RUN"), ReportServiceHost.Root & "/run/web") & "/sites/peachonline"
+            SignIn()
+            Directory.CreateDirectory(site & "/v12Update")
+            Directory.CreateDirectory(site & "/v12update")
+            File.WriteAllText(site & "/v12Update/Version.v12", "12.5")
+            Using zip As New ICSharpCode.SharpZipLib.Zip.ZipOutputStream(File.Create(site & "/v12update/v12Update.zip"))
+                For Each entry In {({"v12update/Version.v12", "12.5"}), ({"bin/ReportLayouts.dll", "layouts"})}
+                    zip.PutNextEntry(New ICSharpCode.SharpZipLib.Zip.ZipEntry(entry(0)))
+                    zip.Write(Text.Encoding.ASCII.GetBytes(entry(1)), 0, entry(1).Length)
+                Next
+                ' The program itself, unchanged: it is left in place.
+                zip.PutNextEntry(New ICSharpCode.SharpZipLib.Zip.ZipEntry("app/xunit.console.exe"))
+                Dim exe As Byte() = File.ReadAllBytes(program & "/xunit.console.exe")
+                zip.Write(exe, 0, exe.Length)
+            End Using
+            Directory.CreateDirectory(program & "/v12update")
+            File.WriteAllText(program & "/v12update/Version.v12", "12.4")
+            Dim answer As Timer = AnswerBoxes()
+            Assert.Equal("", app.processFunction("checkv12version", WebHost.Address))
+            answer.Stop()
+            Assert.Equal("12.5", File.ReadAllText(program & "/v12update/Version.v12"))
+            Assert.Equal("layouts", File.ReadAllText(program & "/ReportLayouts.dll"))
+            Assert.Empty(boxes)
+        End Sub
     End Class
 End Namespace

@@ -1,0 +1,66 @@
+Imports VeldaLor
+
+Namespace VeldaLorTests
+    ' The control panel's Optimise screen on a made-up data folder, through the local web host.
+    <Collection("VeldaLor screens")>
+    Public Class OptimiseTests
+
+        <Fact>
+        Public Sub Rebuild_KeepsProductsFilesOldHistoryAndUnlocks()
+            WebHost.EnsureStarted()
+            Using c As New Net.WebClient
+                GlobalSettings.mToken = c.UploadString("http://" & WebHost.Address & "/peachonline/peachonlineserver.aspx", "f=getservertoken")
+            End Using
+            Dim dir As String = DataFolder.Make()
+            DataFolder.Exec(dir & "/pbs.mdb", "UPDATE Info SET PbsDate = #15/Jun/2024#", "UPDATE BusInfo SET Activated999 = False", "INSERT INTO Product (Part, Descr) VALUES ('P1', 'Part')",
+                            "INSERT INTO GLTrn (GLCode, DueDate) VALUES ('G1', #01/Jan/2024#)", "INSERT INTO Pbstrans (ID, TrnType, DueDate, Unpaid) VALUES ('IE1', 'IE', #10/Mar/2020#, 0)",
+                            "INSERT INTO Pbstrans (ID, TrnType, DueDate, Unpaid) VALUES ('IE2', 'IE', #10/Mar/2024#, 0)")
+            Dim opt As New Optimise With {.serverIP = WebHost.Address, .DBLocation = dir}
+            Dim f As New Form With {.ClientSize = opt.Size}
+            f.Controls.Add(opt)
+            f.Show()
+            opt.btnConnect.PerformClick()
+            Assert.Equal("", opt.lblStatus.Text)
+            opt.cmbFileHistory.SelectedIndex = 4 ' File 24+ Month History: before 15/Jun/2022
+            opt.txtPassWord.Text = "pbsadmin"
+            Using d As New Dialogs()
+                opt.cmdRebuild.PerformClick()
+                ' the view shows "Completed..." once the rebuild and its analysis file are done; an error comes as a second box
+                Dialogs.Until(Function() opt.lblStatus.Text = "Completed..." OrElse d.Texts.Count > 1, 120)
+                Assert.True(opt.lblStatus.Text = "Completed...", opt.lblStatus.Text & String.Join("|", d.Texts))
+            End Using
+            Assert.Equal("P1", CStr(StoreData.Rows(dir & "/pbs.mdb", "SELECT Part FROM Product")(0)(0)))
+            Assert.Equal("G1", CStr(StoreData.Rows(dir & "/pbs.mdb", "SELECT GLCode FROM GLTrn")(0)(0)))
+            Assert.Equal({"IE2"}, StoreData.Rows(dir & "/pbs.mdb", "SELECT ID FROM Pbstrans").Select(Function(r) CStr(r(0))))
+            Assert.Equal("IE1", CStr(StoreData.Rows(dir & "/Pbst2020.mdb", "SELECT ID FROM Pbstrans")(0)(0)))
+            Assert.False(IO.File.Exists(dir & "\Lock.PBS"))
+            f.Dispose()
+        End Sub
+        <Fact>
+        Public Sub ReIndex_KeepsRowsAndUnlocks()
+            WebHost.EnsureStarted()
+            Using c As New Net.WebClient
+                GlobalSettings.mToken = c.UploadString("http://" & WebHost.Address & "/peachonline/peachonlineserver.aspx", "f=getservertoken")
+            End Using
+            Dim dir As String = DataFolder.Make()
+            DataFolder.Exec(dir & "/pbs.mdb", "UPDATE Info SET PbsDate = #15/Jun/2024#", "UPDATE BusInfo SET Activated999 = False", "INSERT INTO Product (Part, Descr) VALUES ('P1', 'Part')")
+            DataFolder.Exec(dir & "/pbo.mdb", "INSERT INTO Pbstrans (ID, TrnType, DueDate, Unpaid) VALUES ('IE1', 'IE', #10/Mar/2024#, 0)")
+            Dim opt As New Optimise With {.serverIP = WebHost.Address, .DBLocation = dir}
+            Dim f As New Form With {.ClientSize = opt.Size}
+            f.Controls.Add(opt)
+            f.Show()
+            opt.btnConnect.PerformClick()
+            opt.txtPassWord.Text = "pbsadmin"
+            Using d As New Dialogs()
+                opt.cmdReIndex.PerformClick()
+                ' a re-index ends with the Close button (no analysis file); an error comes as a second box
+                Dialogs.Until(Function() opt.cmdRebuild.Text = "Close" OrElse d.Texts.Count > 1, 120)
+                Assert.True(opt.cmdRebuild.Text = "Close", opt.lblStatus.Text & String.Join("|", d.Texts))
+            End Using
+            Assert.Equal("P1", CStr(StoreData.Rows(dir & "/pbs.mdb", "SELECT Part FROM Product")(0)(0)))
+            Assert.Equal("IE1", CStr(StoreData.Rows(dir & "/pbo.mdb", "SELECT ID FROM Pbstrans")(0)(0)))
+            Assert.False(IO.File.Exists(dir & "\Lock.PBS"))
+            f.Dispose()
+        End Sub
+    End Class
+End Namespace

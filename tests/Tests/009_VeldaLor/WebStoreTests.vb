@@ -1,0 +1,123 @@
+Imports System.IO
+Imports VeldaLor
+
+Namespace VeldaLorTests
+    ' Web-store export and order import from the Pbs2Web screen (as the bridge's openpbs2web opens it), against a local FTP
+    ' server: Debian's python3-pyftpdlib with TLS (the order download asks for it), its self-made certificate trusted here as the shop's.
+    <Collection("VeldaLor screens")>
+    Public Class WebStoreTests
+        Implements IClassFixture(Of ShellFixture), IDisposable
+
+        Private ReadOnly app As PeachAppCtrl
+        Private ReadOnly work As String = Path.Combine(Path.GetTempPath(), "webstore-" & Guid.NewGuid.ToString("N"))
+        Private ReadOnly ftpRoot As String = work & "/ftp"
+        Private ReadOnly ftpPort As Integer = CInt(If(Environment.GetEnvironmentVariable("PEACH_PORT"), "8080")) + 41
+        Private ReadOnly ftp As Process
+        Private ReadOnly startFolder As String = Environment.CurrentDirectory
+        Private ReadOnly culture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+
+        Public Sub New(fixture As ShellFixture)
+            app = fixture.App
+            Directory.CreateDirectory(ftpRoot & "/orders")
+            ' The screen makes its default C:\WEBExport folders on start: here in the work folder, as in the program's own.
+            Environment.CurrentDirectory = work
+            Process.Start(New ProcessStartInfo("openssl", "req -x509 -newkey rsa:2048 -nodes -days 1 -subj /CN=127.0.0.1 -keyout " & work & "/key.pem -out " & work & "/cert.pem") With {
+                          .UseShellExecute = False, .RedirectStandardError = True}).WaitForExit()
+            Dim cert = Security.Cryptography.X509Certificates.X509Certificate.CreateFromCertFile(work & "/cert.pem")
+            Net.ServicePointManager.ServerCertificateValidationCallback = Function(s, c, ch, e) c.GetCertHashString() = cert.GetCertHashString()
+            ftp = Process.Start(New ProcessStartInfo("/usr/bin/python3", "-c ""import sys;from pyftpdlib import authorizers as a,handlers as h,servers as s;u=a.DummyAuthorizer();" &
+                  "u.add_user('shop','pw',sys.argv[2],perm='elradfmw');H=h.TLS_FTPHandler;H.certfile=sys.argv[3];H.keyfile=sys.argv[4];H.authorizer=u;" &
+                  "s.FTPServer(('127.0.0.1',int(sys.argv[1])),H).serve_forever()"" " & ftpPort & " " & ftpRoot & " " & work & "/cert.pem " & work & "/key.pem") With {
+                  .UseShellExecute = False, .RedirectStandardError = True, .RedirectStandardOutput = True})
+            For i As Integer = 1 To 50
+                Try
+                    Using New Net.Sockets.TcpClient("127.0.0.1", ftpPort) : End Using
+                    Exit For
+                Catch ex As Net.Sockets.SocketException
+                    Threading.Thread.Sleep(100)
+                End Try
+            Next
+            WebHost.EnsureStarted()
+            Using c As New Net.WebClient
+                app.processFunction("storetoken", c.UploadString("http://" & WebHost.Address & "/peachonline/peachonlineserver.aspx", "f=getservertoken"))
+            End Using
+        End Sub
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            ftp.Kill() : ftp.WaitForExit()
+            Net.ServicePointManager.ServerCertificateValidationCallback = Nothing
+            Environment.CurrentDirectory = startFolder
+            Threading.Thread.CurrentThread.CurrentCulture = culture ' the screen sets en-AU for its thread
+        End Sub
+
+        ' The screen as the bridge opens it for the store, once its start is done, with the shop's FTP login typed in.
+        Private Function OpenScreen(store As String) As Pbs2WebNew
+            app.processFunction("openpbs2web", store & "~" & WebHost.Address)
+            Dim screen = Application.OpenForms.Cast(Of Form).SelectMany(Function(f) f.Controls.OfType(Of Pbs2WebNew)).Last()
+            Do While screen.Timer1.Enabled : Application.DoEvents() : Loop
+            screen.txtFTPAddress.Text = "ftp://127.0.0.1:" & ftpPort
+            screen.txtFTPUsername.Text = "shop" : screen.txtFTPPwd.Text = "pw"
+            Return screen
+        End Function
+
+        ' Message boxes answered Yes where they ask, else closed.
+        Private Sub Answered(job As Action)
+            Dim answer As New Timer With {.Interval = 300}
+            AddHandler answer.Tick, Sub()
+                                        For Each box In Application.OpenForms.Cast(Of Form).Where(Function(f) f.GetType().Name = "MessageBoxForm").ToList()
+                                            Dim yes = box.Controls.OfType(Of Button).FirstOrDefault(Function(b) b.Text.Replace("&", "") = "Yes")
+                                            If yes IsNot Nothing Then yes.PerformClick() Else box.Close()
+                                        Next
+                                    End Sub
+            answer.Start()
+            job()
+            answer.Stop()
+        End Sub
+
+        <Fact>
+        Public Sub ProductsAndCustomersReachTheFtpFolder()
+            Dim store As String = ReportServiceHost.NewStore(
+                "insert into Product (Part, Descr, InStkQty, Price1) values ('P1', 'Oil filter', 4, 12.5)",
+                "insert into Product (Part, Descr, InStkQty, Price1) values ('P2', 'Brake pad', 2, 40)",
+                "insert into Customer (CustCode, Name) values ('C1', 'Jo Smith')")
+            Dim screen = OpenScreen(store)
+            screen.TabControl1.SelectedTab = screen.TabPage2
+            screen.txtProdExportLocation.Text = work & "/product"
+            screen.txtCustExportLocation.Text = work & "/customer"
+            screen.btnExportProducts.PerformClick()
+            screen.btnExportCustomers.PerformClick()
+            Answered(Sub() screen.btnSend2FTP.PerformClick())
+            screen.FindForm().Close()
+            Assert.Contains("P1,Oil filter,", File.ReadAllText(ftpRoot & "/Product.txt"))
+            Assert.Contains("P2,Brake pad,", File.ReadAllText(ftpRoot & "/Product.txt"))
+            Assert.Contains("C1,,Jo Smith,", File.ReadAllText(ftpRoot & "/Customer.txt"))
+        End Sub
+
+        <Fact>
+        Public Sub NetoOrderOnFtpBecomesInvoice()
+            Dim store As String = ReportServiceHost.NewStore("insert into Product (Part, Descr, InStkQty, Price1) values ('P1', 'Oil filter', 4, 12.5)")
+            ' The shop's order file, fields quoted and parted by |, as the download expects it.
+            Dim line = Function(l As String) """" & l.Replace("|", """|""") & """"
+            Dim order As String = "N1001|T1|" & Format(Today, "dd/MM/yyyy") & "|jsmith|Jo Smith|jo@example.com|1 Main St||Perth|WA|6000|Australia|1 Main St||Perth|WA|6000|Australia|"
+            File.WriteAllLines(ftpRoot & "/orders/PEACH_ORDER_00.csv", {
+                line("OrderID|TransactionID|OrderCreatedDate|BuyerID|BuyerName|BuyerEmail|Address1|Address2|City|StateOrProvince|PostalCode|Country|DelAddress1|" &
+                     "DelAddress2|DelCity|DelStateOrProvince|DelPostalCode|DelCountry|ItemId|ItemName|FreightCharge|Quantity|Price|Cost|PaymentMethod|Shipping|GSTEligible"),
+                line(order & "P1|Oil filter|5|2|12.5|6|Visa|Australia Post|Y"), line(order & "W9|Wiper blade|5|1|9.5|4|Visa|Australia Post|Y")})
+            Dim screen = OpenScreen(store)
+            screen.cboOrderDef.SelectedItem = "Neto"
+            screen.txtOrderImportLocation.Text = Directory.CreateDirectory(work & "/orders").FullName
+            Answered(Sub() screen.btnImportOrders.PerformClick())
+            screen.FindForm().Close()
+            Assert.Empty(Directory.GetFiles(ftpRoot & "/orders"))
+            Dim db = New Microsoft.Office.Interop.Access.Dao.DBEngine().OpenDatabase(store & "/pbo.mdb")
+            Dim rs = db.OpenRecordset("select Stktrans.Part from Pbstrans inner join Stktrans on Pbstrans.ID = Stktrans.ID where Pbstrans.OrderNo = 'N1001' order by Stktrans.Part")
+            Dim parts As New List(Of String)
+            Do Until rs.EOF
+                parts.Add(rs.Fields("Part").Value)
+                rs.MoveNext()
+            Loop
+            db.Close()
+            Assert.Equal({"P1", "W9"}, parts)
+        End Sub
+    End Class
+End Namespace
