@@ -45,6 +45,7 @@ start() {
     cp -r "$ROOT/$dlls/." "$site/bin/"
     ln -sfn "$DATA" "$site/database"                  # the code's ./database folder
     ln -sfn "$DATA/pbsusers.mdb" "$site/pbsusers.mdb" # the sign-in database, read from the application folder
+    [ -f "$site/web.config" ] && sed -i "s/127.0.0.1:8080/127.0.0.1:$PORT/g" "$site/web.config"  # settings naming this web host
     echo "$DATA" > "$site/dbConnection.ini"          # the code's data folder setting
     echo "$DATA" > "$site/renneza.ini"               # 006's data folder setting
     [ -f "$site/key.pbs" ] || : > "$site/key.pbs"    # the daily token file: its presence turns the &key= check on
@@ -69,6 +70,8 @@ http {
   server {
     listen 127.0.0.1:$PORT;
     root $RUN/sites;
+    # the licence server (a stand-in): it refuses every licence refresh
+    location /licence/ { return 200 "!Licence refused"; }
     location / {
       fastcgi_pass 127.0.0.1:$FCGI_PORT;
       include /etc/nginx/fastcgi_params;

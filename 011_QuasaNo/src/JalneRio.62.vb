@@ -95,7 +95,7 @@ Partial Public Class JalneRio
             Dim CustCode As String
             Dim lusr As Integer
             Dim gotDx As Boolean = False
-            serverlocation = "licensing.example:82"
+            serverlocation = If(System.Configuration.ConfigurationManager.AppSettings("LicenceServer"), "licensing.example:82")
             serverRoot = "p:\PeachAcc"
 
             Dim ws As Microsoft.Office.Interop.Access.Dao.Database = Me.DBEngine.OpenDatabase(DBlocation & "\pbs.mdb", False, False, ";pwd=" & dbPwd)

@@ -105,6 +105,7 @@ Namespace VeldaLorTests
         <Fact>
         Public Sub NewPeriodRunsItsStagesAndTheLicenceRefreshIsRefused()
             Dim status As String = ""
+            ReportServiceHost.Exec(store & "/pbs.mdb", "update BusInfo set PBSCustCode = 'ACME1'") ' so the refresh asks the licence server
             Bridge(Of NewPeriod)("eom", Sub(np)
                                             Assert.True(Dialogs.Until(Function() np.btnStart.Enabled And np.cmbBackupFolder.SelectedIndex > 0))
                                             np.txtPassword.Text = "NEWPERIOD"
