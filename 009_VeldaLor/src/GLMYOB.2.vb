@@ -301,24 +301,24 @@ Partial Public Class GLMYOB
     ''' <summary>
     ''' Moves the previous export files into History before new ones are written, naming each with
     ''' the ticks since midnight. Errors are shown but do not stop the export. An empty folder box
-    ''' gives "\History" at the current drive root.
+    ''' gives "/History" at the file system root.
     ''' </summary>
     Sub chkFolders()
         PictureBox1.Visible = False
         PictureBox2.Visible = False
         PictureBox3.Visible = False
         Try
-            If Not Directory.Exists(Trim(txtExportFolder.Text) & "\History") Then
-                Directory.CreateDirectory(Trim(txtExportFolder.Text) & "\History")
+            If Not Directory.Exists(Trim(txtExportFolder.Text) & "/History") Then
+                Directory.CreateDirectory(Trim(txtExportFolder.Text) & "/History")
             End If
-            If File.Exists(Trim(txtExportFolder.Text) & "\Jrnls.txt") Then
-                File.Move(Trim(txtExportFolder.Text) & "\Jrnls.txt", Trim(txtExportFolder.Text) & "\History\Jrnls-" & TimeOfDay.Ticks & ".txt")
+            If File.Exists(Trim(txtExportFolder.Text) & "/Jrnls.txt") Then
+                File.Move(Trim(txtExportFolder.Text) & "/Jrnls.txt", Trim(txtExportFolder.Text) & "/History/Jrnls-" & TimeOfDay.Ticks & ".txt")
             End If
-            If File.Exists(Trim(txtExportFolder.Text) & "\Suppliers.txt") Then
-                File.Move(Trim(txtExportFolder.Text) & "\Suppliers.txt", Trim(txtExportFolder.Text) & "\History\Suppliers-" & TimeOfDay.Ticks & ".txt")
+            If File.Exists(Trim(txtExportFolder.Text) & "/Suppliers.txt") Then
+                File.Move(Trim(txtExportFolder.Text) & "/Suppliers.txt", Trim(txtExportFolder.Text) & "/History/Suppliers-" & TimeOfDay.Ticks & ".txt")
             End If
-            If File.Exists(Trim(txtExportFolder.Text) & "\ItemPur.txt") Then
-                File.Move(Trim(txtExportFolder.Text) & "\ItemPur.txt", Trim(txtExportFolder.Text) & "\History\ItemPur-" & TimeOfDay.Ticks & ".txt")
+            If File.Exists(Trim(txtExportFolder.Text) & "/ItemPur.txt") Then
+                File.Move(Trim(txtExportFolder.Text) & "/ItemPur.txt", Trim(txtExportFolder.Text) & "/History/ItemPur-" & TimeOfDay.Ticks & ".txt")
             End If
         Catch ex As Exception
             MsgBox(ex.Message)

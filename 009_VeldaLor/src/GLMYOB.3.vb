@@ -266,7 +266,7 @@ Public Sub ExportGLJrnls()
                     Application.DoEvents()
 
                     ' FileMode.Create overwrites any earlier Jrnls.txt in the folder.
-                    Fs = New FileStream(Trim(txtExportFolder.Text) & "\" & "Jrnls" & ".txt", FileMode.Create, FileAccess.ReadWrite, FileShare.ReadWrite)
+                    Fs = New FileStream(Trim(txtExportFolder.Text) & "/" & "Jrnls" & ".txt", FileMode.Create, FileAccess.ReadWrite, FileShare.ReadWrite)
                     Sw = New StreamWriter(Fs)
 
                     A = ""

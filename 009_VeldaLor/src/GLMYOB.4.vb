@@ -46,7 +46,7 @@ Partial Public Class GLMYOB
                     Application.DoEvents()
 
                     ' FileMode.Create overwrites any earlier Suppliers.txt in the chosen folder.
-                    Dim FN As String = Trim(Me.txtExportFolder.Text) & "\" & "Suppliers.txt"
+                    Dim FN As String = Trim(Me.txtExportFolder.Text) & "/" & "Suppliers.txt"
                     Dim fsNew As New FileStream(FN, IO.FileMode.Create, IO.FileAccess.ReadWrite, IO.FileShare.ReadWrite)
                     Dim srTest As New System.IO.StreamWriter(fsNew)
 

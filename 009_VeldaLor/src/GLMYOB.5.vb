@@ -281,9 +281,9 @@ Partial Public Class GLMYOB
                         ' For Aussie ver 2020.1
                         ' rename fields to new field names for ver 2021.1
                         ' --------------------------------------------------------------------------------
-                        If copy.Tables(0).Columns.Contains("ItemNumber") = True Then copy.Tables(0).Columns("ItemNumber").ColumnName = "Account#"
-                        If copy.Tables(0).Columns.Contains("Total") = True Then copy.Tables(0).Columns("Total").ColumnName = "Amount"
-                        If copy.Tables(0).Columns.Contains("IncTaxTotal") = True Then copy.Tables(0).Columns("IncTaxTotal").ColumnName = "IncTaxAmount"
+                        If g.Tables(0).Columns.Contains("ItemNumber") = True Then g.Tables(0).Columns("ItemNumber").ColumnName = "Account#"
+                        If g.Tables(0).Columns.Contains("Total") = True Then g.Tables(0).Columns("Total").ColumnName = "Amount"
+                        If g.Tables(0).Columns.Contains("IncTaxTotal") = True Then g.Tables(0).Columns("IncTaxTotal").ColumnName = "IncTaxAmount"
 
                     End If
 
@@ -308,7 +308,7 @@ Partial Public Class GLMYOB
                     lblStatus.Text = "Writing ItemPur.txt File... "
                     Application.DoEvents()
 
-                    Dim file As String = Trim(txtExportFolder.Text) & "\ItemPur.txt"
+                    Dim file As String = Trim(txtExportFolder.Text) & "/ItemPur.txt"
 
                     ' FileMode.Create overwrites any existing ItemPur.txt in the export folder.
                     Dim fs As New FileStream(file, FileMode.Create, FileAccess.ReadWrite, FileShare.ReadWrite)

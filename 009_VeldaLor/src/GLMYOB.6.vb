@@ -224,7 +224,7 @@ Partial Public Class GLMYOB
 
             ' The file name is fixed and FileMode.Create overwrites any earlier export in the
             ' folder.
-            Dim sFileToWrite As String = Trim(txtExportFolder.Text) & "\" & "ItemPur.txt"
+            Dim sFileToWrite As String = Trim(txtExportFolder.Text) & "/" & "ItemPur.txt"
             Dim fs As FileStream = New FileStream(sFileToWrite, FileMode.Create, FileAccess.ReadWrite, FileShare.ReadWrite)
             Dim srWriter As StreamWriter = New StreamWriter(fs)
             Dim stXtraLine As String = ""

@@ -374,25 +374,25 @@ Partial Public Class GLQuickBooks
         PictureBox8.Visible = False
 
         Try
-            If Not Directory.Exists(Trim(txtExportFolder.Text) & "\History") Then
-                Directory.CreateDirectory(Trim(txtExportFolder.Text) & "\History")
+            If Not Directory.Exists(Trim(txtExportFolder.Text) & "/History") Then
+                Directory.CreateDirectory(Trim(txtExportFolder.Text) & "/History")
             End If
-            If File.Exists(Trim(txtExportFolder.Text) & "\Jrnls.csv") Then
+            If File.Exists(Trim(txtExportFolder.Text) & "/Jrnls.csv") Then
                 ' TimeOfDay.Ticks counts only the time since midnight in 100 ns units. For
                 ' example, 10:00:00 gives "Jrnls-360000000000.csv".
-                IO.File.Move(Trim(txtExportFolder.Text) & "\Jrnls.csv", Trim(txtExportFolder.Text) & "\History\Jrnls-" & TimeOfDay.Ticks & ".csv")
+                IO.File.Move(Trim(txtExportFolder.Text) & "/Jrnls.csv", Trim(txtExportFolder.Text) & "/History/Jrnls-" & TimeOfDay.Ticks & ".csv")
             End If
-            If File.Exists(Trim(txtExportFolder.Text) & "\Purchases.csv") Then
-                IO.File.Move(Trim(txtExportFolder.Text) & "\Purchases.csv", Trim(txtExportFolder.Text) & "\History\Purchases-" & TimeOfDay.Ticks & ".csv")
+            If File.Exists(Trim(txtExportFolder.Text) & "/Purchases.csv") Then
+                IO.File.Move(Trim(txtExportFolder.Text) & "/Purchases.csv", Trim(txtExportFolder.Text) & "/History/Purchases-" & TimeOfDay.Ticks & ".csv")
             End If
-            If File.Exists(Trim(txtExportFolder.Text) & "\Jrnls.iif") Then
-                IO.File.Move(Trim(txtExportFolder.Text) & "\Jrnls.iif", Trim(txtExportFolder.Text) & "\History\Jrnls-" & TimeOfDay.Ticks & ".iif")
+            If File.Exists(Trim(txtExportFolder.Text) & "/Jrnls.iif") Then
+                IO.File.Move(Trim(txtExportFolder.Text) & "/Jrnls.iif", Trim(txtExportFolder.Text) & "/History/Jrnls-" & TimeOfDay.Ticks & ".iif")
             End If
-            If File.Exists(Trim(txtExportFolder.Text) & "\Purchases.iif") Then
-                IO.File.Move(Trim(txtExportFolder.Text) & "\Purchases.iif", Trim(txtExportFolder.Text) & "\History\Purchases-" & TimeOfDay.Ticks & ".iif")
+            If File.Exists(Trim(txtExportFolder.Text) & "/Purchases.iif") Then
+                IO.File.Move(Trim(txtExportFolder.Text) & "/Purchases.iif", Trim(txtExportFolder.Text) & "/History/Purchases-" & TimeOfDay.Ticks & ".iif")
             End If
-            If File.Exists(Trim(txtExportFolder.Text) & "\Suppliers.txt") Then
-                IO.File.Move(Trim(txtExportFolder.Text) & "\Suppliers.txt", Trim(txtExportFolder.Text) & "\History\Suppliers-" & TimeOfDay.Ticks & ".txt")
+            If File.Exists(Trim(txtExportFolder.Text) & "/Suppliers.txt") Then
+                IO.File.Move(Trim(txtExportFolder.Text) & "/Suppliers.txt", Trim(txtExportFolder.Text) & "/History/Suppliers-" & TimeOfDay.Ticks & ".txt")
             End If
         Catch ex As Exception
             MsgBox(ex.Message)

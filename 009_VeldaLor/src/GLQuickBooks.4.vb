@@ -11,7 +11,7 @@ Partial Public Class GLQuickBooks
         ' its other rows, an optional rounding SPL line and ENDTRNS. Returns "Success", or the
         ' error message prefixed with "!". FileMode.Create replaces an existing file. The file is
         ' opened before Try, so a bad folder path throws to the caller instead of returning "!".
-        Dim fsJrnls As New FileStream(Trim(txtExportFolder.Text) & "\Jrnls.iif", FileMode.Create, FileAccess.ReadWrite, FileShare.ReadWrite)
+        Dim fsJrnls As New FileStream(Trim(txtExportFolder.Text) & "/Jrnls.iif", FileMode.Create, FileAccess.ReadWrite, FileShare.ReadWrite)
         Dim srw As New StreamWriter(fsJrnls)
 
         Try
@@ -187,7 +187,7 @@ Partial Public Class GLQuickBooks
         ' Writes Jrnls.csv with one line per row, plus a rounding line for each unbalanced
         ' journal. It uses the same return values and file handling as the IIF export. Fields are
         ' not quoted, and every line ends with a comma.
-        Dim fsJrnls As New FileStream(Trim(txtExportFolder.Text) & "\Jrnls.csv", FileMode.Create, FileAccess.ReadWrite, FileShare.ReadWrite)
+        Dim fsJrnls As New FileStream(Trim(txtExportFolder.Text) & "/Jrnls.csv", FileMode.Create, FileAccess.ReadWrite, FileShare.ReadWrite)
         Dim srw As New StreamWriter(fsJrnls)
 
         Try
@@ -408,7 +408,7 @@ Partial Public Class GLQuickBooks
                     Application.DoEvents()
 
                     'OPEN FILE STREAM TO WRITE OUT SUPPLIER EXPORT FILE
-                    Dim pString As String = Trim(txtExportFolder.Text) & "\Suppliers.txt"
+                    Dim pString As String = Trim(txtExportFolder.Text) & "/Suppliers.txt"
                     ' FileMode.Create replaces an existing Suppliers.txt.
                     Dim fsExport As New FileStream(pString, FileMode.Create, FileAccess.ReadWrite, FileShare.ReadWrite)
                     Dim srw As New StreamWriter(fsExport)

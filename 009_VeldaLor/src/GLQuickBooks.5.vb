@@ -200,7 +200,7 @@ ReadError:
         lblStatus.Text = "Writing Purchases.iif File... "
         Application.DoEvents()
 
-        Dim fileName As String = Trim(txtExportFolder.Text) & "\Purchases.iif"
+        Dim fileName As String = Trim(txtExportFolder.Text) & "/Purchases.iif"
         Dim result As String
         ' FileMode.Create replaces any existing Purchases.iif. The stream is opened outside the
         ' Try, so a bad folder raises to the caller's Catch instead of returning "!".

@@ -8,7 +8,7 @@ Partial Public Class GLQuickBooks
     Function exportPurchases_csv_Format(dsPbstrans As DataSet) As String
         lblStatus.Text = "Writing Purchases.csv File... "
         Application.DoEvents()
-        Dim sPath As String = "" & Trim(txtExportFolder.Text) & "\Purchases.csv"
+        Dim sPath As String = "" & Trim(txtExportFolder.Text) & "/Purchases.csv"
         Dim FILE_NAME As String = sPath
 
 
@@ -291,7 +291,7 @@ return_:
     Function exportSales_csv_Format(dsPbstrans As DataSet) As String
         lblStatus.Text = "Writing Sales.csv File... "
         Application.DoEvents()
-        Dim sPath As String = "" & Trim(txtExportFolder.Text) & "\Sales.csv"
+        Dim sPath As String = "" & Trim(txtExportFolder.Text) & "/Sales.csv"
         Dim FILE_NAME As String = sPath
 
         Dim objFilestream As New FileStream(FILE_NAME, mode:=FileMode.Create, access:=FileAccess.ReadWrite, share:=FileShare.ReadWrite)

@@ -277,26 +277,26 @@ Partial Public Class GLXero
         PictureBox1.Visible = False
         PictureBox3.Visible = False
         Try
-            If Directory.Exists(Trim(txtExportFolder.Text) & "\History") = False Then
-                Dim dir As DirectoryInfo = Directory.CreateDirectory(Trim(txtExportFolder.Text) & "\History")
+            If Directory.Exists(Trim(txtExportFolder.Text) & "/History") = False Then
+                Dim dir As DirectoryInfo = Directory.CreateDirectory(Trim(txtExportFolder.Text) & "/History")
             End If
-            If File.Exists(Trim(txtExportFolder.Text) & "\Jrnls.csv") Then
-                File.Move(Trim(txtExportFolder.Text) & "\Jrnls.csv", Trim(txtExportFolder.Text) & "\History\Jrnls-" & TimeOfDay.Ticks & ".csv")
+            If File.Exists(Trim(txtExportFolder.Text) & "/Jrnls.csv") Then
+                File.Move(Trim(txtExportFolder.Text) & "/Jrnls.csv", Trim(txtExportFolder.Text) & "/History/Jrnls-" & TimeOfDay.Ticks & ".csv")
             End If
-            If File.Exists(Trim(txtExportFolder.Text) & "\Suppliers.csv") Then
-                File.Move(Trim(txtExportFolder.Text) & "\Suppliers.csv", Trim(txtExportFolder.Text) & "\History\Suppliers-" & TimeOfDay.Ticks & ".csv")
+            If File.Exists(Trim(txtExportFolder.Text) & "/Suppliers.csv") Then
+                File.Move(Trim(txtExportFolder.Text) & "/Suppliers.csv", Trim(txtExportFolder.Text) & "/History/Suppliers-" & TimeOfDay.Ticks & ".csv")
             End If
-            If File.Exists(Trim(txtExportFolder.Text) & "\Purchases.csv") Then
+            If File.Exists(Trim(txtExportFolder.Text) & "/Purchases.csv") Then
                 ' Purchases.csv is archived under the name ItemPur-.
-                File.Move(Trim(txtExportFolder.Text) & "\Purchases.csv", Trim(txtExportFolder.Text) & "\History\ItemPur-" & TimeOfDay.Ticks & ".csv")
+                File.Move(Trim(txtExportFolder.Text) & "/Purchases.csv", Trim(txtExportFolder.Text) & "/History/ItemPur-" & TimeOfDay.Ticks & ".csv")
             End If
             ' Any other file whose path contains "Jrnls" is also moved, for example Jrnls2.csv to
-            ' History\Jrnls2_<ticks>.csv.
+            ' History/Jrnls2_<ticks>.csv.
             Dim fl() As String = Directory.GetFiles(Trim(txtExportFolder.Text))
             If fl.Length > 0 Then
                 For k = 0 To fl.Length - 1
                     If InStr(fl(k), "Jrnls", CompareMethod.Text) > 0 Then
-                        File.Move(fl(k), fl(k).Replace("\Jrnls", "\History\Jrnls").Replace(".csv", "_" & TimeOfDay.Ticks & ".csv"))
+                        File.Move(fl(k), fl(k).Replace("/Jrnls", "/History/Jrnls").Replace(".csv", "_" & TimeOfDay.Ticks & ".csv"))
                     End If
                 Next
             End If

@@ -277,7 +277,7 @@ Partial Public Class GLXero
 
                     lblStatus.Text = "Writing GLJrnls Export File... "
                     Application.DoEvents()
-                    Dim FILE_NAME1 As String = Trim(Me.txtExportFolder.Text) & "\" & "Jrnls.csv"
+                    Dim FILE_NAME1 As String = Trim(Me.txtExportFolder.Text) & "/" & "Jrnls.csv"
                     Dim fs As New FileStream(FILE_NAME1, FileMode.Create, FileAccess.ReadWrite, FileShare.ReadWrite)
                     Dim sw As New StreamWriter(fs)
                     Dim line As String = ""
@@ -437,7 +437,7 @@ Partial Public Class GLXero
                         Dim sw2 As StreamWriter = Nothing
                         For n = 0 To ArrList.Count - 1
                             If OpenNewFile = True Then
-                                tStr = "\" & "Jrnls_" & Replace(Format(Now, "dd/MMM/yy"), "/", "") & "_" & CStr(fileCount) & ".csv"
+                                tStr = "/" & "Jrnls_" & Replace(Format(Now, "dd/MMM/yy"), "/", "") & "_" & CStr(fileCount) & ".csv"
                                 fil = Trim(Me.txtExportFolder.Text) & tStr
                                 fs2 = New FileStream(fil, FileMode.Create, FileAccess.ReadWrite, FileShare.ReadWrite)
                                 sw2 = New StreamWriter(fs2)
@@ -474,11 +474,11 @@ Partial Public Class GLXero
                         ' Files of 300 lines or fewer are renamed to the _1 name without being
                         ' split. File.Move will not overwrite, so an existing file with that name
                         ' throws and the Catch reports it.
-                        IO.File.Move(Trim(Me.txtExportFolder.Text) & "\Jrnls.csv", Trim(Me.txtExportFolder.Text) & "\Jrnls_" & Replace(Format(Now, "dd/MMM/yy"), "/", "") & "_1.csv")
+                        IO.File.Move(Trim(Me.txtExportFolder.Text) & "/Jrnls.csv", Trim(Me.txtExportFolder.Text) & "/Jrnls_" & Replace(Format(Now, "dd/MMM/yy"), "/", "") & "_1.csv")
                     End If
                     'Removes the Jrnls.csv file from the Export Folder....
-                    If IO.File.Exists(Trim(Me.txtExportFolder.Text) & "\Jrnls.csv") Then
-                        IO.File.Delete(Trim(Me.txtExportFolder.Text) & "\Jrnls.csv")
+                    If IO.File.Exists(Trim(Me.txtExportFolder.Text) & "/Jrnls.csv") Then
+                        IO.File.Delete(Trim(Me.txtExportFolder.Text) & "/Jrnls.csv")
                     End If
                     ' Jump past the no-data and database-error branches to the success status.
                     GoTo Export_Finished

@@ -317,7 +317,7 @@ Partial Public Class GLXero
                     Application.DoEvents()
 
                     'WRITE DATATABLES TO FILE
-                    Dim filePath As String = Trim(txtExportFolder.Text) & "\Purchases.csv"
+                    Dim filePath As String = Trim(txtExportFolder.Text) & "/Purchases.csv"
                     ' FileMode.Create replaces any existing Purchases.csv in the folder.
                     Dim FS As FileStream = New FileStream(filePath, FileMode.Create, FileAccess.ReadWrite, FileShare.ReadWrite)
                     Dim SR As StreamWriter = New StreamWriter(FS)

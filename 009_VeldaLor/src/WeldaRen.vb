@@ -549,7 +549,7 @@ Public Class WeldaRen
 
         ' Quotes are doubled so the ID cannot end the SQL string.
         fullCallStr = fullCallStr & "where p.id = '" & Replace(InvNo & "", "'", "''") & "' and p.total <> 0"
-        ds = NetObj.GetPBSDataDS(fullCallStr, dbLcn, "Pbs.mdb", 1, True, ServerIP, "", False, "")
+        ds = NetObj.GetPBSDataDS(fullCallStr, dbLcn, "Pbs.mdb", 0, True, ServerIP, "", False, "")
         ' A server error is thrown and ends AuthRequestCall's Try block.
         If Mid(ds.DataSetName, 1, 1) = "!" Then Throw New Exception(ds.DataSetName)
         If ds.Tables.Count > 0 Then

@@ -134,8 +134,8 @@ Partial Public Class JalneRio
     Private Function isFileInFolder(folderName As String, fileName As String) As Boolean
         ' GetFullPath resolves "..". The trailing "\" stops a sibling folder such as "data2" from
         ' matching "data".
-        Dim folderPath As String = Path.GetFullPath(folderName & "\")
-        Dim filePath As String = Path.GetFullPath(folderName & "\" & fileName)
+        Dim folderPath As String = Path.GetFullPath(folderName & "/")
+        Dim filePath As String = Path.GetFullPath(folderName & "/" & fileName)
         ' The length test rejects a name that resolves to the folder itself. The comparison
         ' ignores case, matching Windows paths.
         Return filePath.Length > folderPath.Length AndAlso filePath.StartsWith(folderPath, StringComparison.OrdinalIgnoreCase)
@@ -262,8 +262,8 @@ Partial Public Class JalneRio
             If Not Directory.Exists(folderName) Then
                 Directory.CreateDirectory(folderName)
             End If
-            If File.Exists(folderName & "\" & fileName) And appendDataYN = False Then
-                File.Delete(folderName & "\" & fileName)
+            If File.Exists(folderName & "/" & fileName) And appendDataYN = False Then
+                File.Delete(folderName & "/" & fileName)
             End If
             ' Every "^" becomes "&" and every "`" becomes "<" before writing.
             fileData = fileData.Replace("^", "&").Replace("`", "<")
@@ -275,7 +275,7 @@ Partial Public Class JalneRio
                 ' two CRLF-terminated lines. Input with CRLF leaves a leading LF on each later
                 ' piece.
                 myList.AddRange(fileData.Split(CChar(vbCr)))
-                Using fs As New FileStream(folderName & "\" & fileName, FileMode.Append, FileAccess.Write, FileShare.ReadWrite)
+                Using fs As New FileStream(folderName & "/" & fileName, FileMode.Append, FileAccess.Write, FileShare.ReadWrite)
                     Dim myStreamWriter As New StreamWriter(fs)
                     For i = 0 To myList.Count - 1
                         myStreamWriter.WriteLine(myList(i))
@@ -286,7 +286,7 @@ Partial Public Class JalneRio
             Else
                 ' The file was deleted above, so CreateNew only fails if another writer recreated
                 ' it in between.
-                Using fs As New FileStream(folderName & "\" & fileName, FileMode.CreateNew, FileAccess.Write, FileShare.ReadWrite)
+                Using fs As New FileStream(folderName & "/" & fileName, FileMode.CreateNew, FileAccess.Write, FileShare.ReadWrite)
                     Dim myStreamWriter As New StreamWriter(fs)
                     ' Written as is, with no trailing newline, unlike the append path.
                     myStreamWriter.Write(fileData)
@@ -312,12 +312,12 @@ Partial Public Class JalneRio
             If Not Directory.Exists(folderName) Then
                 Directory.CreateDirectory(folderName)
             End If
-            If File.Exists(folderName & "\" & fileName) And appendDataYN = False Then
-                File.Delete(folderName & "\" & fileName)
+            If File.Exists(folderName & "/" & fileName) And appendDataYN = False Then
+                File.Delete(folderName & "/" & fileName)
             End If
             ' The header is written only when the file does not exist at this point. In the
             ' non-append path that is always true after the delete above.
-            If Not File.Exists(folderName & "\" & fileName) Then
+            If Not File.Exists(folderName & "/" & fileName) Then
                 createHeaderYN = True
             End If
             fileHeaderRow = fileHeaderRow.Replace("^", "&").Replace("`", "<")
@@ -327,7 +327,7 @@ Partial Public Class JalneRio
             If appendDataYN = True Then
                 Dim myList As New List(Of String)
                 myList.AddRange(fileDetailsRow.Split(CChar(vbCr)))
-                Using fs As New FileStream(folderName & "\" & fileName, FileMode.Append, FileAccess.Write, FileShare.ReadWrite)
+                Using fs As New FileStream(folderName & "/" & fileName, FileMode.Append, FileAccess.Write, FileShare.ReadWrite)
                     Dim myStreamWriter As New StreamWriter(fs)
                     If createHeaderYN = True Then
                         myStreamWriter.WriteLine(fileHeaderRow)

@@ -342,7 +342,8 @@ Namespace Microsoft.Office.Interop.Access.Dao
                     names = New List(Of String)
                     types = New List(Of String)
                     For i = 0 To r.FieldCount - 1
-                        names.Add(r.GetName(i))
+                        ' a name the query repeats (Select GST, Freight, GST) goes by Jet's ExprNNNN for its second use
+                        names.Add(If(names.Contains(r.GetName(i), StringComparer.OrdinalIgnoreCase), "Expr" & (1000 + i), r.GetName(i)))
                         types.Add(If(r.GetDataTypeName(i), ""))
                     Next
                     While r.Read()
@@ -354,6 +355,24 @@ Namespace Microsoft.Office.Interop.Access.Dao
                     End While
                 End Using
             End Using
+            ' columns of two tables that share a name go by their tables as the query writes them (p.ID, c.ID), as in Jet
+            If names.Exists(Function(x) x Like "Expr1###") Then
+                Run(c, "PRAGMA short_column_names = 0")
+                Try
+                    Using cmd = MakeCommand(c, sql, args)
+                        Using r = cmd.ExecuteReader(CommandBehavior.SchemaOnly)
+                            Dim written = Enumerable.Range(0, r.FieldCount).Select(Function(i) r.GetName(i).Replace("""", "")).ToList()
+                            For i = 0 To names.Count - 1
+                                Dim n = written(i).Substring(written(i).LastIndexOf("."c) + 1)
+                                Dim first = written.FindIndex(Function(w) String.Equals(w.Substring(w.LastIndexOf("."c) + 1), n, StringComparison.OrdinalIgnoreCase))
+                                If first < i AndAlso Not String.Equals(written(first), written(i), StringComparison.OrdinalIgnoreCase) Then names(first) = written(first) : names(i) = written(i)
+                            Next
+                        End Using
+                    End Using
+                Finally
+                    Run(c, "PRAGMA short_column_names = 1")
+                End Try
+            End If
             Return rows
         End Function
 

@@ -67,6 +67,10 @@ Namespace Microsoft.Office.Interop.Access.Dao
                 ElseIf Char.IsLetter(ch) OrElse ch = "_"c OrElse ch = "@"c Then
                     While j < n AndAlso (Char.IsLetterOrDigit(sql(j)) OrElse sql(j) = "_"c) : j += 1 : End While
                     r.Add(New Tok("w"c, sql.Substring(i, j - i)))
+                ElseIf Regex.IsMatch(sql.Substring(i), "^\d+[A-Za-z_]") AndAlso If(r.LastOrDefault(Function(x) x.Kind <> " "c)?.IsWord("AS"), False) Then
+                    ' an alias that begins with digits (Name AS 1_CoLastName), as Jet takes it: bracketed for SQLite
+                    While j < n AndAlso (Char.IsLetterOrDigit(sql(j)) OrElse sql(j) = "_"c) : j += 1 : End While
+                    r.Add(New Tok("b"c, "[" & sql.Substring(i, j - i) & "]"))
                 ElseIf Char.IsDigit(ch) OrElse (ch = "."c AndAlso j < n AndAlso Char.IsDigit(sql(j)) AndAlso (r.Count = 0 OrElse Not (r.Last.Kind = "w"c OrElse r.Last.Kind = "b"c))) Then
                     While j < n AndAlso (Char.IsDigit(sql(j)) OrElse sql(j) = "."c OrElse ((sql(j) = "e"c OrElse sql(j) = "E"c) AndAlso j + 1 < n AndAlso (Char.IsDigit(sql(j + 1)) OrElse sql(j + 1) = "-"c))) : j += 1 : End While
                     r.Add(New Tok("n"c, sql.Substring(i, j - i)))

@@ -1,7 +1,8 @@
 ' Stand-in for the WeldaRen claims service (an outside server the code base does not hold).
 ' It answers the operations the proxies call (002 WeldaRenViaWS, 009 WeldarenWS1) from the XML it is sent:
 ' a claim is approved when it names a supplier and a member and carries a positive amount; documents are
-' accepted when they hold at least one line. Authorisations it grants are kept for the life of the process.
+' accepted when each holds lines that, with its freight and freight tax, come to its amount. Authorisations it
+' grants are kept for the life of the process.
 Imports System.Web.Services
 Imports System.Xml
 
@@ -42,14 +43,14 @@ Public Class WeldaRenViaWS
         End Try
     End Function
 
-    ' Returns 1 and "<AuthCode>Global=code</AuthCode>" when the claim is authorised, else 0 and the reason.
+    ' Returns 1 and "<AuthCode>Global=code</AuthCode>" when the claim is authorised, else 0 and the refusal.
     <WebMethod()>
     Public Function AuthRequest(strReq As String, blnStandAloneTesting As Boolean, ByRef strRtn As String) As Integer
         Try
             Dim root As XmlElement = Load(strReq)
             Dim reason As String = ""
             If Not Check(root, reason) Then
-                strRtn = "<Error>" & reason & "</Error>"
+                strRtn = Refusal(root, reason)
                 Return 0
             End If
             Dim key As String = Node(root, "SupplierID") & "/" & Node(root, "MemberID") & "/" & root.GetAttribute("RefID")
@@ -59,30 +60,45 @@ Public Class WeldaRenViaWS
             End SyncLock
             Return 1
         Catch ex As Exception
-            strRtn = "<Error>Invalid request: " & ex.Message & "</Error>"
+            strRtn = Refusal(Nothing, "Invalid request: " & ex.Message)
             Return 0
         End Try
     End Function
 
-    ' Posts a document; the reply begins with 1 when accepted, 0 when not.
+    ' A refusal echoes the request's reference, supplier, member and amount, then gives the reason.
+    Private Shared Function Refusal(root As XmlElement, reason As String) As String
+        Dim f As Func(Of String, String) = Function(n) If(root Is Nothing, "", Esc(Node(root, n)))
+        Return "<AuthRes><RefID>" & If(root Is Nothing, "", Esc(root.GetAttribute("RefID"))) & "</RefID><SupplierID>" & f("SupplierID") & "</SupplierID><MemberID>" &
+            f("MemberID") & "</MemberID><AuthAmt>" & f("AuthAmt") & "</AuthAmt><Error>" & Esc(reason) & "</Error></AuthRes>"
+    End Function
+
+    ' Posts invoices (Invs/Inv) or credit notes (CNs/CN); the reply begins with 1 when accepted, 0 when not.
     <WebMethod()>
     Public Function PostDoc(strNodDoc As String, blnStandAloneTesting As Boolean) As String
-        Return Post(strNodDoc, "")
+        Return Post(strNodDoc)
     End Function
 
     <WebMethod()>
     Public Function PostCustomDoc(strNodDoc As String, strSuppID As String, blnStandAloneTesting As Boolean) As String
-        Return Post(strNodDoc, strSuppID)
+        Return Post(strNodDoc)
     End Function
 
-    Private Shared Function Post(doc As String, suppID As String) As String
+    Private Shared Function Post(doc As String) As String
         Try
-            Dim root As XmlElement = Load(doc)
-            Dim lines As Integer = root.SelectNodes(".//Line").Count
-            If lines = 0 Then Return "0 - Document has no lines"
-            Return "1 - Document accepted" & If(suppID = "", "", " for supplier " & suppID) & ": " & lines & " line(s)"
+            Dim docs As XmlNodeList = Load(doc).SelectNodes("*")
+            If docs.Count = 0 Then Return "0: No document"
+            For Each d As XmlElement In docs
+                If d.SelectNodes("Line").Count = 0 Then Return "0: Document " & Node(d, "TransRefNum") & " has no lines"
+                Dim sum As Double = Val(Node(d, "FreightAmt")) + Val(Node(d, "FreightTax"))
+                For Each l As XmlElement In d.SelectNodes("Line")
+                    sum += Val(Node(l, "TSellP"))
+                Next
+                ' each amount was rounded to the cent on its own
+                If Math.Abs(sum - Val(Node(d, "TransAmt"))) > 0.005 * (d.SelectNodes("Line").Count + 2) Then Return "0: Document " & Node(d, "TransRefNum") & " lines and freight come to " & sum & ", not " & Node(d, "TransAmt")
+            Next
+            Return "1: Document Sent."
         Catch ex As Exception
-            Return "0 - Invalid document: " & ex.Message
+            Return "0: Invalid document: " & ex.Message
         End Try
     End Function
 

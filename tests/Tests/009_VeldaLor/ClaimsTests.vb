@@ -2,22 +2,85 @@ Imports System.IO
 Imports VeldaLor
 
 Namespace VeldaLorTests
-    ' Claims pre-authorisation from its screen (Capricorn, as the bridge's weldarenprocess opens it) against the WeldaRen stand-in.
+    ' Claims pre-authorisation, authorisation and posting (Capricorn as the bridge's weldarenprocess opens it, CapricornPost as
+    ' weldarenpostprocess opens it) against the WeldaRen stand-in.
     <Collection("VeldaLor screens")>
     Public Class ClaimsTests
-        <Fact>
-        Public Sub PreAuthorisationIsApproved()
+        Implements IClassFixture(Of ShellFixture)
+
+        Private ReadOnly app As PeachAppCtrl
+
+        Public Sub New(fixture As ShellFixture)
+            app = fixture.App
+        End Sub
+
+        ' A store with customer C1 and, when asked, this month's invoice IE100 (two lines and freight) billed to it; the claims
+        ' service address in pbs2cap.ini.
+        Private Function NewStore(withInvoice As Boolean) As String
             Dim store As String = ReportServiceHost.NewStore("insert into Customer (CustCode, Name, ID) values ('C1', 'Jo Smith', 'M123')")
+            If withInvoice Then ReportServiceHost.Exec(store & "/pbs.mdb", "update BusInfo set Activated999 = False",
+                "insert into Pbstrans (ID, CustCode, Billto, TrnType, Total, DueDate, Salesman, Freight, OrderNo, Name, Area) values ('IE100', 'C1', 'C1', 'IE', 67, Date(), 'AB', 10, 'PO7', 'Jo Smith', 'A1')",
+                "insert into Stktrans (ID, Part, [Desc], Supp, TaxPrice) values ('IE100', 'P-1', 'Filter', 2, 22)", "insert into Stktrans (ID, Part, [Desc], Supp, TaxPrice) values ('IE100', 'P-2', 'Belt', 1, 12)")
             File.WriteAllText(store & "/pbs2cap.ini", "http://" & WebHost.Address & "/weldaren/WeldaRenViaWS.asmx" & vbCrLf & "SUP9")
             WebHost.EnsureStarted()
             Using c As New Net.WebClient
                 GlobalSettings.mToken = c.UploadString("http://" & WebHost.Address & "/peachonline/peachonlineserver.aspx", "f=getservertoken")
             End Using
+            Return store
+        End Function
+
+        Private Function JobDescription(store As String) As String
+            Dim db = New Microsoft.Office.Interop.Access.Dao.DBEngine().OpenDatabase(store & "/pbs.mdb")
+            Dim rs = db.OpenRecordset("select JobDescription from Pbstrans where ID = 'IE100'")
+            JobDescription = rs.Fields(0).Value & ""
+            db.Close()
+        End Function
+
+        <Fact>
+        Public Sub PreAuthorisationIsApproved()
+            Dim store As String = NewStore(False)
             Using claim As New Capricorn
                 claim.readCommand({"weldarenprocess", store, "False", WebHost.Address, "C1", "0", ""})
                 claim.ShowDialog()
                 Assert.Equal("Approved", claim.returnResults)
             End Using
+        End Sub
+
+        ' Call type 1: the invoice is authorised, the auth code kept on the transaction and the invoice with all its lines posted.
+        <Fact>
+        Public Sub InvoiceIsAuthorisedAndPosted()
+            Dim store As String = NewStore(True)
+            Using d As New Dialogs()
+                Assert.Equal("Approved", app.processFunction("weldarenprocess", store & "~False~" & WebHost.Address & "~IE100~1~") & String.Concat(d.Texts))
+            End Using
+            Assert.StartsWith("WeldaRenAuth=WR", JobDescription(store))
+        End Sub
+
+        ' A member without an ID is refused: the screen closes on the error and nothing is kept.
+        <Fact>
+        Public Sub RefusedAuthorisationKeepsNothing()
+            Dim store As String = NewStore(True)
+            ReportServiceHost.Exec(store & "/pbs.mdb", "update Customer set ID = ''")
+            Using d As New Dialogs()
+                Assert.Equal("Error AuthRequestCall", app.processFunction("weldarenprocess", store & "~False~" & WebHost.Address & "~IE100~1~") & String.Concat(d.Texts))
+            End Using
+            Assert.Equal("", JobDescription(store))
+        End Sub
+
+        ' The posting screen lists bill-to C1's unprocessed invoices of the month; Submit authorises and posts them.
+        <Fact>
+        Public Sub InvoicesArePosted()
+            Dim store As String = NewStore(True)
+            Using d As New Dialogs(), post As New CapricornPost
+                post.readCommand({"weldarenpostprocess", store, "False", WebHost.Address, "C1"})
+                post.Show()
+                Dim panel As CapricornPostPanel = post.Controls(0)
+                Assert.True(Dialogs.Until(Function() panel.dgInv.Rows.Count = 1), String.Join("|", d.Texts))
+                panel.btnSubmit.PerformClick()
+                Assert.Equal({"Completed... 1 of  1"}, d.Texts)
+                Assert.Equal("Sent..", panel.dgInv.Rows(0).Cells("Status").Value)
+            End Using
+            Assert.StartsWith("WeldaRenAuth=WR", JobDescription(store))
         End Sub
     End Class
 End Namespace

@@ -2,7 +2,7 @@ Imports System.IO
 Imports VeldaLor
 
 Namespace VeldaLorTests
-    ' GL export to MYOB from its screen (GLMYOB, as GLExport places it), on made-up postings in GLTrn.
+    ' GL export to MYOB, QuickBooks and Xero files from their screens (as GLExport places them), on made-up postings.
     <Collection("VeldaLor screens")>
     Public Class GLExportTests
         <Fact>
@@ -21,13 +21,14 @@ Namespace VeldaLorTests
                 screen.txtExportFolder.Text = folder
                 screen.btnExportTrans.PerformClick()
             End Using
-            Dim journals As String = File.ReadAllText(folder & "\Jrnls.txt")
+            Dim journals As String = File.ReadAllText(folder & "/Jrnls.txt")
             Assert.Contains("Invoice 1001", journals)
             Assert.DoesNotContain("Invoice 990", journals)
         End Sub
 
-        ' The month's journals file of a QuickBooks or Xero screen (as GLExport places them), its GL codes typed in; message boxes answered.
-        Private Shared Function ExportedJournals(screen As UserControl, fileName As String) As String
+        ' The export folder of a screen's run for March 2026 (as GLExport places it), its GL codes typed in and the named boxes ticked;
+        ' message boxes answered.
+        Private Shared Function Exported(screen As UserControl, ParamArray ticks() As String) As String
             Dim folder As String = Path.Combine(Path.GetTempPath(), "gl-" & Guid.NewGuid.ToString("N"))
             Directory.CreateDirectory(folder)
             Dim answer As New Timer With {.Interval = 300}
@@ -40,10 +41,11 @@ Namespace VeldaLorTests
                 field("txtExportFolder").Text = folder
                 CType(field("dateFrom"), DateTimePicker).Value = #3/1/2026# : CType(field("dateTo"), DateTimePicker).Value = #3/31/2026#
                 field("txtGLRounding").Text = "9-9999" : field("txtSOH").Text = "1-1300" : field("txtCloseStk").Text = "5-1000"
+                For Each name In ticks : CallByName(field(name), "Checked", CallType.Let, True) : Next
                 CType(field("btnExportTrans"), Button).PerformClick()
             End Using
             answer.Stop()
-            Return File.ReadAllText(folder & "\" & fileName)
+            Return folder & "/"
         End Function
 
         Private Shared Function Postings() As String
@@ -56,16 +58,73 @@ Namespace VeldaLorTests
 
         <Fact>
         Public Sub QuickBooksJournalsListTheMonthsInvoices()
-            Dim journals As String = ExportedJournals(New GLQuickBooks("glexport~quickbooks~" & Postings() & "~"), "Jrnls.iif")
+            Dim journals As String = File.ReadAllText(Exported(New GLQuickBooks("glexport~quickbooks~" & Postings() & "~")) & "Jrnls.iif")
             Assert.Contains("Invoice 1001", journals)
             Assert.DoesNotContain("Invoice 990", journals)
         End Sub
 
         <Fact>
         Public Sub XeroJournalsListTheMonthsInvoices()
-            Dim journals As String = ExportedJournals(New GLXero("glexport~xero~" & Postings() & "~"), "Jrnls_" & Replace(Format(Now, "dd/MMM/yy"), "/", "") & "_1.csv")
+            Dim journals As String = File.ReadAllText(Exported(New GLXero("glexport~xero~" & Postings() & "~")) & "Jrnls_" & Replace(Format(Now, "dd/MMM/yy"), "/", "") & "_1.csv")
             Assert.Contains("Invoice 1001", journals)
             Assert.DoesNotContain("Invoice 990", journals)
+        End Sub
+
+        ' A store with a supplier, a customer, and a supplier invoice (GI) and a sale (IE) in March and in February, in pbo.mdb (the
+        ' template's store is split).
+        Private Shared Function Trading() As String
+            Dim store As String = ReportServiceHost.NewStore(
+                "insert into Supplier (SuppCode, Name, GSTEligible, Terms) values ('ACME', 'Acme Parts', true, '30 EOM')",
+                "insert into Customer (CustCode, Name) values ('BOB', 'Bob Smith')")
+            Dim trn As String = "insert into Pbstrans (ID, Name, SuppCode, CustCode, InvNo, DueDate, GLStatus, Glcode, Subtotal, GST, Total) values "
+            ReportServiceHost.Exec(store & "/pbo.mdb", trn & "('GI1', 'Acme Parts', 'ACME', '', 'INV-M1', #10/Mar/2026#, 'pbs', '5-1000', 100, 10, 110)",
+                                   trn & "('GI2', 'Acme Parts', 'ACME', '', 'INV-F2', #10/Feb/2026#, 'pbs', '5-1000', 50, 5, 55)",
+                                   trn & "('IE3', 'Bob Smith', '', 'BOB', 'INV-S3', #11/Mar/2026#, 'pbs', '4-1000', 200, 20, 220)",
+                                   trn & "('IE4', 'Bob Smith', '', 'BOB', 'INV-S4', #11/Feb/2026#, 'pbs', '4-1000', 80, 8, 88)")
+            Return store
+        End Function
+
+        <Fact>
+        Public Sub MyobSupplierAndItemPurchaseFilesHoldTheMonthsRows()
+            Dim folder As String = Exported(New GLMYOB("glexport~myob~" & Trading() & "~"), "chkExportSuppliers", "radExportGIItems", "radV2020")
+            Assert.Contains("Acme Parts", File.ReadAllText(folder & "Suppliers.txt"))
+            Dim items As String = File.ReadAllText(folder & "ItemPur.txt")
+            Assert.Contains(vbTab & "Account#" & vbTab, items)
+            Assert.Contains("INV-M1", items)
+            Assert.DoesNotContain("INV-F2", items)
+        End Sub
+
+        <Fact>
+        Public Sub MyobServicePurchaseFileHoldsTheMonthsRows()
+            Dim items As String = File.ReadAllText(Exported(New GLMYOB("glexport~myob~" & Trading() & "~"), "radExportGIServices") & "ItemPur.txt")
+            Assert.Contains("INV-M1", items)
+            Assert.DoesNotContain("INV-F2", items)
+        End Sub
+
+        <Fact>
+        Public Sub QuickBooksSupplierAndPurchaseFilesHoldTheMonthsRows()
+            Dim folder As String = Exported(New GLQuickBooks("glexport~quickbooks~" & Trading() & "~"), "chkExportSuppliers", "chkExportGIServices")
+            Assert.Contains("Acme Parts", File.ReadAllText(folder & "Suppliers.txt"))
+            Dim purchases As String = File.ReadAllText(folder & "Purchases.iif")
+            Assert.Contains("INV-M1", purchases)
+            Assert.DoesNotContain("INV-F2", purchases)
+        End Sub
+
+        <Fact>
+        Public Sub QuickBooksOnlinePurchaseAndSalesFilesHoldTheMonthsRows()
+            Dim folder As String = Exported(New GLQuickBooks("glexport~quickbooks~" & Trading() & "~"), "radVCloud", "chkExportGIServices", "chkExportIESales")
+            Dim purchases As String = File.ReadAllText(folder & "Purchases.csv"), sales As String = File.ReadAllText(folder & "Sales.csv")
+            Assert.Contains("INV-M1", purchases)
+            Assert.DoesNotContain("INV-F2", purchases)
+            Assert.Contains("INV-S3", sales)
+            Assert.DoesNotContain("INV-S4", sales)
+        End Sub
+
+        <Fact>
+        Public Sub XeroPurchaseFileHoldsTheMonthsRows()
+            Dim purchases As String = File.ReadAllText(Exported(New GLXero("glexport~xero~" & Trading() & "~"), "chkExportGIServices") & "Purchases.csv")
+            Assert.Contains("INV-M1", purchases)
+            Assert.DoesNotContain("INV-F2", purchases)
         End Sub
     End Class
 End Namespace
