@@ -337,13 +337,19 @@ Namespace Microsoft.Office.Interop.Access.Dao
         ''' <summary>Reads every row of a query: column names, Jet types (from the declared column types) and values.</summary>
         Public Shared Function Query(c As JetConnection, sql As String, args() As Object, ByRef names As List(Of String), ByRef types As List(Of String)) As List(Of Object())
             Dim rows As New List(Of Object())
+            Dim repeated As Boolean = False
             Using cmd = MakeCommand(c, sql, args)
                 Using r = cmd.ExecuteReader()
                     names = New List(Of String)
                     types = New List(Of String)
                     For i = 0 To r.FieldCount - 1
                         ' a name the query repeats (Select GST, Freight, GST) goes by Jet's ExprNNNN for its second use
-                        names.Add(If(names.Contains(r.GetName(i), StringComparer.OrdinalIgnoreCase), "Expr" & (1000 + i), r.GetName(i)))
+                        If names.Contains(r.GetName(i), StringComparer.OrdinalIgnoreCase) Then
+                            repeated = True
+                            names.Add("Expr" & (1000 + i))
+                        Else
+                            names.Add(r.GetName(i))
+                        End If
                         types.Add(If(r.GetDataTypeName(i), ""))
                     Next
                     While r.Read()
@@ -356,7 +362,7 @@ Namespace Microsoft.Office.Interop.Access.Dao
                 End Using
             End Using
             ' columns of two tables that share a name go by their tables as the query writes them (p.ID, c.ID), as in Jet
-            If names.Exists(Function(x) x Like "Expr1###") Then
+            If repeated Then
                 Run(c, "PRAGMA short_column_names = 0")
                 Try
                     Using cmd = MakeCommand(c, sql, args)

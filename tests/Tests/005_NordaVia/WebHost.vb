@@ -14,6 +14,14 @@ Public Module WebHost
         Assert.True(Answers(), "web host did not start")
     End Sub
 
+    ' The server's token for the day, as the v12 page gets it after sign-in (the host started first).
+    Public Function ServerToken() As String
+        EnsureStarted()
+        Using c As New Net.WebClient
+            Return c.UploadString("http://" & Address & "/peachonline/peachonlineserver.aspx", "f=getservertoken")
+        End Using
+    End Function
+
     Private Function Answers() As Boolean
         Try
             Using c As New Net.WebClient

@@ -22,10 +22,7 @@ Namespace VeldaLorTests
                 "insert into Pbstrans (ID, CustCode, Billto, TrnType, Total, DueDate, Salesman, Freight, OrderNo, Name, Area) values ('IE100', 'C1', 'C1', 'IE', 67, Date(), 'AB', 10, 'PO7', 'Jo Smith', 'A1')",
                 "insert into Stktrans (ID, Part, [Desc], Supp, TaxPrice) values ('IE100', 'P-1', 'Filter', 2, 22)", "insert into Stktrans (ID, Part, [Desc], Supp, TaxPrice) values ('IE100', 'P-2', 'Belt', 1, 12)")
             File.WriteAllText(store & "/pbs2cap.ini", "http://" & WebHost.Address & "/weldaren/WeldaRenViaWS.asmx" & vbCrLf & "SUP9")
-            WebHost.EnsureStarted()
-            Using c As New Net.WebClient
-                GlobalSettings.mToken = c.UploadString("http://" & WebHost.Address & "/peachonline/peachonlineserver.aspx", "f=getservertoken")
-            End Using
+            GlobalSettings.mToken = WebHost.ServerToken()
             Return store
         End Function
 

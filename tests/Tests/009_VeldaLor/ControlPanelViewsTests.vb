@@ -21,10 +21,7 @@ Namespace VeldaLorTests
             events = fixture.Events
             ' The store keeps its transactions in pbo.mdb (BusInfo.Activated999).
             ReportServiceHost.Exec(store & "/pbo.mdb", "insert into Pbstrans (ID, CustCode, Billto, [Date], DueDate, InvNo, Total, UnPaid) values ('IE1', 'C1', 'C1', #05/Mar/2026#, #05/Mar/2026#, '1001', 150, 150)")
-            WebHost.EnsureStarted()
-            Using c As New Net.WebClient
-                app.processFunction("storetoken", c.UploadString("http://" & WebHost.Address & "/peachonline/peachonlineserver.aspx", "f=getservertoken"))
-            End Using
+            app.processFunction("storetoken", WebHost.ServerToken())
         End Sub
 
         ' Opens the panel by the given action; once it shows, the user works the view (message boxes answered Yes), then it closes.

@@ -19,10 +19,7 @@ Namespace VeldaLorTests
             Next
             ef.Save(sheet)
 
-            WebHost.EnsureStarted()
-            Using c As New Net.WebClient
-                GlobalSettings.mToken = c.UploadString("http://" & WebHost.Address & "/peachonline/peachonlineserver.aspx", "f=getservertoken")
-            End Using
+            GlobalSettings.mToken = WebHost.ServerToken()
             Dim panel As New PBSImportPanel
             panel.readCommand({"pbsimport", store, WebHost.Address, "", "joe"})
             panel.Show()

@@ -5,21 +5,24 @@ Namespace VeldaLorTests
     <Collection("VeldaLor screens")>
     Public Class OptimiseTests
 
-        <Fact>
-        Public Sub Rebuild_KeepsProductsFilesOldHistoryAndUnlocks()
-            WebHost.EnsureStarted()
-            Using c As New Net.WebClient
-                GlobalSettings.mToken = c.UploadString("http://" & WebHost.Address & "/peachonline/peachonlineserver.aspx", "f=getservertoken")
-            End Using
-            Dim dir As String = DataFolder.Make()
-            DataFolder.Exec(dir & "/pbs.mdb", "UPDATE Info SET PbsDate = #15/Jun/2024#", "UPDATE BusInfo SET Activated999 = False", "INSERT INTO Product (Part, Descr) VALUES ('P1', 'Part')",
-                            "INSERT INTO GLTrn (GLCode, DueDate) VALUES ('G1', #01/Jan/2024#)", "INSERT INTO Pbstrans (ID, TrnType, DueDate, Unpaid) VALUES ('IE1', 'IE', #10/Mar/2020#, 0)",
-                            "INSERT INTO Pbstrans (ID, TrnType, DueDate, Unpaid) VALUES ('IE2', 'IE', #10/Mar/2024#, 0)")
+        ' The view placed on a form for the data folder, signed in and connected to the web host.
+        Private Shared Function Connected(dir As String) As Optimise
+            GlobalSettings.mToken = WebHost.ServerToken()
             Dim opt As New Optimise With {.serverIP = WebHost.Address, .DBLocation = dir}
             Dim f As New Form With {.ClientSize = opt.Size}
             f.Controls.Add(opt)
             f.Show()
             opt.btnConnect.PerformClick()
+            Return opt
+        End Function
+
+        <Fact>
+        Public Sub Rebuild_KeepsProductsFilesOldHistoryAndUnlocks()
+            Dim dir As String = DataFolder.Make()
+            DataFolder.Exec(dir & "/pbs.mdb", "UPDATE Info SET PbsDate = #15/Jun/2024#", "UPDATE BusInfo SET Activated999 = False", "INSERT INTO Product (Part, Descr) VALUES ('P1', 'Part')",
+                            "INSERT INTO GLTrn (GLCode, DueDate) VALUES ('G1', #01/Jan/2024#)", "INSERT INTO Pbstrans (ID, TrnType, DueDate, Unpaid) VALUES ('IE1', 'IE', #10/Mar/2020#, 0)",
+                            "INSERT INTO Pbstrans (ID, TrnType, DueDate, Unpaid) VALUES ('IE2', 'IE', #10/Mar/2024#, 0)")
+            Dim opt As Optimise = Connected(dir)
             Assert.Equal("", opt.lblStatus.Text)
             opt.cmbFileHistory.SelectedIndex = 4 ' File 24+ Month History: before 15/Jun/2022
             opt.txtPassWord.Text = "pbsadmin"
@@ -34,22 +37,15 @@ Namespace VeldaLorTests
             Assert.Equal({"IE2"}, StoreData.Rows(dir & "/pbs.mdb", "SELECT ID FROM Pbstrans").Select(Function(r) CStr(r(0))))
             Assert.Equal("IE1", CStr(StoreData.Rows(dir & "/Pbst2020.mdb", "SELECT ID FROM Pbstrans")(0)(0)))
             Assert.False(IO.File.Exists(dir & "\Lock.PBS"))
-            f.Dispose()
+            opt.ParentForm.Dispose()
         End Sub
+
         <Fact>
         Public Sub ReIndex_KeepsRowsAndUnlocks()
-            WebHost.EnsureStarted()
-            Using c As New Net.WebClient
-                GlobalSettings.mToken = c.UploadString("http://" & WebHost.Address & "/peachonline/peachonlineserver.aspx", "f=getservertoken")
-            End Using
             Dim dir As String = DataFolder.Make()
             DataFolder.Exec(dir & "/pbs.mdb", "UPDATE Info SET PbsDate = #15/Jun/2024#", "UPDATE BusInfo SET Activated999 = False", "INSERT INTO Product (Part, Descr) VALUES ('P1', 'Part')")
             DataFolder.Exec(dir & "/pbo.mdb", "INSERT INTO Pbstrans (ID, TrnType, DueDate, Unpaid) VALUES ('IE1', 'IE', #10/Mar/2024#, 0)")
-            Dim opt As New Optimise With {.serverIP = WebHost.Address, .DBLocation = dir}
-            Dim f As New Form With {.ClientSize = opt.Size}
-            f.Controls.Add(opt)
-            f.Show()
-            opt.btnConnect.PerformClick()
+            Dim opt As Optimise = Connected(dir)
             opt.txtPassWord.Text = "pbsadmin"
             Using d As New Dialogs()
                 opt.cmdReIndex.PerformClick()
@@ -60,7 +56,7 @@ Namespace VeldaLorTests
             Assert.Equal("P1", CStr(StoreData.Rows(dir & "/pbs.mdb", "SELECT Part FROM Product")(0)(0)))
             Assert.Equal("IE1", CStr(StoreData.Rows(dir & "/pbo.mdb", "SELECT ID FROM Pbstrans")(0)(0)))
             Assert.False(IO.File.Exists(dir & "\Lock.PBS"))
-            f.Dispose()
+            opt.ParentForm.Dispose()
         End Sub
     End Class
 End Namespace

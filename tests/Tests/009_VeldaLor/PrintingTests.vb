@@ -45,10 +45,7 @@ Namespace VeldaLorTests
 
         ' As the v12 page does after sign-in: the server's token goes to the control through the bridge.
         Private Sub SignIn()
-            WebHost.EnsureStarted()
-            Using c As New Net.WebClient
-                app.processFunction("storetoken", c.UploadString("http://" & WebHost.Address & "/peachonline/peachonlineserver.aspx", "f=getservertoken"))
-            End Using
+            app.processFunction("storetoken", WebHost.ServerToken())
         End Sub
 
         <Fact>

@@ -37,10 +37,7 @@ Namespace VeldaLorTests
                     Threading.Thread.Sleep(100)
                 End Try
             Next
-            WebHost.EnsureStarted()
-            Using c As New Net.WebClient
-                app.processFunction("storetoken", c.UploadString("http://" & WebHost.Address & "/peachonline/peachonlineserver.aspx", "f=getservertoken"))
-            End Using
+            app.processFunction("storetoken", WebHost.ServerToken())
         End Sub
 
         Public Sub Dispose() Implements IDisposable.Dispose
@@ -60,20 +57,6 @@ Namespace VeldaLorTests
             Return screen
         End Function
 
-        ' Message boxes answered Yes where they ask, else closed.
-        Private Sub Answered(job As Action)
-            Dim answer As New Timer With {.Interval = 300}
-            AddHandler answer.Tick, Sub()
-                                        For Each box In Application.OpenForms.Cast(Of Form).Where(Function(f) f.GetType().Name = "MessageBoxForm").ToList()
-                                            Dim yes = box.Controls.OfType(Of Button).FirstOrDefault(Function(b) b.Text.Replace("&", "") = "Yes")
-                                            If yes IsNot Nothing Then yes.PerformClick() Else box.Close()
-                                        Next
-                                    End Sub
-            answer.Start()
-            job()
-            answer.Stop()
-        End Sub
-
         <Fact>
         Public Sub ProductsAndCustomersReachTheFtpFolder()
             Dim store As String = ReportServiceHost.NewStore(
@@ -86,7 +69,7 @@ Namespace VeldaLorTests
             screen.txtCustExportLocation.Text = work & "/customer"
             screen.btnExportProducts.PerformClick()
             screen.btnExportCustomers.PerformClick()
-            Answered(Sub() screen.btnSend2FTP.PerformClick())
+            Using New Dialogs() : screen.btnSend2FTP.PerformClick() : End Using
             screen.FindForm().Close()
             Assert.Contains("P1,Oil filter,", File.ReadAllText(ftpRoot & "/Product.txt"))
             Assert.Contains("P2,Brake pad,", File.ReadAllText(ftpRoot & "/Product.txt"))
@@ -106,7 +89,7 @@ Namespace VeldaLorTests
             Dim screen = OpenScreen(store)
             screen.cboOrderDef.SelectedItem = "Neto"
             screen.txtOrderImportLocation.Text = Directory.CreateDirectory(work & "/orders").FullName
-            Answered(Sub() screen.btnImportOrders.PerformClick())
+            Using New Dialogs() : screen.btnImportOrders.PerformClick() : End Using
             screen.FindForm().Close()
             Assert.Empty(Directory.GetFiles(ftpRoot & "/orders"))
             Dim db = New Microsoft.Office.Interop.Access.Dao.DBEngine().OpenDatabase(store & "/pbo.mdb")
