@@ -93,7 +93,7 @@ Partial Public Class WelriNia
             If WHArea > "" Then
                 ss = "Select stktrans.uid, id, trntype, lne, stktrans.reference, stktrans.part, ord,supp ,bkord, supppart, [desc], stktrans.taxcode, refprice, disc, price,"
                 ss = ss & " cost, nett, profit, partslabour, orderno, stktrans.status, serialno, serialnumbers,suspended,packslip,invno,"
-                ss = ss & " boxqty,palletqty,pieceqty,transitqty,storeid,stktrans.location,stktrans.available,"
+                ss = ss & " boxqty,palletqty,pieceqty,transitqty,storeid,stktrans.location as locationtrn,stktrans.available,"
                 ss = ss & " product.GrpCode, PrefSupp,Product.Location,Product.FixPrice,Product.KitManual,Product.Duty,"
                 ss = ss & " product.InStkQty as ProductInstkQty, product.CustOrdQty as ProductCustOrdQty,product.JCOrdQty as ProductJCOrdQty,product.SuppCsgnQty as ProductSuppCsgnQty,"
                 ss = ss & " prodcsgn.InStkQty, prodcsgn.CustOrdQty,prodcsgn.JCOrdQty, prodcsgn.MinLvlQty,prodcsgn. MaxLvlQty, prodcsgn.SuppOrdQty, prodcsgn.BkOrdQty,prodcsgn.SuppCsgnQty, "
@@ -108,7 +108,7 @@ Partial Public Class WelriNia
             Else
                 ss = "Select stktrans.uid, id, trntype, lne, stktrans.reference, stktrans.part, ord,supp ,bkord, supppart, [desc], stktrans.taxcode, refprice, disc, price,"
                 ss = ss & " cost, nett, profit, partslabour, orderno, stktrans.status, serialno, serialnumbers, suspended,packslip,invno,"
-                ss = ss & " boxqty,palletqty,pieceqty,transitqty,storeid,stktrans.location,stktrans.available,"
+                ss = ss & " boxqty,palletqty,pieceqty,transitqty,storeid,stktrans.location as locationtrn,stktrans.available,"
                 ss = ss & " product.GrpCode, PrefSupp,Product.Location,Product.FixPrice,Product.KitManual,Product.Duty,"
                 ss = ss & " product.InStkQty As ProductInstkQty, product.CustOrdQty As ProductCustOrdQty,product.JCOrdQty As ProductJCOrdQty,"
                 ss = ss & " product.MinLvlQty As ProductMinLvlQty,product.MaxLvlQty As ProductMaxLvlQty, "
@@ -117,7 +117,7 @@ Partial Public Class WelriNia
                 ss = ss & " product.SalQtyMtd, product.SalQtyYtd, product.SalQtyLY, product.AveSale, UnitQty, LPurDate, BarCode, Product.SubGroup, Notes, Markup,product.deposit,"
                 ss = ss & " product.UseQtyMtd, product.UseQtyYtd, product.UseQtyLY, product.tag, zerostock, "
                 ss = ss & " '' as areaqty, '' as areadetails, '' as kitparts, '' as seriallist, '' as customerpart,'' as SupplierPart, '' as SupplierFOB, '' as SupplierCost, product.codefield, "
-                ss = ss & " unitsale,m2perbox,m2perpallet,pcsperbox,pcsperm2,boxqty,palletqty,pieceqty,'' as packingdetails,'' as altpartcountt, '' as locationlist"
+                ss = ss & " unitsale,m2perbox,m2perpallet,pcsperbox,pcsperm2,boxqty,palletqty,pieceqty,'' as packingdetails,'' as altpartcount, '' as locationlist"
                 ss = ss & " from stktrans left join product On product.part=stktrans.part"
             End If
             ss = ss & " where id = '" & sqlID & "' order by lne"
@@ -300,7 +300,7 @@ Partial Public Class WelriNia
                         info(92) = Trim(stkTransProdData.Rows(i3).Item("pieceqty") & "")
                         info(94) = Trim(stkTransProdData.Rows(i3).Item("storeid") & "")
                         info(95) = Trim(stkTransProdData.Rows(i3).Item("transitqty") & "")
-                        info(97) = Trim(stkTransProdData.Rows(i3).Item("Location") & "")
+                        info(97) = Trim(stkTransProdData.Rows(i3).Item("LocationTrn") & "")
                         info(99) = Trim(stkTransProdData.Rows(i3).Item("Available") & "")
 
 
@@ -437,7 +437,6 @@ Partial Public Class WelriNia
                         If Trim(stkTransProdData.Rows(i3).Item("SerialList")) > "" Then
                             info(80) = "True"
                         End If
-                        info(81) = Val(stkTransProdData.Rows(i3).Item("SuppCsgnQty") & "")
                         info(82) = stkTransProdData.Rows(i3).Item("PackingDetails")
                         info(83) = Trim(stkTransProdData.Rows(i3).Item("altpartcount") & "")
                         info(84) = Trim(stkTransProdData.Rows(i3).Item("Codefield") & "")

@@ -42,6 +42,7 @@ Partial Public Class WelriNia
         'dxTables
         Dim i As Integer
         Dim sqlCmd As String = ""
+        PBS.isSQLConnection(dbLocation, "") 'sets PBS.isOLEDB, read below
         Try
             For i = 0 To lineVar.Length - 1
                 Rec = lineVar(i).Split(CChar(DXLnSep))

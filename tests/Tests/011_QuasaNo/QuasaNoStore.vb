@@ -19,7 +19,7 @@ Public Class QuasaNoStore
         Sql("insert into Customer (CustCode, [Name]) values ('C1', 'Jo Smith')")
         Sql("insert into Customer (CustCode, [Name]) values ('C2', 'Bay Garage')")
         For Each p In {"P1", "P2", "P3"}
-            Sql("insert into Product (Part, [Desc], Price1, CurrCost) values ('" & p & "', 'Part " & p & "', 20, 10)")
+            Sql("insert into Product (Part, Descr, Price1, CurrCost) values ('" & p & "', 'Part " & p & "', 20, 10)")
         Next
     End Sub
 

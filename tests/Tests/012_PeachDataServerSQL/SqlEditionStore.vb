@@ -3,10 +3,11 @@ Imports System.IO
 ' 012's engine as 013 starts it when SQLConnection.ini names oledb, on a data folder made like 011's (QuasaNoStore).
 ' The ini is read from the application's base folder, so the engine runs in an application domain of its own whose
 ' base folder holds it; put beside the tests, it would turn every other part's engine to its SQL branches.
+' Each store has its own, so its first request is the first the engine has had, as on a web host just started.
 Public Class SqlEditionStore
     Inherits QuasaNoStore
 
-    Private Shared engine As SqlEditionEngine
+    Private engine As SqlEditionEngine
 
     ' The SQL edition's getFunction on this store's data.
     Public Function S(ParamArray rp() As String) As String

@@ -31,6 +31,11 @@ Public Class SqlEditionTests
         Assert.Equal("3", Cell(st.S("getpbsdatadx", "select InStkQty from Product where Part='P1'", st.Dir, "p"), 1, 1))
         Dim trans As String = st.S("getpbsdatadx", "select Id, Supp from Stktrans order by UID", st.Dir, "p")
         Assert.Equal({"2", "GI1", "5", "IE1", "2"}, {Cell(trans, 0, 0), Cell(trans, 1, 1), Cell(trans, 1, 2), Cell(trans, 2, 1), Cell(trans, 2, 2)})
+        ' each document's lines with the product's details
+        Dim gi As String = st.S("getstktransproductdx", "GI1", "", st.Dir)
+        Dim ie As String = st.S("getstktransproductdx", "IE1", "", st.Dir)
+        Assert.Equal({"P1", "Part P1", "5", "GI1", "3"}, {Cell(gi, 1, 1), Cell(gi, 1, 3), Cell(gi, 1, 52), Cell(gi, 1, 59), Cell(gi, 1, 7)})
+        Assert.Equal({"P1", "2", "IE1"}, {Cell(ie, 1, 1), Cell(ie, 1, 52), Cell(ie, 1, 59)})
     End Sub
 
     <Fact>

@@ -30,6 +30,6 @@ Public Class DaoTests
         Assert.Equal("Success", st.F("updatepbsdatadx", "UID~_Price1~_LastModified~_Descr~|1~_2.75~_15/03/2024~_Bolt", "Product", st.Dir, "pbs.mdb"))
         ' Jet's & takes Null as "".
         Assert.Equal("1~_PD~_Price1~|0~_P1 Bolt~_2.75", st.F("getpbsdatadx", "SELECT Part & ' ' & Descr AS PD, Price1 FROM Product WHERE LastModified >= #03/01/2024# AND LastModified < #1-Apr-2024#", st.Dir, "pbs.mdb"))
-        Assert.Equal("P2 ", st.Value("SELECT Part & ' ' & Descr FROM Product WHERE Part = 'P2'"))
+        Assert.Equal("P2 ", st.Value("SELECT Part & ' ' & Location FROM Product WHERE Part = 'P2'"))
     End Sub
 End Class
