@@ -78,7 +78,7 @@ Partial Public Class WelriNia
             Return estr
         End If
         Try
-            strRemoteConn = "licence-server.example:82"
+            strRemoteConn = If(System.Configuration.ConfigurationManager.AppSettings("LicenceServer"), "licence-server.example:82")
             defaultDir = "p:\PeachAcc"
 
             Dim db As Microsoft.Office.Interop.Access.Dao.Database = DBEngine.OpenDatabase(DBlocation & "\pbs.mdb", False, False, ";pwd=" & dbPwd)
@@ -226,7 +226,7 @@ Partial Public Class WelriNia
             Return estr
         End If
         Try
-            strRemoteConn = "licence-server.example:82"
+            strRemoteConn = If(System.Configuration.ConfigurationManager.AppSettings("LicenceServer"), "licence-server.example:82")
             defaultDir = "p:\PeachAcc"
 
             Dim updSuccess As Boolean = False

@@ -4,10 +4,16 @@ Imports System.IO
 ' The ini is read from the application's base folder, so the engine runs in an application domain of its own whose
 ' base folder holds it; put beside the tests, it would turn every other part's engine to its SQL branches.
 ' Each store has its own, so its first request is the first the engine has had, as on a web host just started.
+' Its settings are the RPC site's web.config, as webhost.sh writes it.
 Public Class SqlEditionStore
     Inherits QuasaNoStore
 
     Private engine As SqlEditionEngine
+    Public ReadOnly Property WebRun As String
+        Get
+            Return If(Environment.GetEnvironmentVariable("PEACH_RUN"), Path.Combine(Root, "run/web"))
+        End Get
+    End Property
 
     ' The SQL edition's getFunction on this store's data.
     Public Function S(ParamArray rp() As String) As String
@@ -16,7 +22,7 @@ Public Class SqlEditionStore
                 Dim appBase As String = Path.Combine(Path.GetTempPath(), "peachsql-" & Guid.NewGuid().ToString("N"))
                 Directory.CreateDirectory(appBase)
                 File.WriteAllText(Path.Combine(appBase, "SQLConnection.ini"), "Provider=Microsoft.ACE.OLEDB.12.0;Data Source=c:\pbsvb\pbs.mdb;Persist Security Info=False;" & vbLf)
-                Dim dom As AppDomain = AppDomain.CreateDomain("PeachDataServerSQL", Nothing, New AppDomainSetup With {.ApplicationBase = appBase & "/"})
+                Dim dom As AppDomain = AppDomain.CreateDomain("PeachDataServerSQL", Nothing, New AppDomainSetup With {.ApplicationBase = appBase & "/", .ConfigurationFile = Path.Combine(WebRun, "sites/peachonline/web.config")})
                 engine = CType(dom.CreateInstanceFromAndUnwrap(GetType(SqlEditionEngine).Assembly.Location, GetType(SqlEditionEngine).FullName), SqlEditionEngine)
             End If
         End SyncLock

@@ -1,3 +1,5 @@
+Imports System.IO
+
 ' Jobs of 012's getFunction on its OleDb branch (SQLConnection.ini naming oledb), as 013 forwards them.
 Public Class SqlEditionTests
 
@@ -79,6 +81,17 @@ Public Class SqlEditionTests
     Public Sub LicenceCheckRefusesUnlicensedData()
         Dim st As New SqlEditionStore()
         Assert.Equal("!Incorrect licence number", st.S("checkv12licence", st.Dir, "pc1", "user1"))
+    End Sub
+
+    <Fact>
+    Public Sub LicenceRefreshAsksTheLicenceServerWhichRefuses()
+        WebHost.EnsureStarted()
+        Dim st As New SqlEditionStore()
+        st.Sql("update BusInfo set PBSCustCode='ACME1'")
+        Dim log As String = Path.Combine(st.WebRun, "nginx/access.log")
+        Dim asked As Integer = File.ReadAllLines(log).Count(Function(l) l.Contains("/licence/"))
+        Assert.StartsWith("!Not Updated", st.S("updatev12licence", st.Dir, ""))
+        Assert.Equal(asked + 2, File.ReadAllLines(log).Count(Function(l) l.Contains("/licence/")))
     End Sub
 
     <Fact>
