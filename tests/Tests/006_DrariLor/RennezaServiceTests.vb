@@ -123,6 +123,7 @@ Public Class RennezaServiceTests
     Public Sub PartListUpdateAndDataRead()
         Dim no As String = ws.UpdatePartList("hdr~|0~_Q1~_1~_P2~_Rotor~_BOS~_SUP1~_2~_30~_27~_~_15~_PC1", st.Dir)
         Assert.Equal("27", st.Value("select Nett from PartList where PartListNo=" & Val(no) & " and Part='P2'"))
+        Assert.Equal("3", st.Value("select Month([Date]) from PartList where PartListNo=" & Val(no))) ' the store's date, 10 March
         Assert.Equal("C2", ws.GetPBSData("select CustCode from Customer where [Name]='Bay Garage'", "Customer", st.Dir).Tables(0).Rows(0)(0))
     End Sub
 
