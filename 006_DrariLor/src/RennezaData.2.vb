@@ -619,7 +619,7 @@ Partial Friend Class RennezaData
                         CoInvRs.Fields("QtyOrdered").Value = pQty
                         CoInvRs.Fields("PriceOrdered").Value = oPrice
                         CoInvRs.Fields("Lne").Value = iRow
-                        CoInvRs.Fields("CustomerPart").Value = "OWS"
+                        CoInvRs.Fields("CustomerPart").Value = "OWS:" & UniqueId
                         CoInvRs.Fields("Status").Value = "OWS"
 
                         If UpdateRec(CoInvRs) = False Then

@@ -543,7 +543,7 @@ Partial Friend Class RennezaData12
                   ' COInv stores the zero-based row index, whereas StkTrans and the log lines
                   ' store loopCtr+1.
                   COInvRS.Fields("Lne").Value = loopCtr
-                  COInvRS.Fields("CustomerPart").Value = "OWS"
+                  COInvRS.Fields("CustomerPart").Value = "OWS:" & UniqueId
                   COInvRS.Fields("Status").Value = "OWS"
                   If UpdateRec(COInvRS) = False Then
                      Throw New Exception("Error-Update " & COInvRS.Name & "-" & errorMessage)

@@ -111,11 +111,19 @@ Public Class RennezaServiceTests
 
     <Fact>
     Public Sub OnlineSalesReportListsSalesInTheDateRange()
-        st.Sql("insert into COInv (CustCode, CustomerPart, DateSupplied, InvoiceNumber, Part, QtySupplied, PriceSupplied) values ('C2', 'OWS:5', #01/Mar/2026#, 'IN1', 'P1', 3, 20.004)")
+        ' an online order, its packing slip invoiced through 011's posting as 013 hands it on
+        st.Sql("update Product set InStkQty=5 where Part='P1'")
+        Dim slip As String = ws.CreatePeachOnlineOrder(Code, 5, "C2", "PO-9", "Bay Garage", {"", "", ""}, Order("P1", 3), "", "PC1")
+        Assert.Equal("IE1", st.F("updatetransactiondx", QuasaNoStore.Dx(
+            "TransactionType~_CustCode~_BillTo~_DueDate~_PbsDate~_PackSlip~_SubTotal~_SalesTax~_Total~_PbsUser~_BatchID~_InvType~_Paymethod~_InvPaid~_AdjustStock",
+            "IE~_C2~_C2~_10/03/2026~_10/03/2026~_" & slip & "~_60~_6~_66~_admin~_7~_I~_0~_0~_1",
+            "Part~_Desc~_Supp~_Ord~_Nett~_Price~_UnitCost~_TaxCode~_UID",
+            "P1~_Part P1~_3~_3~_60~_20.004~_10~_G~_0"), "IE", st.Dir))
         st.Sql("insert into COInv (CustCode, CustomerPart, DateSupplied, InvoiceNumber, Part, QtySupplied) values ('C2', 'OWS:6', #01/May/2026#, 'IN2', 'P2', 1)")
-        Dim sales As DataTable = ws.getTradeConnectSales(Code, #2/1/2026#, #3/31/2026#).Tables("PartsResponseTable")
+        Dim sales As DataTable = ws.getTradeConnectSales(Code, #3/1/2026#, #3/31/2026#).Tables("PartsResponseTable")
         Assert.Equal(1, sales.Rows.Count)
         Assert.Equal("OWS:5", sales.Rows(0)("OWSID"))
+        Assert.Equal(#3/10/2026#, sales.Rows(0)("InvoiceDate"))
         Assert.Equal(20.0, sales.Rows(0)("Price"))
     End Sub
 
