@@ -79,7 +79,7 @@ Partial Public Class JalneRio
             Dim refDB As Microsoft.Office.Interop.Access.Dao.Database
             Dim rst2 As Microsoft.Office.Interop.Access.Dao.Recordset
 
-            refDB = DBEngine.OpenDatabase(DBLocation & "\VelvatixRef.mdb", False, True, ";pwd=" & dbPwd)
+            refDB = DBEngine.OpenDatabase(DBLocation & "\PBSRef.mdb", False, True, ";pwd=" & dbPwd)
             rst2 = refDB.OpenRecordset("RefPart")
             rst2.Index = "UID"
             Dim row As DataRow

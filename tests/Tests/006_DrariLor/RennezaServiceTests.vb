@@ -72,6 +72,15 @@ Public Class RennezaServiceTests
     End Sub
 
     <Fact>
+    Public Sub ReferenceFilePartIsPricedWhenTheOptionIsOn()
+        st.Sql("insert into UserList (Field, [Value]) values ('option_POLDrariLorUseReferenceFile', 'Y')")
+        st.Sql("insert into RefPart (Part, Brand, [Desc], PriceA, Cost) values ('RP7', 'BOS', 'Rotor', 40, 25)", "r")
+        Dim p As DataRow = ws.availabilityrequest(Code, Request("RP7")).Tables("PartsResponseTable").Rows(0)
+        Assert.Equal(0L, p("Lineitemreturncode"))
+        Assert.Equal(40.0, p("Nett"))
+    End Sub
+
+    <Fact>
     Public Sub PartNumberAndSkuSearch()
         st.Sql("update Product set OEM='OE-77', InStkQty=4 where Part='P2'")
         st.Sql("insert into RefPart (OEM, Part, [Desc], PriceA) values ('OE-77', 'RP2', 'Rotor', 40)", "r")
