@@ -83,7 +83,7 @@ http {
 }
 CONF
   export PATH="$ROOT/stubs/Vbnc:$PATH"   # vbnc for 011's checkformuladx (Mono's VB CodeDom)
-  (cd "$first" && nohup fastcgi-mono-server4 /applications="$apps" /socket=tcp:127.0.0.1:$FCGI_PORT \
+  (cd "$first" && exec nohup fastcgi-mono-server4 /applications="$apps" /socket=tcp:127.0.0.1:$FCGI_PORT \
       > "$RUN/fastcgi.log" 2>&1 &)
   nginx -c "$RUN/nginx/nginx.conf" -p "$RUN/nginx" -g "user $(id -un);"
   for i in $(seq 1 120); do
