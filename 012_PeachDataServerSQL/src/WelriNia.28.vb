@@ -182,7 +182,7 @@ Partial Public Class WelriNia
                                         OHdrRs.Fields("Total").Value = Val(OHdrRs.Fields("Total").Value & "") - (Val(OLinesRs.Fields("PreTaxPrice").Value & "") * Val(OLinesRs.Fields("Ord").Value & "")) - Val(OLinesRs.Fields("SalesTax").Value & "")
                                         UpdateRec(OHdrRs)
                                     End If
-                                    ' COInv is keyed by Reference, PackSlip and Part, unlike
+                                    ' COInv is keyed by customer (the line's Reference), PackSlip and Part, unlike
                                     ' SOInv, which uses OrderNo.
                                     COInvRs.Seek("=", OLinesRs.Fields("Reference").Value, OLinesRs.Fields("PackSlip").Value, OLinesRs.Fields("Part").Value)
                                     If Not COInvRs.NoMatch Then
