@@ -190,7 +190,8 @@ Namespace Microsoft.Office.Interop.Access.Dao
                     Dim has = r.Read()
                     For i = 0 To r.FieldCount - 1
                         Dim decl = If(r.GetDataTypeName(i), "")
-                        If decl.Equals("INTEGER", StringComparison.OrdinalIgnoreCase) Then decl = "LONG"
+                        ' A make-table copy keeps the AutoNumber (the INTEGER primary key), as Jet's does; SQLite allows one.
+                        If decl.Equals("INTEGER", StringComparison.OrdinalIgnoreCase) Then decl = If(cols.Exists(Function(c) c.EndsWith(" AUTOINCREMENT")), "LONG", "INTEGER PRIMARY KEY AUTOINCREMENT")
                         If decl = "" AndAlso has AndAlso Not r.IsDBNull(i) Then
                             Dim v = r.GetValue(i)
                             decl = If(TypeOf v Is Long, "LONG", If(TypeOf v Is Double, "DOUBLE", If(TypeOf v Is String, "TEXT(255)", "")))

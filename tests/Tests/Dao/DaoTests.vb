@@ -1,4 +1,4 @@
-' 011's own DAO code on the SQLite engine: Seek on an index, new and edited rows, a joined UPDATE and #date# SQL.
+' 011's own DAO code on the SQLite engine: Seek on an index, new and edited rows, a joined UPDATE, #date# SQL and SELECT … INTO.
 Public Class DaoTests
     <Fact>
     Public Sub AddProductsFromRefFile_SeeksThePartAndAddsTheMissingOne()
@@ -31,5 +31,14 @@ Public Class DaoTests
         ' Jet's & takes Null as "".
         Assert.Equal("1~_PD~_Price1~|0~_P1 Bolt~_2.75", st.F("getpbsdatadx", "SELECT Part & ' ' & Descr AS PD, Price1 FROM Product WHERE LastModified >= #03/01/2024# AND LastModified < #1-Apr-2024#", st.Dir, "pbs.mdb"))
         Assert.Equal("P2 ", st.Value("SELECT Part & ' ' & Descr FROM Product WHERE Part = 'P2'"))
+    End Sub
+
+    <Fact>
+    Public Sub MadeTableCopy_KeepsTheAutoNumber()
+        Dim st As New QuasaNoStore()
+        ' A rebuild's copy of a table into a new file (003 OptimiseDatabase), then a new customer there.
+        st.Sql("SELECT [Customer].* INTO [Customer] IN '" & st.Dir & "\PBS40.MDB'  FROM [Customer]")
+        st.Sql("INSERT INTO Customer (CustCode, [Name]) VALUES ('C3', 'New Customer')", "pbs40.mdb")
+        Assert.Equal("3", st.Value("SELECT UID FROM Customer WHERE CustCode = 'C3'", "pbs40.mdb"))
     End Sub
 End Class
