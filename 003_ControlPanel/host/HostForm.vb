@@ -1,7 +1,7 @@
 ''' <summary>
 ''' Places the control panel for one view and shows its status messages in the title bar.
 ''' Usage: ControlPanelHost.exe VIEW DATAFOLDER [SERVER]   (VIEW: GENSTATS, OPTIMISE, EOM, OPTIONS or BACKUP;
-''' no SERVER works on the data folder in-process, SERVER 127.0.0.1:8080 goes through the web host).
+''' no SERVER works on the data folder in-process, SERVER 127.0.0.1:8080 goes through the web host, signed in with its token).
 ''' </summary>
 Public Class HostForm
     Inherits Form
@@ -9,6 +9,8 @@ Public Class HostForm
     Private WithEvents cp As ControlPanel.ControlPanel
 
     Public Sub New(view As String, dbLocation As String, serverIP As String)
+        ' Signs in to the server first: its token goes where 009's views (statistics, new period) read it.
+        If serverIP > "" Then VeldaLor.GlobalSettings.mToken = New Net.WebClient().UploadString("http://" & serverIP & "/peachonline/peachonlineserver.aspx", "f=getservertoken")
         cp = New ControlPanel.ControlPanel("x~" & serverIP & "~" & dbLocation & "~" & view)
         ClientSize = cp.Size
         Controls.Add(cp)

@@ -20,16 +20,11 @@ Public Class ControlPanelTests
         GetType(Control).GetMethod("OnClick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(c, {EventArgs.Empty})
     End Sub
 
-    ' The setup options read by getInfoFields: the SetupOpt rows of the template in \pbsvb.
+    ' The setup options read by getInfoFields: the SetupOpt rows of the template, copied to \pbsvb.
     Private Shared Function Store() As String
         Dim dir As String = DataFolder.Make()
         IO.Directory.CreateDirectory("/pbsvb")
         IO.File.Copy(dir & "/pbz.mdb", "/pbsvb/pbz.mdb", True)
-        Try
-            DataFolder.Exec("/pbsvb/pbz.mdb", "ALTER TABLE SetupOpt ADD COLUMN DataField TEXT(50)")
-        Catch ex As Exception ' the schema holds it already
-        End Try
-        DataFolder.Exec("/pbsvb/pbz.mdb", "INSERT INTO SetupOpt (Category, Description, SortOrder, DataField) VALUES ('Business', 'Business Name', '1', 'Name')")
         DataFolder.Exec(dir & "/pbs.mdb", "UPDATE Info SET Name = 'Old Name', PbsDate = #15/Jun/2024#, ConsolidateMinMax = False")
         Return dir
     End Function
@@ -116,6 +111,25 @@ Public Class ControlPanelTests
         Assert.Equal("", opt.lblStatus.Text)
         Assert.Equal(New IO.FileInfo(dir & "/pbs.mdb").Length.ToString("##,###,###,###"), opt.txtPBSFileSize.Text)
         Assert.True(opt.cmdRebuild.Enabled)
+    End Sub
+
+    <Fact>
+    Public Sub Host_SignsIn_SoStatisticsRunThroughTheWebHost()
+        WebHost.EnsureStarted()
+        Dim dir As String = Store()
+        DataFolder.Exec(dir & "/pbs.mdb", "INSERT INTO Customer (CustCode, Name, Total) VALUES ('C1', 'One', 0)", "INSERT INTO Supplier (SuppCode, Name) VALUES ('S1', 'One')", "INSERT INTO Product (Part, Descr) VALUES ('P1', 'Part')")
+        DataFolder.Exec(dir & "/pbo.mdb", "INSERT INTO Pbstrans (ID, CustCode, Billto, DueDate, InvNo, Total, UnPaid) VALUES ('IE1', 'C1', 'C1', #05/Jun/2024#, '1001', 150, 150)")
+        VeldaLor.GlobalSettings.mToken = "" ' no one signed in before the host
+        Dim host As New ControlPanelHost.HostForm("GENSTATS", dir, WebHost.Address)
+        host.Show()
+        Dim gs = host.Controls.OfType(Of ControlPanel.ControlPanel)().First().pnlMain.Controls.OfType(Of VeldaLor.GenerateStats)().First()
+        Using d As New Dialogs()
+            Assert.True(Dialogs.Until(Function() gs.btnStart.Enabled), gs.lblStatus.Text & String.Join("|", d.Texts))
+            gs.btnStart.PerformClick()
+            Assert.True(Dialogs.Until(Function() gs.lblFinish.Text > "" Or gs.lblStatus.Text.StartsWith("Error"), 120))
+        End Using
+        Assert.Equal("Completed...", gs.lblStatus.Text)
+        Assert.Equal(150.0, CDbl(StoreData.Rows(dir & "/pbs.mdb", "SELECT Total FROM Customer WHERE CustCode = 'C1'")(0)(0)))
     End Sub
 
     <Fact>
