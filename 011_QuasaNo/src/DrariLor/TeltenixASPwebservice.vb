@@ -123,7 +123,8 @@ Namespace DrariLor
         Private useDefaultCredentialsSetExplicitly As Boolean
         
         ''' <summary>
-        ''' This builds a client aimed at the endpoint held in the application settings. The setting
+        ''' This builds a client aimed at the endpoint of the web.config setting CatalogueServer, else the one
+        ''' held in the application settings. The setting
         ''' is read once here, so a later change to it does not move an existing instance; only
         ''' assigning Url does.
         ''' </summary>
@@ -131,7 +132,7 @@ Namespace DrariLor
             MyBase.New
             ' The assignment goes through the shadowed Url setter, not MyBase, so construction
             ' follows the same credential rule as any later change of endpoint.
-            Me.Url = Global.QuasaNo.My.MySettings.Default.QuasaNo_DrariLor_TeltenixASPwebservice
+            Me.Url = If(System.Configuration.ConfigurationManager.AppSettings("CatalogueServer"), Global.QuasaNo.My.MySettings.Default.QuasaNo_DrariLor_TeltenixASPwebservice)
             ' The URL is parsed here, so a setting that is not an absolute URL makes construction
             ' throw rather than the first call.
             If (Me.IsLocalFileSystemWebService(Me.Url) = true) Then

@@ -1,7 +1,7 @@
 Imports System.IO
 
 ' 010/011: the parts-catalogue jobs (getoscar*dx) through 011's getFunction and its catalogue client,
-' against the catalogue stand-in (stubs/CatalogueServer) on the web host; OWS.ini names catalogue user 101.
+' against the catalogue stand-in (stubs/CatalogueServer) on the web host, in-process and through 013's page; OWS.ini names catalogue user 101.
 Public Class CatalogueJobTests
     Private ReadOnly st As New QuasaNoStore()
 
@@ -50,9 +50,11 @@ Public Class CatalogueJobTests
     End Sub
 
     <Fact>
-    Public Sub VehiclePartsCarryStorePricesAndHideFluidsAndHiddenBrands()
+    Public Sub VehiclePartsThroughTheWebHostCarryStorePricesAndHideFluidsAndHiddenBrands()
         st.Sql("insert into Brand (Code, Name, DisplayOnline) values ('DBA', 'DBA', false)")
-        Dim parts As String = st.F("getoscarvehiclepartsdx", "1", "0", "0", st.Dir, "", "False", "", "", "", "", "False", "", "0", "False", "False")
+        ' 013's page on PEACH_PORT: 011 there asks the catalogue its web.config names (webhost.sh sets the port).
+        File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "OWS.ini"), If(Environment.GetEnvironmentVariable("PEACH_RUN"), st.Root & "/run/web") & "/sites/peachonline/OWS.ini", True)
+        Dim parts As String = New PeachOnlineServer.PeachOnlineServer().getServerDataDX(WebHost.Address, "f=getoscarvehiclepartsdx&v=1&r=0&s=0&lcn=" & st.Dir & "&m=&i=False&c=&sc=&sv=&g=&gr=False&h=&d=0&mpg=False&x=False")
         Dim r() As String = Rows(parts)
         Assert.Equal(3, r.Length)
         Assert.DoesNotContain("P4", parts)
