@@ -77,4 +77,21 @@ Public Class RalreNorTests
         Assert.False(cb.Checked)
     End Sub
 
+    <Fact>
+    Public Sub ReadmeExample_FormHoldsAComboACheckBoxAndAButton()
+        Dim f As New Form With {.Text = "Order"}
+        Dim supplier As New VELVATIXCombo With {.Location = New Point(10, 10)}
+        supplier.addItems("S1", "Parts Co") : supplier.addItems("S2", "Brake World")
+        Dim urgent As New VELVATIXCheckBox With {._labelText = "Urgent", .Location = New Point(10, 50)}
+        Dim send As New VELVATIXButton With {._labelText = "Send", .Location = New Point(10, 90)}
+        AddHandler send.VELVATIXButton_Clicked, Sub(s, e) f.Text = supplier.getSelectedItem() & If(urgent.Checked, " urgent", "")
+        f.Controls.AddRange({supplier, urgent, send})
+        f.Show()
+        supplier.selectIndex(1)
+        Click(urgent, "PictureBox1_Click")
+        Click(send, "btnLabel_Click")
+        Assert.Equal("S2 urgent", f.Text)
+        f.Dispose()
+    End Sub
+
 End Class
