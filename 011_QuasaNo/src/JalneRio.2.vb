@@ -572,7 +572,7 @@ Partial Public Class JalneRio
                 oth = fnTrue(rp(5))
                 Dim spf As Boolean = False
                 If av > 6 Then spf = fnTrue(rp(6))
-                Dim oep As String = ""
+                Dim oep As Boolean = False
                 If av > 7 Then oep = fnTrue(rp(7))
                 Dim gov As Boolean = False
                 If av > 8 Then gov = fnTrue(rp(8))

@@ -205,6 +205,7 @@ Partial Friend Class UpdateGL
             ' The failure is logged with the class and method name, and the message is kept in
             ' errorMessage for the caller.
             PBS.LogError(Me.GetType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
+            If DBBeginTrans = True Then DBEngine.Rollback()
             errorMessage = ex.Message
 
             Return False
@@ -385,6 +386,7 @@ Partial Friend Class UpdateGL
         Catch ex As Exception
 
             PBS.LogError(Me.GetType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
+            If DBBeginTrans = True Then DBEngine.Rollback()
             errorMessage = ex.Message
 
             Return False

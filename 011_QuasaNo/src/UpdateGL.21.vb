@@ -28,8 +28,6 @@ Partial Friend Class UpdateGL
         '***CREATE NEW BATCH
         '***************BEGIN TRANSACTION
         DBEngine.BeginTrans()
-        ' This stays True whenever an exception is thrown before the commit, which leaves the
-        ' transaction open.
         DBBeginTrans = True
 
         Try
@@ -143,6 +141,7 @@ Partial Friend Class UpdateGL
         Catch ex As Exception
 
             LogError(Me.GetType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
+            If DBBeginTrans = True Then DBEngine.Rollback()
 
             errorMessage = ex.Message
 

@@ -89,6 +89,14 @@ Public Class QuasaNoJobTests
     End Sub
 
     <Fact>
+    Public Sub CustomerPricingWithTheFiveArgumentsTheInvoiceCopySends()
+        Dim st As New QuasaNoStore()
+        Dim r As String = st.F("getcustomerpricingdx", "2~_Part~|1~_P1~|2~_P2", st.Dir, "C1", "false", "false")
+        Assert.StartsWith("2~_Part~_CustomerPrice~_", r)
+        Assert.Contains("~|2~_P2~_20~_", r)
+    End Sub
+
+    <Fact>
     Public Sub ReferencePartBecomesAProduct()
         Dim st As New QuasaNoStore()
         st.Sql("insert into RefPart (Part, [Desc]) values ('R100', 'Ref part')", "pbsref.mdb")

@@ -98,6 +98,10 @@ Public Class QuasaNoPostingTests
                                "100~_10~_0~_10/03/2026~_J1~_1~|200~_0~_10~_10/03/2026~_J1~_1", "GLJ", st.Dir))
         Assert.Equal("10", st.F("calcglbalance", st.Dir, "100", "10/03/2026", "1"))
         Assert.Equal("-10", st.F("calcglbalance", st.Dir, "200", "10/03/2026", "1"))
+        ' a journal to an unknown code is refused, and the next posting (on another thread, as 013 runs each call) goes through
+        Assert.StartsWith("!Error-GL Journals GLCode: 9999 not found", st.F("updatetransactiondx", "GLCode~_Debit~_Credit~_DueDate~_Reference~_GLID~|" &
+                          "9999~_10~_0~_10/03/2026~_J2~_1~|200~_0~_10~_10/03/2026~_J2~_1", "GLJ", st.Dir))
+        Assert.Equal("IE1", Task.Run(Function() Invoice(st)).Result)
     End Sub
 
     <Fact>
