@@ -462,7 +462,7 @@ RptDate = "17/08/2017"
 
             Dim responseData As String = ""
 
-            Dim postData As String = "f=getpbsdatadx" & "&sql=" & strSQL.Replace("&", "^").Replace("<", "`") & "&lcn=" & DBLocation & "&db=" & db & "&maxrecs=" & Trim(Str(maxRecords)) & "&typeData=" & CStr(typedData) & "&serverip=" & "&pageField=" & pageField & "&ownerlock=" & ownerLock.ToString & "&key=" & key
+            Dim postData As String = "f=getpbsdatadx" & "&sql=" & strSQL.Replace("&", "^").Replace("<", "`") & "&lcn=" & DBLocation & "&db=" & db & "&maxrecs=" & Trim(Str(maxRecords)) & "&typeData=" & CStr(typedData) & "&serverip=" & "&pageField=" & pageField & "&ownerlock=" & ownerLock.ToString & If(key > "", "&key=" & key, "")
 
             postData = fnPOLKey(postData)
 

@@ -21,3 +21,5 @@ done
 cp "$dir/pbz.mdb" "$dir/pbo.mdb"
 sqlite3 "$dir/pbo.mdb" "SELECT 'DROP TABLE [' || name || '];' FROM sqlite_master WHERE type='table' AND name NOT IN ('Stktrans','Pbstrans','sqlite_sequence')" |
   { echo "PRAGMA synchronous = OFF;"; cat; echo "VACUUM;"; } | sqlite3 "$dir/pbo.mdb"
+# The store's registration for the mobile API (lines UID|data folder), which the mobile sign-in reads.
+mkdir -p "$dir/PeachAPI"; echo "1|$(cd "$dir" && pwd)" > "$dir/PeachAPI/PeachAPIConn.txt"

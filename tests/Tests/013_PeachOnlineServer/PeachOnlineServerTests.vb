@@ -54,15 +54,21 @@ Public Class PeachOnlineServerTests
 
     <Fact>
     Public Sub SignInGivesTheUsersRowWithoutItsPassword()
-        Assert.Equal("Success", Keyed("f=updatesql&sql=INSERT INTO Users (Username, CustomerName, Name, Password, DataPath, ExternalServerIP) VALUES ('" & id & "_ADMIN', 'Acme', 'Ann', 'pw1', './database', '" & WebHost.Address & "')&lcn=./&db=pbsusers.mdb"))
+        Assert.Equal("Success", Keyed("f=updatesql&sql=INSERT INTO Users (Username, CustomerName, Name, Password, DataPath, ExternalServerIP) VALUES ('" & id & "_ADMIN', 'Acme', 'Ann', 'pw1', '" & data & "', '" & WebHost.Address & "')&lcn=./&db=pbsusers.mdb"))
         Dim row = Post("peachonlineserver.aspx", "f=getv12user&user=" & id & "_admin&pwd=pw1&internal=false&sync=false")
-        Assert.Contains(id & "_ADMIN~_Acme~_Ann~_******~_./database", row)
+        Assert.Contains(id & "_ADMIN~_Acme~_Ann~_******~_" & data, row)
         Assert.Equal("!Invalid Username and Password", Post("peachonlineserver.aspx", "f=getv12user&user=" & id & "_admin&pwd=pw2&internal=false&sync=false"))
         ' user lookup, logged in the site's UserLog.txt, and the mobile sign-in handed on to the user's data server
         Assert.Contains(id & "_ADMIN~_Acme~_Ann~_pw1", Post("peachonlineserver.aspx", "f=getusercdx&sql=SELECT * FROM Users WHERE Username = '" & id & "_ADMIN'&lcn=./&db=pbsusers.mdb&acct=A1&meth=SVR"))
         Dim run = If(Environment.GetEnvironmentVariable("PEACH_RUN"), Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../run/web"))
         Assert.Contains(File.ReadAllLines(Path.Combine(run, "sites/peachonline/UserLog.txt")), Function(l) l.Contains(",SVR,A1,127.0.0.1," & id & "_ADMIN,*****,Acme,Ann,"))
         Assert.Equal("!Invalid Username and Password", Post("peachonlineserver.aspx", "f=getmobileusercdx&u=" & id & "_BOB&pwd=pw2&type=MOB"))
+        For Each v In {"'" & id & "_BOB', 'password', 'pw1'", "'" & id & "_BOB', 'mobile_access', 'true'", "'V12Global', 'option_allowmobileaccess', 'true'"}
+            Assert.Equal("Success", Keyed("f=updatesql&sql=INSERT INTO UserList (username, field, [Value]) VALUES (" & v & ")&lcn=./database&db=pbs.mdb"))
+        Next
+        Assert.Equal("Success", Keyed("f=updatesql&sql=INSERT INTO UserOpt (username, field, [value]) VALUES ('" & id & "_BOB', 'mob_stock', 'true')&lcn=./database&db=pbs.mdb"))
+        Assert.Equal("{""apikey"":""1"",""serverurl"":""http://" & WebHost.Address & """,""logodate"":"""",""pdabeta"":""False"",""options"":[{""field"":""mob_stock"",""value"":""true""}]}",
+                     Post("peachonlineserver.aspx", "f=getmobileusercdx&u=" & id & "_BOB&pwd=pw1&type=MOB"))
     End Sub
 
     <Fact>
@@ -92,6 +98,9 @@ Public Class PeachOnlineServerTests
     <Fact>
     Public Sub ForwardingToAServerGetsItsAnswer()
         Assert.Equal(New QuasaNo.JalneRio().getFunction(New String() {"getversion"}), pol.getServerDataDX(WebHost.Address, "f=getversion"))
+        ' a read the engine hands on to the server named in serverip
+        AddProduct()
+        Assert.EndsWith("~_" & id & "~_7", Keyed("f=getpbsdatadx&sql=SELECT Part, InStkQty FROM Product WHERE Part = '" & id & "'&lcn=./database&db=pbs.mdb&maxrecs=0&typeData=False&serverip=" & WebHost.Address))
         Assert.StartsWith("!", pol.getServerDataDX("127.0.0.1:9", "f=getversion"))
     End Sub
 
@@ -151,6 +160,8 @@ Public Class PeachOnlineServerTests
         Process.Start("sh", Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../011_QuasaNo/src/Database/mkdata.sh") & " " & own).WaitForExit()
         Assert.Equal("Success", New PeachOnlineServer.GenerateStatistics().SetNewPeriod(own))
         Assert.EndsWith("~_01/02/2024~_2", pol.GetPBSDataDXObj(New Object() {"SELECT PbsDate, PeriodNo FROM Info", "Info", own, "pbs.mdb", 0, False, "", False, ""}))
+        ' the page's own read answers dates in the site's culture, en-AU: day first (d/MM/yyyy)
+        Assert.EndsWith("~_1/02/2024", Keyed("f=getcdx&sql=SELECT PbsDate FROM Info&lcn=" & own & "&db=pbs.mdb"))
     End Sub
 
     <Fact>
