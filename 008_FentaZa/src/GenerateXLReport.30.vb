@@ -307,7 +307,7 @@ Partial Public Class GenerateXLReport
             If rc > 0 Then
                 For k As Integer = 0 To colCount - 1
                     colname = xTrim(ws.Cells(0, k).Value)
-                    If colname > "" Then colname = "col" & CStr(k)
+                    If colname = "" Then colname = "col" & CStr(k)
                     If ds.Columns.Contains(colname) Then colname &= CStr(k)
                     colNames.Add(colname)
                     ds.Columns.Add(colname, System.Type.GetType("System.String"))

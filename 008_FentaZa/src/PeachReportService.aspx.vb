@@ -539,8 +539,13 @@ Partial Public Class PeachReportService
         Return rs3
     End Function
     Private Function prs_GetRDLReportCountDX(ByVal rqs As String) As String
-
-        Return ""
+        ' rqs (alphaX): report~where~data folder~format~group 1~group 2~summary 1~summary 2~extra options, as the RDL viewer page is asked
+        Dim ia1() As String = GenXLRpt.alphaX(rqs).Split("~")
+        Dim ds As DataSet
+        ds = GenRpt.bm(True, ia1.GetValue(0), ia1.GetValue(1).Replace("`", "<").Replace("^", "&"), ia1.GetValue(2), Val(ia1.GetValue(3)), ia1.GetValue(4), ia1.GetValue(5), xTrue(ia1.GetValue(6)), xTrue(ia1.GetValue(7)), ia1.GetValue(8), "")
+        If Mid(ds.DataSetName, 1, 1) <> "!" Then ds = NetObj.GetPBSData(ds.DataSetName, "", ia1.GetValue(2), "", 0, False, "", "", False, "")
+        If Mid(ds.DataSetName, 1, 1) = "!" Then Return ds.DataSetName
+        Return Trim(Str(ds.Tables(0).Rows.Count))
     End Function
 
     Function prs_uploadFile(ByVal rqs As String) As String
@@ -580,8 +585,8 @@ Partial Public Class PeachReportService
     End Function
 
     Private Function uploadFilePath(ByVal dirToSave As String, ByVal sfile As String) As String
-        Dim uploadDir As String = Path.GetFullPath(dirToSave + "\Upload\")
-        Dim file_path As String = Path.GetFullPath(dirToSave + "\Upload\" + sfile)
+        Dim uploadDir As String = Path.GetFullPath(dirToSave + "/Upload/")
+        Dim file_path As String = Path.GetFullPath(dirToSave + "/Upload/" + sfile)
         If Not file_path.StartsWith(uploadDir, StringComparison.OrdinalIgnoreCase) OrElse file_path.Length <= uploadDir.Length Then
             Throw New UnauthorizedAccessException("Invalid file name: " & sfile)
         End If

@@ -20,7 +20,12 @@ Module Program
         Console.WriteLine("SMTP stand-in on 127.0.0.1:" & port & ", mail to " & folder)
         Do
             Dim client As TcpClient = listener.AcceptTcpClient()
-            Threading.ThreadPool.QueueUserWorkItem(Sub() Session(client))
+            Threading.ThreadPool.QueueUserWorkItem(Sub()
+                                                       Try
+                                                           Session(client)
+                                                       Catch ex As IOException ' the client left: only its session ends
+                                                       End Try
+                                                   End Sub)
         Loop
     End Sub
 

@@ -3,7 +3,7 @@
 <!DOCTYPE html>
 <html>
 <head id="Head1" runat="server"><title>Report</title></head>
-<body>
+<body<%= IsPostBack ? "" : " onload=\"document.forms[0].submit()\"" %>>
   <form id="frmPeachReportServer" runat="server">
     <asp:ScriptManager ID="ScriptManager1" runat="server" />
     <div id="divLoading" runat="server"></div>

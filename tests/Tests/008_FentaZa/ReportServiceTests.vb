@@ -11,7 +11,6 @@ Public Class ReportServiceTests
             "INSERT INTO Product (Part, Descr, Price1, UnitQty, UnitSale) VALUES ('P1', 'Widget', 12.5, '1', 'EA')",
             "INSERT INTO Collect (CollCust, CollDate, CollNote, CollAction, CollDone) VALUES ('T1', #01/Mar/2024#, 'Promised to pay Friday', #20/Mar/2024#, False)",
             "UPDATE GLInfo SET ABABankcode = 'NAB', ABABank = '083-001', ABABranch = '123456789', ABAUserID = '301500', ABAUserName = 'Local Store', ABADescription = 'PAYROLL', ABARemitter = 'LOCALSTORE'")
-        IO.File.Copy(dir & "/pbs.mdb", dir & "/velvatix.mdb")
         ReportServiceHost.Exec(dir & "/pbo.mdb",
             "INSERT INTO Pbstrans (ID, CustCode, Billto, DueDate, InvNo, Total, Paid, Unpaid, TrnType) VALUES ('IE100', 'T1', 'T1', #10/Mar/2024#, '100', 100, 0, 100, 'CI')",
             "INSERT INTO Pbstrans (ID, CustCode, Billto, DueDate, InvNo, Total, Paid, Unpaid, TrnType) VALUES ('IE101', 'T1', 'T1', #10/Feb/2024#, '101', 50, 0, 50, 'CI')",
@@ -59,13 +58,14 @@ Public Class ReportServiceTests
     Public Sub SaveAndConvertSpreadsheet_UploadsItAndListsItsRows()
         Dim ef As New GemBox.Spreadsheet.ExcelFile
         Dim ws = ef.Worksheets.Add("Sheet1")
-        ws.Cells(0, 0).Value = "Part" : ws.Cells(0, 1).Value = "Qty"
-        ws.Cells(1, 0).Value = "P1" : ws.Cells(1, 1).Value = 4
-        ws.Cells(2, 0).Value = "P2" : ws.Cells(2, 1).Value = 9
+        ws.Cells(0, 0).Value = "Part" : ws.Cells(0, 1).Value = "Descr" : ws.Cells(0, 2).Value = "Qty"
+        ws.Cells(1, 0).Value = "P1" : ws.Cells(1, 1).Value = "Widget" : ws.Cells(1, 2).Value = 4
+        ws.Cells(2, 0).Value = "P2" : ws.Cells(2, 1).Value = "Gadget" : ws.Cells(2, 2).Value = 9
         Dim ms As New IO.MemoryStream
         ef.Save(ms, GemBox.Spreadsheet.SaveOptions.XlsxDefault)
         Dim dx As String = ReportServiceHost.Post("prs_saveandconvertxlsfiletodx", "stock.xlsx;data:application/octet-stream;base64," & Convert.ToBase64String(ms.ToArray))
         Assert.False(dx.StartsWith("!"), dx)
+        Assert.Contains("~_Part~_Descr~_Qty", dx)
         Assert.Contains("P1", dx) : Assert.Contains("P2", dx) : Assert.Contains("9", dx)
     End Sub
 
@@ -118,6 +118,11 @@ Public Class ReportServiceTests
     <Fact>
     Public Sub GetReportCount_CountsTheRowsOfTheReportsSql()
         Assert.Equal("1", ReportServiceHost.Post("prs_getreportcountdx", ReportServiceHost.Alpha("true~Customers~select custcode from customer~" & Store & "~0~~~false~false~~false~false~false~false~false~~")))
+    End Sub
+
+    <Fact>
+    Public Sub GetRDLReportCount_CountsTheRowsOfTheReportsDataSet()
+        Assert.Equal("2", ReportServiceHost.Post("prs_getrdlreportcountdx", ReportServiceHost.Alpha("salesreport~ where pbstrans.custcode = 'T1' and pbstrans.trntype = 'CI'~" & Store & "~1~~~false~false~")))
     End Sub
 
     <Fact>
@@ -182,6 +187,27 @@ Public Class ReportServiceTests
     End Sub
 
     <Fact>
+    Public Sub SendEmail_ReportMode_MailsOnePdfOfTheReportsRows()
+        Dim subject As String = Smtp()
+        Assert.Equal("Success", ReportServiceHost.Post("prs_sendemail", ReportServiceHost.Alpha(
+            "rdlreport~salesreport~ where pbstrans.id in ('IE100', 'IE101')~" & Store & "~1~~~false~false~~buyer@client.local~~~sales@store.local~Local Store~127.0.0.1~u~p~false~Your report~Sales.pdf~" & subject & "~false~" & ReportServiceHost.SmtpPort & "~false~~~~")))
+        Dim m As String = MailWith("Subject: " & subject)
+        Assert.Contains("filename=Sales.pdf", m)
+        Dim b64 As String = m.Substring(m.IndexOf(vbCrLf & vbCrLf, m.IndexOf("filename=Sales.pdf"))).Split({"--"}, StringSplitOptions.None)(0)
+        Dim pdf As String = Text.Encoding.GetEncoding(1252).GetString(Convert.FromBase64String(b64.Replace(vbCrLf, "")))
+        Assert.StartsWith("%PDF", pdf) : Assert.Contains("(IE100 | T1", pdf) : Assert.Contains("(IE101 | T1", pdf)
+    End Sub
+
+    <Fact>
+    Public Sub UploadFile_IsAttachedToTheNextEmail()
+        Dim subject As String = Smtp()
+        Assert.Equal("Success", ReportServiceHost.Post("prs_uploadfile", "floats.txt;data:text/plain;base64," & Convert.ToBase64String(Text.Encoding.ASCII.GetBytes("Till 1 float 200"))))
+        Assert.Equal("Success", ReportServiceHost.Post("prs_sendemail", ReportServiceHost.Alpha(
+            "msgonly~x~buyer@client.local~~~sales@store.local~Local Store~127.0.0.1~user~pwd~false~Floats attached~~" & subject & "~~" & ReportServiceHost.SmtpPort & "~false~~floats.txt~~")))
+        Assert.Contains("filename=floats.txt", MailWith("Subject: " & subject))
+    End Sub
+
+    <Fact>
     Public Sub SendEmail_SpreadsheetMode_MailsTheReportWorkbook()
         Dim subject As String = Smtp()
         Assert.Equal("Success", ReportServiceHost.Post("prs_sendemail", ReportServiceHost.Alpha(
@@ -198,10 +224,14 @@ Public Class ReportServiceTests
     <Fact>
     Public Sub ReportViewerPage_RendersTheSalesReportOfTheFilteredRowsAsPdf()
         Using c As New Net.WebClient
-            c.Headers(Net.HttpRequestHeader.ContentType) = "application/x-www-form-urlencoded"
             Dim url As String = ReportServiceHost.PageUrl("PeachReportServer.aspx?q=" & ReportServiceHost.Alpha("salesreport~ where pbstrans.id = 'IE101'~" & Store & "~1~~~false~false~"))
-            ' the page renders a PDF on its post-back, as the viewer's own form posts it
-            Dim pdf As String = Text.Encoding.GetEncoding(1252).GetString(c.UploadData(url, Text.Encoding.ASCII.GetBytes("__EVENTTARGET=&__EVENTARGUMENT=&__VIEWSTATE=")))
+            ' opened, the page posts its form back on load (a browser runs the onload); on that post-back it renders the PDF
+            Dim page As String = c.DownloadString(url)
+            Assert.Contains("onload=""document.forms[0].submit()""", page)
+            Dim action As String = Net.WebUtility.HtmlDecode(Text.RegularExpressions.Regex.Match(page, "<form [^>]*action=""([^""]*)""").Groups(1).Value)
+            Dim fields As String = String.Join("&", Text.RegularExpressions.Regex.Matches(page, "<input type=""hidden"" name=""([^""]*)"" id=""[^""]*"" value=""([^""]*)""").Cast(Of Text.RegularExpressions.Match).Select(Function(h) h.Groups(1).Value & "=" & Uri.EscapeDataString(Net.WebUtility.HtmlDecode(h.Groups(2).Value))))
+            c.Headers(Net.HttpRequestHeader.ContentType) = "application/x-www-form-urlencoded"
+            Dim pdf As String = Text.Encoding.GetEncoding(1252).GetString(c.UploadData(New Uri(New Uri(url), action), Text.Encoding.ASCII.GetBytes(fields)))
             Assert.StartsWith("%PDF", pdf)
             Assert.Contains("(IE101 | T1 | 10/02/2024", pdf) : Assert.DoesNotContain("IE100", pdf)
         End Using
