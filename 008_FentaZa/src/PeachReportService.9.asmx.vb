@@ -632,9 +632,20 @@ registerJournalsAsExported:
 
             End If
 
+            ' The period's purchase invoices (or credit notes when isCredit) as Xero bills.
+            Dim xInvoices As List(Of Models.XeroInvoice) = buildPurchases(params, getPurchases(params, controlCodes, infoFields), crossoverCodes, controlCodes, infoFields)
+            If xInvoices.Count = 0 Then Return "Success"
+            If params.isCredit Then
+                Return Await myObj.xeroPost(params, Serialize(New Models.XeroCreditNotes With {.CreditNotes = xInvoices}), "CREDITNOTES")
+            End If
+            Return Await myObj.xeroPost(params, Serialize(New Models.XeroInvoices With {.Invoices = xInvoices}), "BILLS")
 
         Catch ex As Exception
-
+            Dim errMsg As String
+            errMsg = ex.Message
+            If Not errMsg.StartsWith("!") Then errMsg = "!xeroPostPurchases : " & errMsg
+            addToIntegrationLogFile(errMsg)
+            Return errMsg
         End Try
 
     End Function
@@ -972,6 +983,18 @@ registerJournalsAsExported:
 
             crossoverCodes = getCrossOverCodes(params)
 
+            msg = myObj.xeroInitialise(params, False)
+            If msg <> "Success" Then
+                If Not msg.StartsWith("!") Then
+                    msg = "!xeroPostCashSales : " & msg
+                End If
+                Return msg
+            End If
+
+            ' The period's cash sales (IE, payment method other than 9) as invoices to the cash customer.
+            Dim xInvoices As List(Of Models.XeroInvoice) = buildCashSales(params, getCashSales(params, controlCodes, infoFields), controlCodes, crossoverCodes, infoFields)
+            If xInvoices.Count > 0 Then msg = Await myObj.xeroPost(params, Serialize(New Models.XeroInvoices With {.Invoices = xInvoices}), "INVOICES")
+
             Return msg
 
         Catch ex As Exception
@@ -1011,6 +1034,29 @@ registerJournalsAsExported:
 
         Dim myObj As New XeroPBS(params)
 
+        Try
+            msg = myObj.xeroInitialise(params, False)
+            If msg <> "Success" Then
+                If Not msg.StartsWith("!") Then
+                    msg = "!xeroInitialise : " & msg
+                End If
+                Return msg
+            End If
+
+            controlCodes = getControlGLCodes(params)
+            infoFields = getInfoFields(params)
+            crossoverCodes = getCrossOverCodes(params)
+            updatedDateUTC = getUpdatedDateUTC(params)
+
+            Return "Success"
+
+        Catch ex As Exception
+            Dim errMsg As String
+            errMsg = ex.Message
+            If Not errMsg.StartsWith("!") Then errMsg = "!xeroInitialise : " & errMsg
+            addToIntegrationLogFile(errMsg)
+            Return errMsg
+        End Try
     End Function
 
     Private Function getControlGLCodes(ByVal params As Models.XeroPBSParams) As DataSet

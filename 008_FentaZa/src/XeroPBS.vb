@@ -240,10 +240,10 @@ Friend Class XeroPBS
         End Try
     End Function
 
-    ''' <summary>The sales invoices of the period as Invoices bodies, one per sale (pbstrans, type SL).</summary>
+    ''' <summary>The sales invoices of the period as Invoices bodies, one per customer invoice (pbstrans, type IE).</summary>
     Public Function getSalesJsons(ByVal params As Models.XeroPBSParams, ByVal filter As String) As List(Of String)
         Dim list As New List(Of String)
-        Dim ds As DataSet = NetObj.GetPBSDataDS("select uid, id, custcode, duedate, subtotal from [pbstrans] where trntype = 'CI'" & filter, params.dbLocation, params.db, 0, True, params.serverIP, "", False, "")
+        Dim ds As DataSet = NetObj.GetPBSDataDS("select uid, id, custcode, [date], duedate, glcode, subtotal from [pbstrans] where trntype = 'IE'" & filter, params.dbLocation, params.db, 0, True, params.serverIP, "", False, "")
         If ds.Tables.Count = 0 Then Return list
         For Each r As DataRow In ds.Tables(0).Rows
             Dim inv As New Models.XeroInvoice
@@ -251,10 +251,13 @@ Friend Class XeroPBS
             inv.InvoiceNumber = "PBS" & Trim(r("id") & "")
             inv.Contact = New Models.XeroContact
             inv.Contact.Name = Trim(r("custcode") & "")
+            inv.DateString = CDate(r("date")).ToString("yyyy-MM-dd")
+            inv.DueDateString = CDate(r("duedate")).ToString("yyyy-MM-dd")
             Dim li As New Models.XeroLineItem
             li.Description = inv.InvoiceNumber
             li.Quantity = "1"
             li.UnitAmount = Val(r("subtotal") & "").ToString(Globalization.CultureInfo.InvariantCulture)
+            li.AccountCode = Trim(r("glcode") & "")
             inv.LineItems = New List(Of Models.XeroLineItem) From {li}
             Dim body As New Models.XeroInvoices
             body.Invoices = New List(Of Models.XeroInvoice) From {inv}

@@ -68,13 +68,14 @@ Namespace Microsoft.Office.Interop.Access.Dao
     <SqliteFunction(Name:="JetDateValue", Arguments:=-1, FuncType:=FunctionType.Scalar)> Friend Class FDateValue : Inherits JetScalar : End Class
     <SqliteFunction(Name:="JetStr", Arguments:=-1, FuncType:=FunctionType.Scalar)> Friend Class FStr : Inherits JetScalar : End Class
     <SqliteFunction(Name:="JetConcat", Arguments:=-1, FuncType:=FunctionType.Scalar)> Friend Class FConcat : Inherits JetScalar : End Class
+    <SqliteFunction(Name:="JetSwitch", Arguments:=-1, FuncType:=FunctionType.Scalar)> Friend Class FSwitch : Inherits JetScalar : End Class
 
     Friend NotInheritable Class JetFunctions
         ''' <summary>Jet function names the SQL translation rewrites to "Jet" + name.</summary>
         Friend Shared ReadOnly Names As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase) From {
             "First", "Last", "IsNull", "Val", "Format", "Year", "Month", "Day", "Weekday", "Nz", "Left", "Right", "Mid", "Len",
             "UCase", "LCase", "InStr", "CInt", "CLng", "CDbl", "CSng", "CCur", "CStr", "CDate", "CVDate", "Int", "Fix", "Now", "Date",
-            "DateAdd", "DateDiff", "DateSerial", "DateValue", "Str"}
+            "DateAdd", "DateDiff", "DateSerial", "DateValue", "Str", "Switch"}
 
         Friend Shared Sub Register()
             For Each t In GetType(JetFunctions).Assembly.GetTypes()
@@ -109,6 +110,11 @@ Namespace Microsoft.Office.Interop.Access.Dao
                 Case "CONCAT"
                     If args.All(Function(x) TypeOf x Is DBNull) Then Return DBNull.Value
                     Return String.Concat(args.Select(Function(x) If(TypeOf x Is DBNull, "", CStr(x))))
+                Case "SWITCH" ' the value after the first true condition, else Null
+                    For i As Integer = 0 To args.Length - 2 Step 2
+                        If Not TypeOf args(i) Is DBNull AndAlso Num(args(i)) <> 0 Then Return args(i + 1)
+                    Next
+                    Return DBNull.Value
             End Select
             If TypeOf a0 Is DBNull Then
                 If name = "CSTR" OrElse name = "VAL" Then Return If(name = "VAL", CObj(0), DBNull.Value)

@@ -41,8 +41,8 @@ Public Class StoreServiceTests
         Return Call_("prs_shopifywebservice", "{""funcName"":""" & func & """,""shopifyServerURL"":""" & Shop & """,""shopifyUsername"":""shop_user"",""shopifyPassword"":""shop_pass""" & extra & "}")
     End Function
 
-    Private Shared Function XeroCall(func As String, extra As String) As String
-        Return Call_("prs_xerowebservice", "{""funcName"":""" & func & """,""dbLocation"":""" & Store & """,""db"":""pbs.mdb"",""serverIP"":"""",""xeroClientId"":""cid"",""xeroClientSecret"":""csec""" & extra & "}")
+    Private Shared Function XeroCall(func As String, extra As String, Optional folder As String = Nothing) As String
+        Return Call_("prs_xerowebservice", "{""funcName"":""" & func & """,""dbLocation"":""" & If(folder, Store) & """,""db"":""pbs.mdb"",""serverIP"":"""",""xeroClientId"":""cid"",""xeroClientSecret"":""csec""" & extra & "}")
     End Function
 
     Private Shared ReadOnly ShopAuth As String = "Basic " & Convert.ToBase64String(Text.Encoding.UTF8.GetBytes("shop_user:shop_pass"))
@@ -174,5 +174,43 @@ Public Class StoreServiceTests
         Assert.All(StoreData.Rows(Store & "/pbs.mdb", "SELECT Exported FROM GLTrn"), Sub(r) Assert.True(CBool(r(0))))
         Assert.Equal("Success", XeroCall("xeropostcijournals", month)) : Assert.Equal("Success", XeroCall("xeropostgimjournals", month))
         Assert.StartsWith("[{""idCount"":0,", XeroCall("getuidarray", month))
+    End Sub
+
+    ' A store of its own (its postings mark its GL exported), transactions in pbs.mdb: two account invoices and a cash sale of March 2024.
+    Private Shared Function SalesStore() As String
+        Return ReportServiceHost.NewStore(
+            "INSERT INTO Customer (CustCode, Name) VALUES ('T1', 'Trade One')", "INSERT INTO Customer (CustCode, Name) VALUES ('CASH', 'Cash Sales')",
+            "UPDATE GLInfo SET DateLocked = #01/Jan/2024#, SalesCtrl = '4-1000', FreightCtrl = '4-2000', LabourCtrl = '4-3000'", "UPDATE BusInfo SET defaulttax = 'A', Activated999 = False", "UPDATE PbsInfo SET TaxRateA = 10",
+            "INSERT INTO Pbstrans (ID, InvNo, CustCode, BillTo, [Date], DueDate, GLCode, SubTotal, Total, PmtMethod, TrnType, GLStatus) VALUES ('IE200', '200', 'T1', 'T1', #08/Mar/2024#, #10/Mar/2024#, '4-1100', 100, 110, '9', 'IE', 'pbs')",
+            "INSERT INTO Pbstrans (ID, InvNo, CustCode, BillTo, [Date], DueDate, GLCode, SubTotal, Total, PmtMethod, TrnType, GLStatus) VALUES ('IE201', '201', 'T1', 'T1', #09/Mar/2024#, #11/Mar/2024#, '4-1100', 200, 220, '9', 'IE', 'pbs')",
+            "INSERT INTO Pbstrans (ID, InvNo, CustCode, BillTo, [Date], DueDate, GLCode, SubTotal, Parts, GST, Total, Tendered, PmtMethod, TrnType, GLStatus, EnteredFrom) VALUES ('IE202', '202', 'CASH', 'CASH', #12/Mar/2024#, #12/Mar/2024#, '4-1000', 50, 50, 5, 55, 55, '1', 'IE', 'pbs', 'POS')")
+    End Function
+
+    Private Shared Function XeroList(name As String) As String
+        Using c As New Net.WebClient
+            c.Headers(Net.HttpRequestHeader.Authorization) = "Bearer test"
+            Return c.DownloadString("http://127.0.0.1:8191/api.xro/2.0/" & name)
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub Xero_SalesInvoices_ArePostedWithTheirDateAndAccount()
+        Dim folder As String = SalesStore()
+        Assert.Equal("Success", XeroCall("tokenexchange", ",""code"":""abc"",""redirectUri"":""http://127.0.0.1/cb""", folder))
+        Assert.Equal("Success", XeroCall("xeropostsales", ",""exportSales"":true", folder))
+        Dim invoices As String = XeroList("Invoices")
+        Assert.Contains("""DateString"":""2024-03-08"",""DueDateString"":""2024-03-10"",""InvoiceNumber"":""PBSIE200""", invoices)
+        Assert.Contains("""InvoiceNumber"":""PBSIE201""", invoices)
+        Assert.Matches("PBSIE201.*?""AccountCode"":""4-1100""", invoices)
+    End Sub
+
+    <Fact>
+    Public Sub Xero_InitialiseAndCashSales_AfterSignIn()
+        Dim folder As String = SalesStore()
+        Assert.StartsWith("!xeroInitialise : Not authenticated", XeroCall("initialisexero", "", folder))
+        Assert.Equal("Success", XeroCall("tokenexchange", ",""code"":""abc"",""redirectUri"":""http://127.0.0.1/cb""", folder))
+        Assert.Equal("Success", XeroCall("initialisexero", "", folder))
+        Assert.Equal("Success", XeroCall("xeropostcashsales", ",""cashCust"":""CASH"",""fromDate"":""2024-03-01"",""toDate"":""2024-03-31""", folder))
+        Assert.Contains("Cash Sales (CASH)", XeroList("Invoices"))
     End Sub
 End Class
