@@ -102,7 +102,7 @@ Partial Public Class PeachReportService
             If LCase(pbsparams.funcName) = "checkconnection" Then
                 strResult = shopifyCheckConnection(pbsparams).Result
             ElseIf LCase(pbsparams.funcName) = "uploadproducts" Then
-                strResult = shopifyExportProducts(pbsparams).Result
+                strResult = shopifyUploadProducts(pbsparams).Result
             ElseIf LCase(pbsparams.funcName) = "getlocations" Then
                 strResult = shopifyGetLocations(pbsparams).Result
             ElseIf LCase(pbsparams.funcName) = "getorders" Then

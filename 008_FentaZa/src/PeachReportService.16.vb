@@ -97,4 +97,44 @@ Partial Public Class PeachReportService
         Return "Success~" & batch.create.Count & "~" & batch.update.Count
     End Function
 
+    ''' <summary>
+    ''' Uploads the store's products named in productList (part numbers, comma separated) to Shopify: the shop's products are
+    ''' listed, a part whose SKU the shop lacks is created when addNewProducts is set, one it has is updated when updateProducts
+    ''' is set (title and price). "Success~created~updated" or "!" and the reason.
+    ''' </summary>
+    Private Async Function shopifyUploadProducts(serfrq As Models.SerializableGenRequest) As Task(Of String)
+        Dim parts As New HashSet(Of String)(xTrim(serfrq.productList).Split({","c}, StringSplitOptions.RemoveEmptyEntries).Select(Function(p) xTrim(p)), StringComparer.OrdinalIgnoreCase)
+        If parts.Count = 0 Then Return "Success~0~0"
+        Dim ds As DataSet = NetObj.GetPBSDataDS("select part, descr, price1 from [product]", serfrq.dbLocation, serfrq.db, 0, True, serfrq.serverIP)
+        If ds.DataSetName.StartsWith("!") Then Return ds.DataSetName
+        Dim shop As New Dictionary(Of String, Models.ShopifyProduct)(StringComparer.OrdinalIgnoreCase)
+        Dim nextLink As String = serfrq.shopifyServerURL & "/products.json?limit=250"
+        Do While nextLink > ""
+            Dim resp As HttpResponseMessage = Await callShopifyApi(serfrq, shopifyConstructRequest(serfrq, HttpMethod.Get, nextLink, Nothing, Nothing))
+            If Not resp.IsSuccessStatusCode Then Return "!shopifyUploadProducts : " & resp.ReasonPhrase
+            For Each prod As Models.ShopifyProduct In DeserializeDC(Of Models.ShopifyProductResponse)(Await resp.Content.ReadAsStringAsync).products
+                If prod.variants.Count > 0 AndAlso xTrim(prod.variants(0).sku) > "" Then shop(xTrim(prod.variants(0).sku)) = prod
+            Next
+            nextLink = If(resp.Headers.Contains("Link"), parseLinkhttpHeader(resp.Headers.GetValues("Link").First), "")
+        Loop
+        Dim created As Integer = 0, updated As Integer = 0
+        For Each r As DataRow In ds.Tables(0).Rows
+            If Not parts.Contains(xTrim(r("part"))) Then Continue For
+            Dim vrt As New Models.ShopifyProductVariants With {.sku = xTrim(r("part")), .price = xVal(r("price1")).ToString("0.00", Globalization.CultureInfo.InvariantCulture)}
+            Dim prod As New Models.ShopifyProduct With {.title = xTrim(r("descr")), .images = Nothing, .variants = New List(Of Models.ShopifyProductVariants) From {vrt}}
+            Dim req As HttpRequestMessage = Nothing
+            If Not shop.ContainsKey(vrt.sku) AndAlso serfrq.addNewProducts Then
+                req = shopifyConstructRequest(serfrq, HttpMethod.Post, serfrq.shopifyServerURL & "/products.json", Nothing, "{""product"":" & Serialize(prod) & "}")
+            ElseIf shop.ContainsKey(vrt.sku) AndAlso serfrq.updateProducts Then
+                prod.id = shop(vrt.sku).id : vrt.id = shop(vrt.sku).variants(0).id
+                req = shopifyConstructRequest(serfrq, HttpMethod.Put, serfrq.shopifyServerURL & "/products/" & prod.id & ".json", Nothing, "{""product"":" & Serialize(prod) & "}")
+            End If
+            If req Is Nothing Then Continue For
+            Dim resp As HttpResponseMessage = Await callShopifyApi(serfrq, req)
+            If Not resp.IsSuccessStatusCode Then Return "!shopifyUploadProducts : " & resp.ReasonPhrase
+            If prod.id Is Nothing Then created += 1 Else updated += 1
+        Next
+        Return "Success~" & created & "~" & updated
+    End Function
+
 End Class

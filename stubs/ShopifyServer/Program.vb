@@ -1,8 +1,9 @@
 ' Stand-in for a Shopify store's Admin API, answering on 127.0.0.1 the endpoints 008 PeachReportService calls: REST
 ' <resource>.json lists (orders, products, customers, locations, inventory_levels; filters ids, created_at_min/max,
 ' location_ids, inventory_item_ids; paged by limit with a Link rel="next" header), <resource>/count.json, and GraphQL
-' tagsAdd on orders. It keeps what is posted to it (POST <resource>.json {"order": {...}} creates an order) and answers
-' from it; tags added by tagsAdd are kept on the order.
+' tagsAdd on orders. It keeps what is posted to it (POST <resource>.json {"order": {...}} creates an order, PUT
+' <resource>/<id>.json {"product": {...}} replaces the fields it names) and answers from it; tags added by tagsAdd are
+' kept on the order.
 ' Usage: mono ShopifyServer.exe [port] [username] [password]   (default 8194 shop_user shop_pass; the store URL
 ' shopifyServerURL of a request is http://127.0.0.1:<port>/admin/api/2023-01; GraphQL takes the password as token)
 Imports System.IO
@@ -62,6 +63,16 @@ Module Program
         End If
         If ctx.Request.Headers("Authorization") <> "Basic " & Convert.ToBase64String(Text.Encoding.UTF8.GetBytes(user & ":" & pass)) Then
             Reply(ctx, 401, "{""errors"":""[API] Invalid API key or access token (unrecognized login or wrong password)""}")
+            Return
+        End If
+        Dim u As Match = Regex.Match(path, "/(\w+)/(\d+)\.json$")
+        If ctx.Request.HttpMethod = "PUT" AndAlso u.Success Then
+            Dim found = List(u.Groups(1).Value).FirstOrDefault(Function(o) o("id").ToString = u.Groups(2).Value)
+            If found Is Nothing Then Reply(ctx, 404, "{""errors"":""Not Found""}") : Return
+            For Each kv In CType(CType(json.DeserializeObject(body), Dictionary(Of String, Object))(Singular(u.Groups(1).Value)), Dictionary(Of String, Object))
+                If kv.Key <> "id" Then found(kv.Key) = kv.Value
+            Next
+            Reply(ctx, 200, json.Serialize(New Dictionary(Of String, Object) From {{Singular(u.Groups(1).Value), found}}))
             Return
         End If
         Dim m As Match = Regex.Match(path, "/(\w+)(/count)?\.json$")

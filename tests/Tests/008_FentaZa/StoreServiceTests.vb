@@ -105,6 +105,20 @@ Public Class StoreServiceTests
     End Sub
 
     <Fact>
+    Public Sub Shopify_UploadProducts_AddsTheSkusTheShopLacks_AndUpdatesTheOneItHas()
+        Dim folder As String = ReportServiceHost.NewStore("INSERT INTO Product (Part, Descr, Price1) VALUES ('SP1', 'Spanner', 9)",
+            "INSERT INTO Product (Part, Descr, Price1) VALUES ('SP2', 'Socket', 4.5)", "INSERT INTO Product (Part, Descr, Price1) VALUES ('SP3', 'Sprocket', 7)")
+        Put(Shop & "/products.json", "{""product"":{""title"":""Old name"",""variants"":[{""sku"":""SP1"",""price"":""1.00""}]}}", ShopAuth)
+        Assert.Equal("Success~2~1", ShopCall("uploadproducts", ",""dbLocation"":""" & folder & """,""db"":""pbs.mdb"",""productList"":""SP1,SP2,SP3"",""addNewProducts"":true,""updateProducts"":true"))
+        Using c As New Net.WebClient
+            c.Headers(Net.HttpRequestHeader.Authorization) = ShopAuth
+            Dim list As String = c.DownloadString(Shop & "/products.json?limit=250")
+            Assert.Contains("""title"":""Spanner"",""variants"":[{""price"":""9.00"",""sku"":""SP1""}]", list) : Assert.DoesNotContain("Old name", list)
+            Assert.Contains("""sku"":""SP2""", list) : Assert.Contains("""title"":""Sprocket""", list)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub Neto_NewOrder_ComesBackThroughGetOrders_ThenIsDispatched()
         Dim neto As String = "http://127.0.0.1:8193/do/WS/NetoAPI"
         Using c As New Net.WebClient
