@@ -207,7 +207,7 @@ Partial Public Class PeachReportService
                 End If
 
                 If extraAttachment > "" Then
-                    Dim uploadDir As String = Path.GetFullPath(AppDomain.CurrentDomain.BaseDirectory + "Upload/")
+                    Dim uploadDir As String = Path.GetFullPath(AppDomain.CurrentDomain.BaseDirectory + "/Upload/")
                     Dim filename As String = Path.GetFullPath(uploadDir & extraAttachment)
                     If filename.StartsWith(uploadDir, StringComparison.OrdinalIgnoreCase) AndAlso File.Exists(filename) = True Then
                         Dim attachment As System.Net.Mail.Attachment

@@ -298,9 +298,11 @@ Namespace VeldaLorTests
         <Fact>
         Public Sub UploadStoresTheFileOnTheReportService()
             Dim name As String = Guid.NewGuid.ToString("N") & ".txt"
+            Dim upload As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Upload")
+            Directory.CreateDirectory(upload)
             Assert.Equal("Success", app.processFunction("copyfilestream", name & ";base64," & Convert.ToBase64String(Text.Encoding.UTF8.GetBytes("stock take"))))
-            Assert.Equal("stock take", File.ReadAllText(AppDomain.CurrentDomain.BaseDirectory & "\Upload\" & name))
-            File.Delete(AppDomain.CurrentDomain.BaseDirectory & "\Upload\" & name)
+            Assert.Equal("stock take", File.ReadAllText(Path.Combine(upload, name)))
+            File.Delete(Path.Combine(upload, name))
         End Sub
 
         ' The check replaces files in the program folder (Application.StartupPath, the running program's folder). Under the
