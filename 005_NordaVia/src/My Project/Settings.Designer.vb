@@ -18,64 +18,49 @@ Namespace My
             End Get
         End Property
         
-        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
          Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
          Global.System.Configuration.DefaultSettingValueAttribute("127.0.0.1:8080")>  _
-        Public Property ServerIP() As String
+        Public ReadOnly Property ServerIP() As String
             Get
                 Return CType(Me("ServerIP"),String)
             End Get
-            Set
-                Me("ServerIP") = value
-            End Set
         End Property
         
-        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
          Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
          Global.System.Configuration.DefaultSettingValueAttribute("")>  _
-        Public Property StoreCode() As String
+        Public ReadOnly Property StoreCode() As String
             Get
                 Return CType(Me("StoreCode"),String)
             End Get
-            Set
-                Me("StoreCode") = value
-            End Set
         End Property
         
-        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
          Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
          Global.System.Configuration.DefaultSettingValueAttribute("")>  _
-        Public Property StoreName() As String
+        Public ReadOnly Property StoreName() As String
             Get
                 Return CType(Me("StoreName"),String)
             End Get
-            Set
-                Me("StoreName") = value
-            End Set
         End Property
         
-        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
          Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
          Global.System.Configuration.DefaultSettingValueAttribute("")>  _
-        Public Property DBLocation() As String
+        Public ReadOnly Property DBLocation() As String
             Get
                 Return CType(Me("DBLocation"),String)
             End Get
-            Set
-                Me("DBLocation") = value
-            End Set
         End Property
         
-        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
          Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
          Global.System.Configuration.DefaultSettingValueAttribute("")>  _
-        Public Property ServerLocation() As String
+        Public ReadOnly Property ServerLocation() As String
             Get
                 Return CType(Me("ServerLocation"),String)
             End Get
-            Set
-                Me("ServerLocation") = value
-            End Set
         End Property
         
         <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _

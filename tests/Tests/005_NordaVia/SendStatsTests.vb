@@ -6,11 +6,12 @@ Public Class SendStatsTests
         Dim store As String = StoreData.NewStore()
         StoreData.AddSale(store, "IE100", "10/Mar/2024", 1, "T1", 120, 45, 2, 50)
         StoreData.AddSale(store, "IE101", "11/Mar/2024", 2, "CASH", 30, 10, 1, 25)
-        NordaVia.My.MySettings.Default.ServerIP = WebHost.Address
-        NordaVia.My.MySettings.Default.StoreCode = "S1"
-        NordaVia.My.MySettings.Default.StoreName = "Store One"
-        NordaVia.My.MySettings.Default.DBLocation = store
-        NordaVia.My.MySettings.Default.ServerLocation = store
+        ' The five settings are the program's (NordaVia.exe.config's applicationSettings), read on Shown.
+        NordaVia.My.MySettings.Default("ServerIP") = WebHost.Address
+        NordaVia.My.MySettings.Default("StoreCode") = "S1"
+        NordaVia.My.MySettings.Default("StoreName") = "Store One"
+        NordaVia.My.MySettings.Default("DBLocation") = store
+        NordaVia.My.MySettings.Default("ServerLocation") = store
         Run()
 
         Dim detail = StoreData.Rows(store & "/BradeZaStats.mdb", "SELECT Part, Qty, PreTaxPrice, CustomerGroup FROM DetailTrans ORDER BY BatchNo")
