@@ -109,6 +109,7 @@ Partial Public Class DorvaVex
             fraOptions.Enabled = True
             txtLastUpd.Text = Now.ToString("dd/MMM/yyyy")
             txtFinishTime.Text = Now
+            If Valid Then UpdateCustomerDate()
 
             InfoSet.Close()
             PbsInfoSet.Close()

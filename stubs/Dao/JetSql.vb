@@ -208,6 +208,7 @@ Namespace Microsoft.Office.Interop.Access.Dao
             Qualify(c, t)
             Top(t)
             Concat(t)
+            UnionOrder(t)
             If t(0).IsWord("DELETE") Then Return Delete(t)
             If t(0).IsWord("UPDATE") Then Return Update(t)
             If t(0).IsWord("INSERT") Then InsertColumns(c, t)
@@ -327,6 +328,21 @@ Namespace Microsoft.Office.Interop.Access.Dao
                 args.Add(New Tok("o"c, ")"))
                 t.InsertRange(st, args)
                 i = t.FindIndex(Function(x) x.IsOp("&"))
+            End While
+        End Sub
+
+        ''' <summary>Jet takes an ORDER BY in a SELECT before UNION; SQLite only after the last: such a SELECT becomes SELECT * FROM (…).</summary>
+        Private Shared Sub UnionOrder(t As List(Of Tok))
+            Dim st = 0, u = FindWord(t, 0, "UNION")
+            While u >= 0
+                Dim o = FindWord(t, st, "ORDER")
+                If o >= 0 AndAlso o < u Then
+                    t.Insert(u, New Tok("o"c, ")"))
+                    t.InsertRange(st, {New Tok("w"c, "SELECT"), New Tok("o"c, "*"), New Tok("w"c, "FROM"), New Tok("o"c, "(")})
+                    u += 5
+                End If
+                st = If(u + 1 < t.Count AndAlso t(u + 1).IsWord("ALL"), u + 2, u + 1)
+                u = FindWord(t, st, "UNION")
             End While
         End Sub
 

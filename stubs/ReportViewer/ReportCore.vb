@@ -14,6 +14,7 @@ Namespace Microsoft.Reporting
     ''' <summary>What a local report holds: its definition, names and switches, and the plain renderer.</summary>
     Public MustInherit Class ReportCore
         Private definition As XDocument
+        Private definitionPath As String
         Public Property ReportPath As String
         Public Property DisplayName As String
         Public Property EnableExternalImages As Boolean
@@ -21,23 +22,30 @@ Namespace Microsoft.Reporting
 
         Public Sub LoadReportDefinition(stream As Stream)
             definition = XDocument.Load(stream)
+            definitionPath = ReportPath
         End Sub
 
         Public Sub LoadReportDefinition(reader As TextReader)
             definition = XDocument.Load(reader)
+            definitionPath = ReportPath
         End Sub
 
         Public Sub Refresh()
         End Sub
 
         Protected Function Definition_() As XDocument
-            If definition Is Nothing AndAlso ReportPath > "" Then definition = XDocument.Load(File.OpenRead(ReportPath))
+            ' The layout is read again when another report path has been set since.
+            If ReportPath > "" AndAlso ReportPath <> definitionPath Then
+                definition = XDocument.Load(File.OpenRead(ReportPath))
+                definitionPath = ReportPath
+            End If
             Return definition
         End Function
 
-        Protected Function RenderBytes(format As String, sources As IEnumerable(Of DataSourceCore), ByRef mimeType As String, ByRef extension As String) As Byte()
+        ''' <summary>The title and the lines the renderer writes: per data source its name, the fields and one line per row.</summary>
+        Friend Function RenderLines(sources As IEnumerable(Of DataSourceCore), ByRef title As String) As List(Of String)
             Dim rdl = Definition_()
-            Dim title As String = DisplayName
+            title = DisplayName
             If title = "" AndAlso ReportPath > "" Then title = Path.GetFileNameWithoutExtension(ReportPath)
             If title = "" Then title = "Report"
             Dim lines As New List(Of String)
@@ -61,6 +69,12 @@ Namespace Microsoft.Reporting
                     lines.Add(String.Join(" | ", fields.Select(Function(f) (r(f) & "").ToString())))
                 Next
             Next
+            Return lines
+        End Function
+
+        Protected Function RenderBytes(format As String, sources As IEnumerable(Of DataSourceCore), ByRef mimeType As String, ByRef extension As String) As Byte()
+            Dim title As String = ""
+            Dim lines = RenderLines(sources, title)
             If UCase(format) = "EXCEL" Then
                 mimeType = "text/csv"
                 extension = "csv"

@@ -65,11 +65,20 @@ Namespace Microsoft.Reporting.WinForms
             s.Write(bytes, 0, bytes.Length)
             warnings = New Warning() {}
         End Sub
+
+        ' The title and the lines the renderer writes, as the viewer shows them.
+        Friend Function Lines() As List(Of String)
+            Dim title As String = ""
+            Dim l = RenderLines(DataSources, title)
+            l.Insert(0, title)
+            Return l
+        End Function
     End Class
 
-    ''' <summary>The viewer control: holds a local report; shows nothing of its own.</summary>
+    ''' <summary>The viewer control: holds a local report and shows the renderer's lines for it as plain text.</summary>
     Public Class ReportViewer
         Inherits UserControl
+        Private ReadOnly page As New TextBox With {.Multiline = True, .ReadOnly = True, .WordWrap = False, .ScrollBars = ScrollBars.Both, .Dock = DockStyle.Fill}
         Public ReadOnly Property LocalReport As New LocalReport
         Public Property ProcessingMode As ProcessingMode
         Public Property ZoomMode As ZoomMode
@@ -78,11 +87,20 @@ Namespace Microsoft.Reporting.WinForms
         Public Property WaitControlDisplayAfter As Integer
         Public Event ReportRefresh As Global.System.ComponentModel.CancelEventHandler
 
+        Public Sub New()
+            Controls.Add(page)
+        End Sub
+
         Public Sub SetDisplayMode(mode As DisplayMode)
         End Sub
 
         Public Sub RefreshReport()
             RaiseEvent ReportRefresh(Me, New Global.System.ComponentModel.CancelEventArgs())
+            Try
+                page.Lines = LocalReport.Lines().ToArray()
+            Catch ex As Exception
+                page.Text = ex.Message
+            End Try
         End Sub
 
         Public Sub Reset()

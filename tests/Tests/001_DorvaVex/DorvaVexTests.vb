@@ -39,14 +39,17 @@ Public Class DorvaVexTests
     <Fact>
     Public Sub FullSync_OptimisesAndDownloadsTheReferenceFile_AndImportsItsCoreParts()
         Dim dir As String = SyncStore.Make()
-        ' A store's reference file without the warehouse table; the rebuild drops the store's own supplier's rows.
-        DataFolder.Exec(dir & "/pbsref.mdb", "DROP TABLE WHStock", "INSERT INTO RefPart (Part, MfgCode) VALUES ('OLD-1', 'AB')", "INSERT INTO RefPart (Part, MfgCode) VALUES ('ZZ-1', 'ZZ')")
+        ' The rebuild drops the store's own supplier's rows.
+        DataFolder.Exec(dir & "/pbsref.mdb", "INSERT INTO RefPart (Part, MfgCode) VALUES ('OLD-1', 'AB')", "INSERT INTO RefPart (Part, MfgCode) VALUES ('ZZ-1', 'ZZ')")
         Dim f = Open(dir)
-        f.radFullSync.Checked = True
-        f.chkOptimise.Checked = True
+        Click(f.radFullSync)
+        Assert.True(f.chkOptimise.Checked)
         Using d As New Dialogs()
             Click(f.btnUpdate)
             Assert.True(f.pnlTerms.Visible)
+            ' The terms panel's Start button lies inside the window as it opens.
+            Dim start As Rectangle = f.RectangleToClient(f.btnTermsUpdate.RectangleToScreen(f.btnTermsUpdate.ClientRectangle))
+            Assert.True(f.ClientRectangle.Contains(start), start.ToString & " outside " & f.ClientSize.ToString)
             f.chkTerms.Checked = True
             Click(f.btnTermsUpdate)
             Assert.True(Dialogs.Until(Function() f.txtCurrentProcess.Text.Contains("Completed") Or f.txtCurrentProcess.Text.StartsWith("!"), 60), f.txtCurrentProcess.Text)
@@ -56,6 +59,11 @@ Public Class DorvaVexTests
         Assert.Equal(1, StoreData.Rows(dir & "/pbsref.mdb", "SELECT Part FROM RefPart WHERE Part = 'ZZ-1'").Count)
         Assert.True(IO.File.Exists(dir & "/Pbsref.cpy"))
         Assert.Equal({"HOSE-10", "SPADE-1", "TAP-12"}, StoreData.Rows(dir & "/pbs.mdb", "SELECT Part FROM Product ORDER BY Part").Select(Function(r) CStr(r(0))))
+        Assert.True(f.btnUpdate.Enabled)
+        ' The server's row for the store holds the sync's date and duration.
+        Dim stats = StoreData.Rows(dir & "/bradezastats.mdb", "SELECT LastActualSyncDate, LastDuration FROM Customer")(0)
+        Assert.Equal(Today, CDate(stats(0)))
+        Assert.False(IsDBNull(stats(1)))
         f.Close()
     End Sub
 
@@ -138,18 +146,16 @@ Public Class DorvaVexTests
         l.Close()
     End Sub
 
-    ' The sync server's parts file, in the folder the server location names.
+    ' The sync server's parts file, made from the stand-in's schema in the folder the server location names, and its rows.
     Private Shared Sub PartsFile(dir As String, ParamArray sql As String())
-        Dim eng As New Microsoft.Office.Interop.Access.Dao.DBEngine
-        eng.CreateDatabase(dir & "/bradezaparts.mdb", ";LANGID=0x0409").Close()
+        Process.Start(New ProcessStartInfo("sh", "-c ""sqlite3 '" & dir & "/bradezaparts.mdb' < '" & DataFolder.Root & "/stubs/SyncServer/bradezaparts.sql'""") With {.UseShellExecute = False}).WaitForExit()
         DataFolder.Exec(dir & "/bradezaparts.mdb", sql)
     End Sub
 
     <Fact>
     Public Sub ImportSuppliers_AddsOnlyTheSyncServersNewSuppliers()
         Dim dir As String = SyncStore.Make()
-        PartsFile(dir, "CREATE TABLE Supplier (SuppCode TEXT(10), Name TEXT(50), ShortCode TEXT(10))",
-                        "INSERT INTO Supplier VALUES ('AB', 'Other Name', 'ON')", "INSERT INTO Supplier VALUES ('ZZ', 'Zed Tools', 'ZT')")
+        PartsFile(dir, "INSERT INTO Supplier VALUES ('AB', 'Other Name', 'ON')", "INSERT INTO Supplier VALUES ('ZZ', 'Zed Tools', 'ZT')")
         Dim f = Open(dir)
         Using d As New Dialogs()
             Click(f.btnImportSuppliers)
@@ -187,35 +193,52 @@ Public Class DorvaVexTests
     <Fact>
     Public Sub ImportGroupsAndSubgroups_FromTheSyncServersParts()
         Dim dir As String = SyncStore.Make()
-        PartsFile(dir, "CREATE TABLE Product (ReportGroup TEXT(10), ReportGroupName TEXT(50), ProductGroup TEXT(10), ProductGroupName TEXT(50))",
-                  "INSERT INTO Product VALUES ('g1', 'GARDEN', 'hose', 'HOSES')", "INSERT INTO Product VALUES ('G2', 'TOOLS', '', 'NONE')")
+        PartsFile(dir, "INSERT INTO Product VALUES ('g1', 'GARDEN', 'hose', 'HOSES')", "INSERT INTO Product VALUES ('G2', 'TOOLS', '', 'NONE')",
+                  "INSERT INTO Subgroup VALUES ('HOSE10', 'Hoses', 'B')")
         Dim f = Open(dir)
         f.radGrpAndSubgroup.Checked = True
-        f.chkMatrix.Checked = False
+        f.chkMatrix.Checked = True
         Using d As New Dialogs()
             Click(f.btnImportGroups)
         End Using
         Assert.Equal({"G1|Garden"}, StoreData.Rows(dir & "/pbs.mdb", "SELECT Code, Name FROM [Group]").Select(Function(r) r(0) & "|" & r(1)))
         Assert.Equal({"HOSE|Hoses"}, StoreData.Rows(dir & "/pbs.mdb", "SELECT Code, Name FROM SubGroup").Select(Function(r) r(0) & "|" & r(1)))
+        Assert.Equal({"HOSE10|HOSE|B"}, StoreData.Rows(dir & "/pbs.mdb", "SELECT SubGroup, [Group], Disc FROM CustPrce WHERE CustCode = 'ABMATRIX'").Select(Function(r) r(0) & "|" & r(1) & "|" & r(2)))
         f.Close()
     End Sub
+    ' Runs the report the option picks and returns what the viewer shows.
+    Private Shared Function Report(f As DorvaVex.DorvaVex, opt As RadioButton) As String
+        opt.Checked = True
+        Using d As New Dialogs()
+            Click(f.btnReport)
+            Assert.Empty(d.Texts)
+        End Using
+        Return DorvaVex.My.MyProject.Forms.ViewRpt.ReportViewer1.Controls.OfType(Of TextBox)().First().Text
+    End Function
+
     <Fact>
     Public Sub Report_ShowsThePreferredSuppliersProductsInTheViewer()
-        Dim f = Open(SyncStore.Make())
+        Dim dir As String = SyncStore.Make()
+        DataFolder.Exec(dir & "/pbs.mdb", "UPDATE Product SET Core = True", "INSERT INTO ProdAlt (SuppProd, SuppPart, SuppCode, LastModified) VALUES ('HOSE-10', 'HOSE-9', 'AB S/S', #01/Mar/2024#)")
+        Dim f = Open(dir)
         ' The layouts sit beside the program; under test the program is the test runner.
-        Dim rdl As String = Application.StartupPath & "/ABSyncResults.rdl"
-        Dim copied As Boolean = Not IO.File.Exists(rdl)
-        If copied Then IO.File.Copy(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "ABSyncResults.rdl"), rdl)
+        Dim layouts As String() = {"ABSyncResults.rdl", "ABSyncCoreStatus.rdl", "ABSyncSuperSession.rdl"}
+        Dim copied = layouts.Where(Function(l) Not IO.File.Exists(Application.StartupPath & "/" & l)).ToList()
+        For Each l In copied
+            IO.File.Copy(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, l), Application.StartupPath & "/" & l)
+        Next
         Try
-            f.optPrefSupp.Checked = True
-            Using d As New Dialogs()
-                Click(f.btnReport)
-                Assert.Empty(d.Texts)
-            End Using
-            Dim pdf As Byte() = DorvaVex.My.MyProject.Forms.ViewRpt.ReportViewer1.LocalReport.Render("PDF", Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
-            Assert.Contains("(HOSE-10 | ", Text.Encoding.GetEncoding(1252).GetString(pdf))
+            Assert.Contains(vbLf & "HOSE-10 | ", Report(f, f.optPrefSupp))
+            ' Core lines added and removed: a union of the two halves.
+            Dim shown As String = Report(f, f.optCoreAddRem)
+            Assert.Contains(vbLf & "HOSE-10 | ", shown)
+            Assert.Contains("| No Changes | ", shown)
+            f.dtSuperseded.Value = #1/1/2024#
+            Assert.Contains(vbLf & "HOSE-10 | HOSE-9 | ", Report(f, f.radSuperSession))
         Finally
-            If copied Then IO.File.Delete(rdl)
+            For Each l In copied
+                IO.File.Delete(Application.StartupPath & "/" & l)
+            Next
         End Try
         f.Close()
     End Sub
