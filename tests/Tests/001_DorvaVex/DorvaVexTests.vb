@@ -217,7 +217,7 @@ Public Class DorvaVexTests
     End Function
 
     <Fact>
-    Public Sub Report_ShowsThePreferredSuppliersProductsInTheViewer()
+    Public Sub Reports_ShowTheirRowsInTheViewer()
         Dim dir As String = SyncStore.Make()
         DataFolder.Exec(dir & "/pbs.mdb", "UPDATE Product SET Core = True", "INSERT INTO ProdAlt (SuppProd, SuppPart, SuppCode, LastModified) VALUES ('HOSE-10', 'HOSE-9', 'AB S/S', #01/Mar/2024#)")
         Dim f = Open(dir)
