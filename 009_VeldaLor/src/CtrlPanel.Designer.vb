@@ -38,7 +38,6 @@ Partial Class CtrlPanel
         '
         Me.AutoScaleDimensions = New System.Drawing.SizeF(96.0!, 96.0!)
         Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Dpi
-        Me.AutoSize = True
         Me.ClientSize = New System.Drawing.Size(274, 174)
         Me.Controls.Add(Me.pnlCtrlPanel)
         Me.FormBorderStyle = System.Windows.Forms.FormBorderStyle.Fixed3D

@@ -34,7 +34,10 @@ Namespace VeldaLorTests
                                       If f Is Nothing OrElse acted Then Return
                                       acted = True
                                       Try
-                                          act(f.pnlCtrlPanel.Controls.OfType(Of T).First())
+                                          Dim view As T = f.pnlCtrlPanel.Controls.OfType(Of T).First()
+                                          ' what the screen shows: the whole view within its panel, the panel within the dialog
+                                          Assert.True(f.pnlCtrlPanel.ClientRectangle.Contains(view.Bounds) And f.ClientRectangle.Contains(f.pnlCtrlPanel.Bounds), view.Bounds.ToString & f.pnlCtrlPanel.Bounds.ToString)
+                                          act(view)
                                       Catch ex As Exception
                                           failed = ex
                                       End Try
