@@ -432,12 +432,6 @@ Partial Public Class Pbs2WebNew
                         StocktransRow.Item("B/O") = 0
                         Dim UnitPrice As Double = Val(neworder(22) & "") 'Customer Price
 
-                        ' Removes 10% GST from an inclusive price, e.g. 22.00 becomes 20.00. With
-                        ' a quantity of 3, Nett is then 60.00.
-                        If Not gstInc Then
-                            UnitPrice = Val((UnitPrice / 1.1) & "")
-                        End If
-
                         StocktransRow.Item("RefPrice") = UnitPrice
                         StocktransRow.Item("Disc") = "0" ' Customer Discount -- UnitDiscount
                         StocktransRow.Item("Price") = UnitPrice 'Customers price after Discount

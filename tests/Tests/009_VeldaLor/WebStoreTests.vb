@@ -78,14 +78,15 @@ Namespace VeldaLorTests
 
         <Fact>
         Public Sub NetoOrderOnFtpBecomesInvoice()
-            Dim store As String = ReportServiceHost.NewStore("insert into Product (Part, Descr, InStkQty, Price1) values ('P1', 'Oil filter', 4, 12.5)")
+            ' Web prices include GST at 10%; the store's own prices don't.
+            Dim store As String = ReportServiceHost.NewStore("insert into Product (Part, Descr, InStkQty, Price1) values ('BRK-10', 'Brake pad', 4, 60)", "update PBSInfo set GSTIncPrice = False, TaxRateG = 10")
             ' The shop's order file, fields quoted and parted by |, as the download expects it.
             Dim line = Function(l As String) """" & l.Replace("|", """|""") & """"
             Dim order As String = "N1001|T1|" & Format(Today, "dd/MM/yyyy") & "|jsmith|Jo Smith|jo@example.com|1 Main St||Perth|WA|6000|Australia|1 Main St||Perth|WA|6000|Australia|"
             File.WriteAllLines(ftpRoot & "/orders/PEACH_ORDER_00.csv", {
                 line("OrderID|TransactionID|OrderCreatedDate|BuyerID|BuyerName|BuyerEmail|Address1|Address2|City|StateOrProvince|PostalCode|Country|DelAddress1|" &
                      "DelAddress2|DelCity|DelStateOrProvince|DelPostalCode|DelCountry|ItemId|ItemName|FreightCharge|Quantity|Price|Cost|PaymentMethod|Shipping|GSTEligible"),
-                line(order & "P1|Oil filter|5|2|12.5|6|Visa|Australia Post|Y"), line(order & "W9|Wiper blade|5|1|9.5|4|Visa|Australia Post|Y")})
+                line(order & "BRK-10|Brake pad|8|1|66|30|Visa|Australia Post|Y"), line(order & "FLT-22|Oil filter|8|2|16.50|6|Visa|Australia Post|Y")})
             Dim screen = OpenScreen(store)
             screen.cboOrderDef.SelectedItem = "Neto"
             screen.txtOrderImportLocation.Text = Directory.CreateDirectory(work & "/orders").FullName
@@ -93,14 +94,14 @@ Namespace VeldaLorTests
             screen.FindForm().Close()
             Assert.Empty(Directory.GetFiles(ftpRoot & "/orders"))
             Dim db = New Microsoft.Office.Interop.Access.Dao.DBEngine().OpenDatabase(store & "/pbo.mdb")
-            Dim rs = db.OpenRecordset("select Stktrans.Part from Pbstrans inner join Stktrans on Pbstrans.ID = Stktrans.ID where Pbstrans.OrderNo = 'N1001' order by Stktrans.Part")
-            Dim parts As New List(Of String)
+            Dim rs = db.OpenRecordset("select Stktrans.Part, Pbstrans.Total from Pbstrans inner join Stktrans on Pbstrans.ID = Stktrans.ID where Pbstrans.OrderNo = 'N1001' order by Stktrans.Part")
+            Dim lines As New List(Of String)
             Do Until rs.EOF
-                parts.Add(rs.Fields("Part").Value)
+                lines.Add(rs.Fields("Part").Value & " " & rs.Fields("Total").Value)
                 rs.MoveNext()
             Loop
             db.Close()
-            Assert.Equal({"P1", "W9"}, parts)
+            Assert.Equal({"BRK-10 107", "FLT-22 107"}, lines) ' 66 + 2 x 16.50 + freight 8, GST included
         End Sub
     End Class
 End Namespace
