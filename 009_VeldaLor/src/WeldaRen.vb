@@ -372,7 +372,7 @@ Public Class WeldaRen
         If RetCode > 0 Then  '' Authorisation has taken place...SEND data\doc
             Dim arr As String = ErrRemark.Split("<")(1)
             arr = Mid(ErrRemark, InStr(ErrRemark, "Global=", CompareMethod.Text), InStr(ErrRemark, "</AuthCode", CompareMethod.Text))
-            arr = Mid(arr, 1, InStr(arr, "</AuthCode", CompareMethod.Text))
+            arr = Mid(arr, 1, InStr(arr, "</AuthCode", CompareMethod.Text) - 1)
             ' UID of the first row is the header transaction that gets the auth code. Zero means
             ' there is no usable header, so nothing is stored or posted.
             Dim posNo As Integer = Val(ds.Tables(0).Rows(0)("UID") & "")   ' TransPOSNumber to save auth code to

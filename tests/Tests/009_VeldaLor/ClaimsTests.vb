@@ -22,7 +22,7 @@ Namespace VeldaLorTests
                 "insert into Pbstrans (ID, CustCode, Billto, TrnType, Total, DueDate, Salesman, Freight, OrderNo, Name, Area) values ('IE100', 'C1', 'C1', 'IE', 67, Date(), 'AB', 10, 'PO7', 'Jo Smith', 'A1')",
                 "insert into Stktrans (ID, Part, [Desc], Supp, TaxPrice) values ('IE100', 'P-1', 'Filter', 2, 22)", "insert into Stktrans (ID, Part, [Desc], Supp, TaxPrice) values ('IE100', 'P-2', 'Belt', 1, 12)")
             File.WriteAllText(store & "/pbs2cap.ini", "http://" & WebHost.Address & "/weldaren/WeldaRenViaWS.asmx" & vbCrLf & "SUP9")
-            GlobalSettings.mToken = WebHost.ServerToken()
+            app.processFunction("storetoken", WebHost.ServerToken())
             Return store
         End Function
 
@@ -50,7 +50,7 @@ Namespace VeldaLorTests
             Using d As New Dialogs()
                 Assert.Equal("Approved", app.processFunction("weldarenprocess", store & "~False~" & WebHost.Address & "~IE100~1~") & String.Concat(d.Texts))
             End Using
-            Assert.StartsWith("WeldaRenAuth=WR", JobDescription(store))
+            Assert.Matches("^WeldaRenAuth=WR\d+$", JobDescription(store))
         End Sub
 
         ' A member without an ID is refused: the screen closes on the error and nothing is kept.
