@@ -921,7 +921,7 @@ Public Class Optimise
                          End Try
                      End Function)
         Await t
-        ChangeText(lblStatus, "Analysis file finished...")
+        DataCallResult("Analysis file finished...")
     End Sub
 
 

@@ -5,6 +5,14 @@ Namespace VeldaLorTests
     ' Excel import into PBS tables from its screen (PBSImportPanel, as the bridge's pbsimport opens it).
     <Collection("VeldaLor screens")>
     Public Class ImportTests
+        Implements IClassFixture(Of ShellFixture)
+
+        Private ReadOnly app As PeachAppCtrl
+
+        Public Sub New(fixture As ShellFixture)
+            app = fixture.App
+        End Sub
+
         <Fact>
         Public Sub ThreeRowSpreadsheetImportsIntoProduct()
             Dim store As String = ReportServiceHost.NewStore("update Info set Name='Acme Parts', PbsDate=#10/Mar/2026#")
@@ -19,7 +27,7 @@ Namespace VeldaLorTests
             Next
             ef.Save(sheet)
 
-            GlobalSettings.mToken = WebHost.ServerToken()
+            app.processFunction("storetoken", WebHost.ServerToken())
             Dim panel As New PBSImportPanel
             panel.readCommand({"pbsimport", store, WebHost.Address, "", "joe"})
             panel.Show()

@@ -4,10 +4,17 @@ Namespace VeldaLorTests
     ' The control panel's Optimise screen on a made-up data folder, through the local web host.
     <Collection("VeldaLor screens")>
     Public Class OptimiseTests
+        Implements IClassFixture(Of ShellFixture)
+
+        Private ReadOnly app As PeachAppCtrl
+
+        Public Sub New(fixture As ShellFixture)
+            app = fixture.App
+        End Sub
 
         ' The view placed on a form for the data folder, signed in and connected to the web host.
-        Private Shared Function Connected(dir As String) As Optimise
-            GlobalSettings.mToken = WebHost.ServerToken()
+        Private Function Connected(dir As String) As Optimise
+            app.processFunction("storetoken", WebHost.ServerToken())
             Dim opt As New Optimise With {.serverIP = WebHost.Address, .DBLocation = dir}
             Dim f As New Form With {.ClientSize = opt.Size}
             f.Controls.Add(opt)
@@ -26,12 +33,20 @@ Namespace VeldaLorTests
             Assert.Equal("", opt.lblStatus.Text)
             opt.cmbFileHistory.SelectedIndex = 4 ' File 24+ Month History: before 15/Jun/2022
             opt.txtPassWord.Text = "pbsadmin"
-            Using d As New Dialogs()
-                opt.cmdRebuild.PerformClick()
-                ' the view shows "Completed..." once the rebuild and its analysis file are done; an error comes as a second box
-                Dialogs.Until(Function() opt.lblStatus.Text = "Completed..." OrElse d.Texts.Count > 1, 120)
-                Assert.True(opt.lblStatus.Text = "Completed...", opt.lblStatus.Text & String.Join("|", d.Texts))
-            End Using
+            ' The analysis step reads the workstation's c:\pbsvb\optimise\ of the current folder, laid out as README says: here the store's folder.
+            Dim start As String = Environment.CurrentDirectory
+            Environment.CurrentDirectory = dir
+            IO.Directory.CreateDirectory("c:\pbsvb\optimise\")
+            Try
+                Using d As New Dialogs()
+                    opt.cmdRebuild.PerformClick()
+                    ' the view ends on "Completed..." and its Close button once the rebuild and its analysis step are done; an error comes as a second box
+                    Dialogs.Until(Function() opt.cmdRebuild.Text = "Close" OrElse d.Texts.Count > 1, 120)
+                    Assert.True(opt.lblStatus.Text = "Completed..." And opt.cmdRebuild.Text = "Close", opt.lblStatus.Text & String.Join("|", d.Texts))
+                End Using
+            Finally
+                Environment.CurrentDirectory = start
+            End Try
             Assert.Equal("P1", CStr(StoreData.Rows(dir & "/pbs.mdb", "SELECT Part FROM Product")(0)(0)))
             Assert.Equal("G1", CStr(StoreData.Rows(dir & "/pbs.mdb", "SELECT GLCode FROM GLTrn")(0)(0)))
             Assert.Equal({"IE2"}, StoreData.Rows(dir & "/pbs.mdb", "SELECT ID FROM Pbstrans").Select(Function(r) CStr(r(0))))
