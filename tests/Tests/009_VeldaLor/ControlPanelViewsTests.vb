@@ -137,6 +137,8 @@ Namespace VeldaLorTests
             Assert.Equal(File.ReadAllBytes(store & "/pbs.mdb"), copy)
         End Sub
 
+        ' The transfers go to the settings FileUploadUrl/FileDownloadUrl as the program has them: the web host on its default port
+        ' 8080 (in the test runner's application domain Mono reads no .config file for them); the dates come in the runner's en-AU.
         <Fact>
         Public Sub RemoteFileManagerUploadsAndDownloadsThroughTheWebHost()
             Dim local As String = Path.Combine(Path.GetTempPath(), "rfm-" & Guid.NewGuid.ToString("N"))
@@ -145,10 +147,6 @@ Namespace VeldaLorTests
             Directory.CreateDirectory(served)
             Dim name As String = "spec-" & Guid.NewGuid.ToString("N") & ".txt"
             File.WriteAllText(Path.Combine(local, name), "torque 40Nm")
-            VeldaLor.My.MySettings.Default("FileUploadUrl") = "http://" & WebHost.Address & "/peachonline/peachonlineserver.aspx"
-            VeldaLor.My.MySettings.Default("FileDownloadUrl") = VeldaLor.My.MySettings.Default("FileUploadUrl")
-            Dim culture = Threading.Thread.CurrentThread.CurrentCulture
-            Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-AU") ' the server's dates, as its users' machines read them
             Try
                 Bridge(Of RemoteFileManager)("remotefilemanager", Sub(rfm)
                                                                       rfm.btnConnect.PerformClick()
@@ -167,7 +165,6 @@ Namespace VeldaLorTests
                                                                       Assert.True(Dialogs.Until(Function() File.Exists(Path.Combine(local, name))))
                                                                   End Sub)
             Finally
-                Threading.Thread.CurrentThread.CurrentCulture = culture
                 File.Delete(Path.Combine(served, name))
             End Try
             Assert.Equal("torque 40Nm", File.ReadAllText(Path.Combine(local, name)))

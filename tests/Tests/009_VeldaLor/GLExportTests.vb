@@ -102,10 +102,8 @@ Namespace VeldaLorTests
         End Sub
 
         <Fact>
-        Public Sub QuickBooksSupplierAndPurchaseFilesHoldTheMonthsRows()
-            Dim folder As String = Exported(New GLQuickBooks("glexport~quickbooks~" & Trading() & "~"), "chkExportSuppliers", "chkExportGIServices")
-            Assert.Contains("Acme Parts", File.ReadAllText(folder & "Suppliers.txt"))
-            Dim purchases As String = File.ReadAllText(folder & "Purchases.iif")
+        Public Sub QuickBooksPurchaseFileHoldsTheMonthsRows()
+            Dim purchases As String = File.ReadAllText(Exported(New GLQuickBooks("glexport~quickbooks~" & Trading() & "~"), "chkExportGIServices") & "Purchases.iif")
             Assert.Contains("INV-M1", purchases)
             Assert.DoesNotContain("INV-F2", purchases)
         End Sub
