@@ -52,6 +52,9 @@ start() {
     apps="$apps${apps:+,}$vpath:$site"
     first=${first:-$site}
   done
+  # one installed server keeps one report snapshot: 013 (DBVersion12.ini) opens ./reports/12/peachrpt.mdb, 008 its Reports/peachrpt.mdb
+  mkdir -p "$RUN/sites/peachonline/reports/12"
+  ln -sfn "$RUN/sites/peachreport/Reports/peachrpt.mdb" "$RUN/sites/peachonline/reports/12/peachrpt.mdb"
   # 001 downloads http://{HostIP}/peachonline/data/peachpro.zip from the sync server's data folder
   ln -sfn "$ROOT/stubs/SyncServer/data" "$RUN/sites/peachonline/data"
   cat > "$RUN/nginx/nginx.conf" <<CONF

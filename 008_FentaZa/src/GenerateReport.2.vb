@@ -31,11 +31,14 @@ Partial Public Class GenerateReport
             Dim rpt As New Microsoft.Reporting.WebForms.LocalReport
             Dim sw As New Stopwatch
             sw.Start()
+            ' A layout named with its folder (the desktop's store folder) is read from there.
+            Dim rptFolder As String = basedir + "Reports/"
+            If InStr(rptFile, "\") > 0 Then rptFolder = Mid(rptFile, 1, InStrRev(rptFile, "\")) : rptFile = Mid(rptFile, InStrRev(rptFile, "\") + 1)
             rptFile = LCase(rptFile)
             If InStr(rptFile, ".rdl", CompareMethod.Text) > 0 Then
-                xmldoc.Load(basedir + "Reports/" & rptFile)
+                xmldoc.LoadXml(IO.File.ReadAllText(rptFolder & rptFile))
             Else
-                xmldoc.Load(basedir + "Reports/" & rptFile & ".rdl")
+                xmldoc.LoadXml(IO.File.ReadAllText(rptFolder & rptFile & ".rdl"))
             End If
             If InStr(WhereSQL, "prodcsgn.area", CompareMethod.Text) > 0 Or InStr(WhereSQL, "pbstrans.area", CompareMethod.Text) > 0 Or InStr(WhereSQL, "stktrans.area", CompareMethod.Text) > 0 Then
                 areaCriteria = True

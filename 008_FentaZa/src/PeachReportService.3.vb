@@ -34,7 +34,7 @@ Partial Public Class PeachReportService
             Dim ds As DataSet, dx As String
             ds = New DataSet
             Dim sql As String = "Select ABADescription, ABABankcode, ABABank, ABABranch,ABAUserID, ABAUserName, ABARemitter from GLInfo"
-            Dim tURL As String = "f=getpbsdatadx&sql=" & sql & "&lcn=" & lcn & "&db=velvatix.mdb&maxrec=&typData=true" & "&serverIP="
+            Dim tURL As String = "f=getpbsdatadx&sql=" & sql & "&lcn=" & lcn & "&db=pbs.mdb&maxrec=&typData=true" & "&serverIP="
             ds = NetObj.GetServerData(ServerIP, tURL)
             If Mid(ds.DataSetName, 1, 1) = "!" Then db = ds.DataSetName : GoTo checkFileCondition
             Dim dr1 As DataRow = ds.Tables(0).Rows(0)

@@ -17,8 +17,19 @@ Public Class HostForm
         For Each folder In {VeldaLor.GlobalSettings.storeFolder, VeldaLor.GlobalSettings.exportFolder, VeldaLor.GlobalSettings.uploadFolder, VeldaLor.GlobalSettings.chromeCacheLocation}
             Directory.CreateDirectory(folder)
         Next
+        placeLayouts()
         File.WriteAllText(VeldaLor.GlobalSettings.storeFolder & "\v12url.ini", "http://" & My.Settings.WebHost & "/v12/mdimenu.aspx" & vbCrLf)
         startApp()
+    End Sub
+
+    ''' <summary>
+    ''' The report layouts shipped beside the program that the store folder lacks are placed there, as an installer
+    ''' would; the store's own copies stay.
+    ''' </summary>
+    Public Shared Sub placeLayouts()
+        For Each rdl In Directory.GetFiles(AppDomain.CurrentDomain.BaseDirectory, "*.rdl")
+            If Not File.Exists(VeldaLor.GlobalSettings.storeFolder & "\" & Path.GetFileName(rdl)) Then File.Copy(rdl, VeldaLor.GlobalSettings.storeFolder & "\" & Path.GetFileName(rdl))
+        Next
     End Sub
 
     Private Sub startApp()

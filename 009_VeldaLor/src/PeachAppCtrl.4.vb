@@ -339,7 +339,7 @@ Partial Public Class PeachAppCtrl
     Sub checkWhichPreviewMethodToUse()
         Dim dllVer As String
         Dim oMsg As String, iReply As MsgBoxResult
-        Dim pathname As String = Application.StartupPath & "\PdfPrintingNet.dll"
+        Dim pathname As String = Application.StartupPath & "/PdfPrintingNet.dll"
 
 
         If File.Exists(pathname) = True Then
@@ -593,6 +593,7 @@ Partial Public Class PeachAppCtrl
         For Each ff As Form In Application.OpenForms
 
             Dim frmFocus As Form = ff
+            If frmFocus.ActiveControl Is Nothing Then Continue For
             lastForm = frmFocus.ActiveControl.ToString
 
             If InStr(lastForm, "pbsimport") > 0 Then

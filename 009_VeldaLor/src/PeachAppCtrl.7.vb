@@ -223,6 +223,7 @@ Partial Public Class PeachAppCtrl
         ' If a floating tab window is already open, it gets focus instead of a new one being
         ' opened.
         For Each frm As Form In Application.OpenForms
+            If frm.ActiveControl Is Nothing Then Continue For
             Dim s As String = frm.ActiveControl.ToString
             If InStr(s, "FloatingTab", CompareMethod.Text) > 0 Then
                 Application.OpenForms.Item(frm.Name).Focus()

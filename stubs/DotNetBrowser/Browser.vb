@@ -74,6 +74,8 @@ Namespace DotNetBrowser
         Public ReadOnly Property CacheStorage As CacheStorage
         Public Event FinishLoadingFrameEvent As FinishLoadingFrameHandler
         Public Event PageLoaded As EventHandler
+        ''' <summary>The view showing this browser's pages.</summary>
+        Friend View As Control
 
         Friend Sub New(ByVal context As BrowserContext)
             Me.context = context
@@ -82,18 +84,30 @@ Namespace DotNetBrowser
             _CacheStorage = New CacheStorage(dir)
         End Sub
 
-        ''' <summary>Fetches the page; a failed fetch shows an error page, as a browser does, and the load still finishes.</summary>
+        ''' <summary>
+        ''' Starts the load and returns, as a browser engine does: the page is fetched on the engine's own thread, which
+        ''' raises the load events once the page has been shown in its view (its window made). A failed fetch shows an
+        ''' error page, as a browser does, and the load still finishes.
+        ''' </summary>
         Public Sub LoadURL(ByVal url As String)
             Me.URL = url
-            Try
-                Using wc As New WebClient
-                    HTML = wc.DownloadString(url)
-                End Using
-            Catch ex As Exception
-                HTML = "<html><body>" & url & ": " & ex.Message & "</body></html>"
-            End Try
-            RaiseEvent PageLoaded(Me, EventArgs.Empty)
-            RaiseEvent FinishLoadingFrameEvent(Me, New FinishLoadingEventArgs(Me, url, True))
+            Dim load As New Threading.Thread(
+                Sub()
+                    Try
+                        Using wc As New WebClient
+                            HTML = wc.DownloadString(url)
+                        End Using
+                    Catch ex As Exception
+                        HTML = "<html><body>" & url & ": " & ex.Message & "</body></html>"
+                    End Try
+                    For i As Integer = 1 To 200
+                        If View Is Nothing OrElse View.IsHandleCreated OrElse View.IsDisposed Then Exit For
+                        Threading.Thread.Sleep(50)
+                    Next
+                    RaiseEvent PageLoaded(Me, EventArgs.Empty)
+                    RaiseEvent FinishLoadingFrameEvent(Me, New FinishLoadingEventArgs(Me, url, True))
+                End Sub) With {.IsBackground = True}
+            load.Start()
         End Sub
 
         ''' <summary>"window" gives the window object; any other script has no engine to run it and gives null.</summary>
@@ -192,6 +206,7 @@ Namespace DotNetBrowser.WinForms
         Public Sub New(ByVal browser As Browser)
             _Browser = browser
             BackColor = Color.White
+            browser.View = Me
             AddHandler browser.PageLoaded, Sub() If IsHandleCreated Then BeginInvoke(New MethodInvoker(AddressOf Invalidate)) Else Invalidate()
         End Sub
         Protected Overrides Sub OnPaint(ByVal e As PaintEventArgs)

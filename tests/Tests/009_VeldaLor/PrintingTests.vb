@@ -21,9 +21,10 @@ Namespace VeldaLorTests
             Environment.SetEnvironmentVariable("PDFPRINT_OUT", printed)
         End Sub
 
+        ' Waits for the printer's files and for the print job to end (its status cleared), so no job outlives the test.
         Private Function PrintedText(printer As String) As String
             For i As Integer = 1 To 100
-                If Directory.Exists(Path.Combine(printed, printer)) AndAlso Directory.GetFiles(Path.Combine(printed, printer)).Length > 0 Then Exit For
+                If Directory.Exists(Path.Combine(printed, printer)) AndAlso Directory.GetFiles(Path.Combine(printed, printer)).Length > 0 AndAlso app.lblStatus.Text = "" Then Exit For
                 Threading.Thread.Sleep(100)
                 Application.DoEvents()
             Next
@@ -50,7 +51,6 @@ Namespace VeldaLorTests
 
         <Fact>
         Public Sub StatementPrintsCustomerRows()
-            File.Copy(ReportServiceHost.Root & "/008_FentaZa/src/site/Reports/c_stmt.rdl", GlobalSettings.storeFolder & "\c_stmt.rdl", True)
             Dim r As String = app.processFunction("statement", "Office~c_stmt.rdl~C1~**Print Statement**~" & store & "~False~True~False~False~~~~~Jo Smith~~~~~~~0~False~~~False~")
             Assert.Equal("Success", r)
             Dim pdf As String = PrintedText("Office")
@@ -60,7 +60,6 @@ Namespace VeldaLorTests
 
         <Fact>
         Public Sub LabelsPrintProductRows()
-            File.Copy(ReportServiceHost.Root & "/013_PeachOnlineServer/src/site/PeachReports/Product.rdl", GlobalSettings.storeFolder & "\Product.rdl", True)
             SignIn()
             Assert.Equal("", app.processFunction("printlabel", store & "~product~Labels~Product.rdl~P1^2|P2^1~False~False~30^100^203~" & WebHost.Address))
             Dim pdf As String = PrintedText("Labels")
@@ -91,15 +90,17 @@ Namespace VeldaLorTests
             Assert.False(File.Exists(GlobalSettings.storeFolder & "\P_Own.rdl"))
         End Sub
 
+        ' As the v12 page keeps the till's snapshot: through the server's RPC page (013), in its report database.
+        Private Sub StoreSnapshot(desc As String, reportText As String)
+            SignIn()
+            Assert.Equal("Success", NetObj.GetServerDataDX(WebHost.Address, "f=updatesql&sql=insert into Store ([desc], ReportText) values ('" & desc & "', '" & reportText & "')&lcn=./reports&db=peachrpt.mdb"))
+        End Sub
+
         <Fact>
         Public Sub CashDrawerOpensOnPosPrinter()
-            Dim reports As String = AppDomain.CurrentDomain.BaseDirectory & "reports"
-            Directory.CreateDirectory(reports)
-            File.Copy(store & "/reports/peachrpt.mdb", reports & "/peachrpt.mdb", True)
-            ReportServiceHost.Exec(reports & "/peachrpt.mdb", "insert into Store ([desc], ReportText) values ('CD', '1_Drawer|1_Open')")
-            File.Copy(ReportServiceHost.Root & "/008_FentaZa/src/site/Reports/cashdrawer.rdl", GlobalSettings.storeFolder & "\cashdrawer.rdl", True)
+            StoreSnapshot("CD", "1_Drawer|1_Open")
             File.WriteAllText(GlobalSettings.storeFolder & "\pbsprint.ini", "POS|Receipt|Till")
-            Assert.Equal("Success", app.processFunction("opencashdrawer", "~cashdrawer.rdl"))
+            Assert.Equal("Success", app.processFunction("opencashdrawer", WebHost.Address & "~cashdrawer.rdl"))
             File.Delete(GlobalSettings.storeFolder & "\pbsprint.ini")
             Assert.Contains("Open", PrintedText("Till"))
         End Sub
@@ -108,7 +109,6 @@ Namespace VeldaLorTests
         Public Sub CollectionsDiaryListsDueCustomers()
             ReportServiceHost.Exec(store & "/pbs.mdb", "insert into Collect (collcust, colldate, collnote, collaction, colldone) values ('C1', #01/Mar/2026#, 'Call about invoice 1001', #12/Mar/2026#, False)")
             File.Delete(GlobalSettings.exportFolder & "\diary.pdf")
-            File.Copy(ReportServiceHost.Root & "/008_FentaZa/src/site/Reports/colldiary.rdl", GlobalSettings.storeFolder & "\colldiary.rdl", True)
             ' The viewer's update question that follows the preview is answered No.
             Dim answer As Timer = AnswerBoxes()
             Assert.Equal("Success", app.processFunction("opencollectiondiary", "diary~2026-03-01~2026-03-31~Due in March~" & store & "~"))
@@ -121,7 +121,6 @@ Namespace VeldaLorTests
         <Fact>
         Public Sub AbaFileHoldsThePayments()
             ReportServiceHost.Exec(store & "/pbs.mdb", "update GLInfo set ABABankcode = 'NAB', ABABank = '083-001', ABABranch = '123456789', ABAUserID = '301500', ABAUserName = 'Acme Parts', ABADescription = 'SUPPLIERS', ABARemitter = 'ACME'")
-            File.Copy(store & "/pbs.mdb", store & "/velvatix.mdb", True)
             File.Delete(GlobalSettings.exportFolder & "/pay.aba")
             SignIn()
             Dim payments As String = "1^_SuppBSB^_SuppBranch^_SuppAmount^_SuppPayee^_ChequeNo^|1^_062-000^_12345678^_150.25^_Supplies Ltd^_CHQ1"
@@ -162,13 +161,10 @@ Namespace VeldaLorTests
             Assert.Contains("0400000001:SUCCESS", app.processFunction("sendsms", ReportServiceHost.Alpha(sms)))
         End Sub
 
-        ' A transaction layout in its plainest form: the invoice header, then its customer (filtered by the header's code).
-        Private Const InvoiceRdl As String = "<Report><DataSets><DataSet Name=""pbstrans""><Query><DataSourceName>pbs</DataSourceName><CommandText>select id, custcode, total from pbstrans</CommandText></Query></DataSet>" &
-            "<DataSet Name=""customer""><Query><DataSourceName>pbs</DataSourceName><CommandText>select custcode, name from customer</CommandText></Query></DataSet></DataSets><PageHeight>11in</PageHeight><PageWidth>8in</PageWidth></Report>"
-
-        ' Invoice IE1 of the store, where its BusInfo.Activated999 keeps the transactions: pbo.mdb.
+        ' Invoice IE1 of the store and its line, where its BusInfo.Activated999 keeps the transactions: pbo.mdb.
         Private Sub InvoiceInPbo()
-            ReportServiceHost.Exec(store & "/pbo.mdb", "insert into Pbstrans (ID, CustCode, Billto, DueDate, InvNo, Total, UnPaid, TrnType, PmtMethod) values ('IE1', 'C1', 'C1', #05/Mar/2026#, '1001', 150, 150, 'IE', '1')")
+            ReportServiceHost.Exec(store & "/pbo.mdb", "insert into Pbstrans (ID, CustCode, Billto, DueDate, InvNo, Total, UnPaid, TrnType, PmtMethod) values ('IE1', 'C1', 'C1', #05/Mar/2026#, '1001', 150, 150, 'IE', '1')",
+                                   "insert into Stktrans (ID, Lne, Part, Supp, PreTaxPrice) values ('IE1', 1, 'P1', 12, 12.5)")
         End Sub
 
         ' The cells of a workbook's first sheet, row by row.
@@ -180,55 +176,60 @@ Namespace VeldaLorTests
         <Fact>
         Public Sub PrintTransPrintsTheInvoiceAndItsCustomer()
             InvoiceInPbo()
-            File.WriteAllText(GlobalSettings.storeFolder & "\inv.rdl", InvoiceRdl)
             SignIn()
-            Assert.Equal("", app.processFunction("printtrans", "Office copy~" & store & "~IE1~inv~False~Office~1~" & WebHost.Address))
+            Assert.Equal("", app.processFunction("printtrans", "Office copy~" & store & "~IE1~invoice~False~Office~1~" & WebHost.Address))
             Dim pdf As String = PrintedText("Office")
-            Assert.Contains("IE1 | C1 | 150", pdf)
             Assert.Contains("C1 | Jo Smith", pdf)
+            Assert.Contains("IE1 | P1 | 12 | 12.5", pdf)
         End Sub
 
         <Fact>
-        Public Sub PrintTransPreviewWritesThePdf()
+        Public Sub PrintTransPreviewShowsThePdfInTheViewer()
             InvoiceInPbo()
-            File.WriteAllText(GlobalSettings.storeFolder & "\inv.rdl", InvoiceRdl)
-            File.Delete(GlobalSettings.exportFolder & "\IE1.pdf")
-            SignIn()
+            ' The viewer library stands beside the program; under test the program is the test runner.
+            Dim viewerDll As String = Application.StartupPath & "/PdfPrintingNet.dll"
+            Dim copied As Boolean = Not File.Exists(viewerDll)
+            If copied Then File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "PdfPrintingNet.dll"), viewerDll)
             Dim answer As Timer = AnswerBoxes()
-            Assert.Equal("", app.processFunction("printtrans", "~" & store & "~IE1~inv.rdl~True~~1~" & WebHost.Address))
-            answer.Stop()
-            Assert.Contains("C1 | Jo Smith", File.ReadAllText(GlobalSettings.exportFolder & "\IE1.pdf"))
+            Try
+                SignIn()
+                Assert.Equal("", app.processFunction("printtrans", "~" & store & "~IE1~invoice.rdl~True~~1~" & WebHost.Address))
+                Assert.Empty(boxes)
+                Dim viewer As RptView = Application.OpenForms.Cast(Of Form).SelectMany(Function(f) f.Controls.OfType(Of RptView)).Last()
+                viewer.ParentForm.Close()
+                Assert.Contains("C1 | Jo Smith", viewer.PdfViewer1.Text)
+            Finally
+                answer.Stop()
+                If copied Then File.Delete(viewerDll)
+            End Try
         End Sub
 
         <Fact>
         Public Sub CreateRdlPdfWritesTheTransactionIntoTheExportFolder()
             InvoiceInPbo()
-            File.WriteAllText(GlobalSettings.storeFolder & "\inv.rdl", InvoiceRdl)
             Dim answer As Timer = AnswerBoxes()
-            Assert.Equal(GlobalSettings.exportFolder & "/IE1.pdf", app.processFunction("createrdlpdf", "inv.rdl~IE1~C1~" & store & "~~"))
+            Assert.Equal(GlobalSettings.exportFolder & "/IE1.pdf", app.processFunction("createrdlpdf", "invoice.rdl~IE1~C1~" & store & "~~"))
             answer.Stop()
-            Assert.Contains("IE1 | C1 | 150", File.ReadAllText(GlobalSettings.exportFolder & "/IE1.pdf"))
+            Assert.Contains("IE1 | C1 | 1001", File.ReadAllText(GlobalSettings.exportFolder & "/IE1.pdf"))
         End Sub
 
         <Fact>
         Public Sub CartonLabelsPrintOneLabelACarton()
             InvoiceInPbo()
-            File.WriteAllText(GlobalSettings.storeFolder & "\carton.rdl", "<Report><DataSets><DataSet Name=""pbstrans""><Query><DataSourceName>pbs</DataSourceName><CommandText>select id, custcode from pbstrans</CommandText></Query></DataSet></DataSets><PageHeight>4in</PageHeight><PageWidth>6in</PageWidth></Report>")
             SignIn()
-            Assert.Equal("", app.processFunction("printcartonlabel", store & "~Cartons~carton.rdl~IE1~2~" & WebHost.Address))
+            Assert.Equal("", app.processFunction("printcartonlabel", store & "~Cartons~cartonlabel.rdl~IE1~2~" & WebHost.Address))
             Dim pdf As String = PrintedText("Cartons")
-            Assert.Contains("IE1 | C1 | 1 | 2", pdf)
-            Assert.Contains("IE1 | C1 | 2 | 2", pdf)
+            Assert.Contains(" | 1 | 2", pdf)
+            Assert.Contains(" | 2 | 2", pdf)
         End Sub
 
         <Fact>
         Public Sub PrintReportPreviewsTheFilteredRows()
             InvoiceInPbo()
-            Directory.CreateDirectory(AppDomain.CurrentDomain.BaseDirectory & "Reports")
-            For Each f In {AppDomain.CurrentDomain.BaseDirectory & "Reports/salesreport.rdl", GlobalSettings.storeFolder & "\salesreport.rdl"}
-                File.Copy(ReportServiceHost.Root & "/008_FentaZa/src/site/Reports/salesreport.rdl", f, True)
-            Next
+            Dim answer As Timer = AnswerBoxes()
             app.processFunction("printreport", "salesreport.rdl~ where pbstrans.id = 'IE1'~" & store & "~1~~~false~false~")
+            answer.Stop()
+            Assert.Empty(boxes)
             Dim viewer As PrintReport = Application.OpenForms.OfType(Of PrintReport).Last()
             Dim rv = viewer.Controls.OfType(Of Microsoft.Reporting.WinForms.ReportViewer).Single()
             Dim pdf As String = Text.Encoding.GetEncoding(1252).GetString(rv.LocalReport.Render("PDF", "", Nothing, Nothing, Nothing, Nothing, Nothing))
@@ -268,17 +269,11 @@ Namespace VeldaLorTests
 
         <Fact>
         Public Sub TradingAndPosSummariesPreviewTheTillsSnapshot()
-            Dim reports As String = AppDomain.CurrentDomain.BaseDirectory & "reports"
-            Directory.CreateDirectory(reports)
-            File.Copy(store & "/reports/peachrpt.mdb", reports & "/peachrpt.mdb", True)
-            For Each f In {"t_trdsum.rdl", "possum.rdl"}
-                File.Copy(ReportServiceHost.Root & "/008_FentaZa/src/site/Reports/" & f, GlobalSettings.storeFolder & "\" & f, True)
-            Next
             Dim answer As Timer = AnswerBoxes()
-            ReportServiceHost.Exec(reports & "/peachrpt.mdb", "insert into Store (ReportText) values ('info_ReportTxt|x_Trading day?!stats_sales_gp|x_1500_300!graph_dtemth_dteyr_value|x_3_2026_1500')")
-            Assert.Equal("Success", app.processFunction("printtradingsummary", "~Sales by month~t_trdsum.rdl"))
-            ReportServiceHost.Exec(reports & "/peachrpt.mdb", "insert into Store (ReportText) values ('info_ReportTxt|x_POS day!stats_sales_pmtArray|x_120_C;Cash;100;20;120')")
-            Assert.Equal("Success", app.processFunction("printpossummary", "~possum.rdl"))
+            StoreSnapshot("TS", "info_ReportTxt|x_Trading day?!stats_sales_gp|x_1500_300!graph_dtemth_dteyr_value|x_3_2026_1500")
+            Assert.Equal("Success", app.processFunction("printtradingsummary", WebHost.Address & "~Sales by month~t_trdsum.rdl"))
+            StoreSnapshot("PS", "info_ReportTxt|x_POS day!stats_sales_pmtArray|x_120_C;Cash;100;20;120")
+            Assert.Equal("Success", app.processFunction("printpossummary", WebHost.Address & "~possum.rdl"))
             answer.Stop()
             Assert.Contains("(Trading day)", File.ReadAllText(GlobalSettings.exportFolder & "\t_trdsum.pdf"))
             Assert.Contains("Cash | 100 | 20 | 120", File.ReadAllText(GlobalSettings.exportFolder & "\possum.pdf"))
@@ -288,7 +283,6 @@ Namespace VeldaLorTests
         Public Sub CollectionsReportListsTheOpenNotes()
             ReportServiceHost.Exec(store & "/pbs.mdb", "insert into Collect (collcust, colldate, collnote, collaction, colldone) values ('C1', #01/Mar/2026#, 'Promised to pay Friday', #12/Mar/2026#, False)")
             File.Delete(GlobalSettings.exportFolder & "\overdue.pdf")
-            File.Copy(ReportServiceHost.Root & "/008_FentaZa/src/site/Reports/collreport.rdl", GlobalSettings.storeFolder & "\collreport.rdl", True)
             Dim answer As Timer = AnswerBoxes()
             Assert.Equal("Success", app.processFunction("opencollectionsreport", "overdue~all~Overdue accounts~" & store & "~"))
             answer.Stop()

@@ -2,7 +2,7 @@ Imports System.IO
 Imports VeldaLor
 
 Namespace VeldaLorTests
-    ' PeachAppCtrl placed on a form as the host places it (its folders made beforehand, as the host does).
+    ' PeachAppCtrl placed on a form as the host places it (its folders made and its layouts placed beforehand, as the host does).
     Public Class ShellFixture
         Implements IDisposable
 
@@ -19,6 +19,7 @@ Namespace VeldaLorTests
             For Each folder In {GlobalSettings.storeFolder, GlobalSettings.exportFolder, GlobalSettings.uploadFolder, GlobalSettings.chromeCacheLocation}
                 Directory.CreateDirectory(folder)
             Next
+            VeldaLorHost.HostForm.placeLayouts()
             App = New PeachAppCtrl With {.Dock = DockStyle.Fill}
             AddHandler App.AppEvent, Sub(s, e) Events.Add(CStr(s))
             Host.Controls.Add(App)
@@ -82,9 +83,21 @@ Namespace VeldaLorTests
         End Sub
 
         <Fact>
-        Public Sub FloatingTabOpensWindow()
-            app.NewFloatingTab()
-            Assert.Contains(Application.OpenForms.Cast(Of Form), Function(f) f.Controls.OfType(Of FloatingTab).Any())
+        Public Sub FloatingTabOpensWindowAndShowsItsPage()
+            ' The button is clicked while a window with no control focused is open; the page then loads in the browser's own time.
+            Using idle As New Form
+                idle.Show()
+                GetType(Control).GetMethod("OnClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(app.lblNewFloatingTab, {EventArgs.Empty})
+            End Using
+            Dim tab As FloatingTab = Application.OpenForms.Cast(Of Form).SelectMany(Function(f) f.Controls.OfType(Of FloatingTab)).Single()
+            For i As Integer = 1 To 100
+                If Not tab.pnlModal.Visible Then Exit For
+                Threading.Thread.Sleep(100)
+                Application.DoEvents()
+            Next
+            Dim covered As Boolean = tab.pnlModal.Visible
+            tab.FindForm().Close()
+            Assert.False(covered)
         End Sub
     End Class
 End Namespace
