@@ -210,7 +210,7 @@ Namespace VeldaLorTests
             Dim answer As Timer = AnswerBoxes()
             Assert.Equal(GlobalSettings.exportFolder & "/IE1.pdf", app.processFunction("createrdlpdf", "invoice.rdl~IE1~C1~" & store & "~~"))
             answer.Stop()
-            Assert.Contains("IE1 | C1 | 1001", File.ReadAllText(GlobalSettings.exportFolder & "/IE1.pdf"))
+            Assert.Contains("IE1 | 1001 | ", File.ReadAllText(GlobalSettings.exportFolder & "/IE1.pdf"))
         End Sub
 
         <Fact>

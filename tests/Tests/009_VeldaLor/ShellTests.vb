@@ -11,7 +11,7 @@ Namespace VeldaLorTests
         Public ReadOnly Events As New List(Of String)
 
         Public Sub New()
-            Dim dir As String = Path.Combine(Path.GetTempPath(), "veldalor-shell")
+            Dim dir As String = Path.Combine(Path.GetTempPath(), "veldalor-shell-" & Guid.NewGuid.ToString("N"))
             GlobalSettings.storeFolder = dir & "/PBSFiles"
             GlobalSettings.exportFolder = dir & "/Export"
             GlobalSettings.uploadFolder = dir & "/Upload"
