@@ -51,7 +51,9 @@ Namespace VeldaLorTests
 
         <Fact>
         Public Sub StatementPrintsCustomerRows()
+            Dim answer As Timer = AnswerBoxes()
             Dim r As String = app.processFunction("statement", "Office~c_stmt.rdl~C1~**Print Statement**~" & store & "~False~True~False~False~~~~~Jo Smith~~~~~~~0~False~~~False~")
+            answer.Stop()
             Assert.Equal("Success", r)
             Dim pdf As String = PrintedText("Office")
             Assert.Contains("Jo Smith", pdf)
