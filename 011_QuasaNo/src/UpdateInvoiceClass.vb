@@ -400,7 +400,7 @@ Partial Friend Class UpdateInvoice
             End If
 
             Dim Result As String = ""
-            Dim q = "f=getpbsdatadx&sql=" & strSQL.Replace("&", "^").Replace("<", "`") & "&lcn=" & DBLocation & "&db=" & db & "&maxrecs=" & Trim(Str(maxRecords)) & "&typeData=" & typedData & "&serverip=&pageField=" & pageField & "&ownerlock=" & ownerLock.ToString & "&key=" & key
+            Dim q = "f=getpbsdatadx&sql=" & strSQL.Replace("&", "^").Replace("<", "`") & "&lcn=" & DBLocation & "&db=" & db & "&maxrecs=" & Trim(Str(maxRecords)) & "&typeData=" & typedData & "&serverip=&pageField=" & pageField & "&ownerlock=" & ownerLock.ToString & If(key > "", "&key=" & key, "")
             q = fnPOLKey(q)
 
             Using client As New System.Net.WebClient

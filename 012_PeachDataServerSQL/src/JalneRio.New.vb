@@ -365,7 +365,7 @@ Partial Public Class WelriNia
                 "&typeData=" & CStr(typedData) & _
                 "&serverip=" & "&pageField=" & pageField & _
                 "&ownerlock=" & ownerLock.ToString & _
-                "&key=" & key 'Will be irrelevant after TLS
+                If(key > "", "&key=" & key, "") 'Will be irrelevant after TLS
             SendString = fnPOLKey(SendString)
             myWebClient = New WebClient()
             myWebClient.Proxy = Nothing 'to avoid proxy issues
