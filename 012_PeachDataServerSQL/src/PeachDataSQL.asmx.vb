@@ -34,7 +34,7 @@ Partial Public Class WelriNia
                 Next
             End If
             If Pdblocation = "" Then Pdblocation = "c:\pbsvb"
-            Dim ws3 As Access.Dao.Database = DBEngine.OpenDatabase(Pdblocation & "\VELVATIXRef.Mdb", False, True, ";pwd=" & dbPwd)
+            Dim ws3 As Access.Dao.Database = DBEngine.OpenDatabase(Pdblocation & "\PBSRef.Mdb", False, True, ";pwd=" & dbPwd)
             tblWH = ws3.OpenRecordset("WHStock")
             tblWH.Index = "SKU"
             Dim TotalRecords As Integer

@@ -159,7 +159,7 @@ Partial Public Class WelriNia
                 If InStr(LCase(aLine), ".mdb") > 0 Then rennezaRefDB = Trim(aLine.Split("=")(1))
             End While
 
-            If rennezaRefIP > "" And rennezaRefDB = "" Then rennezaRefDB = "VelvatixRef.mdb"
+            If rennezaRefIP > "" And rennezaRefDB = "" Then rennezaRefDB = "PBSRef.mdb"
             theFile.Close()
             getRennezaUser = True
         End If
