@@ -114,6 +114,30 @@ Public Class QuasaNoJobTests
         Assert.Equal("30", st.Value("select Price1 from Product where Part='P1'"))
     End Sub
 
+    ' A server's data folder: its reference file gets WHStock as README says, then a reference part and its warehouse stock.
+    Private Shared Function ServerStore() As QuasaNoStore
+        Dim st As New QuasaNoStore()
+        Process.Start("sh", "-c 'sqlite3 " & st.Dir & "/pbsref.mdb < " & st.Root & "/011_QuasaNo/src/Database/whstock.sql'").WaitForExit()
+        st.Sql("insert into RefPart (Part, [Desc], BarCode, SKU, PriceA, Cost, PackSize, Status) values ('R100', 'Ref part', '9300000000017', 'S100', 30, 12, '6', 'A')", "pbsref.mdb")
+        st.Sql("insert into WHStock (SKU, BRI, MEL, PER, Total) values ('S100', 5, 0, 12, 17)", "pbsref.mdb")
+        Return st
+    End Function
+
+    <Fact>
+    Public Sub ReferencePriceSearchGivesTheWarehouseStock()
+        Dim st As QuasaNoStore = ServerStore()
+        Dim row() As String = st.F("getproductpricerefdx", "Part='R100'", "PER", st.Dir, "10", "", "false", "1").Split({"~|"}, StringSplitOptions.None)(1).Split({"~_"}, StringSplitOptions.None)
+        Assert.Equal({"R100", "Ref part", "30.00", "12", "BRI:5,MEL:0,PER:12,Total:17"}, {row(1), row(2), row(6), row(10), row(11)})
+    End Sub
+
+    <Fact>
+    Public Sub OrderFileLineIsPricedFromTheReferenceInWholePacks()
+        Dim st As QuasaNoStore = ServerStore()
+        Dim line As String = "1~_R100~_~_~_~_7~_7" & String.Concat(Enumerable.Repeat("~_", 12))
+        Assert.Equal("Lne~_Part~|1~_R100~_9300000000017~_Ref part~_5~_12~_12~_30.00~_~_12.00~_~_BRI:5,MEL:0,PER:12,Total:17~_~_~_~_~_~_6~_",
+                     st.F("getproductrefstatus", "Lne~_Part~|" & line, "BRI", "", st.Dir, "false"))
+    End Sub
+
     <Fact>
     Public Sub PartNumbersAndCodesAreKeptUnique()
         Dim st As New QuasaNoStore()
