@@ -115,8 +115,8 @@ Public Class QuasaNoJobTests
     End Sub
 
     ' A server's data folder: its reference file gets WHStock as README says, then a reference part and its warehouse stock.
-    Private Shared Function ServerStore() As QuasaNoStore
-        Dim st As New QuasaNoStore()
+    Friend Shared Function ServerStore(Optional st As QuasaNoStore = Nothing) As QuasaNoStore
+        If st Is Nothing Then st = New QuasaNoStore()
         Process.Start("sh", "-c 'sqlite3 " & st.Dir & "/pbsref.mdb < " & st.Root & "/011_QuasaNo/src/Database/whstock.sql'").WaitForExit()
         st.Sql("insert into RefPart (Part, [Desc], BarCode, SKU, PriceA, Cost, PackSize, Status) values ('R100', 'Ref part', '9300000000017', 'S100', 30, 12, '6', 'A')", "pbsref.mdb")
         st.Sql("insert into WHStock (SKU, BRI, MEL, PER, Total) values ('S100', 5, 0, 12, 17)", "pbsref.mdb")

@@ -52,6 +52,13 @@ Public Class SqlEditionTests
     End Sub
 
     <Fact>
+    Public Sub ReferencePriceSearchReadsTheReferenceFile()
+        Dim st As SqlEditionStore = QuasaNoJobTests.ServerStore(New SqlEditionStore())
+        Dim dx As String = st.S("getproductpricerefdx", "Part='R100'", "PER", st.Dir, "10", "", "false", "1")
+        Assert.Equal({"R100", "BRI:5,MEL:0,PER:12,Total:17"}, {Cell(dx, 1, 1), Cell(dx, 1, 11)})
+    End Sub
+
+    <Fact>
     Public Sub SpecialPriceGoesToItsCustomerOnly()
         Dim st As New SqlEditionStore()
         st.Sql("insert into CustPrce (CustCode, Part, Price) values ('C1', 'P1', 15)")

@@ -101,6 +101,7 @@ Public Class PeachOnlineServerTests
         ' a read the engine hands on to the server named in serverip
         AddProduct()
         Assert.EndsWith("~_" & id & "~_7", Keyed("f=getpbsdatadx&sql=SELECT Part, InStkQty FROM Product WHERE Part = '" & id & "'&lcn=./database&db=pbs.mdb&maxrecs=0&typeData=False&serverip=" & WebHost.Address))
+        Assert.EndsWith("~_" & id & "~_7", New QuasaNo.UpdateInvoice().GetPBSDataDX("SELECT Part, InStkQty FROM Product WHERE Part = '" & id & "'", "./database", "pbs.mdb", 0, False, WebHost.Address))
         Assert.StartsWith("!", pol.getServerDataDX("127.0.0.1:9", "f=getversion"))
     End Sub
 
