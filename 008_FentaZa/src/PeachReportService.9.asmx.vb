@@ -633,12 +633,15 @@ registerJournalsAsExported:
             End If
 
             ' The period's purchase invoices (or credit notes when isCredit) as Xero bills.
-            Dim xInvoices As List(Of Models.XeroInvoice) = buildPurchases(params, getPurchases(params, controlCodes, infoFields), crossoverCodes, controlCodes, infoFields)
+            Dim purchases As DataSet = getPurchases(params, controlCodes, infoFields)
+            Dim xInvoices As List(Of Models.XeroInvoice) = buildPurchases(params, purchases, crossoverCodes, controlCodes, infoFields)
             If xInvoices.Count = 0 Then Return "Success"
             If params.isCredit Then
-                Return Await myObj.xeroPost(params, Serialize(New Models.XeroCreditNotes With {.CreditNotes = xInvoices}), "CREDITNOTES")
+                msg = Await myObj.xeroPost(params, Serialize(New Models.XeroCreditNotes With {.CreditNotes = xInvoices}), "CREDITNOTES")
+            Else
+                msg = Await myObj.xeroPost(params, Serialize(New Models.XeroInvoices With {.Invoices = xInvoices}), "BILLS")
             End If
-            Return Await myObj.xeroPost(params, Serialize(New Models.XeroInvoices With {.Invoices = xInvoices}), "BILLS")
+            Return If(msg <> "Success", msg, tagTransactions(params, purchases, "pbstrans", params.db))
 
         Catch ex As Exception
             Dim errMsg As String
@@ -992,10 +995,11 @@ registerJournalsAsExported:
             End If
 
             ' The period's cash sales (IE, payment method other than 9) as invoices to the cash customer.
-            Dim xInvoices As List(Of Models.XeroInvoice) = buildCashSales(params, getCashSales(params, controlCodes, infoFields), controlCodes, crossoverCodes, infoFields)
+            Dim cashSales As DataSet = getCashSales(params, controlCodes, infoFields)
+            Dim xInvoices As List(Of Models.XeroInvoice) = buildCashSales(params, cashSales, controlCodes, crossoverCodes, infoFields)
             If xInvoices.Count > 0 Then msg = Await myObj.xeroPost(params, Serialize(New Models.XeroInvoices With {.Invoices = xInvoices}), "INVOICES")
 
-            Return msg
+            Return If(msg <> "Success", msg, tagTransactions(params, cashSales, "pbstrans", params.db))
 
         Catch ex As Exception
             Dim errMsg As String
@@ -1070,7 +1074,7 @@ registerJournalsAsExported:
             ' Only the first glinfo row is read. Callers index Rows(0), so an empty glinfo fails
             ' there.
             sql = "select top 1 bankctrl5, credctrl, custctrl, purchctrl, gstpayablectrl, gstinputctrl, salesctrl, freightctrl, gifreightctrl, labourctrl, stockctrl, stockopenctrl, stockvarctrl, "
-            sql &= " importclearingctrl, exchangectrl from [glinfo]"
+            sql &= " importclearingctrl, exchangectrl, papayablectrl from [glinfo]"
             controlCodes = New DataSet
 
             controlCodes = NetObj.GetPBSDataDS(sql, params.dbLocation, params.db, 0, True, params.serverIP, "", False, "")

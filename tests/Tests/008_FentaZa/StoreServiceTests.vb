@@ -219,12 +219,42 @@ Public Class StoreServiceTests
     End Sub
 
     <Fact>
-    Public Sub Xero_InitialiseAndCashSales_AfterSignIn()
+    Public Sub Xero_InitialiseAndCashSales_AfterSignIn_PostedOnce()
         Dim folder As String = SalesStore()
         Assert.StartsWith("!xeroInitialise : Not authenticated", XeroCall("initialisexero", "", folder))
         Assert.Equal("Success", XeroCall("tokenexchange", ",""code"":""abc"",""redirectUri"":""http://127.0.0.1/cb""", folder))
         Assert.Equal("Success", XeroCall("initialisexero", "", folder))
-        Assert.Equal("Success", XeroCall("xeropostcashsales", ",""cashCust"":""CASH"",""fromDate"":""2024-03-01"",""toDate"":""2024-03-31""", folder))
-        Assert.Contains("Cash Sales (CASH)", XeroList("Invoices"))
+        Dim cash As String = ",""cashCust"":""CASH"",""fromDate"":""2024-03-01"",""toDate"":""2024-03-31"""
+        Assert.Equal("Success", XeroCall("xeropostcashsales", cash, folder))
+        Dim posted As Integer = XeroList("Invoices").Split({"Cash Sales (CASH)"}, StringSplitOptions.None).Length
+        Assert.True(posted > 1)
+        Assert.Equal("Success", XeroCall("xeropostcashsales", cash, folder))
+        Assert.Equal(posted, XeroList("Invoices").Split({"Cash Sales (CASH)"}, StringSplitOptions.None).Length)
+    End Sub
+
+    <Fact>
+    Public Sub Xero_PurchasesAndSupplierCreditNotes_ArePostedOnce_AndMarkedExported()
+        Dim folder As String = ReportServiceHost.NewStore("INSERT INTO Supplier (SuppCode, Name) VALUES ('S1', 'Supplies Ltd')", "UPDATE BusInfo SET defaulttax = 'A'",
+            "UPDATE PbsInfo SET TaxRateA = 10", "UPDATE GLInfo SET DateLocked = #01/Jan/2024#, PAPayableCtrl = '2-1500'")
+        ReportServiceHost.Exec(folder & "/pbo.mdb",
+            "INSERT INTO Pbstrans (ID, InvNo, SuppCode, BillTo, DueDate, GLCode, SubTotal, GST, Total, GLStatus) VALUES ('GI330', '330', 'S1', 'S1', #10/Mar/2024#, '5-1000', 100, 10, 110, 'pbs')",
+            "INSERT INTO Pbstrans (ID, InvNo, SuppCode, BillTo, DueDate, GLCode, SubTotal, GST, Total, GLStatus) VALUES ('GI331', '331', 'S1', 'S1', #12/Mar/2024#, '5-1000', -50, -5, -55, 'pbs')")
+        Assert.Equal("Success", XeroCall("tokenexchange", ",""code"":""abc"",""redirectUri"":""http://127.0.0.1/cb""", folder))
+        Dim month As String = ",""fromUID"":""0"",""toUID"":""9999"",""fromDate"":""2024-03-01"",""toDate"":""2024-03-31"""
+        Assert.Equal("Success", XeroCall("xeropostpurchases", month, folder))
+        Assert.Equal("Success", XeroCall("xeropostpurchases", month & ",""isCredit"":true", folder))
+        Dim bills As String = XeroList("Invoices"), notes As String = XeroList("CreditNotes")
+        Assert.Matches("""Name"":""Supplies Ltd \(S1\)""},[^}]*""InvoiceNumber"":""PBS330""[^}]*""UnitAmount"":""100""", bills)
+        Assert.Matches("""Name"":""Supplies Ltd \(S1\)""},""CreditNoteNumber"":""PBS331""[^}]*""UnitAmount"":""50""", notes)
+        Assert.All(StoreData.Rows(folder & "/pbo.mdb", "SELECT Exported FROM Pbstrans"), Sub(r) Assert.True(CBool(r(0))))
+        Assert.Equal("Success", XeroCall("xeropostpurchases", month, folder))
+        Assert.Equal("Success", XeroCall("xeropostpurchases", month & ",""isCredit"":true", folder))
+        Assert.Equal(bills.Split({"PBS330"}, StringSplitOptions.None).Length, XeroList("Invoices").Split({"PBS330"}, StringSplitOptions.None).Length)
+        Assert.Equal(notes.Split({"PBS331"}, StringSplitOptions.None).Length, XeroList("CreditNotes").Split({"PBS331"}, StringSplitOptions.None).Length)
+    End Sub
+
+    <Fact>
+    Public Sub Xero_Purchases_WithoutThePrepaymentCreditorsCode_AreRefused()
+        Assert.Equal("!Prepayment Creditors Control Code (PRETRANACCT) not set up in GL Codes", XeroCall("xeropostpurchases", ""))
     End Sub
 End Class
