@@ -312,10 +312,10 @@ Public Class CapricornPostPanel
             Dim dummyStr As String = ""
             Dim AuthCode As String = outXML.Split("<")(1)
 
-            ' The result starts at "Global=" and is then cut so it ends with the "<" of
+            ' The result starts at "Global=" and is then cut so it ends just before
             ' "</AuthCode". After that, "Global" is renamed to "WeldaRenAuth".
             AuthCode = Mid(outXML, InStr(outXML, "Global="), InStr(outXML, "</AuthCode"))
-            AuthCode = Mid(AuthCode, 1, InStr(AuthCode, "</AuthCode"))
+            AuthCode = Mid(AuthCode, 1, InStr(AuthCode, "</AuthCode") - 1)
             Dim returnStr As String = AuthCode.Replace("Global", "WeldaRenAuth")
 
             'store  capricorn auth no as job no.

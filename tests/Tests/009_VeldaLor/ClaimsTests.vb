@@ -77,7 +77,7 @@ Namespace VeldaLorTests
                 Assert.Equal({"Completed... 1 of  1"}, d.Texts)
                 Assert.Equal("Sent..", panel.dgInv.Rows(0).Cells("Status").Value)
             End Using
-            Assert.StartsWith("WeldaRenAuth=WR", JobDescription(store))
+            Assert.Matches("^WeldaRenAuth=WR\d+$", JobDescription(store))
         End Sub
     End Class
 End Namespace
