@@ -721,6 +721,7 @@ Public Class Optimise
                              Dim dxResult As String = ""
                              Dim param As String
                              Dim strSQLpbo As String = "", strSQLpbs As String = ""
+                             Dim rpcUrl As String = If(InStr(LCase(_ServerIP), "http") = 1, "", "http://") & _ServerIP & "/peachonline/peachonlineserver.aspx"
                              Dim oldDBpboName As String = "PBS.MDB"
                              Dim oldDBpboLocation As String = "C:\PBSVB"
                              Dim newDBpboName As String = "PBS.MDB"
@@ -731,7 +732,7 @@ Public Class Optimise
                              Dim newDBpbsLocation As String = "C:\PBSVB\OPTIMISE"
 
                              param = "f=gettables&lcn=" & oldDBpbsLocation + "&db=" + oldDBpbsName + "&dxtable=userlist&dxsearchfield=username&dxsearchvalue=global"
-                             dxResult = Await Me.getAsyncDataSetData(param, serverIP)
+                             dxResult = Await Me.getAsyncDataSetData(param, rpcUrl)
                              dtUserSettings = NetObj.CreateDataTableFromDX(dxResult)
                              Dim rows As DataRow() = dtUserSettings.Select("field like 'optimise_%'")
 
@@ -743,12 +744,12 @@ Public Class Optimise
 
                              'GET OLD PBS DATABASE STRUCTURE
                              param = "f=getfieldslist&fields=6&lcn=" & oldDBpbsLocation + "&db=" + oldDBpbsName
-                             dxResult = Await Me.getAsyncDataSetData(param, serverIP)
+                             dxResult = Await Me.getAsyncDataSetData(param, rpcUrl)
                              strSQLpbs = NetObj.ParseFieldList(dxResult)
 
                              'GET NEW PBS DATABASE STRUCTURE
                              param = "f=getfieldslist&fields=6&lcn=" & newDBpbsLocation + "&db=" + newDBpbsName
-                             dxResult = Await Me.getAsyncDataSetData(param, serverIP)
+                             dxResult = Await Me.getAsyncDataSetData(param, rpcUrl)
                              strSQLpbo = NetObj.ParseFieldList(dxResult)
 
                              '[OPEN NEW CS in OPTIMISE FOLDER]
@@ -800,15 +801,15 @@ Public Class Optimise
                                  sqlTable = strPBSlist(i)
                                  oldSql = "select count(*) as RecCount from " + sqlTable
                                  param = "f=dsgetdata&upperlimit=255&sql=" + oldSql + "&lcn=" + oldDBpbsLocation + "&db=" + oldDBpbsName
-                                 dxResult = Await Me.getAsyncDataSetData(param, serverIP)
+                                 dxResult = Await Me.getAsyncDataSetData(param, rpcUrl)
                                  oldDs = NetObj.CreateDataTableFromDX(dxResult)
                                  oldSqlRows = oldDs.Rows(0)("RecCount")
                                  param = "f=dsgetdata&upperlimit=255&sql=" + oldSql + "&lcn=" + newDBpboLocation + "&db=" + newDBpboName
-                                 dxResult = Await Me.getAsyncDataSetData(param, serverIP)
+                                 dxResult = Await Me.getAsyncDataSetData(param, rpcUrl)
                                  newDs = NetObj.CreateDataTableFromDX(dxResult)
                                  newSqlRows = newDs.Rows(0)("RecCount")
                                  param = "f=getfilelistdx&lcn=" & newDBpbsLocation & "&fle=" & newDBpbsName
-                                 dxResult = Await Me.getAsyncDataSetData(param, serverIP)
+                                 dxResult = Await Me.getAsyncDataSetData(param, rpcUrl)
                                  If Mid(dxResult, 1, 1) = "!" Then
                                      Throw New Exception(dxResult)
                                  Else
@@ -818,7 +819,7 @@ Public Class Optimise
                                  Dim Size As Long = Val(dt2.Rows(0)(1))
                                  oldFileSize = Size
                                  param = "f=getfilelistdx&lcn=" & newDBpboLocation & "&fle=" & newDBpboName
-                                 dxResult = Await Me.getAsyncDataSetData(param, serverIP)
+                                 dxResult = Await Me.getAsyncDataSetData(param, rpcUrl)
                                  If Mid(dxResult, 1, 1) = "!" Then
                                      Throw New Exception(dxResult)
                                  Else
@@ -855,18 +856,18 @@ Public Class Optimise
 
                                  oldSql = "select count(*) as RecCount from " + sqlTable
                                  param = "f=dsgetdata&upperlimit=255&sql=" + oldSql + "&lcn=" + oldDBpboLocation + "&db=" + oldDBpboName
-                                 dxResult = Await Me.getAsyncDataSetData(param, serverIP)
+                                 dxResult = Await Me.getAsyncDataSetData(param, rpcUrl)
                                  oldDs = NetObj.CreateDataTableFromDX(dxResult)
                                  oldSqlRows = oldDs.Rows(0)("RecCount")
                                  param = "f=dsgetdata&upperlimit=255&sql=" + oldSql + "&lcn=" + newDBpboLocation + "&db=" + newDBpboName
 
-                                 dxResult = Await Me.getAsyncDataSetData(param, serverIP)
+                                 dxResult = Await Me.getAsyncDataSetData(param, rpcUrl)
                                  newDs = NetObj.CreateDataTableFromDX(dxResult)
 
                                  newSqlRows = newDs.Rows(0)("RecCount")
 
                                  param = "f=getfilelistdx&lcn=" & oldDBpboLocation & "&fle=" & oldDBpboName
-                                 dxResult = Await Me.getAsyncDataSetData(param, serverIP)
+                                 dxResult = Await Me.getAsyncDataSetData(param, rpcUrl)
                                  If Mid(dxResult, 1, 1) = "!" Then
                                      Throw New Exception(dxResult)
                                  Else
@@ -876,7 +877,7 @@ Public Class Optimise
                                  Dim Size As Long = Val(dt2.Rows(0)(1))
                                  oldFileSize = Size
                                  param = "f=getfilelistdx&lcn=" & newDBpboLocation & "&fle=" & newDBpboName
-                                 dxResult = Await Me.getAsyncDataSetData(param, serverIP)
+                                 dxResult = Await Me.getAsyncDataSetData(param, rpcUrl)
                                  If Mid(dxResult, 1, 1) = "!" Then
                                      Throw New Exception(dxResult)
                                  Else
