@@ -747,8 +747,8 @@ Public Class Optimise
                              dxResult = Await Me.getAsyncDataSetData(param, rpcUrl)
                              strSQLpbs = NetObj.ParseFieldList(dxResult)
 
-                             'GET NEW PBS DATABASE STRUCTURE
-                             param = "f=getfieldslist&fields=6&lcn=" & newDBpbsLocation + "&db=" + newDBpbsName
+                             'GET NEW PBO DATABASE STRUCTURE
+                             param = "f=getfieldslist&fields=6&lcn=" & newDBpboLocation + "&db=" + newDBpboName
                              dxResult = Await Me.getAsyncDataSetData(param, rpcUrl)
                              strSQLpbo = NetObj.ParseFieldList(dxResult)
 
@@ -804,11 +804,11 @@ Public Class Optimise
                                  dxResult = Await Me.getAsyncDataSetData(param, rpcUrl)
                                  oldDs = NetObj.CreateDataTableFromDX(dxResult)
                                  oldSqlRows = oldDs.Rows(0)("RecCount")
-                                 param = "f=dsgetdata&upperlimit=255&sql=" + oldSql + "&lcn=" + newDBpboLocation + "&db=" + newDBpboName
+                                 param = "f=dsgetdata&upperlimit=255&sql=" + oldSql + "&lcn=" + newDBpbsLocation + "&db=" + newDBpbsName
                                  dxResult = Await Me.getAsyncDataSetData(param, rpcUrl)
                                  newDs = NetObj.CreateDataTableFromDX(dxResult)
                                  newSqlRows = newDs.Rows(0)("RecCount")
-                                 param = "f=getfilelistdx&lcn=" & newDBpbsLocation & "&fle=" & newDBpbsName
+                                 param = "f=getfilelistdx&lcn=" & oldDBpbsLocation & "&fle=" & oldDBpbsName
                                  dxResult = Await Me.getAsyncDataSetData(param, rpcUrl)
                                  If Mid(dxResult, 1, 1) = "!" Then
                                      Throw New Exception(dxResult)
@@ -818,7 +818,7 @@ Public Class Optimise
                                  dt2 = NetObj.CreateDataTableFromDX(dxResult)
                                  Dim Size As Long = Val(dt2.Rows(0)(1))
                                  oldFileSize = Size
-                                 param = "f=getfilelistdx&lcn=" & newDBpboLocation & "&fle=" & newDBpboName
+                                 param = "f=getfilelistdx&lcn=" & newDBpbsLocation & "&fle=" & newDBpbsName
                                  dxResult = Await Me.getAsyncDataSetData(param, rpcUrl)
                                  If Mid(dxResult, 1, 1) = "!" Then
                                      Throw New Exception(dxResult)

@@ -357,6 +357,28 @@ Partial Public Class JalneRio
                 threadResult = s
                 Return s
             End If
+            ' Optimise's analysis file (009): the rows of a table whose search field holds a value, a database's tables
+            ' (a row each) and the rows of a query.
+            If f = "gettables" Then
+                Dim xdb As Microsoft.Office.Interop.Access.Dao.Database = DBEngine.OpenDatabase(rp(1) & "\" & rp(2), False, True, ";pwd=" & dbPwd)
+                Dim qd As Microsoft.Office.Interop.Access.Dao.QueryDef = xdb.CreateQueryDef("", "PARAMETERS pv Text ( 255 ); select * from " & rp(3) & " where " & rp(4) & " = pv")
+                qd.Parameters("pv").Value = rp(5)
+                s = CreateDXFromRecordset(qd.OpenRecordset(), 0, "")
+                xdb.Close()
+                threadResult = s
+                Return s
+            End If
+            If f = "getfieldslist" Then
+                s = getTableNames(rp(2), rp(3))
+                If Mid(s, 1, 1) <> "!" Then s = "0~_Table~|0~_" & s.Replace(",", "~|0~_")
+                threadResult = s
+                Return s
+            End If
+            If f = "dsgetdata" Then
+                s = GetCDX(rp(2), rp(3), rp(4))
+                threadResult = s
+                Return s
+            End If
             If f = "getindexnames" Then
                 Dim pd As String = rp(1)
                 Dim db As String = rp(2)

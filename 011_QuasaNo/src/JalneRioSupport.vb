@@ -9,7 +9,7 @@ Partial Public Class JalneRio
         Dim result As String = ""
         Try
             If InStr(folderLocation.Replace("/", "\"), "\") = 0 Then folderLocation = System.AppDomain.CurrentDomain.BaseDirectory & "\" & folderLocation
-            Dim dir As New IO.DirectoryInfo(folderLocation)
+            Dim dir As New IO.DirectoryInfo(folderLocation.Replace("\", "/"))
             Dim files As New List(Of IO.FileInfo)
             Dim items() As String = itemName.Replace("/", "").Replace("\", "").Split(","c)
             For Each item As String In items

@@ -37,6 +37,14 @@ Namespace VeldaLorTests
             Dim start As String = Environment.CurrentDirectory
             Environment.CurrentDirectory = dir
             IO.Directory.CreateDirectory("c:\pbsvb\optimise\")
+            ' and the server's C:\PBSVB (old files: the store's before the rebuild) and C:\PBSVB\OPTIMISE (new: the store's files)
+            Dim server As String = If(Environment.GetEnvironmentVariable("PEACH_RUN"), ReportServiceHost.Root & "/run/web") & "/sites/peachonline/C:/PBSVB"
+            IO.Directory.CreateDirectory(server & "/OPTIMISE")
+            For Each db In {"PBS.MDB", "PBO.MDB"}
+                IO.File.Copy(dir & "/" & db.ToLower(), server & "/" & db, True)
+                IO.File.Delete(server & "/OPTIMISE/" & db)
+                Process.Start("ln", "-s " & dir & "/" & db.ToLower() & " " & server & "/OPTIMISE/" & db).WaitForExit()
+            Next
             Try
                 Using d As New Dialogs()
                     opt.cmdRebuild.PerformClick()
@@ -47,6 +55,8 @@ Namespace VeldaLorTests
             Finally
                 Environment.CurrentDirectory = start
             End Try
+            ' the analysis file: each table's old and new row counts
+            Assert.Matches("(?m)^Pbstrans\s+Pbstrans\s+2\s+1\s", IO.File.ReadAllText(dir & "/C:\PBSVB\OPTIMISE\OptimiseAnalysis.csv"))
             Assert.Equal("P1", CStr(StoreData.Rows(dir & "/pbs.mdb", "SELECT Part FROM Product")(0)(0)))
             Assert.Equal("G1", CStr(StoreData.Rows(dir & "/pbs.mdb", "SELECT GLCode FROM GLTrn")(0)(0)))
             Assert.Equal({"IE2"}, StoreData.Rows(dir & "/pbs.mdb", "SELECT ID FROM Pbstrans").Select(Function(r) CStr(r(0))))
