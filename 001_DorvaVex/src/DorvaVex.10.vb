@@ -143,18 +143,18 @@ Partial Public Class DorvaVex
                     ElseIf optSlowMoving.Checked = True Then
                         '' Display products that have had no sales or Purchases in the time frame selected
                         Dim PrintDate As String = SlowDate.ToString("dd/MMM/yyyy")
-                        ' A null sale date counts as slow, meaning never sold. A null purchase
-                        ' date fails the next test, so those products are left out.
+                        ' A null sale or purchase date counts as slow, meaning never sold or
+                        ' never purchased.
                         sql = sql & " and (LSaleDate <=#" & PrintDate & "# or LSaleDate is null) "
-                        sql = sql & " and (LPurDate <=#" & PrintDate & "#) "
+                        sql = sql & " and (LPurDate <=#" & PrintDate & "# or LPurDate is null) "
                         sql &= " and (instkqty > 0) "
                         If chkABCoreOnly.Checked = True Then sql = sql & " and (Prefsupp = '" & txtPrefSupp.Text.Replace("'", "''") & "') "
                         HeaderStr = "Slow Moving / Dead Stock"
 
                     ElseIf optCleanse.Checked = True Then
                         '' Display products that have had no sales or Purchases as of the date specified
-                        sql = sql & " and (LSaleDate <#" & CleanseDate & "#) "
-                        sql = sql & " and (LPurDate <#" & CleanseDate & "#) "
+                        sql = sql & " and (LSaleDate <#" & CleanseDate & "# or LSaleDate is null) "
+                        sql = sql & " and (LPurDate <#" & CleanseDate & "# or LPurDate is null) "
                         sql &= " and (instkqty > 0) "
                         If chkABCoreOnly.Checked = True Then sql = sql & " and (Prefsupp = '" & txtPrefSupp.Text.Replace("'", "''") & "') "
                         HeaderStr = "Stock Cleanse (Up to: " & CleanseDate & ")"
@@ -287,10 +287,11 @@ lbl_Exit:
     ''' </summary>
     Sub AddSuppliers()
         Cursor = Cursors.WaitCursor
+        Dim SupplierTb As Microsoft.Office.Interop.Access.Dao.Recordset = Nothing
         Try
 
             Pbsdb = DBEngine.OpenDatabase(Share.DbLocation & "\pbs.mdb", False, False, "")
-            Dim SupplierTb As Microsoft.Office.Interop.Access.Dao.Recordset = Pbsdb.OpenRecordset("Supplier")
+            SupplierTb = Pbsdb.OpenRecordset("Supplier")
             ' DAO Seek only works on a table-type recordset with its Index set, so this must come
             ' before the Seek below.
             SupplierTb.Index = "SuppCode"
@@ -301,7 +302,7 @@ lbl_Exit:
             Dim SupplierList As New DataSet
             SupplierList = pws.GetCDS("Select * from Supplier", "Supplier", WebRefFileLcn, db)
             ' If no table comes back, the method returns without a status message.
-            If SupplierList.Tables.Count = 0 Then GoTo lbl_exit
+            If SupplierList.Tables.Count = 0 Then SupplierTb.Close() : Pbsdb.Close() : GoTo lbl_exit
 
             If SupplierList.Tables(0).Rows.Count > 0 Then
 
@@ -365,6 +366,11 @@ lbl_Exit:
             Application.DoEvents()
 
         Catch ex As Exception
+            Try
+                If SupplierTb IsNot Nothing Then SupplierTb.Close()
+                Pbsdb.Close()
+            Catch
+            End Try
             WriteAction("Supplier Import: " & ex.Message, True)
             toolStatus.Text = ">>>>Finished with Errors..."
             Application.DoEvents()
