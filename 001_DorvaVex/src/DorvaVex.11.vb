@@ -35,8 +35,10 @@ Partial Public Class DorvaVex
         CustPrceSet.Index = "CustCode"
         ' Reaching the last row before returning to the first makes RecordCount the full count
         ' used as the progress maximum.
-        ProdSet.MoveLast(0)
-        ProdSet.MoveFirst()
+        If Not ProdSet.EOF Then
+            ProdSet.MoveLast(0)
+            ProdSet.MoveFirst()
+        End If
         Dim lineCount As Long = 0
         PartNo = ""
         StrMsg = ""
@@ -103,6 +105,7 @@ Partial Public Class DorvaVex
                     Exit Do
                 Else
                     If MsgBox("Line: " & Str(lineCount) & " -  Part: " & PartNo & " - " & ex.Message & ". Continue ?", MsgBoxStyle.YesNo, "Error...") = MsgBoxResult.No Then Exit Do
+                    ProdSet.MoveNext()
                 End If
                 Application.DoEvents()
             End Try
@@ -311,7 +314,7 @@ Partial Public Class DorvaVex
             Panel3.BackColor = Color.WhiteSmoke
             Panel4.BackColor = Color.WhiteSmoke
             chkUsePackSize.Enabled = False
-            chkOptimise.Enabled = True
+            chkOptimise.Enabled = False
         End If
     End Sub
     ''' <summary>
@@ -357,10 +360,12 @@ Partial Public Class DorvaVex
         col3 = New DataColumn("SQL", GetType(String))
         col4 = New DataColumn("Records", GetType(Integer))
 
+        Dim DbName As Database = Nothing
+        Dim PBS As Recordset = Nothing
         Try
             ' The third argument opens the database read-only.
-            Dim DbName As Database = ABDBEngine.OpenDatabase(db, , True, "")
-            Dim PBS As Recordset = DbName.OpenRecordset(SrchSQL)
+            DbName = ABDBEngine.OpenDatabase(db, , True, "")
+            PBS = DbName.OpenRecordset(SrchSQL)
 
             If PBS.RecordCount > 0 Then
                 ' MoveLast is guarded because it fails on an empty recordset. After it,
@@ -418,6 +423,14 @@ Partial Public Class DorvaVex
             DbName.Close()
             Return ds
         Catch ex As Exception
+            Try
+                If PBS IsNot Nothing Then PBS.Close()
+            Catch
+            End Try
+            Try
+                If DbName IsNot Nothing Then DbName.Close()
+            Catch
+            End Try
             Dim xx As String
             xx = ex.Message
             ' On failure the dataset name is "!" plus up to 100 characters of the message. Callers
