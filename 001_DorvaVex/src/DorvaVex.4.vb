@@ -73,8 +73,8 @@ Partial Public Class DorvaVex
             End If
         End If
 
-        ' A leading "!" in the status text marks an error. Only the other branch re-enables the
-        ' buttons and options and closes the recordsets and databases.
+        ' A leading "!" in the status text marks an error. Either way the buttons and options
+        ' are re-enabled and the recordsets and databases closed.
         If Mid(txtCurrentProcess.Text, 1, 1) = "!" Then
             Me.Cursor = Cursors.Default
             txtCurrentProcess.BackColor = Color.Orange
@@ -104,21 +104,21 @@ Partial Public Class DorvaVex
                 btnCancel.Text = "Close   "
             End If
 
-            btnUpdate.Enabled = True
-            btnCancel.Enabled = True
-            fraOptions.Enabled = True
             txtLastUpd.Text = Now.ToString("dd/MMM/yyyy")
             txtFinishTime.Text = Now
             If Valid Then UpdateCustomerDate()
-
-            InfoSet.Close()
-            PbsInfoSet.Close()
-            ProdRefSet.Close()
-            ProdSet.Close()
-            ProdAltSet.Close()
-            Pbsdb.Close()
-            PbsRefDb.Close()
         End If
+        btnUpdate.Enabled = True
+        btnCancel.Enabled = True
+        fraOptions.Enabled = True
+
+        InfoSet.Close()
+        PbsInfoSet.Close()
+        ProdRefSet.Close()
+        ProdSet.Close()
+        ProdAltSet.Close()
+        Pbsdb.Close()
+        PbsRefDb.Close()
     End Sub
 
 
