@@ -277,8 +277,8 @@ Partial Public Class DorvaVex
                     If IsDate(Brand2) Then
                         tdate = CDate(Brand2)
                         BarCodes.Fields("DateUpdated").Value = Format(tdate, "dd/MM/yyyy")
-                        UpdateRec(BarCodes)
                     End If
+                    UpdateRec(BarCodes)
 
                 Else
                 End If
@@ -353,6 +353,7 @@ Partial Public Class DorvaVex
         tRefparts.Close()
         trefFile.Close()
         BarCodes.Close()
+        SVB.Close()
     End Sub
     Sub AddSupplierToRefFile(code As String, name As String)
 
