@@ -398,7 +398,7 @@ Partial Public Class DorvaVex
                             Do While Not rsProdAlt.EOF AndAlso Trim(rsProdAlt.Fields("SuppProd").Value & "") = Trim(rsProduct.Fields("Part").Value & "")
 
                                 suppBcode = Trim(rsProdAlt.Fields("SuppBCode").Value & "")
-                                suppProd = Trim(rsProdAlt.Fields("SuppPart").Value & "")
+                                suppProd = fnCompressPart(Trim(rsProdAlt.Fields("SuppPart").Value & ""))
                                 ' When the alternate row has no barcode, the product's own barcode
                                 ' is used for the lookup.
                                 If suppBcode = "" Then
