@@ -15,8 +15,10 @@ Partial Public Class DorvaVex
 
         ' Moving to the last record before the first makes DAO count every row, so RecordCount is
         ' complete for the progress maximum set below.
-        ProdSet.MoveLast()
-        ProdSet.MoveFirst()
+        If ProdSet.RecordCount > 0 Then
+            ProdSet.MoveLast()
+            ProdSet.MoveFirst()
+        End If
 
         LineCnt = 0
         nla = False
@@ -144,7 +146,7 @@ Partial Public Class DorvaVex
                     EditRec(ProdSet)
                     ' This reverses the star mark from an earlier unmatched or NLA run, so the
                     ' item returns to the plain supplier code.
-                    If Trim(ProdSet.Fields("PrefSupp").Value & "") = "*" & txtPrefSupp.Text Then
+                    If UCase(Trim(ProdSet.Fields("PrefSupp").Value & "")) = "*" & UCase(txtPrefSupp.Text) Then
 
                         ProdSet.Fields("PrefSupp").Value = "" & Mid(UCase(txtPrefSupp.Text), 1, ProdSet.Fields("PrefSupp").Size) & ""
                         fixedCnt = fixedCnt + 1
@@ -254,12 +256,12 @@ Partial Public Class DorvaVex
                     End If
 
                     If found = True Then
-                        If Trim(ProdSet.Fields("PrefSupp").Value & "") <> (txtPrefSupp.Text) Then
+                        If UCase(Trim(ProdSet.Fields("PrefSupp").Value & "")) <> UCase(txtPrefSupp.Text) Then
 
                             If Trim(ProdSet.Fields("PrefSupp").Value & "") > "" Then
                                 ' The previous supplier is saved to PrefSupp2 before it is
                                 ' overwritten, unless PrefSupp2 already holds the new code.
-                                If Trim(ProdSet.Fields("PrefSupp2").Value & "") <> Trim(txtPrefSupp.Text) Then
+                                If UCase(Trim(ProdSet.Fields("PrefSupp2").Value & "")) <> UCase(Trim(txtPrefSupp.Text)) Then
                                     ProdSet.Fields("PrefSupp2").Value = Mid(Trim(ProdSet.Fields("PrefSupp").Value & ""), 1, ProdSet.Fields("PrefSupp2").Size)
                                 End If
                             End If
@@ -286,9 +288,9 @@ Partial Public Class DorvaVex
 
                             ' update second preferred supplier when change of Pref Supp
                             If Trim(ProdSet.Fields("PrefSupp").Value & "") > "" Then
-                                ' The old preferred supplier moves to PrefSupp2 unless PrefSupp2
-                                ' already holds the new code.
-                                If Trim(ProdSet.Fields("PrefSupp2").Value & "") <> SupplierCode Then
+                                ' The old preferred supplier moves to PrefSupp2 unless either
+                                ' field already holds the new code.
+                                If Trim(ProdSet.Fields("PrefSupp2").Value & "") <> SupplierCode And UCase(Trim(ProdSet.Fields("PrefSupp").Value & "")) <> UCase(SupplierCode) Then
                                     ProdSet.Fields("PrefSupp2").Value = Mid(Trim(ProdSet.Fields("PrefSupp").Value & ""), 1, ProdSet.Fields("PrefSupp2").Size)
                                 End If
                             End If
@@ -318,7 +320,7 @@ Partial Public Class DorvaVex
 
                             ' update second preferred supplier when change of Pref Supp
                             If Trim(ProdSet.Fields("PrefSupp").Value & "") > "" Then
-                                If Trim(ProdSet.Fields("PrefSupp2").Value & "") <> SupplierCode Then
+                                If Trim(ProdSet.Fields("PrefSupp2").Value & "") <> SupplierCode And UCase(Trim(ProdSet.Fields("PrefSupp").Value & "")) <> UCase(SupplierCode) Then
                                     ProdSet.Fields("PrefSupp2").Value = Mid(Trim(ProdSet.Fields("PrefSupp").Value & ""), 1, ProdSet.Fields("PrefSupp2").Size)
                                 End If
                             End If
