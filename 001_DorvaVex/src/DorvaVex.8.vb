@@ -23,14 +23,17 @@ Partial Public Class DorvaVex
             Try
                 ' DAO only reports the full RecordCount once the last record has been reached, and
                 ' the loop bound depends on it.
-                RefSet.MoveLast()
-                RefSet.MoveFirst()
+                If Not (RefSet.BOF And RefSet.EOF) Then
+                    RefSet.MoveLast()
+                    RefSet.MoveFirst()
+                End If
                 prgStatus.Value = 0
                 prgStatus.Maximum = RefSet.RecordCount
                 Indx = 0
                 Valid = True
                 Do While Indx < RefSet.RecordCount And Valid
                     Indx = Indx + 1
+                    Try
                     ' The status text refreshes every 100 records, and DoEvents keeps the form
                     ' responsive during the long loop.
                     If Indx Mod 100 = 0 Then
@@ -77,9 +80,9 @@ Partial Public Class DorvaVex
                                 ' The incoming supplier is skipped when it is already preferred.
                                 ' The old preferred supplier is moved to PrefSupp2 unless
                                 ' PrefSupp2 already holds the incoming code.
-                                If Trim(ProdSet.Fields("PrefSupp").Value & "") <> txtPrefSupp.Text Then
+                                If UCase(Trim(ProdSet.Fields("PrefSupp").Value & "")) <> UCase(txtPrefSupp.Text) Then
                                     If Trim(ProdSet.Fields("PrefSupp").Value & "") > "" Then
-                                        If Trim(ProdSet.Fields("PrefSupp2").Value & "") <> Trim(txtPrefSupp.Text) Then
+                                        If UCase(Trim(ProdSet.Fields("PrefSupp2").Value & "")) <> UCase(Trim(txtPrefSupp.Text)) Then
                                             ' Mid trims each value to the target field's Size so
                                             ' assignments fit the column width.
                                             ProdSet.Fields("PrefSupp2").Value = Mid(Trim(ProdSet.Fields("PrefSupp").Value & ""), 1, ProdSet.Fields("PrefSupp2").Size)
@@ -98,7 +101,7 @@ Partial Public Class DorvaVex
                                     If IsNothing(DtRow) Then
                                         AddSupplierToPBSdb(Dint)
                                     End If
-                                    If Trim(ProdSet.Fields("PrefSupp").Value & "") > "" Then
+                                    If Trim(ProdSet.Fields("PrefSupp").Value & "") > "" And Trim(ProdSet.Fields("PrefSupp").Value & "") <> Dint Then
                                         If Trim(ProdSet.Fields("PrefSupp2").Value & "") <> Dint Then
                                             ProdSet.Fields("PrefSupp2").Value = Mid(Trim(ProdSet.Fields("PrefSupp").Value & ""), 1, ProdSet.Fields("PrefSupp2").Size)
                                         End If
@@ -118,7 +121,7 @@ Partial Public Class DorvaVex
                                     If IsNothing(DtRow) Then
                                         AddSupplierToPBSdb(Dint)
                                     End If
-                                    If Trim(ProdSet.Fields("PrefSupp").Value & "") > "" Then
+                                    If Trim(ProdSet.Fields("PrefSupp").Value & "") > "" And Trim(ProdSet.Fields("PrefSupp").Value & "") <> Dint Then
                                         If Trim(ProdSet.Fields("PrefSupp2").Value & "") <> Dint Then
                                             ProdSet.Fields("PrefSupp2").Value = Mid(Trim(ProdSet.Fields("PrefSupp").Value & ""), 1, ProdSet.Fields("PrefSupp2").Size)
                                         End If
@@ -223,6 +226,17 @@ Partial Public Class DorvaVex
                             UpdateRec(ProdAltSet)
                         End If
                     End If
+                    Catch Ex As Exception
+                        If AutoStart Then
+                            WriteAction("UpdateProducts: " & Ex.Message, True)
+                            Valid = False
+                        Else
+                            If MsgBox(Ex.Message & ". Continue ?", vbYesNo, "Error...") = vbNo Then
+                                Valid = False
+                            End If
+                        End If
+                        Application.DoEvents()
+                    End Try
                     RefSet.MoveNext()
                 Loop
             Catch Ex As Exception
