@@ -47,6 +47,7 @@ Partial Public Class DorvaVex
 
         If AutoStart = True Then WriteAction("SendSummaryTransactions", False)
         Try
+            Pbsdb = Nothing : Pbodb = Nothing
             Pbsdb = DBEngine.OpenDatabase(DbLocation + "\pbs.mdb")
             Pbodb = DBEngine.OpenDatabase(DbLocation + "\pbo.mdb")
 
@@ -188,7 +189,7 @@ Partial Public Class DorvaVex
                     ' BatchNo stored there.
                     If strResult <> "Success" Then
                         txtStatus.AppendText(vbNewLine & " *** ERROR (C):" & strResult)
-                        ' Jumping to FinalBit skips closing the recordsets and the "Sent" summary.
+                        ' Jumping to FinalBit skips the "Sent" summary.
                         GoTo FinalBit
                     Else
                         Req = True
@@ -206,11 +207,6 @@ Partial Public Class DorvaVex
             txtStatus.AppendText(vbNewLine & " - " & "Sent " & Str(recNo) & " of " & Str(recCount))
             If AutoStart = True Then WriteAction("Sent " & Str(recNo) & " of " & Str(recCount), False)
             txtStatus.AppendText(vbNewLine & ">>>> Finished Summary : " & Now() & vbNewLine & vbNewLine)
-            rstPbstrans.Close()
-            rstGroup.Close()
-            rstInfo.Close()
-            rstPbsInfo.Close()
-            Pbodb.Close()
         Catch ex As System.Exception
             Dim tmpstr As String = "!" & ex.Message
             txtStatus.AppendText(vbNewLine & " *** ERROR (D):" & tmpstr & vbNewLine)
@@ -218,6 +214,15 @@ Partial Public Class DorvaVex
             Valid = False
             lblStatus.Visible = False
             Application.DoEvents()
+        Finally
+            If rstPbstrans IsNot Nothing Then rstPbstrans.Close()
+            If rstGroup IsNot Nothing Then rstGroup.Close()
+            If rstCust IsNot Nothing Then rstCust.Close()
+            If rstProd IsNot Nothing Then rstProd.Close()
+            If rstInfo IsNot Nothing Then rstInfo.Close()
+            If rstPbsInfo IsNot Nothing Then rstPbsInfo.Close()
+            If Pbodb IsNot Nothing Then Pbodb.Close()
+            If Pbsdb IsNot Nothing Then Pbsdb.Close()
         End Try
 FinalBit:
         Me.Cursor = Cursors.Default
@@ -266,7 +271,7 @@ FinalBit:
             ' Dead stock means stock on hand with no sale and no purchase in the last 365 days.
             strLastUpd = Format(DateAdd(DateInterval.Day, -365, Now), "dd/MMM/yyyy")
             strSQL = "SELECT sum(instkqty * avecost) as deadStk FROM PRODUCT "
-            strSQL = strSQL & "where lsaledate <= #" & strLastUpd & "# and lpurdate <= #" & strLastUpd & "#  and instkqty > 0"
+            strSQL = strSQL & "where (lsaledate <= #" & strLastUpd & "# or lsaledate is null) and (lpurdate <= #" & strLastUpd & "# or lpurdate is null)  and instkqty > 0"
             strDeadData = NetObj.GetPBSData(strSQL, "Product", peachdb, "", 0, False, "", "", False, "")
             intDeadStk = Val(strDeadData.Tables(0).Rows(0).Item("deadStk") & "")
 
