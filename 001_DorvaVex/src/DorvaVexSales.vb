@@ -442,8 +442,31 @@ Partial Public Class DorvaVex
             lblStatus.Visible = False
             System.Windows.Forms.Application.DoEvents()
             Exit Sub
+        Finally
+            CloseRecordset(rsStktrans)
+            CloseRecordset(rsPbsTrans)
+            CloseRecordset(rsInfo)
+            CloseRecordset(rsPbsInfo)
+            CloseRecordset(rsProd)
+            CloseRecordset(rsCust)
+            Try
+                Pbsdb.Close()
+            Catch
+            End Try
+            Try
+                Pbodb.Close()
+            Catch
+            End Try
         End Try
         Me.Cursor = Cursors.Default
+    End Sub
+
+    Private Sub CloseRecordset(ByVal rs As Microsoft.Office.Interop.Access.Dao.Recordset)
+        If rs Is Nothing Then Exit Sub
+        Try
+            rs.Close()
+        Catch
+        End Try
     End Sub
 
 End Class
