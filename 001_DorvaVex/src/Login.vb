@@ -176,7 +176,7 @@ Public Class Login
         ' Appending "" turns a DBNull LastDate into an empty string. The cutoff check below then
         ' applies only when the text parses as a date.
         PbsVersion = Trim(dsPbzVer.Tables(0).Rows(0)("LastDate") & "")
-        If IsDate(PbsVersion) And PbsVersion < DateValue("22/09/2010") Then
+        If IsDate(PbsVersion) AndAlso PbsVersion < DateValue("22/09/2010") Then
             WriteAction("Orchard Systems Version will need to be upgraded to a newer version(>= 22/09/2010)" & vbCrLf & vbCrLf & "Please contact the Support Centre, or upgrade from www.support.example", True)
             loadOK = False
             lblLoading.Visible = False
@@ -410,7 +410,8 @@ Public Class Login
             Dim sr As StreamReader = File.OpenText(mstoreLocn)
             Try
                 Do While sr.Peek() >= 0
-                    storeList.Add(sr.ReadLine)
+                    Dim lineVal As String = sr.ReadLine
+                    If lineVal > "." Then storeList.Add(lineVal)
                 Loop
                 Dim rowVal As String = ""
                 For i As Integer = 0 To storeList.Count - 1
