@@ -312,14 +312,11 @@ Module NetObj
         Dim vRecord, vTitle As String
         Dim vPipe As String
         Dim colField, colRecord, colCount As Integer
-        vTitle = Chr(149)
-        vRecord = Chr(151)
-        vPipe = Chr(155)
-        dx = dx.Replace("~~", vTitle)
-        dx = dx.Replace("~_", vRecord)
-        dx = dx.Replace("~|", vPipe)
-        dxRecord = dx.Split(vPipe)
-        dxTitle = dxRecord(0).Split(vRecord)
+        vTitle = "~~"
+        vRecord = "~_"
+        vPipe = "~|"
+        dxRecord = dx.Split(New String() {vPipe}, StringSplitOptions.None)
+        dxTitle = dxRecord(0).Split(New String() {vRecord}, StringSplitOptions.None)
         colCount = 0
         For colField = 1 To (dxTitle.Length - 1)
             If dxTitle(colField) > "" Then
@@ -329,7 +326,7 @@ Module NetObj
         Next
         Try
             For colRecord = 1 To (dxRecord.Length - 1)
-                dxField = dxRecord(colRecord).Split(vRecord)
+                dxField = dxRecord(colRecord).Split(New String() {vRecord}, StringSplitOptions.None)
                 Dim rowData As DataRow
                 rowData = tableData.NewRow()
                 For colField = 1 To (dxField.Length - 1)
