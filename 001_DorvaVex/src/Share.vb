@@ -22,7 +22,7 @@ Module Share
     ''' <summary>
     ''' In AutoStart mode the message goes to the log file, and an error also ends the application.
     ''' Otherwise it is shown in a message box. Any exception here, such as an unwritable log path,
-    ''' is swallowed.
+    ''' is swallowed, but an error in AutoStart mode still ends the application.
     ''' </summary>
     Public Sub WriteAction(ByVal str As String, ByVal isError As Boolean)
         Try
@@ -52,7 +52,9 @@ Module Share
                 End If
             End If
         Catch ex As Exception
-
+            If AutoStart = True AndAlso isError = True Then
+                Application.Exit()
+            End If
         End Try
     End Sub
 
