@@ -124,10 +124,6 @@ Public Class NewPeriod
 
     End Sub
     Private Sub generateStats()
-        ' DataCallResult sets controls directly, and this stops WinForms raising
-        ' InvalidOperationException when that handler runs off the UI thread.
-        Control.CheckForIllegalCrossThreadCalls = False
-
         lblStart.Text = ""
         lblFinish.Text = ""
         btnStart.Enabled = False
@@ -206,6 +202,10 @@ Public Class NewPeriod
     End Sub
 
     Private Sub DataCallResult(ByVal status As String) Handles asyncGS.GenStatsEvent
+        If Me.InvokeRequired Then
+            Me.BeginInvoke(New Action(Of String)(AddressOf DataCallResult), status)
+            Return
+        End If
 
         ' Status has the form "action:property:value", for example
         ' "customerstatistics:maximum:120" sets that bar's Maximum to 120. Text with fewer than
