@@ -173,6 +173,9 @@ Public Class Optimise
                     chk999.Enabled = False
                     chk999.Visible = True
                     Activated999 = True
+                Else
+                    chk999.Enabled = False
+                    chk999.Checked = False
                 End If
             Else
                 chkOptimise.Checked = False
