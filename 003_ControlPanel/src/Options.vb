@@ -84,7 +84,7 @@ Public Class Options
                     Dim CheckCell As New DataGridViewCheckBoxCell
                     dgOptions(2, i) = CheckCell
                     ' Only the exact string "True" is checked.
-                    If dv(i).Item("NewFieldValue") = "True" Then
+                    If dv(i).Item("NewFieldValue") & "" = "True" Then
                         dgOptions(2, i).Value = True
                     Else
                         dgOptions(2, i).Value = False
