@@ -95,6 +95,9 @@ Public Class GetSalesData12
             Else
                 SalesPbstransDAO = Pbsdb.OpenRecordset(SalesPbstransSQLString)
             End If
+            ' An empty batch range unless new batches are found below.
+            firstPbstransBatchNo = LastOnlinePbstransBatchNo + 1
+            lastPbstransBatchNo = LastOnlinePbstransBatchNo
             If SalesPbstransDAO.RecordCount > 0 Then
                 SalesPbstransDAO.MoveLast(0)
                 SalesPbstransDAO.MoveFirst()
@@ -196,7 +199,7 @@ Public Class GetSalesData12
                     ' with Supp 4 adds 50 to PartSales.
                     pbstransobj.Fields("PartSales").Value = prevSales + (Val(SalesStktransDAO.Fields("PreTaxPrice").Value & "") * Val(SalesStktransDAO.Fields("Supp").Value & ""))
                     pbstransobj.Fields("PartCOGS").Value = prevCogs + (Val(SalesStktransDAO.Fields("Cost").Value & "") * Val(SalesStktransDAO.Fields("Supp").Value & ""))
-                    UpdateRec(pbstransobj)
+                    If Not UpdateRec(pbstransobj) Then Throw New Exception(errorMessage)
                 Else
                     SendStats.txtStatus.AppendText("# " & SalesStktransDAO.Fields("ID").Value & "" & " - Missing from Pbstrans")
                     WriteLog("# " & Trim(SalesStktransDAO.Fields("ID").Value & "") & " - Missing from Pbstrans", True)
@@ -271,13 +274,25 @@ Public Class GetSalesData12
 
             Customer.Close()
             Pbsdb.Close()
+            Pbsdb = Nothing
             Pbodb.Close()
+            Pbodb = Nothing
 
         Catch ex As Exception
             Dim msg As String = "!StkID: " & stkID_999 & " - " & ex.Message
             SendStats.txtStatus.AppendText(vbCrLf & " *** ERROR (B): " & msg & " ")
             WriteLog(ex.Message, True)
             Application.DoEvents()
+        Finally
+            ' Closing a database also closes the recordsets opened from it.
+            If Pbsdb IsNot Nothing Then
+                Pbsdb.Close()
+                Pbsdb = Nothing
+            End If
+            If Pbodb IsNot Nothing Then
+                Pbodb.Close()
+                Pbodb = Nothing
+            End If
         End Try
     End Sub
 
@@ -294,8 +309,8 @@ Public Class GetSalesData12
         Dim activated_999 As Boolean = False
         Dim maxSlots_999 As Double = 1000
         Try
-            Pbsdb = DBEngine.OpenDatabase(DBLocation & "\pbs.mdb", False, False, "")
-            Pbodb = DBEngine.OpenDatabase(DBLocation & "\pbo.mdb", False, False, "")
+            Pbsdb = DBEngine.OpenDatabase(DBLocation & "\pbs.mdb", False, False, ";pwd=" & dbPwd)
+            Pbodb = DBEngine.OpenDatabase(DBLocation & "\pbo.mdb", False, False, ";pwd=" & dbPwd)
 
             Dim Info As DAO.Recordset = Pbsdb.OpenRecordset("Info")
             Dim PbsInfo As DAO.Recordset = Pbsdb.OpenRecordset("PbsInfo")
@@ -410,12 +425,24 @@ Public Class GetSalesData12
             PbsInfo.Close()
             Customer.Close()
             Pbsdb.Close()
+            Pbsdb = Nothing
             Pbodb.Close()
+            Pbodb = Nothing
         Catch ex As Exception
             Dim msg As String = "!" & ex.Message
             SendStats.txtStatus.AppendText(vbCrLf & " *** ERROR (D):" & msg & vbCrLf)
             WriteLog(ex.Message, True)
             Application.DoEvents()
+        Finally
+            ' Closing a database also closes the recordsets opened from it.
+            If Pbsdb IsNot Nothing Then
+                Pbsdb.Close()
+                Pbsdb = Nothing
+            End If
+            If Pbodb IsNot Nothing Then
+                Pbodb.Close()
+                Pbodb = Nothing
+            End If
         End Try
 
     End Sub
