@@ -135,13 +135,19 @@ Public Class GetSalesData20
                 stkId = StktransTbl.Fields("ID").Value
                 summaryTrans2Tbl.Seek("=", StktransTbl.Fields("ID").Value & "")
                 If Not summaryTrans2Tbl.NoMatch Then
-                    EditRec(summaryTrans2Tbl)
-                    Dim salesTotal As Double = Val(summaryTrans2Tbl.Fields("PartSales").Value & "")
-                    Dim cogsTotal As Double = Val(summaryTrans2Tbl.Fields("PartCOGS").Value & "")
+                    Dim saved As Boolean = EditRec(summaryTrans2Tbl)
+                    If saved Then
+                        Dim salesTotal As Double = Val(summaryTrans2Tbl.Fields("PartSales").Value & "")
+                        Dim cogsTotal As Double = Val(summaryTrans2Tbl.Fields("PartCOGS").Value & "")
 
-                    summaryTrans2Tbl.Fields("PartSales").Value = salesTotal + (Val(StktransTbl.Fields("PreTaxPrice").Value & "") * Val(StktransTbl.Fields("Supp").Value & ""))
-                    summaryTrans2Tbl.Fields("PartCOGS").Value = cogsTotal + (Val(StktransTbl.Fields("Cost").Value & "") * Val(StktransTbl.Fields("Supp").Value & ""))
-                    UpdateRec(summaryTrans2Tbl)
+                        summaryTrans2Tbl.Fields("PartSales").Value = salesTotal + (Val(StktransTbl.Fields("PreTaxPrice").Value & "") * Val(StktransTbl.Fields("Supp").Value & ""))
+                        summaryTrans2Tbl.Fields("PartCOGS").Value = cogsTotal + (Val(StktransTbl.Fields("Cost").Value & "") * Val(StktransTbl.Fields("Supp").Value & ""))
+                        saved = UpdateRec(summaryTrans2Tbl)
+                    End If
+                    If Not saved Then
+                        SendStats.txtStatus.AppendText("# " & stkId & " - Not saved to Pbstrans: " & errorMessage)
+                        WriteLog("# " & Trim(stkId) & " - Not saved to Pbstrans: " & errorMessage, True)
+                    End If
                 Else
                     SendStats.txtStatus.AppendText("# " & StktransTbl.Fields("ID").Value & "" & " - Missing from Pbstrans")
                     WriteLog("# " & Trim(StktransTbl.Fields("ID").Value & "") & " - Missing from Pbstrans", True)
@@ -216,6 +222,8 @@ Public Class GetSalesData20
             WriteLog(ex.Message, True)
             Application.DoEvents()
 
+        Finally
+            CloseDatabases()
         End Try
 
     End Sub
@@ -325,6 +333,7 @@ Public Class GetSalesData20
                     Dim response As String = pws.ReceiveSummarySales(Share.ServerLocation, resultx)
                     If response <> "Success" Then
                         SendStats.txtStatus.AppendText(vbCrLf & " *** ERROR (C):" & response)
+                        WriteLog("# " & response, True)
                         Exit Sub
                     Else
                         sendOkay = True
@@ -357,6 +366,8 @@ Public Class GetSalesData20
             WriteLog(ex.Message, True)
             Application.DoEvents()
 
+        Finally
+            CloseDatabases()
         End Try
 
     End Sub
@@ -429,6 +440,19 @@ Public Class GetSalesData20
             tries += 1
         End While
     End Function
+
+    Private Sub CloseDatabases()
+        Try
+            If Pbsdb IsNot Nothing Then Pbsdb.Close()
+        Catch
+        End Try
+        Try
+            If Pbodb IsNot Nothing Then Pbodb.Close()
+        Catch
+        End Try
+        Pbsdb = Nothing
+        Pbodb = Nothing
+    End Sub
 
     Private Sub Delay()
         Dim delayTime As Integer = Now.TimeOfDay.TotalSeconds
