@@ -139,9 +139,10 @@ Partial Friend Class RennezaData12
                 Dim rs, rsProd, rsPart, rsBrand, rsAAPI, rsOEM, rsBarcode As Access.Dao.Recordset
                 Dim rsRefPart, rsRefBarcode As Access.Dao.Recordset
                 Dim rsCsgn As Access.Dao.Recordset
-                Dim oRefDB As Access.Dao.Database
+                Dim oRefDB As Access.Dao.Database = Nothing
                 ' The third argument opens both databases read-only. Only reads are made here.
                 oDB = eng.OpenDatabase(dbLcn & "\PBS.Mdb", False, True, ";pwd=" & dbPwd)
+                Try
                 oRefDB = eng.OpenDatabase(dbLcn & "\PBSRef.Mdb", False, True, ";pwd=" & dbPwd)
 
                 rsPBS = oDB.OpenRecordset("Info")
@@ -549,6 +550,12 @@ Partial Friend Class RennezaData12
                 rsRefPart.Close()
                 oDB.Close()
                 oRefDB.Close()
+                Catch
+                    ' Closing a database also closes the recordsets opened on it.
+                    oDB.Close()
+                    If oRefDB IsNot Nothing Then oRefDB.Close()
+                    Throw
+                End Try
 
                 '******** code end *********
             Else
