@@ -143,6 +143,7 @@ Partial Friend Class RennezaData
             GetPBSData = ds
         Catch ex As Exception
             LogError(Me.GetType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod.Name, ex.Message)
+            CloseQuietly(rs, dbWS, dbPBS)
             Dim exErrMsg As String
             exErrMsg = ex.Message
             ds.DataSetName = "!" & Mid(exErrMsg, 1, 100)
@@ -207,7 +208,7 @@ Partial Friend Class RennezaData
             c = -1
 
             rsPBSInfo.MoveFirst()
-            dblPBSdate = Format(rsPBSInfo.Fields("Pbsdate").Value, "dd/MM/yyyy")
+            dblPBSdate = CDate(rsPBSInfo.Fields("Pbsdate").Value).Date
 
             'total column delimiter check and convert from old displaced characters
             Dim vt As String = Chr(149)
@@ -301,11 +302,20 @@ Partial Friend Class RennezaData
 
             LogError(Me.GetType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod.Name, ex.Message)
             If c = -1 Then dao.Rollback()
+            CloseQuietly(rsBusinessInfo, rsPBSInfo, rsPartList, dbPartList, dbPBSTrans)
 
             UpdatePartList = "!" & ex.Message
         End Try
     End Function
 
+    Private Sub CloseQuietly(ByVal ParamArray objs() As Object)
+        For Each o As Object In objs
+            Try
+                If o IsNot Nothing Then o.Close()
+            Catch
+            End Try
+        Next
+    End Sub
     Private Function UpdateRec(ByVal tbl As DAO.Recordset)
         Dim i As Integer = 0
 
@@ -635,7 +645,7 @@ STARTDELETE:
             Try
                 Using fs As New FileStream(System.AppDomain.CurrentDomain.BaseDirectory & "POLError.log", FileMode.Append, FileAccess.Write, FileShare.Read)
                     Dim sw As New StreamWriter(fs)
-                    sw.WriteLine(Now.ToString("dd/MMM/yyyy:hh:mm:ss") & " : " & callerFunction & " : " & errMsg)
+                    sw.WriteLine(Now.ToString("dd/MMM/yyyy:HH:mm:ss") & " : " & callerFunction & " : " & errMsg)
                     sw.Flush()
                     sw.Close()
                     Exit Do
