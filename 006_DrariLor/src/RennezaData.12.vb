@@ -36,7 +36,7 @@ Partial Class RennezaData
                 ' Another writer fails here and retries after 50 ms.
                 Using fs As New IO.FileStream(System.AppDomain.CurrentDomain.BaseDirectory & "OWSLogSteps.log", IO.FileMode.Append, IO.FileAccess.Write, IO.FileShare.Read)
                     Dim SW As New IO.StreamWriter(fs)
-                    SW.WriteLine(Now.ToString("dd/MMM/yyyy:hh:mm:ss") + " : " + callerFunction + " : " & errMsg)
+                    SW.WriteLine(Now.ToString("dd/MMM/yyyy:HH:mm:ss") + " : " + callerFunction + " : " & errMsg)
                     SW.Flush()
                     SW.Close()
                     Exit While
