@@ -436,12 +436,13 @@ Partial Friend Class RennezaData
                         StkTransRs.Fields("Nett").Value = pQty * oPrice
 
                         TaxRate = GSTPercent
+                        If Trim(ProductRs.Fields("TaxCode").Value & "") = "F" Then TaxRate = Val(PBSInfoRs.Fields("TaxRateF").Value & "")
 
                         ' TaxAmount is always the tax-exclusive line value; it feeds the tax
                         ' buckets and Parts. With GST 10: an exclusive price of 10.00 gives
                         ' TaxPrice 11.00; an inclusive price of 11.00 gives PreTaxPrice 10.00, and
-                        ' a Nett of 33.00 adds 3.00 GST. TaxRate here is still the G rate, because
-                        ' the F rate is only applied at the tax code step below.
+                        ' a Nett of 33.00 adds 3.00 GST. TaxRate here is already the F rate for a
+                        ' product with tax code F.
                         If PBSInfoRs.Fields("GSTIncPrice").Value = False Then
                             StkTransRs.Fields("TaxPrice").Value = (oPrice * ((100 + GSTPercent) / 100))
                             StkTransRs.Fields("PreTaxPrice").Value = oPrice
@@ -461,10 +462,7 @@ Partial Friend Class RennezaData
                         StkTransRs.Fields("BatchNo").Value = Trim(Str$(RecBatchno))
                         StkTransRs.Fields("TaxCode").Value = "G"
                         ' The tax code defaults to G and is replaced by the product's own code.
-                        ' Only code F switches TaxRate, to TaxRateF, and it does so for this
-                        ' line's SalesTax from here on.
                         If Trim(ProductRs.Fields("TaxCode").Value & "") > "" Then StkTransRs.Fields("TaxCode").Value = Trim(ProductRs.Fields("TaxCode").Value & "")
-                        If Trim(StkTransRs.Fields("TaxCode").Value & "") = "F" Then TaxRate = Val(PBSInfoRs.Fields("TaxRateF").Value & "")
 
                         StkTransRs.Fields("Cost").Value = Val(ProductRs.Fields("AveCost").Value & "")
                         If Trim(ProductRs.Fields("Location").Value & "") > "" Then
@@ -542,7 +540,7 @@ Partial Friend Class RennezaData
                                 StkTransRs2.Fields("LastCost").Value = Val(ProductRs.Fields("LastCost").Value & "")
                             End If
                             StkTransRs2.Fields("CustOrdQty").Value = Val(StkTransRs2.Fields("CustOrdQty").Value & "") + Val(StkTransRs.Fields("supp").Value & "")
-                            StkTransRs2.Fields("CustOrdVal").Value = Val(ProductRs.Fields("CustOrdVal").Value & "") + (Val(StkTransRs.Fields("Supp").Value & "") * Val(StkTransRs.Fields("Price").Value & ""))
+                            StkTransRs2.Fields("CustOrdVal").Value = Val(StkTransRs2.Fields("CustOrdVal").Value & "") + (Val(StkTransRs.Fields("Supp").Value & "") * Val(StkTransRs.Fields("Price").Value & ""))
                             ' LocalQty is the warehouse stock left after customer orders. Example:
                             ' InStkQty 50 with 8 already on order; this line adds 10, so
                             ' CustOrdQty is 18 and LocalQty is 32. LocalVal is 32 times AveCost.
@@ -708,7 +706,7 @@ Partial Friend Class RennezaData
             nTrans.Item("PackedBy") = ""
             nTrans.Item("Weight") = ""
             nTrans.Item("Labels") = ""
-            nTrans.Item("SubTotal") = Val(PBStransRs.Fields("Total").Value & "")
+            nTrans.Item("SubTotal") = Val(PBStransRs.Fields("SubTotal").Value & "")
             nTrans.Item("Freight") = Val(PBStransRs.Fields("Freight").Value & "")
             nTrans.Item("Labour") = 0
             nTrans.Item("SalesTax") = Val(PBStransRs.Fields("SalesTax").Value & "")
@@ -790,7 +788,7 @@ Partial Friend Class RennezaData
                     Dim sw As StreamWriter
 
                     sw = New StreamWriter(fs)
-                    sw.WriteLine(Date.Now.ToString("dd/MM/yyyy hh:mm") & " OWS_GeneratePeachOnlineOrder: " & CustomerID & " - " & CustomerName)
+                    sw.WriteLine(Date.Now.ToString("dd/MM/yyyy HH:mm") & " OWS_GeneratePeachOnlineOrder: " & CustomerID & " - " & CustomerName)
                     sw.Flush()
 
                     sw.Close()
@@ -829,6 +827,8 @@ Partial Friend Class RennezaData
             LogError(Me.GetType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod.Name, ex.Message)
             If UniqueRecordKey = -1 Then appv12.Rollback()
             retValue = "!" & ex.Message
+        Finally
+            CloseQuietly(CustPriceRs, PBSInfoRs, InfoRs, BusInfoRs, CustomerRs, ProductRs, PBStransRs, StkTransRs, CustGrphRs, ProdDatabase, StkTransRs2, CoInvRs, StkTRs2, Pbsdatingdb, PbsDbs)
         End Try
         Return retValue
     End Function
