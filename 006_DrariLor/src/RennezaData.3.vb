@@ -18,6 +18,8 @@ Partial Class RennezaData
         s.Start()
         Dim sAps As New Stopwatch
         Dim sRef As New Stopwatch
+        Dim Pa As DAO.Database = Nothing
+        Dim Rp As DAO.Database = Nothing
         nds = New DataSet
         dt = nds.Tables.Add("ResponseTable")
         wso = nds.Tables.Add("PartsResponseTable")
@@ -111,8 +113,6 @@ Partial Class RennezaData
                 Dim partListPrice As Double = 0
                 Dim AreaQty As String = ""
                 Dim DB As New DAO.DBEngine
-                Dim Pa As DAO.Database
-                Dim Rp As DAO.Database
                 ' Both databases are opened non-exclusive and read-only; this routine only reads.
                 Pa = DB.OpenDatabase(dbLcn & "\PBS.Mdb", False, True, ";pwd=" & dbPwd)
                 Rp = DB.OpenDatabase(dbLcn & "\PBSRef.Mdb", False, True, ";pwd=" & dbPwd)
@@ -527,6 +527,8 @@ Partial Class RennezaData
             dsThreadResult = nds
             Return nds
         Catch ex As Exception
+            ' Closing each database also closes any recordsets still open on it.
+            CloseQuietly(Rp, Pa)
             nds.DataSetName = ex.Message
             Return nds
         End Try
