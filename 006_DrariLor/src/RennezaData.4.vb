@@ -217,7 +217,7 @@ Partial Class RennezaData
                         row = MyDataSet.Tables("PartsResponseTable").NewRow
                         mySearchDR = mysearchDs.Tables(0).Rows(rows)
                         ' A failure on any field here leaves the remaining columns of this row
-                        ' DBNull, but the row is still added below with minsell 1.
+                        ' DBNull, and the row is added below with Lineitemreturncode 1 and minsell 1.
                         Try
                             If (StockOption = True) Then
                                 ' With the stock option on, local quantity is free stock. For
@@ -243,7 +243,7 @@ Partial Class RennezaData
                             row.Item("nett") = Rounding(Val(mySearchDR.Item("CustomerPrice")), 0.01)
                             row.Item("AreaQty") = Trim(mySearchDR.Item("AreaQty") & "")
                         Catch ex As Exception
-
+                            row.Item("lineitemreturncode") = 1
                         End Try
                         row.Item("minsell") = 1
                         MyDataSet.Tables("PartsResponseTable").Rows.Add(row)
@@ -344,6 +344,7 @@ Partial Class RennezaData
             RRPName = GetRRPOption()
 
             dbengine = New DAO.DBEngine
+            Try
             ' Both databases are opened shared (Options False) and read-only (True), with the
             ' password passed in the connect string.
             db1 = dbengine.OpenDatabase(dbLcn & "\" & "PBS.Mdb", False, True, ";pwd=" & dbPwd)
@@ -492,12 +493,14 @@ Partial Class RennezaData
                 row.Item("responsestatus") = 0
                 MyDataSet.Tables("ResponseTable").Rows.Add(row)
             End If
+            Finally
             ' Recordsets are closed before the databases they came from.
-            recSet.Close()
-            recSet2.Close()
-            recSet3.Close()
-            db2.Close()
-            db1.Close()
+            If recSet IsNot Nothing Then recSet.Close()
+            If recSet2 IsNot Nothing Then recSet2.Close()
+            If recSet3 IsNot Nothing Then recSet3.Close()
+            If db2 IsNot Nothing Then db2.Close()
+            If db1 IsNot Nothing Then db1.Close()
+            End Try
         End If
 
         Return MyDataSet
