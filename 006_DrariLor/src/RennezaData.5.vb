@@ -248,6 +248,7 @@ Partial Class RennezaData
         Catch failure As Exception
             LogError(Me.GetType().Name & " : " & Reflection.MethodBase.GetCurrentMethod().Name, failure.Message)
             ErrMsg = failure.Message
+            CloseQuietly(AreaRS, CustPrceRS, RS, InfoRS, PbsInfoRS, CustomerRS, ProductRS, DB)
             DataS.DataSetName = "!" & failure.Message
             ReturnDS = DataS
         End Try
