@@ -73,7 +73,7 @@ Partial Class RennezaData
                 ' gives DueDate after 15 Feb. The month name in the date literal keeps day and
                 ' month from being swapped. Quotes are doubled so codes containing an apostrophe
                 ' still match.
-                tmpSet = DB.OpenRecordset("Select top 1 Part,RefPrice,Price from Stktrans where Reference ='" & Replace(Trim(custset.Fields("CustCode").Value & ""), "'", "''") & "' and Part ='" & Replace(productSet.Fields("Part").Value & "", "'", "''") & "'  and Trntype = 'IE'" & " and DueDate>#" & Format(DateAdd("m", -3, Infoset.Fields("PbsDate").Value & ""), "dd/MMM/yyyy") & "# Order By DueDate Desc ")
+                tmpSet = DB.OpenRecordset("Select top 1 Part,RefPrice,Price from Stktrans where Reference ='" & Replace(Trim(custset.Fields("CustCode").Value & ""), "'", "''") & "' and Part ='" & Replace(productSet.Fields("Part").Value & "", "'", "''") & "'  and Trntype = 'IE'" & " and DueDate>#" & DateAdd("m", -3, Infoset.Fields("PbsDate").Value & "").ToString("dd/MMM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "# Order By DueDate Desc ")
                 ' With no recent invoice, the price from CalcPrice_MethB is kept.
                 If tmpSet.RecordCount > 0 Then
                     '12-09-2009
@@ -99,7 +99,7 @@ Partial Class RennezaData
             ' Special prices may belong to the customer, to either PriceAs account or to the
             ' customer's promo code. They must match the part, group or brand, or the subgroup
             ' under the '*' group. Subgroups containing "|" are not matched.
-            sqlStr = "SELECT CustCode,Group,SubGroup,Disc,GrpPrice,Part,Price,QtyPrice,RefPrice,StartDate,EndDate,PromoCode,Brand FROM CustPrce "
+            sqlStr = "SELECT CustCode,[Group],SubGroup,Disc,GrpPrice,Part,Price,QtyPrice,RefPrice,StartDate,EndDate,PromoCode,Brand FROM CustPrce "
             sqlStr = sqlStr & "WHERE ((CustCode = '" & Replace(Trim(custset.Fields("Custcode").Value & ""), "'", "''") & "'"
             If Trim(custset.Fields("PriceAs").Value & "") > "" Then
                 sqlStr = sqlStr & " or CustCode = '" & Replace(custset.Fields("PriceAs").Value & "", "'", "''") & "'"
@@ -113,9 +113,9 @@ Partial Class RennezaData
             sqlStr = sqlStr & ")"
 
             sqlStr = sqlStr & " and (Part = '" & Replace(Trim(productSet.Fields("Part").Value & ""), "'", "''") & "'"
-            If PriceLevel > "" Then sqlStr = sqlStr & " or Group = '" & Replace(PriceLevel, "'", "''") & "'"
+            If PriceLevel > "" Then sqlStr = sqlStr & " or [Group] = '" & Replace(PriceLevel, "'", "''") & "'"
             If Trim(productSet.Fields("Brand").Value & "") > "" Then sqlStr = sqlStr & " or Brand = '" & Replace(Trim(productSet.Fields("Brand").Value & ""), "'", "''") & "'"
-            If Trim(productSet.Fields("SubGroup").Value & "") > "" And InStr(Trim(productSet.Fields("SubGroup").Value & ""), "|") = 0 Then sqlStr = sqlStr & " or (Group = '*' and subgroup='" & Replace(Trim(productSet.Fields("SubGroup").Value & ""), "'", "''") & "')"
+            If Trim(productSet.Fields("SubGroup").Value & "") > "" And InStr(Trim(productSet.Fields("SubGroup").Value & ""), "|") = 0 Then sqlStr = sqlStr & " or ([Group] = '*' and subgroup='" & Replace(Trim(productSet.Fields("SubGroup").Value & ""), "'", "''") & "')"
             sqlStr = sqlStr & "))"
             ' SpecPriceArray_MethB receives the rows in this order, with quantity breaks ascending
             ' within each key.
@@ -253,6 +253,9 @@ Partial Class RennezaData
 
         Catch ex As Exception
             CalculatedPrice = CalculatedPrice
+        Finally
+            If coy IsNot Nothing Then coy.Close()
+            If DB IsNot Nothing Then DB.Close()
         End Try
 
         Return CalculatedPrice
