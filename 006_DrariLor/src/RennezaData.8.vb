@@ -82,8 +82,8 @@ Partial Friend Class RennezaData
         Cost = Val(ps.Fields("CurrCost").Value & "")
         ApplyPart = False
         Price = 0
-        ' MinPrice is reset for every row, so the value returned is whatever the last row in
-        ' the array produced, or 0 if that row did not match.
+        ' MinPrice is reset for every row; Price keeps the result of the last row that matched,
+        ' or 0 if no row matched.
         For rown As Integer = 0 To cRows - 1
             MinPrice = 0
             ApplyPart = False
@@ -280,10 +280,11 @@ Partial Friend Class RennezaData
                             End If
                         End If
                     End If
+                    Price = MinPrice
                 End If
             End If
         Next
-        getCustomerPriceArray_MethB = MinPrice
+        getCustomerPriceArray_MethB = Price
 
     End Function
 End Class
