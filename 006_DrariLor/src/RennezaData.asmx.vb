@@ -625,7 +625,7 @@ Partial Friend Class RennezaData12
          newrec("PackedBy") = ""
          newrec("Weight") = ""
          newrec("Labels") = ""
-         newrec("SubTotal") = Val(PBSTransRS.Fields("Total").Value & "")
+         newrec("SubTotal") = Val(PBSTransRS.Fields("SubTotal").Value & "")
          newrec("Freight") = Val(PBSTransRS.Fields("Freight").Value & "")
          newrec("Labour") = 0
          newrec("SalesTax") = Val(PBSTransRS.Fields("SalesTax").Value & "")
@@ -707,7 +707,7 @@ Partial Friend Class RennezaData12
          Try
             Using fs As New FileStream(dbLcn & "/DrariLor.LOG", FileMode.Append, FileAccess.Write, FileShare.ReadWrite)
                sw = New StreamWriter(fs)
-               sw.WriteLine(Now.ToString("dd/MM/yyyy hh:mm") & " OWS_GeneratePeachOnlineOrder: " & CustomerID & " - " & CustomerName)
+               sw.WriteLine(Now.ToString("dd/MM/yyyy HH:mm") & " OWS_GeneratePeachOnlineOrder: " & CustomerID & " - " & CustomerName)
                sw.Flush()
                sw.Close()
             End Using
