@@ -135,6 +135,10 @@ Partial Friend Class RennezaData
 
         Dim selAcIsCode As Boolean = False
 
+        If ValidatePwd(AccessCode) = False Then
+            Return Nothing
+        End If
+
         If File.Exists(AppDomain.CurrentDomain.BaseDirectory() & "renneza.ini") Then
             iniStream = File.OpenText(AppDomain.CurrentDomain.BaseDirectory() & "renneza.ini")
             dbLcn = iniStream.ReadLine
@@ -239,6 +243,7 @@ Partial Friend Class RennezaData
             pbsDB.Close()
             Return "Success"
         Catch ex As Exception
+            CloseQuietly(pbsRs, prRs, pbsDB)
             Dim fs As New FileStream(AppDomain.CurrentDomain.BaseDirectory() & "RennezaError.txt", FileMode.Append, FileAccess.Write, FileShare.ReadWrite)
             Dim sw As New StreamWriter(fs)
             sw.WriteLine(ex.Message)
@@ -283,7 +288,7 @@ Partial Friend Class RennezaData
                 End If
                 SQLstring = ""
                 SQLstring = "Select * from COInv where CustomerPart like  'OWS:*' "
-                SQLstring &= " and DateSupplied>=#" & FromDate.ToString("dd/MMM/yyyy") & "# And DateSupplied <=#" & ToDate.ToString("dd/MMM/yyyy") & "#"
+                SQLstring &= " and DateSupplied>=#" & FromDate.ToString("dd/MMM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "# And DateSupplied <=#" & ToDate.ToString("dd/MMM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "#"
                 SQLstring &= " order by UID"
 
                 PBSDs = GetPBSData(SQLstring, "Product", dbLcn)
