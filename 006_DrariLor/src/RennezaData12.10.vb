@@ -133,6 +133,7 @@ Partial Friend Class RennezaData12
         Catch ex As Exception
             LogError(Me.GetType().Name + " : " + System.Reflection.MethodBase.GetCurrentMethod().Name, _
                             ex.Message)
+            CloseQuietly(myRecords, myPBOdatabase, dbs)
             ErrMsg = ex.Message
             SDataSet.DataSetName = "!" + Mid(ErrMsg, 1, 100)
             Return SDataSet
@@ -196,7 +197,7 @@ Partial Friend Class RennezaData12
             dbe.BeginTrans()
             isTransactStarted = True
             rsInfo.MoveFirst()
-            Dt = Format(rsInfo.Fields("Pbsdate").Value, "dd/MM/yyyy")
+            Dt = CDate(rsInfo.Fields("Pbsdate").Value).Date
             Dim sDivider, sLide, sPipe As String
 
             sDivider = CStr(Chr(149))
@@ -297,6 +298,7 @@ Partial Friend Class RennezaData12
             If isTransactStarted = True Then
                 dbe.Rollback()
             End If
+            CloseQuietly(rsBusInfo, rsInfo, rsPartList, dbs, myPBOdatabase)
             UpdatePartList = "!" + ex.Message
         End Try
 
@@ -396,6 +398,14 @@ Partial Friend Class RennezaData12
         Seconds = Now.TimeOfDay.TotalSeconds
         While Seconds = Now.TimeOfDay.TotalSeconds
         End While
+    End Sub
+    Private Sub CloseQuietly(ByVal ParamArray objs() As Object)
+        For Each o As Object In objs
+            Try
+                If o IsNot Nothing Then o.Close()
+            Catch
+            End Try
+        Next
     End Sub
     Private Sub wait(ByVal seconds As Integer)
         Dim i As Integer
@@ -629,7 +639,7 @@ Partial Friend Class RennezaData12
                 Using fs As System.IO.FileStream = New System.IO.FileStream(AppDomain.CurrentDomain.BaseDirectory + "POLError.log", IO.FileMode.Append, IO.FileAccess.Write, IO.FileShare.Read)
                     Dim sw As System.IO.StreamWriter
                     sw = New System.IO.StreamWriter(CType(fs, System.IO.Stream))
-                    sw.WriteLine(Now.ToString("dd/MMM/yyyy:hh:mm:ss") + " : " + callerFunction + " : " + errMsg)
+                    sw.WriteLine(Now.ToString("dd/MMM/yyyy:HH:mm:ss") + " : " + callerFunction + " : " + errMsg)
                     sw.Flush()
                     sw.Close()
                     Exit While
