@@ -12,7 +12,7 @@ Friend Partial Class RennezaData12
         Dim fldCol, noteCol, sqlCol, RecordsCol As DataColumn
         Dim Fld As DAO.Field
 
-        Dim Xlator As DAO.Database
+        Dim Xlator As DAO.Database = Nothing
         Dim CustomerPrice As Double
         Dim Custcode2 As DAO.Recordset
         Dim pbspricing As DAO.Recordset
@@ -249,6 +249,8 @@ Friend Partial Class RennezaData12
 
         Catch exc As Exception
             LogError(Me.GetType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod.Name, exc.Message)
+            'closing the database also closes any recordsets still open on it
+            CloseQuietly(Xlator)
             Dim ErrorMessage As String = exc.Message
             ServerMessageDS.DataSetName = "!" & exc.Message
             GetProductPriceDS = ServerMessageDS
