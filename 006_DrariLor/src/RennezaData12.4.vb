@@ -77,7 +77,7 @@ ByVal custset As dao.Recordset, ByVal pbsinfoset As dao.Recordset) As Double
                 ' months before PbsDate. For example, a PbsDate of 15 Jun gives DueDate after 15
                 ' Mar. The month is written by name so Access cannot swap day and month. Quotes
                 ' are doubled so a code with an apostrophe does not break the SQL.
-                Rstranset = mydb.OpenRecordset("Select top 1 Part,RefPrice,Price from Stktrans where Reference ='" & Replace(Trim(custset.Fields("CustCode").Value & ""), "'", "''") & "' and Part ='" & Replace(productSet.Fields("Part").Value & "", "'", "''") & "'  and Trntype = 'IE' and DueDate>#" & Format(DateAdd("m", -3, Infoset.Fields("PbsDate").Value & ""), "dd/MMM/yyyy") & "# Order By DueDate Desc ")
+                Rstranset = mydb.OpenRecordset("Select top 1 Part,RefPrice,Price from Stktrans where Reference ='" & Replace(Trim(custset.Fields("CustCode").Value & ""), "'", "''") & "' and Part ='" & Replace(productSet.Fields("Part").Value & "", "'", "''") & "'  and Trntype = 'IE' and DueDate>#" & DateAdd("m", -3, Infoset.Fields("PbsDate").Value & "").ToString("dd/MMM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "# Order By DueDate Desc ")
                 If Rstranset.RecordCount > 0 Then
                     CRefPrice = Val(Rstranset.Fields("RefPrice").Value & "")
                     ProPrice = Val(Rstranset.Fields("Price").Value & "")
@@ -97,7 +97,7 @@ ByVal custset As dao.Recordset, ByVal pbsinfoset As dao.Recordset) As Double
             ' A row matches when its customer side (own code, PriceAs, PriceAs2 or promo code) and
             ' its product side (part, group, brand or wildcard subgroup) both match. A SubGroup
             ' containing "|" is never used as a wildcard match.
-            qs = "SELECT CustCode,Group,SubGroup,Disc,GrpPrice,Part,Price,QtyPrice,RefPrice,StartDate,EndDate,PromoCode,Brand FROM CustPrce "
+            qs = "SELECT CustCode,[Group],SubGroup,Disc,GrpPrice,Part,Price,QtyPrice,RefPrice,StartDate,EndDate,PromoCode,Brand FROM CustPrce "
             qs = qs & "WHERE ((CustCode = '" & Replace(Trim(custset.Fields("Custcode").Value & ""), "'", "''") & "'"
             If Trim(custset.Fields("PriceAs").Value & "") > "" Then
                 qs = qs & " or CustCode = '" & Replace(custset.Fields("PriceAs").Value & "", "'", "''") & "'"
@@ -112,13 +112,13 @@ ByVal custset As dao.Recordset, ByVal pbsinfoset As dao.Recordset) As Double
 
             qs = qs & " and (Part = '" & Replace(Trim(productSet.Fields("Part").Value & ""), "'", "''") & "'"
             If (Rnk > "") Then
-                qs = qs & " or Group = '" & Replace(Rnk, "'", "''") & "'"
+                qs = qs & " or [Group] = '" & Replace(Rnk, "'", "''") & "'"
             End If
             If (Trim(productSet.Fields("Brand").Value & "") > "") Then
                 qs = qs & " or Brand = '" & Replace(Trim(productSet.Fields("Brand").Value & ""), "'", "''") & "'"
             End If
             If Trim(productSet.Fields("SubGroup").Value & "") > "" And InStr(Trim(productSet.Fields("SubGroup").Value & ""), "|") = 0 Then
-                qs = qs & " or (Group = '*' and subgroup='" & Replace(Trim(productSet.Fields("SubGroup").Value & ""), "'", "''") & "')"
+                qs = qs & " or ([Group] = '*' and subgroup='" & Replace(Trim(productSet.Fields("SubGroup").Value & ""), "'", "''") & "')"
             End If
             qs = qs & "))"
 
@@ -231,6 +231,8 @@ ByVal custset As dao.Recordset, ByVal pbsinfoset As dao.Recordset) As Double
 
             ' The reference price is never shown below the price charged.
             If CRefPrice < ProPrice Then CRefPrice = ProPrice
+            ss.Close()
+            mydb.Close()
             CalcCustomerPrice_MethB = ProPrice
         Catch ex As Exception
             ' Any error returns Price1, or 0 if it failed before Price1 was read.
