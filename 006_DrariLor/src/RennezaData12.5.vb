@@ -111,13 +111,14 @@ Partial Class RennezaData12
                         If Val(ps.Fields("Future6").Value & "") > 0 Then price7 = Val(ps.Fields("Future6").Value & "")
                         If Val(ps.Fields("FutCost").Value & "") > 0 Then CCost = Val(ps.Fields("FutCost").Value & "")
 
-                        If Val(ps.Fields("Future1").Value & "") > 0 Then price1 = Val(ps.Fields("Future1").Value & "")
+                        If (pricelvl02 < "A" Or pricelvl02 > "F") And Val(ps.Fields("Future1").Value & "") > 0 Then price1 = Val(ps.Fields("Future1").Value & "")
                         If pricelvl02 = "A" And Val(ps.Fields("Future1").Value & "") > 0 Then price1 = Val(ps.Fields("Future1").Value & "")
                         If pricelvl02 = "B" And Val(ps.Fields("Future2").Value & "") > 0 Then price1 = Val(ps.Fields("Future2").Value & "")
                         If pricelvl02 = "C" And Val(ps.Fields("Future3").Value & "") > 0 Then price1 = Val(ps.Fields("Future3").Value & "")
                         If pricelvl02 = "D" And Val(ps.Fields("Future4").Value & "") > 0 Then price1 = Val(ps.Fields("Future4").Value & "")
                         If pricelvl02 = "E" And Val(ps.Fields("Future5").Value & "") > 0 Then price1 = Val(ps.Fields("Future5").Value & "")
                         If pricelvl02 = "F" And Val(ps.Fields("Future6").Value & "") > 0 Then price1 = Val(ps.Fields("Future6").Value & "")
+                        If Mid(PriceLvl, 1, 2) = "CD" And price5 > price4 Then price1 = price5
 
                     End If
                 End If
