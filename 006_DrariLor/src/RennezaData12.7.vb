@@ -60,10 +60,10 @@ Partial Friend Class RennezaData12
         CurrentCost = Val(ps.Fields("CurrCost").Value & "")
         FoundPriceBreak = False : CDis = 0
 
-        ' Rows are scanned in order and each row starts from zero. A customer with no matching
-        ' rows, or cRows of zero, gets 0.
+        ' Rows are scanned in order and a later matching row replaces an earlier price. A
+        ' customer with no matching rows, or cRows of zero, gets 0.
         For CQRowNO = 0 To cRows - 1
-            CP3 = 0 : FoundPriceBreak = False : BQty = False
+            FoundPriceBreak = False : BQty = False
             CP2 = 0
             PC_CTname = ""
             ' A row is skipped when its SCol date is earlier than CurDate or its UntilCol date is
