@@ -123,6 +123,7 @@ Partial Friend Class RennezaData12
     Dim retResult As Boolean = False
     Dim CustTable As DataTable
     Dim lp As Int32
+    If Not ValidatePwd(AccessCode) Then Return Nothing
     If File.Exists(AppDomain.CurrentDomain.BaseDirectory & "renneza.ini") Then
       Dim sr As StreamReader = File.OpenText(AppDomain.CurrentDomain.BaseDirectory & "renneza.ini")
       dbLcn = sr.ReadLine
@@ -178,9 +179,9 @@ Partial Friend Class RennezaData12
     Dim GuidAccess As New Guid("CD7791B9-43FD-42C5-AE42-8DD2811F0419") 'Dao.DBEngine
     Dim oDaoEngine As Dao.DBEngine = New Dao.DBEngine()
 
-    Dim rs As Dao.Recordset
-    Dim dbs As Dao.Database
-    Dim dbsProduct As Dao.Recordset
+    Dim rs As Dao.Recordset = Nothing
+    Dim dbs As Dao.Database = Nothing
+    Dim dbsProduct As Dao.Recordset = Nothing
 
     Dim dtParts As DataTable
 
@@ -234,6 +235,7 @@ Partial Friend Class RennezaData12
       dbs.Close()
       CreateOrder = "Success"
     Catch ex As Exception
+      CloseQuietly(rs, dbsProduct, dbs)
       Dim fs As New FileStream(AppDomain.CurrentDomain.BaseDirectory & "RennezaError.txt", FileMode.Append, FileAccess.Write, FileShare.ReadWrite)
       Dim sw As New StreamWriter(fs)
       sw.WriteLine(ex.Message)
@@ -276,7 +278,7 @@ Partial Friend Class RennezaData12
         Dim strSQL As String = ""
 
         strSQL = "Select * from COInv where CustomerPart like  'OWS:*' "
-        strSQL += " and DateSupplied>=#" & FromDate.ToString("dd/MMM/yyyy") & "# And DateSupplied <=#" & ToDate.ToString("dd/MMM/yyyy") & "#"
+        strSQL += " and DateSupplied>=#" & FromDate.ToString("dd/MMM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "# And DateSupplied <=#" & ToDate.ToString("dd/MMM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "#"
         strSQL += " order by UID"
 
         DsSales = GetPBSData(strSQL, "Product", dbLcn)
