@@ -170,7 +170,8 @@ Partial Friend Class RennezaData12
                         dtrowNew = dtsReturn.Tables("PartsResponseTable").NewRow
                         Dim dr As DataRow = dtsProduct.Tables(0).Rows(ID)
                         ' An exception anywhere in this block leaves the rest of this row's fields
-                        ' as DBNull, but the row is still added below with minsell = 1.
+                        ' as DBNull, and the row is added below with Lineitemreturncode 1 and
+                        ' minsell = 1.
                         Try
                             If stkopt Then
                                 ' With the stock option on, stock on hand is net of outstanding
@@ -196,6 +197,7 @@ Partial Friend Class RennezaData12
                             dtrowNew("nett") = Rounding(Val(dr("CustomerPrice")), 0.01)
                             dtrowNew("AreaQty") = Trim(dr("AreaQty") & "")
                         Catch ex As Exception
+                            dtrowNew("lineitemreturncode") = 1
                         End Try
                         dtrowNew("minsell") = 1
                         dtsReturn.Tables("PartsResponseTable").Rows.Add(dtrowNew)
@@ -264,11 +266,11 @@ Partial Friend Class RennezaData12
 
         If ServerLogin() Then
             ID = dttblResponseTable.Rows.Count
-            Dim dtb As ACCESS.Database
-            Dim dtb2 As ACCESS.Database
-            Dim rstRefPart As ACCESS.Recordset
-            Dim rstProduct As ACCESS.Recordset
-            Dim rstPAlt As ACCESS.Recordset
+            Dim dtb As ACCESS.Database = Nothing
+            Dim dtb2 As ACCESS.Database = Nothing
+            Dim rstRefPart As ACCESS.Recordset = Nothing
+            Dim rstProduct As ACCESS.Recordset = Nothing
+            Dim rstPAlt As ACCESS.Recordset = Nothing
             Dim RRPopt As String
             Dim dtsProduct As New DataSet
             If System.IO.File.Exists(System.AppDomain.CurrentDomain.BaseDirectory + "renneza.ini") Then
@@ -279,6 +281,7 @@ Partial Friend Class RennezaData12
             Dim stkopt As Boolean = GetStockOption()
             RRPopt = GetRRPOption()
             Dim dao As New ACCESS.DBEngine
+            Try
 
             ' Both databases are opened shared and read-only, with the password passed in the
             ' connect string.
@@ -405,12 +408,14 @@ Partial Friend Class RennezaData12
                 dtrowNew(1) = 0
                 dtsReturn.Tables("ResponseTable").Rows.Add(dtrowNew)
             End If
+            Finally
             ' Recordsets are closed before the databases that own them.
-            rstProduct.Close()
-            rstPAlt.Close()
-            rstRefPart.Close()
-            dtb2.Close()
-            dtb.Close()
+            If rstProduct IsNot Nothing Then rstProduct.Close()
+            If rstPAlt IsNot Nothing Then rstPAlt.Close()
+            If rstRefPart IsNot Nothing Then rstRefPart.Close()
+            If dtb2 IsNot Nothing Then dtb2.Close()
+            If dtb IsNot Nothing Then dtb.Close()
+            End Try
         End If
         Return dtsReturn
     End Function
