@@ -16,7 +16,7 @@ Public Class ModalPanel
             Dim parameter As CreateParams = MyBase.CreateParams
             ' Extended style 32 is WS_EX_TRANSPARENT, so whatever lies behind the panel is drawn
             ' first and shows through the fill below.
-            parameter.ExStyle = 32
+            parameter.ExStyle = parameter.ExStyle Or 32
             Return parameter
         End Get
     End Property
@@ -24,7 +24,9 @@ Public Class ModalPanel
     Protected Overrides Sub OnPaint(e As System.Windows.Forms.PaintEventArgs)
         ' Alpha 128 of 255 lets about half of the screen behind show through, darkened toward
         ' black.
-        e.Graphics.FillRectangle(New SolidBrush(System.Drawing.Color.FromArgb(128, 0, 0, 0)), Me.ClientRectangle)
+        Using brush As New SolidBrush(System.Drawing.Color.FromArgb(128, 0, 0, 0))
+            e.Graphics.FillRectangle(brush, Me.ClientRectangle)
+        End Using
     End Sub
 
     Protected Overrides Sub OnSizeChanged(e As System.EventArgs)
