@@ -189,6 +189,7 @@ Public Class VELVATIXCombo
                     lblColumn2.ForeColor = Color.FromArgb(64, 64, 64)
                     VelvatixPanel1.BackColor = Color.Transparent
                     ListView1.BackColor = Color.White
+                    ListView1.ForeColor = SystemColors.WindowText
                 End If
             End If
         End Set
@@ -303,16 +304,16 @@ Public Class VELVATIXCombo
 
     ''' <summary>
     ''' Returns the position of the first entry whose text equals the header label. With no match,
-    ''' the loop runs out and returns Count - 1. With an empty list it returns -1.
+    ''' or with an empty list, it returns -1.
     ''' </summary>
     Public Function getSelectedIndex() As Integer
         Dim index As Integer = -1
         Dim lvi As Object
         For Each lvi In ListView1.Items
             index += 1
-            If lblColumn1.Text = lvi.subItems(0).Text Then Exit For
+            If lblColumn1.Text = lvi.subItems(0).Text Then Return index
         Next
-        Return index
+        Return -1
     End Function
 
     Private Sub Panel1_Click(sender As Object, e As EventArgs) Handles Panel1.Click
@@ -403,6 +404,7 @@ Public Class VELVATIXCombo
     Private Sub ListView1_KeyDown(sender As Object, e As KeyEventArgs) Handles ListView1.KeyDown
         ' Enter confirms the highlighted entry in the same way as a click.
         If e.KeyCode = Keys.Enter Then
+            If sender.selectedItems.count = 0 Then Exit Sub
             If sender.columns.count > 0 Then
                 lblColumn1.Text = sender.selectedItems(0).subItems(0).Text
                 If sender.selectedItems(0).subItems.count > 1 Then
@@ -423,9 +425,12 @@ Public Class VELVATIXCombo
     End Sub
 
     Private Sub ListView1_LostFocus(sender As Object, e As EventArgs) Handles ListView1.LostFocus
-        ' Only the height is restored here.
+        ' The height and, for a drop-up list, the top are restored here.
         If Me.Height > comboHeight Then
             Me.Height = comboHeight
+            If comboDropUp = True And comboTop > 0 Then
+                Me.Top = comboTop
+            End If
         End If
     End Sub
 
