@@ -44,13 +44,21 @@ Public Class VELVATIXControlButton
         ' from setting the style again.
         If Me.BorderStyle <> Windows.Forms.BorderStyle.None Then Me.BorderStyle = BorderStyle.None
         ' draw the top line
-        e.Graphics.DrawLine(New Pen(_bcTop), 0, 0, Me.Width - 1, 0)
+        Using p As New Pen(_bcTop)
+            e.Graphics.DrawLine(p, 0, 0, Me.Width - 1, 0)
+        End Using
         ' draw the left line
-        e.Graphics.DrawLine(New Pen(_bcLeft), 0, 0, 0, Me.Height - 1)
+        Using p As New Pen(_bcLeft)
+            e.Graphics.DrawLine(p, 0, 0, 0, Me.Height - 1)
+        End Using
         ' draw the right line
-        e.Graphics.DrawLine(New Pen(_bcRight), Me.Width - 1, 0, Me.Width - 1, Me.Height - 1)
+        Using p As New Pen(_bcRight)
+            e.Graphics.DrawLine(p, Me.Width - 1, 0, Me.Width - 1, Me.Height - 1)
+        End Using
         ' draw the bottom line
-        e.Graphics.DrawLine(New Pen(_bcBottom), 0, Me.Height - 1, Me.Width - 1, Me.Height - 1)
+        Using p As New Pen(_bcBottom)
+            e.Graphics.DrawLine(p, 0, Me.Height - 1, Me.Width - 1, Me.Height - 1)
+        End Using
 
     End Sub
     <System.ComponentModel.DefaultValue(True)> _
@@ -152,7 +160,7 @@ Public Class VELVATIXControlButton
 
 
     ''' <summary>
-    ''' Applied to the control's own BackColor while the pointer is over any part.
+    ''' Applied to the panel's BackColor while the pointer is over any part.
     ''' </summary>
     <System.ComponentModel.Browsable(True)> _
     <System.ComponentModel.EditorBrowsable(System.ComponentModel.EditorBrowsableState.Always)> _
@@ -323,13 +331,13 @@ Public Class VELVATIXControlButton
     ''' </summary>
     Private Sub buttonHover()
 
-        ' The panel's color is saved here, and buttonNormal writes it back to the control's
+        ' The panel's color is saved here, and buttonNormal writes it back to the panel's
         ' BackColor.
         bgColor = btnPanel.BackColor
         fgColor = btnLabel.ForeColor
         bgImage = btnPanel.BackgroundImage
 
-        Me.BackColor = _hoverBackColor
+        If Not _hoverBackColor.IsEmpty Then btnPanel.BackColor = _hoverBackColor
         btnLabel.ForeColor = _hoverForeColor
         ' The hand cursor stays after leave too, since buttonNormal sets the same cursor.
         Me.Cursor = Cursors.Hand
@@ -341,7 +349,7 @@ Public Class VELVATIXControlButton
 
     Private Sub buttonNormal()
 
-        Me.BackColor = bgColor
+        btnPanel.BackColor = bgColor
         btnLabel.ForeColor = fgColor
         Me.Cursor = Cursors.Hand
 
