@@ -114,6 +114,12 @@ Partial Public Class VELVATIXDataGridView
 
         End If
 
+        brshWhite.Dispose()
+        bgb.Dispose()
+        bgt.Dispose()
+        f.Dispose()
+        sf.Dispose()
+
     End Sub
 
 
