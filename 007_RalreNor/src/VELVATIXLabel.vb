@@ -200,13 +200,21 @@ Partial Public Class VELVATIXLabel
         MyBase.OnPaint(e)
 
         ' draw the top line
-        e.Graphics.DrawLine(New Pen(_BorderColorTop), 0, 0, Me.Width - 1, 0)
+        Using p As New Pen(_BorderColorTop)
+            e.Graphics.DrawLine(p, 0, 0, Me.Width - 1, 0)
+        End Using
         ' draw the left line
-        e.Graphics.DrawLine(New Pen(_BorderColorLeft), 0, 0, 0, Me.Height - 1)
+        Using p As New Pen(_BorderColorLeft)
+            e.Graphics.DrawLine(p, 0, 0, 0, Me.Height - 1)
+        End Using
         ' draw the right line
-        e.Graphics.DrawLine(New Pen(_BorderColorRight), Me.Width - 1, 0, Me.Width - 1, Me.Height - 1)
+        Using p As New Pen(_BorderColorRight)
+            e.Graphics.DrawLine(p, Me.Width - 1, 0, Me.Width - 1, Me.Height - 1)
+        End Using
         ' draw the bottom line
-        e.Graphics.DrawLine(New Pen(_BorderColorBottom), 0, Me.Height - 1, Me.Width - 1, Me.Height - 1)
+        Using p As New Pen(_BorderColorBottom)
+            e.Graphics.DrawLine(p, 0, Me.Height - 1, Me.Width - 1, Me.Height - 1)
+        End Using
 
 
     End Sub
