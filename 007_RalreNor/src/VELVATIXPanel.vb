@@ -96,10 +96,16 @@ Public Class VELVATIXPanel
         ' 100-pixel-wide panel draws x from 0 to 99. Drawing order decides the corners: top-left
         ' takes the left colour, top-right the right colour, and both bottom corners the bottom
         ' colour.
-        e.Graphics.DrawLine(New Pen(_BorderColorTop), 0, 0, Width - 1, 0)
-        e.Graphics.DrawLine(New Pen(_BorderColorLeft), 0, 0, 0, Height - 1)
-        e.Graphics.DrawLine(New Pen(_BorderColorRight), Width - 1, 0, Width - 1, Height - 1)
-        e.Graphics.DrawLine(New Pen(_BorderColorBottom), 0, Height - 1, Width - 1, Height - 1)
+        ' An edge whose own colour is unset takes BorderColor.
+        Using penTop As New Pen(If(_BorderColorTop.IsEmpty, _BorderColor, _BorderColorTop)),
+              penLeft As New Pen(If(_BorderColorLeft.IsEmpty, _BorderColor, _BorderColorLeft)),
+              penRight As New Pen(If(_BorderColorRight.IsEmpty, _BorderColor, _BorderColorRight)),
+              penBottom As New Pen(If(_BorderColorBottom.IsEmpty, _BorderColor, _BorderColorBottom))
+            e.Graphics.DrawLine(penTop, 0, 0, Width - 1, 0)
+            e.Graphics.DrawLine(penLeft, 0, 0, 0, Height - 1)
+            e.Graphics.DrawLine(penRight, Width - 1, 0, Width - 1, Height - 1)
+            e.Graphics.DrawLine(penBottom, 0, Height - 1, Width - 1, Height - 1)
+        End Using
     End Sub
 
     'Typical constructor , It is up to you how your own constructor will look
