@@ -207,14 +207,18 @@ Public Class VELVATIXTreeView
                 ' Strips each header's arrow, image and label and each group's item panels before
                 ' the parents themselves are removed.
                 While objItem.haschildren = True
-                    objItem.controls.remove(objItem.controls(0))
+                    objItem.controls(0).Dispose()
                 End While
             Next
 
             For Each groupItem In Me.flpTreeView.Controls
                 Me.flpTreeView.Controls.Remove(groupItem)
+                groupItem.Dispose()
             Next
         End While
+
+        itemSelectedTag = ""
+        itemSelected = Nothing
 
     End Sub
 
