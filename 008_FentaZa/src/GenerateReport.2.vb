@@ -229,12 +229,14 @@ Partial Public Class GenerateReport
                             locStart = InStr(cmdWhere, "prodcsgn.area", CompareMethod.Text)
                             whereArea = 0
                             whereValue = 0
+                            If locStart > 0 Then
                             For dr = locStart + 13 To Len(cmdWhere)
                                 If Mid(cmdWhere, dr, 1) = "'" Then
                                     If whereArea = 0 Then
                                         whereArea = dr
                                     Else
                                         whereValue = dr
+                                        Exit For
                                     End If
                                 End If
                             Next
@@ -243,6 +245,7 @@ Partial Public Class GenerateReport
                             Dim locS2 As String
                             locS2 = locS1.Replace("prodcsgn.area", "csgnstat.area")
                             cmdWhere = cmdWhere.Replace(locS1, locS1 & " and " & locS2)
+                            End If
                         End If
                         If InStr(sql, "group by ", CompareMethod.Text) > 0 Then
                             cmdOrder = Mid(sql, InStr(sql, "group by ", CompareMethod.Text), sql.Length)
