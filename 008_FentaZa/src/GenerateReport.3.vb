@@ -24,8 +24,8 @@ Partial Public Class GenerateReport
     Public Function addJoin(ByVal fromSQL As String, ByVal joinSQL As String) As String
         ' Case-insensitive match: the join is merged only when its text is not already in the FROM
         ' clause.
+        fromSQL = fromSQL.Replace(" from ", "")
         If InStr(fromSQL, joinSQL, CompareMethod.Text) = 0 Then
-            fromSQL = fromSQL.Replace(" from ", "")
             ' Example: " from a" plus " join b on x" gives " from (a join b on x) ".
             fromSQL = "(" & fromSQL & joinSQL & ") "
         End If
