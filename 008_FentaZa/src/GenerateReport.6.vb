@@ -52,14 +52,15 @@ Partial Public Class GenerateReport
             If intFYFMth = 13 Then intFYFMth = 1
             Dim wtdFD, wtdLD, mtdFD, mtdLD, ytdFD, ytdLD As Date
             ' DayOfWeek counts Sunday as 0, so a Wednesday (3) goes back 2 days to the Monday.
-            wtdFD = DateAdd(DateInterval.Day, -Val(dThisDueDate.DayOfWeek) + 1, dThisDueDate)
+            wtdFD = DateAdd(DateInterval.Day, -((Val(dThisDueDate.DayOfWeek) + 6) Mod 7), dThisDueDate)
             wtdLD = DateAdd(DateInterval.Day, 6, wtdFD)
             mtdFD = "01/" & Month(dThisDueDate) & "/" & Year(dThisDueDate)
             mtdLD = DateAdd(DateInterval.Month, 1, mtdFD)
             mtdLD = DateAdd(DateInterval.Day, -1, mtdLD)
-            ' The financial year starts the month after YearEndMth of the prior calendar year.
-            ' With YearEndMth 6 and a date in 2024, it runs from 01/07/2023 to 30/06/2024.
-            ytdFD = "01/" & intFYFMth & "/" & (Year(dThisDueDate) - 1)
+            ' The financial year starts the month after YearEndMth, in the prior calendar year when
+            ' the report month is before that month.
+            ' With YearEndMth 6 and a date in March 2024, it runs from 01/07/2023 to 30/06/2024.
+            ytdFD = "01/" & intFYFMth & "/" & (Year(dThisDueDate) - If(Month(dThisDueDate) >= intFYFMth, 0, 1))
             ytdLD = DateAdd(DateInterval.Day, -1, ytdFD)
             ytdLD = DateAdd(DateInterval.Year, 1, ytdLD)
 
