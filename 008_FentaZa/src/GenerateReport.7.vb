@@ -79,7 +79,7 @@ Partial Public Class GenerateReport
                 SQLValue = SQLValue.Replace(vbLf, " ").Replace(vbCr, " ")
                 OrderBy = ""
                 If InStr(LCase(SQLValue), "order by") > 0 Then
-                    OrderBy = Mid(SQLValue, InStr(LCase(SQLValue), "order by"), 100)
+                    OrderBy = Mid(SQLValue, InStr(LCase(SQLValue), "order by"))
                     SQLValue = SQLValue.Replace(OrderBy, "")
                 End If
 
@@ -256,7 +256,7 @@ Partial Public Class GenerateReport
                             Next
 
                             rw = 0
-                            For rw = 0 To dt.Rows.Count - 1
+                            Do While rw < dt.Rows.Count
                                 If Trim(dt.Rows(rw).Item("kitpart") & "") > "" And Trim(dt.Rows(rw).Item("Part") & "") > "" Then
                                     If Not savKitPart.Contains(Trim(dt.Rows(rw).Item("Part") & "") & "Lne:" & Trim(dt.Rows(rw).Item("Lne") & "")) Then
 
@@ -273,7 +273,8 @@ Partial Public Class GenerateReport
                                         savKitPart.Add(Trim(dt.Rows(rw).Item("Part") & "") & "Lne:" & Trim(dt.Rows(rw).Item("Lne") & ""))
                                     End If
                                 End If
-                            Next
+                                rw += 1
+                            Loop
 
                             rw = 0
                             For rw = 0 To dt.Rows.Count - 1
