@@ -75,7 +75,7 @@ Partial Public Class GenerateReport
                                 newval = Val(DS.Tables(0).Rows(partn)(b.Split("_")(1)) & "")
                             End If
                             If InStr(b, "product_note") > 0 Then
-                                newval = Trim(newval.replace(Chr(10), " ").replace(Chr(13), " ").replace("  ", " "))
+                                newval = Trim((newval & "").Replace(Chr(10), " ").Replace(Chr(13), " ").Replace("  ", " "))
                             End If
                             dt.Rows(partn)(b) = newval
                         End If
