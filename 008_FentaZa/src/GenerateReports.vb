@@ -287,7 +287,7 @@ Partial Public Class GenerateReport
                     sql = sql.Replace("'' as grp1,", "pbstrans.id as grp1,")
                 ElseIf InStr(sql, "stktrans", vbTextCompare) > 0 Then
                     sql = sql.Replace("'' as grp1,", "stktrans.id as grp1,")
-                    grp2 = "stktrans.id"
+                    grp1 = "stktrans.id"
                 End If
                 sql = sql.Replace("'' as grp1header,", "'[TransID]' as grp1header,")
             End If
