@@ -132,20 +132,20 @@ Partial Public Class GenerateXLReport
                         ' Val(x & "") turns DBNull into 0. The value added is cost times supp,
                         ' e.g. 2.50 x 4 adds 10.
                         drGLP("tscogs") = Val(drGLP("tscogs") & "") + Val(dtStktrans.Rows(j)("cost") & "") * Val(dtStktrans.Rows(j)("supp") & "")
-                        If dtStktrans.Rows(j)("ZeroStock") = True Then
+                        If Not IsDBNull(dtStktrans.Rows(j)("ZeroStock")) AndAlso dtStktrans.Rows(j)("ZeroStock") = True Then
                             drGLP("tscogsns") = Val(drGLP("tscogsns") & "") + Val(dtStktrans.Rows(j)("cost") & "") * Val(dtStktrans.Rows(j)("supp") & "")
                         End If
                     End If
                     If dtStktrans.Rows(j)("Trntype") = "GI" Then
-                        If dtStktrans.Rows(j)("Suspended") = False Then
+                        If Not IsDBNull(dtStktrans.Rows(j)("Suspended")) AndAlso dtStktrans.Rows(j)("Suspended") = False Then
                             drGLP("tsgi") = Val(drGLP("tsgi") & "") + Val(dtStktrans.Rows(j)("Nett") & "")
                         End If
-                        If dtStktrans.Rows(j)("ZeroStock") = True Then
+                        If Not IsDBNull(dtStktrans.Rows(j)("ZeroStock")) AndAlso dtStktrans.Rows(j)("ZeroStock") = True Then
                             drGLP("tsgins") = Val(drGLP("tsgins") & "") + Val(dtStktrans.Rows(j)("Nett") & "")
                         End If
                         ' Suspended goods-in go into unposted and the suspended total, not into
                         ' tsgi.
-                        If dtStktrans.Rows(j)("Suspended") = True Then
+                        If Not IsDBNull(dtStktrans.Rows(j)("Suspended")) AndAlso dtStktrans.Rows(j)("Suspended") = True Then
                             drGLP("glunposted") = Val(drGLP("glunposted") & "") + Val(dtStktrans.Rows(j)("Nett") & "")
                             drGLP("tsgisuspended") = Val(drGLP("tsgisuspended") & "") + Val(dtStktrans.Rows(j)("Nett") & "")
                         End If
