@@ -58,9 +58,9 @@ Partial Public Class GenerateXLReport
             Dim ds As Date = CDate(fromReconDate)
             ' The month name keeps the #...# date literals from being read as day/month or
             ' month/day.
-            Dim dr As String = ds.ToString("dd/MMM/yyyy")
+            Dim dr As String = ds.ToString("dd/MMM/yyyy", System.Globalization.CultureInfo.InvariantCulture)
             Dim de As Date = CDate(toReconDate)
-            Dim df As String = de.ToString("dd/MMM/yyyy")
+            Dim df As String = de.ToString("dd/MMM/yyyy", System.Globalization.CultureInfo.InvariantCulture)
 
 
             'Scan for Total Sales
