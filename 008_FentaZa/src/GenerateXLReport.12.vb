@@ -59,9 +59,9 @@ Partial Public Class GenerateXLReport
             dtFrom = fromReconDate
             ' The month is written as a name so the # date literal cannot be read with day and
             ' month swapped.
-            sReconDateFr = dtFrom.ToString("dd/MMM/yyyy")
+            sReconDateFr = dtFrom.ToString("dd/MMM/yyyy", System.Globalization.CultureInfo.InvariantCulture)
             dtTo = toReconDate
-            sReconDateTo = dtTo.ToString("dd/MMM/yyyy")
+            sReconDateTo = dtTo.ToString("dd/MMM/yyyy", System.Globalization.CultureInfo.InvariantCulture)
             sSQL = "Select pbstrans.uid,pbstrans.duedate,pbstrans.id,pbstrans.trntype,pbstrans.total,pbstrans.internal,pbstrans.received"
             sSQL &= ",pbstrans.reference,pbstrans.dontpost,pbstrans.enteredfrom,pbstrans.pmtmethod,pbstrans.suspended,pbstrans.glcode"
             sSQL &= " from (pbs.pbstrans left join pbs.supplier on pbstrans.suppcode=supplier.suppcode)"
