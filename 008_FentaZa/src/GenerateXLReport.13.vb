@@ -171,7 +171,7 @@ Partial Public Class GenerateXLReport
 
             If rStartMth > 12 Then
                 rStartMth = 1
-                thisFyear = Year(thisDate) - 1
+                thisFyear = Year(thisDate)
             End If
 
             rollingYN = rolling12MthYN
@@ -316,6 +316,7 @@ Partial Public Class GenerateXLReport
                             i = i + 1
                         Else
                             i = Month(thisDate) - FYSMth + aYear
+                            If i < 1 Then i = i + 12
                         End If
                     Else
                         i = aYear
