@@ -232,7 +232,7 @@ Partial Public Class GenerateXLReport
                             '------------------------------------------------
                             ' If Transaction was on Date and due after the month then forward item
                             '------------------------------------------------
-                            If dtPBS.Rows(rowIdx)("Date") >= fromDate And dtPBS.Rows(rowIdx)("DueDate") > pbsDate Then
+                            If dtPBS.Rows(rowIdx)("Date") >= fromDate And dtPBS.Rows(rowIdx)("Date") <= pbsDate And dtPBS.Rows(rowIdx)("DueDate") > pbsDate Then
                                 ' An invoice dated in the month and due next month adds to
                                 ' invgenmtd, invfwdmtd and fwddated.
                                 ivRow("invfwdmtd") = Val(ivRow("invfwdmtd") & "") _
@@ -348,7 +348,7 @@ Partial Public Class GenerateXLReport
                                     + Val(rowX("priorfwd") & "") _
                                     + Val(rowX("invgenmtd") & "") _
                                     - Val(rowX("recgenmtd") & "") _
-                                    - rowX("cashsalemtd")) _
+                                    - Val(rowX("cashsalemtd") & "")) _
                                     - Val(rowX("customertotal") & "") _
                                     - Val(rowX("fwddated") & "")
             Next
