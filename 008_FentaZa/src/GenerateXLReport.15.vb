@@ -161,7 +161,7 @@ Partial Public Class GenerateXLReport
                             If dtTrans.Rows(row).Item("DueDate") >= currentDate And dtTrans.Rows(row).Item("DueDate") <= fromDt And dtTrans.Rows(row).Item("Suspended") = False Then
                                 dr.Item("invdatedmtd") = Val(dr.Item("invdatedmtd") & "") + Val(dtTrans.Rows(row).Item("total") & "")
                             End If
-                            If dtTrans.Rows(row).Item("Date") >= currentDate And dtTrans.Rows(row).Item("DueDate") > fromDt And dtTrans.Rows(row).Item("Suspended") = False Then
+                            If dtTrans.Rows(row).Item("Date") >= currentDate And dtTrans.Rows(row).Item("Date") <= fromDt And dtTrans.Rows(row).Item("DueDate") > fromDt And dtTrans.Rows(row).Item("Suspended") = False Then
                                 dr.Item("invfwdmtd") = Val(dr.Item("invfwdmtd") & "") + Val(dtTrans.Rows(row).Item("total") & "")
                             End If
                             If dtTrans.Rows(row).Item("Date") >= currentDate And dtTrans.Rows(row).Item("DueDate") < currentDate And dtTrans.Rows(row).Item("Suspended") = False Then
