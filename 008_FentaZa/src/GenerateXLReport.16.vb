@@ -35,6 +35,8 @@ Partial Public Class GenerateXLReport
                 dtCustomer.Rows(i).Item("CustomerPriorPaid") = 0
                 dtCustomer.Rows(i).Item("CustomerPriorTotal") = 0
                 dtCustomer.Rows(i).Item("CustomerPriorInvoiced") = 0
+                dtCustomer.Rows(i).Item("formula_CustomerPriorApplied") = 0
+                dtCustomer.Rows(i).Item("formula_CustomerSinceApplied") = 0
             Next
             'go thru trans find transactions before selected date 
             'and put it into proper field foe each customer/supp 
