@@ -41,6 +41,9 @@ Partial Public Class GenerateXLReport
                 dtSupplier.Rows(d)("SupplierPriorNinetyDays") = 0
                 dtSupplier.Rows(d)("SupplierPriorPaid") = 0
                 dtSupplier.Rows(d)("SupplierPriorTotal") = 0
+                dtSupplier.Rows(d)("SupplierPriorInvoiced") = 0
+                dtSupplier.Rows(d)("formula_SupplierPriorApplied") = 0
+                dtSupplier.Rows(d)("formula_SupplierSinceApplied") = 0
             Next d
 
             Dim dtPrior As New DataTable
