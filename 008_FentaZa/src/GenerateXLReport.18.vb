@@ -114,7 +114,7 @@ Partial Public Class GenerateXLReport
             If serverIP = "" Then
                 dtTransit = NetObj.GetPBSData(sqlTransit, "Info", dbLocation, "", 0, False, "", "", False, "").Tables(0)
             Else
-                Dim lServerCommand As String = "f=getpbsdatadx&sqlTransit=" & sqlTransit & "&lcn=" & dbLocation & "&db=pbs.mdb&maxrec=0&typData=True&serverIP=&pagefield=&ownerlock=False"
+                Dim lServerCommand As String = "f=getpbsdatadx&sql=" & sqlTransit & "&lcn=" & dbLocation & "&db=pbs.mdb&maxrec=0&typData=True&serverIP=&pagefield=&ownerlock=False"
                 dtTransit = NetObj.GetServerData(serverIP, lServerCommand).Tables(0)
             End If
 
@@ -279,9 +279,9 @@ Partial Public Class GenerateXLReport
 
 
                     ' Rows must arrive grouped by productpart. A part's total across areas is
-                    ' judged only when the next part begins. The last row always takes the Else
-                    ' branch.
-                    If (.Item("productpart") = xLastItem Or r = 0) And r < dtProduct.Rows.Count - 1 Then
+                    ' judged only when the next part begins. The last row's part is judged after
+                    ' its order is counted.
+                    If (.Item("productpart") = xLastItem Or r = 0) Then
 
                         xStkTransTotQty += holdCalcOrdWks
                         xLastSalesBudget += holdAveWeeksSale * holdRoundOrderToMOQ
@@ -297,13 +297,22 @@ Partial Public Class GenerateXLReport
 
                         End If
 
-                        If Val(.Item("ProductVolume") & "") > 0 Then
-                            If xStkTransTotQty > 0 Then TotalCalcVolume += xStkTransTotQty * Val(.Item("ProductVolume") & "")
+                        If xLastVolume > 0 Then
+                            If xStkTransTotQty > 0 Then TotalCalcVolume += xStkTransTotQty * xLastVolume
                         End If
 
                         xStkTransTotQty = holdCalcOrdWks
                         xLastSalesBudget = holdAveWeeksSale * holdRoundOrderToMOQ
 
+                    End If
+
+                    If r = dtProduct.Rows.Count - 1 Then
+                        If xStkTransTotQty < 1 And holdPosOnly = True Then
+                            holdPosOIPartList.Add(.Item("productpart") & "")
+                        End If
+                        If Val(.Item("ProductVolume") & "") > 0 Then
+                            If xStkTransTotQty > 0 Then TotalCalcVolume += xStkTransTotQty * Val(.Item("ProductVolume") & "")
+                        End If
                     End If
 
 
