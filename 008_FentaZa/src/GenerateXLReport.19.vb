@@ -148,7 +148,7 @@ Partial Public Class GenerateXLReport
             If serverIP = "" Then
                 LocTransit = NetObj.GetPBSData(strsql, "Info", dbLocation, "", 0, False, "", "", False, "").Tables(0)
             Else
-                strWork = "f=getpbsdatadx&sqlTransit=" & strsql & "&lcn=" & dbLocation &
+                strWork = "f=getpbsdatadx&sql=" & strsql & "&lcn=" & dbLocation &
                           "&db=pbs.mdb&maxrec=0&typData=True&serverIP=&pagefield=&ownerlock=False"
                 LocTransit = NetObj.GetServerData(serverIP, strWork).Tables(0)
             End If
@@ -260,7 +260,7 @@ Partial Public Class GenerateXLReport
                     End If
                 End If
 
-                availStock = (Val(rowProd("ProdCsgnInStkQty") & "") - Val(rowProd("formula_transitqty") & "") -
+                availStock = (Val(rowProd("ProdCsgnInStkQty") & "") + Val(rowProd("formula_transitqty") & "") -
                               factorWeeks - Val(rowProd("ProdCsgnCustOrdQty") & "") -
                               Val(rowProd("ProdCsgnBkOrdQty") & ""))
                 availStock = Math.Round(availStock, 0)
@@ -284,8 +284,8 @@ Partial Public Class GenerateXLReport
                 End If
 
                 ' Grouping works on consecutive rows, so dtProduct must be ordered by productpart.
-                ' The first row starts a group and the last row always takes the Else branch.
-                If (rowProd("productpart") = b4Part Or I = 0) And (I < dtProduct.Rows.Count - 1) Then
+                ' The first row starts a group; the last part is judged after its last row.
+                If (rowProd("productpart") = b4Part Or I = 0) Then
                     groupTotalQty += suggestedOrds
                     groupTotalVol += (averageWeeks * MOQfactor)
                     If transitArea > "" And transitArea = rowProd("prodcsgnarea") Then
@@ -301,6 +301,9 @@ Partial Public Class GenerateXLReport
                     End If
                     groupTotalQty = suggestedOrds
                     groupTotalVol = (averageWeeks * MOQfactor)
+                End If
+                If I = dtProduct.Rows.Count - 1 And groupTotalQty < 1.0# And DF = True And transitArea = "" Then
+                    outStockList.Add(rowProd("productpart") & "")
                 End If
 
                 b4Part = rowProd("productpart") & ""
