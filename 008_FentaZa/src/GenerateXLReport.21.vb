@@ -475,7 +475,7 @@ Partial Public Class GenerateXLReport
 
                 sqlMeasures = ""
                 ''Need to get the last 24 months number
-                If strAreaFld = "" Then
+                If strAreaFld = "" And Not bHasProdArea Then
                     If usagefld > 0 Then sqlMeasures = sqlMeasures & ",ProdGrph.SalesQty as gsalesqty, ProdGrph.UsageQty as gusageqty"
                     If salesfld > 0 Then sqlMeasures = sqlMeasures & ",ProdGrph.SalesVal as gsalesval"
                     If profitfld > 0 Then sqlMeasures = sqlMeasures & ",ProdGrph.ProfitVal as gprofitval"
@@ -508,7 +508,7 @@ Partial Public Class GenerateXLReport
                     If profitfld > 0 Then sqlMeasures = sqlMeasures & ",CsgnGrph.ProfitVal as gprofitval"
 
                     sql = "Select Distinct CsgnGrph.Part,CsgnGrph.Area,CsgnGrph.Year as gYear,CsgnGrph.Month as gMonth" & sqlMeasures
-                    sql = sql & " from (product inner join CsgnGrph on (CsgnGrph.part = product.part and " & strAreaFld & "))"
+                    sql = sql & " from (product inner join CsgnGrph on (CsgnGrph.part = product.part" & If(strAreaFld > "", " and " & strAreaFld, "") & "))"
                     sql = sql & " inner Join ProdCsgn on Product.part=ProdCsgn.Part"
                     sql = sql & " " & sWhere
                     If SalesIncludeUsage = False Then
@@ -728,7 +728,7 @@ Partial Public Class GenerateXLReport
                     Dim r As DataRow = dtProduct.Rows(i)
                     ''DO THE CALC OF STATS
                     'Do the wks suggested ord
-                    If wks_WksSuggOrd > "" And usagefld > 0 Then
+                    If wks_uTotal > "" And usagefld > 0 Then
                         Dim p1 As Double
                         Dim backOrdQty As Double
                         Dim instk As Double
@@ -765,7 +765,7 @@ Partial Public Class GenerateXLReport
                         End If
                         Dim sugg As Double
                         sugg = Val(r.Item(wks_uTotal)) / usagefld / 4.33 * ROWeeksMax + p1 + backOrdQty - stkOrdQty - instk
-                        r.Item(wks_SuggOrd) = sugg
+                        If wks_SuggOrd > "" Then r.Item(wks_SuggOrd) = sugg
                     End If
                 Next
                 If ROPosQtyOnly = True And wks_SuggOrd > "" Then
