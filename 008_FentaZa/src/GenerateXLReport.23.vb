@@ -21,6 +21,10 @@ Partial Public Class GenerateXLReport
                 Try
                     dr("$temporary^") = Convert.ChangeType(dr(i_sColumnName), i_oNewType)    'This will only work If type conversion is available
                 Catch
+                    If Not IsDBNull(dr(i_sColumnName)) Then
+                        i_dtTable.Columns.Remove(colNew)
+                        Return False
+                    End If
                 End Try
             Next
             i_dtTable.Columns.Remove(i_sColumnName)
