@@ -150,7 +150,7 @@ Partial Public Class GenerateXLReport
 
                 ' Only the first product row with this Part receives the quantity. Transactions
                 ' for parts missing from the stock query are skipped.
-                drv.RowFilter = "Part = '" + xTrim(rSdo1("Part")) + "'"
+                drv.RowFilter = "Part = '" + Replace(xTrim(rSdo1("Part")), "'", "''") + "'"
 
 
                 If drv.Count > 0 Then
@@ -197,7 +197,7 @@ Partial Public Class GenerateXLReport
             ' added back, while goods in, BF and stocktake are taken off. For example, stock 100
             ' with in-range IE 10 and GI 30 gives Initial 100 + 10 - 30 = 80.
             rSdo1 = dstemp.Tables(0).Rows(iProd)
-            rSdo1("Initial") = xVal(rSdo1("InStkQty"))
+            rSdo1("Initial") = xVal(rSdo1("InStkQty")) + xVal(rSdo1("FWDIE")) - xVal(rSdo1("FWDGI")) + xVal(rSdo1("FWDBT")) - xVal(rSdo1("FWDBF")) - xVal(rSdo1("FWDST"))
             rSdo1("Initial") = xVal(rSdo1("Initial")) + xVal(rSdo1("IE"))
             rSdo1("Initial") = xVal(rSdo1("Initial")) - xVal(rSdo1("GI"))
             rSdo1("Initial") = xVal(rSdo1("Initial")) + xVal(rSdo1("BT"))
@@ -205,7 +205,7 @@ Partial Public Class GenerateXLReport
             rSdo1("Initial") = xVal(rSdo1("Initial")) - xVal(rSdo1("ST"))
 
             ' Final reverses only the movements after the end date. With stock 100 and FWDIE 5,
-            ' Final is 105 and the Balance column is 105 - 80 = 25.
+            ' Final is 105, Initial is 85 and the Balance column is 105 - 85 = 20.
             rSdo1("Final") = xVal(rSdo1("InStkQty"))
             rSdo1("Final") = xVal(rSdo1("Final")) + xVal(rSdo1("FWDIE"))
             rSdo1("Final") = xVal(rSdo1("Final")) - xVal(rSdo1("FWDGI"))
