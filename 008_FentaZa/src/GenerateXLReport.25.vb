@@ -188,7 +188,7 @@ Partial Public Class GenerateXLReport
             ' GP is recomputed from the summed totals, not by adding daily percentages. For
             ' example, day 1 has 100 sales and 10 profit, day 2 has 300 sales and 90 profit. That
             ' gives 100/400 = 25%, not 10% + 30%.
-            newrow("GP") = Val(newrow("TotalProfit") & "") / Val(newrow("TotalSales") & "") * 100
+            newrow("GP") = If(Val(newrow("TotalSales") & "") <> 0, Val(newrow("TotalProfit") & "") / Val(newrow("TotalSales") & "") * 100, 0)
             dsExcel.Tables(0).Rows.Add(newrow)
         End If
 
@@ -203,7 +203,7 @@ Partial Public Class GenerateXLReport
                     newrow2("TotalProfit") = Val(newrow2("TotalProfit") & "") + Val(dsexcel2.Tables(0).Rows(x).Item("TotalProfit") & "")
                 End If
             Next
-            newrow2("GP") = Val(newrow2("TotalProfit") & "") / Val(newrow2("TotalSales") & "") * 100
+            newrow2("GP") = If(Val(newrow2("TotalSales") & "") <> 0, Val(newrow2("TotalProfit") & "") / Val(newrow2("TotalSales") & "") * 100, 0)
             dsexcel2.Tables(0).Rows.Add(newrow2)
         End If
 
@@ -242,7 +242,7 @@ Partial Public Class GenerateXLReport
 
         ' AreaGrp joins the two areas with " : ". It is split on the colon again when the header
         ' rows are built.
-        fdb = "SELECT Part, Desc, sum(Supp) as Qty, FromArea, ToArea, FromArea &' : '& ToArea as AreaGrp "
+        fdb = "SELECT Part, [Desc], sum(Supp) as Qty, FromArea, ToArea, FromArea &' : '& ToArea as AreaGrp "
         ' The * is the Access wildcard, so only IDs starting with BT are included.
         fdb &= "FROM stktrans where id like 'BT*' and (duedate >=#" & reportFrom & "# and duedate <= #" & reportUntil & "#) "
         fdb &= " and status = 'F' "
