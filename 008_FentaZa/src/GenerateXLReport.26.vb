@@ -38,7 +38,7 @@ Partial Public Class GenerateXLReport
                 Me.validationPinCode = chkVal.Split("@")(2)
             End If
 
-            If validationKey = "" Or validationPinCode = "" And Not bypassKeyValidation Then
+            If (validationKey = "" Or validationPinCode = "") And Not bypassKeyValidation Then
                 Throw New ArgumentException("Validation not provided")
             End If
 
@@ -210,14 +210,6 @@ Partial Public Class GenerateXLReport
 
                 If dtRpt.Rows.Count = 0 Then Throw New Exception("Cannot find all information to generate report...")
 
-                '1.1  clear the required buffer tables (clean up)
-                If pcSvr = "" Then
-                    NetObj.UpdateSQL("Delete * from PeachRpt.Store", "./reports", "peachrpt.mdb", "", False, "")
-                Else
-                    Dim pcData = "f=updatesql&sql=Delete * from PeachRpt.Store&lcn=./reports&db=peachrpt.mdb"
-                    Dim resp = NetObj.GetServerDataDX(pcSvr, pcData)
-                End If
-
 
                 '----------------------------------
                 'Build DataSet to pass to Excel Export
@@ -269,6 +261,14 @@ Partial Public Class GenerateXLReport
                     If LCase(validationPinCode) <> LCase(dtPin.Rows(0)("Value")) Then
                         Throw New ArgumentException("Validation Pin failed")
                     End If
+                End If
+
+                '1.1  clear the required buffer tables (clean up)
+                If pcSvr = "" Then
+                    NetObj.UpdateSQL("Delete * from PeachRpt.Store", "./reports", "peachrpt.mdb", "", False, "")
+                Else
+                    Dim pcData = "f=updatesql&sql=Delete * from PeachRpt.Store&lcn=./reports&db=peachrpt.mdb"
+                    Dim resp = NetObj.GetServerDataDX(pcSvr, pcData)
                 End If
 
                 Dim rptTxt As String = dtRpt.Rows(0)("ReportText")
