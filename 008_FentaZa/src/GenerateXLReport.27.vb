@@ -80,7 +80,7 @@ Partial Public Class GenerateXLReport
       Dim XLSheet As ExcelWorksheet
       ' The sheet name has characters that sheet names cannot hold replaced or removed, and is cut
       ' to 30 characters.
-      XLSheet = XLS.Worksheets.Add(Mid(RptName.Replace("/", "&").Replace("*", "").Replace("#", "").Replace(":", ""), 1, 30))
+      XLSheet = XLS.Worksheets.Add(Mid(RptName.Replace("/", "&").Replace("*", "").Replace("#", "").Replace(":", "").Replace("?", "").Replace("\", "").Replace("[", "").Replace("]", ""), 1, 30))
       Dim hf As SheetHeaderFooter = XLSheet.HeadersFooters
       rowCount = 3
       Dim xcell_1 As ExcelCell
@@ -119,7 +119,7 @@ Partial Public Class GenerateXLReport
           dx = dx + 1
           Dim cell_1 As ExcelCell = XLSheet.Cells(rowCount, dx)
           cell_1.Style.WrapText = True
-          cell_1.Row.SetHeight(10, LengthUnit.Pixel)
+          cell_1.Row.AutoFit()
           cell_1.Style.VerticalAlignment = VerticalAlignmentStyle.Center
           cell_1.Style.FillPattern.SetSolid(ColorTranslator.FromHtml("#4c68a2"))
           cell_1.Style.Font.Color = Drawing.Color.White
@@ -145,7 +145,8 @@ Partial Public Class GenerateXLReport
       Dim alignList As New List(Of Integer)
       Dim numericList As New List(Of Integer)
       ' maxLen is indexed by dt and holds the longest trimmed text, heading included. It is filled
-      ' only per data row, so it stays 0 when the table has no rows.
+      ' only per data row, so it stays 0 when the table has no rows; the widths below also take the
+      ' heading's length.
       Dim maxLen(dtData.Columns.Count) As Integer
       For r = 0 To dtData.Rows.Count - 1
         dx = -1
@@ -160,7 +161,7 @@ Partial Public Class GenerateXLReport
             dx = dx + 1
             Dim cell_1 As ExcelCell = XLSheet.Cells(r + rowCount + 1, dx)
             cell_1.Style.WrapText = False
-            cell_1.Row.SetHeight(7, LengthUnit.Pixel)
+            cell_1.Row.AutoFit()
             cell_1.Style.VerticalAlignment = VerticalAlignmentStyle.Center
             cell_1.Style.Font.Color = Drawing.Color.Black
             ' A blank XLSDEF gives banded rows, with even rows tinted. "H:" makes the row bold,
@@ -216,10 +217,9 @@ Partial Public Class GenerateXLReport
                   End If
                 End If
                 If dtData.Columns(dt).ExtendedProperties("ExcelFormat") > "" Then ' User ed prop 
-                  ' The value is formatted and then read back with Val, so the format only sets
-                  ' rounding. Val stops at the first character it cannot read, so a format with
-                  ' separators or symbols cuts the number short.
-                  cell_1.Value = Val(Format(Val(dtData.Rows(r).Item(dt) & ""), dtData.Columns(dt).ExtendedProperties("ExcelFormat")))
+                  ' The value is formatted and then read back as a number, so the format only sets
+                  ' rounding. Separators and currency symbols are read with the current culture.
+                  cell_1.Value = readFormatted(Format(Val(dtData.Rows(r).Item(dt) & ""), dtData.Columns(dt).ExtendedProperties("ExcelFormat")))
                 Else
                   If InStr(LCase(dtData.Columns(dt).ColumnName), "qty") = 0 Then
                     ' A null value becomes "" and Val gives 0. Rounding uses two decimals, e.g.
@@ -305,7 +305,7 @@ Partial Public Class GenerateXLReport
           ' Width is 400 units per character of the longest value, e.g. 10 characters gives 4000.
           ' Name and desc columns are fixed at 10000 and message columns at 15000, and the first
           ' column is always 6500.
-          XLSheet.Columns(dt).Width = maxLen(dt) * 400
+          XLSheet.Columns(dt).Width = Math.Max(maxLen(dt), dtData.Columns(dt).ColumnName.Length) * 400
           fld = LCase(dtData.Columns(dt).ColumnName)
           If fld = "name" Or InStr(fld, "desc") > 0 Then
             XLSheet.Columns(dt).Width = 50 * 200
@@ -332,10 +332,10 @@ Partial Public Class GenerateXLReport
         hf.AlignWithMargins = True
         hf.ScaleWithDoc = True
         If RptFormat = 1 Then
-          hf.FirstPage.Header.CenterSection.Content = "&""Arial,Regular""&12&I" & CompanyName
-          hf.DefaultPage.Header.CenterSection.Content = "&""Arial,Regular""&12&I" & CompanyName
-          hf.FirstPage.Header.LeftSection.Content = "&""Arial,Regular""&12&I" & RptName & vbNewLine & "&""Arial,Regular""&10&I" & RptFilters
-          hf.DefaultPage.Header.LeftSection.Content = "&""Arial,Regular""&12&I" & RptName & vbNewLine & "&""Arial,Regular""&10&I" & RptFilters
+          hf.FirstPage.Header.CenterSection.Content = "&""Arial,Regular""&12&I" & CompanyName.Replace("&", "&&")
+          hf.DefaultPage.Header.CenterSection.Content = "&""Arial,Regular""&12&I" & CompanyName.Replace("&", "&&")
+          hf.FirstPage.Header.LeftSection.Content = "&""Arial,Regular""&12&I" & RptName.Replace("&", "&&") & vbNewLine & "&""Arial,Regular""&10&I" & RptFilters.Replace("&", "&&")
+          hf.DefaultPage.Header.LeftSection.Content = "&""Arial,Regular""&12&I" & RptName.Replace("&", "&&") & vbNewLine & "&""Arial,Regular""&10&I" & RptFilters.Replace("&", "&&")
           If PBSDate > "" Then
             hf.FirstPage.Header.RightSection.Content = "&""Arial,Regular""&10&I" & PBSDate
             hf.DefaultPage.Header.RightSection.Content = "&""Arial,Regular""&10&I" & PBSDate
@@ -372,6 +372,14 @@ Partial Public Class GenerateXLReport
     End Try
 
 
+  End Function
+
+  Private Function readFormatted(ByVal s As String) As Double
+    Dim v As Double
+    If Double.TryParse(s, System.Globalization.NumberStyles.Any, System.Globalization.CultureInfo.CurrentCulture, v) Then
+      Return v
+    End If
+    Return Val(s)
   End Function
 
   ''' <summary>

@@ -315,6 +315,10 @@ Namespace GemBox.Spreadsheet
                 Case Else : heightPoints = value
             End Select
         End Sub
+        ''' <summary>The row takes the height its text needs (the sheet's default).</summary>
+        Public Sub AutoFit()
+            heightPoints = Nothing
+        End Sub
     End Class
 
     Public Class ExcelRowCollection
