@@ -25,11 +25,11 @@ Partial Public Class GenerateXLReport
         End If
 
         If InStr(LCase(orgSQL), " where ") > 0 Then wWhereSQL = Mid(orgSQL, InStr(LCase(orgSQL), " where "), orgSQL.Length)
-        If InStr(LCase(wWhereSQL), " group by ") > 0 Then
-            wGroupBySQL = Mid(wWhereSQL, InStr(LCase(wWhereSQL), " group by "), wWhereSQL.Length)
+        If InStr(LCase(wFromSQL), " group by ") > 0 Then
+            wGroupBySQL = Mid(wFromSQL, InStr(LCase(wFromSQL), " group by "), wFromSQL.Length)
         End If
-        If InStr(LCase(wWhereSQL), " order by ") > 0 Then
-            wOrderbySQL = Mid(wWhereSQL, InStr(LCase(wWhereSQL), " order by "), wWhereSQL.Length)
+        If InStr(LCase(wFromSQL), " order by ") > 0 Then
+            wOrderbySQL = Mid(wFromSQL, InStr(LCase(wFromSQL), " order by "), wFromSQL.Length)
         End If
 
         ' ORDER BY follows GROUP BY, so the GROUP BY slice still ends with it. Removing ORDER
