@@ -155,8 +155,8 @@ Partial Public Class GenerateXLReport
             Dim dm As Date = CDate(dt)
 
             Dim dd As String = SrchSQL.Split("#")(3)
-            If IsDate(reportDate) Then dd = reportDate
             Dim de As Date = CDate(dd)
+            If IsDate(reportDate) Then de = CDate(reportDate)
 
             'for 24 months the current year starts 11 months before the end date
             If DateRange = "24 Month" Then
@@ -185,7 +185,7 @@ Partial Public Class GenerateXLReport
 
             sqlTriangle = sqlSelect & ",month(pbstrans.duedate) as trnmonth" & sqlSum & sqlFrom
             If InStr(LCase(sqlTriangle), "order by", CompareMethod.Text) > 0 Then
-                sqlTriangle = sqlTriangle.Replace("order by", ", Month(pbstrans.duedate) order by") & ", Month(pbstrans.duedate)"
+                sqlTriangle = Microsoft.VisualBasic.Strings.Replace(sqlTriangle, "order by", ", Month(pbstrans.duedate) order by", 1, -1, CompareMethod.Text) & ", Month(pbstrans.duedate)"
             Else
                 sqlTriangle = sqlTriangle & ", Month(pbstrans.duedate)"
             End If
