@@ -126,6 +126,9 @@ Partial Public Class GenerateXLReport
                 Dim fnd As Integer = InStr(findout, ")", CompareMethod.Text)
                 areaUsed = Mid(SrchSQL, pst, fnd)
                 areaUsed = areaUsed.Replace("prodcsgn.", "csgngrph.")
+                Dim q1 As Integer = InStr(areaUsed, "'")
+                Dim q2 As Integer = InStrRev(areaUsed, "'")
+                If q2 > q1 Then areaUsed = Mid(areaUsed, q1 + 1, q2 - q1 - 1)
             End If
 
             'Get the starting dates
@@ -172,7 +175,7 @@ Partial Public Class GenerateXLReport
             r.Columns.Add("Total Sales Qty", GetType(System.Double)).SetOrdinal(Pos)
             addToColArray(Pos, "Total Sales Qty", "Total Sales Qty", "#.##", 15)
             'Create Actual months
-            monthName = "January,February,March,April,May,June,July,August,Septembe,October,November,December".Split(",")
+            monthName = "January,February,March,April,May,June,July,August,September,October,November,December".Split(",")
             monthArray = New List(Of String)
             For monCnt As Integer = 1 To 6
                 loopYear = Year(DateAdd(DateInterval.Month, (0 - monCnt), dispDate))
@@ -265,7 +268,7 @@ Partial Public Class GenerateXLReport
             r.PrimaryKey = Nothing
             r.Columns.Item("ProductPart").AllowDBNull = True
 
-            dispDate = CDate("01/" & Month(dispDate) & "/" & Year(dispDate))
+            dispDate = DateSerial(Year(dispDate), Month(dispDate), 1)
             dispDate = DateAdd(DateInterval.Month, 1, dispDate)
             dispDate = DateAdd(DateInterval.Day, -1, dispDate)
 
