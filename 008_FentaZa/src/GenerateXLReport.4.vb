@@ -50,7 +50,7 @@ Partial Public Class GenerateXLReport
                 validationKey = validationSQL.Split(atSign)(1)
                 validationPinCode = validationSQL.Split(atSign)(2)
             End If
-            If validationKey = "" Or validationPinCode = "" And Not bypassKeyValidation Then
+            If (validationKey = "" Or validationPinCode = "") And Not bypassKeyValidation Then
                 Throw New ArgumentException("Validation not provided")
             End If
 
@@ -122,7 +122,7 @@ Partial Public Class GenerateXLReport
 
             If InStr(LCase(SQLQuery.Replace(" ", "")), "=null") > 0 Then
                 addToLogFile("**isNullFix** GenSQLOut: rptname: " & RptName & " ---- sql: " & SQLQuery)
-                SQLQuery = SQLQuery.Replace("= null", "is null")
+                SQLQuery = System.Text.RegularExpressions.Regex.Replace(SQLQuery, "\s*=\s*null\b", " is null", System.Text.RegularExpressions.RegexOptions.IgnoreCase)
                 SQLQuery = SQLQuery.Replace("=null", "is null")
             End If
 
@@ -182,7 +182,7 @@ Partial Public Class GenerateXLReport
             xEF.Styles.Normal.Font.Size = 10 * 20
             xEF.Styles.Normal.Font.Color = Drawing.ColorTranslator.FromHtml("#3c3c3c")
 
-            Dim xWsPivot As ExcelWorksheet = xEF.Worksheets.Add(Mid(RptName.Replace("/", "&").Replace("*", "").Replace("#", "").Replace(":", ""), 1, 30))
+            Dim xWsPivot As ExcelWorksheet = xEF.Worksheets.Add(Mid(RptName.Replace("/", "&").Replace("*", "").Replace("#", "").Replace(":", "").Replace("?", "").Replace("\", "").Replace("[", "").Replace("]", ""), 1, 30))
             Dim xHF As SheetHeaderFooter = xWsPivot.HeadersFooters
 
             ' Title
