@@ -227,7 +227,7 @@ Partial Public Class GenerateXLReport
                         ' entries doesn't matter. The group test looks for "group" without
                         ' brackets.
                         If ar.Contains("product") Then
-                            If InStr(joins, "left join product on custprce.part = product.part)", CompareMethod.Text) = 0 Then
+                            If InStr(joins, "left join product on", CompareMethod.Text) = 0 Then
                                 joins = joins & " left join product on custprce.part = product.part)"
                                 ln = ln & "("
                             End If
@@ -302,7 +302,7 @@ Partial Public Class GenerateXLReport
                     Case "product"
                         ' Product is reached through a stock transaction, so one linked by
                         ' reference is ensured first. The product join itself is only added when
-                        ' the plain stktrans entry is listed.
+                        ' a stktrans entry is listed and product is not already joined.
                         If ar.Contains("pbo-stktrans") Then
                             If InStr(joins, "left join pbo.stktrans on stktrans.reference = customer.custcode)", CompareMethod.Text) = 0 Then
                                 joins = joins & " left join pbo.stktrans on stktrans.reference = customer.custcode)"
@@ -314,7 +314,7 @@ Partial Public Class GenerateXLReport
                                 ln = ln & "("
                             End If
                         End If
-                        If ar.Contains("stktrans") Then
+                        If (ar.Contains("stktrans") Or ar.Contains("pbo-stktrans")) And InStr(joins, "left join product on", CompareMethod.Text) = 0 Then
                             joins = joins & " left join product on stktrans.part = product.part)"
                             ln = ln & "("
                         End If
@@ -472,11 +472,13 @@ Partial Public Class GenerateXLReport
                         End If
 
                     Case "customer"
-                        ' matchBillTo makes pbstrans.billto the customer link. This path has no
-                        ' InStr check.
+                        ' matchBillTo makes pbstrans.billto the customer link. This path skips the
+                        ' join when customer is already joined.
                         If matchBillTo Then
-                            joins = joins & " left join customer on pbstrans.billto = customer.custcode) "
-                            ln = ln & "("
+                            If InStr(joins, "left join customer on", CompareMethod.Text) = 0 Then
+                                joins = joins & " left join customer on pbstrans.billto = customer.custcode) "
+                                ln = ln & "("
+                            End If
 
                         Else
                             If (Not ar.Contains("pbstrans")) And (Not ar.Contains("pbo-pbstrans")) Then
@@ -516,9 +518,9 @@ Partial Public Class GenerateXLReport
                         joins = joins & " left join salesman on pbstrans.salesman = salesman.code) "
                         ln = ln & "("
                     Case "area"
-                        ' This customer join uses the same text as the custcode path in the
-                        ' customer case, so listing both entries adds it once.
-                        If InStr(joins, "left join customer on pbstrans.custcode = customer.custcode)", CompareMethod.Text) = 0 Then
+                        ' A customer join already added by the customer case is reused, so
+                        ' listing both entries adds customer once.
+                        If InStr(joins, "left join customer on", CompareMethod.Text) = 0 Then
                             joins = joins & " left join customer on pbstrans.custcode = customer.custcode) "
                             ln = ln & "("
                         End If
