@@ -126,7 +126,7 @@ Partial Public Class GenerateXLReport
                     End If
                 End If
                 If fieldCount = 3 Then
-                    If fieldPointer(0) <> 0 And fieldPointer(1) <> 0 Then
+                    If fieldPointer(1) <> 0 And fieldPointer(2) <> 0 Then
                         fieldValue = fieldPointer(1) / fieldPointer(2)
                     End If
                 End If
