@@ -81,6 +81,7 @@ Partial Public Class GenerateXLReport
 
             Dim iCount As Integer = dtProduct.Rows.Count
             lastpartnumber = ""
+            Dim dotSuffix As String = ""
             For i = 0 To iCount - 1
 
                 If i Mod 1000 = 0 Then
@@ -98,11 +99,15 @@ Partial Public Class GenerateXLReport
 
                 End If
 
-                If Trim(lastpartnumber) = Trim(dtProduct.Rows(i)(grpField) & "") Then '14feb20
-                    dtProduct.Rows(i)(grpField) = dtProduct.Rows(i)(grpField) & "."
+                newpartnumber = dtProduct.Rows(i)(grpField) & ""
+                If Trim(lastpartnumber) = Trim(newpartnumber) Then '14feb20
+                    dotSuffix = dotSuffix & "."
+                    dtProduct.Rows(i)(grpField) = newpartnumber & dotSuffix
+                Else
+                    dotSuffix = ""
                 End If
 
-                lastpartnumber = dtProduct.Rows(i)(grpField)
+                lastpartnumber = newpartnumber
             Next
 
             pk(0) = dtProduct.Columns(grpField)
@@ -152,7 +157,7 @@ Partial Public Class GenerateXLReport
                     dbl = dtMthTrans.Rows(0)("stktransuid")
                 End If
                 If dtBuStkTrans.Rows.Count > 0 Then
-                    If dtBuStkTrans.Rows(0)("stktransuid") < dbl Then
+                    If dbl = 0 OrElse dtBuStkTrans.Rows(0)("stktransuid") < dbl Then
                         dbl = dtBuStkTrans.Rows(0)("stktransuid")
                     End If
                 End If
@@ -166,7 +171,8 @@ Partial Public Class GenerateXLReport
                 sql = sql & "  ," & grpbyfld & " as " & grpbyfld.Replace(".", "")
             End If
             sql = sql & " from (Pbs.Stktrans left join Pbs.Pbstrans on pbstrans.id=stktrans.id) left join pbs.product on product.part = stktrans.part"
-            sql = sql & " where (stktrans.UID > " & dbl & " Or stktrans.DueDate >= #" & info & "#) "
+            ' LastMthUID is the closed period's last transaction; a boundary found above is this month's.
+            sql = sql & " where (stktrans.UID " & If(Val(dtBusInfo.Rows(0)("LastMthUID") & "") > 0, ">", ">=") & " " & dbl & " Or stktrans.DueDate >= #" & info & "#) "
             sql = sql & " And stktrans.part > '.' "
 
             sql = sql & " and (stktrans.trntype='IE' or stktrans.trntype = 'TI' or stktrans.trntype = 'GI' or stktrans.trntype ='KM'"
@@ -494,7 +500,7 @@ Partial Public Class GenerateXLReport
                             + Val(dtr.Item("gigenval") & "") + Val(dtr.Item("gisuspendedval") & "") - Val(dtr.Item("gizeroval") & "") _
                             + Val(dtr.Item("kmgenval") & "") _
                             + Val(dtr.Item("stgenval") & "") + Val(dtr.Item("scgenval") & "") _
-                            + Val(dtr.Item("btgenval") & "") - Val(dtr.Item("prodcsgninstkval") & "")
+                            + Val(dtr.Item("btval") & "") - Val(dtr.Item("prodcsgninstkval") & "")
                     End If
                 Else
                     If isQty = True Then
