@@ -133,7 +133,7 @@ Partial Public Class GenerateXLReport
                     If xTrim(dtCustomer.Rows(tcc)("CustomerCustCode")) = "" Then
                         dtCustomer.Rows(tcc)("CustomerCustCode") = Chr(31)
                     End If
-                    If Asc(dtCustomer.Rows(tcc)("CustomerCustCode") & "") = 32 Then
+                    If Asc(dtCustomer.Rows(tcc)("CustomerCustCode") & "") = 32 AndAlso Trim(dtCustomer.Rows(tcc)("CustomerCustCode") & "") = "" Then
                         dtCustomer.Rows(tcc)("CustomerCustCode") = " "c
                     End If
                 End If
