@@ -740,10 +740,10 @@ Module Models
         <DataMember(Name:="tags")> Public ordertags As String
         <DataMember(Name:="taxes_included")> Public ordertaxesincluded As String
         ''' <summary>
-        ''' The field name ordertotallineitemsprice differs from its key "total_line_items"; the key
-        ''' is what is matched.
+        ''' The field name ordertotallineitemsprice differs from its key "total_line_items_price";
+        ''' the key is what is matched.
         ''' </summary>
-        <DataMember(Name:="total_line_items")> Public ordertotallineitemsprice As String
+        <DataMember(Name:="total_line_items_price")> Public ordertotallineitemsprice As String
         <DataMember(Name:="total_price")> Public ordertotalprice As String
         <DataMember(Name:="total_tax")> Public ordertotaltax As String
         <DataMember(Name:="total_weight")> Public ordertotalweight As String
