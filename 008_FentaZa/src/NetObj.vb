@@ -240,7 +240,8 @@ Module NetObj
         p(6) = key
         If remoteServerIP = "" Then Return pbsServer.UpdatePbsDataDXObj(p)
         Dim postdata As String
-        postdata = "f=updatepbsdatadx&s=" & String.Join("&s=", p).Replace(remoteServerIP, "")
+        p(4) = ""
+        postdata = "f=updatepbsdatadx&s=" & String.Join("&s=", p)
         ReDim p(2)
         p(0) = remoteServerIP
         p(1) = fnKey(postdata)
