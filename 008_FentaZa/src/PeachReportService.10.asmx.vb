@@ -215,11 +215,11 @@ Partial Public Class PeachReportService
                             ' The tax-free split compares the tax the default rate would give with
                             ' the tax actually recorded. Example at rate 15: expected tax 15 and
                             ' recorded 12 leave 3 untaxed, and 3 / 15 * 100 = 20 moves to a NONE
-                            ' line, leaving 80 taxed. A default rate of zero makes this division
-                            ' throw.
+                            ' line, leaving 80 taxed. A default rate of zero skips the
+                            ' split.
                             taxFreeLineAmt = Math.Round(calcTaxInc(journalLine.lineAmount, defaultTaxRate) - journalLine.lineAmount, 2, MidpointRounding.AwayFromZero)
                             Dim taxFreeTax As Decimal = taxFreeLineAmt - tax
-                            Dim tfPercTaxFree = (taxFreeTax / defaultTaxRate) * 100
+                            Dim tfPercTaxFree As Decimal = If(defaultTaxRate <> 0, (taxFreeTax / defaultTaxRate) * 100, 0D)
                             If tfPercTaxFree <> 0 Then
                                 Dim journalLineTaxFree As New XeroJournalLine
                                 journalLineTaxFree.accountCode = xTrim(rw("glcode"))
