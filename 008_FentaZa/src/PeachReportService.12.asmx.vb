@@ -34,14 +34,15 @@ Partial Public Class PeachReportService
         Dim taxRate As Decimal = Math.Round(xVal(infoFields.Tables(0).Rows(0).Item("TaxRate" & defaultTax)), 2, MidpointRounding.AwayFromZero)
 
         Dim b2bNow As DateTime = Now()
-        ' The build time, on a 12-hour clock, is part of every reference. References differ
+        ' The build time, on a 24-hour clock, is part of every reference. References differ
         ' between runs that start at different seconds, and all invoices within one run share the
         ' same stamp.
-        Dim todaystring As String = b2bNow.ToString("hhmmss")
+        Dim todaystring As String = b2bNow.ToString("HHmmss")
         Dim shortStringTmp As String = ""
         Try
             Dim pymtListing As New PaymentSourceListing
             Dim returnList As New List(Of XeroInvoice)
+            Dim sharedInvoices As New List(Of XeroInvoice)
             ' No tables or no rows gives an empty list rather than an error.
             If cashSales.Tables.Count = 0 Then
                 Return returnList
@@ -100,7 +101,7 @@ Partial Public Class PeachReportService
                 If filteredDRs.Count > 0 Then
 
                     ' Index of the shared invoice for this date, or -1 until some row creates it.
-                    Dim invCount As Integer = returnList.FindIndex(Function(m) m.Reference = reference)
+                    Dim invCount As Integer = returnList.FindIndex(Function(m) m.Reference = reference AndAlso sharedInvoices.Contains(m))
 
                     ' *********************************************************
                     ' At this point the invoiceNum is either EMPTY - which means
@@ -202,9 +203,10 @@ Partial Public Class PeachReportService
                             newCashSale.DateString = dueDateText
                             newCashSale.DueDateString = dueDateText
                             returnList.Add(newCashSale)
+                            sharedInvoices.Add(newCashSale)
 
                             ' RETURN INVOICE OBJECT NUMBER (SHOULD BE THE LAST ELEMENT OF DIMed ARRAY)
-                            invCount = returnList.FindIndex(Function(m) m.Reference = reference)
+                            invCount = returnList.FindIndex(Function(m) m.Reference = reference AndAlso sharedInvoices.Contains(m))
 
                         End If
 
