@@ -276,8 +276,8 @@ Partial Public Class PeachReportService
     End Function
 
     Private Function valueTrim(value As Object) As Object
-        ' Quotes are backslash-escaped so the value can sit inside a JSON string literal.
-        Return xTrim(value).Replace("""", "\""")
+        ' Backslashes, quotes, line breaks and tabs are escaped so the value can sit inside a JSON string literal.
+        Return xTrim(value).Replace("\", "\\").Replace("""", "\""").Replace(vbCr, "\r").Replace(vbLf, "\n").Replace(vbTab, "\t")
     End Function
 
     ''' <summary>
@@ -292,7 +292,7 @@ Partial Public Class PeachReportService
                 Dim parts() As String = Split(link, ";")
                 Dim rel As String
                 Dim url As String = xTrim(parts(0))
-                rel = xTrim(parts(1))
+                rel = If(parts.Length > 1, xTrim(parts(1)), "")
                 If LCase(rel) = "rel=""next""" And url > "" Then
                     ' Drops the first and last characters, which are the angle brackets around the
                     ' URL.
