@@ -202,7 +202,7 @@ Partial Public Class PeachReportService
             Dim serializer = New DataContractJsonSerializer(obj.[GetType]())
             Using memoryStream = New MemoryStream()
                 serializer.WriteObject(memoryStream, obj)
-                Dim rtn = System.Text.Encoding.Default.GetString(memoryStream.ToArray())
+                Dim rtn = System.Text.Encoding.UTF8.GetString(memoryStream.ToArray())
                 Return rtn
             End Using
         Catch e As Exception
