@@ -52,7 +52,7 @@ Partial Public Class PeachReportService
                 Return "!" & resp.StatusCode & " : " & resp.ReasonPhrase
             Else
                 Dim csvFullPath As String = csvPathInBase(serfrq.csvFile)
-                Dim backupPath As String = csvPathInBase(Now.ToString("ddMMMyy-hhss") & "_" & serfrq.csvFile)
+                Dim backupPath As String = csvPathInBase(Now.ToString("ddMMMyy-HHmmss") & "_" & serfrq.csvFile)
                 If File.Exists(csvFullPath) Then
                     File.Move(csvFullPath, backupPath)
                 End If
@@ -200,7 +200,7 @@ Partial Public Class PeachReportService
                         Throw New Exception("!shopifyGetProducts : " & resp.ReasonPhrase)
                     End If
                     jsonResp = Await resp.Content.ReadAsStringAsync
-                    pageProdList = DeserializeDC(Of List(Of Models.ShopifyProduct))(jsonResp)
+                    pageProdList = DeserializeDC(Of Models.ShopifyProductResponse)(jsonResp).products
                     If pageProdList.Count = 0 Then noMorePages = True
                 Else
                     Dim idString As String = idList(0)
@@ -223,6 +223,7 @@ Partial Public Class PeachReportService
                     Dim linkValues As IEnumerable(Of String) = resp.Headers.GetValues("Link")
                     If linkValues.Count > 0 Then
                         nextLink = parseLinkhttpHeader(linkValues.ElementAtOrDefault(0))
+                        If nextLink = "" Then noMorePages = True
                     Else
                         noMorePages = True
                     End If
@@ -286,6 +287,7 @@ Partial Public Class PeachReportService
                     Dim linkValues As IEnumerable(Of String) = resp.Headers.GetValues("Link")
                     If linkValues.Count > 0 Then
                         nextLink = parseLinkhttpHeader(linkValues.ElementAtOrDefault(0))
+                        If nextLink = "" Then noMoreOrders = True
                     Else
                         noMoreOrders = True
                     End If
@@ -410,7 +412,7 @@ Partial Public Class PeachReportService
                         Throw New Exception("!shopifyGetProducts : " & resp.ReasonPhrase)
                     End If
                     jsonResp = Await resp.Content.ReadAsStringAsync
-                    pageCustList = DeserializeDC(Of List(Of Models.ShopifyCustomer))(jsonResp)
+                    pageCustList = DeserializeDC(Of Models.ShopifyCustomerResponse)(jsonResp).customers
                     If pageCustList.Count = 0 Then noMorePages = True
                 Else
                     Dim idString As String = idList(0)
@@ -433,6 +435,7 @@ Partial Public Class PeachReportService
                     Dim linkValues As IEnumerable(Of String) = resp.Headers.GetValues("Link")
                     If linkValues.Count > 0 Then
                         nextLink = parseLinkhttpHeader(linkValues.ElementAtOrDefault(0))
+                        If nextLink = "" Then noMorePages = True
                     Else
                         noMorePages = True
                     End If
