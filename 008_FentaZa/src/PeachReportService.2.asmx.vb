@@ -47,7 +47,7 @@ Partial Public Class PeachReportService
         emailStr.Add(byteList.Count)
         If InStr(eEmailTo, "@", CompareMethod.Text) > 0 Then
             Try
-                Dim MyMessage As New MailMessage()
+                Using MyMessage As New MailMessage()
                 eEmailTo = eEmailTo.Replace(",", ";")
                 If InStr(eEmailTo, ";", CompareMethod.Text) > 0 Then
                     If eEmailTo.Split(";").Count > 1 Then
@@ -142,16 +142,16 @@ Partial Public Class PeachReportService
 
                 MyMessage.DeliveryNotificationOptions = CType(DeliveryNotificationOptions.OnFailure Or DeliveryNotificationOptions.Delay, DeliveryNotificationOptions)
 
-                Dim SmtpMail As New SmtpClient()
+                Using SmtpMail As New SmtpClient()
                 If tlsAuth Then
                     SmtpMail.EnableSsl = True
                     SmtpMail.DeliveryMethod = SmtpDeliveryMethod.Network
                     If Trim(tlsMode) = "1.1" Then
-                        System.Net.ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls11
+                        System.Net.ServicePointManager.SecurityProtocol = System.Net.ServicePointManager.SecurityProtocol Or SecurityProtocolType.Tls11
                     ElseIf Trim(tlsMode) = "1.2" Then
-                        System.Net.ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
+                        System.Net.ServicePointManager.SecurityProtocol = System.Net.ServicePointManager.SecurityProtocol Or SecurityProtocolType.Tls12
                     Else
-                        System.Net.ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls
+                        System.Net.ServicePointManager.SecurityProtocol = System.Net.ServicePointManager.SecurityProtocol Or SecurityProtocolType.Tls12
                     End If
                 End If
 
@@ -226,6 +226,8 @@ Partial Public Class PeachReportService
                 SmtpMail.Send(MyMessage)
                 addToEmailLogFile(emailStr2)
                 retMsg = "Success"
+                End Using
+                End Using
             Catch ex As Exception
                 retMsg = "!Error in Email:" & ex.Message
             End Try
