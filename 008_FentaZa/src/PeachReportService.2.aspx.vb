@@ -282,7 +282,7 @@ Partial Public Class PeachReportService
             Dim rptTxt As String = dt.Rows(0).Item("ReportText")
             Dim dbName As String = rptTxt
             Dim breakString As Byte() = Convert.FromBase64String(dbName)
-            dbName = System.Text.Encoding.ASCII.GetString(breakString)
+            dbName = System.Text.Encoding.UTF8.GetString(breakString)
             Dim delim As String = Chr(149)
             dbName = dbName.Replace("~~~", delim)
             dbName = dbName.Replace("~~", delim)
