@@ -73,7 +73,7 @@ Partial Public Class PeachReportService
         Return "Success"
     End Function
     ''' <summary>
-    ''' Reads the newest snapshot, clears the store and rebuilds it as the tables info, AllStats and
+    ''' Reads the newest snapshot, clears it and older rows from the store and rebuilds it as the tables info, AllStats and
     ''' GraphStats. On any error it returns a DataSet named "!" plus the message instead of
     ''' throwing.
     ''' </summary>
@@ -99,13 +99,15 @@ Partial Public Class PeachReportService
                 Throw New Exception("Cannot find all information to generate report...")
             End If
 
-            ' Every row of PeachRpt.Store is deleted, not only the one just read. This runs before
+            ' Rows of PeachRpt.Store up to the uid just read are deleted, so a newer snapshot
+            ' stored meanwhile is kept. This runs before
             ' the text is parsed, so any later failure in this method leaves no snapshot to read
             ' again.
+            Dim lastUid As String = CStr(oTable.Rows(0)("uid"))
             If serverIP = "" Then
-                NetObj.UpdateSQL("Delete * from PeachRpt.Store", "./reports", "peachrpt.mdb", String.Empty, False, String.Empty)
+                NetObj.UpdateSQL("Delete * from PeachRpt.Store where uid <= " & lastUid, "./reports", "peachrpt.mdb", String.Empty, False, String.Empty)
             Else
-                Dim _data As String = "f=updatesql&sql=Delete * from PeachRpt.Store&lcn=./reports&db=peachrpt.mdb"
+                Dim _data As String = "f=updatesql&sql=Delete * from PeachRpt.Store where uid <= " & lastUid & "&lcn=./reports&db=peachrpt.mdb"
                 Dim ret As String = NetObj.GetServerDataDX(serverIP, _data)
             End If
 
@@ -210,9 +212,9 @@ Partial Public Class PeachReportService
             End If
 
             If serverIP = "" Then
-                NetObj.UpdateSQL("Delete * from PeachRpt.Store", "./reports", "peachrpt.mdb", String.Empty, False, String.Empty)
+                NetObj.UpdateSQL("Delete * from PeachRpt.Store where uid <= " & oTable.Rows(0)("uid"), "./reports", "peachrpt.mdb", String.Empty, False, String.Empty)
             Else
-                Dim _data As String = "f=updatesql&sql=Delete * from PeachRpt.Store&lcn=./reports&db=peachrpt.mdb"
+                Dim _data As String = "f=updatesql&sql=Delete * from PeachRpt.Store where uid <= " & oTable.Rows(0)("uid") & "&lcn=./reports&db=peachrpt.mdb"
                 Dim ret As String = NetObj.GetServerDataDX(serverIP, _data)
             End If
 
@@ -338,9 +340,9 @@ Partial Public Class PeachReportService
             End If
 
             If serverIP = "" Then
-                NetObj.UpdateSQL("Delete * from PeachRpt.Store", "./reports", "peachrpt.mdb", String.Empty, False, String.Empty)
+                NetObj.UpdateSQL("Delete * from PeachRpt.Store where uid <= " & oTable.Rows(0)("uid"), "./reports", "peachrpt.mdb", String.Empty, False, String.Empty)
             Else
-                Dim _data As String = "f=updatesql&sql=Delete * from PeachRpt.Store&lcn=./reports&db=peachrpt.mdb"
+                Dim _data As String = "f=updatesql&sql=Delete * from PeachRpt.Store where uid <= " & oTable.Rows(0)("uid") & "&lcn=./reports&db=peachrpt.mdb"
                 Dim ret As String = NetObj.GetServerDataDX(serverIP, _data)
             End If
 
@@ -359,14 +361,15 @@ Partial Public Class PeachReportService
                 Dim oRow As System.Data.DataRow
                 oRow = ds.Tables(0).NewRow
                 Dim pmt As String = pmtArray(p)
-                ' No field count is checked here. An entry with fewer than three ";" fields,
-                ' including the empty entry from a blank pmtArray, throws, and the whole report
-                ' fails with a "!" message.
+                ' Entries with fewer than three ";" fields, including the empty entry from a
+                ' blank pmtArray, are skipped.
                 Dim pArray() As String = pmt.Split(";"c)
-                oRow("pmtcode") = pArray(0)
-                oRow("pmtname") = pArray(1)
-                oRow("pmtamt") = xVal(pArray(2))
-                ds.Tables(0).Rows.Add(oRow)
+                If pArray.Length >= 3 Then
+                    oRow("pmtcode") = pArray(0)
+                    oRow("pmtname") = pArray(1)
+                    oRow("pmtamt") = xVal(pArray(2))
+                    ds.Tables(0).Rows.Add(oRow)
+                End If
 
             Next
             ds.Tables(0).TableName = "allstats"
@@ -410,7 +413,7 @@ Partial Public Class PeachReportService
                 Response.ClearContent()
                 Response.ClearHeaders()
                 Response.ContentType = "application/pdf"
-                Response.AddHeader("Content-Disposition", "inline; filename=DKTTillSummary.pdf")
+                Response.AddHeader("Content-Disposition", "inline; filename=CashDrawer.pdf")
                 Response.AddHeader("Content-Length", bytes.Length)
                 Response.BinaryWrite(bytes)
             Catch ex As Exception
@@ -444,9 +447,9 @@ Partial Public Class PeachReportService
             End If
 
             If serverIP = "" Then
-                NetObj.UpdateSQL("Delete * from PeachRpt.Store", "./reports", "peachrpt.mdb", String.Empty, False, String.Empty)
+                NetObj.UpdateSQL("Delete * from PeachRpt.Store where uid <= " & oTable.Rows(0)("uid"), "./reports", "peachrpt.mdb", String.Empty, False, String.Empty)
             Else
-                Dim _data As String = "f=updatesql&sql=Delete * from PeachRpt.Store&lcn=./reports&db=peachrpt.mdb"
+                Dim _data As String = "f=updatesql&sql=Delete * from PeachRpt.Store where uid <= " & oTable.Rows(0)("uid") & "&lcn=./reports&db=peachrpt.mdb"
                 Dim ret As String = NetObj.GetServerDataDX(serverIP, _data)
             End If
 
