@@ -398,7 +398,7 @@ Partial Public Class PeachReportService
             End If
         End If
 
-        If ViewOnly = True Then
+        If ViewOnly = True AndAlso Not IsNothing(GenEmailAttachment) Then
             Try
                 ' clear output
                 Response.ClearContent()
