@@ -90,12 +90,20 @@ Partial Public Class PeachReportService
                         Dim vals As New List(Of String)
 
                         For i = 0 To fcount - 1 Step 1
+                            Dim citem = mydict.Item(tname)(cline)(cfield)(i)
+                            If Not TypeOf citem Is Dictionary(Of String, Object) Then
+                                ' Plain values go in the field's own column.
+                                If Not rDt.Columns.Contains(LCase(cfield)) Then rDt.Columns.Add(LCase(cfield))
+                                If Trim(rc.Item(cfield) & "") > "" Then rc.Item(cfield) = rc.Item(cfield) & "^"
+                                rc.Item(cfield) = Trim(rc.Item(cfield) & "") & CStr(citem & "").Replace("^", "-")
+                                Continue For
+                            End If
                             For Each o2 In mydict.Item(tname)(cline)(cfield)(i)
 
                                 Dim ckey As String = o2.Key
                                 ' "^" inside a value becomes "-" so "^" only ever separates
                                 ' repeated values, e.g. "A" then "B^C" gives "A^B-C".
-                                Dim cval As String = o2.Value.replace("^", "-")
+                                Dim cval As String = CStr(o2.Value & "").Replace("^", "-")
 
                                 If Not rDt.Columns.Contains(LCase(ckey)) Then rDt.Columns.Add(LCase(ckey))
 
@@ -150,7 +158,7 @@ Partial Public Class PeachReportService
 
                         For Each o2 In mydictFields
                             Dim ckey As String = o2.Key
-                            Dim cval As String = o2.Value.replace("^", "-")
+                            Dim cval As String = CStr(o2.Value & "").Replace("^", "-")
 
                             If Not rDt.Columns.Contains(LCase(ckey)) Then rDt.Columns.Add(LCase(ckey))
 
@@ -164,6 +172,9 @@ Partial Public Class PeachReportService
                     Else
 
                         Dim testu As String = o1.value().GetType().Name
+
+                        If Not rDt.Columns.Contains(LCase(cfield)) Then rDt.Columns.Add(LCase(cfield))
+                        rc.Item(cfield) = CStr(o1.Value & "")
 
                     End If
 
