@@ -93,7 +93,7 @@ Partial Public Class PeachReportService
                     Mid(recLine, 9, 9) = WKS1
                     Mid(recLine, 19, 2) = "50"   'Trans Code 53 Debit 50 Credit
                     Dim wkS2 As String
-                    wkS2 = Trim(Str(Val(Format(Val(dr.Item("SuppAmount") & ""), "########.#0")) * 100))
+                    wkS2 = Trim(Str(CLng(Math.Round(CDec(Val(dr.Item("SuppAmount") & "")) * 100, MidpointRounding.AwayFromZero))))
                     wkS2 = Mid(wkS2, 1, 10)
                     wkS2 = Space(10 - Len(wkS2)).Replace(" ", "0") & wkS2     '"01450000"
                     Mid(recLine, 21, 10) = wkS2
@@ -137,7 +137,7 @@ Partial Public Class PeachReportService
                 Mid(recLine, 9, 9) = WKS1
                 Mid(recLine, 19, 2) = "13"   'Trans Code 53 Debit 50 Credit
                 Dim wkS2 As String
-                wkS2 = Trim(Str(Val(Format(Val(ABATotal & ""), "########.#0")) * 100))
+                wkS2 = Trim(Str(CLng(Math.Round(CDec(Val(ABATotal & "")) * 100, MidpointRounding.AwayFromZero))))
                 wkS2 = Mid(wkS2, 1, 10)
                 wkS2 = Space(10 - Len(wkS2)).Replace(" ", "0") & wkS2     '"01450000"
                 Mid(recLine, 21, 10) = wkS2
@@ -169,7 +169,7 @@ Partial Public Class PeachReportService
             Dim xString As String = Space(120)
             Mid(xString, 1, 1) = "7"
             Mid(xString, 2, 7) = "999-999"                      ' Branch No 
-            Dim wkCredit As String = Trim(Str(Val(ABATotal) * 100))
+            Dim wkCredit As String = Trim(Str(CLng(Math.Round(CDec(Val(ABATotal)) * 100, MidpointRounding.AwayFromZero))))
             wkCredit = Mid(wkCredit, 1, 10)
             wkCredit = Space(10 - Len(wkCredit)).Replace(" ", "0") & wkCredit     '"00000000"
             Mid(xString, 31, 10) = wkCredit
@@ -215,7 +215,7 @@ checkFileCondition:
             For i = 1 To Len(genFrom) - 3
                 s1 &= Asc(Mid$(genFrom, (Len(genFrom) + 1 - i), 1)) Mod 10
             Next i
-            For i = Len(genFrom) - 2 To Len(genFrom)
+            For i = Math.Max(1, Len(genFrom) - 2) To Len(genFrom)
                 s1 &= Asc(Mid$(genFrom, i, 1)) Mod 10
             Next i
         End If
@@ -277,9 +277,10 @@ checkFileCondition:
     End Function
     Private Sub Delay()
         Dim iDelay As Integer
-        iDelay = Now.TimeOfDay.TotalSeconds
+        iDelay = Int(Now.TimeOfDay.TotalSeconds)
         Do
-        Loop Until iDelay <> Now.TimeOfDay.TotalSeconds
+            System.Threading.Thread.Sleep(1000 - Now.Millisecond)
+        Loop Until iDelay <> Int(Now.TimeOfDay.TotalSeconds)
     End Sub
     Private Function fnPad(ByVal fld As String) As String
         If IsDBNull(fld) Then fld = ""
