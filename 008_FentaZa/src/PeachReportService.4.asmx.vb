@@ -255,6 +255,8 @@ getfromDataSet:
                 csvFileString = ""
                 If ds.Tables("pbstrans").Columns.Contains("DelName") And TransType = "SO" Then
                     csvFileString = csvFileString & delim & "*" & xTrim(ds.Tables("pbstrans").Rows(0)("DelName")) & delim & "|"
+                ElseIf ds.Tables("pbstrans").Columns.Contains("DelNme") And TransType = "SO" Then
+                    csvFileString = csvFileString & delim & "*" & xTrim(ds.Tables("pbstrans").Rows(0)("DelNme")) & delim & "|"
                 Else
                     If ds.Tables("pbstrans").Columns.Contains("Name") Then
                         csvFileString = csvFileString & delim & "*" & xTrim(ds.Tables("pbstrans").Rows(0)("Name")) & delim & "|"
