@@ -206,15 +206,15 @@ Partial Public Class PeachReportService
             If dtH.Rows.Count = 0 Then Throw New Exception("Cannot find all information to generate report...")
 
             If uid = "" Then
-                NetObj.UpdateSQL("Delete * from PeachRpt.Store", "./reports", "peachrpt.mdb", "", False, "")
+                NetObj.UpdateSQL("Delete * from PeachRpt.Store where uid = " & dtH.Rows(0)("uid"), "./reports", "peachrpt.mdb", "", False, "")
             Else
-                Dim ln As String = "f=updatesql&sql=Delete * from PeachRpt.Store&lcn=./reports&db=peachrpt.mdb"
+                Dim ln As String = "f=updatesql&sql=Delete * from PeachRpt.Store where uid = " & dtH.Rows(0)("uid") & "&lcn=./reports&db=peachrpt.mdb"
                 Dim xxR As String = NetObj.GetServerDataDX(uid, ln)
             End If
 
             Dim b64String As String = dtH.Rows(0)("ReportText")
             Dim reportBytes As Byte() = Convert.FromBase64String(b64String)
-            Dim aaa As String = Encoding.ASCII.GetString(reportBytes)
+            Dim aaa As String = Encoding.UTF8.GetString(reportBytes)
             aaa = aaa.Replace("~~~", Chr(149))
             aaa = aaa.Replace("~~", Chr(149))
             Dim xxD As String() = aaa.Split(Chr(149))
@@ -255,7 +255,7 @@ Partial Public Class PeachReportService
 
             Response.ClearContent()
             Response.ClearHeaders()
-            Response.ContentType = "application/vnd.ms-excel"
+            Response.ContentType = "application/vnd.openxmlformats-officedocument.spreadsheetml.sheet"
             Response.AddHeader("Content-Disposition", "inline; filename=Document.xlsx")
             Response.AddHeader("Content-Length", xls.Length)
             Response.BinaryWrite(xls)
@@ -295,7 +295,7 @@ Partial Public Class PeachReportService
             Dim emailSettingsFile As String = System.AppDomain.CurrentDomain.BaseDirectory() & "bin/emailSettings.ini"
             If Not File.Exists(emailSettingsFile) Then Return "!Email Settings file not found"
 
-            Dim fs As System.IO.FileStream = New FileStream(emailSettingsFile, FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite)
+            Dim fs As System.IO.FileStream = New FileStream(emailSettingsFile, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
             Dim r As New StreamReader(fs)
             Try
                 xSmtpServer = r.ReadLine()
@@ -452,7 +452,7 @@ Partial Public Class PeachReportService
             Dim fs As FileStream = New System.IO.FileStream(lcnFle, System.IO.FileMode.Append, System.IO.FileAccess.Write, System.IO.FileShare.ReadWrite)
             Using fs
                 Dim sw As StreamWriter = New StreamWriter(fs)
-                sw.WriteLine(Now.ToString("dd/MM/yyyy hh:mm") & comma & errCode & comma & MSG)
+                sw.WriteLine(Now.ToString("dd/MM/yyyy HH:mm") & comma & errCode & comma & MSG)
                 sw.Flush()
                 sw.Close()
             End Using
@@ -483,6 +483,9 @@ Partial Public Class PeachReportService
             Dim MSG As String = xD(2).Replace(vbCr, "").Replace(vbLf, "")
 
             If IO.File.Exists(lcn & "\" & fle) Then
+                If IO.File.Exists(lcn & "\" & nfle) Then
+                    nfle = nfle.Replace(".log", "_" & Now.Ticks & ".log")
+                End If
                 IO.File.Move(lcn & "\" & fle, lcn & "\" & nfle)
             End If
 
