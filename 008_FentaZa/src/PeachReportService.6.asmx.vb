@@ -83,8 +83,9 @@ Partial Public Class PeachReportService
 
                     Dim myByteArray As Byte() = Convert.FromBase64String(resultstring)
                     rtnTxt = Encoding.ASCII.GetString(myByteArray)
-                    rtnTxt = rtnTxt.Replace("%u", "\u")
+                    rtnTxt = rtnTxt.Replace("%u", ChrW(&HE000) & "u")
                     rtnTxt = HttpUtility.UrlDecode(rtnTxt)
+                    rtnTxt = RegularExpressions.Regex.Replace(rtnTxt, ChrW(&HE000) & "u([0-9A-Fa-f]{4})", Function(m) CStr(ChrW(Convert.ToInt32(m.Groups(1).Value, 16))))
                     smsMessage = rtnTxt
 
                 End If
@@ -108,7 +109,7 @@ Partial Public Class PeachReportService
                             sbParam.Append(",")
                         End If
                         sbParam.Append("{")
-                        sbParam.Append("`body`: `" & cleanSMSSpecChars(smsMessage) & "`,")
+                        sbParam.Append("`body`: `" & HttpUtility.JavaScriptStringEncode(cleanSMSSpecChars(smsMessage)) & "`,")
                         sbParam.Append("`to`: `" & ListSMSToArr(idxL) & "`,")
                         sbParam.Append("`from`: `" & cleanSMSSpecChars(smsSentFrom) & "`,")
                         sbParam.Append("`custom_string`: `" & cleanSMSSpecChars(smsSendUUID) & "`")
@@ -281,7 +282,7 @@ Partial Public Class PeachReportService
             Dim strULoadUrl As String = smsAPIUrl & smsAction
             Using client As New WebClient
                 client.Proxy = Nothing
-                client.Headers.Add("Accept-Encoding", "gzip, deflate")
+                client.Headers.Add("Accept-Encoding", "identity")
                 client.Headers.Add("Host", "rest.clicksend.com")
                 client.Headers.Add("Cache-Control", "no-cache")
                 client.Headers.Add("Accept", "*/*")
@@ -292,9 +293,9 @@ Partial Public Class PeachReportService
                 If UCase(webMethod) = "GET" Then
                     response = client.DownloadString(strULoadUrl)
                 Else
-                    Dim byteData As Byte() = System.Text.Encoding.ASCII.GetBytes(params)
+                    Dim byteData As Byte() = System.Text.Encoding.UTF8.GetBytes(params)
                     Dim response1 As Byte() = client.UploadData(New Uri(strULoadUrl), "POST", byteData)
-                    response = Encoding.ASCII.GetString(response1)
+                    response = Encoding.UTF8.GetString(response1)
                 End If
                 Return response
             End Using
@@ -430,10 +431,10 @@ Partial Public Class PeachReportService
 
         Dim rtn As String = ""
         Dim strParams As String = "f=updateFileDataDelimited" &
-                                    "&lcn=" & RemoteLogFolder &
-                                    "&fle=" & RemoteFileName &
-                                    "&header=" & strHeader &
-                                    "&details=" & strDetails &
+                                    "&lcn=" & Uri.EscapeDataString(RemoteLogFolder) &
+                                    "&fle=" & Uri.EscapeDataString(RemoteFileName) &
+                                    "&header=" & Uri.EscapeDataString(strHeader) &
+                                    "&details=" & Uri.EscapeDataString(strDetails) &
                                     "&appendyn=" & True
 
         Dim fullPath As String = setProtocol(serverIP) & "/peachonline/peachonlineserver.aspx"
