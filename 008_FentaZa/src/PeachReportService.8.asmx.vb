@@ -324,6 +324,7 @@ Partial Public Class PeachReportService
                 If Not params.bypassExportFlag Then
                     sqlStr &= "and (exported = false) "
                 End If
+                sqlStr &= " order by id "
 
                 addToIntegrationLogFile(funcName & " : GIM Journal SQL = " & sqlStr)
 
