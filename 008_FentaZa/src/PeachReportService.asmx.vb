@@ -95,7 +95,7 @@ Partial Public Class PeachReportService
         If xFunction = "rdltrans" Then
             Try
                 Dim xDebug As String = ""
-                If xLogMe = True Then xDebug = String.Join("~", xCriteria)
+                If xLogMe = True Then xDebug = String.Join("~", xCriteria.Select(Function(v, i) If(i >= 12 AndAlso i <= 14, "******", v)))
 
                 rptObjName = xCriteria.GetValue(1)
                 rptReportList = xCriteria.GetValue(2)
@@ -122,13 +122,17 @@ Partial Public Class PeachReportService
                 ReportRowCount = xCriteria.GetValue(22)
                 schJobId = xCriteria.GetValue(23)
 
-                If xLogMe = True Then addToLogFile("Send Email - Step 3: " & If(rptSqlUsername = "", xDebug, xDebug.Replace(rptSqlUsername, "******")))
+                If xLogMe = True Then addToLogFile("Send Email - Step 3: " & xDebug)
                 If InStr(rptReportList, ",", CompareMethod.Text) > 0 Then
                     rptReportList = rptReportList.Replace(" ", "")
                     Dim rptCount As Integer = 0
                     Dim xReportX As String() = rptReportList.Split(",")
                     For rptCount = 0 To xReportX.Count - 1
                         bAttachment = GenerateTransaction(rptObjName, xReportX(rptCount), rptSettlementNumber, rptPages, rptReportNo, rptKeepBlankSpace, rptScheduleDetail)
+                        If Not IsNothing(bAttachment) Then
+                            xResult = System.Text.Encoding.UTF8.GetString(bAttachment)
+                            If Mid(xResult, 1, 1) = "!" Then Return xResult
+                        End If
                         bAttachmentBytes.Add(bAttachment)
                     Next
                 Else
