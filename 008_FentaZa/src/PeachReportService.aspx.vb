@@ -343,11 +343,12 @@ Partial Public Class PeachReportService
                     Dim parameters As New List(Of String)
                     Dim finalString As String = ""
 
-                    For i = 1 To ps.Length - 1
+                    Dim keys() As String = If(Request.Form.AllKeys.Length > 0, Request.Form.AllKeys, Request.QueryString.AllKeys)
+                    For i = 1 To Min(ps.Length, keys.Length) - 1
                         If i = 1 Then
                             parameters.Add(ps(i))
                         Else
-                            Dim key As String = Request.Form.AllKeys(i)
+                            Dim key As String = keys(i)
                             parameters.Add(key & "=" & ps(i))
                         End If
                     Next
@@ -555,6 +556,10 @@ Partial Public Class PeachReportService
         dataBinary = System.Convert.FromBase64String(rqs.Split(",")(1))
         Try
             Dim file_path = uploadFilePath(dirToSave, sfile)
+            Dim blockedExt() As String = {".aspx", ".asp", ".ashx", ".asmx", ".ascx", ".asax", ".axd", ".master", ".cshtml", ".vbhtml", ".svc", ".xamlx", ".rem", ".soap", ".config", ".asa", ".cer", ".cdx", ".shtml", ".shtm", ".stm", ".php"}
+            If Array.IndexOf(blockedExt, Path.GetExtension(file_path).TrimEnd(" "c, "."c).ToLowerInvariant()) >= 0 Then
+                Throw New UnauthorizedAccessException("Invalid file type: " & sfile)
+            End If
 
             File.WriteAllBytes(file_path, dataBinary)
             prs_uploadFile = ("Success")
