@@ -279,7 +279,7 @@ Partial Public Class PeachReportService
 
                 For iii = 0 To dtMain.Rows.Count - 1
                     singlePart = ""
-                    If xTrim(dtMain.Rows(iii)("Part")) > "" Then singlePart = "'" & xTrim(dtMain.Rows(iii)("Part")) & "'"
+                    If xTrim(dtMain.Rows(iii)("Part")) > "" Then singlePart = "'" & xTrim(dtMain.Rows(iii)("Part")).Replace("'", Chr(160)) & "'"
                     If singlePart > "" Then dtList.Add(singlePart)
                 Next
 
@@ -301,9 +301,8 @@ Partial Public Class PeachReportService
 
                 Dim NETOfunction As String = "GetItem"
                 ' The JSON is built with single quotes and converted to double quotes in one step.
-                ' Any apostrophe left in a SKU or value at this point becomes a double quote as
-                ' well.
-                Dim jsParamsx As String = sb.ToString.Replace("'", Chr(34))
+                ' An apostrophe in a SKU waits as Chr(160) and is put back after the swap.
+                Dim jsParamsx As String = sb.ToString.Replace("'", Chr(34)).Replace(Chr(160), "'")
 
                 strOutput = postNetoWebClientCall(webServerURL, NETOfunction, NetoAPI, jsParamsx)
 
@@ -388,7 +387,8 @@ Partial Public Class PeachReportService
                     For iii = 0 To CsgnInstkQtyArea.Count - 1
                         singleBranch = CsgnInstkQtyArea(iii)
                         singleSql = "Select product.part, pc.instkqty, pc.custordqty from product inner join prodcsgn as pc on product.part = pc.part "
-                        singleSql += " where (" & finalWhereClause & ") and pc.area = '" & singleBranch.Replace("'", "''") & "' "
+                        singleSql += " where pc.area = '" & singleBranch.Replace("'", "''") & "' "
+                        If finalWhereClause > "" Then singleSql += " and (" & finalWhereClause & ") "
                         dtTable = NetObj.GetPBSDataDS(singleSql, PDDB, "pbs.mdb", 0, True, StoreName, "", False, "").Tables(0)
                         For jjj = 0 To dtTable.Rows.Count - 1
                             dtTable.Rows(jjj)("InStkQty") = xVal(dtTable.Rows(jjj)("InStkQty")) - xVal(dtTable.Rows(jjj)("CustOrdQty"))
@@ -460,7 +460,7 @@ Partial Public Class PeachReportService
                         jsArrayData.Clear()
                         jsArrayData.Add("{")
 
-                        jsArrayData.Add("'SKU': '" & xTrim(dr("Part")) & "',")
+                        jsArrayData.Add("'SKU': '" & xTrim(dr("Part")).Replace("'", Chr(160)) & "',")
 
                         For rr = 0 To dtFields.Rows.Count - 1
 
@@ -515,8 +515,8 @@ Partial Public Class PeachReportService
                                 End If
                             End If
 
-                            If updateNow And Not xTrue(dr("DontUpdateStock")) Then
-                                If WhseRef > "" Then
+                            If updateNow Then
+                                If WhseRef > "" And InstockOveride And Not xTrue(dr("DontUpdateStock")) Then
                                     If whseStockQty.Count > 0 Then
                                         whseStockQty.Add(",")
                                     End If
@@ -594,6 +594,7 @@ Partial Public Class PeachReportService
                             jsArrayData.Add("'PriceGroups':{'PriceGroup': [" & String.Join(",", gpArray) & "]}")
                         End If
 
+                        If Right(jsArrayData(jsArrayData.Count - 1), 1) = "," Then jsArrayData(jsArrayData.Count - 1) = jsArrayData(jsArrayData.Count - 1).TrimEnd(","c)
                         jsArrayData.Add("}")
 
                         jsArrayOuter.Add(String.Join("", jsArrayData)) 'writes jsArrayData to jsArrayOuter for every Part
