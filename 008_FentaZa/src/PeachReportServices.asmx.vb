@@ -135,8 +135,8 @@ Partial Public Class PeachReportService
                 For Each subObj In obj(key1)(I)
                     Dim cKey As String = subObj.Key
                     Dim cVal As String = ""
-                    If subObj.Value.GetType.Name = "String" Then
-                        cVal = subObj.Value
+                    If subObj.Value Is Nothing OrElse subObj.Value.GetType.Name = "String" Then
+                        cVal = subObj.Value & ""
                         If InStr(LCase(cKey), "date", CompareMethod.Text) > 0 Then
                             If IsDate(cVal) Then
                                 cVal = Format(CDate(cVal), "dd/MM/yyyy")
@@ -152,7 +152,7 @@ Partial Public Class PeachReportService
                         For i2 = 0 To iListCount - 1
                             For Each subObj2 In obj(key1)(I)(cKey)(i2)
                                 Dim sKey2 As String = subObj2.Key
-                                Dim sVal2 As String = subObj2.Value.replace("^", "-")
+                                Dim sVal2 As String = (subObj2.Value & "").replace("^", "-")
                                 If Not dt.Columns.Contains(LCase(sKey2)) Then
                                     dt.Columns.Add(LCase(sKey2))
                                 End If
@@ -189,10 +189,10 @@ Partial Public Class PeachReportService
                 client.Headers.Add("NETOAPI_KEY", netoAPIKey)
                 client.Headers.Add("Accept", "application/json")
 
-                Dim byteArray As Byte() = System.Text.Encoding.ASCII.GetBytes(postString)
+                Dim byteArray As Byte() = System.Text.Encoding.UTF8.GetBytes(postString)
                 Dim byteResponse As Byte() = client.UploadData(New Uri(apiURL), "POST", byteArray)
 
-                response = System.Text.Encoding.ASCII.GetString(byteResponse)
+                response = System.Text.Encoding.UTF8.GetString(byteResponse)
                 Return response
 
             End Using
@@ -257,7 +257,7 @@ Partial Public Class PeachReportService
 
             Return dxResult
         Catch ex As Exception
-            Dim result As String = ex.Message
+            Dim result As String = If(TypeOf ex Is AggregateException AndAlso ex.InnerException IsNot Nothing, ex.InnerException.Message, ex.Message)
 
             If Not result.StartsWith("!") Then
                 result = "!XeroWebService : " & result
