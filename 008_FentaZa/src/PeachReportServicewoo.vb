@@ -93,7 +93,7 @@ Partial Public Class PeachReportService
             noMoreOrders = False
             Do Until noMoreOrders Or page > 5
                 Dim pars As New Dictionary(Of String, String)
-                If xTrim(serfrq.fromDate) > "" Then pars.Add("after", CDate(serfrq.fromDate).ToString("u")) Else pars.Add("after", (Now.AddDays(-7)).ToString("u"))
+                If xTrim(serfrq.fromDate) > "" Then pars.Add("after", CDate(serfrq.fromDate).ToString("u")) Else pars.Add("after", (DateTime.UtcNow.AddDays(-7)).ToString("u"))
                 If xTrim(serfrq.toDate) > "" Then pars.Add("before", CDate(serfrq.toDate).AddDays(1).ToString("u"))
                 addToIntegrationLogFile("#Stage 2.1: hit " & serfrq.funcName)
                 pars.Add("order", "desc")
