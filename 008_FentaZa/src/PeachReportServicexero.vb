@@ -283,8 +283,15 @@ Partial Public Class PeachReportService
                 Dim req As HttpRequestMessage = Await ConstructRequest(genRequest, HttpMethod.Put, "https://api.xero.com/api.xro/2.0/Accounts", Nothing, glBody)
                 Dim resp As HttpResponseMessage = Await httpClient.SendAsync(req)
                 Dim respStr As String = Await resp.Content.ReadAsStringAsync()
+                If Not resp.IsSuccessStatusCode Then
+                    addToIntegrationLogFile("[ERROR] XeroCreateGLCodes :  Response = " & respStr)
+                    Return "!XeroCreateGLCodes : Failed creating account " & glCodeNo & " (" & resp.StatusCode & ") " & resp.ReasonPhrase
+                End If
             Catch ex As Exception
-
+                Dim errresp As String = ex.Message
+                If Not errresp.StartsWith("!") Then errresp = "!XeroCreateGLCodes : " & errresp
+                addToIntegrationLogFile(errresp)
+                Return errresp
             End Try
         Next
 
@@ -427,6 +434,7 @@ Partial Public Class PeachReportService
 
             If tokenExpiry <= Now Then
                 accessToken = Await xeroRefreshToken(genRequest)
+                If accessToken.StartsWith("!") Then Throw New Exception(accessToken)
             End If
 
             Dim req As New HttpRequestMessage
