@@ -90,6 +90,7 @@ Public Class CapricornPostPanel
             ' and each later part keeps a leading LF. That is why LF is stripped below:
             ' "url\r\nid" gives "url" and "\nid".
             Dim parts() As String = outStr.Split(vbCrLf)
+            If parts.Length < 2 Then Return False
 
             txtWSUrl.Text = Trim(parts(0).Replace(vbLf, "").Replace(vbCr, ""))
             txtCapSuppID.Text = Trim(parts(1).Replace(vbLf, "").Replace(vbCr, ""))
@@ -341,7 +342,7 @@ Public Class CapricornPostPanel
 
 
         Else
-            If InStr(outXML, "<") > 0 Then
+            If InStr(outXML, "<") > 0 AndAlso outXML.Split("<").Length > 10 Then
                 ' Takes the eleventh "<"-separated piece of the response as the failure text.
                 Return "!" & outXML.Split("<")(10)
             Else
