@@ -19,6 +19,10 @@ Namespace Microsoft.Reporting
         Public Property DisplayName As String
         Public Property EnableExternalImages As Boolean
         Public Property EnableHyperlinks As Boolean
+        ''' <summary>Lets go of the loaded definition (the report holds nothing else).</summary>
+        Public Sub Dispose()
+            definition = Nothing
+        End Sub
 
         Public Sub LoadReportDefinition(stream As Stream)
             definition = XDocument.Load(stream)
