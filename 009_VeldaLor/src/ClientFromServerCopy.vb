@@ -186,6 +186,9 @@ Public Class ClientFromServerCopy
         Try
             ' The DB location must be known before any server call.
             If txtDB.Text = "" Then MsgBox("First enter Database Location...") : Exit Sub
+            _dbLocation = txtDB.Text
+            _serverIP = txtServerIP.Text
+            _serverfoldername = _dbLocation
             ' Tag is "Processing" while a copy runs. It is cleared on connect, completion, cancel
             ' and error.
             Me.ParentForm.Tag = ""
@@ -402,7 +405,14 @@ Public Class ClientFromServerCopy
         Dim result As String = ""
         Application.DoEvents()
         ' Set by btnCancel. Once true, no further file is started in the chain.
-        If cancelProcess Then Exit Sub
+        If cancelProcess Then
+            ChangeText(lblStatus, "Process Cancelled...")
+            Me.ParentForm.Tag = ""
+            ChangeEnabled(btnConnect, True)
+            ChangeEnabled(btnStart, False)
+            ChangeEnabled(btnCancel, False)
+            Exit Sub
+        End If
         If chkPrimary.Checked And Not primaryCompleted Then
 
             ChangeText(lblStatus, "Copying Primary Database ...")
@@ -651,7 +661,7 @@ Public Class ClientFromServerCopy
 
         txtServerIP.Text = _serverIP
         txtDB.Text = _dbLocation
-        ' The server folder is taken from the DB location once, at load.
+        ' The server folder is taken from the DB location at load and again on connect.
         _serverfoldername = _dbLocation
         chkPrimary.Checked = True
         chkTransaction.Checked = True
