@@ -205,22 +205,30 @@ Public Class CreatePDFfromRDL
 
                         '\\\\\\\\ Add where based on table name and transaction type \\\\\\\\\\\\
                         If InStr(sql, "pbstrans", CompareMethod.Text) > 0 Then
+                            ' The filter goes before any GROUP BY or ORDER BY, and a WHERE already
+                            ' there is bracketed so that an OR in it cannot bypass the filter.
+                            Dim sqlTail As String = ""
+                            Dim cut As Integer = InStr(sql, " group by ", CompareMethod.Text)
+                            If cut = 0 Then cut = InStr(sql, " order by ", CompareMethod.Text)
+                            If cut > 0 Then sqlTail = Mid(sql, cut) : sql = Mid(sql, 1, cut - 1)
+                            Dim w As Integer = InStr(sql, " where ", CompareMethod.Text)
+                            If w > 0 Then sql = Mid(sql, 1, w + 6) & "(" & Mid(sql, w + 7) & ")"
                             '\\ If creating a print file \\\\\
                             If transType = "SR" Then
                                 ' SR transactions are stored under the SP id, so "SR123" is read
                                 ' as "SP123". Every "SR" in the id is replaced.
-                                sql = sql & strWhere & " pbstrans.id = '" & sqlValue(UCase(TransID).Replace("SR", "SP")) & "' "
+                                sql = sql & strWhere & " pbstrans.id = '" & sqlValue(UCase(TransID).Replace("SR", "SP")) & "' " & sqlTail
                             Else
-                                sql = sql & strWhere & " pbstrans.id = '" & sqlValue(TransID) & "'"
+                                sql = sql & strWhere & " pbstrans.id = '" & sqlValue(TransID) & "'" & sqlTail
                             End If
                         ElseIf InStr(sql, "stktrans", CompareMethod.Text) > 0 Then
                             ' The filter has to sit in front of " order by", so it is spliced in
                             ' there instead of appended.
                             If InStr(sql, LCase(" order by "), CompareMethod.Text) > 0 Then
                                 If InStr(sql, LCase(" where "), CompareMethod.Text) > 0 Then
-                                    sql = sql.Replace(" order by", " and stktrans.id = '" & sqlValue(TransID) & "' order by ")
+                                    sql = Replace(sql, " order by", " and stktrans.id = '" & sqlValue(TransID) & "' order by ", 1, -1, CompareMethod.Text)
                                 Else
-                                    sql = sql.Replace(" order by", strWhere & " stktrans.id = '" & sqlValue(TransID) & "' order by ")
+                                    sql = Replace(sql, " order by", strWhere & " stktrans.id = '" & sqlValue(TransID) & "' order by ", 1, -1, CompareMethod.Text)
                                 End If
                             Else
                                 sql = sql & strWhere & " stktrans.id = '" & sqlValue(TransID) & "'"
@@ -242,7 +250,7 @@ Public Class CreatePDFfromRDL
                                 sql = sql & strWhere & " invpmt.reference = '" & sqlValue(TransID) & "' and invpmt.custsupp = '" & sqlValue(custSupp) & "'"
                             End If
                         ElseIf UCase(tableName) = "CSGNAREA" AndAlso area > "" Then
-                            sql = sql & " where area = '" & sqlValue(area) & "'"
+                            sql = sql & strWhere & " area = '" & sqlValue(area) & "'"
                         End If
 
                         ' Not allowed commas nor brackets 
@@ -273,7 +281,7 @@ Public Class CreatePDFfromRDL
                                 actDB = "pbs.mdb"
                             End If
                             If InStr(LCase(xSql), "join csgnarea", CompareMethod.Text) > 0 Then
-                                xSql = xSql.Replace("join csgnarea", "join pbs.csgnarea")
+                                xSql = Replace(xSql, "join csgnarea", "join pbs.csgnarea", 1, -1, CompareMethod.Text)
                             End If
                         End If
                         Dim dsTemp As New DataSet
@@ -318,9 +326,10 @@ Public Class CreatePDFfromRDL
                             If File.Exists(storeFolder & "\_addLines.rdl") And strPageType <> "Docket" Then
                                 Dim maxLines As Integer = 13 'Referenced in _addLines.rdl module - Keep track of max rows wanted on print
                                 '\\ Read in file to get maxLines to pre-fill up to - for each print form \\\\
-                                Dim fs As FileStream = New FileStream(storeFolder & "\" & "_addLines.rdl", FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite)
+                                Dim fs As FileStream = New FileStream(storeFolder & "\" & "_addLines.rdl", FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
                                 Dim sr As StreamReader = New StreamReader(fs)
-                                maxLines = Val(sr.ReadLine() & "")
+                                Dim fileLines As Integer = Val(sr.ReadLine() & "")
+                                If fileLines <> 0 Then maxLines = fileLines
                                 sr.Close()
                                 '\\ Add max lines to transaction table for print \\\\
                                 For k = 0 To maxLines
@@ -353,7 +362,8 @@ Public Class CreatePDFfromRDL
                                     End If
                                 Next
                                 '\\\\\ Duplicate kit parent lines. Take out kit qty, descr and loc - set rw_kitline to kit_child \\\\\\\
-                                For row = 0 To tmpTbl.Rows.Count - 1
+                                row = 0
+                                Do While row < tmpTbl.Rows.Count
                                     ' Rows of one kit share its Part and Lne. Only the first row
                                     ' of each Part/Lne pair becomes the parent: a copy carrying
                                     ' the kit fields is inserted right after it, and its kitpart
@@ -372,7 +382,8 @@ Public Class CreatePDFfromRDL
                                             lines.Add(Trim(tmpTbl.Rows(row).Item("Part") & "") & "Lne:" & Trim(tmpTbl.Rows(row).Item("Lne") & ""))
                                         End If
                                     End If
-                                Next
+                                    row += 1
+                                Loop
                                 '\\\\ Display kit child lines with extra info in 2 columns - blank out most fields to fit child line text into part column only \\\\\
                                 For row = 0 To tmpTbl.Rows.Count - 1
                                     ' Child rows keep only columns whose names contain kit, lne or
@@ -539,7 +550,7 @@ Public Class CreatePDFfromRDL
                             If InStr(dc.DataType.ToString, "Double", CompareMethod.Text) > 0 Then
                                 vals = Val(ds.Tables(0).Rows(x).Item(colName.Split("_")(1)) & "")
                             End If
-                            If InStr(colName, "product_note", CompareMethod.Text) > 0 Then vals = Trim(vals.replace(ControlChars.Lf, " ").replace(ControlChars.Cr, " ").replace("  ", " "))
+                            If InStr(colName, "product_note", CompareMethod.Text) > 0 Then vals = Trim(CStr(vals & "").Replace(ControlChars.Lf, " ").Replace(ControlChars.Cr, " ").Replace("  ", " "))
                             dt.Rows(x).Item(colName) = vals
                         End If
                         If colName = "product_localqty" Then
