@@ -16,8 +16,8 @@ Public Class DownloadRDLs
 
 
     ''' <summary>
-    ''' Counts requests still outstanding. It goes up per request and down per saved file, and
-    ''' "close" is raised once it drops below 1. It is never reset between calls.
+    ''' Counts requests still outstanding. It goes up per request and down per saved or refused
+    ''' file, and "close" is raised once it drops below 1. It is never reset between calls.
     ''' </summary>
     Dim filesToDownload As Integer = 0
 
@@ -39,6 +39,10 @@ Public Class DownloadRDLs
         ' A reply starting with "!" counts as an error even when DataSuccess is true.
         If e.DataSuccess = False Or Mid(e.Data, 1, 1) = "!" Then
             MsgBox("Error:" & e.DataFunction & " : " & e.Data)
+            If InStr(LCase(e.DataFunction), ".rdl") > 0 Then
+                filesToDownload -= 1
+                If filesToDownload < 1 Then RaiseEvent DownloadRDLsEvents("close")
+            End If
             Exit Sub
         End If
 
