@@ -122,6 +122,7 @@ Partial Public Class GLMYOB
                 radV2020.Checked = CBool(data(18))
             End If
         Catch ex As Exception
+            MsgBox(ex.Message, MsgBoxStyle.Critical)
             Exit Sub
         End Try
     End Sub
@@ -182,6 +183,17 @@ Partial Public Class GLMYOB
             updFinalStr = NetObj.UpdatePbsDataDX(updStr, "Userlist", DBLcn, "pbs.mdb", ServerIP, False, "")
             If Mid(updFinalStr, 1, 1) = "!" Then
                 Throw New Exception(updFinalStr)
+            End If
+            ' The first save went out with UID 0. The row is read back so later saves carry its
+            ' UID instead of 0.
+            If optionsUID = 0 Then
+                Dim strSQL As String = "Select uid,username,field,value from userlist where username ='" & username & "' "
+                strSQL += "and field ='" & field & "' "
+                Dim ds As New DataSet
+                ds = NetObj.GetPBSDataDS(strSQL, DBLcn, "pbs.mdb", 0, True, ServerIP, "", False, "")
+                If ds.Tables(0).Rows.Count > 0 Then
+                    optionsUID = Val(ds.Tables(0).Rows(0).Item("UID") & "")
+                End If
             End If
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Critical)
