@@ -119,16 +119,17 @@ Public Sub ExportGLJrnls()
                 dsResult2 = New DataSet
                 dsResult2 = NetObj.GetPBSDataDS(A, DBLcn, "pbs.mdb", 0, True, ServerIP, "", False, "")
 
-                dsGLtrn.Tables(0).Merge(dsResult2.Tables(0))
+                ' In the other modes the first query already holds every CI row.
+                If radExportGIServices.Checked = True Then dsGLtrn.Tables(0).Merge(dsResult2.Tables(0))
 
                 dsResults = New DataSet
                 dsResults = dsResult2.Copy
                 If dsResults.Tables(0).Rows.Count > 0 Then
 
                     ' The copy swaps debit and credit, so credit 150 becomes debit 150 and the
-                    ' entry is reversed. Only rows whose trimmed code equals ImportClearingCtrl
-                    ' exactly are re-coded. Divisional codes such as "Ctrl.01" are swapped but
-                    ' keep their code.
+                    ' entry is reversed. Rows whose trimmed code equals ImportClearingCtrl are
+                    ' re-coded to ImportClearingRep. Divisional codes such as "Ctrl.01" keep
+                    ' their suffix on the replacement code.
                     For X = 0 To dsResults.Tables(0).Rows.Count - 1
                         MyRow = dsResults.Tables(0).Rows(X)
 
@@ -140,6 +141,8 @@ Public Sub ExportGLJrnls()
 
                         If Trim(MyRow("glcode") & "") = ImportClearingCtrl Then
                             MyRow("glcode") = ImportClearingRep
+                        ElseIf chkEnableDiv.Checked = True And Mid(Trim(MyRow("glcode") & ""), 1, Len(ImportClearingCtrl) + 1) = ImportClearingCtrl & "." Then
+                            MyRow("glcode") = ImportClearingRep & Mid(Trim(MyRow("glcode") & ""), Len(ImportClearingCtrl) + 1)
                         End If
                     Next
                     ' The copy keeps the same UID values as the rows merged above. DataTable.Merge
@@ -210,7 +213,7 @@ Public Sub ExportGLJrnls()
                         ' key on this combined value.
                         MyRow("Reference") = Trim(MyRow("ID") & "") & ": " & Trim(MyRow("Reference") & "") & ""
                         MyRow("allocationmemo") = Trim(MyRow("ID") & "")
-                        ' This is set in memory only and written back to GLTrn before the file is
+                        ' This is set in memory only and written back to GLTrn after the file is
                         ' written. Once stored, these rows drop out of later runs unless chkNoFlag
                         ' is ticked.
                         MyRow("Exported") = True
@@ -251,23 +254,13 @@ Public Sub ExportGLJrnls()
                     sDxGL = ""
                     sDxGL = NetObj.CreateDXFromDataSet(dsResult2)
 
-                    sResult = NetObj.UpdatePbsDataDX(sDxGL, "GLTrn", DBLcn, "pbs.mdb", ServerIP, False, "")
-                    ' A leading "!" means the update failed. The file is not written in that case.
-                    If Mid(sResult, 1, 1) = "!" Then
-                        MsgBox("Upating the 'Exported' Flag in GLTrn failed... rerun export. ##ErrorMsg: " & sResult, MsgBoxStyle.Exclamation)
-                        lblStatus.Text = ">>> Export Failed, Try again..."
-                        Application.DoEvents()
-                        GoTo bm_Exit
-                    Else
-                        InsertResult = False
-                    End If
-
                     lblStatus.Text = "Writing GLJrnls Export File... "
                     Application.DoEvents()
 
                     ' FileMode.Create overwrites any earlier Jrnls.txt in the folder.
                     Fs = New FileStream(Trim(txtExportFolder.Text) & "/" & "Jrnls" & ".txt", FileMode.Create, FileAccess.ReadWrite, FileShare.ReadWrite)
                     Sw = New StreamWriter(Fs)
+                    Try
 
                     A = ""
                     A = "Journal Number" & Chr(9)
@@ -410,7 +403,24 @@ Public Sub ExportGLJrnls()
                         End If
                     Next
 
-                    Sw.Close()
+                    Finally
+                        Sw.Close()
+                    End Try
+
+                    lblStatus.Text = "Updating GLTrn Exported Flag..."
+                    Application.DoEvents()
+
+                    sResult = NetObj.UpdatePbsDataDX(sDxGL, "GLTrn", DBLcn, "pbs.mdb", ServerIP, False, "")
+                    ' A leading "!" means the update failed and the rows stay unflagged, so the
+                    ' next run exports them again.
+                    If Mid(sResult, 1, 1) = "!" Then
+                        MsgBox("Upating the 'Exported' Flag in GLTrn failed... rerun export. ##ErrorMsg: " & sResult, MsgBoxStyle.Exclamation)
+                        lblStatus.Text = ">>> Export Failed, Try again..."
+                        Application.DoEvents()
+                        GoTo bm_Exit
+                    Else
+                        InsertResult = False
+                    End If
 
                     GoTo 1000
                 End If
