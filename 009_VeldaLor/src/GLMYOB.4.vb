@@ -47,8 +47,8 @@ Partial Public Class GLMYOB
 
                     ' FileMode.Create overwrites any earlier Suppliers.txt in the chosen folder.
                     Dim FN As String = Trim(Me.txtExportFolder.Text) & "/" & "Suppliers.txt"
-                    Dim fsNew As New FileStream(FN, IO.FileMode.Create, IO.FileAccess.ReadWrite, IO.FileShare.ReadWrite)
-                    Dim srTest As New System.IO.StreamWriter(fsNew)
+                    Using fsNew As New FileStream(FN, IO.FileMode.Create, IO.FileAccess.ReadWrite, IO.FileShare.ReadWrite)
+                    Using srTest As New System.IO.StreamWriter(fsNew)
 
                     Dim r As String = ""
                     Dim j, k As Integer
@@ -79,6 +79,8 @@ Partial Public Class GLMYOB
                     Next
 
                     srTest.Close()
+                    End Using
+                    End Using
 
                 Else
                     lblStatus.Text = "### No data required for export..."
