@@ -10,11 +10,13 @@ Partial Public Class GLMYOB
         Try
             Dim i As Integer
             Dim row As DataRow
+            Dim doneRows As New System.Collections.Generic.HashSet(Of Integer)
             For i = 0 To dtXover.Rows.Count - 1
                 row = dtXover.Rows(i)
                 For g = 0 To dt.Rows.Count - 1
-                    If Trim(row("PeachGL") & "") = Trim(dt.Rows(g)("GLCode") & "") Then
+                    If Not doneRows.Contains(g) AndAlso Trim(row("PeachGL") & "") = Trim(dt.Rows(g)("GLCode") & "") Then
                         dt.Rows(g)("GLCode") = Trim(row("MYOBGL") & "")
+                        doneRows.Add(g)
                     End If
                 Next g
             Next i
@@ -141,6 +143,7 @@ Partial Public Class GLMYOB
                 MsgBox("All transactions exported...", MsgBoxStyle.Information)
             End If
         Catch ex As Exception
+            Me.Cursor = Cursors.Default
             MsgBox(ex.Message, MsgBoxStyle.Exclamation)
         End Try
     End Sub
