@@ -211,10 +211,13 @@ Partial Public Class GLQuickBooks
                         ImportClearingDebit = Val(drOrig.Item("debit") & "")
                         drOrig.Item("debit") = ImportClearingCredit
                         drOrig.Item("credit") = ImportClearingDebit
-                        ' Only an exact match of the control code is recoded; the debit and credit
-                        ' swap applies to every row.
+                        ' An exact match of the control code, or in division mode one of its
+                        ' sub-codes, is recoded, and sub-codes keep their division suffix; the debit
+                        ' and credit swap applies to every row.
                         If Trim(drOrig.Item("glcode") & "") = ImportClearingCtrl Then
                             drOrig.Item("glcode") = ImportClearing
+                        ElseIf chkEnableDiv.Checked = True And Mid(Trim(drOrig.Item("glcode") & ""), 1, Len(ImportClearingCtrl) + 1) = ImportClearingCtrl & "." Then
+                            drOrig.Item("glcode") = ImportClearing & Mid(Trim(drOrig.Item("glcode") & ""), Len(ImportClearingCtrl) + 1)
                         End If
 
                     Next
@@ -243,6 +246,7 @@ Partial Public Class GLQuickBooks
 
 
                     dtGLtrn.Columns.Add("Amount", Type.GetType("System.Double"))
+                    Dim wasExported As New List(Of Object)
 
                     For ii As Integer = 0 To dtGLtrn.Rows.Count - 1
 
@@ -286,17 +290,21 @@ Partial Public Class GLQuickBooks
                         TotalDebit += Val(dRow.Item("Debit") & "")
 
                         ' The flag is saved before the file is written. If writing fails
-                        ' afterwards, the rows stay flagged, and exporting them again needs
-                        ' chkNoFlag.
+                        ' afterwards, the flags are put back to their earlier values.
+                        wasExported.Add(dRow.Item("exported"))
                         dRow.Item("exported") = True
 
                     Next
 
                     txtTotalCredit.Text = Format(TotalCredit, "0.#0")
                     txtTotalDebit.Text = Format(TotalDebit, "0.#0")
-                    ' With credits negated, a balanced set gives 0, for example debits 100 plus
-                    ' credits -100.
-                    txtVariance.Text = Format(Val(TotalCredit) + Val(TotalDebit), "0.#0")
+                    ' VCloud keeps credits positive, so they are subtracted. Elsewhere they are
+                    ' negated and added: debits 100 plus credits -100 give 0.
+                    If radVCloud.Checked = True Then
+                        txtVariance.Text = Format(Val(TotalDebit) - Val(TotalCredit), "0.#0")
+                    Else
+                        txtVariance.Text = Format(Val(TotalCredit) + Val(TotalDebit), "0.#0")
+                    End If
 
                     lblStatus.Text = "Updating GLTrn Exported Flag..."
                     Application.DoEvents()
@@ -329,15 +337,23 @@ Partial Public Class GLQuickBooks
 
                     Dim pSts As String = ""
 
-                    If radVCloud.Checked = True Then
-                        pSts = exportJrnls_csv_Format(dtGLtrn)
-                    Else
-                        pSts = exportJrnls_iif_Format(dtGLtrn)
-                    End If
+                    Try
+                        If radVCloud.Checked = True Then
+                            pSts = exportJrnls_csv_Format(dtGLtrn)
+                        Else
+                            pSts = exportJrnls_iif_Format(dtGLtrn)
+                        End If
+                    Catch exW As Exception
+                        pSts = "!" & exW.Message
+                    End Try
 
                     ' A failure result from either writer is turned into an exception so the Catch
                     ' reports it.
                     If Mid(pSts, 1, 1) = "!" Then
+                        For iU As Integer = 0 To dsUpd.Tables(0).Rows.Count - 1
+                            dsUpd.Tables(0).Rows(iU).Item("Exported") = wasExported(iU)
+                        Next
+                        UpdatePbsDataDX(CreateDXFromDataSet(dsUpd), "GLTRN", DBLcn, "pbs.mdb", ServerIP, False, "")
                         Throw New System.Exception(pSts)
                     End If
 
