@@ -317,7 +317,7 @@ Partial Public Class GLQuickBooks
 
                     ' Here credits are subtracted from debits. E.g. debits 100.00 and credits
                     ' 99.99 give 0.01, and the rounding line credits 0.01. Debits 99.98 and
-                    ' credits 100.00 give -0.02, which is written in Debits with its minus sign.
+                    ' credits 100.00 give -0.02, and the rounding line debits 0.02.
                     Dim TotalDifference As Double = Format(Val(TotalDeposits) - Val(TotalCredit), "0.#0")
                     txtRounding.Text = Format(Val(txtRounding.Text & "") + TotalDifference, "0.#0")
 
@@ -331,7 +331,7 @@ Partial Public Class GLQuickBooks
                         strSplit(3) = strSplit(0) & ": ## Rounding Jrnl"
                         strSplit(4) = GLName_Round
                         If TotalDifference < 0 Then
-                            strSplit(5) = Format(Val(TotalDifference), "0.#0")
+                            strSplit(5) = Format(Val(TotalDifference) * -1, "0.#0")
                             strSplit(6) = ""
                         ElseIf TotalDifference > 0 Then
                             strSplit(5) = ""
