@@ -14,6 +14,7 @@ Partial Public Class GLQuickBooks
     Private Sub btnDelLine_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnDelLine.Click
         'Delete cross-over line
         Dim loop1 As Integer
+        Dim lne As Integer = 0
 
         If dvXover.Count > 0 Then
             If MsgBox("Delete Selected Line..?", MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then
@@ -22,7 +23,10 @@ Partial Public Class GLQuickBooks
                 dvXover.Delete(dgCrossOver.CurrentCell.RowIndex)
                 ' Lne is renumbered from table position, starting at 1, after each delete.
                 For loop1 = 0 To dtXover.Rows.Count - 1
-                    dtXover.Rows(loop1)("Lne") = loop1 + 1
+                    If dtXover.Rows(loop1).RowState <> DataRowState.Deleted Then
+                        lne += 1
+                        dtXover.Rows(loop1)("Lne") = lne
+                    End If
                 Next
             End If
         End If
@@ -42,16 +46,18 @@ Partial Public Class GLQuickBooks
             'This lookup function converts the Peach GL codes to QuickBooks GL codes in the datatable passed to it
             ' - the dt datatable should have the original peach gl code before it is converted
             Dim row As DataRow
-            ' Each cross-over row is applied to the whole table in turn, so mappings can chain:
-            ' with rows A to B and then B to C, a code A ends up as C.
+            ' Each cross-over row is applied to the whole table in turn. A row already converted
+            ' is not converted again, so with rows A to B and then B to C, a code A ends up as B.
+            Dim doneRows As New HashSet(Of DataRow)
             For Each row In dtXover.Rows
                 Dim row2 As DataRow
                 For Each row2 In dt.Rows 'Convert glcode in trnGrid
                     ' Codes are trimmed before comparing, and Option Compare Text makes the match
                     ' case-insensitive. A null GLCode becomes an empty string, so it matches only
                     ' a blank PeachGL.
-                    If Trim(row("PeachGL") & "") = Trim(row2("GLCode") & "") Then
+                    If Not doneRows.Contains(row2) AndAlso Trim(row("PeachGL") & "") = Trim(row2("GLCode") & "") Then
                         row2("GLCode") = Trim(row("QuickBooksGL") & "")
+                        doneRows.Add(row2)
                     End If
                 Next
             Next
@@ -217,6 +223,8 @@ Partial Public Class GLQuickBooks
             End If
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Exclamation)
+        Finally
+            Me.Cursor = Cursors.Default
         End Try
     End Sub
 
