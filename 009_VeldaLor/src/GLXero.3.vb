@@ -160,8 +160,13 @@ Partial Public Class GLXero
                             Dim dblCR As Double = Val("" & Rw.Item("debit") & "")
                             Rw.Item("debit") = dblDB
                             Rw.Item("credit") = dblCR
-                            ' Only exact matches are recoded.
-                            If Trim("" & Rw.Item("glcode") & "") = ImportClearingCtrl Then Rw.Item("glcode") = ImpClearing
+                            ' Exact matches are recoded. With divisions, the division suffix is kept.
+                            Dim swGL As String = Trim("" & Rw.Item("glcode") & "")
+                            If swGL = ImportClearingCtrl Then
+                                Rw.Item("glcode") = ImpClearing
+                            ElseIf chkEnableDiv.Checked And swGL.StartsWith(ImportClearingCtrl & ".", StringComparison.OrdinalIgnoreCase) Then
+                                Rw.Item("glcode") = ImpClearing & swGL.Substring(ImportClearingCtrl.Length)
+                            End If
                         Next
                         dsGLtrn.Tables(0).Merge(dsSwap.Tables(0))
                     End If
@@ -255,20 +260,6 @@ Partial Public Class GLXero
                     Dim result As String = ""
                     Dim SQLcmd As String = ""
                     SQLcmd = NetObj.CreateDXFromDataSet(tblDS)
-                    ' The Exported flags are saved before any file is written. If a later step
-                    ' fails, these rows stay marked and are left out of the next run unless
-                    ' chkNoFlag is checked.
-                    result = NetObj.UpdatePbsDataDX(SQLcmd, "GLTrn", DBLcn, "pbs.mdb", ServerIP, False, "")
-                    ' A result starting with "!" signals failure. Exit Try skips the file writing
-                    ' and the completed status.
-                    If Mid(result, 1, 1) = "!" Then
-                        MsgBox("Updating the 'Exported' Flag in GLTrn failed... rerun export. ##ErrorMsg: " & result, MsgBoxStyle.Exclamation)
-                        lblStatus.Text = ">>> Export Failed, Try again..."
-                        Application.DoEvents()
-                        Exit Try
-                    Else
-                        flgOK = False
-                    End If
 
                     'Add new columns here if required...
                     '-----------------------------------
@@ -280,6 +271,7 @@ Partial Public Class GLXero
                     Dim FILE_NAME1 As String = Trim(Me.txtExportFolder.Text) & "/" & "Jrnls.csv"
                     Dim fs As New FileStream(FILE_NAME1, FileMode.Create, FileAccess.ReadWrite, FileShare.ReadWrite)
                     Dim sw As New StreamWriter(fs)
+                    Try
                     Dim line As String = ""
                     Dim separator As String = ","
                     line = "*Narration" & separator           '*Narration,
@@ -304,10 +296,10 @@ Partial Public Class GLXero
                         dv = tbl.DefaultView(n)
                         line = ""
 
-                        line = dv.Item("ID") & ": " & dv.Item("Reference") & separator
+                        line = CsvQuoteField(dv.Item("ID") & ": " & dv.Item("Reference")) & separator
                         line &= dv.Item("DueDate") & separator
                         'Description
-                        line &= dv.Item("ID") & ": " & dv.Item("Reference") & separator
+                        line &= CsvQuoteField(dv.Item("ID") & ": " & dv.Item("Reference")) & separator
                         line &= dv.Item("GLCode") & separator
                         If chkAddGST.Checked Then
                             If Trim("" & dv.Item("Tax") & "") > "." Then
@@ -354,7 +346,7 @@ Partial Public Class GLXero
                                 dvTax.Table = tbl.Copy
                                 ' The filter matches ID only. If any line of that ID carries "GST
                                 ' on Income", no rounding line is written for the group.
-                                dvTax.RowFilter = "ID = '" & dv.Item("ID") & "'"
+                                dvTax.RowFilter = "ID = '" & Replace(dv.Item("ID") & "", "'", "''") & "'"
                                 For d = 0 To dvTax.Count - 1
                                     If Trim("" & dvTax.Item(d).Item("Tax") & "") = "GST on Income" Then
                                         SkipAddingTax = True
@@ -366,7 +358,7 @@ Partial Public Class GLXero
                                 ' The rounding line reuses the current line's fields, keeping its
                                 ' narration, date and tax rate. Only the description, account and
                                 ' amount are replaced.
-                                Dim fields() As String = line.Split(separator)
+                                Dim fields() As String = System.Text.RegularExpressions.Regex.Split(line, ",(?=(?:[^""]*""[^""]*"")*[^""]*$)")
                                 Dim Variance As Double = Format(Val(SubTotalDb) - Val(SubTotalCr) * -1, "0.#0")
                                 'Add Variance to the Total
                                 Me.txtRounding.Text = Format(Val(Me.txtRounding.Text & "") + Variance, "0.#0")
@@ -375,7 +367,7 @@ Partial Public Class GLXero
 
                                 If Not Variance = 0 Then
                                     Variance = Format(Val(Variance), "0.#0") * -1
-                                    fields(2) = fields(0) & ": ## Rounding Jrnl"
+                                    fields(2) = CsvQuoteField(dv.Item("ID") & ": " & dv.Item("Reference") & ": ## Rounding Jrnl")
                                     fields(3) = RndCtrl
                                     fields(5) = Format(Val(Variance), "0.#0")
                                     line = ""
@@ -385,14 +377,32 @@ Partial Public Class GLXero
                                     sw.WriteLine(line)
                                 End If
                             End If
+                            SubTotalDb = 0
+                            SubTotalCr = 0
                             ' Every journal group ends with a blank line. The splitter below
                             ' breaks files only at blank lines, so a journal is never divided
                             ' between two files.
                             sw.WriteLine("")
                         End If
                     Next
+                    Finally
                     sw.Close()
                     fs.Close()
+                    End Try
+
+                    ' The Exported flags are saved once the file is written, so a failed write
+                    ' leaves the rows for the next run.
+                    result = NetObj.UpdatePbsDataDX(SQLcmd, "GLTrn", DBLcn, "pbs.mdb", ServerIP, False, "")
+                    ' A result starting with "!" signals failure. Exit Try skips the file splitting
+                    ' and the completed status.
+                    If Mid(result, 1, 1) = "!" Then
+                        MsgBox("Updating the 'Exported' Flag in GLTrn failed... rerun export. ##ErrorMsg: " & result, MsgBoxStyle.Exclamation)
+                        lblStatus.Text = ">>> Export Failed, Try again..."
+                        Application.DoEvents()
+                        Exit Try
+                    Else
+                        flgOK = False
+                    End If
 
                     'Here we must check the number of lines, if the file is bigger than Xeros Max limit...
                     'We will read the whole file, and write them into multi files...
@@ -505,6 +515,11 @@ Export_Finished:
         PictureBox1.Visible = True
         Application.DoEvents()
     End Sub
+
+    Private Function CsvQuoteField(ByVal s As String) As String
+        If s.Contains(",") Or s.Contains("""") Then Return """" & s.Replace("""", """""") & """"
+        Return s
+    End Function
 
 
 End Class
