@@ -35,7 +35,7 @@ Partial Public Class GLXero
                     reference = Trim(dr.Item("reference") & "")
                     If arrID.Contains(reference) = False Then
                         With dvCombine
-                            .RowFilter = "reference = '" & reference & "' and (glcode = '" & PurchCtrl & "' or glcode = '" & GSTInputCtrl & "')"
+                            .RowFilter = "reference = '" & Replace(reference, "'", "''") & "' and (glcode = '" & PurchCtrl & "' or glcode = '" & GSTInputCtrl & "')"
                             ' Only a group of exactly two rows (control plus GST input) is merged;
                             ' any other count is left as it is.
                             If dvCombine.Count = 2 Then
@@ -62,13 +62,13 @@ Partial Public Class GLXero
                     ID = Trim(dr.Item("ID") & "")
                     If arrID.Contains(ID) = False Then
                         With dvCombine
-                            .RowFilter = "id = '" & ID & "' and (glcode = '" & SalesCtrl & "')"
+                            .RowFilter = "id = '" & Replace(ID, "'", "''") & "' and (glcode = '" & SalesCtrl & "')"
                             If dvCombine.Count = 1 Then
                                 dvCombine.Item(0).Item("Tax") = "GST on Income"
                                 With dvCombine
                                     ' For sales, the payable GST row is only dropped; its amount
                                     ' is not added to the sales line as it is for purchases.
-                                    .RowFilter = "id = '" & ID & "' and (glcode = '" & GSTPayableCtrl & "')"
+                                    .RowFilter = "id = '" & Replace(ID, "'", "''") & "' and (glcode = '" & GSTPayableCtrl & "')"
                                     If dvCombine.Count = 1 Then
                                         dvCombine.Item(0).Item("GLCODE") = "DELETE"
                                     End If
@@ -301,17 +301,6 @@ Partial Public Class GLXero
                     Dim sDX As String = ""
                     Dim strErr As String = ""
                     sDX = NetObj.CreateDXFromDataSet(dsSQL)
-                    strErr = NetObj.UpdatePbsDataDX(sDX, "PBSTRANS", DBLcn, whereDB, ServerIP, False, "")
-                    ' A result starting with "!" is a failure. Returning here means no file is
-                    ' written, but nothing has been flagged either.
-                    If Mid(strErr, 1, 1) = "!" Then
-                        MsgBox("Updating the 'Exported' Flag in Pbstrans failed... rerun export. ##ErrorMsg: " & strErr, MsgBoxStyle.Exclamation)
-                        lblStatus.Text = ">>> Export Failed, Try again..."
-                        Application.DoEvents()
-                        GoTo Exit_Renamed
-                    Else
-                        flagErr = False
-                    End If
                     '----------------------------------------------------------
                     lblStatus.Text = "Writing Purchases.csv File... "
                     Application.DoEvents()
@@ -321,6 +310,7 @@ Partial Public Class GLXero
                     ' FileMode.Create replaces any existing Purchases.csv in the folder.
                     Dim FS As FileStream = New FileStream(filePath, FileMode.Create, FileAccess.ReadWrite, FileShare.ReadWrite)
                     Dim SR As StreamWriter = New StreamWriter(FS)
+                    Try
                     'WRITE HEADER LINE ----------------------------------------------------------------------
                     Dim str As String = ""
                     Dim cell As String = ","
@@ -340,14 +330,28 @@ Partial Public Class GLXero
                             Application.DoEvents()
                         End If
                         For j = 0 To dtXero.Columns.Count - 1
-                            str &= Trim(dtXero.Rows(i).Item(j) & "") & cell
+                            str &= CsvQuoteField(Trim(dtXero.Rows(i).Item(j) & "")) & cell
                         Next
                         SR.WriteLine(Trim(str))
                         str = ""
                     Next
 
                     'FINISHED WRITE CLEAN UP----------------------------------------------------------------
-                    SR.Close()
+                    Finally
+                        SR.Close()
+                    End Try
+
+                    strErr = NetObj.UpdatePbsDataDX(sDX, "PBSTRANS", DBLcn, whereDB, ServerIP, False, "")
+                    ' The flags are saved only once the file is written. A result starting with "!"
+                    ' is a failure: nothing has been flagged, so a rerun exports these rows again.
+                    If Mid(strErr, 1, 1) = "!" Then
+                        MsgBox("Updating the 'Exported' Flag in Pbstrans failed... rerun export. ##ErrorMsg: " & strErr, MsgBoxStyle.Exclamation)
+                        lblStatus.Text = ">>> Export Failed, Try again..."
+                        Application.DoEvents()
+                        GoTo Exit_Renamed
+                    Else
+                        flagErr = False
+                    End If
 
                 Else
                     lblStatus.Text = "### No data required for export..."
@@ -490,18 +494,20 @@ Err_Renamed:
     End Sub
     ''' <summary>
     ''' Replaces each record's GLCode with the mapped code and leaves codes with no mapping
-    ''' unchanged. Mapping lines are applied in Lne order, so a code produced by one line can be
-    ''' remapped by a later line whose PeachGL matches it.
+    ''' unchanged. Mapping lines are applied in Lne order, and a record already mapped is not
+    ''' mapped again by a later line.
     ''' </summary>
     Public Function lookupGLCode(ByVal dt As DataTable) As DataTable
         Try
             Dim i As Integer
             Dim j As Integer
+            Dim doneRows As New HashSet(Of Integer)
             For i = 0 To dtXover.Rows.Count - 1
                 Dim dr As DataRow = dtXover.Rows(i)
                 For j = 0 To dt.Rows.Count - 1
-                    If Trim(dr.Item("PeachGL") & "") = Trim(dt.Rows(j).Item("GLCode") & "") Then
+                    If Not doneRows.Contains(j) AndAlso Trim(dr.Item("PeachGL") & "") = Trim(dt.Rows(j).Item("GLCode") & "") Then
                         dt.Rows(j).Item("GLCode") = Trim(dr.Item("XEROGL") & "")
+                        doneRows.Add(j)
                     End If
                 Next
             Next
