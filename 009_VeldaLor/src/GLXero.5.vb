@@ -124,6 +124,7 @@ Partial Public Class GLXero
                 MsgBox("All transactions exported...", MsgBoxStyle.Information)
             End If
         Catch ex As Exception
+            Me.Cursor = Cursors.Default
             MsgBox(ex.Message, MsgBoxStyle.Exclamation)
         End Try
     End Sub
