@@ -142,6 +142,7 @@ Public Class GenStatsAsync
             Else
                 Dim classMethod As String = "f=getsqlserveractive"
                 result = NetObj.GetServerDataDX(serverIP, fnKey(classMethod))
+                isActive = (LCase(Trim(result)) = "true")
             End If
             If isActive Then
                 Dim shortDBName As String
@@ -196,6 +197,9 @@ Public Class GenStatsAsync
                 Else
                     Dim classMethod As String = "f=restoresqlserverdb" & "&db=" & shortDBName & "&restoredbname=" & targetDBName & "&backupdblcn=" & backupFolderPath & "&restoredblcn=" & restoreFolderPath
                     result = NetObj.GetServerDataDX(serverIP, fnKey(classMethod))
+                End If
+                If Mid(result, 1, 1) = "!" Then
+                    Throw New Exception(result)
                 End If
             Else
                 'copy pbs and pbo files from current folder to new prior folder
