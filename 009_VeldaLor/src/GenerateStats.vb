@@ -170,6 +170,7 @@ Public Class GenerateStats
         End If
         If Mid(result, 1, 1) = "!" Then
             MsgBox(result, vbExclamation)   ' Error
+            Me.ParentForm.Tag = ""
             lblUnlockDB.Enabled = True
             btnStart.Enabled = True
             btnCancel.Enabled = False
@@ -241,7 +242,7 @@ Public Class GenerateStats
             ' message here.
             If statusMsg = "cancel" Then
                 sdx = "f=unlockdatabase&lcn=" & dbLocation
-                result = NetObj.GetServerDataDX(serverIP, GlobalSettings.fnKey(sdx))
+                If serverIP = "" Or LCase(serverIP) = "localhost" Then result = NetObj.UnLockDatabase(dbLocation) Else result = NetObj.GetServerDataDX(serverIP, GlobalSettings.fnKey(sdx))
                 If Mid(result, 1, 1) = "!" Then
                     MsgBox(result, vbExclamation)   ' Error
                 End If
@@ -253,7 +254,7 @@ Public Class GenerateStats
             End If
             If statusMsg = "error" Then
                 edx = "f=unlockdatabase&lcn=" & dbLocation
-                result = NetObj.GetServerDataDX(serverIP, GlobalSettings.fnKey(edx))
+                If serverIP = "" Or LCase(serverIP) = "localhost" Then result = NetObj.UnLockDatabase(dbLocation) Else result = NetObj.GetServerDataDX(serverIP, GlobalSettings.fnKey(edx))
                 If Mid(result, 1, 1) = "!" Then
                     MsgBox(result, vbExclamation)   ' Error
                 End If
