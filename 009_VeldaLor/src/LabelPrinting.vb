@@ -105,7 +105,7 @@ Public Class LabelPrinting
                     If Mid(ds.DataSetName, 1, 1) = "!" Then
                         If ds.DataSetName = "!Empty" Then
                             RaiseEvent LabelPrintingEvent("Success")
-                            Exit Sub
+                            Continue For
                         Else
                             Throw New System.Exception(ds.DataSetName)
                         End If
@@ -193,6 +193,7 @@ Public Class LabelPrinting
 
 
         Dim by1 As Byte() = ReportViewer1.Render("PDF", "", mimeType, encoding, extension, streamids, warnings)
+        ReportViewer1.Dispose()
 
         Dim PDFDoc As PdfPrint = New PdfPrint()
         PDFDoc.LicenseKey = GlobalSettings.GlobalPDFDocLicenseKey
@@ -419,7 +420,7 @@ Public Class LabelPrinting
                                     If InStr(LCase(dc.ColumnName), "price") > 0 And dc.ColumnName.Length < 7 Then
                                         'change to round up to next 5p
                                         If roundPrice Then
-                                            dt.Rows(ii5)(dc.ColumnName) = Format(Math.Ceiling(Val(dt.Rows(ii5)(dc.ColumnName)) / 0.05) * 0.05, "0.00") 'round up to next 5p
+                                            dt.Rows(ii5)(dc.ColumnName) = Format(Math.Ceiling(CDec(Val(dt.Rows(ii5)(dc.ColumnName))) / 0.05D) * 0.05D, "0.00") 'round up to next 5p
                                         Else
                                             dt.Rows(ii5)(dc.ColumnName) = Format(Val(dt.Rows(ii5)(dc.ColumnName)), "0.00")
                                         End If
@@ -657,7 +658,7 @@ Public Class LabelPrinting
             ds.DataSetName = "!" & ex.Message
         End Try
 
-        If ds2.Rows.Count = 0 Then
+        If ds2.Rows.Count = 0 AndAlso Mid(ds.DataSetName, 1, 1) <> "!" Then
             ds.DataSetName = "!Empty"
         End If
 
@@ -853,6 +854,7 @@ Public Class LabelPrinting
 
         ev.Graphics.ScaleTransform(1.0F, 1.0F)
         ev.Graphics.DrawImage(pageImage, ev.PageBounds)
+        pageImage.Dispose()
 
         m_currentPageIndex = m_currentPageIndex + 1
         ev.HasMorePages = (m_currentPageIndex < m_streams.Count())
