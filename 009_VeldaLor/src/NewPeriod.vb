@@ -306,7 +306,7 @@ Public Class NewPeriod
                 If pbsProperty = "cancel" Then
 
                     param = "f=unlockdatabase" & "&lcn=" & dbLocation
-                    result = GetServerDataDX(serverIP, GlobalSettings.fnKey(param))
+                    If serverIP = "" Or LCase(serverIP) = "localhost" Then result = UnLockDatabase(dbLocation) Else result = GetServerDataDX(serverIP, GlobalSettings.fnKey(param))
                     If Mid(result, 1, 1) = "!" Then
                         MsgBox(result, MsgBoxStyle.Exclamation)
                     End If
@@ -318,7 +318,7 @@ Public Class NewPeriod
                 ElseIf pbsProperty = "error" Then
 
                     param = "f=unlockdatabase" & "&lcn=" & dbLocation
-                    result = GetServerDataDX(serverIP, GlobalSettings.fnKey(param))
+                    If serverIP = "" Or LCase(serverIP) = "localhost" Then result = UnLockDatabase(dbLocation) Else result = GetServerDataDX(serverIP, GlobalSettings.fnKey(param))
                     If Mid(result, 1, 1) = "!" Then
                         MsgBox(result, MsgBoxStyle.Exclamation)
                     End If
@@ -399,6 +399,11 @@ Public Class NewPeriod
             End If
 
         Catch ex As Exception
+            ChangeText(lblStatus, "Error  ..." & ex.Message)
+            Me.ParentForm.Tag = ""
+            ChangeEnabled(lblUnlockDB, True)
+            ChangeEnabled(btnStart, True)
+            ChangeEnabled(btnCancel, False)
         End Try
     End Sub
 
@@ -527,7 +532,7 @@ Public Class NewPeriod
             ' PbsDate is read as text and converted to Date with the current culture. A null field
             ' becomes "" and fails conversion, which lands in the catch.
             PBSDate = Trim(ds.Tables(0).Rows(0)("PbsDate") & "")
-            lblPbsDate.Text = PBSDate.ToString("dd/MMM/yyyy")
+            lblPbsDate.Text = PBSDate.ToString("dd'/'MMM'/'yyyy")
             txtName.Text = Trim(ds.Tables(0).Rows(0)("Name") & "")
 
             Dim dbVersion As String
