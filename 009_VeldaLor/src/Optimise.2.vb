@@ -183,15 +183,15 @@ Partial Public Class Optimise
             eLog.Add(strLineSpacer)
 
 
-            Dim pbsFSize As Long = 0
-            Dim pboFSize As Long = 0
+            Dim pbsFSize As Double = 0
+            Dim pboFSize As Double = 0
             Dim useFSize As Double = 0D
 
             pbsFSize = Val(txtPBSFileSize.Text.Replace(",", "")) / 1024 / 1000
             pboFSize = Val(txtNewPBSFileSize.Text.Replace(",", "")) / 1024 / 1000
 
             If pboFSize <> 0 And pbsFSize <> 0 Then
-                useFSize = Val(Format(((pboFSize - pbsFSize) / pboFSize) * 100D, ".#"))
+                useFSize = Val(Format(((pboFSize - pbsFSize) / pbsFSize) * 100D, ".#"))
             End If
 
             eLog.Add("PBS Size:".PadRight(padParam) & (pbsFSize & " MB").PadRight(10) & ">   " & pboFSize & " MB    (" & useFSize & "%)")
@@ -201,7 +201,7 @@ Partial Public Class Optimise
             pboFSize = Val(txtNewPBOFileSize.Text.Replace(",", "")) / 1024 / 1000
 
             If pboFSize <> 0 And pbsFSize <> 0 Then
-                useFSize = Val(Format(((pboFSize - pbsFSize) / pboFSize) * 100D, ".#"))
+                useFSize = Val(Format(((pboFSize - pbsFSize) / pbsFSize) * 100D, ".#"))
             End If
 
             eLog.Add("PBO Size:".PadRight(padParam) & (pbsFSize & " MB").PadRight(10) & ">   " & pboFSize & " MB    (" & useFSize & "%)")
