@@ -102,6 +102,10 @@ Public Class Optimise
     End Sub
 
     Private Sub DataCallResult(ByVal status As String) Handles optDB.OptimiseDBEvent
+        If Me.InvokeRequired Then
+            Me.BeginInvoke(New Action(Of String)(AddressOf DataCallResult), status)
+            Return
+        End If
         lblStatus.Text = status
     End Sub
 
