@@ -405,6 +405,7 @@ Public Class GetSalesData12
                     Dim msg As String = pws.ReceiveSummarySales(ServerLocation, compiledHeaderTrans)
                     If msg <> "Success" Then
                         SendStats.txtStatus.AppendText(vbCrLf & " *** ERROR (C):" & msg)
+                        WriteLog("# " & msg, True)
                         Exit Sub
                     Else
                         sent = True
