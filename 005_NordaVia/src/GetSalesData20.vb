@@ -62,6 +62,9 @@ Public Class GetSalesData20
             Else
                 summaryTrans2Tbl = Pbsdb.OpenRecordset(salesStatement)
             End If
+            ' An empty batch range unless new batches are found below.
+            firstPbstransBatchNo = lastBatchNo + 1
+            lastPbstransBatchNo = lastBatchNo
             If summaryTrans2Tbl.RecordCount > 0 Then
                 summaryTrans2Tbl.MoveLast()
                 summaryTrans2Tbl.MoveFirst()
@@ -236,8 +239,8 @@ Public Class GetSalesData20
         Dim maxRecords As Double = 1000
         Dim activated999 As Boolean = False
         Try
-            Pbsdb = DBEngine.OpenDatabase(DBLocation & "\pbs.mdb", False, False, "")
-            Pbodb = DBEngine.OpenDatabase(DBLocation & "\pbo.mdb", False, False, "")
+            Pbsdb = DBEngine.OpenDatabase(DBLocation & "\pbs.mdb", False, False, ";pwd=" & dbPwd)
+            Pbodb = DBEngine.OpenDatabase(DBLocation & "\pbo.mdb", False, False, ";pwd=" & dbPwd)
             Dim InfoTbl As DAO.Recordset = Pbsdb.OpenRecordset("Info")
             Dim pbsTbl As DAO.Recordset = Pbsdb.OpenRecordset("PbsInfo")
             Dim busTbl As DAO.Recordset = Pbsdb.OpenRecordset("BusInfo")
