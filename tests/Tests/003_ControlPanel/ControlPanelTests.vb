@@ -114,6 +114,21 @@ Public Class ControlPanelTests
     End Sub
 
     <Fact>
+    Public Sub Optimise_Reconnect_After999IsUndone_LeavesItUnticked()
+        WebHost.EnsureStarted()
+        Dim dir As String = Store()
+        DataFolder.Exec(dir & "/pbs.mdb", "UPDATE BusInfo SET OptimiseDB = True, Activated999 = True")
+        Dim opt = Open(Of ControlPanel.Optimise)(dir, WebHost.Address)
+        opt.txtDB.Text = dir
+        opt.btnConnect.PerformClick()
+        Assert.True(opt.chk999.Checked)
+        DataFolder.Exec(dir & "/pbs.mdb", "UPDATE BusInfo SET Activated999 = False")
+        opt.btnConnect.PerformClick()
+        ' A ticked box would have a rebuild move this database to 9.99 again.
+        Assert.False(opt.chk999.Checked)
+    End Sub
+
+    <Fact>
     Public Sub Host_SignsIn_SoStatisticsRunThroughTheWebHost()
         WebHost.EnsureStarted()
         Dim dir As String = Store()
