@@ -25,6 +25,19 @@ Public Class RalreNorTests
     End Sub
 
     <Fact>
+    Public Sub ComboEnterOnAnOpenListWithNothingChosen_KeepsItEmpty()
+        Dim f As New Form()
+        Dim c As New VELVATIXCombo()
+        f.Controls.Add(c)
+        f.Show()
+        c.addItems("A1", "Alpha")
+        c.openCombo()
+        c.ListView1.GetType().GetMethod("OnKeyDown", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(c.ListView1, New Object() {New KeyEventArgs(Keys.Enter)})
+        Assert.Equal("", c.getSelectedItem())
+        f.Dispose()
+    End Sub
+
+    <Fact>
     Public Sub TreeHoldsGroupsWithCheckableItems()
         Dim tv As New VELVATIXTreeView()
         tv.addTreeViewGroup("Stock", Nothing)
