@@ -66,10 +66,12 @@ Public Class VelvatixTransactionButton
         ' Lines end at Width - 1 and Height - 1 because pixel coordinates are zero-based: at the
         ' default 95 x 50, the top line runs (0,0) to (94,0) and the bottom one sits at y = 49. An
         ' unset side is Color.Empty, whose alpha is zero, so nothing shows there.
-        e.Graphics.DrawLine(New Pen(_bcTop), 0, 0, Me.Width - 1, 0)
-        e.Graphics.DrawLine(New Pen(_bcLeft), 0, 0, 0, Me.Height - 1)
-        e.Graphics.DrawLine(New Pen(_bcRight), Me.Width - 1, 0, Me.Width - 1, Me.Height - 1)
-        e.Graphics.DrawLine(New Pen(_bcBottom), 0, Me.Height - 1, Me.Width - 1, Me.Height - 1)
+        Using pTop As New Pen(_bcTop), pLeft As New Pen(_bcLeft), pRight As New Pen(_bcRight), pBottom As New Pen(_bcBottom)
+            e.Graphics.DrawLine(pTop, 0, 0, Me.Width - 1, 0)
+            e.Graphics.DrawLine(pLeft, 0, 0, 0, Me.Height - 1)
+            e.Graphics.DrawLine(pRight, Me.Width - 1, 0, Me.Width - 1, Me.Height - 1)
+            e.Graphics.DrawLine(pBottom, 0, Me.Height - 1, Me.Width - 1, Me.Height - 1)
+        End Using
     End Sub
 
     <System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Visible), _
