@@ -103,9 +103,9 @@ Partial Friend Class RennezaData
                     If Val(ps.Fields("FutCost").Value & "") > 0 Then
                         AveCost = Val(ps.Fields("FutCost").Value & "")
                     End If
-                    ' Future1 becomes the reference first. A positive future price for the
-                    ' customer's own tier then replaces it.
-                    If Val(ps.Fields("Future1").Value & "") > 0 Then
+                    ' Future1 is the reference for types outside A to F. A positive future price
+                    ' for the customer's own tier replaces the reference.
+                    If (PTYPE < "A" Or PTYPE > "F") And Val(ps.Fields("Future1").Value & "") > 0 Then
                         RefPrice = Val(ps.Fields("Future1").Value & "")
                     End If
                     If PTYPE = "A" And Val(ps.Fields("Future1").Value & "") > 0 Then
@@ -125,6 +125,9 @@ Partial Friend Class RennezaData
                     End If
                     If PTYPE = "F" And Val(ps.Fields("Future6").Value & "") > 0 Then
                         RefPrice = Val(ps.Fields("Future6").Value & "")
+                    End If
+                    If (Mid(PriceLvl, 1, 2) = "CD") And Price4 > Price3 Then
+                        RefPrice = Price4
                     End If
                 End If
             End If
