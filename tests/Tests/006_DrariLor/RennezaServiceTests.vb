@@ -152,6 +152,17 @@ Public Class RennezaServiceTests
     End Sub
 
     <Fact>
+    Public Sub CustomerPricingByTheV12Method()
+        ' special prices on two parts of one brand: P3's row is not the last one read
+        st.Sql("insert into UserList (Field, [Value]) values ('option_POLRennezaPriceV12', 'Y')")
+        st.Sql("update Product set Brand='BOS' where Part='P3'")
+        st.Sql("insert into CustPrce (CustCode, Part, Brand, Price) values ('C1', 'P3', 'BOS', 12.5)")
+        st.Sql("insert into CustPrce (CustCode, Part, Brand, Price) values ('C1', 'P9', 'BOS', 30)")
+        Dim t As DataTable = ws.GetProductPriceDS("select * from Product where Part='P3'", "Product", st.Dir, "C1", 10).Tables(0)
+        Assert.Equal(12.5, CDbl(t.Rows(0)("CustomerPrice")))
+    End Sub
+
+    <Fact>
     Public Sub WrongAccessCodeIsRefused()
         Assert.Equal("!Invalid AccessCode", ws.availabilityrequest("nope", Request("P1")).DataSetName)
     End Sub
