@@ -401,6 +401,7 @@ Partial Friend Class RennezaData12
                   StkTransRS.Fields("RefPrice").Value = CRefPrice
                   StkTransRS.Fields("Nett").Value = OrdQty * price
                   VAT = TaxRate
+                  If Trim(ProductRS.Fields("TaxCode").Value & "") = "F" Then VAT = Val(PBSInfoRS.Fields("TaxRateF").Value & "")
                   ' NetTxTtl and SubTot are always kept tax-exclusive. When prices exclude tax,
                   ' a price of 10.00 at a 10 rate gives TaxPrice 11.00 and gst 1.00 per unit.
                   ' When prices include tax, 11.00 gives PreTaxPrice 10.00, and gst is
@@ -423,10 +424,6 @@ Partial Friend Class RennezaData12
                   StkTransRS.Fields("BatchNo").Value = Trim(Str(BatchNo))
                   StkTransRS.Fields("TaxCode").Value = "G"
                   If Trim(ProductRS.Fields("TaxCode").Value & "") > "" Then StkTransRS.Fields("TaxCode").Value = Trim(ProductRS.Fields("TaxCode").Value & "")
-                  ' VAT is switched to TaxRateF only after SubTot and gst for this line have
-                  ' been added. It therefore affects only this line's SalesTax and Profit below
-                  ' and the Freight tax.
-                  If Trim(StkTransRS.Fields("TaxCode").Value & "") = "F" Then VAT = Val(PBSInfoRS.Fields("TaxRateF").Value & "")
                   StkTransRS.Fields("Cost").Value = Val(ProductRS.Fields("AveCost").Value & "")
                   If Trim(ProductRS.Fields("Location").Value & "") > "" Then StkTransRS.Fields("Location").Value = Left(Trim(ProductRS.Fields("Location").Value & ""), StkTransRS.Fields("Location").Size)
                   If CSArea > "" Then
@@ -735,6 +732,8 @@ Partial Friend Class RennezaData12
          LogError(Me.GetType().Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
          If errstr = -1 Then DBEngine.Rollback()
          ReturnStr = "!" & ex.Message
+      Finally
+         CloseQuietly(CustPriceRS, PBSInfoRS, InfoRS, BusinfoRS, CustomerRS, ProductRS, PBSTransRS, StkTransRS, CustGrphRS, ProdGrphRS, ProdCsgnRS, COInvRS, StkTrans2RS, PBSDB, PBODB)
       End Try
 
       Return ReturnStr
