@@ -119,6 +119,14 @@ Public Class RennezaServiceTests
     End Sub
 
     <Fact>
+    Public Sub OnlineOrderTaxesAGstFreePartAtItsOwnRate()
+        st.Sql("update PBSInfo set TaxRateG=10, TaxRateF=0")
+        st.Sql("update Product set TaxCode='F' where Part='P1'")
+        Dim slip As String = ws.CreatePeachOnlineOrder(Code, 5, "C2", "PO-9", "Bay Garage", {"", "", ""}, Order("P1", 3), "", "PC1")
+        Assert.Equal("0", st.Value("select SalesTax from PbsTrans where ID='CO" & slip & "'", "o"))
+    End Sub
+
+    <Fact>
     Public Sub OnlineSalesReportListsSalesInTheDateRange()
         ' an online order, its packing slip invoiced through 011's posting as 013 hands it on
         st.Sql("update Product set InStkQty=5 where Part='P1'")
