@@ -252,6 +252,18 @@ Public Class ReportServiceTests
     End Sub
 
     <Fact>
+    Public Sub XLReport_BranchTransfersReport_ListsTheTransfersOfTheRange()
+        Dim dir As String = ReportServiceHost.NewStore("UPDATE Info SET Name = 'Local Store', Pbsdate = #15/Mar/2024#")
+        ReportServiceHost.Exec(dir & "/pbo.mdb", "INSERT INTO Stktrans (ID, Part, [Desc], Supp, FromArea, ToArea, DueDate, Status) VALUES ('BT200', 'P1', 'Widget', 3, 'A1', 'B2', #11/Mar/2024#, 'F')")
+        WebHost.EnsureStarted()
+        Using c As New Net.WebClient
+            Dim bytes As Byte() = c.DownloadData(ReportServiceHost.PageUrl("XLReport.aspx?q=" & ReportServiceHost.Alpha("MOBILEREPORT~5~01/03/2024~31/03/2024~~false~" & WebHost.Address & "~" & dir & "~false")))
+            Dim ws = GemBox.Spreadsheet.ExcelFile.Load(New IO.MemoryStream(bytes), GemBox.Spreadsheet.LoadOptions.XlsxDefault).Worksheets.Item(0)
+            Assert.Contains("Widget", From r In Enumerable.Range(0, 20) From k In Enumerable.Range(0, 10) Select CStr(ws.Cells(r, k).Value & ""))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub TillSummariesAndCashDrawer_RenderTheTillsSnapshotAsPdf()
         ReportServiceHost.Snapshot("info_ReportTxt|x_Trading day?!stats_sales_gp|x_1500_300!graph_dtemth_dteyr_value|x_3_2024_1500")
         Assert.Contains("(Trading day)", Text.Encoding.GetEncoding(1252).GetString(ReportServiceHost.PostBytes("prs_printtradingsummary", "", "Sales by month", "t_trdsum.rdl")))
