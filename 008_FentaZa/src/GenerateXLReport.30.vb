@@ -270,15 +270,17 @@ Partial Public Class GenerateXLReport
         If msg = "" Then Exit Sub
         Try
             Dim path As String = AppDomain.CurrentDomain.BaseDirectory & "PbsV12Log.txt"
-            Dim fsh As New IO.FileStream(path, IO.FileMode.Append, IO.FileAccess.Write, IO.FileShare.Write)
-            Dim fs As New System.IO.StreamWriter(fsh)
-            Try
-                msg = msg.Replace(vbLf, " ").Replace(vbCr, " ")
-                fs.WriteLine("# " & Now & " : " & msg)
-            Catch ex As Exception
-            End Try
-            fs.Close()
-            fsh.Close()
+            SyncLock GenerateReport.logFileLock
+                Dim fsh As New IO.FileStream(path, IO.FileMode.Append, IO.FileAccess.Write, IO.FileShare.Read)
+                Dim fs As New System.IO.StreamWriter(fsh)
+                Try
+                    msg = msg.Replace(vbLf, " ").Replace(vbCr, " ")
+                    fs.WriteLine("# " & Now & " : " & msg)
+                Catch ex As Exception
+                End Try
+                fs.Close()
+                fsh.Close()
+            End SyncLock
         Catch ex As Exception
         End Try
     End Sub
