@@ -121,11 +121,11 @@ Partial Public Class GenerateXLReport
             Dim srtflds As String = ""
             If InStr(LCase(SrchSQL), "order by") > 0 Or InStr(LCase(SrchSQL), "group by") > 0 Then
                 If InStr(LCase(SrchSQL), "group by") > 0 Then
-                    srtflds = Mid(SrchSQL, InStr(LCase(SrchSQL), "group by"), 100).Replace("group by", "").Replace(".", "")
-                    srtflds = srtflds.Replace("order by", ",")
+                    srtflds = Replace(Mid(SrchSQL, InStr(LCase(SrchSQL), "group by"), 100), "group by", "").Replace(".", "")
+                    srtflds = Replace(srtflds, "order by", ",")
                 End If
                 If srtflds = "" Then
-                    If InStr(LCase(SrchSQL), "order by") > 0 Then srtflds = Mid(SrchSQL, InStr(LCase(SrchSQL), "order by"), 100).Replace("order by", "").Replace(".", "")
+                    If InStr(LCase(SrchSQL), "order by") > 0 Then srtflds = Replace(Mid(SrchSQL, InStr(LCase(SrchSQL), "order by"), 100), "order by", "").Replace(".", "")
                 End If
                 Dim flds() As String = Trim(srtflds).Replace(" ", "").Split(","c)
                 Dim sortFlds = ""
