@@ -264,6 +264,20 @@ Public Class ReportServiceTests
     End Sub
 
     <Fact>
+    Public Sub XLReport_CustomerReconciliation_GivesTheVarianceOfACustomerWithoutCashSales()
+        Dim dir As String = ReportServiceHost.NewStore("UPDATE Info SET Name = 'Local Store', Pbsdate = #15/Mar/2024#",
+            "INSERT INTO Customer (CustCode, Name, Total) VALUES ('C1', 'Cash One', 150)")
+        WebHost.EnsureStarted()
+        Dim sql As String = "select custcode as customercustcode, total as customertotal, null as formula_customeropenbal, null as formula_priorfwd, null as formula_invgenmtd," &
+            " null as formula_recgenmtd, null as formula_cashsalemtd, null as formula_fwddated, null as formula_variance from customer"
+        Using c As New Net.WebClient
+            Dim bytes As Byte() = c.DownloadData(ReportServiceHost.PageUrl("XLReport.aspx?q=" & ReportServiceHost.Alpha("false~Customer Reconciliation~" & sql & "~" & dir & "~2~~~false~false~~false~false~false~false~false~~~")))
+            Dim ws = GemBox.Spreadsheet.ExcelFile.Load(New IO.MemoryStream(bytes), GemBox.Spreadsheet.LoadOptions.XlsxDefault).Worksheets.Item(0)
+            Assert.Contains("-150", From r In Enumerable.Range(0, 20) From k In Enumerable.Range(0, 10) Select CStr(ws.Cells(r, k).Value & ""))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub TillSummariesAndCashDrawer_RenderTheTillsSnapshotAsPdf()
         ReportServiceHost.Snapshot("info_ReportTxt|x_Trading day?!stats_sales_gp|x_1500_300!graph_dtemth_dteyr_value|x_3_2024_1500")
         Assert.Contains("(Trading day)", Text.Encoding.GetEncoding(1252).GetString(ReportServiceHost.PostBytes("prs_printtradingsummary", "", "Sales by month", "t_trdsum.rdl")))
