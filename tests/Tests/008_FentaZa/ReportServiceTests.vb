@@ -278,6 +278,17 @@ Public Class ReportServiceTests
     End Sub
 
     <Fact>
+    Public Sub XLReport_BulkEmailReport_AfterAWrongPin_TheRightPinStillGetsTheSnapshot()
+        ReportServiceHost.Snapshot(Convert.ToBase64String(Text.Encoding.ASCII.GetBytes("x~_Part~_Descr~|x~_P1~_Widget")))
+        Using c As New Net.WebClient
+            Dim q As String = "STRING_OUTPUT~Bulk Email~1~" & Store & "~x~false~@LocalStore@"
+            Assert.Equal("!Validation Pin failed", c.DownloadString(ReportServiceHost.PageUrl("XLReport.aspx?q=" & ReportServiceHost.Alpha(q & "9999"))))
+            Dim ws = GemBox.Spreadsheet.ExcelFile.Load(New IO.MemoryStream(c.DownloadData(ReportServiceHost.PageUrl("XLReport.aspx?q=" & ReportServiceHost.Alpha(q & "1234")))), GemBox.Spreadsheet.LoadOptions.XlsxDefault).Worksheets.Item(0)
+            Assert.Contains("Widget", From r In Enumerable.Range(0, 20) From k In Enumerable.Range(0, 10) Select CStr(ws.Cells(r, k).Value & ""))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub TillSummariesAndCashDrawer_RenderTheTillsSnapshotAsPdf()
         ReportServiceHost.Snapshot("info_ReportTxt|x_Trading day?!stats_sales_gp|x_1500_300!graph_dtemth_dteyr_value|x_3_2024_1500")
         Assert.Contains("(Trading day)", Text.Encoding.GetEncoding(1252).GetString(ReportServiceHost.PostBytes("prs_printtradingsummary", "", "Sales by month", "t_trdsum.rdl")))
