@@ -274,9 +274,9 @@ Partial Public Class PeachReportService
             End If
             If dt.Rows.Count = 0 Then Throw New Exception("Cannot find all information to generate report...")
             If userID = "" Then
-                NetObj.UpdateSQL("Delete * from PeachRpt.Store", "./reports", "peachrpt.mdb", "", False, "")
+                NetObj.UpdateSQL("Delete * from PeachRpt.Store where uid <= " & dt.Rows(0)("uid"), "./reports", "peachrpt.mdb", "", False, "")
             Else
-                Dim params4 As String = "f=updatesql&sql=Delete * from PeachRpt.Store&lcn=./reports&db=peachrpt.mdb"
+                Dim params4 As String = "f=updatesql&sql=Delete * from PeachRpt.Store where uid <= " & dt.Rows(0)("uid") & "&lcn=./reports&db=peachrpt.mdb"
                 Dim str As String = NetObj.GetServerDataDX(userID, params4)
             End If
             Dim rptTxt As String = dt.Rows(0).Item("ReportText")
