@@ -236,7 +236,7 @@ Partial Public Class PeachReportService
 
                 Response.ClearContent()
                 Response.ClearHeaders()
-                Response.ContentType = "application/vnd.ms-excel"
+                Response.ContentType = "application/vnd.openxmlformats-officedocument.spreadsheetml.sheet"
                 Response.AddHeader("Content-Disposition", "inline; filename=Document.xlsx")
                 Response.AddHeader("Content-Length", bytes.Length)
                 Response.BinaryWrite(bytes)
