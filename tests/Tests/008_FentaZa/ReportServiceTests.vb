@@ -103,6 +103,11 @@ Public Class ReportServiceTests
     End Sub
 
     <Fact>
+    Public Sub EmailStatement_PreviewOfAnUnknownReport_GetsTheCodesOwnError()
+        Assert.StartsWith("!File: nosuchreport.rdl - doesn't exist", ReportServiceHost.Post("prs_emailstatement", Statement("nosuchreport", True)))
+    End Sub
+
+    <Fact>
     Public Sub EmailSupportDesk_SendsTheMessageToTheHelpDesk()
         Dim subject As String = Smtp(2525)
         Assert.Equal("", ReportServiceHost.Post("prs_emailsupportdesk", "Till 2 will not print " & subject))
@@ -139,6 +144,14 @@ Public Class ReportServiceTests
     <Fact>
     Public Sub GetWebData_FetchesTheAddressFromThisHost()
         Assert.Equal("210012", ReportServiceHost.Post("prs_getwebdata", ReportServiceHost.PageUrl("PeachReportService.aspx") & "?f=prs_generatepassword", "abcdef", "false"))
+    End Sub
+
+    <Fact>
+    Public Sub GetWebData_AskedByQueryString_FetchesTheAddress()
+        Using c As New Net.WebClient
+            Assert.Equal("210012", c.DownloadString(ReportServiceHost.PageUrl("PeachReportService.aspx") & "?f=prs_getwebdata&p0=" &
+                Uri.EscapeDataString(ReportServiceHost.PageUrl("PeachReportService.aspx") & "?f=prs_generatepassword") & "&p1=abcdef&p2=false"))
+        End Using
     End Sub
 
     <Fact>
@@ -299,6 +312,12 @@ Public Class ReportServiceTests
         ReportServiceHost.Snapshot("stats_till_float|x_1_200")
         Assert.Contains("(1 | 200)", Text.Encoding.GetEncoding(1252).GetString(ReportServiceHost.PostBytes("prs_opencashdrawer", "", "cashdrawer.rdl")))
         Assert.Equal("!!Cannot find all information to generate report...", ReportServiceHost.Post("prs_opencashdrawer", "", "cashdrawer.rdl"))
+    End Sub
+
+    <Fact>
+    Public Sub DocketSummary_PaymentListEndingInASeparator_ListsItsPayments()
+        ReportServiceHost.Snapshot("stats_docket_pmtArray|x_7_E;Eftpos;70@")
+        Assert.Contains("E | Eftpos | 70", Text.Encoding.GetEncoding(1252).GetString(ReportServiceHost.PostBytes("prs_printdktsummary", "", "dktsum.rdl")))
     End Sub
 
     <Fact>
