@@ -158,6 +158,8 @@ Public Class StoreServiceTests
         Assert.Equal(before - 0.154, Val(Call_("prs_smswebservice", "getbalance~" & sms & "~sms_user~sms_key").Split("~"c).Last.TrimStart("_"c)), 2)
         Assert.Contains("total_messages", Call_("prs_smswebservice", "getstats~" & sms & "~sms_user~sms_key"))
         Assert.Equal("!Invalid API Credentials...", Call_("prs_smswebservice", "getbalance~" & sms & "~sms_user~wrong"))
+        ' A message with double quotes is sent too (after the balance check: it changes the balance).
+        Assert.Contains("0400000003:SUCCESS", Call_("prs_smswebservice", "sendsms~" & sms & "~sms_user~sms_key~0400000003~d~STORE~Your ""order"" is ready~c~~u3"))
     End Sub
 
     <Fact>
