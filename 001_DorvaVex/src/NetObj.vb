@@ -206,7 +206,8 @@ Module NetObj
         If remoteServerIP = "" Then
             Return pbsServer.UpdatePbsDataDXObj(args)
         Else
-            webUrl = "f=updatepbsdatadx&s=" & String.Join("&s=", args).Replace(remoteServerIP, "")
+            args(4) = ""
+            webUrl = "f=updatepbsdatadx&s=" & String.Join("&s=", args)
             ReDim args(2)
             args(0) = remoteServerIP
             args(1) = fnKey(webUrl)
@@ -295,7 +296,8 @@ Module NetObj
         If remoteServerIP = "" Then
             Return pbsServer.changePartNumberObj(args)
         Else
-            webUrl = "f=changePartNumber&s=" & String.Join("&s=", args).Replace(remoteServerIP, "")
+            args(4) = ""
+            webUrl = "f=changePartNumber&s=" & String.Join("&s=", args)
             ReDim args(2)
             args(0) = remoteServerIP
             args(1) = fnKey(webUrl)
