@@ -247,7 +247,8 @@ Module NetObj
             Return pbsServer.UpdatePbsDataDXObj(keys)
         Else
             Dim postdata As String
-            postdata = "f=updatepbsdatadx&s=" + String.Join("&s=", keys).Replace(remoteServerIP, "")
+            keys(4) = ""
+            postdata = "f=updatepbsdatadx&s=" + String.Join("&s=", keys)
             keys = {remoteServerIP, GlobalSettings.fnKey(postdata), Nothing}
             dx = pbsServer.GetServerDataDXObj(keys)
             Return dx
@@ -275,7 +276,7 @@ Module NetObj
             Return pbsServer.GetUIDArrayDXObj(keys)
         Else
             Dim postdata As String
-            postdata = "f=getuidarray&s=" + String.Join("&s=", keys).Replace(remoteServerIP, "")
+            postdata = "f=getuidarray&s=" + String.Join("&s=", keys)
             keys = {remoteServerIP, GlobalSettings.fnKey(postdata), Nothing}
             Dim dx = pbsServer.GetServerDataDXObj(keys)
             Return dx
