@@ -853,12 +853,12 @@ registerJournalsAsExported:
 
             ' The earlier file is moved to a timestamped .csv name before the new one is written.
             ' File.Move throws if that name already exists, and the Catch returns a "!" error.
-            xeroCustomeroldLocation = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, Now.ToString("ddMMMyy-hhss") & "_XeroCustomers.csv")
+            xeroCustomeroldLocation = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, Now.ToString("ddMMMyy-HHmmss") & "_XeroCustomers.csv")
             If File.Exists(xeroCustomerLocation) Then
                 File.Move(xeroCustomerLocation, xeroCustomeroldLocation)
             End If
 
-            xeroSuppliroldLocation = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, Now.ToString("ddMMMyy-hhss") & "_XeroSuppliers.csv")
+            xeroSuppliroldLocation = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, Now.ToString("ddMMMyy-HHmmss") & "_XeroSuppliers.csv")
             If File.Exists(xeroSupplierLocation) Then
                 File.Move(xeroSupplierLocation, xeroSuppliroldLocation)
             End If
