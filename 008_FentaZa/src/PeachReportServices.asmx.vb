@@ -135,7 +135,7 @@ Partial Public Class PeachReportService
                 For Each subObj In obj(key1)(I)
                     Dim cKey As String = subObj.Key
                     Dim cVal As String = ""
-                    If subObj.Value Is Nothing OrElse subObj.Value.GetType.Name = "String" Then
+                    If subObj.Value Is Nothing OrElse Not (TypeOf subObj.Value Is ArrayList OrElse TypeOf subObj.Value Is IDictionary) Then
                         cVal = subObj.Value & ""
                         If InStr(LCase(cKey), "date", CompareMethod.Text) > 0 Then
                             If IsDate(cVal) Then
@@ -150,6 +150,11 @@ Partial Public Class PeachReportService
                         Dim iListCount As Integer = obj(key1)(I)(cKey).count
                         Dim cListVal As New List(Of String)
                         For i2 = 0 To iListCount - 1
+                            If Not TypeOf obj(key1)(I)(cKey)(i2) Is IDictionary Then
+                                If Not dt.Columns.Contains(LCase(cKey)) Then dt.Columns.Add(LCase(cKey))
+                                dr(cKey) = Trim(dr(cKey) & "") & If(Trim(dr(cKey) & "") > "", "^", "") & (obj(key1)(I)(cKey)(i2) & "").Replace("^", "-")
+                                Continue For
+                            End If
                             For Each subObj2 In obj(key1)(I)(cKey)(i2)
                                 Dim sKey2 As String = subObj2.Key
                                 Dim sVal2 As String = (subObj2.Value & "").replace("^", "-")
