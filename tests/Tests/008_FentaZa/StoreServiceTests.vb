@@ -149,6 +149,17 @@ Public Class StoreServiceTests
     End Sub
 
     <Fact>
+    Public Sub Neto_UpdateProducts_PartNumberWithAnApostrophe_IsUpdated()
+        Dim folder As String = ReportServiceHost.NewStore("INSERT INTO Product (Part, Descr, Price1) VALUES ('O''RING', 'Seal', 2)")
+        Using c As New Net.WebClient
+            c.Headers("NETOAPI_ACTION") = "AddItem" : c.Headers("NETOAPI_KEY") = "neto_local"
+            c.UploadString("http://127.0.0.1:8193/do/WS/NetoAPI", "{""Item"":[{""SKU"":""O'RING"",""Name"":""Old name""}]}")
+        End Using
+        Dim filters As String = "1^_LastModified^_GrpCode^_SubGroup^_PrefSupp^_PrefSupp2^_Brand^_Category^_Active^_PriceList^_CodeField^_UIDRange^_AltSuppCode^_DontUpdateStockFlag^_CheckExclList^|1" & String.Concat(Enumerable.Repeat("^_", 14))
+        Assert.Equal("Success~1", Call_("prs_netowebservice", "updateproducts~store.local~neto_local~~" & folder & "~1^_PbsFld^_NetoFld^_NetoType^|1^_Descr^_Name^_0~" & filters))
+    End Sub
+
+    <Fact>
     Public Sub Sms_SendPriceBalanceAndStats()
         Dim sms As String = "http://127.0.0.1:" & ReportServiceHost.StubPort + 5
         Dim before As Double = Val(Call_("prs_smswebservice", "getbalance~" & sms & "~sms_user~sms_key").Split("~"c).Last.TrimStart("_"c))
