@@ -289,7 +289,7 @@ Partial Public Class XLReport
                     End If
                     If UCase(reportFormatExt) = "XLS" Then
                         If isIE Then
-                            Response.ContentType = "application/vnd.ms-excel"
+                            Response.ContentType = "application/vnd.openxmlformats-officedocument.spreadsheetml.sheet"
                             If isIE Then
                                 Response.AddHeader("Content-Disposition", "inline; filename=" & RptName & ".xlsx")
                             End If
@@ -309,7 +309,7 @@ Partial Public Class XLReport
                             Response.ClearContent()
                             Response.ClearHeaders()
 
-                            Response.ContentType = "application/vnd.ms-excel"
+                            Response.ContentType = "application/vnd.openxmlformats-officedocument.spreadsheetml.sheet"
                             Response.AddHeader("Content-Disposition", "inline; filename=" & RptName & ".xlsx")
                             Response.AddHeader("Content-Length", CStr(bytes.Length))
                             Response.BinaryWrite(bytes)
