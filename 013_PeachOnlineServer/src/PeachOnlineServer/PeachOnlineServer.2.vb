@@ -194,14 +194,11 @@ Partial Public Class PeachOnlineServer
         Dim Columns() As String
         Dim ColumnNames() As String
         Dim RowData() As String
-        Dim sDel1 As String = Chr(149)
-        Dim sDel2 As String = Chr(151)
-        Dim sDel3 As String = Chr(155)
-        dx = dx.Replace("~~", sDel1)
-        dx = dx.Replace("~_", sDel2)
-        dx = dx.Replace("~|", sDel3)
-        RowData = dx.Split(sDel3)
-        ColumnNames = RowData(0).Split(sDel2)
+        Dim sDel1 As String = "~~"
+        Dim sDel2 As String = "~_"
+        Dim sDel3 As String = "~|"
+        RowData = dx.Split(New String() {sDel3}, StringSplitOptions.None)
+        ColumnNames = RowData(0).Split(New String() {sDel2}, StringSplitOptions.None)
         Dim colcount As Integer = 0
         For i = 1 To ColumnNames.Length - 1
             If ColumnNames(i) > "" Then
@@ -212,7 +209,7 @@ Partial Public Class PeachOnlineServer
 
         Try
             For j = 1 To RowData.Length - 1
-                Columns = RowData(j).Split(sDel2)
+                Columns = RowData(j).Split(New String() {sDel2}, StringSplitOptions.None)
                 Dim dr As DataRow = dt.NewRow
                 For i = 1 To ColumnNames.Length - 1
                     If ColumnNames(i) > "" Then
@@ -238,15 +235,12 @@ Partial Public Class PeachOnlineServer
         Dim RowData() As String
         Try
             Dim recCount As Double = 0
-            Dim sDel1 As String = Chr(149)
-            Dim sDel2 As String = Chr(151)
-            Dim sDel3 As String = Chr(155)
-            dx = dx.Replace("~~", sDel1)
-            dx = dx.Replace("~_", sDel2)
-            dx = dx.Replace("~|", sDel3)
-            RowData = dx.Split(sDel3)
-            ColumnNames = RowData(0).Split(sDel2)
-            DataTypes = RowData(1).Split(sDel2)
+            Dim sDel1 As String = "~~"
+            Dim sDel2 As String = "~_"
+            Dim sDel3 As String = "~|"
+            RowData = dx.Split(New String() {sDel3}, StringSplitOptions.None)
+            ColumnNames = RowData(0).Split(New String() {sDel2}, StringSplitOptions.None)
+            DataTypes = RowData(1).Split(New String() {sDel2}, StringSplitOptions.None)
             ' first element in RecCount
             If ColumnNames.Length > 0 Then
                 recCount = fnVal(ColumnNames(0))
@@ -263,7 +257,7 @@ Partial Public Class PeachOnlineServer
                 End If
             Next
             For j = 2 To RowData.Length - 1
-                Columns = RowData(j).Split(sDel2)
+                Columns = RowData(j).Split(New String() {sDel2}, StringSplitOptions.None)
                 Dim dr As DataRow = dt.NewRow
                 For i = 1 To Columns.Length - 1
                     If Val(DataTypes(i)) = 1 Then
