@@ -316,15 +316,12 @@ Module NetObj
     Function CreateDataTableFromDX(ByVal dx As String) As DataTable
         Dim dt As New DataTable("dt"), lIX, a As Integer, r, ad, fldName As String()
         Dim sDel, srDel, srowDiv As String, rpt As Integer, dr As DataRow
-        sDel = Chr(149)
-        srowDiv = Chr(151)
-        srDel = Chr(155)
-        dx = dx.Replace("~~", sDel)
-        dx = dx.Replace("~_", srowDiv)
-        dx = dx.Replace("~|", srDel)
+        sDel = "~~"
+        srowDiv = "~_"
+        srDel = "~|"
 
-        r = dx.Split(srDel)
-        fldName = r(0).Split(srowDiv)
+        r = dx.Split(New String() {srDel}, StringSplitOptions.None)
+        fldName = r(0).Split(New String() {srowDiv}, StringSplitOptions.None)
         rpt = 0
         For lIX = 1 To fldName.Length - 1
             If fldName(lIX) > "" Then
@@ -335,7 +332,7 @@ Module NetObj
 
         Try
             For a = 1 To r.Length - 1
-                ad = r(a).Split(srowDiv)
+                ad = r(a).Split(New String() {srowDiv}, StringSplitOptions.None)
                 dr = dt.NewRow()
                 For lIX = 1 To ad.Length - 1
                     If fldName(lIX) > "" Then
@@ -358,16 +355,13 @@ Module NetObj
         Dim dt As New DataTable("dt"), lIX, a As Integer, r, ad, ftyp, fldName As String()
         Dim sDel, srDel, srowDiv As String, dr As DataRow
         Try
-            sDel = Chr(149)
-            srowDiv = Chr(151)
-            srDel = Chr(155)
-            dx = dx.Replace("~~", sDel)
-            dx = dx.Replace("~_", srowDiv)
-            dx = dx.Replace("~|", srDel)
+            sDel = "~~"
+            srowDiv = "~_"
+            srDel = "~|"
 
-            r = dx.Split(srDel)
-            fldName = r(0).Split(srowDiv)
-            ftyp = r(1).Split(srowDiv)
+            r = dx.Split(New String() {srDel}, StringSplitOptions.None)
+            fldName = r(0).Split(New String() {srowDiv}, StringSplitOptions.None)
+            ftyp = r(1).Split(New String() {srowDiv}, StringSplitOptions.None)
 
             For lIX = 1 To fldName.Length - 1
                 If Val(ftyp(lIX)) = 1 Then
@@ -382,7 +376,7 @@ Module NetObj
             Next
 
             For a = 2 To r.Length - 1
-                ad = r(a).Split(srowDiv)
+                ad = r(a).Split(New String() {srowDiv}, StringSplitOptions.None)
                 dr = dt.NewRow()
                 For lIX = 1 To ad.Length - 1
                     If Val(ftyp(lIX)) = 1 Then
@@ -479,24 +473,21 @@ Module NetObj
         Dim ds As New DataSet, lIX As Integer, r As Integer, fld, fldName, fldV As String(), sTab As String
         Dim sDel, srDel, srowDiv As String, dt As DataTable, tabDx As String(), dr As DataRow, sr As Integer
         Try
-            sDel = Chr(149)
-            srowDiv = Chr(151)
-            srDel = Chr(155)
-            dx = dx.Replace("~~", sDel)
-            dx = dx.Replace("~_", srowDiv)
-            dx = dx.Replace("~|", srDel)
+            sDel = "~~"
+            srowDiv = "~_"
+            srDel = "~|"
 
-            tabDx = dx.Split(sDel)
+            tabDx = dx.Split(New String() {sDel}, StringSplitOptions.None)
             For sr = 0 To tabDx.Length - 1
                 sTab = tabDx(sr)
                 dt = New DataTable
-                fld = sTab.Split(srDel)
-                fldName = fld(0).Split(srowDiv)
+                fld = sTab.Split(New String() {srDel}, StringSplitOptions.None)
+                fldName = fld(0).Split(New String() {srowDiv}, StringSplitOptions.None)
                 For lIX = 1 To fldName.Length - 1
                     dt.Columns.Add(fldName(lIX), Type.GetType("System.String"))
                 Next
                 For r = 1 To fld.Length - 1
-                    fldV = fld(r).Split(srowDiv)
+                    fldV = fld(r).Split(New String() {srowDiv}, StringSplitOptions.None)
                     dr = dt.NewRow()
                     For lIX = 1 To fldV.Length - 1
                         dr(fldName(lIX)) = Trim(fldV(lIX) & "") 'String
