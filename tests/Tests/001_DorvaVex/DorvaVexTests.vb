@@ -37,6 +37,15 @@ Public Class DorvaVexTests
     End Sub
 
     <Fact>
+    Public Sub Login_StoreWithoutAPbzDate_OpensTheStore()
+        Dim dir As String = SyncStore.Make()
+        DataFolder.Exec(dir & "/pbz.mdb", "UPDATE Info SET LastDate = NULL")
+        Dim f = Open(dir)
+        Assert.True(f.Visible)
+        f.Close()
+    End Sub
+
+    <Fact>
     Public Sub FullSync_OptimisesAndDownloadsTheReferenceFile_AndImportsItsCoreParts()
         Dim dir As String = SyncStore.Make()
         ' The rebuild drops the store's own supplier's rows.
@@ -145,6 +154,18 @@ Public Class DorvaVexTests
         Assert.Equal({"South", "S2", dir, "ab"}, {l.txtStoreName.Text, l.txtStoreCode.Text, l.txtMDBLocation.Text, l.txtSuppCode.Text})
         l.Close()
     End Sub
+    <Fact>
+    Public Sub PickAStore_BlankLineInMultistoreIni_FillsTheChosenStore()
+        Dim dir As String = SyncStore.Make()
+        SyncStore.Prepare(dir)
+        IO.File.WriteAllLines("C:\Pbsvb\ABSync\multistore.ini", {"", "South|S2|" & dir & "|ab"})
+        Dim l As DorvaVex.Login = DorvaVex.My.MyProject.Forms.Login
+        l.Show()
+        Application.DoEvents()
+        l.cboMultiStore.SelectedIndex = 0
+        Assert.Equal({"South", "S2", dir, "ab"}, {l.txtStoreName.Text, l.txtStoreCode.Text, l.txtMDBLocation.Text, l.txtSuppCode.Text})
+        l.Close()
+    End Sub
 
     ' The sync server's parts file, made from the stand-in's schema in the folder the server location names, and its rows.
     Private Shared Sub PartsFile(dir As String, ParamArray sql As String())
@@ -204,6 +225,19 @@ Public Class DorvaVexTests
         Assert.Equal({"G1|Garden"}, StoreData.Rows(dir & "/pbs.mdb", "SELECT Code, Name FROM [Group]").Select(Function(r) r(0) & "|" & r(1)))
         Assert.Equal({"HOSE|Hoses"}, StoreData.Rows(dir & "/pbs.mdb", "SELECT Code, Name FROM SubGroup").Select(Function(r) r(0) & "|" & r(1)))
         Assert.Equal({"HOSE10|HOSE|B"}, StoreData.Rows(dir & "/pbs.mdb", "SELECT SubGroup, [Group], Disc FROM CustPrce WHERE CustCode = 'ABMATRIX'").Select(Function(r) r(0) & "|" & r(1) & "|" & r(2)))
+        f.Close()
+    End Sub
+    <Fact>
+    Public Sub ImportGroups_StoreWithoutProducts_StillImportsTheGroups()
+        Dim dir As String = SyncStore.Make()
+        DataFolder.Exec(dir & "/pbs.mdb", "DELETE FROM Product")
+        PartsFile(dir, "INSERT INTO Product VALUES ('g1', 'GARDEN', 'hose', 'HOSES')")
+        Dim f = Open(dir)
+        f.radGrpAndSubgroup.Checked = True
+        Using d As New Dialogs()
+            Click(f.btnImportGroups)
+        End Using
+        Assert.Equal({"G1|Garden"}, StoreData.Rows(dir & "/pbs.mdb", "SELECT Code, Name FROM [Group]").Select(Function(r) r(0) & "|" & r(1)))
         f.Close()
     End Sub
     ' Runs the report the option picks and returns what the viewer shows.
