@@ -77,6 +77,22 @@ Public Class DorvaVexTests
     End Sub
 
     <Fact>
+    Public Sub FullSync_StoreWithoutProducts_ImportsItsCoreParts()
+        Dim dir As String = SyncStore.Make()
+        DataFolder.Exec(dir & "/pbs.mdb", "DELETE FROM Product")
+        Dim f = Open(dir)
+        Click(f.radFullSync)
+        Using d As New Dialogs()
+            Click(f.btnUpdate)
+            f.chkTerms.Checked = True
+            Click(f.btnTermsUpdate)
+            Assert.True(Dialogs.Until(Function() f.txtCurrentProcess.Text.Contains("Completed") Or f.txtCurrentProcess.Text.StartsWith("!"), 60), f.txtCurrentProcess.Text)
+        End Using
+        Assert.Equal({"HOSE-10", "SPADE-1", "TAP-12"}, StoreData.Rows(dir & "/pbs.mdb", "SELECT Part FROM Product ORDER BY Part").Select(Function(r) CStr(r(0))))
+        f.Close()
+    End Sub
+
+    <Fact>
     Public Sub SendSales_TwoDaysArriveAtTheSyncServer()
         Dim dir As String = SyncStore.Make()
         StoreData.AddSale(dir, "IE100", "10/Mar/2024", 1, "T1", 120, 45, 2, 50)
