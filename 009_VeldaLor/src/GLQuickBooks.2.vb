@@ -110,7 +110,7 @@ Partial Public Class GLQuickBooks
         Dim Options() As String = Trim(ds.Tables(0).Rows(0).Item("value") & "").Split("_")
 
         ' Booleans come back from the text "True"/"False". A bad entry stops loading at that
-        ' position, and later controls keep their designer values without any message.
+        ' position with a message, and later controls keep their designer values.
         Try
             dateFrom.Text = Options(0)
             dateTo.Text = Options(1)
@@ -154,7 +154,7 @@ Partial Public Class GLQuickBooks
             End If
 
         Catch ex As Exception
-
+            MsgBox(ex.Message, MsgBoxStyle.Critical)
         End Try
 
     End Sub
@@ -217,6 +217,11 @@ Partial Public Class GLQuickBooks
             updValue = UpdatePbsDataDX(flds_vals, "Userlist", DBLcn, "pbs.mdb", ServerIP, False, "")
             If Mid(updValue, 1, 1) = "!" Then
                 Throw New Exception(updValue)
+            End If
+            ' A first save goes out with UID 0; the new row's UID is read back for later saves.
+            If optionsUID = 0 Then
+                Dim ds As DataSet = GetPBSDataDS("Select uid from userlist where username ='" & username & "' and field ='" & field & "' ", DBLcn, "pbs.mdb", 0, True, ServerIP, "", False, "")
+                If ds.Tables(0).Rows.Count > 0 Then optionsUID = Val(ds.Tables(0).Rows(0).Item("UID") & "")
             End If
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Critical)
