@@ -165,6 +165,11 @@ Partial Public Class GLXero
             If Mid(result, 1, 1) = "!" Then
                 Throw New Exception(result)
             End If
+            ' A first save goes out with UID 0; the new row's UID is read back for later saves.
+            If optionsUID = 0 Then
+                Dim ds As DataSet = NetObj.GetPBSDataDS("Select uid from userlist where username ='" & whr & "' and field ='" & fld & "' ", DBLcn, "pbs.mdb", 0, True, ServerIP, "", False, "")
+                If ds.Tables(0).Rows.Count > 0 Then optionsUID = Val(ds.Tables(0).Rows(0)("UID") & "")
+            End If
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Critical)
         End Try
