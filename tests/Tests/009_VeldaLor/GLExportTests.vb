@@ -63,6 +63,19 @@ Namespace VeldaLorTests
             Assert.DoesNotContain("Invoice 990", journals)
         End Sub
 
+        ' A journal whose credits pass its debits by 2 cents: the rounding line debits the 2 cents to the rounding account.
+        <Fact>
+        Public Sub QuickBooksOnlineRoundingLineDebitsTheShortfall()
+            Dim store As String = ReportServiceHost.NewStore(
+                "insert into GLedger (GLCode, Name) values ('4-1000', 'Sales')", "insert into GLedger (GLCode, Name) values ('1-1200', 'Debtors')",
+                "insert into GLedger (GLCode, Name) values ('9-9999', 'Rounding')",
+                "insert into GLTrn (ID, DueDate, Reference, GLCode, Debit, Credit, TrnType) values ('IE1001', #05/Mar/2026#, 'Invoice 1001', '4-1000', 0, 100, 'IE')",
+                "insert into GLTrn (ID, DueDate, Reference, GLCode, Debit, Credit, TrnType) values ('IE1001', #05/Mar/2026#, 'Invoice 1001', '1-1200', 99.98, 0, 'IE')")
+            Dim lines() As String = File.ReadAllLines(Exported(New GLQuickBooks("glexport~quickbooks~" & store & "~"), "radVCloud") & "Jrnls.csv")
+            ' AccountName, Debits, Credits
+            Assert.Equal({"Rounding", "0.02", ""}, lines.Single(Function(l) l.Contains("## Rounding Jrnl")).Split(","c).Skip(4).Take(3))
+        End Sub
+
         <Fact>
         Public Sub XeroJournalsListTheMonthsInvoices()
             Dim journals As String = File.ReadAllText(Exported(New GLXero("glexport~xero~" & Postings() & "~")) & "Jrnls_" & Replace(Format(Now, "dd/MMM/yy"), "/", "") & "_1.csv")
@@ -116,6 +129,19 @@ Namespace VeldaLorTests
             Assert.DoesNotContain("INV-F2", purchases)
             Assert.Contains("INV-S3", sales)
             Assert.DoesNotContain("INV-S4", sales)
+        End Sub
+
+        ' A supplier name with a comma stays in its column, and the amount in the amount column.
+        <Fact>
+        Public Sub XeroPurchaseFileKeepsACommaInTheSupplierName()
+            Dim store As String = Trading()
+            ReportServiceHost.Exec(store & "/pbo.mdb", "update Pbstrans set Name = 'Acme Parts, Pty' where ID = 'GI1'")
+            Using csv As New FileIO.TextFieldParser(Exported(New GLXero("glexport~xero~" & store & "~"), "chkExportGIServices") & "Purchases.csv")
+                csv.SetDelimiters(",")
+                Dim header() As String = csv.ReadFields(), row() As String = csv.ReadFields()
+                Assert.Equal("Acme Parts, Pty", row(Array.IndexOf(header, "*ContactName")))
+                Assert.Equal("100", row(Array.IndexOf(header, "*UnitAmount")))
+            End Using
         End Sub
 
         <Fact>
