@@ -26,6 +26,28 @@ Namespace VeldaLorTests
             Assert.DoesNotContain("Invoice 990", journals)
         End Sub
 
+        ' A shipment journal (CI) on the import clearing account, purchase journals included: its clearing row is exported once,
+        ' beside its reversal on the replacement account.
+        <Fact>
+        Public Sub MyobJournalsExportTheImportClearingRowOnce()
+            Dim store As String = ReportServiceHost.NewStore(
+                "update GLInfo set ImportClearingCtrl = '2-1500'",
+                "insert into UserList (username, field, [Value]) values ('GLMYOB_Settings', 'GLMYOB_Options', '01/03/2026_31/03/2026_False_False_True_9-9999_False_1-1300_5-1000__False_False_False_False_2-1600_False_False_False_True')",
+                "insert into GLTrn (ID, DueDate, Reference, GLCode, Debit, Credit, TrnType) values ('CI7', #06/Mar/2026#, 'Shipment 7', '1-1300', 110, 0, 'CI')",
+                "insert into GLTrn (ID, DueDate, Reference, GLCode, Debit, Credit, TrnType) values ('CI7', #06/Mar/2026#, 'Shipment 7', '2-1500', 0, 110, 'CI')")
+            Dim folder As String = Path.Combine(Path.GetTempPath(), "myob-" & Guid.NewGuid.ToString("N"))
+            Directory.CreateDirectory(folder)
+            Using host As New Form, screen As New GLMYOB("glexport~myob~" & store & "~")
+                host.Controls.Add(screen)
+                host.Show()
+                screen.txtExportFolder.Text = folder
+                screen.btnExportTrans.PerformClick()
+            End Using
+            Dim journals() As String = File.ReadAllLines(folder & "/Jrnls.txt")
+            Assert.Single(journals, Function(l) l.Contains(vbTab & "2-1500" & vbTab))
+            Assert.Single(journals, Function(l) l.Contains(vbTab & "2-1600" & vbTab))
+        End Sub
+
         ' The export folder of a screen's run for March 2026 (as GLExport places it), its GL codes typed in and the named boxes ticked;
         ' message boxes answered.
         Private Shared Function Exported(screen As UserControl, ParamArray ticks() As String) As String
