@@ -287,23 +287,6 @@ Partial Public Class GLMYOB
 
                     End If
 
-                    ' The Exported flag is saved before the file is written. If writing
-                    ' ItemPur.txt then fails, the rows are already flagged and need chkNoFlag to
-                    ' be exported again.
-                    updateRecord = True
-                    updateStr = ""
-                    updateStr = NetObj.CreateDXFromDataSet(copy)
-                    checkStr = NetObj.UpdatePbsDataDX(updateStr, "PBSTRANS", DBLcn, fileName, ServerIP, False, "")
-                    ' Errors come back as a string starting with "!". Jumping to EndSub means no
-                    ' file is written.
-                    If Mid(checkStr, 1, 1) = "!" Then
-                        MsgBox("Upating the 'Exported' Flag in Pbstrans failed... rerun export. ##ErrorMsg: " & checkStr, MsgBoxStyle.Exclamation)
-                        lblStatus.Text = ">>> Export Failed, Try again..."
-                        Application.DoEvents()
-                        GoTo EndSub
-                    End If
-                    updateRecord = False
-
                     'copy remaining data to MYOB file
                     lblStatus.Text = "Writing ItemPur.txt File... "
                     Application.DoEvents()
@@ -345,6 +328,21 @@ Partial Public Class GLMYOB
                     Next iX
 
                     s1.Close()
+
+                    ' The Exported flag is saved once ItemPur.txt is written, so a failed write
+                    ' leaves the rows for the next run.
+                    updateRecord = True
+                    updateStr = ""
+                    updateStr = NetObj.CreateDXFromDataSet(copy)
+                    checkStr = NetObj.UpdatePbsDataDX(updateStr, "PBSTRANS", DBLcn, fileName, ServerIP, False, "")
+                    ' Errors come back as a string starting with "!"; nothing is flagged then.
+                    If Mid(checkStr, 1, 1) = "!" Then
+                        MsgBox("Upating the 'Exported' Flag in Pbstrans failed... rerun export. ##ErrorMsg: " & checkStr, MsgBoxStyle.Exclamation)
+                        lblStatus.Text = ">>> Export Failed, Try again..."
+                        Application.DoEvents()
+                        GoTo EndSub
+                    End If
+                    updateRecord = False
 
                 Else
 
