@@ -205,19 +205,6 @@ Partial Public Class GLMYOB
 
             Dim blnFaulted As Boolean = True
             Dim sDX As String = ""
-            ' The Exported flag is saved before the file is written. If the file write fails after
-            ' this, these rows stay marked and are only picked up again with chkNoFlag ticked.
-            sDX = NetObj.CreateDXFromDataSet(dsHoldPbs)
-            Dim sMsg As String = NetObj.UpdatePbsDataDX(sDX, "PBSTRANS", DBLcn, sDBName, ServerIP, False, "")
-            ' A result starting with ! signals failure; the file is then not written.
-            If Mid(sMsg, 1, 1) = "!" Then
-                MsgBox("Upating the 'Exported' Flag in Pbstrans failed... rerun export. ##ErrorMsg: " & sMsg, MsgBoxStyle.Exclamation)
-                lblStatus.Text = ">>> Export Failed, Try again..."  'status updater
-                Application.DoEvents()
-                GoTo ErrorPoint
-            Else
-                blnFaulted = False
-            End If
             '*************************** Write the Pbstrans to ItemPur.txt - GI services only ***************************
             lblStatus.Text = "Writing ItemPur.txt File... " 'status updater
             Application.DoEvents()
@@ -249,6 +236,19 @@ Partial Public Class GLMYOB
                 stXtraLine = ""
             Next
             srWriter.Close()
+            ' The Exported flag is saved once the file is written, so a failed write leaves the
+            ' rows for the next run.
+            sDX = NetObj.CreateDXFromDataSet(dsHoldPbs)
+            Dim sMsg As String = NetObj.UpdatePbsDataDX(sDX, "PBSTRANS", DBLcn, sDBName, ServerIP, False, "")
+            ' A result starting with ! signals failure; nothing is flagged then.
+            If Mid(sMsg, 1, 1) = "!" Then
+                MsgBox("Upating the 'Exported' Flag in Pbstrans failed... rerun export. ##ErrorMsg: " & sMsg, MsgBoxStyle.Exclamation)
+                lblStatus.Text = ">>> Export Failed, Try again..."  'status updater
+                Application.DoEvents()
+                GoTo ErrorPoint
+            Else
+                blnFaulted = False
+            End If
             lblStatus.Text = ">>> Purchases Export Completed" : PictureBox3.Image = My.Resources.check3_24
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Exclamation)
