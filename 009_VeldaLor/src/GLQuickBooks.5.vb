@@ -141,18 +141,6 @@ Partial Public Class GLQuickBooks
                     Dim dx As String = ""
                     dx = NetObj.CreateDXFromDataSet(dsComplete)
                     Dim result As String = ""
-                    ' The flag update runs before the file is written, so if writing the file
-                    ' fails afterwards, these rows stay marked exported. They are then skipped by
-                    ' the next run unless chkNoFlag is checked.
-                    result = NetObj.UpdatePbsDataDX(dx, "PBSTRANS", DBLcn, dbsales, ServerIP, False, "")
-
-                    If Mid(result, 1, 1) = "!" Then
-                        MsgBox("Upating the 'Exported' Flag in Pbstrans failed... rerun export. ##ErrorMsg: " & result, MsgBoxStyle.Exclamation)
-                        lblStatus.Text = ">>> Export Failed, Try again..."
-                        Application.DoEvents()
-                        GoTo WriteError
-                    End If
-
                     Dim success As String = ""
                     If radVCloud.Checked = True Then
                         success = exportPurchases_csv_Format(dsTrans)
@@ -164,6 +152,17 @@ Partial Public Class GLQuickBooks
                     ' Both writers return "Success" or "!" followed by the error message.
                     If Mid(success, 1, 1) = "!" Then
                         Throw New System.Exception(success)
+                    End If
+
+                    ' The flag update runs once the file is written, so a failed write leaves the
+                    ' rows for the next run.
+                    result = NetObj.UpdatePbsDataDX(dx, "PBSTRANS", DBLcn, dbsales, ServerIP, False, "")
+
+                    If Mid(result, 1, 1) = "!" Then
+                        MsgBox("Upating the 'Exported' Flag in Pbstrans failed... rerun export. ##ErrorMsg: " & result, MsgBoxStyle.Exclamation)
+                        lblStatus.Text = ">>> Export Failed, Try again..."
+                        Application.DoEvents()
+                        GoTo WriteError
                     End If
 
 WriteError:
