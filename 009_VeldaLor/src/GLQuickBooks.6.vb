@@ -234,18 +234,6 @@ Partial Public Class GLQuickBooks
 
                     Dim dxstr As String = ""
                     dxstr = NetObj.CreateDXFromDataSet(dsCopy)
-                    ' The flag is written before any CSV file. If the file write later fails, the
-                    ' rows are already marked exported and are only selected again with chkNoFlag
-                    ' ticked.
-                    Dim rep As String = NetObj.UpdatePbsDataDX(dxstr, "PBSTRANS", DBLcn, pbstransDb, ServerIP, False, "")
-                    ' A leading "!" in the reply marks a failed update.
-                    If Mid(rep, 1, 1) = "!" Then
-                        MsgBox("Upating the 'Exported' Flag in Pbstrans failed... rerun export. ##ErrorMsg: " & rep, MsgBoxStyle.Exclamation)
-                        lblStatus.Text = ">>> Export Failed, Try again..."
-                        Application.DoEvents()
-                        GoTo finishit
-                    End If
-
 
                     'Export Data to csv files
                     Dim repX As String = ""
@@ -256,6 +244,16 @@ Partial Public Class GLQuickBooks
                     End If
                     If Mid(repX, 1, 1) = "!" Then
                         Throw New Exception(repX)
+                    End If
+                    ' The flag is written once the CSV file is, so a failed write leaves the rows
+                    ' for the next run.
+                    Dim rep As String = NetObj.UpdatePbsDataDX(dxstr, "PBSTRANS", DBLcn, pbstransDb, ServerIP, False, "")
+                    ' A leading "!" in the reply marks a failed update.
+                    If Mid(rep, 1, 1) = "!" Then
+                        MsgBox("Upating the 'Exported' Flag in Pbstrans failed... rerun export. ##ErrorMsg: " & rep, MsgBoxStyle.Exclamation)
+                        lblStatus.Text = ">>> Export Failed, Try again..."
+                        Application.DoEvents()
+                        GoTo finishit
                     End If
                     GoTo finishit
 
