@@ -296,6 +296,7 @@ Partial Public Class GLMYOB
                     ' FileMode.Create overwrites any existing ItemPur.txt in the export folder.
                     Dim fs As New FileStream(file, FileMode.Create, FileAccess.ReadWrite, FileShare.ReadWrite)
                     Dim s1 As New StreamWriter(fs)
+                    Try
 
                     linStr = ""
 
@@ -327,7 +328,9 @@ Partial Public Class GLMYOB
                         linStr = ""
                     Next iX
 
-                    s1.Close()
+                    Finally
+                        s1.Close()
+                    End Try
 
                     ' The Exported flag is saved once ItemPur.txt is written, so a failed write
                     ' leaves the rows for the next run.
