@@ -214,6 +214,7 @@ Partial Public Class GLMYOB
             Dim sFileToWrite As String = Trim(txtExportFolder.Text) & "/" & "ItemPur.txt"
             Dim fs As FileStream = New FileStream(sFileToWrite, FileMode.Create, FileAccess.ReadWrite, FileShare.ReadWrite)
             Dim srWriter As StreamWriter = New StreamWriter(fs)
+            Try
             Dim stXtraLine As String = ""
 
             For lngBlank As Integer = 0 To dsPbstrans.Tables(0).Columns.Count - 1
@@ -235,7 +236,9 @@ Partial Public Class GLMYOB
                 srWriter.WriteLine(Trim(stXtraLine) & vbCrLf)
                 stXtraLine = ""
             Next
-            srWriter.Close()
+            Finally
+                srWriter.Close()
+            End Try
             ' The Exported flag is saved once the file is written, so a failed write leaves the
             ' rows for the next run.
             sDX = NetObj.CreateDXFromDataSet(dsHoldPbs)
