@@ -267,9 +267,9 @@ Public Class SilentPrinting
                             ' in front of it rather than appended.
                             If InStr(Command1, " order by ", vbTextCompare) > 0 Then
                                 If InStr(Command1, LCase(" where "), vbTextCompare) > 0 Then
-                                    Command1 = Command1.Replace(" order by", " and stktrans.id = '" & SqlText(TransID) & "' order by ")
+                                    Command1 = Replace(Command1, " order by", " and stktrans.id = '" & SqlText(TransID) & "' order by ", 1, -1, vbTextCompare)
                                 Else
-                                    Command1 = Command1.Replace(" order by", whereCmd & " stktrans.id = '" & SqlText(TransID) & "' order by ")
+                                    Command1 = Replace(Command1, " order by", whereCmd & " stktrans.id = '" & SqlText(TransID) & "' order by ", 1, -1, vbTextCompare)
                                 End If
                             Else
                                 Command1 = Command1 & whereCmd & " stktrans.id = '" & SqlText(TransID) & "'"
@@ -292,7 +292,7 @@ Public Class SilentPrinting
                             End If
 
                         ElseIf UCase(TableName) = "CSGNAREA" Then
-                            If Area > "" Then Command1 = Command1 & " where area = '" & SqlText(Area) & "'"
+                            If Area > "" Then Command1 = Command1 & whereCmd & " area = '" & SqlText(Area) & "'"
 
                         End If
                         Cmd2 = Command1
@@ -348,13 +348,14 @@ Public Class SilentPrinting
                             Dim colLen As Integer = 0, unPrintableReport As String = ""
                             ' The first line of _addLines.rdl gives the rows per block. Blank rows
                             ' are added until the count is a multiple of it. With 13 and 20 rows,
-                            ' 6 rows are added to reach 26. A first line of 0 or text gives 0, and
-                            ' Mod 0 throws. Dockets are never padded.
+                            ' 6 rows are added to reach 26. A first line of 0 or text keeps 13.
+                            ' Dockets are never padded.
                             If UCase(TableName) = "STKTRANS" And File.Exists(GlobalSettings.storeFolder & "\_addLines.rdl") And strPageType <> "Docket" Then
                                 colLen = 13
-                                Dim fs1 As New FileStream(GlobalSettings.storeFolder & "\_addLines.rdl", FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite)
+                                Dim fs1 As New FileStream(GlobalSettings.storeFolder & "\_addLines.rdl", FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
                                 Dim sr1 As New StreamReader(fs1)
-                                colLen = Val(sr1.ReadLine & "")
+                                Dim fileLines As Integer = Val(sr1.ReadLine & "")
+                                If fileLines <> 0 Then colLen = fileLines
                                 sr1.Close() : fs1.Close()
 
                                 For j As Integer = 0 To colLen
@@ -377,7 +378,7 @@ Public Class SilentPrinting
                                     End If
                                 Next
                                 c = 0
-                                For c = 0 To dt.Rows.Count - 1
+                                Do While c < dt.Rows.Count
                                     If Trim$(dt.Rows(c)("kitpart") & "") > "" And Trim$(dt.Rows(c)("Part") & "") > "" Then
                                         ' The key Part + "Lne:" + Lne allows only one kit child
                                         ' row per part and line. The inserted child has no Part,
@@ -398,7 +399,8 @@ Public Class SilentPrinting
                                             arrC.Add(Trim$(dt.Rows(c)("Part") & "") & "Lne:" & Trim$(dt.Rows(c)("Lne") & ""))
                                         End If
                                     End If
-                                Next
+                                    c += 1
+                                Loop
                                 c = 0
                                 ' Any row still carrying kitpart is a kit child. All columns are
                                 ' blanked except those whose names contain kit, lne or supp, then
@@ -567,7 +569,7 @@ Public Class SilentPrinting
                             If InStr(fldName, "product_note", vbTextCompare) > 0 Then ''column itself is casued error.
                                 ' Folds the note onto one line. One pass of the "  " replace
                                 ' halves runs of spaces, so four spaces become two.
-                                fieldValue = Trim$(fieldValue.replace(ControlChars.Lf, " ").replace(ControlChars.Cr, " ").replace("  ", " "))
+                                fieldValue = Trim$(CStr(fieldValue & "").Replace(ControlChars.Lf, " ").Replace(ControlChars.Cr, " ").Replace("  ", " "))
                             End If
                             dt.Rows(c)(fldName) = fieldValue
                         End If
