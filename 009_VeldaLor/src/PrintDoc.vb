@@ -195,7 +195,7 @@ Public Class PrintDoc
                             ' A consignment area filter is added only when an earlier pbstrans row
                             ' supplied an area.
                             If area > "" Then
-                                cmd = cmd & " where area = '" & SqlText(area) & "'"
+                                cmd = cmd & AND_str & " area = '" & SqlText(area) & "'"
                             End If
                         End If
                         Dim cmdSql As String = cmd
@@ -233,15 +233,15 @@ Public Class PrintDoc
                         If UCase(tbl) = "STKTRANS" Then
                             If IO.File.Exists(GlobalSettings.storeFolder & "\_addLines.rdl") = True And strPageType <> "Docket" Then
                                 Dim dtLines As Integer = 13
-                                Dim frs As System.IO.FileStream = New System.IO.FileStream(GlobalSettings.storeFolder & "\_addLines.rdl", IO.FileMode.Open, IO.FileAccess.ReadWrite, IO.FileShare.ReadWrite)
+                                Dim frs As System.IO.FileStream = New System.IO.FileStream(GlobalSettings.storeFolder & "\_addLines.rdl", IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.ReadWrite)
                                 Dim sr As System.IO.StreamReader = New System.IO.StreamReader(frs)
-                                dtLines = Val(sr.ReadLine() & "")
+                                Dim fileLines As Integer = Val(sr.ReadLine() & "")
+                                If fileLines <> 0 Then dtLines = fileLines
                                 sr.Close()
                                 ' Pads the stock lines up to a whole multiple of the count in the
                                 ' first line of _addLines.rdl, which defaults to 13. For example,
                                 ' 5 rows become 13 and 14 rows become 26. An empty table stays
-                                ' empty. If that first line reads as 0, Mod 0 throws
-                                ' DivideByZeroException.
+                                ' empty. A first line that reads as 0 keeps 13.
                                 For k = 0 To dtLines
                                     If dt.Rows.Count Mod dtLines <> 0 Then dt.Rows.Add(dt.NewRow)
                                 Next
