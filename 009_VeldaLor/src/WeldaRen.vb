@@ -400,7 +400,7 @@ Public Class WeldaRen
                 PostDocCall(ds) '' Start the Web call
             End If
         Else
-            displayMsg(False, ErrRemark.Split("<")(10))
+            displayMsg(False, If(ErrRemark.Split("<").Length > 10, ErrRemark.Split("<")(10), ErrRemark))
             lblStatus.Text = "Error AuthRequestCall"
             SaveExitFile() '' Terminate sub and EXIT
         End If
