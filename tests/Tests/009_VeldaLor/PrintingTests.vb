@@ -225,6 +225,16 @@ Namespace VeldaLorTests
             Assert.Contains(" | 2 | 2", pdf)
         End Sub
 
+        ' A carton layout that sorts its rows: the transaction's filter goes before the ORDER BY.
+        <Fact>
+        Public Sub CartonLabelsPrintFromASortedLayout()
+            InvoiceInPbo()
+            File.WriteAllText(GlobalSettings.storeFolder & "\cartonsorted.rdl", File.ReadAllText(GlobalSettings.storeFolder & "\cartonlabel.rdl").Replace("from pbstrans<", "from pbstrans order by id<"))
+            SignIn()
+            Assert.Equal("", app.processFunction("printcartonlabel", store & "~Cartons~cartonsorted.rdl~IE1~2~" & WebHost.Address))
+            Assert.Contains(" | 2 | 2", PrintedText("Cartons"))
+        End Sub
+
         <Fact>
         Public Sub PrintReportPreviewsTheFilteredRows()
             InvoiceInPbo()
