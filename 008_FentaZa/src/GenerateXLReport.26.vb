@@ -265,9 +265,9 @@ Partial Public Class GenerateXLReport
 
                 '1.1  clear the required buffer tables (clean up)
                 If pcSvr = "" Then
-                    NetObj.UpdateSQL("Delete * from PeachRpt.Store", "./reports", "peachrpt.mdb", "", False, "")
+                    NetObj.UpdateSQL("Delete * from PeachRpt.Store where uid <= " & dtRpt.Rows(0)("uid"), "./reports", "peachrpt.mdb", "", False, "")
                 Else
-                    Dim pcData = "f=updatesql&sql=Delete * from PeachRpt.Store&lcn=./reports&db=peachrpt.mdb"
+                    Dim pcData = "f=updatesql&sql=Delete * from PeachRpt.Store where uid <= " & dtRpt.Rows(0)("uid") & "&lcn=./reports&db=peachrpt.mdb"
                     Dim resp = NetObj.GetServerDataDX(pcSvr, pcData)
                 End If
 
@@ -277,7 +277,7 @@ Partial Public Class GenerateXLReport
                 Dim sBase64String = rptTxt
 
                 Dim bytes As Byte() = System.Convert.FromBase64String(sBase64String)
-                Dim decodedString = System.Text.Encoding.ASCII.GetString(bytes)
+                Dim decodedString = System.Text.Encoding.UTF8.GetString(bytes)
 
                 '1.4 Fill Dataset from Decoded Report Text
                 Dim dsDx As New DataSet
