@@ -102,6 +102,10 @@ Public Class Optimise
     End Sub
 
     Private Sub DataCallResult(ByVal status As String) Handles optDB.OptimiseDBEvent
+        If Me.InvokeRequired Then
+            Me.BeginInvoke(New Action(Of String)(AddressOf DataCallResult), status)
+            Return
+        End If
         lblStatus.Text = status
     End Sub
 
@@ -173,6 +177,9 @@ Public Class Optimise
                     chk999.Enabled = False
                     chk999.Visible = True
                     Activated999 = True
+                Else
+                    chk999.Enabled = False
+                    chk999.Checked = False
                 End If
             Else
                 chkOptimise.Checked = False

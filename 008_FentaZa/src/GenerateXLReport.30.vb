@@ -121,11 +121,11 @@ Partial Public Class GenerateXLReport
             Dim srtflds As String = ""
             If InStr(LCase(SrchSQL), "order by") > 0 Or InStr(LCase(SrchSQL), "group by") > 0 Then
                 If InStr(LCase(SrchSQL), "group by") > 0 Then
-                    srtflds = Mid(SrchSQL, InStr(LCase(SrchSQL), "group by"), 100).Replace("group by", "").Replace(".", "")
-                    srtflds = srtflds.Replace("order by", ",")
+                    srtflds = Replace(Mid(SrchSQL, InStr(LCase(SrchSQL), "group by"), 100), "group by", "").Replace(".", "")
+                    srtflds = Replace(srtflds, "order by", ",")
                 End If
                 If srtflds = "" Then
-                    If InStr(LCase(SrchSQL), "order by") > 0 Then srtflds = Mid(SrchSQL, InStr(LCase(SrchSQL), "order by"), 100).Replace("order by", "").Replace(".", "")
+                    If InStr(LCase(SrchSQL), "order by") > 0 Then srtflds = Replace(Mid(SrchSQL, InStr(LCase(SrchSQL), "order by"), 100), "order by", "").Replace(".", "")
                 End If
                 Dim flds() As String = Trim(srtflds).Replace(" ", "").Split(","c)
                 Dim sortFlds = ""
@@ -270,15 +270,17 @@ Partial Public Class GenerateXLReport
         If msg = "" Then Exit Sub
         Try
             Dim path As String = AppDomain.CurrentDomain.BaseDirectory & "PbsV12Log.txt"
-            Dim fsh As New IO.FileStream(path, IO.FileMode.Append, IO.FileAccess.Write, IO.FileShare.Write)
-            Dim fs As New System.IO.StreamWriter(fsh)
-            Try
-                msg = msg.Replace(vbLf, " ").Replace(vbCr, " ")
-                fs.WriteLine("# " & Now & " : " & msg)
-            Catch ex As Exception
-            End Try
-            fs.Close()
-            fsh.Close()
+            SyncLock GenerateReport.logFileLock
+                Dim fsh As New IO.FileStream(path, IO.FileMode.Append, IO.FileAccess.Write, IO.FileShare.Read)
+                Dim fs As New System.IO.StreamWriter(fsh)
+                Try
+                    msg = msg.Replace(vbLf, " ").Replace(vbCr, " ")
+                    fs.WriteLine("# " & Now & " : " & msg)
+                Catch ex As Exception
+                End Try
+                fs.Close()
+                fsh.Close()
+            End SyncLock
         Catch ex As Exception
         End Try
     End Sub

@@ -236,7 +236,7 @@ Partial Public Class PeachReportService
 
                 Response.ClearContent()
                 Response.ClearHeaders()
-                Response.ContentType = "application/vnd.ms-excel"
+                Response.ContentType = "application/vnd.openxmlformats-officedocument.spreadsheetml.sheet"
                 Response.AddHeader("Content-Disposition", "inline; filename=Document.xlsx")
                 Response.AddHeader("Content-Length", bytes.Length)
                 Response.BinaryWrite(bytes)
@@ -274,15 +274,15 @@ Partial Public Class PeachReportService
             End If
             If dt.Rows.Count = 0 Then Throw New Exception("Cannot find all information to generate report...")
             If userID = "" Then
-                NetObj.UpdateSQL("Delete * from PeachRpt.Store", "./reports", "peachrpt.mdb", "", False, "")
+                NetObj.UpdateSQL("Delete * from PeachRpt.Store where uid <= " & dt.Rows(0)("uid"), "./reports", "peachrpt.mdb", "", False, "")
             Else
-                Dim params4 As String = "f=updatesql&sql=Delete * from PeachRpt.Store&lcn=./reports&db=peachrpt.mdb"
+                Dim params4 As String = "f=updatesql&sql=Delete * from PeachRpt.Store where uid <= " & dt.Rows(0)("uid") & "&lcn=./reports&db=peachrpt.mdb"
                 Dim str As String = NetObj.GetServerDataDX(userID, params4)
             End If
             Dim rptTxt As String = dt.Rows(0).Item("ReportText")
             Dim dbName As String = rptTxt
             Dim breakString As Byte() = Convert.FromBase64String(dbName)
-            dbName = System.Text.Encoding.ASCII.GetString(breakString)
+            dbName = System.Text.Encoding.UTF8.GetString(breakString)
             Dim delim As String = Chr(149)
             dbName = dbName.Replace("~~~", delim)
             dbName = dbName.Replace("~~", delim)

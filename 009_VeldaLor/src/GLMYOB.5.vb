@@ -287,23 +287,6 @@ Partial Public Class GLMYOB
 
                     End If
 
-                    ' The Exported flag is saved before the file is written. If writing
-                    ' ItemPur.txt then fails, the rows are already flagged and need chkNoFlag to
-                    ' be exported again.
-                    updateRecord = True
-                    updateStr = ""
-                    updateStr = NetObj.CreateDXFromDataSet(copy)
-                    checkStr = NetObj.UpdatePbsDataDX(updateStr, "PBSTRANS", DBLcn, fileName, ServerIP, False, "")
-                    ' Errors come back as a string starting with "!". Jumping to EndSub means no
-                    ' file is written.
-                    If Mid(checkStr, 1, 1) = "!" Then
-                        MsgBox("Upating the 'Exported' Flag in Pbstrans failed... rerun export. ##ErrorMsg: " & checkStr, MsgBoxStyle.Exclamation)
-                        lblStatus.Text = ">>> Export Failed, Try again..."
-                        Application.DoEvents()
-                        GoTo EndSub
-                    End If
-                    updateRecord = False
-
                     'copy remaining data to MYOB file
                     lblStatus.Text = "Writing ItemPur.txt File... "
                     Application.DoEvents()
@@ -313,6 +296,7 @@ Partial Public Class GLMYOB
                     ' FileMode.Create overwrites any existing ItemPur.txt in the export folder.
                     Dim fs As New FileStream(file, FileMode.Create, FileAccess.ReadWrite, FileShare.ReadWrite)
                     Dim s1 As New StreamWriter(fs)
+                    Try
 
                     linStr = ""
 
@@ -344,7 +328,24 @@ Partial Public Class GLMYOB
                         linStr = ""
                     Next iX
 
-                    s1.Close()
+                    Finally
+                        s1.Close()
+                    End Try
+
+                    ' The Exported flag is saved once ItemPur.txt is written, so a failed write
+                    ' leaves the rows for the next run.
+                    updateRecord = True
+                    updateStr = ""
+                    updateStr = NetObj.CreateDXFromDataSet(copy)
+                    checkStr = NetObj.UpdatePbsDataDX(updateStr, "PBSTRANS", DBLcn, fileName, ServerIP, False, "")
+                    ' Errors come back as a string starting with "!"; nothing is flagged then.
+                    If Mid(checkStr, 1, 1) = "!" Then
+                        MsgBox("Upating the 'Exported' Flag in Pbstrans failed... rerun export. ##ErrorMsg: " & checkStr, MsgBoxStyle.Exclamation)
+                        lblStatus.Text = ">>> Export Failed, Try again..."
+                        Application.DoEvents()
+                        GoTo EndSub
+                    End If
+                    updateRecord = False
 
                 Else
 

@@ -170,12 +170,20 @@ Public Class PrintDoc
                         ' Matches "pbstrans" anywhere in the query, joins included, not just the
                         ' table after "from".
                         If InStr(cmd, "pbstrans", CompareMethod.Text) > 0 Then
+                            ' The filter goes before any GROUP BY or ORDER BY, and a WHERE already
+                            ' there is bracketed so that an OR in it cannot bypass the filter.
+                            Dim sqlTail As String = ""
+                            Dim cut As Integer = InStr(cmd, " group by ", CompareMethod.Text)
+                            If cut = 0 Then cut = InStr(cmd, " order by ", CompareMethod.Text)
+                            If cut > 0 Then sqlTail = Mid(cmd, cut) : cmd = Mid(cmd, 1, cut - 1)
+                            Dim w As Integer = InStr(cmd, " where ", CompareMethod.Text)
+                            If w > 0 Then cmd = Mid(cmd, 1, w + 6) & "(" & Mid(cmd, w + 7) & ")"
                             If st_desc = "SR" Then
                                 ' SR transactions filter by batch number: "SR123" gives 123. Val
                                 ' gives 0 when no number remains.
-                                cmd = cmd & AND_str & " pbstrans.batchno = " & Val(UCase(TransID).Replace("SR", ""))
+                                cmd = cmd & AND_str & " pbstrans.batchno = " & Val(UCase(TransID).Replace("SR", "")) & sqlTail
                             Else
-                                cmd = cmd & AND_str & " pbstrans.id = '" & SqlText(TransID) & "'"
+                                cmd = cmd & AND_str & " pbstrans.id = '" & SqlText(TransID) & "'" & sqlTail
                             End If
                         ElseIf InStr(cmd, "stktrans", CompareMethod.Text) > 0 Then
                             cmd = cmd & AND_str & " stktrans.id = '" & SqlText(TransID) & "'"
@@ -195,7 +203,7 @@ Public Class PrintDoc
                             ' A consignment area filter is added only when an earlier pbstrans row
                             ' supplied an area.
                             If area > "" Then
-                                cmd = cmd & " where area = '" & SqlText(area) & "'"
+                                cmd = cmd & AND_str & " area = '" & SqlText(area) & "'"
                             End If
                         End If
                         Dim cmdSql As String = cmd
@@ -233,15 +241,15 @@ Public Class PrintDoc
                         If UCase(tbl) = "STKTRANS" Then
                             If IO.File.Exists(GlobalSettings.storeFolder & "\_addLines.rdl") = True And strPageType <> "Docket" Then
                                 Dim dtLines As Integer = 13
-                                Dim frs As System.IO.FileStream = New System.IO.FileStream(GlobalSettings.storeFolder & "\_addLines.rdl", IO.FileMode.Open, IO.FileAccess.ReadWrite, IO.FileShare.ReadWrite)
+                                Dim frs As System.IO.FileStream = New System.IO.FileStream(GlobalSettings.storeFolder & "\_addLines.rdl", IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.ReadWrite)
                                 Dim sr As System.IO.StreamReader = New System.IO.StreamReader(frs)
-                                dtLines = Val(sr.ReadLine() & "")
+                                Dim fileLines As Integer = Val(sr.ReadLine() & "")
+                                If fileLines <> 0 Then dtLines = fileLines
                                 sr.Close()
                                 ' Pads the stock lines up to a whole multiple of the count in the
                                 ' first line of _addLines.rdl, which defaults to 13. For example,
                                 ' 5 rows become 13 and 14 rows become 26. An empty table stays
-                                ' empty. If that first line reads as 0, Mod 0 throws
-                                ' DivideByZeroException.
+                                ' empty. A first line that reads as 0 keeps 13.
                                 For k = 0 To dtLines
                                     If dt.Rows.Count Mod dtLines <> 0 Then dt.Rows.Add(dt.NewRow)
                                 Next

@@ -119,6 +119,14 @@ Public Class RennezaServiceTests
     End Sub
 
     <Fact>
+    Public Sub OnlineOrderTaxesAGstFreePartAtItsOwnRate()
+        st.Sql("update PBSInfo set TaxRateG=10, TaxRateF=0")
+        st.Sql("update Product set TaxCode='F' where Part='P1'")
+        Dim slip As String = ws.CreatePeachOnlineOrder(Code, 5, "C2", "PO-9", "Bay Garage", {"", "", ""}, Order("P1", 3), "", "PC1")
+        Assert.Equal("0", st.Value("select SalesTax from PbsTrans where ID='CO" & slip & "'", "o"))
+    End Sub
+
+    <Fact>
     Public Sub OnlineSalesReportListsSalesInTheDateRange()
         ' an online order, its packing slip invoiced through 011's posting as 013 hands it on
         st.Sql("update Product set InStkQty=5 where Part='P1'")
@@ -147,6 +155,17 @@ Public Class RennezaServiceTests
     <Fact>
     Public Sub CustomerPricing()
         st.Sql("insert into CustPrce (CustCode, Part, Price) values ('C1', 'P3', 12.5)")
+        Dim t As DataTable = ws.GetProductPriceDS("select * from Product where Part='P3'", "Product", st.Dir, "C1", 10).Tables(0)
+        Assert.Equal(12.5, CDbl(t.Rows(0)("CustomerPrice")))
+    End Sub
+
+    <Fact>
+    Public Sub CustomerPricingByTheV12Method()
+        ' special prices on two parts of one brand: P3's row is not the last one read
+        st.Sql("insert into UserList (Field, [Value]) values ('option_POLRennezaPriceV12', 'Y')")
+        st.Sql("update Product set Brand='BOS' where Part='P3'")
+        st.Sql("insert into CustPrce (CustCode, Part, Brand, Price) values ('C1', 'P3', 'BOS', 12.5)")
+        st.Sql("insert into CustPrce (CustCode, Part, Brand, Price) values ('C1', 'P9', 'BOS', 30)")
         Dim t As DataTable = ws.GetProductPriceDS("select * from Product where Part='P3'", "Product", st.Dir, "C1", 10).Tables(0)
         Assert.Equal(12.5, CDbl(t.Rows(0)("CustomerPrice")))
     End Sub

@@ -103,6 +103,11 @@ Public Class ReportServiceTests
     End Sub
 
     <Fact>
+    Public Sub EmailStatement_PreviewOfAnUnknownReport_GetsTheCodesOwnError()
+        Assert.StartsWith("!File: nosuchreport.rdl - doesn't exist", ReportServiceHost.Post("prs_emailstatement", Statement("nosuchreport", True)))
+    End Sub
+
+    <Fact>
     Public Sub EmailSupportDesk_SendsTheMessageToTheHelpDesk()
         Dim subject As String = Smtp(2525)
         Assert.Equal("", ReportServiceHost.Post("prs_emailsupportdesk", "Till 2 will not print " & subject))
@@ -139,6 +144,14 @@ Public Class ReportServiceTests
     <Fact>
     Public Sub GetWebData_FetchesTheAddressFromThisHost()
         Assert.Equal("210012", ReportServiceHost.Post("prs_getwebdata", ReportServiceHost.PageUrl("PeachReportService.aspx") & "?f=prs_generatepassword", "abcdef", "false"))
+    End Sub
+
+    <Fact>
+    Public Sub GetWebData_AskedByQueryString_FetchesTheAddress()
+        Using c As New Net.WebClient
+            Assert.Equal("210012", c.DownloadString(ReportServiceHost.PageUrl("PeachReportService.aspx") & "?f=prs_getwebdata&p0=" &
+                Uri.EscapeDataString(ReportServiceHost.PageUrl("PeachReportService.aspx") & "?f=prs_generatepassword") & "&p1=abcdef&p2=false"))
+        End Using
     End Sub
 
     <Fact>
@@ -252,6 +265,43 @@ Public Class ReportServiceTests
     End Sub
 
     <Fact>
+    Public Sub XLReport_BranchTransfersReport_ListsTheTransfersOfTheRange()
+        Dim dir As String = ReportServiceHost.NewStore("UPDATE Info SET Name = 'Local Store', Pbsdate = #15/Mar/2024#")
+        ReportServiceHost.Exec(dir & "/pbo.mdb", "INSERT INTO Stktrans (ID, Part, [Desc], Supp, FromArea, ToArea, DueDate, Status) VALUES ('BT200', 'P1', 'Widget', 3, 'A1', 'B2', #11/Mar/2024#, 'F')")
+        WebHost.EnsureStarted()
+        Using c As New Net.WebClient
+            Dim bytes As Byte() = c.DownloadData(ReportServiceHost.PageUrl("XLReport.aspx?q=" & ReportServiceHost.Alpha("MOBILEREPORT~5~01/03/2024~31/03/2024~~false~" & WebHost.Address & "~" & dir & "~false")))
+            Dim ws = GemBox.Spreadsheet.ExcelFile.Load(New IO.MemoryStream(bytes), GemBox.Spreadsheet.LoadOptions.XlsxDefault).Worksheets.Item(0)
+            Assert.Contains("Widget", From r In Enumerable.Range(0, 20) From k In Enumerable.Range(0, 10) Select CStr(ws.Cells(r, k).Value & ""))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub XLReport_CustomerReconciliation_GivesTheVarianceOfACustomerWithoutCashSales()
+        Dim dir As String = ReportServiceHost.NewStore("UPDATE Info SET Name = 'Local Store', Pbsdate = #15/Mar/2024#",
+            "INSERT INTO Customer (CustCode, Name, Total) VALUES ('C1', 'Cash One', 150)")
+        WebHost.EnsureStarted()
+        Dim sql As String = "select custcode as customercustcode, total as customertotal, null as formula_customeropenbal, null as formula_priorfwd, null as formula_invgenmtd," &
+            " null as formula_recgenmtd, null as formula_cashsalemtd, null as formula_fwddated, null as formula_variance from customer"
+        Using c As New Net.WebClient
+            Dim bytes As Byte() = c.DownloadData(ReportServiceHost.PageUrl("XLReport.aspx?q=" & ReportServiceHost.Alpha("false~Customer Reconciliation~" & sql & "~" & dir & "~2~~~false~false~~false~false~false~false~false~~~")))
+            Dim ws = GemBox.Spreadsheet.ExcelFile.Load(New IO.MemoryStream(bytes), GemBox.Spreadsheet.LoadOptions.XlsxDefault).Worksheets.Item(0)
+            Assert.Contains("-150", From r In Enumerable.Range(0, 20) From k In Enumerable.Range(0, 10) Select CStr(ws.Cells(r, k).Value & ""))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub XLReport_BulkEmailReport_AfterAWrongPin_TheRightPinStillGetsTheSnapshot()
+        ReportServiceHost.Snapshot(Convert.ToBase64String(Text.Encoding.ASCII.GetBytes("x~_Part~_Descr~|x~_P1~_Widget")))
+        Using c As New Net.WebClient
+            Dim q As String = "STRING_OUTPUT~Bulk Email~1~" & Store & "~x~false~@LocalStore@"
+            Assert.Equal("!Validation Pin failed", c.DownloadString(ReportServiceHost.PageUrl("XLReport.aspx?q=" & ReportServiceHost.Alpha(q & "9999"))))
+            Dim ws = GemBox.Spreadsheet.ExcelFile.Load(New IO.MemoryStream(c.DownloadData(ReportServiceHost.PageUrl("XLReport.aspx?q=" & ReportServiceHost.Alpha(q & "1234")))), GemBox.Spreadsheet.LoadOptions.XlsxDefault).Worksheets.Item(0)
+            Assert.Contains("Widget", From r In Enumerable.Range(0, 20) From k In Enumerable.Range(0, 10) Select CStr(ws.Cells(r, k).Value & ""))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub TillSummariesAndCashDrawer_RenderTheTillsSnapshotAsPdf()
         ReportServiceHost.Snapshot("info_ReportTxt|x_Trading day?!stats_sales_gp|x_1500_300!graph_dtemth_dteyr_value|x_3_2024_1500")
         Assert.Contains("(Trading day)", Text.Encoding.GetEncoding(1252).GetString(ReportServiceHost.PostBytes("prs_printtradingsummary", "", "Sales by month", "t_trdsum.rdl")))
@@ -262,6 +312,12 @@ Public Class ReportServiceTests
         ReportServiceHost.Snapshot("stats_till_float|x_1_200")
         Assert.Contains("(1 | 200)", Text.Encoding.GetEncoding(1252).GetString(ReportServiceHost.PostBytes("prs_opencashdrawer", "", "cashdrawer.rdl")))
         Assert.Equal("!!Cannot find all information to generate report...", ReportServiceHost.Post("prs_opencashdrawer", "", "cashdrawer.rdl"))
+    End Sub
+
+    <Fact>
+    Public Sub DocketSummary_PaymentListEndingInASeparator_ListsItsPayments()
+        ReportServiceHost.Snapshot("stats_docket_pmtArray|x_7_E;Eftpos;70@")
+        Assert.Contains("E | Eftpos | 70", Text.Encoding.GetEncoding(1252).GetString(ReportServiceHost.PostBytes("prs_printdktsummary", "", "dktsum.rdl")))
     End Sub
 
     <Fact>

@@ -26,6 +26,28 @@ Namespace VeldaLorTests
             Assert.DoesNotContain("Invoice 990", journals)
         End Sub
 
+        ' A shipment journal (CI) on the import clearing account, purchase journals included: its clearing row is exported once,
+        ' beside its reversal on the replacement account.
+        <Fact>
+        Public Sub MyobJournalsExportTheImportClearingRowOnce()
+            Dim store As String = ReportServiceHost.NewStore(
+                "update GLInfo set ImportClearingCtrl = '2-1500'",
+                "insert into UserList (username, field, [Value]) values ('GLMYOB_Settings', 'GLMYOB_Options', '01/03/2026_31/03/2026_False_False_True_9-9999_False_1-1300_5-1000__False_False_False_False_2-1600_False_False_False_True')",
+                "insert into GLTrn (ID, DueDate, Reference, GLCode, Debit, Credit, TrnType) values ('CI7', #06/Mar/2026#, 'Shipment 7', '1-1300', 110, 0, 'CI')",
+                "insert into GLTrn (ID, DueDate, Reference, GLCode, Debit, Credit, TrnType) values ('CI7', #06/Mar/2026#, 'Shipment 7', '2-1500', 0, 110, 'CI')")
+            Dim folder As String = Path.Combine(Path.GetTempPath(), "myob-" & Guid.NewGuid.ToString("N"))
+            Directory.CreateDirectory(folder)
+            Using host As New Form, screen As New GLMYOB("glexport~myob~" & store & "~")
+                host.Controls.Add(screen)
+                host.Show()
+                screen.txtExportFolder.Text = folder
+                screen.btnExportTrans.PerformClick()
+            End Using
+            Dim journals() As String = File.ReadAllLines(folder & "/Jrnls.txt")
+            Assert.Single(journals, Function(l) l.Contains(vbTab & "2-1500" & vbTab))
+            Assert.Single(journals, Function(l) l.Contains(vbTab & "2-1600" & vbTab))
+        End Sub
+
         ' The export folder of a screen's run for March 2026 (as GLExport places it), its GL codes typed in and the named boxes ticked;
         ' message boxes answered.
         Private Shared Function Exported(screen As UserControl, ParamArray ticks() As String) As String
@@ -61,6 +83,19 @@ Namespace VeldaLorTests
             Dim journals As String = File.ReadAllText(Exported(New GLQuickBooks("glexport~quickbooks~" & Postings() & "~")) & "Jrnls.iif")
             Assert.Contains("Invoice 1001", journals)
             Assert.DoesNotContain("Invoice 990", journals)
+        End Sub
+
+        ' A journal whose credits pass its debits by 2 cents: the rounding line debits the 2 cents to the rounding account.
+        <Fact>
+        Public Sub QuickBooksOnlineRoundingLineDebitsTheShortfall()
+            Dim store As String = ReportServiceHost.NewStore(
+                "insert into GLedger (GLCode, Name) values ('4-1000', 'Sales')", "insert into GLedger (GLCode, Name) values ('1-1200', 'Debtors')",
+                "insert into GLedger (GLCode, Name) values ('9-9999', 'Rounding')",
+                "insert into GLTrn (ID, DueDate, Reference, GLCode, Debit, Credit, TrnType) values ('IE1001', #05/Mar/2026#, 'Invoice 1001', '4-1000', 0, 100, 'IE')",
+                "insert into GLTrn (ID, DueDate, Reference, GLCode, Debit, Credit, TrnType) values ('IE1001', #05/Mar/2026#, 'Invoice 1001', '1-1200', 99.98, 0, 'IE')")
+            Dim lines() As String = File.ReadAllLines(Exported(New GLQuickBooks("glexport~quickbooks~" & store & "~"), "radVCloud") & "Jrnls.csv")
+            ' AccountName, Debits, Credits
+            Assert.Equal({"Rounding", "0.02", ""}, lines.Single(Function(l) l.Contains("## Rounding Jrnl")).Split(","c).Skip(4).Take(3))
         End Sub
 
         <Fact>
@@ -116,6 +151,19 @@ Namespace VeldaLorTests
             Assert.DoesNotContain("INV-F2", purchases)
             Assert.Contains("INV-S3", sales)
             Assert.DoesNotContain("INV-S4", sales)
+        End Sub
+
+        ' A supplier name with a comma stays in its column, and the amount in the amount column.
+        <Fact>
+        Public Sub XeroPurchaseFileKeepsACommaInTheSupplierName()
+            Dim store As String = Trading()
+            ReportServiceHost.Exec(store & "/pbo.mdb", "update Pbstrans set Name = 'Acme Parts, Pty' where ID = 'GI1'")
+            Using csv As New FileIO.TextFieldParser(Exported(New GLXero("glexport~xero~" & store & "~"), "chkExportGIServices") & "Purchases.csv")
+                csv.SetDelimiters(",")
+                Dim header() As String = csv.ReadFields(), row() As String = csv.ReadFields()
+                Assert.Equal("Acme Parts, Pty", row(Array.IndexOf(header, "*ContactName")))
+                Assert.Equal("100", row(Array.IndexOf(header, "*UnitAmount")))
+            End Using
         End Sub
 
         <Fact>
