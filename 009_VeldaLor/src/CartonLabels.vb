@@ -224,15 +224,7 @@ Public Class CartonLabels
                         ' Any query that mentions pbstrans is limited to this transaction, with
                         ' single quotes doubled.
                         If InStr(SQL2Exec, "pbstrans", CompareMethod.Text) > 0 Then
-                            Dim sqlTail As String = ""
-                            Dim cut As Integer = InStr(SQL2Exec, " group by ", CompareMethod.Text)
-                            If cut = 0 Then cut = InStr(SQL2Exec, " order by ", CompareMethod.Text)
-                            If cut > 0 Then
-                                sqlTail = Mid(SQL2Exec, cut)
-                                SQL2Exec = Mid(SQL2Exec, 1, cut - 1)
-                            End If
-                            Dim w As Integer = InStr(SQL2Exec, " where ", CompareMethod.Text)
-                            If w > 0 Then SQL2Exec = Mid(SQL2Exec, 1, w + 6) & "(" & Mid(SQL2Exec, w + 7) & ")"
+                            Dim sqlTail As String = cutSqlTail(SQL2Exec)
                             SQL2Exec = SQL2Exec & tmpWhreClause & " pbstrans.id = '" & Replace(TransID & "", "'", "''") & "'" & sqlTail
                         End If
                         Dim UI_SQL As String = SQL2Exec

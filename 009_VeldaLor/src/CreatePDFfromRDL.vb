@@ -205,14 +205,7 @@ Public Class CreatePDFfromRDL
 
                         '\\\\\\\\ Add where based on table name and transaction type \\\\\\\\\\\\
                         If InStr(sql, "pbstrans", CompareMethod.Text) > 0 Then
-                            ' The filter goes before any GROUP BY or ORDER BY, and a WHERE already
-                            ' there is bracketed so that an OR in it cannot bypass the filter.
-                            Dim sqlTail As String = ""
-                            Dim cut As Integer = InStr(sql, " group by ", CompareMethod.Text)
-                            If cut = 0 Then cut = InStr(sql, " order by ", CompareMethod.Text)
-                            If cut > 0 Then sqlTail = Mid(sql, cut) : sql = Mid(sql, 1, cut - 1)
-                            Dim w As Integer = InStr(sql, " where ", CompareMethod.Text)
-                            If w > 0 Then sql = Mid(sql, 1, w + 6) & "(" & Mid(sql, w + 7) & ")"
+                            Dim sqlTail As String = cutSqlTail(sql)
                             '\\ If creating a print file \\\\\
                             If transType = "SR" Then
                                 ' SR transactions are stored under the SP id, so "SR123" is read

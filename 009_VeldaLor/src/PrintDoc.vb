@@ -170,14 +170,7 @@ Public Class PrintDoc
                         ' Matches "pbstrans" anywhere in the query, joins included, not just the
                         ' table after "from".
                         If InStr(cmd, "pbstrans", CompareMethod.Text) > 0 Then
-                            ' The filter goes before any GROUP BY or ORDER BY, and a WHERE already
-                            ' there is bracketed so that an OR in it cannot bypass the filter.
-                            Dim sqlTail As String = ""
-                            Dim cut As Integer = InStr(cmd, " group by ", CompareMethod.Text)
-                            If cut = 0 Then cut = InStr(cmd, " order by ", CompareMethod.Text)
-                            If cut > 0 Then sqlTail = Mid(cmd, cut) : cmd = Mid(cmd, 1, cut - 1)
-                            Dim w As Integer = InStr(cmd, " where ", CompareMethod.Text)
-                            If w > 0 Then cmd = Mid(cmd, 1, w + 6) & "(" & Mid(cmd, w + 7) & ")"
+                            Dim sqlTail As String = cutSqlTail(cmd)
                             If st_desc = "SR" Then
                                 ' SR transactions filter by batch number: "SR123" gives 123. Val
                                 ' gives 0 when no number remains.

@@ -254,14 +254,7 @@ Public Class SilentPrinting
                         ' query, not on TableName. A query that only joins pbstrans still gets the
                         ' pbstrans id filter. pbstrans is checked first.
                         If InStr(Command1, "pbstrans", vbTextCompare) > 0 Then
-                            ' The filter goes before any GROUP BY or ORDER BY, and a WHERE already
-                            ' there is bracketed so that an OR in it cannot bypass the filter.
-                            Dim sqlTail As String = ""
-                            Dim cut As Integer = InStr(Command1, " group by ", vbTextCompare)
-                            If cut = 0 Then cut = InStr(Command1, " order by ", vbTextCompare)
-                            If cut > 0 Then sqlTail = Mid(Command1, cut) : Command1 = Mid(Command1, 1, cut - 1)
-                            Dim w As Integer = InStr(Command1, " where ", vbTextCompare)
-                            If w > 0 Then Command1 = Mid(Command1, 1, w + 6) & "(" & Mid(Command1, w + 7) & ")"
+                            Dim sqlTail As String = cutSqlTail(Command1)
                             If TType = "SR" Then
                                 ' SR headers are looked up under the matching SP id; "SR123"
                                 ' becomes "SP123".

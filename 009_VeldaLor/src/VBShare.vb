@@ -5,6 +5,21 @@ Imports FentaZa.GlobalStuff
 Module VBShare
 
     ''' <summary>
+    ''' Readies a layout query for an added pbstrans filter: cuts off its GROUP BY or ORDER BY
+    ''' (returned, to be put back after the filter) and brackets a WHERE already there, so that
+    ''' an OR in it cannot bypass the filter.
+    ''' </summary>
+    Friend Function cutSqlTail(ByRef sql As String) As String
+        Dim sqlTail As String = ""
+        Dim cut As Integer = InStr(sql, " group by ", CompareMethod.Text)
+        If cut = 0 Then cut = InStr(sql, " order by ", CompareMethod.Text)
+        If cut > 0 Then sqlTail = Mid(sql, cut) : sql = Mid(sql, 1, cut - 1)
+        Dim w As Integer = InStr(sql, " where ", CompareMethod.Text)
+        If w > 0 Then sql = Mid(sql, 1, w + 6) & "(" & Mid(sql, w + 7) & ")"
+        Return sqlTail
+    End Function
+
+    ''' <summary>
     ''' Returns "Success", or a message starting with "!" when the archive is missing or any step
     ''' throws. Files already written stay on disk after a failure.
     ''' </summary>
