@@ -308,7 +308,7 @@ Partial Friend Class RennezaData
         End Try
     End Function
 
-    Private Sub CloseQuietly(ByVal ParamArray objs() As Object)
+    Friend Shared Sub CloseQuietly(ByVal ParamArray objs() As Object)
         For Each o As Object In objs
             Try
                 If o IsNot Nothing Then o.Close()

@@ -733,7 +733,7 @@ Partial Friend Class RennezaData12
          If errstr = -1 Then DBEngine.Rollback()
          ReturnStr = "!" & ex.Message
       Finally
-         CloseQuietly(CustPriceRS, PBSInfoRS, InfoRS, BusinfoRS, CustomerRS, ProductRS, PBSTransRS, StkTransRS, CustGrphRS, ProdGrphRS, ProdCsgnRS, COInvRS, StkTrans2RS, PBSDB, PBODB)
+         RennezaData.CloseQuietly(CustPriceRS, PBSInfoRS, InfoRS, BusinfoRS, CustomerRS, ProductRS, PBSTransRS, StkTransRS, CustGrphRS, ProdGrphRS, ProdCsgnRS, COInvRS, StkTrans2RS, PBSDB, PBODB)
       End Try
 
       Return ReturnStr

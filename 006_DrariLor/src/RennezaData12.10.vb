@@ -133,7 +133,7 @@ Partial Friend Class RennezaData12
         Catch ex As Exception
             LogError(Me.GetType().Name + " : " + System.Reflection.MethodBase.GetCurrentMethod().Name, _
                             ex.Message)
-            CloseQuietly(myRecords, myPBOdatabase, dbs)
+            RennezaData.CloseQuietly(myRecords, myPBOdatabase, dbs)
             ErrMsg = ex.Message
             SDataSet.DataSetName = "!" + Mid(ErrMsg, 1, 100)
             Return SDataSet
@@ -298,7 +298,7 @@ Partial Friend Class RennezaData12
             If isTransactStarted = True Then
                 dbe.Rollback()
             End If
-            CloseQuietly(rsBusInfo, rsInfo, rsPartList, dbs, myPBOdatabase)
+            RennezaData.CloseQuietly(rsBusInfo, rsInfo, rsPartList, dbs, myPBOdatabase)
             UpdatePartList = "!" + ex.Message
         End Try
 
@@ -398,14 +398,6 @@ Partial Friend Class RennezaData12
         Seconds = Now.TimeOfDay.TotalSeconds
         While Seconds = Now.TimeOfDay.TotalSeconds
         End While
-    End Sub
-    Private Sub CloseQuietly(ByVal ParamArray objs() As Object)
-        For Each o As Object In objs
-            Try
-                If o IsNot Nothing Then o.Close()
-            Catch
-            End Try
-        Next
     End Sub
     Private Sub wait(ByVal seconds As Integer)
         Dim i As Integer

@@ -250,7 +250,7 @@ Friend Partial Class RennezaData12
         Catch exc As Exception
             LogError(Me.GetType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod.Name, exc.Message)
             'closing the database also closes any recordsets still open on it
-            CloseQuietly(Xlator)
+            RennezaData.CloseQuietly(Xlator)
             Dim ErrorMessage As String = exc.Message
             ServerMessageDS.DataSetName = "!" & exc.Message
             GetProductPriceDS = ServerMessageDS

@@ -235,7 +235,7 @@ Partial Friend Class RennezaData12
       dbs.Close()
       CreateOrder = "Success"
     Catch ex As Exception
-      CloseQuietly(rs, dbsProduct, dbs)
+      RennezaData.CloseQuietly(rs, dbsProduct, dbs)
       Dim fs As New FileStream(AppDomain.CurrentDomain.BaseDirectory & "RennezaError.txt", FileMode.Append, FileAccess.Write, FileShare.ReadWrite)
       Dim sw As New StreamWriter(fs)
       sw.WriteLine(ex.Message)
