@@ -142,6 +142,7 @@ Partial Public Class OptimiseDatabase
                     Else
                         updateSql = updateSql.Replace("&", "^")
                         updateSql = updateSql.Replace("<", "`")
+                        param = "f=updatesql&sql=" & updateSql & "&lcn=" & newDBPath & "&db=" & dbname & "&serverip=&ownerlock=true"
                         dxResult = Await getAsyncDXData(param, _uploadURL)
                     End If
 
@@ -205,6 +206,7 @@ Partial Public Class OptimiseDatabase
                     Else
                         updateSql = updateSql.Replace("&", "^")
                         updateSql = updateSql.Replace("<", "`")
+                        param = "f=updatesql&sql=" & updateSql & "&lcn=" & newDBPath & "&db=" & dbname & "&serverip=&ownerlock=true"
                         dxResult = Await getAsyncDXData(param, _uploadURL)
                     End If
 
@@ -255,6 +257,7 @@ Partial Public Class OptimiseDatabase
                     Else
                         updateSql = updateSql.Replace("&", "^")
                         updateSql = updateSql.Replace("<", "`")
+                        param = "f=updatesql&sql=" & updateSql & "&lcn=" & newDBPath & "&db=" & dbname & "&serverip=&ownerlock=true"
                         dxResult = Await getAsyncDXData(param, _uploadURL)
                     End If
 
@@ -300,6 +303,7 @@ Partial Public Class OptimiseDatabase
                     Else
                         updateSql = updateSql.Replace("&", "^")
                         updateSql = updateSql.Replace("<", "`")
+                        param = "f=updatesql&sql=" & updateSql & "&lcn=" & newDBPath & "&db=" & dbname & "&serverip=&ownerlock=true"
                         dxResult = Await getAsyncDXData(param, _uploadURL)
                     End If
 
@@ -344,6 +348,7 @@ Partial Public Class OptimiseDatabase
                     Else
                         updateSql = updateSql.Replace("&", "^")
                         updateSql = updateSql.Replace("<", "`")
+                        param = "f=updatesql&sql=" & updateSql & "&lcn=" & newDBPath & "&db=" & dbname & "&serverip=&ownerlock=true"
                         dxResult = Await getAsyncDXData(param, _uploadURL)
                     End If
 
@@ -389,6 +394,7 @@ Partial Public Class OptimiseDatabase
                     Else
                         updateSql = updateSql.Replace("&", "^")
                         updateSql = updateSql.Replace("<", "`")
+                        param = "f=updatesql&sql=" & updateSql & "&lcn=" & newDBPath & "&db=" & dbname & "&serverip=&ownerlock=true"
                         dxResult = Await getAsyncDXData(param, _uploadURL)
                     End If
                     If Mid(dxResult, 1, 1) = "!" Then
@@ -418,6 +424,7 @@ Partial Public Class OptimiseDatabase
             Else
                 updateSql = updateSql.Replace("&", "^")
                 updateSql = updateSql.Replace("<", "`")
+                param = "f=updatesql&sql=" & updateSql & "&lcn=" & newDBPath & "&db=" & dbname & "&serverip=&ownerlock=true"
                 dxResult = Await getAsyncDXData(param, _uploadURL)
             End If
             If Mid(dxResult, 1, 1) = "!" Then
@@ -440,6 +447,7 @@ Partial Public Class OptimiseDatabase
             Else
                 updateSql = updateSql.Replace("&", "^")
                 updateSql = updateSql.Replace("<", "`")
+                param = "f=updatesql&sql=" & updateSql & "&lcn=" & newDBPath & "&db=" & dbname & "&serverip=&ownerlock=true"
                 dxResult = Await getAsyncDXData(param, _uploadURL)
             End If
 
@@ -463,6 +471,7 @@ Partial Public Class OptimiseDatabase
             Else
                 updateSql = updateSql.Replace("&", "^")
                 updateSql = updateSql.Replace("<", "`")
+                param = "f=updatesql&sql=" & updateSql & "&lcn=" & newDBPath & "&db=" & dbname & "&serverip=&ownerlock=true"
                 dxResult = Await getAsyncDXData(param, _uploadURL)
             End If
 
@@ -486,6 +495,7 @@ Partial Public Class OptimiseDatabase
             Else
                 updateSql = updateSql.Replace("&", "^")
                 updateSql = updateSql.Replace("<", "`")
+                param = "f=updatesql&sql=" & updateSql & "&lcn=" & newDBPath & "&db=" & dbname & "&serverip=&ownerlock=true"
                 dxResult = Await getAsyncDXData(param, _uploadURL)
             End If
 
