@@ -35,7 +35,7 @@ Public Class OptimiseDatabase
 	Public Async Function PostDataAsync(ByVal param As String, ByVal url As String) As Task(Of String)
 		Dim reply As String
 		Dim data As Byte()
-		Dim client As WTWebClient
+		Dim client As WTWebClient = Nothing
 		Dim result As Byte()
 		Try
 			client = New WTWebClient()
@@ -49,6 +49,8 @@ Public Class OptimiseDatabase
 		Catch ex As Exception
 			reply = "!" & ex.Message
 			Return reply
+		Finally
+			If client IsNot Nothing Then client.Dispose()
 		End Try
 	End Function
 
@@ -58,7 +60,7 @@ Public Class OptimiseDatabase
 	''' </summary>
 	Public Async Function PostBytesAsync(ByVal param As String, ByVal url As String) As Task(Of Byte())
 		Dim data As Byte()
-		Dim client As WTWebClient
+		Dim client As WTWebClient = Nothing
 		Dim result As Byte()
 		Try
 			client = New WTWebClient()
@@ -71,6 +73,8 @@ Public Class OptimiseDatabase
 		Catch ex As Exception
 			result = Encoding.ASCII.GetBytes("!" & ex.Message)
 			Return result
+		Finally
+			If client IsNot Nothing Then client.Dispose()
 		End Try
 	End Function
 
