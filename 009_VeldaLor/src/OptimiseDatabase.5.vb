@@ -27,12 +27,19 @@ Partial Public Class OptimiseDatabase
                 strReply = Await getAsyncDXData(param, _uploadURL)
             End If
 
+            If Mid(strReply, 1, 1) = "!" Then
+                Throw New System.Exception(strReply)
+            End If
             strSQL = "create index part on SupPart(part) Use Primary"
             param = "f=updatesql&strsql=" & strSQL & "&lcn=" & lcn & "&db=" & db
             If Me.localServer Then
                 strReply = GetSTAFunction(param)
             Else
                 strReply = Await getAsyncDXData(param, _uploadURL)
+            End If
+
+            If Mid(strReply, 1, 1) = "!" Then
+                Throw New System.Exception(strReply)
             End If
 
             'Product on uId
@@ -44,6 +51,10 @@ Partial Public Class OptimiseDatabase
                 strReply = Await getAsyncDXData(param, _uploadURL)
             End If
 
+            If Mid(strReply, 1, 1) = "!" Then
+                Throw New System.Exception(strReply)
+            End If
+
             'Create index on uid 
             strSQL = "create index uid on product(uId) Use Primary"
             param = "f=updatesql&strsql=" & strSQL & "&lcn=" & lcn & "&db=" & db
@@ -51,6 +62,9 @@ Partial Public Class OptimiseDatabase
                 strReply = GetSTAFunction(param)
             Else
                 strReply = Await getAsyncDXData(param, _uploadURL)
+            End If
+            If Mid(strReply, 1, 1) = "!" Then
+                Throw New System.Exception(strReply)
             End If
         Catch ex As Exception
             Return "!" & ex.Message
