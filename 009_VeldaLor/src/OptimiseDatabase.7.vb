@@ -213,7 +213,7 @@ Partial Public Class OptimiseDatabase
 
                 insertSQL = ""
                 insertSQL = insertSQL & "Insert Into Pbstrans IN '" & optimiseFolder & "\" & targetDB & "' SELECT "
-                insertSQL &= "UID,ID,TrnType,CustCode,BillTo,Date,DueDate,OrderNo,InvNo,Reference,PackSlip,TaxNumber,Area,BatchNo,"
+                insertSQL &= "UID,ID,TrnType,CustCode,BillTo,Date,DueDate,OrderNo,InvNo,Reference,PackSlip,TaxNumber,Area,ToArea,BatchNo,"
                 insertSQL &= "Name,Address1,Address2,Address3,DelNme,DelAd1,DelAd2,DelAd3,"
                 insertSQL &= "SubTotal,Freight,Labour,SalesTax,GST,Total,Paid,UnPaid,Parts,TaxF,TaxG,TAXH,COGS,NSCOGS,Profit,RetailTax,"
                 insertSQL &= "LastPdAmt,LastPaid,ChequeNo,PmtMethod,Tendered,Change,PayDays,PayDate,Terms,Received,"
@@ -230,7 +230,7 @@ Partial Public Class OptimiseDatabase
                 insertSQL &= "FROM [pbstrans] "
                 ' The explicit Null test is needed because comparing a Null EnteredFrom with <> is
                 ' never true, so those rows would otherwise be skipped.
-                whereSQL = "Where ID Like 'IE*' and ((EnteredFrom<>'IE' and EnteredFrom<>'POS') or EnteredFrom is Null) "
+                whereSQL = "Where (ID Like 'IE*' or ID Like 'CG*' or ID Like 'CT*') and ((EnteredFrom<>'IE' and EnteredFrom<>'POS') or EnteredFrom is Null) "
                 dateSQL = "Select Pbstrans.duedate FROM [Pbstrans] "
                 dateSQL &= whereSQL
                 If _FileHistoryDate > "" Then
