@@ -290,6 +290,7 @@ Partial Public Class OptimiseDatabase
                         selectSQL = "Insert Into Stktrans IN '" & _path & "\" & database & "'  SELECT  UID," & Mid(propXX, 5, Len(propXX) - 4) & " FROM [Stktrans] "
                         selectSQL &= " where Stktrans.duedate < #" & _FileHistoryDate & "#"
                         selectSQL &= " and (ID like 'CO*' or ID like 'SO*' or ID like 'QT*' or ID like 'BO*') "
+                        selectSQL &= " and (Stktrans.FileStatus<>'U' Or isnull(Stktrans.FileStatus)) "
 
                         RaiseEvent OptimiseDBEvent(database & " : Stktrans UnPaid History")
                         docSql = "f=updatesql&sql=" & selectSQL & "&lcn=" & _path & "&db=" & Db & "&serverip=&ownerLock=true"
