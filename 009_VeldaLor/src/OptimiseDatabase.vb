@@ -288,10 +288,11 @@ Public Class OptimiseDatabase
 
         '   Copy CSV file for Customers and Prodlocn
         status = Await BuildDatabaseTables()
-        ' A table failure only raises the event. The server flags are still reset and the leftover
-        ' files are still deleted below.
+        ' A table failure exits before the flags are reset, so the same work is requested again
+        ' on the next run.
         If status = "Failed" Then
             RaiseEvent OptimiseDBEvent(status)
+            Exit Sub
 
         Else
 
@@ -449,7 +450,8 @@ Public Class OptimiseDatabase
             ' Copies the Comp94 date into both customer tables only when it differs from DtBal3.
             If pdate <> [cdate] Then
                 SQL = "Update Userlist Set CrBalanceDate = #" & pdate & "#"
-                crdate = CheckNull.CheckDate(.executeScalar(SQL))
+                result = .executeNonQuery(SQL)
+                crdate = pdate
 
                 SQL = "Update UserOpt Set DtBal3 = #" & crdate & "#"
                 result = .executeNonQuery(SQL)
