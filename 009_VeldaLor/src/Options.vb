@@ -174,6 +174,7 @@ Public Class Options
                 sw.WriteLine(dgPrinters.Rows(i).Cells(0).Value & "|" & dgPrinters.Rows(i).Cells(1).Value & "|" & dgPrinters.Rows(i).Cells(2).Value)
             Next
         Catch ex As Exception
+            fs.Close()
             Return False
         End Try
         sw.Close()
@@ -300,8 +301,9 @@ Public Class Options
         Dim cloudServerUrl = "http://www.updates.example/v12setup/download_address.txt"
         Try
             Using client As New System.Net.WebClient()
-                Dim reader As New StreamReader(client.OpenRead(cloudServerUrl))
-                cloudServerFile = reader.ReadToEnd
+                Using reader As New StreamReader(client.OpenRead(cloudServerUrl))
+                    cloudServerFile = reader.ReadToEnd
+                End Using
             End Using
         Catch ex As Exception
             MsgBox("Error(ex1): " & ex.Message)
@@ -360,6 +362,7 @@ Public Class Options
         End If
     End Sub
     Public Sub webClient_Cancel()
+        cancelDownload = True
         Me.Cursor = Cursors.Default
         prgStatus.Value = 0
         prgStatus.Visible = False
@@ -367,6 +370,7 @@ Public Class Options
         Application.DoEvents()
     End Sub
     Public Sub webClient_DownloadFileCompleted(sender As Object, e As System.ComponentModel.AsyncCompletedEventArgs)
+        CType(sender, System.Net.WebClient).Dispose()
         Me.Cursor = Cursors.Default
         prgStatus.Value = 0
         prgStatus.Visible = False
@@ -379,6 +383,10 @@ Public Class Options
         If Not IsNothing(e.Error) And Not startedCloudServerDownload Then
             startedCloudServerDownload = True
             downloadFileFromWebServer(cloudServerFile)
+            Exit Sub
+        End If
+        If Not IsNothing(e.Error) Then
+            MsgBox("Error(ex4): " & e.Error.Message, MsgBoxStyle.Exclamation)
             Exit Sub
         End If
 
@@ -414,6 +422,7 @@ Public Class Options
                                         End If
                                         System.IO.File.Move(fList(i), tfile)
                                     Catch ex As Exception
+                                        MsgBox("Error moving file: " & fList(i) & ". " & ex.Message, MsgBoxStyle.Exclamation)
                                     End Try
                                 Next
                                 Directory.Delete(updateFolder)
@@ -421,7 +430,7 @@ Public Class Options
                             MsgBox("Completed ... You need to restart V12 for chages to take affect.", MsgBoxStyle.Information)
                             Exit Sub
                         Catch ex As Exception
-
+                            MsgBox("Error applying update: " & ex.Message, MsgBoxStyle.Exclamation)
                         End Try
 
                     End If
@@ -469,7 +478,8 @@ Public Class Options
                     sw.Close()
                 End Using
             Catch ex As Exception
-
+                togglePrintingCheckBox()
+                MsgBox("Error saving setting: " & ex.Message, MsgBoxStyle.Exclamation)
             End Try
         End If
     End Sub
