@@ -470,6 +470,7 @@ Partial Public Class PBSImport
             currCheckIndexes.Add("UPDATE")
             currCheckIndexes.Add("CELLSTYLE")
             currCheckIndexes.Add("LASTMODIFIED")
+            currCheckIndexes.Add("DATEUPDATED")
 
             blnHeader = False
             If cboType.SelectedItem = "A1 Promotional Catalogue" Then blnHeader = True
@@ -554,7 +555,7 @@ Partial Public Class PBSImport
                             ElseIf currDataType = "Boolean" Then
 
                                 ' Flags are compared by truth value, not by text.
-                                If xTrue(CStr(dt.Rows(lngRow)(skipWord))) = xTrue(CStr(dsRtn.Tables(currTable).Rows(lngRow)(skipWord))) Then Continue For
+                                If xTrue(CStr(dt.Rows(lngRow)(skipWord))) = xTrue(dsRtn.Tables(currTable).Rows(lngRow)(skipWord) & "") Then Continue For
                                 If currUpdateFields = "" Then currUpdateFields = dt.Rows(lngRow)("UID") & "," & currIndex1
                                 currUpdateFields = currUpdateFields & "," & skipWord
 
