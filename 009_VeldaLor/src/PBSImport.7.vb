@@ -21,8 +21,9 @@ Partial Public Class PBSImport
             End If
 
             Dim psi As New System.Diagnostics.ProcessStartInfo With {.FileName = helpLink, .UseShellExecute = True}
-            Dim bb = New System.Diagnostics.Process()
+            Dim bb As System.Diagnostics.Process
             bb = System.Diagnostics.Process.Start(psi)
+            If bb IsNot Nothing Then bb.Dispose()
         End If
     End Sub
 
@@ -106,7 +107,7 @@ Partial Public Class PBSImport
                 tgList.Clear()
                 If colType1 = 8 Or colType1 = 10 Or colType1 = 12 Then
                     For Each currder As String In sought
-                        tgList.Add(c.ColumnName & " like '*" & escapeLikeValue(currder) & "*'") 'leading AND trailing %'s - and add to targetList1...
+                        tgList.Add("[" & c.ColumnName.Replace("\", "\\").Replace("]", "\]") & "] like '*" & escapeLikeValue(currder) & "*'") 'leading AND trailing %'s - and add to targetList1...
                     Next
                     filters.Add("(" & String.Join(" and ", tgList) & ")") 'add targetlist as one call to the filters list...
                 End If
@@ -115,7 +116,7 @@ Partial Public Class PBSImport
                     ' Numeric columns are skipped when fnVal of the whole search text is 0.
                     If NetObj.fnVal(currStr) = 0 Then Continue For
                     For Each currder As String In sought
-                        tgList.Add(c.ColumnName & " like '*" & NetObj.fnVal(currder) & "*'") 'leading AND trailing %'s - and add to targetList1...
+                        tgList.Add("[" & c.ColumnName.Replace("\", "\\").Replace("]", "\]") & "] like '*" & NetObj.fnVal(currder) & "*'") 'leading AND trailing %'s - and add to targetList1...
                     Next
                     filters.Add("(" & String.Join(" and ", tgList) & ")") 'add targetlist as one call to the filters list...
                 End If
@@ -181,7 +182,7 @@ Partial Public Class PBSImport
             ' CellStyle lists the edited columns after a "NEW," prefix, and each column is added
             ' only once.
             If xTrim(dgData.Rows(e.RowIndex).Cells("CellStyle").Value) > "" Then
-                If InStr(dgData.Rows(e.RowIndex).Cells("CellStyle").Value, currCol1, CompareMethod.Text) = 0 Then
+                If InStr("," & dgData.Rows(e.RowIndex).Cells("CellStyle").Value & ",", "," & currCol1 & ",", CompareMethod.Text) = 0 Then
                     dgData.Rows(e.RowIndex).Cells("CellStyle").Value = dgData.Rows(e.RowIndex).Cells("CellStyle").Value & "," & currCol1
                 End If
             Else
@@ -196,8 +197,8 @@ Partial Public Class PBSImport
         ' Read after the edited-column update so that update is not overwritten below.
         msg = xTrim(dgData.Rows(e.RowIndex).Cells("CellStyle").Value)
 
-        ' Blank values stop here, before both the oversize flag and its removal.
-        If xTrim(dgData.Rows(e.RowIndex).Cells(currCol1).Value) = "" Then Exit Sub
+        ' Blank values stop here, before the oversize flag, unless a flag is present to remove.
+        If xTrim(dgData.Rows(e.RowIndex).Cells(currCol1).Value) = "" And InStr(msg, "!" & currCol1, CompareMethod.Text) = 0 Then Exit Sub
 
         ' Only type 10 columns with a positive size are checked. The InStr guard keeps a cell from
         ' being counted twice in totalOver.
@@ -229,8 +230,7 @@ Partial Public Class PBSImport
     End Sub
 
     Public Function isBoolean(ByVal value As Object) As Boolean
-        ' A Boolean value is returned as it is, so False gives False.
-        If TypeOf value Is Boolean Then Return value
+        If TypeOf value Is Boolean Then Return True
         value = Trim(value & "")
         If LCase(value) = "true" Or LCase(value) = "false" Then Return True
         Return False
