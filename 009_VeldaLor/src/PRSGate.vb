@@ -9,6 +9,9 @@ Module PRSGate
 
         If jsString(1) <> "xlsreport" Then    ' No need to manipulate a path
             jsString(2) = storeFolder & "\" & jsString(2)
+            If Not isInsideFolder(storeFolder, jsString(2)) Then
+                Return "!Failed to send email"
+            End If
         End If
 
         emailString = String.Join("~", jsString)
