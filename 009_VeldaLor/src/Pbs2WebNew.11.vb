@@ -113,7 +113,7 @@ Partial Public Class Pbs2WebNew
                                 myLinE = myLinE.Replace(",", " ").Replace("""", "")
                                 myLinE2 = myLinE2 & myLinE
                                 If match = (myOrderList.Count - 2) Then
-                                    myLinE2 = myLinE2 & Mid(commaArray, myOrderList(match + 1) + 1, myOrderList(myOrderList.Count - 1) - myOrderList(match))
+                                    myLinE2 = myLinE2 & Mid(commaArray, myOrderList(match + 1) + 1)
 
                                 Else
                                     ' Keep the text between this closing quote and the next
