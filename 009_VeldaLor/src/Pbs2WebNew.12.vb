@@ -103,6 +103,7 @@ Partial Public Class Pbs2WebNew
                         If Mid(CustCode, 1, 1) = "!" Then
                             MsgBox(CustCode)
                             PbstransDT.TableName = CustCode
+                            streamReader.Close()
                             Return
                         End If
 
@@ -153,14 +154,15 @@ Partial Public Class Pbs2WebNew
                         Dim postalDR_FW As DataRow = postalDT_FW.NewRow
                         postalDR_FW("Account_Number") = useCustCode
                         postalDR_FW("Company_Name") = ""
-                        postalDR_FW("Contact_Name") = UCase(Trim(SplitOrderData(8) & ""))
+                        postalDR_FW("Contact_Name") = UCase(Trim(SplitOrderData(2) & ""))
                         postalDR_FW("Address_1") = UCase(AddrLine1)                              ' Address1
                         postalDR_FW("Address_2") = UCase(AddrLine2)                              ' Address2
-                        postalDR_FW("Suburb") = ""
-                        postalDR_FW("City N/A") = ""
-                        postalDR_FW("Phone") = UCase(AddrSuburb)                                ' City
-                        postalDR_FW("Mobile") = AbvCity(AddrState)                              ' State
-                        postalDR_FW("Email_Address") = UCase(AddrPostcode)                               ' Zip
+                        postalDR_FW("Suburb") = UCase(AddrSuburb)                                ' City
+                        postalDR_FW("City N/A") = UCase(AbvCity(AddrState))                        ' State
+                        postalDR_FW("Postcode") = UCase(AddrPostcode)                               ' Zip
+                        postalDR_FW("Phone") = LCase(Trim(SplitOrderData(3) & ""))         ' Phone
+                        postalDR_FW("Mobile") = ""
+                        postalDR_FW("Email_Address") = LCase(Trim(SplitOrderData(4) & ""))            ' Email
 
                         postalDR_FW("Special_Instructions_1") = UCase(countryCode(AddrCountry_Full))                              ' Country
                         postalDR_FW("Special_Instructions_2") = ""
@@ -415,10 +417,13 @@ Partial Public Class Pbs2WebNew
         ReqList.Proxy = Nothing
         ReqList.EnableSsl = True
         ReqList.UsePassive = True
+        Dim reader As StreamReader = Nothing
+        Dim respDownload As StreamReader = Nothing
+        Dim streamWriter As StreamWriter = Nothing
 
         Try
 
-            Dim reader As StreamReader = New StreamReader(ReqList.GetResponse().GetResponseStream())
+            reader = New StreamReader(ReqList.GetResponse().GetResponseStream())
 
             ' read folder working directory
             Dim ListByCR() As String = reader.ReadToEnd().Split(vbCr)
@@ -447,14 +452,15 @@ Partial Public Class Pbs2WebNew
                     Requested.KeepAlive = True
                     Requested.Method = System.Net.WebRequestMethods.Ftp.DownloadFile
                     Requested.Proxy = Nothing
+                    Requested.EnableSsl = True
 
-                    Dim respDownload As StreamReader = New StreamReader(Requested.GetResponse.GetResponseStream)
+                    respDownload = New StreamReader(Requested.GetResponse.GetResponseStream)
 
                     Dim Orderdata As String = respDownload.ReadToEnd
                     ' now write order
 
                     Dim readFileStream As New FileStream(localOrderFile, FileMode.Create, FileAccess.ReadWrite, FileShare.ReadWrite)
-                    Dim streamWriter As New StreamWriter(readFileStream)
+                    streamWriter = New StreamWriter(readFileStream)
                     ' WriteLine adds a line break after the downloaded text.
                     streamWriter.WriteLine(Orderdata)
                     streamWriter.Close()
@@ -466,6 +472,7 @@ Partial Public Class Pbs2WebNew
                     Dim ReqDelete As FtpWebRequest = CType(FtpWebRequest.Create(ListFolder & CurrOrder), System.Net.FtpWebRequest)
                     ReqDelete.Credentials = ReqList.Credentials
                     ReqDelete.Method = System.Net.WebRequestMethods.Ftp.DeleteFile
+                    ReqDelete.EnableSsl = True
 
                     Dim respDelete As StreamReader = New StreamReader(ReqDelete.GetResponse().GetResponseStream())
 
@@ -484,6 +491,9 @@ Partial Public Class Pbs2WebNew
         Catch ex As Exception
             ' Any failure ends the whole loop. Files already handled stay saved locally and
             ' deleted from the server.
+            If streamWriter IsNot Nothing Then streamWriter.Close()
+            If respDownload IsNot Nothing Then respDownload.Close()
+            If reader IsNot Nothing Then reader.Close()
             MsgBox("!FTP Error: " & ex.Message, MsgBoxStyle.Exclamation)
             Return False
         End Try
