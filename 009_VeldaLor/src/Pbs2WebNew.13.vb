@@ -34,7 +34,7 @@ Partial Public Class Pbs2WebNew
                 fileName = System.IO.Path.GetFileName(Order)
 
                 ' if the filename is of interest [e.g. PEACH_ORDER_##_*.CSV"]
-                If LCase(Mid(fileName, 1, 12)) = "peach_order_" Or LCase(Mid(fileName, 1, 3)) = "ord" And InStr(LCase(fileName), ".csv") > 0 Then
+                If (LCase(Mid(fileName, 1, 12)) = "peach_order_" Or LCase(Mid(fileName, 1, 3)) = "ord") And InStr(LCase(fileName), ".csv") > 0 Then
                     txtOrderStatus.AppendText("# Converting: " & fileName & vbCrLf)
                     Application.DoEvents()
                     Dim salesOrg As String = ""
@@ -47,7 +47,7 @@ Partial Public Class Pbs2WebNew
                         ' The sales org is the third underscore-separated part of the name, e.g.
                         ' "PEACH_ORDER_05.csv" gives "05". A name with fewer than three parts
                         ' throws, and the outer Catch then stops every remaining file.
-                        salesOrg = xtrim(fileparts(2).Replace(".csv", ""))
+                        salesOrg = xtrim(Replace(fileparts(2), ".csv", "", , , CompareMethod.Text))
 
                     End If
 
@@ -213,10 +213,12 @@ Partial Public Class Pbs2WebNew
 
     Public Sub importNetoOrder(ByVal OrderFilename As Object)
 
+        Dim sr As IO.StreamReader = Nothing
+
         Try
 
             Dim fs As New IO.FileStream(CStr(OrderFilename), IO.FileMode.Open, IO.FileAccess.ReadWrite, IO.FileShare.ReadWrite)
-            Dim sr As New IO.StreamReader(fs)
+            sr = New IO.StreamReader(fs)
             Dim thisRowData As String = ""
             Dim Customer As String = ""
 
@@ -302,6 +304,7 @@ Partial Public Class Pbs2WebNew
                         If Mid(Customer, 1, 1) = "!" Then
                             MsgBox(Customer)
                             PbstransDT.TableName = Customer
+                            sr.Close()
                             Exit Sub
                         End If
 
@@ -456,6 +459,7 @@ Partial Public Class Pbs2WebNew
 
         Catch ex As Exception
             MsgBox(ex.Message, vbCritical)
+            If sr IsNot Nothing Then sr.Close()
             ' Any exception, including a bad number or date, is reported as a format error and
             ' replaces any earlier flag.
             PbstransDT.TableName = "!Format Incorrect"
