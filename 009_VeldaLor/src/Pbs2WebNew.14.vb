@@ -13,7 +13,7 @@ Partial Public Class Pbs2WebNew
 
     ''' <summary>
     ''' Adds any missing products, then posts the order as one IE transaction. It returns the server
-    ''' reply, a reply starting with "!", or an exception message; it never throws to the caller.
+    ''' reply, a reply starting with "!", or an exception message starting with "!"; it never throws to the caller.
     ''' </summary>
     Function importNetoInvoice() As String
         Dim retStr As String = ""
@@ -359,7 +359,7 @@ Partial Public Class Pbs2WebNew
         Catch ex As Exception
             ' Callers must check the returned text, because failures arrive as a message and are
             ' not raised.
-            retStr = ex.Message
+            retStr = If(ex.Message.StartsWith("!"), ex.Message, "!" & ex.Message)
         End Try
 
         Return retStr
