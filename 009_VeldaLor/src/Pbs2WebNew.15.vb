@@ -19,7 +19,7 @@ Partial Public Class Pbs2WebNew
         Dim FormComplete As Boolean
         FormComplete = False
         Dim NewCustCode As String
-        Dim sFileData As FileStream
+        Dim sFileData As FileStream = Nothing
         Dim stringLine() As String
         Dim stringLineM As String
         Try
@@ -274,6 +274,8 @@ Partial Public Class Pbs2WebNew
             MsgBox(ex.Message, MsgBoxStyle.Critical)
             ' Any exception, not only a parse error, is reported as a format error.
             PbstransDT.TableName = "!Format Incorrect"
+        Finally
+            If sFileData IsNot Nothing Then sFileData.Close()
         End Try
     End Sub
 
