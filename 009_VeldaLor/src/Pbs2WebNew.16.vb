@@ -9,9 +9,10 @@ Partial Public Class Pbs2WebNew
     ''' PbstransDT.TableName to a message starting with "!".
     ''' </summary>
     Public Sub importMagnetoOrder(OrderFilename)
+        Dim sr As IO.StreamReader = Nothing
         Try
             Dim strm As New IO.FileStream(OrderFilename, IO.FileMode.Open, IO.FileAccess.ReadWrite, IO.FileShare.ReadWrite)
-            Dim sr As New IO.StreamReader(strm)
+            sr = New IO.StreamReader(strm)
             Dim inline As String = ""
             Dim txtline As String = ""
             Dim headings As Boolean = False
@@ -359,6 +360,10 @@ Partial Public Class Pbs2WebNew
 
             MsgBox(ex.Message, MsgBoxStyle.Critical)
             PbstransDT.TableName = "!Format Incorrect"
+
+        Finally
+
+            If sr IsNot Nothing Then sr.Close()
 
         End Try
 
