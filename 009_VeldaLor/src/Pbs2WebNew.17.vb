@@ -364,8 +364,11 @@ Partial Public Class Pbs2WebNew
 
         Catch ex As Exception
             ' Errors come back as plain text instead of a thrown exception. A result starting with
-            ' "!" marks a failure from the server or from adding new parts.
-            Return ex.Message
+            ' "!" marks a failure, so any other exception message gets the prefix added.
+            If Mid(ex.Message, 1, 1) = "!" Then
+                Return ex.Message
+            End If
+            Return "!" & ex.Message
         End Try
 
     End Function
