@@ -6,9 +6,9 @@ Partial Public Class Pbs2WebNew
     Inherits System.Windows.Forms.UserControl
 
     Public Sub importChannelAdvisorOrder(ByVal OrderFilename As Object)
+        Dim dr As StreamReader = Nothing
         Try
 
-            Dim dr As StreamReader
             Dim fs As FileStream
             fs = New FileStream(OrderFilename, FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite)
             dr = New StreamReader(fs)
@@ -231,11 +231,11 @@ Partial Public Class Pbs2WebNew
 
             drr = PbstransDT.Rows(0)
 
-            ' The total is treated as GST-inclusive: 110.00 gives Subtotal 100.00 and GST 10.00.
+            ' The total is already GST-exclusive: 100.00 gives Subtotal 100.00 and GST 10.00.
             ' Otherwise Subtotal and GST are not set here.
             If gstInc = True Then
-                drr("Subtotal") = Val(drr("Total") & "") / 1.1
-                drr("gst") = Val(drr("Total") & "") - Val(drr("Subtotal") & "")
+                drr("Subtotal") = Val(drr("Total") & "")
+                drr("gst") = (Val(drr("Subtotal") & "") * 1.1) - Val(drr("Subtotal") & "")
             End If
 
             ' Exemption overrides the split above, so Subtotal equals Total.
@@ -247,11 +247,11 @@ Partial Public Class Pbs2WebNew
 
             ' Freight is added to Total after Subtotal was set, so Subtotal never includes
             ' freight. Freight GST is counted only when not exempt and FreightGstInc is set, e.g.
-            ' 11.00 freight adds 1.00 GST.
+            ' 10.00 freight (already GST-exclusive) adds 1.00 GST.
             If Val(drr("freight") & "") > 0 Then
                 Dim gstFrt As Double = 0
                 If DefaultExempt = False And FreightGstInc = True Then
-                    gstFrt = Val(drr("freight") & "") - (Val(drr("freight") & "") / 1.1)
+                    gstFrt = (Val(drr("freight") & "") * 1.1) - Val(drr("freight") & "")
                     drr("gst") = Val(drr("gst") & "") + gstFrt
                     drr("Total") = Val(drr("Total") & "") + Val(drr("freight") & "")
                 Else
@@ -271,6 +271,8 @@ Partial Public Class Pbs2WebNew
             ' Any failure, including one in opening the file, is reported as a format error
             ' through the table name.
             PbstransDT.TableName = "!Format Incorrect"
+        Finally
+            If dr IsNot Nothing Then dr.Close()
         End Try
 
     End Sub
