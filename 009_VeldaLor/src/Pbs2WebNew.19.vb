@@ -423,7 +423,11 @@ Partial Public Class Pbs2WebNew
         dsPBST.Rows(0)("GST") = Math.Round(lineTaxAmt, 2)
         ' The formatted string is converted back to Double and then cut, not rounded, to cents:
         ' 123.456 becomes 123.45.
-        ArSubtotal = Format(lineTotalNoTax + frg + lineTaxAmt, "0.00#")
+        If gstInc = False Then
+            ArSubtotal = Format(lineTotalNoTax + frg + lineTaxAmt, "0.00#")
+        Else
+            ArSubtotal = Format(lineTotalNoTax + (frg / 1.1) + lineTaxAmt, "0.00#")
+        End If
         ArSubtotal = Math.Truncate(ArSubtotal * 100) / 100
         ' The gap between the order's Total and the recomputed total goes into lineTaxAmt, so
         ' Total absorbs it. The GST column was already written and does not include it. This
