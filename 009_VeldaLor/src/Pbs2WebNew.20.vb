@@ -106,7 +106,7 @@ Partial Public Class Pbs2WebNew
                         End If
                     End If
                 Else
-                    If Trim(CopyGetDT.Tables(0).Rows(cnt)("Part") & "") = StktransDT.Rows(cnt)("Part") Then
+                    If Trim(CopyGetDT.Tables(0).Rows(cnt)("Part") & "") = Trim(StktransDT.Rows(cnt)("Part") & "") Then
                         wTot = wTot + (Val(CopyGetDT.Tables(0).Rows(cnt)("Weight") & "") * Val(StktransDT.Rows(cnt)("Ord") & ""))
                     End If
                 End If
