@@ -270,7 +270,7 @@ Partial Public Class Pbs2WebNew
 
         ' If cleanup leaves nothing, the text in txtCustCode is used even when the box is not
         ' ticked.
-        If newCustCode = "" Then newCustCode = Trim(txtCustCode.Text & "")
+        If newCustCode = "" Then newCustCode = Trim(txtCustCode.Text & "").Replace("-", "").Replace("*", "").Replace("#", "").Replace(" ", "").Replace("&", "").Replace("'", "")
 
         sqlstr = "Select custcode from customer where custcode = '" & newCustCode & "'"
         DS = NetObj.GetPBSDataDS(sqlstr, DBLcn, "Pbs.mdb", 0, False, serverIP, "", False, "")
@@ -371,7 +371,7 @@ Partial Public Class Pbs2WebNew
 
         ' If cleanup leaves nothing, the text in txtCustCode is used even when the box is not
         ' ticked.
-        If newCustCode = "" Then newCustCode = Trim(txtCustCode.Text & "")
+        If newCustCode = "" Then newCustCode = Trim(txtCustCode.Text & "").Replace("-", "").Replace("*", "").Replace("#", "").Replace(" ", "").Replace("&", "").Replace("'", "")
 
         sqlstr = "Select custcode from customer where custcode = '" & newCustCode & "'"
         DS = NetObj.GetPBSDataDS(sqlstr, DBLcn, "Pbs.mdb", 0, False, serverIP, "", False, "")
