@@ -108,9 +108,9 @@ Partial Public Class Pbs2WebNew
                         If chkAlternates.Checked = False Then
 
                             ' InStr finds substrings, and under Option Compare Text it ignores
-                            ' case. A part is skipped if its text already appears anywhere in the
+                            ' case. A part is skipped if it already appears as a whole entry in the
                             ' list.
-                            If InStr(addNewParts, (Trim(dsProduct.Tables(0).Rows(i).Item("Part") & ""))) = 0 Then
+                            If InStr(", " & addNewParts, ", " & (Trim(dsProduct.Tables(0).Rows(i).Item("Part") & "")) & ", ") = 0 Then
 
                                 addNewParts = addNewParts & Trim((dsProduct.Tables(0).Rows(i).Item("Part") & "")) & ", "
                             End If
@@ -143,7 +143,7 @@ Partial Public Class Pbs2WebNew
                     If Val(dsProductAlt.Tables(0).Rows(i2).Item("UID") & "") = 0 Then
                         ' not found
 
-                        If InStr(addNewParts, (Trim(dsProductAlt.Tables(0).Rows(i2).Item("SuppPart") & ""))) = 0 Then
+                        If InStr(", " & addNewParts, ", " & (Trim(dsProductAlt.Tables(0).Rows(i2).Item("SuppPart") & "")) & ", ") = 0 Then
                             addNewParts = addNewParts & Trim((dsProductAlt.Tables(0).Rows(i2).Item("SuppPart") & "")) & ", "
                         End If
 
