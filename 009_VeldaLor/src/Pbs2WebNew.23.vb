@@ -19,12 +19,13 @@ Partial Public Class Pbs2WebNew
         s = s.Replace("AFGHANISTAN", "AF")
         s = s.Replace("ALBANIA", "AL")
         s = s.Replace("ALGERIA", "DZ")
-        s = s.Replace("ANDORIA", "AD")
+        s = s.Replace("ANDORRA", "AD")
         s = s.Replace("ANGOLA", "AO")
         s = s.Replace("ANGUILLA", "AI")
         s = s.Replace("ANTIGUA AND BARBUDA", "AG")
         s = s.Replace("ARGENTINA", "AR")
         s = s.Replace("ARMENIA", "AM")
+        s = s.Replace("NETHERLANDS ANTILLES AND ARUBA", "AN")
         s = s.Replace("ARUBA", "AW")
         s = s.Replace("ASCENSION AND ST HELENA", "SH")
         s = s.Replace("AUSTRALIA", "AU")
@@ -60,8 +61,8 @@ Partial Public Class Pbs2WebNew
         s = s.Replace("CHINA, PEOPLE'S REPUBLIC", "CN")
         s = s.Replace("COLOMBIA", "CO")
         s = s.Replace("COMOROS", "KM")
-        s = s.Replace("CONGO", "CG")
         s = s.Replace("CONGO, DEMOCRATIC REPUBLIC OF", "CD")
+        s = s.Replace("CONGO", "CG")
         s = s.Replace("COOK ISLANDS", "CK")
         s = s.Replace("COSTA RICA", "CR")
         s = s.Replace("CÔTE D'IVOIRE", "CI")
@@ -91,6 +92,7 @@ Partial Public Class Pbs2WebNew
         s = s.Replace("MALAWI", "MW")
         s = s.Replace("MALAYSIA", "MY")
         s = s.Replace("MALDIVES", "MV")
+        s = s.Replace("SOMALIA", "SO")
         s = s.Replace("MALI", "ML")
         s = s.Replace("LIBYAN ARAB JAMAHIRIYA", "LY")
         s = s.Replace("MALTA", "MT")
@@ -138,8 +140,8 @@ Partial Public Class Pbs2WebNew
         s = s.Replace("CZECH REPUBLIC", "CZ")
         s = s.Replace("DENMARK", "DK")
         s = s.Replace("DJIBOUTI", "DJ")
-        s = s.Replace("DOMINICA", "DM")
         s = s.Replace("DOMINICAN REPUBLIC", "DO")
+        s = s.Replace("DOMINICA", "DM")
         s = s.Replace("EAST TIMOR (TIMOR-LESTE)", "TP")
         s = s.Replace("ECUADOR", "EC")
         s = s.Replace("EGYPT", "EG")
@@ -167,8 +169,9 @@ Partial Public Class Pbs2WebNew
         s = s.Replace("GUADELOUPE", "GP")
         s = s.Replace("GUAM", "GU")
         s = s.Replace("GUATEMALA", "GT")
-        s = s.Replace("GUINEA", "GN")
         s = s.Replace("GUINEA-BISSAU", "GW")
+        s = s.Replace("PAPUA NEW GUINEA", "PG")
+        s = s.Replace("GUINEA", "GN")
         s = s.Replace("GUYANA", "GY")
         s = s.Replace("HAITI", "HT")
         s = s.Replace("HOLY SEE (VATICAN CITY STATE)", "VA")
@@ -181,19 +184,18 @@ Partial Public Class Pbs2WebNew
         s = s.Replace("IRAN, ISLAMIC REPUBLIC", "IR")
         s = s.Replace("IRAQ", "IQ")
         s = s.Replace("IRELAND", "IE")
-        s = s.Replace("NETHERLANDS ANTILLES AND ARUBA", "AN")
         s = s.Replace("NEW CALEDONIA", "NC")
         s = s.Replace("NEW ZEALAND", "NZ")
         s = s.Replace("NICARAGUA", "NI")
-        s = s.Replace("NIGER", "NE")
         s = s.Replace("NIGERIA", "NG")
+        s = s.Replace("NIGER", "NE")
         s = s.Replace("NIUE ISLAND", "NU")
         s = s.Replace("NORWAY", "NO")
+        s = s.Replace("ROMANIA", "RO")
         s = s.Replace("OMAN", "OM")
         s = s.Replace("PAKISTAN", "PK")
         s = s.Replace("PALAU, REPUBLIC OF", "PW")
         s = s.Replace("PANAMA, REPUBLIC OF", "PA")
-        s = s.Replace("PAPUA NEW GUINEA", "PG")
         s = s.Replace("PARAGUAY", "PY")
         s = s.Replace("PERU", "PE")
         s = s.Replace("PHILIPPINES", "PH")
@@ -203,7 +205,6 @@ Partial Public Class Pbs2WebNew
         s = s.Replace("PUERTO RICO", "PR")
         s = s.Replace("QATAR", "QA")
         s = s.Replace("REUNION", "RE")
-        s = s.Replace("ROMANIA", "RO")
         s = s.Replace("RUSSIAN FEDERATION", "RU")
         s = s.Replace("RWANDA", "RW")
         s = s.Replace("SAINT CHRISTOPHER (ST KITTS) AND NEVIS", "KN")
@@ -220,7 +221,6 @@ Partial Public Class Pbs2WebNew
         s = s.Replace("SLOVAKIA", "SK")
         s = s.Replace("SLOVENIA", "SI")
         s = s.Replace("SOLOMON ISLANDS", "SB")
-        s = s.Replace("SOMALIA", "SO")
         s = s.Replace("SOUTH AFRICA", "ZA")
         s = s.Replace("SPAIN", "ES")
         s = s.Replace("SRI LANKA", "LK")
@@ -233,8 +233,8 @@ Partial Public Class Pbs2WebNew
         s = s.Replace("SWEDEN", "SE")
         s = s.Replace("UNITED ARAB EMIRATES", "AE")
         s = s.Replace("UNITED KINGDOM", "GB")
-        s = s.Replace("UNITED STATES", "US")
         s = s.Replace("UNITED STATES MINOR OUTLYING ISLANDS", "UM")
+        s = s.Replace("UNITED STATES", "US")
         s = s.Replace("URUGUAY", "UY")
         s = s.Replace("UZBEKISTAN", "UZ")
         s = s.Replace("VANUATU", "VU")
@@ -320,9 +320,9 @@ Partial Public Class Pbs2WebNew
                 End If
 
             End If
-            ' The success text needs both ticks, so a run with only one box checked always ends
-            ' with the error text.
-            If picPTick.Visible And picCTick.Visible Then
+            ' The success text needs at least one tick and no error icon, so a run with only one
+            ' box checked can still end with the success text.
+            If (picPTick.Visible Or picCTick.Visible) And Not picPErr.Visible And Not picCErr.Visible Then
                 lblFTPStatus.Text = "Files Sent Successfully..."
             Else
                 lblFTPStatus.Text = "Finished with errors..."
@@ -372,12 +372,13 @@ Partial Public Class Pbs2WebNew
             Dim fileContents As Byte() = File.ReadAllBytes(strFile)
             ' The connection and login happen here, which is why the "Connecting" text is shown
             ' first.
-            Dim reqStream As Stream = ftpClient.GetRequestStream()
-            reqStream.Write(fileContents, 0, fileContents.Length)
-            lblFTPStatus.Text = "Sending File ..."
-            Application.DoEvents()
-            reqStream.Close()
-            reqStream.Dispose()
+            Using reqStream As Stream = ftpClient.GetRequestStream()
+                reqStream.Write(fileContents, 0, fileContents.Length)
+                lblFTPStatus.Text = "Sending File ..."
+                Application.DoEvents()
+                reqStream.Close()
+                reqStream.Dispose()
+            End Using
             lblFTPStatus.Text = "File Sent ..."
             Application.DoEvents()
             Return True
