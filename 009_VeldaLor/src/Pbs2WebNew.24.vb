@@ -10,6 +10,7 @@ Partial Public Class Pbs2WebNew
         Dim dsData As DataSet
         Dim dsKit As DataSet
         Dim bKit As Boolean
+        Dim nStream As StreamWriter = Nothing
 
         Try
             bKit = False
@@ -75,7 +76,7 @@ Partial Public Class Pbs2WebNew
                     ' FileMode.Create overwrites any earlier Product.txt, so each run writes a
                     ' full fresh export.
                     Dim nFile As New FileStream(nFilename, FileMode.Create, FileAccess.ReadWrite, FileShare.ReadWrite)
-                    Dim nStream As New StreamWriter(nFile)
+                    nStream = New StreamWriter(nFile)
                     Dim s As String
                     Dim f As Integer
 
@@ -113,7 +114,7 @@ Partial Public Class Pbs2WebNew
                                     ' dsKit. Other kits that share the same components still start
                                     ' from real stock.
                                     dv.Table = dsKit.Tables(0).Copy      'determine instock on main kit if components are in stock
-                                    dv.RowFilter = "KitCode = '" & Trim(drCurr("Part") & "") & "'"
+                                    dv.RowFilter = "KitCode = '" & Trim(drCurr("Part") & "").Replace("'", "''") & "'"
 
                                     Dim bStock As Boolean = True
                                     Dim lKitStockQty As Integer = 0
@@ -223,6 +224,7 @@ Partial Public Class Pbs2WebNew
             End If
 
         Catch ex As Exception
+            If nStream IsNot Nothing Then nStream.Close()
             MsgBox(ex.Message, MsgBoxStyle.Exclamation)
             lblProdStatus.Text = ex.Message
             Application.DoEvents()
