@@ -32,7 +32,7 @@ Partial Public Class Pbs2WebNew
         Dim ExemptStkCode As String = "Gift Voucher"
         Try  ' ***** ERROR TRAPPER *********************************
             ' FileShare.ReadWrite lets the export be read while another program still has it open.
-            Dim YourStreamReader As New StreamReader(New FileStream(OrderFilename, FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite))
+            Dim YourStreamReader As New StreamReader(New FileStream(OrderFilename, FileMode.Open, FileAccess.Read, FileShare.ReadWrite))
             Dim line, colHdgs, codeName, colHdgs2, codeName2 As String
             Dim CustChecked As Boolean
             line = "" : lockNey = ""
@@ -118,6 +118,7 @@ Partial Public Class Pbs2WebNew
                         If Mid(CustCode, 1, 1) = "!" Then
                             MsgBox("Error checking CustCode: " + CustCode)
                             PbstransDT.TableName = CustCode
+                            YourStreamReader.Close()
                             Return
                         Else
                             If NetObj.fnTrue(custRange) Then ' cust code tax Exempt
@@ -209,7 +210,7 @@ Partial Public Class Pbs2WebNew
                     Dim buyermsg As String = ""
                     ' The line was upper-cased, so an escaped newline arrives as \N. Both
                     ' spellings become real line breaks.
-                    If Trim(inl(11) & "") > "" Then buyermsg = vbNewLine + "  |  MSG from Buyer: " + Trim(inl(22).Replace("\n", vbNewLine).Replace("\N", vbNewLine) & "")
+                    If Trim(inl(22) & "") > "" Then buyermsg = vbNewLine + "  |  MSG from Buyer: " + Trim(inl(22).Replace("\n", vbNewLine).Replace("\N", vbNewLine) & "")
                     rw("Message") = "Est Delivery: " + estdelivery_date + " | Trans Created: " + transac_date + " | Buyer ID: " + Trim(inl(7) & "") + " | Payment: " + Trim(Mid(inl(20), 1, 10) & "") + buyermsg
                     rw("Freight") = Val(inl(17) & "")
                     rw("Status") = "F" ' As sales order
