@@ -359,9 +359,10 @@ Partial Public Class Pbs2WebNew
                 Return ds3.DataSetName
             End If
         Catch ex As Exception
-            ' Every failure comes back as text instead of an exception. Only server errors and the
-            ' new-parts error start with "!".
-            Return ex.Message
+            ' Every failure comes back as text instead of an exception, and that text always
+            ' starts with "!".
+            If Mid(ex.Message, 1, 1) = "!" Then Return ex.Message
+            Return "!" & ex.Message
         End Try
     End Function
 
