@@ -11,10 +11,11 @@ Partial Public Class Pbs2WebNew
     ''' </summary>
     Sub importFSWebOrder(OrderFilename)
 
+        Dim out As StreamReader = Nothing
         Try
             ' Shared read/write access lets the file open while another program still has it open.
             Dim fs As FileStream = New FileStream(OrderFilename, FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite)
-            Dim out As StreamReader = New StreamReader(fs)
+            out = New StreamReader(fs)
             Dim linetext As String = ""
             Dim Custcode As String = ""
             Dim Customer_Exists As Boolean = False
@@ -86,6 +87,8 @@ Partial Public Class Pbs2WebNew
                         ' A leading "!" marks a message rather than a customer code.
                         If Mid(Custcode, 1, 1) = "!" Then
                             MsgBox(Custcode)
+                            PbstransDT.TableName = Custcode
+                            Exit While
                         End If
                     End If
 
@@ -217,6 +220,8 @@ Partial Public Class Pbs2WebNew
             ' formatted.
             MsgBox(ex.Message, MsgBoxStyle.Critical)
             PbstransDT.TableName = "!Format Incorrect"
+        Finally
+            If out IsNot Nothing Then out.Close()
         End Try
 
     End Sub
@@ -227,9 +232,10 @@ Partial Public Class Pbs2WebNew
     ''' </summary>
     Sub importFoxWebOrder(OrderFilename)
 
+        Dim out As StreamReader = Nothing
         Try
             Dim fs As FileStream = New FileStream(OrderFilename, FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite)
-            Dim out As StreamReader = New StreamReader(fs)
+            out = New StreamReader(fs)
             Dim linetext As String = ""
             Dim Custcode As String = ""
             Dim Customer_Exists As Boolean = False
@@ -416,6 +422,8 @@ Partial Public Class Pbs2WebNew
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Critical)
             PbstransDT.TableName = "!Format Incorrect"
+        Finally
+            If out IsNot Nothing Then out.Close()
         End Try
 
     End Sub
