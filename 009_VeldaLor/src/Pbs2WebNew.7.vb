@@ -15,11 +15,12 @@ Partial Public Class Pbs2WebNew
     Inherits System.Windows.Forms.UserControl
 
     Public Sub importISWOrder(ByVal OrderFilename)
+        Dim fileReader As System.IO.StreamReader = Nothing
         Try
-            ' Shared read-write access lets the file be read while another process still has it
-            ' open.
-            Dim FileStream As New FileStream(OrderFilename, FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite)
-            Dim fileReader As New System.IO.StreamReader(FileStream)
+            ' Read access with read-write sharing lets the file be read while another process
+            ' still has it open.
+            Dim FileStream As New FileStream(OrderFilename, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
+            fileReader = New System.IO.StreamReader(FileStream)
             Dim ImportString, ImportAcct As String
             Dim ArrayString() As String
             Dim Ctry, Ctry2 As String
@@ -229,7 +230,7 @@ Partial Public Class Pbs2WebNew
                             sRowS.Item("RefPrice") = Val(ArrayString(15) & "")
                             sRowS.Item("Disc") = "0"
                             sRowS.Item("Price") = Val(ArrayString(15) & "")
-                            sRowS.Item("Nett") = Val(ArrayString(15) * ArrayString(13) & "")
+                            sRowS.Item("Nett") = Val(ArrayString(15) & "") * Val(ArrayString(13) & "")
                             sRowS.Item("StoreID") = Trim((Mid(ArrayString(10), 1, 10)) & "")
 
                             ' Nett is price times quantity, e.g. 12.50 x 4 = 50; it is added to
@@ -289,6 +290,8 @@ Partial Public Class Pbs2WebNew
         Catch ex As Exception
             MsgBox(ex.Message, vbCritical)
             PbstransDT.TableName = "!Format Incorrect"
+        Finally
+            If fileReader IsNot Nothing Then fileReader.Close()
         End Try
     End Sub
 
