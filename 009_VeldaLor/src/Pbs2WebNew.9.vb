@@ -29,10 +29,11 @@ Partial Public Class Pbs2WebNew
     ''' setting PbstransDT.TableName to a text starting with "!", so callers must check it.
     ''' </summary>
     Public Sub importToolBarnOrder(OrderFilename)
+        Dim sr As StreamReader = Nothing
         Try
 
             Dim fs As New FileStream(OrderFilename, FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite)
-            Dim sr As New StreamReader(fs)
+            sr = New StreamReader(fs)
             Dim OneLine As String
 
             Dim x As String = ""
@@ -311,6 +312,8 @@ Partial Public Class Pbs2WebNew
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Critical)
             PbstransDT.TableName = "!Format Incorrect"
+        Finally
+            If sr IsNot Nothing Then sr.Close()
         End Try
     End Sub
 End Class
