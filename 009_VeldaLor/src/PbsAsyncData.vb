@@ -11,7 +11,7 @@ Friend Class PbsAsyncData
     Dim sw As New Stopwatch
 
     Friend Sub getData(serverIP As String, functionParams As String, functionID As String)
-        sw.Start()
+        sw.Restart()
         Try
             Try
                 If serverIP > "" Then
@@ -58,7 +58,14 @@ Friend Class PbsAsyncData
 
                 End If
             Catch ex As WebException
-                ' A WebException here returns without raising DataCall_Completed.
+                ' A WebException here raises DataCall_Completed as a failure.
+                Dim errArgs As New PBSEventArgs("", "", 0)
+                sw.Stop()
+                errArgs.Data = "!" & ex.Message
+                errArgs.DataFunction = functionID
+                errArgs.DataDuration = sw.ElapsedMilliseconds
+                errArgs.DataSuccess = False
+                RaiseEvent DataCall_Completed("PeachOnlineServer", errArgs)
                 Return
             End Try
         Finally
