@@ -141,19 +141,20 @@ Partial Public Class PeachAppCtrl
                         Exit Sub
                     End If
                 Catch ex2 As Exception
-                    Dim errMessage2 As String = ex.Message
+                    Dim errMessage2 As String = ex2.Message
 
                     GlobalSettings.share_addToLogFile("Failed to rename chromium folder: " & errMessage2)
                 End Try
             End If
 
             errMessage = "Error Creating Browser: " & ex.Message
-            If Not IsNothing(ex.InnerException) Then errMessage = errMessage & ". Addition Info: " & ex.InnerException.InnerException.ToString
+            If Not IsNothing(ex.InnerException) Then errMessage = errMessage & ". Addition Info: " & ex.InnerException.ToString
             GlobalSettings.share_addToLogFile(errMessage)
             errMessage = errMessage & vbNewLine & vbNewLine & "Consider the following actions:"
             errMessage = errMessage & vbNewLine & vbNewLine & "1. Try clearing " & temporaryFilesFolder & "\dotnetbrowser-chromium folder."
             errMessage = errMessage & vbNewLine & vbNewLine & "2. If problem persists, check MS Framework 4.5 (repair or install SDK)"
             MsgBox(errMessage)
+            Exit Sub
         End Try
 
         AddHandler browserView1.Browser.FinishLoadingFrameEvent, Sub(s, ev) OnPageLoaded(ev)
@@ -279,6 +280,7 @@ Begin:
             request.Timeout = 3000
             request.Method = "HEAD"
             Dim response As WebResponse = request.GetResponse
+            response.Close()
 
         Catch ex As Exception
             If retryCnt <= 3 Then
