@@ -31,7 +31,7 @@ Partial Public Class PeachAppCtrl
 
     Public Function setTabMenuBackgroundColour(tabColour As String) As Boolean
 
-        Return ""
+        Return False
 
     End Function
 
@@ -189,7 +189,8 @@ Partial Public Class PeachAppCtrl
             'add to a UserAnalysis Summary file.
 
             shortFileName = fileNameUsage
-            fullContent = fullContent.Replace("&", "^").Replace("<", "`")
+            headersForDataTable = headersForDataTable.Replace("&", "^").Replace("<", "`")
+            detailsForDataTable = detailsForDataTable.Replace("&", "^").Replace("<", "`")
 
             httpStr = "f=updateFileDataDelimited&lcn=" + lcnFilePath + "&fle=" + shortFileName + "&header=" + headersForDataTable + "&details=" + detailsForDataTable + "&appendyn=" + CStr(True)
             ret = NetObj.GetServerDataDX(server, GlobalSettings.fnKey(httpStr))
@@ -258,6 +259,7 @@ Partial Public Class PeachAppCtrl
             ChangeVisibility(pnlWebPage2, False)
             ChangeVisibility(pnlWebPage3, False)
             ChangeVisibility(pnlWebPage4, False)
+            ChangeVisibility(pnlPreview, False)
             ' An unnamed tab gets the default "n. Sign In" caption when first shown.
             If lblTab1.Text = "" Then
                 lblTab1.Text = "1. Sign In"
@@ -280,6 +282,7 @@ Partial Public Class PeachAppCtrl
             ChangeVisibility(pnlWebPage2, True)
             ChangeVisibility(pnlWebPage3, False)
             ChangeVisibility(pnlWebPage4, False)
+            ChangeVisibility(pnlPreview, False)
             If lblTab2.Text = "" Then
                 lblTab2.Text = "2. Sign In"
             End If
@@ -300,6 +303,7 @@ Partial Public Class PeachAppCtrl
             ChangeVisibility(pnlWebPage2, False)
             ChangeVisibility(pnlWebPage3, True)
             ChangeVisibility(pnlWebPage4, False)
+            ChangeVisibility(pnlPreview, False)
             If lblTab3.Text = "" Then
                 lblTab3.Text = "3. Sign In"
             End If
@@ -323,6 +327,7 @@ Partial Public Class PeachAppCtrl
             ChangeVisibility(pnlWebPage2, False)
             ChangeVisibility(pnlWebPage3, False)
             ChangeVisibility(pnlWebPage4, True)
+            ChangeVisibility(pnlPreview, False)
             If lblTab4.Text = "" Then
                 lblTab4.Text = "4. Sign In"
             End If
@@ -438,11 +443,11 @@ Partial Public Class PeachAppCtrl
     End Sub
     Private Sub imgSetup_MouseEnter(sender As Object, e As EventArgs) Handles imgSetup.MouseEnter
         imgSetup.Width += 2
-        imgSetup.Height = imgSetup.Width + 2
+        imgSetup.Height += 2
     End Sub
     Private Sub imgSetup_MouseLeave(sender As Object, e As EventArgs) Handles imgSetup.MouseLeave
         imgSetup.Width -= 2
-        imgSetup.Height = imgSetup.Width - 2
+        imgSetup.Height -= 2
     End Sub
 
     ''' <summary>
