@@ -377,8 +377,8 @@ Partial Public Class PeachAppCtrl
                 .UseShellExecute = True
             End With
 
-            Dim pdfOpen As New Process
-            pdfOpen = Process.Start(startInfo)
+            Using pdfOpen As Process = Process.Start(startInfo)
+            End Using
 
             Return ""
         ElseIf LCase(commandArray(0)) = "storelastuser" Then
@@ -425,9 +425,9 @@ Partial Public Class PeachAppCtrl
             Return True
         ElseIf LCase(commandArray(0)) = "clearcontaintercachesilent" Then
             ' PBSv12URL is replaced only when more than three fields arrive and field 2 contains
-            ' "http:".
+            ' "http:" or "https:".
             If commandArray.Length > 3 Then
-                If InStr(LCase(commandArray(2)), "http:", CompareMethod.Text) > 0 Then
+                If InStr(LCase(commandArray(2)), "http:", CompareMethod.Text) > 0 OrElse InStr(LCase(commandArray(2)), "https:", CompareMethod.Text) > 0 Then
                     GlobalSettings.PBSv12URL = commandArray(2)
                 End If
             End If
@@ -482,7 +482,7 @@ Partial Public Class PeachAppCtrl
             ' A form whose active control's text contains "pbs2web", in any case, counts as an
             ' open import window.
             If InStr(cap, "pbs2web", CompareMethod.Text) > 0 Then
-                fc(frm.Name).Focus()
+                frm.Focus()
                 Exit Sub
             End If
         Next
