@@ -343,7 +343,7 @@ Partial Public Class PeachAppCtrl
                                 File.Copy(ReplaceTheseFiles(i), foundFiles.Replace(".dll", "_New.dll"))
                             End If
                             If File.Exists(foundFiles) Then
-                                File.Replace(ReplaceTheseFiles(i), foundFiles, foundFiles.Replace(".dll", "_dll.bak"))
+                                File.Replace(ReplaceTheseFiles(i), foundFiles, If(foundFiles.Replace(".dll", "_dll.bak") <> foundFiles, foundFiles.Replace(".dll", "_dll.bak"), foundFiles & ".bak"))
                             Else
                                 File.Copy(ReplaceTheseFiles(i), foundFiles)
                             End If
