@@ -190,6 +190,7 @@ Partial Public Class PrintReport
         Dim pageImage As New Metafile(m_streams(m_currentPageIndex))
         ev.Graphics.ScaleTransform(1, 1)
         ev.Graphics.DrawImage(pageImage, ev.PageBounds)
+        pageImage.Dispose()
         m_currentPageIndex = m_currentPageIndex + 1
         ev.HasMorePages = (m_currentPageIndex < m_streams.Count)
     End Sub
