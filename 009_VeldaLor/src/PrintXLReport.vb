@@ -123,6 +123,7 @@ Public Class PrintXLReport
         If size = 0 Then fName = fName & ".xps"
         If size = 1 Then fName = fName & ".pdf"
         If size = 2 Then fName = fName & ".xls"
+        fName = exportFolder & "\" & Trim(fName)
 
         If IO.File.Exists(fName) Then
             Try
@@ -150,7 +151,7 @@ Public Class PrintXLReport
         If InStr(rSource, "|", CompareMethod.Text) > 0 Then
             filename = rSource.Split("|")(1)
         End If
-        filename = filename.Replace("\", " ").Replace("*", " ").Replace("/", " ")
+        filename = filename.Replace("\", " ").Replace("*", " ").Replace("/", " ").Replace(":", " ")
 
         If UCase(rFinal) = "PDF" Then
             RaiseEvent CPEvents("progress~" & rprogLBL & "~Generating PDF...")
