@@ -63,7 +63,7 @@ Partial Class RemoteFileManager
 		Me.Panel1.Controls.Add(Me.dgvLocalFiles)
 		Me.Panel1.Controls.Add(Me.lblLocalFolderPath)
 		Me.Panel1.Controls.Add(Me.cboLocalFilters)
-		Me.Panel1.Dock = System.Windows.Forms.DockStyle.Fill
+		Me.Panel1.Dock = System.Windows.Forms.DockStyle.Left
 		Me.Panel1.Location = New System.Drawing.Point(0, 0)
 		Me.Panel1.Name = "Panel1"
 		Me.Panel1.Size = New System.Drawing.Size(453, 530)
@@ -306,7 +306,7 @@ Partial Class RemoteFileManager
 		Me.splitFileManager.BackColor = System.Drawing.Color.Silver
 		Me.splitFileManager.BorderStyle = System.Windows.Forms.BorderStyle.FixedSingle
 		Me.splitFileManager.Cursor = System.Windows.Forms.Cursors.SizeWE
-		Me.splitFileManager.Dock = System.Windows.Forms.DockStyle.Bottom
+		Me.splitFileManager.Dock = System.Windows.Forms.DockStyle.Left
 		Me.splitFileManager.Location = New System.Drawing.Point(453, 0)
 		Me.splitFileManager.Name = "splitFileManager"
 		Me.splitFileManager.Size = New System.Drawing.Size(6, 530)
