@@ -158,6 +158,8 @@ Public Class RemoteFileManager
 
 
         Catch ex As Exception
+            lblStatus.Text = ""
+            MsgBox(ex.Message)
         End Try
 
     End Sub
@@ -225,7 +227,7 @@ Public Class RemoteFileManager
             remoteFolder = ""
             dgvRemoteFiles.DataSource = Nothing
             dtRemoteFiles.Clear()
-            txtFindLocalFile.Clear()
+            txtFindRemoteFile.Clear()
             lblRemoteFilesFound.Text = dvRemoteFiles.Count & " Files"
         End If
 
