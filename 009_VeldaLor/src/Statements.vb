@@ -58,7 +58,7 @@ Public Class Statements
             sParams = Mid(sParams, 11, sParams.Length)
             ' After this step the report file name should be the first field, so stmtArr(n)
             ' matches stmtParams(n + 2).
-            sParams = sParams.Replace(PrinterName & "~", "")
+            sParams = If(PrinterName = "", Mid(sParams, 2), sParams.Replace(PrinterName & "~", ""))
 
             Dim reportRDL As String = ""
             Dim CustID As String = ""
@@ -160,6 +160,8 @@ Public Class Statements
 
             MsgBox(ex.Message, vbExclamation)
             processStatement = "!" & ex.Message
+        Finally
+            Me.Cursor = Cursors.Default
         End Try
 
     End Function
