@@ -158,19 +158,19 @@ Public Class CustomerPricing
                 Dim SQLString As String = ""
                 If vZ >= 0 Then
                     If SQLString > "" Then SQLString = SQLString & " or "
-                    SQLString = SQLString & "part = '" & drPricing("Part") & "'"
+                    SQLString = SQLString & "part = '" & Replace(drPricing("Part") & "", "'", "''") & "'"
                 End If
                 If vY >= 0 Then
                     If SQLString > "" Then SQLString = SQLString & " or "
-                    SQLString = SQLString & "group = '" & drPricing("GrpCode") & "'"
+                    SQLString = SQLString & "group = '" & Replace(drPricing("GrpCode") & "", "'", "''") & "'"
                 End If
                 If vX >= 0 Then
                     If SQLString > "" Then SQLString = SQLString & " or "
-                    SQLString = SQLString & "subgroup = '" & drPricing("SubGroup") & "'"
+                    SQLString = SQLString & "subgroup = '" & Replace(drPricing("SubGroup") & "", "'", "''") & "'"
                 End If
                 If vA >= 0 Then
                     If SQLString > "" Then SQLString = SQLString & " or "
-                    SQLString = SQLString & "brand = '" & drPricing("brand") & "'"
+                    SQLString = SQLString & "brand = '" & Replace(drPricing("brand") & "", "'", "''") & "'"
                 End If
                 If SQLString > "" Then
                     ' The filter stays on dvCustPrce after this call and keeps the rows for any
@@ -231,7 +231,7 @@ Public Class CustomerPricing
             Dim iStartDate = 9
             Dim iEndDate = 10
             Dim iPrimarySupplierColumn = 11
-            Dim iBrand = 12
+            Dim iBrand = 13
             Dim ReturnPrice As Double = 0
             Dim Disc As Double = 0
             Dim PriceLvlRec As String = ""
@@ -262,13 +262,13 @@ Public Class CustomerPricing
             NeedCalculation = False
 
             '-------------------------------------------------------------------------------------------------------------------------------------
+            ReturnPrice = 0
             For RefCtr = 0 To cRows - 1
                 'There are three types of reference for a particular customer
                 '1. Unique partNo, get that price no matter what
                 '2. Subgroup
                 '3. Group
                 '------------------------------------------------------------------------------------------------------------------
-                ReturnPrice = 0
                 NeedCalculation = False
                 DateInvalid = False
                 RefPrice = 0
@@ -405,7 +405,8 @@ Public Class CustomerPricing
         Dim FieldCount As Integer
         Dim mDS As DataSet = New DataSet
         vArray = New Object
-        Dim pubMDBDB As Microsoft.Office.Interop.Access.Dao.Database
+        Dim pubMDBDB As Microsoft.Office.Interop.Access.Dao.Database = Nothing
+        Dim pubRecordset As Microsoft.Office.Interop.Access.Dao.Recordset = Nothing
         Try
             ' A path starting "./" is taken relative to the application folder. A trailing
             ' backslash is added so the file name can be appended.
@@ -419,7 +420,7 @@ Public Class CustomerPricing
             pubMDBDB = Me.DBEngine.OpenDatabase(DBLocation & db, False, True, _
               ";pwd=" & PBS.dbPwd)
             strSQL = PBS.setDBOpenString(strSQL, DBLocation)
-            Dim pubRecordset As Microsoft.Office.Interop.Access.Dao.Recordset = pubMDBDB.OpenRecordset(strSQL)
+            pubRecordset = pubMDBDB.OpenRecordset(strSQL)
             ' DAO's RecordCount counts only the rows visited so far. MoveLast makes it the full
             ' count that GetRows needs below.
             If pubRecordset.RecordCount > 0 Then
@@ -468,6 +469,18 @@ Public Class CustomerPricing
             Dim cmsg As String
             cmsg = ex.Message
             PBS.LogError("DataAccess : " & System.Reflection.MethodBase.GetCurrentMethod.Name, ex.Message & " " & strSQL)
+            If pubRecordset IsNot Nothing Then
+                Try
+                    pubRecordset.Close()
+                Catch
+                End Try
+            End If
+            If pubMDBDB IsNot Nothing Then
+                Try
+                    pubMDBDB.Close()
+                Catch
+                End Try
+            End If
             ' On failure the dataset name carries the error, prefixed "!" and cut to 250
             ' characters. The dataset may hold no table, in which case Tables(0) in the callers
             ' throws.
