@@ -150,6 +150,19 @@ Partial Public Class JalneRio
                 productRs.Close()
                 prodAltRs.Close()
             Else
+                If UCase(partFrom) = UCase(partTo) Then
+                    productRs.Close()
+                    prodAltRs.Close()
+                    db.Close()
+                    Return "!Part: " & partFrom & " cannot be merged into itself..."
+                End If
+                productRs.Seek("=", partTo)
+                If productRs.NoMatch Then
+                    productRs.Close()
+                    prodAltRs.Close()
+                    db.Close()
+                    Return "!Part: " & partTo & " not found..."
+                End If
                 graphFromRs = db.OpenRecordset("Select * from Prodgrph where Part ='" & sqlFrom & "'")
                 graphRs = db.OpenRecordset("Prodgrph")
                 graphRs.Index = "Part"
@@ -283,6 +296,14 @@ Partial Public Class JalneRio
                 If UpdateRec(productRs) = False Then Throw New Exception("Error Product Update " & errorMessage)
                 sqlStr = "DELETE from ProdGrph WHERE Part = '" & sqlFrom & "'"
                 db.Execute(sqlStr)
+                sqlStr = "DELETE from CsgnGrph WHERE Part = '" & sqlFrom & "'"
+                db.Execute(sqlStr)
+                sqlStr = "UPDATE ProdLcn Set Part = '" & sqlTo & "' WHERE Part = '" & sqlFrom & "'"
+                db.Execute(sqlStr)
+                sqlStr = "DELETE from CsgnStat WHERE Part = '" & sqlFrom & "'"
+                db.Execute(sqlStr)
+                sqlStr = "DELETE from ProdStat WHERE Part = '" & sqlFrom & "'"
+                db.Execute(sqlStr)
                 sqlStr = "DELETE from Product WHERE Part = '" & sqlFrom & "'"
                 db.Execute(sqlStr)
                 sqlStr = "DELETE from ProdCsgn WHERE Part = '" & sqlFrom & "'"
@@ -344,6 +365,10 @@ Partial Public Class JalneRio
             result = "Success"
         Catch ex As Exception
             errMsg = ex.Message
+            Try
+                If db IsNot Nothing Then db.Close()
+            Catch
+            End Try
             PBS.LogError("DataAccess : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
             result = "!" & ex.Message
         End Try
