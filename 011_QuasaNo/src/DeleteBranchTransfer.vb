@@ -279,18 +279,18 @@ Friend Class DeleteBranchTransfer
                         If UpdateRec(CsgnSet) = False Then Throw New Exception("Error StkUpdate " & errorMessage)
                     End If
                     ' Each stock line is deleted only after its quantities have been reversed.
-                    DeleteRec(Rs)
+                    If DeleteRec(Rs) = False Then Throw New Exception("Error StkUpdate " & errorMessage)
                     Rs.MoveNext()
                 End While
             End If
             Rs.Close()
             ' The transfer header is deleted after all its stock lines.
-            DeleteRec(PbsSet)
+            If DeleteRec(PbsSet) = False Then Throw New Exception("Error Deleting Transfer " & errorMessage)
             _TransactionID = dxID
             ' For example, ID "A12" becomes "Delete~_A12".
             _dxTransaction = "Delete~_" & dxID
             Status = "Finalising Update ..."
-            EditRec(Businfoset)
+            If EditRec(Businfoset) = False Then Throw New Exception("Error Updating BusInfo " & errorMessage)
             ' With no UID supplied, the LastPostingUID counter is incremented and used, e.g. 41
             ' becomes 42. A supplied UID is written back as the counter.
             If _PostingUID = 0 Then
@@ -300,7 +300,7 @@ Friend Class DeleteBranchTransfer
                 Businfoset.Fields.Item("LastPostingUID").Value = _PostingUID
             End If
 
-            UpdateRec(Businfoset)
+            If UpdateRec(Businfoset) = False Then Throw New Exception("Error Updating BusInfo " & errorMessage)
             ' Same text as before, so no second StatusChanged event is raised.
             Status = "Finalising Update ..."
             ' Cleared before the commit so an error while closing afterwards does not attempt a
@@ -350,7 +350,8 @@ Friend Class DeleteBranchTransfer
         Businfoset.MoveFirst()
     End Sub
     Private Function CloseRecordsets() As Boolean
-        ' Closing stops at the first failure, and errorMessage holds its reason.
+        ' Closing stops at the first failure, the databases are still closed, and errorMessage
+        ' holds its reason.
         Try
             Infoset.Close()
             Pbsinfoset.Close()
@@ -366,6 +367,8 @@ Friend Class DeleteBranchTransfer
         Catch ex As Exception
             LogError(Me.GetType.Name & " : " & Reflection.MethodInfo.GetCurrentMethod().Name, ex.Message)
             errorMessage = ex.Message
+            closeDB(Pbsdb)
+            closeDB(Pbodb)
             Return False
         End Try
     End Function
