@@ -250,14 +250,14 @@ Class DeleteCustomerOrder
                         ' Only "CO" transactions reverse reservations and mark invoice lines.
                         ' Lines of any other prefix are just deleted.
                         If Mid(dxID, 1, 2) = "CO" Then
+                            UpdatePart = Trim(DELRs.Fields("Part").Value & "")
+                            UpdatePartQty = Trim(DELRs.Fields("Ord").Value & "")
                             COInvSet.Seek("=", CustCode, Trim(RecID), UpdatePart)
                             If COInvSet.NoMatch = False Then
                                 EditRec(COInvSet)
                                 COInvSet.Fields("Status").Value = "DEL"
                                 UpdateRec(COInvSet)
                             End If
-                            UpdatePart = Trim(DELRs.Fields("Part").Value & "")
-                            UpdatePartQty = Trim(DELRs.Fields("Ord").Value & "")
                             Dim UpdateLocations As String
                             Dim UpdateAreas As String
 
@@ -279,7 +279,7 @@ Class DeleteCustomerOrder
                                     Prodset.Fields("LocalQty").Value = Val(Prodset.Fields("InStkQty").Value & "") - Val(Prodset.Fields("CustOrdQty").Value & "") - Val(Prodset.Fields("JCOrdQty").Value & "")
                                     UpdateLocations = Trim(Prodset.Fields("Location").Value & "")
                                     UpdateAreas = ""
-                                    UpdateRec(Prodset)
+                                    If UpdateRec(Prodset) = False Then Throw New Exception("Error StkUpdate " & PBS.errorMessage)
                                 End If
 
                                 ' Consignment stock is only touched when consignment is enabled in
@@ -304,11 +304,12 @@ Class DeleteCustomerOrder
                                 ' is the customer's area when the consignment row was updated, and
                                 ' blank otherwise.
                                 If useBins = True Then Locations2 = updateLcnDAO(UpdatePart, UpdateAreas, UpdateLocations, -UpdatePartQty, Trim(DELRs.Fields("Location").Value & ""))
+                                If Left(Locations2, 1) = "!" Then Throw New Exception("Error LcnUpdate " & Mid(Locations2, 2))
                             End If
                         End If
                         ' Every StkTrans line for this ID is deleted whatever its prefix, so none
                         ' survive the order header.
-                        DeleteRec(DELRs)
+                        If DeleteRec(DELRs) = False Then Throw New Exception("Error Deleting StkTrans " & PBS.errorMessage)
                         DELRs.MoveNext()
                     Loop
                 End With
@@ -317,7 +318,7 @@ Class DeleteCustomerOrder
 
 
             ' Take care of the delete from the PBO...
-            DeleteRec(PboSet)
+            If DeleteRec(PboSet) = False Then Throw New Exception("Error Deleting PbsTrans " & PBS.errorMessage)
 
             ' 
             ' Update the PBO/Posting Info...
@@ -544,19 +545,19 @@ Class DeleteCustomerOrder
 
     Private Function CloseRecordsets() As Boolean
         Try
-            Infoset.Close()
-            Pbsinfoset.Close()
-            Businfoset.Close()
-            Custset.Close()
-            Prodset.Close()
-            ProdCsgnSet.Close()
-            COInvSet.Close()
-            PboSet.Close()
-            StkOrderSet.Close()
-            CsgnAreaSet.Close() 'SC4182
-            LcnSet.Close()
-            Pbsdb.Close()
-            Pbodb.Close()
+            closeRS(Infoset)
+            closeRS(Pbsinfoset)
+            closeRS(Businfoset)
+            closeRS(Custset)
+            closeRS(Prodset)
+            closeRS(ProdCsgnSet)
+            closeRS(COInvSet)
+            closeRS(PboSet)
+            closeRS(StkOrderSet)
+            closeRS(CsgnAreaSet) 'SC4182
+            closeRS(LcnSet)
+            closeDB(Pbsdb)
+            closeDB(Pbodb)
             Return True
         Catch e As Exception
             PBS.LogError(Me.GetType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name, e.Message)
