@@ -188,7 +188,7 @@ Friend Class DeleteJC
             ' This to ensure that when 2 Servers running on the same PC they will not keep swapping context
             Dim CurrentDir As String = CurDir()
 
-            ChDir(dbLocation) ' Protection against two spds on 1 computer !
+            If LCase(dbLocation) <> "sqlserver" Then ChDir(dbLocation) ' Protection against two spds on 1 computer !
             ' The drive is switched only for paths such as "C:\...". UNC paths skip this step.
             If Mid(dbLocation, 2, 1) = ":" Then ChDrive(Mid(dbLocation, 1, 1))
 
@@ -229,6 +229,7 @@ Friend Class DeleteJC
 
             Status = "Finalising Update ..."
 
+            Dim OldPostingUID As Double = PostingUID
             EditRec(Businfoset)
             ' A PostingUID of zero means a new one is taken from the counter. For example, a
             ' stored 41 becomes 42 and PostingUID becomes 42. A nonzero PostingUID overwrites the
@@ -240,7 +241,10 @@ Friend Class DeleteJC
             Else
                 Businfoset.Fields("LastPostingUID").Value = PostingUID
             End If
-            UpdateRec(Businfoset)
+            If Not UpdateRec(Businfoset) Then
+                PostingUID = OldPostingUID
+                Throw New Exception("Error- UpdateRec(Businfoset) " & errorMessage)
+            End If
 
             Status = "Finalising Update ..."
             ' The flag is cleared before CommitTrans, so a failure during commit or while closing
@@ -336,7 +340,7 @@ Friend Class DeleteJC
                             Prodset("LocalVal").Value = Val(Prodset("LocalQty").Value & "") * Val(Prodset("AveCost").Value & "")
                             ' The date is stored as text in dd/MMM/yyyy form.
                             Prodset("LastModified").Value = PBSDateDT.ToString("dd/MMM/yyyy")
-                            UpdateRec(Prodset)
+                            If Not UpdateRec(Prodset) Then Throw New Exception("Error- UpdateRec(Prodset) " & errorMessage)
 
                         End If
                     End If
@@ -370,7 +374,8 @@ Friend Class DeleteJC
     End Function
 
     ''' <summary>
-    ''' The first failing Close stops the rest. Recordsets are closed before their databases.
+    ''' The first failing Close stops the remaining recordset closes, but both databases are still
+    ''' closed. Recordsets are closed before their databases.
     ''' </summary>
     Private Function CloseRecordsets() As Boolean
         Try
@@ -387,6 +392,8 @@ Friend Class DeleteJC
         Catch ex As Exception
             LogError(Me.GetType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
             errorMessage = ex.Message
+            closeDB(Pbsdb)
+            closeDB(Pbodb)
             Return False
         End Try
     End Function
