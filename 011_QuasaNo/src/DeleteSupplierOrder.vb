@@ -250,8 +250,10 @@ Friend Class DeleteSupplierOrder
         Try
             dxID = _dxTransaction
             myDir = CurDir()
-            ChDir(dbLocation)
-            If Mid(dbLocation, 2, 1) = ":" Then ChDrive(Mid(dbLocation, 1, 1))
+            If LCase(dbLocation) <> "sqlserver" Then
+                ChDir(dbLocation)
+                If Mid(dbLocation, 2, 1) = ":" Then ChDrive(Mid(dbLocation, 1, 1))
+            End If
             If dxID > "" Then
                 If LCase(dbLocation) = "sqlserver" Then
                     DeleteSupplierOrderSQL(dxID)
@@ -335,7 +337,7 @@ Friend Class DeleteSupplierOrder
                         DeleteSOParts &= Trim(stkSet.Fields("Part").Value & "")
                     End If
 
-                    SOInvSet.Seek("=", PartCode, Trim(SupplierOrdNo), pPart)
+                    SOInvSet.Seek("=", PartCode, Trim(stkSet.Fields("OrderNo").Value & ""), Trim(stkSet.Fields("Part").Value & ""))
                     If Not SOInvSet.NoMatch Then
                         Call EditRec(SOInvSet)
                         SOInvSet.Fields("Status").Value = "DEL"
@@ -383,7 +385,7 @@ Friend Class DeleteSupplierOrder
                                 ' Lines flagged "O*" revert to "O" and all others lose their
                                 ' status. In both cases LaybyOrd and LaybyRef are cleared, so the
                                 ' customer lines no longer point at this supplier order.
-                                If orderRS.Fields("Status").Value = "O*" Then
+                                If orderRS.Fields("Status").Value & "" = "O*" Then
                                     orderRS.Fields("Status").Value = "O"
                                 Else
                                     orderRS.Fields("Status").Value = DBNull.Value
@@ -398,14 +400,14 @@ Friend Class DeleteSupplierOrder
                     End If
                     ' Each stock line is deleted only after its quantities and links have been
                     ' reversed, because those steps read the line's Part and Ord.
-                    DeleteRec(stkSet)
+                    If DeleteRec(stkSet) = False Then Throw New Exception("Error StkUpdate " & PBS.errorMessage)
                     stkSet.MoveNext()
                 End While
             End If
             stkSet.Close()
 
             ' Removes the order header that the Seek above positioned on.
-            DeleteRec(PboSet)
+            If DeleteRec(PboSet) = False Then Throw New Exception("Error StkUpdate " & PBS.errorMessage)
             _TransactionID = CStr(dxID)
             ' Lets the caller see that this transaction was processed as a delete of that ID.
             _dxTransaction = "Delete~_" & dxID
@@ -566,7 +568,7 @@ Friend Class DeleteSupplierOrder
             sqlUpdate = ""
             sqlFields = ""
             sqlFields &= "Product.SuppOrdQty = IsNull(Product.SuppOrdQty,0) - Stktrans.Ord"
-            sqlFields &= ",Product.SuppOrdVal = IsNull(Product.SuppOrdQty,0) * Product.AveCost"
+            sqlFields &= ",Product.SuppOrdVal = (IsNull(Product.SuppOrdQty,0) - Stktrans.Ord) * Product.AveCost"
 
             sqlUpdate = "Update Product set " & sqlFields
             sqlUpdate &= " from Product inner Join Stktrans on Stktrans.Part = Product.Part"
@@ -576,7 +578,7 @@ Friend Class DeleteSupplierOrder
             If CsgnYN = True Then
                 sqlFields = ""
                 sqlFields &= "ProdCsgn.SuppOrdQty = IsNull(ProdCsgn.SuppOrdQty,0) - Stktrans.Ord"
-                sqlFields &= ",ProdCsgn.SuppOrdVal = IsNull(ProdCsgn.SuppOrdQty,0) * Product.AveCost"
+                sqlFields &= ",ProdCsgn.SuppOrdVal = (IsNull(ProdCsgn.SuppOrdQty,0) - Stktrans.Ord) * Product.AveCost"
                 sqlUpdate = "Update ProdCsgn set " & sqlFields
                 sqlUpdate &= " from Product inner Join Stktrans on Product.Part = Stktrans.Part inner Join ProdCsgn on ProdCsgn.Part = Product.Part"
                 sqlUpdate &= " where Stktrans.id ='" & SqlText(dxID) & "' and Area ='" & SqlText(CsgnList) & "'"
