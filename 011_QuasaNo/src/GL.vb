@@ -176,10 +176,10 @@ Partial Class UpdateGL
             PbsSet.Fields.Item("GLBatch").Value = GLBatchNo
 
             If UpdateRec(PbsSet) = False Then Throw New Exception(errorMessage)
+            DBEngine.CommitTrans()
             ' From here on, the catch block no longer rolls back.
             DBBeginTrans = False
 
-            DBEngine.CommitTrans()
             ' Balances are refreshed only when a trnid is given. This runs after commit, so an
             ' error here still returns "!" while the posting stays saved.
             If trnid > "" Then
@@ -302,9 +302,9 @@ Partial Class UpdateGL
             PbsSet.Fields.Item("GLBatch").Value = GLBatchNo
 
             If UpdateRec(PbsSet) = False Then Throw New Exception(errorMessage)
+            DBEngine.CommitTrans()
             DBBeginTrans = False
 
-            DBEngine.CommitTrans()
             If trnid > "" Then
                 balstart = False
                 If Month(PBSDateDT) <> Month(PbsSet.Fields.Item("DueDate").Value) Then
