@@ -78,11 +78,14 @@ Partial Public Class GenerateStatistics
             sql = "select top " & Str(maxRecords + 1) & " suppcode from supplier where suppcode > '" & Replace(fromItem, "'", "''") & "' order by suppcode"
             dt = GetPBSData(sql, "supplier", dbLocation, "", 0, False, "", "", False, "").Tables(0)
             lastSupp = fromItem
-            If dt.Rows.Count > maxRecords Then
+            If dt.Rows.Count > maxRecords And dt.Rows.Count > 1 Then
                 LastToSupp = dt.Rows(dt.Rows.Count - 2).Item("suppcode")
                 fdSupp = False
-            Else
+            ElseIf dt.Rows.Count > 0 Then
                 LastToSupp = dt.Rows(dt.Rows.Count - 1).Item("suppcode")
+                fdSupp = (dt.Rows.Count <= maxRecords)
+            Else
+                LastToSupp = fromItem
                 fdSupp = True
             End If
 
@@ -239,6 +242,7 @@ Partial Public Class GenerateStatistics
         Catch ex As Exception
             LogError("DataAccess : " & System.Reflection.MethodBase.GetCurrentMethod.Name, ex.Message)
             GenerateSupplierBalances = "!" & ex.Message
+            CloseQuietly(bodgetdb2, SuppBal)
         End Try
     End Function
 
@@ -298,11 +302,14 @@ Partial Public Class GenerateStatistics
             SuppSql = "select top " & Str(maxRecords + 1) & " SuppCode from Supplier where SuppCode > '" & Replace(fromItem, "'", "''") & "' order by SuppCode"
             SuppBal = GetPBSData(SuppSql, "Supplier", dbLocation, "", 0, False, "", "", False, "").Tables(0)
             fromSupp = fromItem
-            If SuppBal.Rows.Count > maxRecords Then
+            If SuppBal.Rows.Count > maxRecords And SuppBal.Rows.Count > 1 Then
                 LastToSupp = SuppBal.Rows(SuppBal.Rows.Count - 2).Item("SuppCode")
                 fdSupp = False
-            Else
+            ElseIf SuppBal.Rows.Count > 0 Then
                 LastToSupp = SuppBal.Rows(SuppBal.Rows.Count - 1).Item("SuppCode")
+                fdSupp = (SuppBal.Rows.Count <= maxRecords)
+            Else
+                LastToSupp = fromItem
                 fdSupp = True
             End If
             suppWatch.Stop()
@@ -321,7 +328,7 @@ Partial Public Class GenerateStatistics
             ' Zero the whole batch first. The insert below only produces rows for suppliers with
             ' unpaid invoices, and the joined update touches only those rows. Without this step,
             ' suppliers whose invoices are all paid would keep their old balances.
-            sql = "update Supplier set current =0,thirtydays=0, sixtydays=0,ninetydays=0,120days=0,total=0,future=0"
+            sql = "update Supplier set current =0,thirtydays=0, sixtydays=0,ninetydays=0,[120days]=0,total=0,future=0"
             sql = sql & " where SuppCode >='" & Replace(fromSupp, "'", "''") & "' and SuppCode <='" & Replace(LastToSupp, "'", "''") & "'"
             If UpdateSQL(sql, dbLocation, "pbs.mdb", "", True, "") <> "Success" Then
                 GenerateSupplierBalancesSQL = errorMessage
