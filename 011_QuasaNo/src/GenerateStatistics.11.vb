@@ -67,6 +67,9 @@ Partial Public Class GenerateStatistics
             fSQL = "update Supplier set purvalmtd=0,purvalytd=0,purvally=0,fobvalmtd=0,fobvalytd=0,fobvally=0"
             fSQL += ",paidmtd=0,paidytd=0,paidly=0"
             fSQL += " where SuppCode >='" & tSQL & "' and SuppCode <='" & Replace(toCode, "'", "''") & "'"
+            If UpdateSQL(fSQL, dbLocation, "pbs.mdb", "", True, "") <> "Success" Then
+                Return PBS.errorMessage
+            End If
             Dim period, prevMth, prevYr, currYr, lastYrMth As Integer
             ' The year ends after month period and starts at period + 1. An empty or zero
             ' YearEndMth keeps month 6.
@@ -128,7 +131,7 @@ Partial Public Class GenerateStatistics
             fSQL += " where Supplier.SuppCode >='" & tSQL & "' and Supplier.SuppCode <='" & Replace(toCode, "'", "''") & "'"
 
             ' Suppliers with no SuppGrph rows in that window have no tmpSupplier row, so the inner
-            ' join leaves their stored totals unchanged.
+            ' join leaves their totals at the zeros set above.
             If UpdateSQL(fSQL, dbLocation, "pbs.mdb", "", True, "") <> "Success" Then
                 Return PBS.errorMessage
             End If
