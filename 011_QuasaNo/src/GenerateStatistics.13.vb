@@ -22,6 +22,7 @@ Partial Public Class GenerateStatistics
         ' seeking or comparing with Part values.
         fromItem = fromItem.Replace("^", "&").Replace("`", "<")
         toItem = toItem.Replace("^", "&").Replace("`", "<")
+        Dim db_pbs1 As Microsoft.Office.Interop.Access.Dao.Database = Nothing
         Try
             Dim s As New Stopwatch
             s.Start()
@@ -104,9 +105,10 @@ Partial Public Class GenerateStatistics
                     End While
                     rs_pbs.Close()
                     db_pbs.Close()
-                    ' Fewer products than maxRecords means the table ran out in this batch.
-                    ' playOnceYN then makes the function return an empty string to end the run.
-                    If i < maxRecords Then
+                    ' Fewer products than maxRecords, or a batch that only repeats fromItem (the
+                    ' last product), means the table ran out in this batch. playOnceYN then makes
+                    ' the function return an empty string to end the run.
+                    If i < maxRecords OrElse toItem = fromItem Then
                         playOnceYN = True
                     Else
                         playOnceYN = False
@@ -118,8 +120,6 @@ Partial Public Class GenerateStatistics
                 part = fromItem
                 toItem = toItem
             End If
-
-            Dim db_pbs1 As Microsoft.Office.Interop.Access.Dao.Database = dbEngine.OpenDatabase(dbLocation & "\pbs.mdb", False, False, ";pwd=" & PBS.dbPwd)
 
             Dim boMonths As Integer = 0
             Dim coMonths As Integer = 0
@@ -223,6 +223,7 @@ Partial Public Class GenerateStatistics
             sql = "Select " & xPart & " from Product where part >='" & part.Replace("'", "''") & "' and part <= '" & toItem.Replace("'", "''") & "' order by part"
 
 
+            db_pbs1 = dbEngine.OpenDatabase(dbLocation & "\pbs.mdb", False, False, ";pwd=" & PBS.dbPwd)
             Dim rsProduct As Access.Dao.Recordset = db_pbs1.OpenRecordset(sql)
             If activated999YN Then
                 sql = "Select Part,TrnType,Ord,Supp,Price,Nett,suspended,bkOrd,duedate from pbo.Stktrans"
@@ -398,6 +399,7 @@ Partial Public Class GenerateStatistics
             Return toItem
         Catch ex As Exception
             PBS.LogError("DataAccess : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
+            CloseQuietly(db_pbs1)
             ' Any failure is logged and returned as its message with a leading "!".
             Return "!" & ex.Message
         End Try
