@@ -127,6 +127,7 @@ Partial Public Class GenerateStatistics
             Return "Success"
         Catch ex As Exception
             LogError("DataAccess : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
+            CloseQuietly(db, rsProdCust, rs, rsProduct)
             Return "!" & ex.Message
         End Try
 
@@ -220,6 +221,7 @@ Partial Public Class GenerateStatistics
             Return "Success"
         Catch ex As Exception
             LogError("DataAccess : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
+            CloseQuietly(db, rsProdCust, rs)
             Return "!" & ex.Message
         End Try
 
@@ -270,9 +272,9 @@ Partial Public Class GenerateStatistics
             rsInfo999.Index = "UID"
             If rsInfo999.RecordCount > 0 Then
                 rsInfo999.MoveLast()
-                EditRec(rsB999)
+                If EditRec(rsB999) = False Then Throw New Exception("Error EditRec BUSInfo - " & errorMessage)
                 rsB999.Fields("lastmthuid").Value = Val(rsInfo999.Fields("uid").Value & "")
-                UpdateRec(rsB999)
+                If UpdateRec(rsB999) = False Then Throw New Exception("Error UpdateRec BUSInfo - " & errorMessage)
             End If
             rsInfo999.Close()
             rs999.Close()
@@ -282,9 +284,24 @@ Partial Public Class GenerateStatistics
             Return "Success"
         Catch ex As Exception
             LogError("DataAccess : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
+            CloseQuietly(db, rsInfo999, rs999, rsB999)
+            CloseQuietly(db999)
             Return "!" & ex.Message
         End Try
     End Function
+
+    Private Sub CloseQuietly(ByVal dbObj As Access.Dao.Database, ByVal ParamArray rsList() As Access.Dao.Recordset)
+        For Each r As Access.Dao.Recordset In rsList
+            Try
+                If r IsNot Nothing Then r.Close()
+            Catch
+            End Try
+        Next
+        Try
+            If dbObj IsNot Nothing Then dbObj.Close()
+        Catch
+        End Try
+    End Sub
 
 
 End Class
