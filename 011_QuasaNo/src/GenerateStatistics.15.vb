@@ -114,17 +114,17 @@ Partial Public Class GenerateStatistics
             ' batches follow. Fewer rows means this batch reaches the last part.
             If toItem = "" Then
                 'calculate To Product
-                Dim sql1 As String = "select top " & Str(maxRecords + 1) & " part from product where part > '" & Replace(fromItem, "'", "''") & "' order by part"
+                Dim sql1 As String = "select " & If(maxRecords > 0, "top " & Str(maxRecords + 1), "") & " part from product where part > '" & Replace(fromItem, "'", "''") & "' order by part"
                 Dim ProductLine As DataTable = GetPBSData(sql1, "Product", dbLocation, "", 0, False, "", "", False, "").Tables(0)
 
                 ' The batch query uses part > fromItem, but the range filters below use >=. This
                 ' means the part returned as the previous batch end is recalculated again.
                 fromPart = fromItem
-                If ProductLine.Rows.Count > maxRecords Then
+                If maxRecords > 0 AndAlso ProductLine.Rows.Count > maxRecords Then
                     ToPart = ProductLine.Rows(ProductLine.Rows.Count - 2).Item("Part")
                     runToEnd = False
                 Else
-                    ToPart = ProductLine.Rows(ProductLine.Rows.Count - 1).Item("Part")
+                    If ProductLine.Rows.Count > 0 Then ToPart = ProductLine.Rows(ProductLine.Rows.Count - 1).Item("Part") Else ToPart = fromItem
                     runToEnd = True
                 End If
             Else
