@@ -47,13 +47,16 @@ Partial Public Class GenerateStatistics
             Upto999YN = CBool(ProdRow.Item("Activated999"))
 
             If toItem = "" Then
-                sqlSting = "select top " & Str(maxRecords + 1) & " part from product where part > '" & Replace(fromItem, "'", "''") & "' order by part"
+                sqlSting = "select " & If(maxRecords > 0, "top " & Str(maxRecords + 1), "") & " part from product where part > '" & Replace(fromItem, "'", "''") & "' order by part"
                 prodDV = GetPBSData(sqlSting, "Product", dbLocation).Tables(0)
                 firstItem = fromItem
                 ' One extra part is fetched to tell whether more remain. With maxRecords 100, 101
                 ' rows means the 100th part ends this batch and NoMore stays False. 60 rows means
                 ' the 60th part ends it and NoMore is True.
-                If prodDV.Rows.Count > maxRecords Then
+                If prodDV.Rows.Count = 0 Then
+                    lastItem = ""
+                    NoMore = True
+                ElseIf maxRecords > 0 And prodDV.Rows.Count > maxRecords Then
                     lastItem = prodDV.Rows(prodDV.Rows.Count - 2).Item("Part")
                     NoMore = False
                 Else
@@ -237,16 +240,16 @@ Partial Public Class GenerateStatistics
                                     ProdLocns.Fields("Location").Value = location
                                     UpdateRec(ProdLocns)
                                 End If
-                                ProdLocns.Seek("=", Part, Csgn, location)
-                                If ProdLocns.NoMatch And Trim(Csgn) = "" Then ProdLocns.Seek("=", Part, System.DBNull.Value, location)
-                                EditRec(ProdLocns)
-                                ' Adding the difference makes the location rows total the product
-                                ' figure. For example, product InStkQty 50 against locations
-                                ' totalling 42 adds 8 to this row.
-                                ProdLocns.Fields!InStkQty.Value = Val("" & ProdLocns.Fields!InStkQty.Value) + (Val("" & prodtbl.Fields!InStkQty.Value) - TotalInStkQty)
-                                ProdLocns.Fields!CustOrdQty.Value = Val("" & ProdLocns.Fields!CustOrdQty.Value) + (Val("" & prodtbl.Fields!CustOrdQty.Value) - TotalCoQty)
-                                UpdateRec(ProdLocns)
                             End If
+                            ProdLocns.Seek("=", Part, Csgn, location)
+                            If ProdLocns.NoMatch And Trim(Csgn) = "" Then ProdLocns.Seek("=", Part, System.DBNull.Value, location)
+                            EditRec(ProdLocns)
+                            ' Adding the difference makes the location rows total the product
+                            ' figure. For example, product InStkQty 50 against locations
+                            ' totalling 42 adds 8 to this row.
+                            ProdLocns.Fields!InStkQty.Value = Val("" & ProdLocns.Fields!InStkQty.Value) + (Val("" & prodtbl.Fields!InStkQty.Value) - TotalInStkQty)
+                            ProdLocns.Fields!CustOrdQty.Value = Val("" & ProdLocns.Fields!CustOrdQty.Value) + (Val("" & prodtbl.Fields!CustOrdQty.Value) - TotalCoQty)
+                            UpdateRec(ProdLocns)
                         End If
 
                     End If
@@ -259,6 +262,7 @@ Partial Public Class GenerateStatistics
             Return "Success"
         Catch ex As Exception
             LogError("DataAccess : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
+            CloseQuietly(db, ProdLocns, prodtbl)
             Return "!" & ex.Message
         End Try
     End Function
@@ -350,6 +354,7 @@ Partial Public Class GenerateStatistics
             Return "Success"
         Catch ex As Exception
             LogError("DataAccess : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
+            CloseQuietly(db, ProdLocns, prodtbl)
             Return "!" & ex.Message
         End Try
     End Function
