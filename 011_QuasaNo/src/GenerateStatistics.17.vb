@@ -85,7 +85,9 @@ Partial Public Class GenerateStatistics
             If toItem = "" Then
                 Dim db As Database
                 db = dbEngine.OpenDatabase(dbLocation & "\pbs.mdb", False, False, ";pwd=" & PBS.dbPwd)
-                Dim rs1 As Recordset
+                Dim count As Integer = 0
+                Dim rs1 As Recordset = Nothing
+                Try
                 rs1 = db.OpenTable("Product")
                 rs1.Index = "Part"
                 If fromItem > "" Then
@@ -104,7 +106,6 @@ Partial Public Class GenerateStatistics
                     rs1.MoveFirst()
                     fromPart = rs1.Fields("Part").Value & ""
                 End If
-                Dim count As Integer = 0
                 Do While rs1.EOF = False
                     toPart = rs1.Fields("Part").Value & ""
                     count = count + 1
@@ -117,6 +118,10 @@ Partial Public Class GenerateStatistics
                     End If
                     rs1.MoveNext()
                 Loop
+                Catch
+                    CloseQuietly(db, rs1)
+                    Throw
+                End Try
                 rs1.Close()
                 db.Close()
                 If count < maxRecords Then
@@ -146,7 +151,8 @@ Partial Public Class GenerateStatistics
             newquery = "Select Part,InStkQty,InStkVal,MinLvlQty,MinLvlVal,MaxLvlQty,MaxLvlVal,AveCost from Product "
             newquery &= "where part >='" & Replace(fromPart, "'", "''") & "' and part <= '" & Replace(toPart, "'", "''") & "' order by part"
 
-            Dim rs2 As Recordset
+            Dim rs2 As Recordset = Nothing
+            Try
             rs2 = newdb.OpenRecordset(newquery)
 
             'open area table
@@ -202,6 +208,10 @@ Partial Public Class GenerateStatistics
 
                 End While
             End If
+            Catch
+                CloseQuietly(newdb, rs2)
+                Throw
+            End Try
             rs2.Close()
             newdb.Close()
 
@@ -267,6 +277,7 @@ Partial Public Class GenerateStatistics
                 End If
             End If
             activated999 = myProdRow("Activated999")
+            csgnYN = myProdRow("CsgnYN")
             consolidateMinMax = myProdRow("ConsolidateMinMax")
             If toItem = "" Then
                 ' Fetches one more part than maxRecords, all strictly after fromItem, so the extra
@@ -297,9 +308,8 @@ Partial Public Class GenerateStatistics
             ' whose summed stock is not zero, so parts with no area rows, or whose areas sum to
             ' zero, keep the 0 set here.
             sql = "update product set instkqty = 0"
-            ' csgnYN is not read from the Info row in this method and stays False. So only
-            ' InStkQty is reset and summed, and the min/max levels and values are left as they
-            ' are.
+            ' The min/max levels and values are reset and summed only when CsgnYN and
+            ' ConsolidateMinMax are both on; otherwise only InStkQty is reset and summed.
             If csgnYN = True And consolidateMinMax = True Then
                 sql = sql & ",minlvlqty=0, maxlvlqty=0,minlvlval=0,maxlvlval=0"
             End If
@@ -313,8 +323,8 @@ Partial Public Class GenerateStatistics
                 sql = sql & ", sum(prodcsgn.minlvlqty) AS minlvlqty, sum(prodcsgn.maxlvlqty) AS maxlvlqty"
             End If
 
-            sql = sql & " FROM prodcsgn"
-            sql = sql & " where prodcsgn.part >='" & Replace(fromPart, "'", "''") & "' and prodcsgn.part <='" & Replace(toPart, "'", "''") & "' and prodcsgn.area > '.' and exclude = false "
+            sql = sql & " FROM prodcsgn inner join csgnarea on prodcsgn.area = csgnarea.area"
+            sql = sql & " where prodcsgn.part >='" & Replace(fromPart, "'", "''") & "' and prodcsgn.part <='" & Replace(toPart, "'", "''") & "' and prodcsgn.area > '.' and csgnarea.exclude = false "
             sql = sql & " GROUP BY prodcsgn.part"
             If UpdateSQL(sql, dbLocation, "pbs.mdb", "", True, "") <> "Success" Then
                 Return PBS.errorMessage
@@ -473,7 +483,7 @@ Partial Public Class GenerateStatistics
 
             ' Adds a prodstat row for parts that have prodgrph history but none yet, so the join
             ' update at 427 has a row to write into.
-            sql = "insert into prodstat select prodgrph.part from prodgrph left join prodstat on prodstat.part = prodgrph.part where isnull(prodstat.part) "
+            sql = "insert into prodstat select distinct prodgrph.part from prodgrph left join prodstat on prodstat.part = prodgrph.part where isnull(prodstat.part) "
             sql = sql & " and prodgrph.part >='" & Replace(fromPart, "'", "''") & "' and prodgrph.part <='" & Replace(toPart, "'", "''") & "'"
             If UpdateSQL(sql, dbLocation, "pbs.mdb", "", True, "") <> "Success" Then
                 Return PBS.errorMessage
