@@ -159,7 +159,7 @@ Partial Public Class GenerateStatistics
                 Return errorMessage
             End If
             '...insert missing Csgn statistics 
-            sqlstring = "insert into csgnstat select csgngrph.part,csgngrph.area from csgnstat left join csgngrph on csgnstat.part = csgngrph.part and csgnstat.area=csgngrph.area where isnull(csgnstat.part) "
+            sqlstring = "insert into csgnstat select distinct csgngrph.part,csgngrph.area from csgngrph left join csgnstat on csgnstat.part = csgngrph.part and csgnstat.area=csgngrph.area where isnull(csgnstat.part) "
             sqlstring += " and csgngrph.part >='" & Replace(firstItemSelected, "'", "''") & "' and csgngrph.part <='" & Replace(lastItemSelected, "'", "''") & "'"
             retStr = UpdateSQL(sqlstring, dbLocation, "pbs.mdb", "", True, "")
             If retStr <> "Success" Then
@@ -217,13 +217,13 @@ Partial Public Class GenerateStatistics
             retStr += " IIF (" & grphtbl & ".[month] + " & grphtbl & ".[year]*12 = " & Trim(Str(startmtd - 24 - 1 + monthno))
             ' With SalesIncludeUsage, the usage column holds sales quantity plus usage quantity. A
             ' null salesqty counts as 0 because of the & '' before val.
-            retStr += ",val(" & grphtbl & ".[salesqty] & '') + val(" & grphtbl & ".[usageqty]),0) "
+            retStr += ",val(" & grphtbl & ".[salesqty] & '') + val(" & grphtbl & ".[usageqty] & ''), " & stattbl & "." & statfld & Trim(Str(monthno)) & ") "
         Else
             retStr += " IIF (" & grphtbl & ".[month] + " & grphtbl & ".[year]*12 = " & Trim(Str(startmtd - 24 - 1 + monthno))
-            ' A null graph value writes 0 rather than null.
+            ' A null graph value keeps the column's current value rather than writing null.
             retStr += " and isnull(" & grphtbl & ".[" & grphfld & "]) = false"
 
-            retStr += "," & grphtbl & ".[" & grphfld & "],0)"
+            retStr += "," & grphtbl & ".[" & grphfld & "]," & stattbl & "." & statfld & Trim(Str(monthno)) & ")"
         End If
         Return retStr
     End Function
@@ -380,6 +380,7 @@ Partial Public Class GenerateStatistics
 
         Catch ex As Exception
             LogError("DataAccess : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
+            CloseQuietly(accessdb, dtrec, dtgrphrec)
             Return "!" & ex.Message
         End Try
 
