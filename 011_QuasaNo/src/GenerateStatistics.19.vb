@@ -52,6 +52,7 @@ Partial Public Class GenerateStatistics
             tSql = "select top " & Str(maxRecords + 1) & " suppcode from supplier where suppcode > '" & Replace(fromItem, "'", "''") & "' order by suppcode"
             Dim supptable As DataTable = GetPBSData(tSql, "supplier", dbLocation, "", 0, False, "", "", False, "").Tables(0)
             fromVal = fromItem
+            If supptable.Rows.Count = 0 Then Return ""
             If supptable.Rows.Count > maxRecords Then
                 toValPrev = supptable.Rows(supptable.Rows.Count - 2).Item("suppcode")
                 lastRecord = False
@@ -121,6 +122,7 @@ Partial Public Class GenerateStatistics
             If lastRecord Then toValPrev = ""
             Return toValPrev
         Catch ex As Exception
+            CloseQuietly(dbPBS, rsAccSuppHead, rsAccSuppGrph)
             PBS.LogError("DataAccess : " & MethodInfo.GetCurrentMethod.Name, ex.Message)
             Return "!" & ex.Message
         End Try
@@ -272,7 +274,10 @@ Partial Public Class GenerateStatistics
             If toItem = "" Then
                 'RUN ACCUREV COMPANY / PRODUCTS
                 Dim dbProduct As Access.Dao.Database = dbEngine.OpenDatabase(dbLocation & "\pbs.mdb", False, False, ";pwd=" & PBS.dbPwd)
-                Dim rsProd As Access.Dao.Recordset = dbProduct.OpenTable("Product")
+                Dim ctr2 As Integer = 0
+                Dim rsProd As Access.Dao.Recordset = Nothing
+                Try
+                rsProd = dbProduct.OpenTable("Product")
                 rsProd.Index = "Part"
                 If fromItem > "" Then
                     rsProd.Seek(">=", fromItem)
@@ -285,13 +290,16 @@ Partial Public Class GenerateStatistics
                     rsProd.MoveFirst()
                     fromVal = rsProd.Fields("Part").Value & ""
                 End If
-                Dim ctr2 As Integer = 0
                 While Not rsProd.EOF
                     toValPrev = rsProd.Fields("Part").Value & ""
                     ctr2 += 1
                     If ctr2 > maxRecords Then Exit While
                     rsProd.MoveNext()
                 End While
+                Catch
+                    CloseQuietly(dbProduct, rsProd)
+                    Throw
+                End Try
                 rsProd.Close()
                 dbProduct.Close()
                 If ctr2 < maxRecords Then lastRecord = True Else lastRecord = False
@@ -371,6 +379,7 @@ Partial Public Class GenerateStatistics
             Return toValPrev
 
         Catch ex As Exception
+            CloseQuietly(dbPBS, rsAccProdHead, rsAccProdGrph)
             PBS.LogError("DataAccess : " & MethodInfo.GetCurrentMethod.Name, ex.Message)
             Return "!" & ex.Message
         End Try
