@@ -42,7 +42,7 @@ Partial Public Class GenerateStatistics
 
             ' Asks for one row more than maxRecords. If the extra row comes back, more suppliers
             ' remain after this batch.
-            sqlCmd = "select top " & Str(maxRecords + 1) & " SuppCode from Supplier where SuppCode > '" & fromItem.Replace("'", "''") & "' order by SuppCode"
+            sqlCmd = "select " & If(maxRecords > 0, "top " & Str(maxRecords + 1) & " ", "") & "SuppCode from Supplier where SuppCode > '" & fromItem.Replace("'", "''") & "' order by SuppCode"
             supplierTable = GetPBSData(sqlCmd, "Supplier", dbLocation).Tables(0)
 
             ' The batch range is SuppCode > fromItem up to lastSupplier inclusive. A returned code
@@ -52,7 +52,9 @@ Partial Public Class GenerateStatistics
             ' With the extra row present, the batch ends at the second-last code and that code is
             ' returned so the next call can resume. Otherwise the batch ends at the last code and
             ' the run is complete.
-            If supplierTable.Rows.Count > maxRecords Then
+            If supplierTable.Rows.Count = 0 Then
+                Return ""
+            ElseIf maxRecords > 0 And supplierTable.Rows.Count > maxRecords Then
                 lastSupplier = supplierTable.Rows(supplierTable.Rows.Count - 2)("SuppCode")
                 CompleteYN = False
             Else
@@ -243,6 +245,7 @@ Partial Public Class GenerateStatistics
             Return lastSupplier
         Catch ex As Exception
             PBS.LogError("DataAccess : " & MethodBase.GetCurrentMethod().Name, ex.Message)
+            CloseQuietly(db, rs)
             ' A leading "!" marks an error text, as opposed to a supplier code or an empty string.
             Return "!" & ex.Message
         End Try
@@ -254,7 +257,10 @@ Partial Public Class GenerateStatistics
         Dim i1 As Integer, i2 As Integer
 
         ' Graphs are rebuilt first so the totals below read fresh suppgrph rows.
-        If rebuildGraphs Then GenerateSupplierGraphs(dbLocation, fromItem, toItem, maxRecords)
+        If rebuildGraphs Then
+            Dim graphResult As String = GenerateSupplierGraphs(dbLocation, fromItem, toItem, maxRecords)
+            If graphResult.StartsWith("!") Then Return graphResult
+        End If
 
         Dim recs As Integer = 0
         Dim lastSupplier As String = ""
@@ -301,6 +307,7 @@ Partial Public Class GenerateStatistics
                 If IsDate(currDate) Then
                     PbsDate = CDate(currDate)
                 Else
+                    CloseQuietly(db, suppRS, gstRS)
                     Return "! Incorrect date format: " & currDate
                 End If
             End If
