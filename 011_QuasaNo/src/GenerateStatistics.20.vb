@@ -327,6 +327,7 @@ Partial Public Class GenerateStatistics
             Return toPrd
 
         Catch ex As Exception
+            CloseQuietly(db, rsCsgn, rsCgp)
             PBS.LogError("DataAccess : " & System.Reflection.MethodBase.GetCurrentMethod.Name, ex.Message)
             Return "!" & ex.Message
         End Try
@@ -429,7 +430,7 @@ Partial Public Class GenerateStatistics
             If UpdateSQL(dbCmd, dbLocation, "pbs.mdb", "", True, "") <> "Success" Then Return PBS.errorMessage
 
 
-            dbCmd = "insert into csgngrph select prodcsgn.part as part," & Month(PBSdate) & " as [month], " & Year(PBSdate) & " as [year]"
+            dbCmd = "insert into csgngrph select prodcsgn.part as part, prodcsgn.area as area," & Month(PBSdate) & " as [month], " & Year(PBSdate) & " as [year]"
             dbCmd = dbCmd & " from prodcsgn left join csgngrph on (csgngrph.part = prodcsgn.part and csgngrph.area = prodcsgn.area"
             dbCmd = dbCmd & " and csgngrph.[month]=" & Month(PBSdate) & " and csgngrph.[year] = " & Year(PBSdate) & " )"
             dbCmd = dbCmd & " where isnull(csgngrph.part) "
