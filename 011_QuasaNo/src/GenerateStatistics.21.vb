@@ -74,10 +74,9 @@ Partial Public Class GenerateStatistics
             sql = "SELECT  top 1 duedate, uid as stktransuid from pbs.stktrans where duedate>= #" & formattodate & "# and trntype='ST' order by duedate asc ,stktrans.uid asc"
             stkdata = Me.GetPBSData(sql, "Stktrans", dbLocation, "", 0, False, "", "", False, "").Tables(0)
             If stkdata.Rows.Count > 0 Then
-                ' A month-start stocktake (ST) with a lower uid moves the cutoff back. This is
-                ' only checked against a cutoff already found: when the join query found nothing,
-                ' stocktrans is 0 and no uid is below it, so the ST result is ignored.
-                If stkdata.Rows(0)("stktransuid") < stocktrans Then
+                ' A month-start stocktake (ST) with a lower uid moves the cutoff back. When the
+                ' join query found nothing, stocktrans is 0 and the ST uid becomes the cutoff.
+                If stocktrans = 0 OrElse stkdata.Rows(0)("stktransuid") < stocktrans Then
                     stocktrans = stkdata.Rows(0)("stktransuid")
                 End If
             End If
@@ -482,12 +481,11 @@ Partial Public Class GenerateStatistics
                 qu = "select"
                 qu = qu & " sum(IIF(ISNULL(supp),0,supp)*IIF(ISNULL(price),0,price)) as purchasesgenmtd"
                 If showErrorAsEmail = False Then
-                    ' This uses a strict greater-than, so the row at the cutoff uid itself is left
-                    ' out, unlike the sales totals above, which use >=. There is no suspended
-                    ' filter here.
-                    qu = qu & " from pbs.stktrans where uid > " & stocktrans
+                    ' This uses >=, so the row at the cutoff uid itself is included, the same as
+                    ' the sales totals above. There is no suspended filter here.
+                    qu = qu & " from pbs.stktrans where uid >= " & stocktrans
                 Else
-                    qu = qu & " from pbo.stktrans where uid > " & stocktrans
+                    qu = qu & " from pbo.stktrans where uid >= " & stocktrans
                 End If
                 qu = qu & " and (ID Like 'GI*' ) "
 
@@ -509,9 +507,9 @@ Partial Public Class GenerateStatistics
                 qu = "select"
                 qu = qu & " sum(IIF(ISNULL(supp),0,supp)*IIF(ISNULL(price),0,price)) as stocktakemtd"
                 If showErrorAsEmail = False Then
-                    qu = qu & " from pbs.stktrans where uid > " & stocktrans
+                    qu = qu & " from pbs.stktrans where uid >= " & stocktrans
                 Else
-                    qu = qu & " from pbo.stktrans where uid > " & stocktrans
+                    qu = qu & " from pbo.stktrans where uid >= " & stocktrans
                 End If
                 qu = qu & " and (id like 'ST*' ) "
 
