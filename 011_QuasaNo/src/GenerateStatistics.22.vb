@@ -98,8 +98,8 @@ Partial Public Class GenerateStatistics
         Dim ds As DataSet = New DataSet()
         Dim dsName As String
         Dim rows As Object = New Object()
-        Dim pbsDB As Microsoft.Office.Interop.Access.Dao.Database
-        Dim rs As Microsoft.Office.Interop.Access.Dao.Recordset
+        Dim pbsDB As Microsoft.Office.Interop.Access.Dao.Database = Nothing
+        Dim rs As Microsoft.Office.Interop.Access.Dao.Recordset = Nothing
         Dim rowIdx As Integer
         Dim dbName As String
         Dim fld As Microsoft.Office.Interop.Access.Dao.Field
@@ -207,6 +207,7 @@ Partial Public Class GenerateStatistics
         Catch ex As Exception
             errMsg = ex.Message
             PBS.LogError("DataAccess : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message & " " & strSQL)
+            CloseQuietly(pbsDB, rs)
             ds.DataSetName = "!" & Mid(errMsg, 1, 250)
             Return ds
         End Try
