@@ -34,7 +34,7 @@ Partial Public Class GenerateStatistics
                 strValue = strValue & "\12\"
                 ' Collapses the doubled backslash when the input already ends in "\": "C:\Data\"
                 ' becomes "C:\Data\12\".
-                strValue = strValue.Replace("\\", "\")
+                strValue = strValue.Replace("\\12\", "\12\")
             End If
 
         End If
