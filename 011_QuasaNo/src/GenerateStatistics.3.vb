@@ -18,6 +18,7 @@ Partial Public Class GenerateStatistics
         fromItem = fromItem.Replace("^", "&").Replace("`", "<")
         toItem = toItem.Replace("^", "&").Replace("`", "<")
 
+        Dim pbsDB As Microsoft.Office.Interop.Access.Dao.Database = Nothing
         Try
             Dim pbsdefaults As DataRow = GetPBSData("Select pbsdate, activated999,CsgnYN,IndustryStyle ,TIUsage from info,pbsinfo,businfo", "Info", dbLocation, "", 0, False, "", "", False, "").Tables(0).Rows(0)
             Dim pbsDate As Date = pbsdefaults.Item("PbsDate")
@@ -25,7 +26,7 @@ Partial Public Class GenerateStatistics
             Dim industryType$ = Trim$(pbsdefaults.Item("IndustryStyle") & "")
             Dim tiUsage As Boolean = pbsdefaults.Item("TIUsage")
 
-            Dim pbsDB As Microsoft.Office.Interop.Access.Dao.Database = dbEngine.OpenDatabase(dbLocation & "\pbs.mdb", False, False, ";pwd=" & PBS.dbPwd)
+            pbsDB = dbEngine.OpenDatabase(dbLocation & "\pbs.mdb", False, False, ";pwd=" & PBS.dbPwd)
 
 
             ' With an explicit toItem, moreData stays False, so toItem itself is returned.
@@ -100,7 +101,7 @@ Partial Public Class GenerateStatistics
             tb.Index = "part"
 
             tableSQL = "Select product.part from product"
-            tableSQL &= " where product.part > '" & firstPartSql & "' and product.part <= '" & lastPartSql & "'"
+            tableSQL &= " where product.part >= '" & firstPartSql & "' and product.part <= '" & lastPartSql & "'"
             tableSQL &= " order by product.part"
             parts = GetPBSData(tableSQL, "Stktrans", dbLocation, "pbs.mdb", 0, False, "", "", False, "").Tables(0)
             '
@@ -149,7 +150,7 @@ Partial Public Class GenerateStatistics
                 '
                 'Now, calculate everything we need for the part
                 '
-                Dim str1$ = "Update ProdGrph set SalesQty=0,SalesVal=0,ProfitVal=0,PurchQty=0,PurchVal=0"
+                Dim str1$ = "Update ProdGrph set SalesQty=0,UsageQty=0,SalesVal=0,ProfitVal=0,PurchQty=0,PurchVal=0"
                 str1 &= " where ProdGrph.year=" & year2 & " And ProdGrph.month=" & month2
                 str1 &= " and part >='" & firstPartSql & "' and part <= '" & lastPartSql & "'"
                 pbsDB.Execute(str1)
@@ -268,6 +269,8 @@ Partial Public Class GenerateStatistics
             Exit Function
         Catch e As Exception
             PBS.LogError("DataAccess : " & System.Reflection.MethodBase.GetCurrentMethod().Name, e.Message)
+            ' Closing the database also closes any recordsets still open on it.
+            CloseQuietly(pbsDB)
             ' The "!" prefix lets the caller tell an error message apart from a part code.
             GenerateProductGraphs = "!" & e.Message
 
