@@ -220,16 +220,12 @@ Partial Public Class GenerateStatistics
                     End If
                     ProductFile.MoveNext()
                 Loop
+                If Not ProductFile.EOF Then ProductFile.MoveNext()
+                ' The batch counts as the last range only when no part follows lastPart. This flag
+                ' decides whether the @GenDate marker is written and whether an empty status ends
+                ' the batching.
+                lastRangeYN = ProductFile.EOF
                 ProductFile.Close()
-
-                ' The batch counts as the last range only when the table ran out before cntr
-                ' reached maxRecords. This flag decides whether the @GenDate marker is written and
-                ' whether an empty status ends the batching.
-                If cntr < maxRecords Then
-                    lastRangeYN = True
-                Else
-                    lastRangeYN = False
-                End If
                 'end of G10342
 
             Else
@@ -323,8 +319,8 @@ Partial Public Class GenerateStatistics
             prodSQLstatement = prodSQLstatement & " order by prodgrph.part"
             ' Graph rows for the whole range are read once into memory instead of being queried
             ' per part.
-            resultsDT = GetPBSData(prodSQLstatement, "prodgrph", dbLocation, "pbs.mdb", 0, False, "", "", False, "").Tables(0)
             sw3.Start()
+            resultsDT = GetPBSData(prodSQLstatement, "prodgrph", dbLocation, "pbs.mdb", 0, False, "", "", False, "").Tables(0)
             sw3.Stop()
 
             sw4.Start()
@@ -649,6 +645,7 @@ Partial Public Class GenerateStatistics
             ' the "!" helper results raised above.
             PBS.LogError("DataAccess : " & System.Reflection.MethodBase.GetCurrentMethod.Name, ex.Message)
             status = "!" & ex.Message
+            CloseQuietly(ProductDb, ProductFile, ProductAltFile)
         End Try
 
         Return status
