@@ -13,6 +13,8 @@ Partial Public Class GenerateStatistics
                                  Optional maxRecords As Integer = 0, Optional ByVal currDate As String = "") As String
         Dim timeOut As Boolean
         Dim returnValue, result As String
+        Dim db As Dao.Database = Nothing
+        Dim rstr As Dao.Recordset = Nothing
         Dim transCount As Integer = 0
         Dim sql As String
         Dim pbsValue As Boolean
@@ -58,7 +60,6 @@ Partial Public Class GenerateStatistics
             salesIncludeUsage = pbsRow("SalesIncludeUsage")
 
 
-            Dim db As Dao.Database
             If toItem = "" Then
                 db = dbEngine.OpenDatabase(dbLocation + "\pbs.mdb", False, False, ";pwd=" + PBS.dbPwd)
                 Dim rstr1 As Dao.Recordset
@@ -90,12 +91,14 @@ Partial Public Class GenerateStatistics
                     End If
                     rstr1.MoveNext()
                 End While
+                If Not rstr1.EOF Then rstr1.MoveNext()
+                Dim atEnd As Boolean = rstr1.EOF
 
                 rstr1.Close()
                 db.Close()
-                ' When fewer than maxRecords parts were left, the end of Product was reached. That
+                ' When no part follows the batch, the end of Product was reached. That
                 ' later makes the return value empty, which tells the caller to stop.
-                If count < maxRecords Then
+                If atEnd Then
                     timeOut = True
                 Else
                     timeOut = False
@@ -108,7 +111,6 @@ Partial Public Class GenerateStatistics
             ' Reopened because the range scan closed its own connection.
             db = dbEngine.OpenDatabase(dbLocation + "\pbs.mdb", False, False, ";pwd=" + PBS.dbPwd)
 
-            Dim rstr As Dao.Recordset
             Dim rstr05 As Dao.Recordset
             rstr = db.OpenRecordset("ProdStat")
             rstr.Index = "Part"
@@ -208,9 +210,11 @@ Partial Public Class GenerateStatistics
                 rstr05.Close()
             End If
             rstr.Close()
+            rstr = Nothing
 
 
             db.Close()
+            db = Nothing
 
             sw.Stop()
             If timeOut Then
@@ -224,6 +228,8 @@ Partial Public Class GenerateStatistics
             PBS.LogError("DataAccess : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
             ' The "!" prefix separates an error from a part code resume point.
             returnValue = "!" & ex.Message
+        Finally
+            CloseQuietly(db, rstr)
         End Try
         Return returnValue
     End Function
@@ -237,6 +243,8 @@ Partial Public Class GenerateStatistics
                                  Optional maxRecords As Integer = 0, Optional ByVal currDate As String = "") As String
         Dim timeOut As Boolean
         Dim result, errMessage As String
+        Dim db As Dao.Database = Nothing
+        Dim rstr As Dao.Recordset = Nothing
         Dim transCount As Integer = 0
         Dim sql As String
         Dim pbsValue As Boolean
@@ -277,7 +285,6 @@ Partial Public Class GenerateStatistics
             salesIncludeUsage = pbsRow("SalesIncludeUsage")
 
 
-            Dim db As Dao.Database
             If toItem = "" Then
                 db = dbEngine.OpenDatabase(dbLocation + "\pbs.mdb", False, False, ";pwd=" + PBS.dbPwd)
                 Dim rstr1 As Dao.Recordset
@@ -303,10 +310,12 @@ Partial Public Class GenerateStatistics
                     End If
                     rstr1.MoveNext()
                 End While
+                If Not rstr1.EOF Then rstr1.MoveNext()
+                Dim atEnd As Boolean = rstr1.EOF
 
                 rstr1.Close()
                 db.Close()
-                If count < maxRecords Then
+                If atEnd Then
                     timeOut = True
                 Else
                     timeOut = False
@@ -319,7 +328,7 @@ Partial Public Class GenerateStatistics
             ' Reopened because the range scan closed its own connection.
             db = dbEngine.OpenDatabase(dbLocation + "\pbs.mdb", False, False, ";pwd=" + PBS.dbPwd)
 
-            Dim rstr, rstr05 As Dao.Recordset
+            Dim rstr05 As Dao.Recordset
             rstr = db.OpenRecordset("CsgnStat")
             rstr.Index = "Part"
 
@@ -410,9 +419,11 @@ Partial Public Class GenerateStatistics
                 rstr05.Close()
             End If
             rstr.Close()
+            rstr = Nothing
 
 
             db.Close()
+            db = Nothing
             sw.Stop()
             If timeOut Then
                 secPart = ""
@@ -423,6 +434,8 @@ Partial Public Class GenerateStatistics
         Catch ex As Exception
             PBS.LogError("DataAccess : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
             errMessage = "!" & ex.Message
+        Finally
+            CloseQuietly(db, rstr)
         End Try
         Return errMessage
     End Function
