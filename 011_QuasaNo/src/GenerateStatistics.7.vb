@@ -32,6 +32,9 @@ Partial Public Class GenerateStatistics
         Dim cls As Boolean = False
         Dim consol As Boolean = False
         Dim needsUsage As Boolean = False
+        Dim db As Microsoft.Office.Interop.Access.Dao.Database = Nothing
+        Dim rs As Microsoft.Office.Interop.Access.Dao.Recordset = Nothing
+        Dim rsStock As Microsoft.Office.Interop.Access.Dao.Recordset = Nothing
         Try
 
             Dim sw As New Stopwatch
@@ -88,8 +91,6 @@ Partial Public Class GenerateStatistics
                 toPeriod = toYearStartPeriod - 1
             End If
 
-            Dim db As Microsoft.Office.Interop.Access.Dao.Database
-            Dim rs As Microsoft.Office.Interop.Access.Dao.Recordset
 
             ' With no toItem the batch end is found by walking the Part index. fromItem is taken
             ' as the last part of the previous batch, so the scan starts after it unless it is the
@@ -119,11 +120,13 @@ Partial Public Class GenerateStatistics
                     If cnt > maxRecords Then Exit Do
                     rs.MoveNext()
                 Loop
+                If Not rs.EOF Then rs.MoveNext()
+                Dim ranOut As Boolean = rs.EOF
                 rs.Close()
                 db.Close()
-                ' Fewer parts than maxRecords means the table ran out, so this batch is the last
+                ' No part after toPart means the table ran out, so this batch is the last
                 ' and the function returns "".
-                If cnt < maxRecords Then
+                If ranOut Then
                     insufficient = True
                 Else
                     insufficient = False
@@ -188,7 +191,7 @@ Partial Public Class GenerateStatistics
 
             sw.Start()
             '----StkQty
-            Dim rsStock As Microsoft.Office.Interop.Access.Dao.Recordset = db.OpenRecordset("Product")
+            rsStock = db.OpenRecordset("Product")
             rsStock.Index = "Part"
             '-------------------------------
             'delete all prodcsgn for INTERSECT
@@ -434,6 +437,7 @@ Partial Public Class GenerateStatistics
             ' sql2 above.
             PBS.LogError("DataAccess : " & System.Reflection.MethodBase.GetCurrentMethod.Name, ex.Message)
             tmp = "!" & ex.Message
+            CloseQuietly(db, rsStock, rs)
         End Try
         Return tmp
     End Function
