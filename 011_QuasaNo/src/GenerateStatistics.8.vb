@@ -245,6 +245,7 @@ Partial Public Class GenerateStatistics
         Catch ex As Exception
             LogError("DataAccess : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
             GenerateCustomerBalances = "!" & ex.Message
+            CloseQuietly(DB1, BalanceRS)
             Exit Function
         End Try
 endproc:
@@ -347,7 +348,7 @@ endproc:
             sqlIns = sqlIns & ",s13=0,s14=0,s15=0,s16=0,s17=0,s18=0,s19=0,s20=0,s21=0,s22=0,s23=0,s24=0"
             sqlIns = sqlIns & ",p1=0,p2=0,p3=0,p4=0,p5=0,p6=0,p7=0,p8=0,p9=0,p10=0,p11=0,p12=0"
             sqlIns = sqlIns & ",p13=0,p14=0,p15=0,p16=0,p17=0,p18=0,p19=0,p20=0,p21=0,p22=0,p23=0,p24=0"
-            sqlIns = sqlIns & " where  CustStat.CustCode >='" & fromCustCode.Replace("'", "''") & "' and CustStat.CustCode <='" & ToItemCustCode.Replace("'", "''") & "'"
+            sqlIns = sqlIns & " where  CustStat.CustCode >'" & fromCustCode.Replace("'", "''") & "' and CustStat.CustCode <='" & ToItemCustCode.Replace("'", "''") & "'"
             If UpdateSQL(sqlIns, dbLocation, "pbs.mdb", "", True, "") <> "Success" Then
                 GenerateCustStat24 = errorMessage
                 GoTo endofGenerateCust
@@ -409,9 +410,11 @@ endproc:
         Catch ex As Exception
             LogError("DataAccess : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
             GenerateCustStat24 = "!" & ex.Message
+            CloseQuietly(DB1, BalanceRS)
             Exit Function
         End Try
 endofGenerateCust:
+        CloseQuietly(DB1, BalanceRS)
     End Function
 
 End Class
