@@ -125,11 +125,11 @@ Partial Public Class GenerateStatistics
             SQL = SQL & ", sum( iif(month(duedate)+year(duedate)*12= " & currYM - 1 & ",unpaid,0)) AS thirtydays "
             SQL = SQL & ", sum( iif(month(duedate)+year(duedate)*12= " & currYM - 2 & ",unpaid,0)) AS sixtydays "
             ' The buckets overlap. ninetydays takes everything due three or more months back, so
-            ' it already contains every amount in 120days, which starts five months back. total
+            ' it already contains every amount in 120days, which starts four months back. total
             ' covers every month up to and including the current one, and future is left out of
             ' it.
             SQL = SQL & ", sum( iif(month(duedate)+year(duedate)*12<= " & currYM - 3 & ",unpaid,0)) AS ninetydays "
-            SQL = SQL & ", sum( iif(month(duedate)+year(duedate)*12<= " & currYM - 5 & ",unpaid,0)) AS [120days] "
+            SQL = SQL & ", sum( iif(month(duedate)+year(duedate)*12<= " & currYM - 4 & ",unpaid,0)) AS [120days] "
 
             SQL = SQL & ", sum( iif(month(duedate)+year(duedate)*12<= " & currYM & ",unpaid,0)) AS total "
             SQL = SQL & ", sum( iif(month(duedate)+year(duedate)*12> " & currYM & ",unpaid,0)) AS future "
