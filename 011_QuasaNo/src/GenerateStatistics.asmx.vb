@@ -131,15 +131,17 @@ Partial Public Class GenerateStatistics
                         ' maxRecords parts and the range holds maxRecords+1 parts. For example,
                         ' maxRecords 100 gives 101 parts, and the default 0 gives one part.
                         If numrows > maxRecords Then
+                            rs.MoveNext()
                             Exit Do
                         End If
                         rs.MoveNext()
                     Loop
+                    lastBatch = rs.EOF
                     rs.Close()
                     db.Close()
-                    ' Only a short count marks the last batch. If exactly maxRecords parts remain,
-                    ' lastBatch stays False and the next call starts from the last part again.
-                    If numrows < maxRecords Then
+                    ' The batch is the last when the walk reached the end of the table, or on a
+                    ' short count.
+                    If lastBatch Or numrows < maxRecords Then
                         lastBatch = True
                     Else
                         lastBatch = False
@@ -158,6 +160,7 @@ Partial Public Class GenerateStatistics
                 updateStr = updateStr & " where part >='" & Replace(fromPart, "'", "''") & "' and part <='" & Replace(toPart, "'", "''") & "'"
                 ' Any result other than Success stops the run before totals are rebuilt.
                 If UpdateSQL(updateStr, dbLocation, "pbs.mdb", "", True, "") <> "Success" Then
+                    db.Close()
                     GenerateProductAreaOrders = PBS.errorMessage
                     Exit Function
                 End If
@@ -255,9 +258,9 @@ Partial Public Class GenerateStatistics
                                         ' not the transaction Price. For example, Ord 5 with
                                         ' LastCost 12 adds 60.
                                         suppOrdVal += Val(prdview(indx)("Ord") & "") * lastCost
-                                        ' Only supplier orders with a positive quantity take part
-                                        ' in finding the earliest due date.
-                                        If Val(prdview(indx)("Ord") & "") > 0 Then
+                                        ' Only supplier orders with a positive quantity and a due
+                                        ' date take part in finding the earliest due date.
+                                        If Val(prdview(indx)("Ord") & "") > 0 AndAlso Not IsDBNull(prdview(indx)("DueDate")) Then
                                             If suppOrdDate = DateTime.MinValue Then
                                                 suppOrdDate = CDate(prdview(indx)("DueDate"))
                                             Else
@@ -360,6 +363,7 @@ Partial Public Class GenerateStatistics
                 GenerateProductAreaOrders = toPart
             Catch exc As Exception
                 ex = exc
+                CloseQuietly(db, rs)
                 PBS.LogError("DataAccess : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
                 ' Errors come back prefixed with "!", as with the date error, so a caller can tell
                 ' them from a part code.
