@@ -95,6 +95,9 @@ Partial Public Class GenerateStatistics
                 If IsDate(currDate) Then
                     currDateF = CDate(currDate)
                 Else
+                    Businfo.Close()
+                    Info.Close()
+                    db.Close()
                     Return "! Incorrect date format: " & currDate
                 End If
             End If
@@ -238,6 +241,7 @@ Partial Public Class GenerateStatistics
             db.Close()
             rtnStr = lastCode
         Catch ex As Exception
+            CloseQuietly(db, Cust, CustGrph)
             PBS.LogError("DataAccess : " & System.Reflection.MethodInfo.GetCurrentMethod.Name, ex.Message)
             Return "!" & ex.Message
         End Try
@@ -308,7 +312,7 @@ Partial Public Class GenerateStatistics
 
             ' One extra row is fetched only to tell whether more customers remain after this
             ' batch.
-            tstr = "select top " & Str(maxRecords + 1) & " custcode from customer where custcode > '" & fromItem.Replace("'", "''") & "' order by custcode"
+            tstr = "select " & If(maxRecords > 0, "top " & Str(maxRecords + 1), "") & " custcode from customer where custcode > '" & fromItem.Replace("'", "''") & "' order by custcode"
             Cust = GetPBSData(tstr, "customer", dbLocation, "", 0, False, "", "", False, "").Tables(0)
 
 
@@ -316,10 +320,11 @@ Partial Public Class GenerateStatistics
 
             ' When the extra row is present the batch ends at the row before it, so exactly
             ' maxRecords customers are rebuilt.
-            If Cust.Rows.Count > maxRecords Then
+            If maxRecords > 0 And Cust.Rows.Count > maxRecords Then
                 nextCode = Cust.Rows(Cust.Rows.Count - 2)("custcode")
                 lastRecord = False
             Else
+                If Cust.Rows.Count = 0 Then Return ""
                 nextCode = Cust.Rows(Cust.Rows.Count - 1)("custcode")
                 lastRecord = True
             End If
@@ -443,6 +448,7 @@ Partial Public Class GenerateStatistics
             Return nextCode
 
         Catch ex As Exception
+            CloseQuietly(db, CustGrph)
             PBS.LogError("DataAccess : " & System.Reflection.MethodInfo.GetCurrentMethod.Name, ex.Message)
             Return "!" & ex.Message
         End Try
