@@ -27,11 +27,10 @@ Module InterCompanyInvoice
             temp = Int((temp + 0.005) * 100) / 100 * mul
         End If
         'round to 5c
-        If Int(RoundTo * 100) / 100 = 0.05 Then
-            temp = Int((temp + 0.025) * 20) / 20 * mul
-        End If
         If Int(RoundTo * 1000) / 1000 = 0.055 Then
             temp = Int(temp * 20 + 0.99) / 20 * mul
+        ElseIf Int(RoundTo * 100) / 100 = 0.05 Then
+            temp = Int((temp + 0.025) * 20) / 20 * mul
         End If
         'round to 10c
         If Int(RoundTo * 100) / 100 = 0.1 Then
@@ -320,7 +319,9 @@ Module InterCompanyInvoice
                 Else
                     dt_Result = CreateTypedDataTableFromDX(responseContent)
                 End If
-                If fnVal(dt_Result.TableName) > 0 Then
+                If Mid(dt_Result.TableName, 1, 1) = "!" Then
+                    ds_returnvalue.DataSetName = dt_Result.TableName
+                ElseIf fnVal(dt_Result.TableName) > 0 Then
                     dt_Result.TableName = "Data:" & dt_Result.TableName
                 Else
                     dt_Result.TableName = "Data"
@@ -499,6 +500,7 @@ Module InterCompanyInvoice
 
     Friend Function CreateTypedDataTableFromDX(ByVal dx As String) As DataTable
         'This program processes a DX and creates a typed Datatable
+        Dim prevCulture As CultureInfo = Thread.CurrentThread.CurrentCulture
         Thread.CurrentThread.CurrentCulture = New CultureInfo("en-AU")
         Dim dt As New DataTable("dt")
         Try
@@ -563,6 +565,8 @@ Module InterCompanyInvoice
             errorMessage = ex.Message
             dt.TableName = "!" & Mid(errorMessage, 1, 100)
             Return dt
+        Finally
+            Thread.CurrentThread.CurrentCulture = prevCulture
         End Try
     End Function
 
