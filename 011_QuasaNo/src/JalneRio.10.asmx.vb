@@ -93,8 +93,9 @@ Partial Public Class JalneRio
         End If
 
 
+        Dim dbsA00 As Dao.Database = Nothing
         Try
-            Dim dbsA00 As Dao.Database = DBEngine.OpenDatabase(dbLocation & "pbs.mdb", False, False, ";pwd=" & dbPwd)
+            dbsA00 = DBEngine.OpenDatabase(dbLocation & "pbs.mdb", False, False, ";pwd=" & dbPwd)
             rstA00 = dbsA00.OpenRecordset("Select Activated999 from Businfo")
             livedb = rstA00.Fields!Activated999.Value
             rstA00.Close()
@@ -129,7 +130,7 @@ Partial Public Class JalneRio
                 sTmp = setDBOpenString(sTmp, dbLocation)
                 rstStk = dbsA00.OpenRecordset(sTmp)
 
-                If rstStk.RecordCount > 0 Then
+                If rstStk.RecordCount > 0 AndAlso (fnTrue(getO(arrString, 1, "COBO")) OrElse fnTrue(getO(arrString, 1, "COOnly")) OrElse fnTrue(getO(arrString, 1, "BOOnly"))) Then
 
                     If fnTrue(getO(arrString, 1, "COBO")) Then
                         sTmp = "Select * from PBO.Stktrans where (Id Like 'BO*' OR Id Like 'CO*') and Part >'.' "
@@ -309,6 +310,7 @@ Partial Public Class JalneRio
         Catch ex As Exception
             LogError(Me.GetType().Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
             retValue = "!" & ex.Message
+            closeDB(dbsA00)
         End Try
 
         Return retValue
