@@ -39,6 +39,7 @@ Partial Public Class JalneRio
         Dim Updcount As Integer = 0
 
         Dim Sel As String = ""
+        Dim DB As Microsoft.Office.Interop.Access.Dao.Database = Nothing
 
         Try
 
@@ -48,7 +49,7 @@ Partial Public Class JalneRio
                 DBLocation = System.AppDomain.CurrentDomain.BaseDirectory + Mid$(DBLocation, 3, Len(DBLocation) - 2)
             End If
 
-            Dim DB As Microsoft.Office.Interop.Access.Dao.Database = DBEngine.OpenDatabase(DBLocation & "\PBS.Mdb", False, False, ";pwd=" & dbPwd)
+            DB = DBEngine.OpenDatabase(DBLocation & "\PBS.Mdb", False, False, ";pwd=" & dbPwd)
             ' Settings come from the first row of the three joined tables.
             Dim Info As Microsoft.Office.Interop.Access.Dao.Recordset = DB.OpenRecordset("Select PbsDate,TaxRateG,PriceDecimal,Info.PriceLvl,CurrentCostAsBase,MarkupCurrentCost,BaseCost,POS,MarkupCurrentCost,GSTIncPrice,[90cRoundFrom] from Info,PbsInfo,BusInfo")
             Dim PbsDate As Date = Info.Fields("PBSDate").Value
@@ -214,6 +215,7 @@ Partial Public Class JalneRio
                                     ' reads the leading number, so "X" alone gives 0.
                                     Disc = Mid(CustPrce.Fields("Disc").Value & "", 1, 1)
                                     DiscPercent = Val(Mid(CustPrce.Fields("Disc").Value & "", 2, 10))
+                                    Cost = 0
 
                                     If Disc = "X" Then
 
@@ -388,6 +390,7 @@ Partial Public Class JalneRio
             ' Errors are returned with a leading "!" like a lock refusal, so callers handle
             ' both the same way.
             PBS.LogError(Me.GetType().Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
+            closeDB(DB)
             Return "!" & ex.Message
 
         End Try
