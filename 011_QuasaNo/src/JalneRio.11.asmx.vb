@@ -133,7 +133,7 @@ Partial Public Class JalneRio
                     x = 0
 
                     supp2 = NextPoString.Split(",")
-                    If supp2.Length > 0 Then
+                    If HasStockLine(RsSCc, rsProduct, supp2) Then
                         packslip = NextNumberSeriesDAO("CO", csgnArea, dbLocation, True)
                         For x = 0 To supp2.Length - 1
                             rssCC.Seek("=", Val(supp2(x)))
@@ -303,10 +303,10 @@ Partial Public Class JalneRio
 
             NextPostingUID = 0
             rsbusinfo = DBS.OpenRecordset("Select LastPostingUID from BusInfo")
-            EditRec(rsbusinfo)
+            If EditRec(rsbusinfo) = False Then Throw New System.Exception("Error Edit BusInfo " & errorMessage)
             rsbusinfo.Fields("LastPostingUID").Value = Val(rsbusinfo.Fields("LastPostingUID").Value & "") + 1
             NextPostingUID = rsbusinfo.Fields("LastPostingUID").Value
-            UpdateRec(rsbusinfo)
+            If UpdateRec(rsbusinfo) = False Then Throw New System.Exception("Error Update BusInfo " & errorMessage)
             rsbusinfo.Close()
 
             DBS.Close()
@@ -318,18 +318,31 @@ Partial Public Class JalneRio
                 statusStr = LSet("FX", 10)
 
 
-                Dim sqlStr As String = "f=generatecofrombo&dxgenerate=" & dxGenerate & "&dblocation=" & dbLocation & "&suppliercode=" & supplierCode & "&partnumber=" & partNumber & "&stockedonly=" & CStr(stockedOnly)
+                Dim sqlStr As String = "f=generatecofrombo&dxgenerate=" & dxGenerate & "&dblocation=" & dbLocation & "&csgnarea=" & csgnArea & "&suppliercode=" & supplierCode & "&partnumber=" & partNumber & "&stockedonly=" & CStr(stockedOnly)
                 procStr = Now.ToString("dd/MM/yyyy hh:mm") & " FNX " & uidStr & " " & statusStr & " " & sqlStr.Replace(vbCr, "").Replace(vbLf, "")
                 updatePBSPostLog(dbLocation, procStr)
             End If
 
             response = outString
         Catch ex As Exception
+            closeDB(DBO)
+            closeDB(DBS)
             PBS.LogError([GetType]().Name + " : " & reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
             If outString > "" Then outString += ","
             response = outString & "!" & ex.Message
         End Try
         Return response
+    End Function
+
+    Friend Function HasStockLine(rsTrans As Microsoft.Office.Interop.Access.Dao.Recordset, rsProd As Microsoft.Office.Interop.Access.Dao.Recordset, parts() As String) As Boolean
+        For Each p As String In parts
+            rsTrans.Seek("=", Val(p))
+            If Not rsTrans.NoMatch Then
+                rsProd.Seek("=", Trim(rsTrans.Fields("Part").Value & ""))
+                If Not rsProd.NoMatch Then Return True
+            End If
+        Next
+        Return False
     End Function
 
 #End Region
