@@ -20,7 +20,7 @@ Partial Public Class JalneRio
         If Mid(LockStatus, 1, 1) = "!" Then Return LockStatus
         '----PBS FILE----
         Dim rs, rsI As Microsoft.Office.Interop.Access.Dao.Recordset
-        Dim dbT As Microsoft.Office.Interop.Access.Dao.Database
+        Dim dbT As Microsoft.Office.Interop.Access.Dao.Database = Nothing
         Dim strSql As String = ""
         Dim LastPart As String = ""
         Dim i = 0
@@ -102,6 +102,7 @@ Partial Public Class JalneRio
                             ' ignored.
                             If Format(rs.Fields("FutStartDT").Value, "yyyyMMdd") = Format(PriceDate, "yyyyMMdd") Then
                                 EditRec(rs)
+                                FoundFuturePrices = False
                                 ' Price1 is captured before any overwrite so its change can be
                                 ' measured below.
                                 CurrPrice = Val(rs.Fields("Price1").Value & "")
@@ -189,7 +190,7 @@ Partial Public Class JalneRio
                 ' followed by 8 spaces.
                 Dim Processor As String = RSet(Str(NextUID), 10)
                 Dim Cmd As String = LSet("FX", 10)
-                Dim p As String = "f=applyfutureprices&dblocation=" & DBLocation & "&maxrecordsb=" & maxRecords & "&frompart=" & FromPart & "&grpcode=" & GrpCode & "&subgroup=" & SubGroup & "&futdate=" & FutDate
+                Dim p As String = "f=applyfutureprices&dblocation=" & DBLocation & "&maxrecordsb=" & maxRecords & "&frompart=" & FromPart & "&grpcode=" & GrpCode & "&subgroup=" & SubGroup & "&prefsupp=" & PrefSupp & "&futdate=" & FutDate
                 p = p & "&future1=" & Future1 & "&future2=" & Future2 & "&future3=" & Future3 & "&future4=" & Future4 & "&future5=" & Future5 & "&future6=" & Future6 & "&futcost=" & FutCost
 
                 ' Removing CR and LF keeps each log entry on one line.
@@ -201,6 +202,7 @@ Partial Public Class JalneRio
             Return LastPart
         Catch ex As Exception
             PBS.LogError(Me.GetType().Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod().Name, ex.Message)
+            closeDB(dbT)
             ApplyFuturePrices = "!" & ex.Message
         End Try
 
