@@ -41,8 +41,8 @@ Partial Public Class JalneRio
         'clear the balances...
         rsDelDoc = DBs.OpenRecordset("Product")
         rsDelDoc.Index = "Part"
-        ADate = CDate(dxDate)
         Try
+            ADate = CDate(dxDate)
             If Activated999 Then
                 sTrans = "Select * from PBO.Stktrans"
             Else
@@ -52,7 +52,7 @@ Partial Public Class JalneRio
             sTrans = sTrans & " order by DueDate"
             sTrans = setDBOpenString(sTrans, dbLocation)
             rsTrans = DBs.OpenRecordset(sTrans)
-            If rsDelDoc.RecordCount And rsTrans.RecordCount > 0 Then
+            If rsDelDoc.RecordCount > 0 Then
                 rsDelDoc.MoveFirst()
                 Do While Not rsDelDoc.EOF
                     EditRec(rsDelDoc)
@@ -96,6 +96,7 @@ Partial Public Class JalneRio
             If rc = -1 Then
                 DBEngine.Rollback()
             End If
+            DBs.Close()
             RebalanceProducts = "!" & ex.Message
         End Try
     End Function
