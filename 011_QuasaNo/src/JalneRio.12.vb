@@ -7,6 +7,8 @@ Partial Public Class JalneRio
         Dim chk As String = getLockStatus(DBLocation, "READ", "")
         If Mid(chk, 1, 1) = "!" Then Return chk
 
+        Dim db As Microsoft.Office.Interop.Access.Dao.Database = Nothing
+        Dim dbRef As Microsoft.Office.Interop.Access.Dao.Database = Nothing
         Try
             If Left(DBLocation, 2) = "./" Then
                 DBLocation = System.AppDomain.CurrentDomain.BaseDirectory & Mid(DBLocation, 3, Len(DBLocation) - 2)
@@ -21,8 +23,6 @@ Partial Public Class JalneRio
             End If
             If DBLocation = "" Then DBLocation = "c:\pbsvb"
 
-            Dim db As Microsoft.Office.Interop.Access.Dao.Database
-            Dim dbRef As Microsoft.Office.Interop.Access.Dao.Database
             db = DBEngine.OpenDatabase(DBLocation & "\PBS.Mdb", False, False, ";pwd=" & dbPwd)
             dbRef = DBEngine.OpenDatabase(DBLocation & "\PbsRef.mdb", False, True, ";pwd=" & dbPwd)
 
@@ -196,6 +196,8 @@ Partial Public Class JalneRio
 
         Catch ex As Exception
             PBS.LogError(Me.GetType().Name & " : " & Reflection.MethodBase.GetCurrentMethod().Name, ex.Message & " " & refSKUs)
+            closeDB(dbRef)
+            closeDB(db)
             Return "!" & ex.Message
         End Try
 
