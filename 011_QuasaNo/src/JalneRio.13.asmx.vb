@@ -34,6 +34,7 @@ Partial Public Class JalneRio
         Dim qrySTT, qrySTTDocDate As String
 
 
+        Try
         db = DBEngine.OpenDatabase(dbLocation & "pbs.mdb", False, False, ";pwd=" & dbPwd)
 
         rs = db.OpenRecordset("Select PbsDate from Info")
@@ -46,13 +47,13 @@ Partial Public Class JalneRio
 
         If Month(pbsDate) <> Month(corDate) Or Year(pbsDate) <> Year(corDate) Then
             CalcProductReconciliation = "!The date should be in the month of " & pbsDate.ToString
+            db.Close()
             Exit Function
         End If
 
         rs4 = db.OpenRecordset("Product")
         rs4.Index = "Part"
 
-        Try
             StkTransUid = 0
 
             dxDateFirst = Format(corDate, "01/MMM/yyyy")
@@ -75,7 +76,7 @@ Partial Public Class JalneRio
                 StkTransUid = rs5.Fields("stktransuid").Value
             End If
             If rs3.RecordCount > 0 Then
-                If rs3.Fields("stktransuid").Value < StkTransUid Then
+                If rs3.Fields("stktransuid").Value < StkTransUid Or StkTransUid = 0 Then
                     StkTransUid = rs3.Fields("stktransuid").Value
                 End If
             End If
@@ -267,7 +268,7 @@ Partial Public Class JalneRio
         Catch ex As Exception
             PBS.LogError(Me.GetType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod.Name, ex.Message)
             Try
-                rs4.Close()
+                If rs4 IsNot Nothing Then rs4.Close()
                 db.Close()
             Catch ex2 As Exception
 
