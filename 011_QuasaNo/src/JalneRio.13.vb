@@ -312,7 +312,7 @@ Partial Public Class JalneRio
 
                         End If
 
-                        If intSPOStk > SearchRecords Then
+                        If SearchRecords > 0 And intSPOStk > SearchRecords Then
                             Exit Do
                         End If
                         arruser(1) = fnPad(Dbsprsp.Fields("Part").Value & "")
@@ -710,6 +710,7 @@ Partial Public Class JalneRio
 
         Catch ex As System.Exception
             LogError(Me.GetType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message & " " & strSQL)
+            CloseDB(Dbs)
             strReturn = "!" & ex.Message
             Return strReturn
 
