@@ -16,6 +16,7 @@ Partial Public Class JalneRio
 
     Private Function GenerateReplaceSales(ByVal orderO() As String, ByVal WHArea As String, ByVal DBLocation As String) As String
         Dim DBO As String = ""
+        Dim dbs As Microsoft.Office.Interop.Access.Dao.Database = Nothing
         Try
 
 
@@ -31,7 +32,6 @@ Partial Public Class JalneRio
             Dim rsProdCsgn As Microsoft.Office.Interop.Access.Dao.Recordset
             Dim rsProdAlt As Microsoft.Office.Interop.Access.Dao.Recordset
             Dim rsDtl As Microsoft.Office.Interop.Access.Dao.Recordset
-            Dim dbs As Microsoft.Office.Interop.Access.Dao.Database
             Dim sw2 As System.Diagnostics.Stopwatch
 
             filepath = AppDomain.CurrentDomain.BaseDirectory & "pics\"
@@ -125,7 +125,7 @@ Partial Public Class JalneRio
 
 
 
-            If IsDate(getO(orderO, 1, "FromDate")) Then sqlstr = sqlstr & " where  stktrans.duedate >= #" & getO(orderO, 1, "FromDate") & "#"
+            If IsDate(getO(orderO, 1, "FromDate")) Then sqlstr = sqlstr & " where  stktrans.duedate >= #" & getO(orderO, 1, "FromDate") & "#" Else sqlstr = sqlstr & " where 1=1"
 
             If IsDate(getO(orderO, 1, "ToDate")) Then sqlstr = sqlstr & " and stktrans.duedate <= #" & getO(orderO, 1, "ToDate") & "#"
 
@@ -271,6 +271,13 @@ Partial Public Class JalneRio
                                     ProdHO(19) = 0
                                     ProdHO(20) = 0
                                     ProdHO(21) = 0
+                                    ProdHO(33) = 0
+                                    ProdHO(34) = 0
+                                    ProdHO(35) = 0
+                                    ProdHO(49) = 0
+                                    ProdHO(50) = 0
+                                    ProdHO(51) = 0
+                                    ProdHO(36) = 0
                                 End If
                             Else
                                 ProdHO(9) = formatN1(Val(rsProd.Fields("InStkQty").Value & ""))
@@ -368,6 +375,7 @@ Partial Public Class JalneRio
             dbs.Close()
             Return DBO
         Catch ex As Exception
+            closeDB(dbs)
             LogError(Me.GetType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod.Name, ex.Message)
             Return "!" & ex.Message
         End Try
