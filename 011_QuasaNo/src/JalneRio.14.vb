@@ -41,6 +41,7 @@ Partial Public Class JalneRio
         Dim PBSInfoOpt As Boolean
         Dim CustCurrWH As String
         Dim CustCsgnYN As Boolean
+        Dim WADatabase As DAO.Database = Nothing
 
         sw.Start()
         sww.Start()
@@ -64,7 +65,7 @@ Partial Public Class JalneRio
                 Next
             End If
             If DBLocation = "" Then DBLocation = "c:\pbsvb"
-            Dim WADatabase As DAO.Database = DBEngine.OpenDatabase(DBLocation & "\PBS.Mdb", False, True, ";pwd=" & dbPwd)
+            WADatabase = DBEngine.OpenDatabase(DBLocation & "\PBS.Mdb", False, True, ";pwd=" & dbPwd)
 
 
             strSQL = strSQL.Replace("^", "&")
@@ -94,7 +95,7 @@ Partial Public Class JalneRio
             End If
 
             If PBSInfoT.Rows(0).Item("CustomerPart") = True Then
-                sCustomerPart = strSQL.Split("'"c)(1).Replace("*", "")
+                If strSQL.Split("'"c).Length > 1 Then sCustomerPart = strSQL.Split("'"c)(1).Replace("*", "")
                 rsC = WADatabase.OpenRecordset("CustPrce")
                 rsC.Index = "CustomerPart"
                 If Len(Trim(sCustomerPart)) > 2 Then
@@ -284,7 +285,7 @@ Partial Public Class JalneRio
             End If
 
             Dim RecordCount As Integer = ds2.Count
-            If RecordCount > SearchRecords Then RecordCount = SearchRecords
+            If RecordCount > SearchRecs Then RecordCount = SearchRecs
             rs = WADatabase.OpenRecordset("ProdSpec")
             rs.Index = "Part"
             If rs.RecordCount > 0 Then
@@ -398,7 +399,7 @@ Partial Public Class JalneRio
                         nTotal = nTotal + 1
 
                         ReDim Preserve output(nTotal)
-                        If nTotal > SearchRecords Then Exit For
+                        If nTotal > SearchRecs Then Exit For
                         dr = ds2.Item(kk)
 
                         detail(1) = fnPad(dr.Item("Part") & "")
@@ -736,6 +737,7 @@ Partial Public Class JalneRio
 
         Catch ex As Exception
             LogError(Me.GetType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod.Name, ex.Message & " " & strSQL)
+            closeDB(WADatabase)
             Return "!" & ex.Message
         End Try
 
