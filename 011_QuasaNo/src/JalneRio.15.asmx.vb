@@ -16,6 +16,7 @@ Partial Public Class JalneRio
 
     Private Function GenerateBTReplaceSales(orderO() As String, fromArea As String, toArea As String, DBLocation As String) As String
         Dim D3 As String = ""
+        Dim DB As Access.Dao.Database = Nothing
         Try
             Dim LockStatus As String = getLockStatus(DBLocation, "READ", "")
             ' A leading "!" marks an error throughout. The lock message is passed back unchanged,
@@ -38,7 +39,7 @@ Partial Public Class JalneRio
             If DBLocation = "" Then DBLocation = "c:\pbsvb"
             If Right(DBLocation, 1) <> "\" Then DBLocation = DBLocation & "\"
             ' Opened shared (not exclusive) and read-only.
-            Dim DB As Access.Dao.Database = DBEngine.OpenDatabase(DBLocation & "\PBS.Mdb", False, True, ";pwd=" & dbPwd)
+            DB = DBEngine.OpenDatabase(DBLocation & "\PBS.Mdb", False, True, ";pwd=" & dbPwd)
             Dim InfoRS As Access.Dao.Recordset = DB.OpenRecordset("Info")
             Dim PBSInfoRS As Access.Dao.Recordset = DB.OpenRecordset("PBSInfo")
             Dim BusInfoRS As Access.Dao.Recordset = DB.OpenRecordset("BusInfo")
@@ -74,7 +75,7 @@ Partial Public Class JalneRio
                     "from pbs.stktrans inner join product on product.part = stktrans.part "
             End If
 
-            If IsDate(getO(orderO, 1, "FromDate")) Then sql = sql & " where  stktrans.duedate >= #" & getO(orderO, 1, "FromDate") & "#"
+            If IsDate(getO(orderO, 1, "FromDate")) Then sql = sql & " where  stktrans.duedate >= #" & getO(orderO, 1, "FromDate") & "#" Else sql = sql & " where 1 = 1"
             If IsDate(getO(orderO, 1, "ToDate")) Then sql = sql & " and stktrans.duedate <= #" & getO(orderO, 1, "ToDate") & "#"
             If Trim(getO(orderO, 1, "GrpCode")) > "" Then
                 If Not fnTrue(getO(orderO, 1, "ExcludeGrpCode")) Then
@@ -220,6 +221,7 @@ Finishedrs:
             Return D3
         Catch ex As Exception
             LogError(Me.GetType().Name + " : " + System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
+            closeDB(DB)
             Return "!" & ex.Message
         End Try
     End Function
