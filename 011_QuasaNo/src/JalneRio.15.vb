@@ -30,6 +30,7 @@ Partial Public Class JalneRio
         Dim strSQL2 As String
         Dim sw As Stopwatch = New Stopwatch
         Dim sw2 As Stopwatch = New Stopwatch
+        Dim MyDB As Microsoft.Office.Interop.Access.Dao.Database = Nothing
         sw.Start()
         sw2.Start()
         '===== Start Config stuff ============
@@ -48,7 +49,6 @@ Partial Public Class JalneRio
                 Next
             End If
             If DBLocation = "" Then DBLocation = "c:\pbsvb"
-            Dim MyDB As Microsoft.Office.Interop.Access.Dao.Database
             MyDB = DBEngine.OpenDatabase(DBLocation & "\PBS.Mdb", False, True, ";pwd=" & dbPwd)
             strSQL = strSQL.Replace("^", "&")
             strSQL = strSQL.Replace("`", "<")
@@ -186,7 +186,7 @@ Partial Public Class JalneRio
             Dim newview As DataView = ws.Tables(0).DefaultView
             newview.Sort = "Part"
             viewcnt = newview.Count
-            If viewcnt > SearchRecords Then viewcnt = SearchRecords
+            If viewcnt > reccnt1 Then viewcnt = reccnt1
             rsinfo = MyDB.OpenRecordset("Select * From Info")
             rspbsinfo = MyDB.OpenRecordset("Select * From PBSInfo")
             rsComadant = MyDB.OpenRecordset("Select * From BusInfo")
@@ -229,7 +229,7 @@ Partial Public Class JalneRio
                             ReDim Preserve x5(recvar)
                         End If
 
-                        If recvar > SearchRecords Then Exit For
+                        If recvar > reccnt1 Then Exit For
                         Dim dv As DataRowView = newview.Item(recvar)
                         values(1) = fnPad(dv("Part") & "")
                         values(2) = fnPad(dv("OEM") & "")
@@ -252,7 +252,7 @@ Partial Public Class JalneRio
                             values(9) = Format(Val(dv("InStkQty") & ""), "#####0")
                             values(10) = Format((Val(dv("InStkQty") & "") - Val(dv("CustOrdQty") & "") - Val(dv("JCOrdQty") & "")), "#####0")
                         End If
-                        values(11) = Format(Val(dv("Price1") & ""), "#####0")
+                        values(11) = Format(Val(dv("Price1") & ""), "#####0.00")
                         values(12) = dv("Notes") & ""
                         values(13) = dv("PackSize") & ""
                         If File.Exists(PicturePath & Trim(dv("Part")) & ".jpg") Then
@@ -281,6 +281,7 @@ Partial Public Class JalneRio
 
         Catch ex As Exception
             PBS.LogError(Me.GetType().Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod().Name, ex.Message & " " & strSQL)
+            closeDB(MyDB)
             GetProductSearchDX = "!" & ex.Message
         End Try
 
