@@ -226,7 +226,7 @@ Partial Public Class PeachAppCtrl
             If frm.ActiveControl Is Nothing Then Continue For
             Dim s As String = frm.ActiveControl.ToString
             If InStr(s, "FloatingTab", CompareMethod.Text) > 0 Then
-                Application.OpenForms.Item(frm.Name).Focus()
+                frm.Focus()
                 Return
             End If
         Next
