@@ -80,7 +80,7 @@ Public Class PrintDoc
                 hidePrintingImage()
             Else
                 ' Messages start with "!", the same marker the report service uses in DataSetName.
-                Throw New ArgumentException("!Invalid Command Line: " & Command())
+                Throw New ArgumentException("!Invalid Command Line: " & printStr)
             End If
         Catch ex As Exception
             MsgBox(ex.Message, vbExclamation)
