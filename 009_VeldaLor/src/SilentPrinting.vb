@@ -144,9 +144,11 @@ Public Class SilentPrinting
         For i = 1 To 4
             If i > 3 Then
                 RaiseEvent SilentPrintingEvent("retry")
-                Exit For
+                Throw New Exception("Printing failed after 3 attempts.")
             End If
             Try
+                m_currentPageIndex = 0
+                For Each s As Stream In m_streams : s.Position = 0 : Next
                 pd.Print()
             Catch ex As Exception
                 Dim a As String = "Printing Error (Retrying Attempt: " & i & " of 3) " & ex.Message
@@ -835,6 +837,7 @@ Public Class SilentPrinting
         ' stops after the last stream.
         Dim pageImage As New Metafile(m_streams(m_currentPageIndex))
         ev.Graphics.DrawImage(pageImage, ev.PageBounds)
+        pageImage.Dispose()
         m_currentPageIndex += 1
         ev.HasMorePages = (m_currentPageIndex < m_streams.Count)
     End Sub
