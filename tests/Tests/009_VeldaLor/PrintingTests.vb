@@ -60,6 +60,16 @@ Namespace VeldaLorTests
             Assert.Contains("Closing Balance |  |  |  | 150.00", pdf)
         End Sub
 
+        ' No printer named: the statement goes to the default printer.
+        <Fact>
+        Public Sub StatementPrintsOnTheDefaultPrinter()
+            Dim answer As Timer = AnswerBoxes()
+            Dim r As String = app.processFunction("statement", "~c_stmt.rdl~C1~**Print Statement**~" & store & "~False~True~False~False~~~~~Jo Smith~~~~~~~0~False~~~False~")
+            answer.Stop()
+            Assert.Equal("Success", r)
+            Assert.Contains("Jo Smith", PrintedText("default"))
+        End Sub
+
         <Fact>
         Public Sub LabelsPrintProductRows()
             SignIn()
