@@ -268,6 +268,20 @@ Namespace VeldaLorTests
             Assert.Contains("P2|Brake pad", Cells(GlobalSettings.exportFolder & "\Stock.xlsx"))
         End Sub
 
+        ' A file of the report's name in the working folder is not the export's, and stays.
+        <Fact>
+        Public Sub PrintXlsReportLeavesTheWorkingFolderAlone()
+            File.WriteAllText("Stock.xls", "kept")
+            Dim answer As Timer = AnswerBoxes()
+            Try
+                Assert.Equal("", app.processFunction("printxlsreport", "false~x|Stock~select part, descr from product~" & store & "~2~~~false~false~~false~false~false~false~false~Stock~~"))
+                Assert.True(File.Exists("Stock.xls"))
+            Finally
+                answer.Stop()
+                File.Delete("Stock.xls")
+            End Try
+        End Sub
+
         <Fact>
         Public Sub SqlOutputExportsTheQueryToAWorkbook()
             ReportServiceHost.Exec(store & "/pbs.mdb", "insert into UserList (username, field, [value]) values ('V12Global', 'option_reportpincode', '1234')")
