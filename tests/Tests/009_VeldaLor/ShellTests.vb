@@ -62,6 +62,15 @@ Namespace VeldaLorTests
         End Sub
 
         <Fact>
+        Public Sub PreviewTabGivesWayToTheWebTab()
+            GetType(Control).GetMethod("OnClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(app.lblTab5, {EventArgs.Empty})
+            Assert.True(app.pnlPreview.Visible)
+            GetType(Control).GetMethod("OnMouseClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).
+                Invoke(app.lblTab1, {New MouseEventArgs(MouseButtons.Left, 1, 2, 2, 0)})
+            Assert.False(app.pnlPreview.Visible)
+        End Sub
+
+        <Fact>
         Public Sub ZoomSizeIsSaved()
             app.processFunction("zoomsize", "6")
             Assert.Equal("125", File.ReadAllText(GlobalSettings.storeFolder & "\pbszoom.ini").Trim())
