@@ -179,7 +179,8 @@ Public Class PrintDoc
                                 cmd = cmd & AND_str & " pbstrans.id = '" & SqlText(TransID) & "'" & sqlTail
                             End If
                         ElseIf InStr(cmd, "stktrans", CompareMethod.Text) > 0 Then
-                            cmd = cmd & AND_str & " stktrans.id = '" & SqlText(TransID) & "'"
+                            Dim sqlTail As String = cutSqlTail(cmd)
+                            cmd = cmd & AND_str & " stktrans.id = '" & SqlText(TransID) & "'" & sqlTail
                         ElseIf UCase(tbl) = "SUPPLIER" Then
                             cmd = cmd & AND_str & " supplier.suppcode = '" & SqlText(cust) & "'"
                         ElseIf UCase(tbl) = "CUSTOMER" Then
