@@ -158,6 +158,7 @@ Partial Public Class WelriNia
                                     ' "X25" gives code X and 25.
                                     MatrixCode = Mid(CustPrce("Disc").Value & "", 1, 1)
                                     MatrixPer = Val(Mid(CustPrce("Disc").Value & "", 2, 10))
+                                    Cost = 0
                                     If MatrixCode = "X" Then
                                         ' And binds tighter than Or, so CurrentCostAsBase alone
                                         ' selects current cost. BaseCost and MarkupCurrentCost
@@ -258,6 +259,7 @@ Partial Public Class WelriNia
         Catch ex As Exception
             ' Errors are logged and returned with the same "!" prefix as lock failures.
             PBS.LogError(Me.GetType().Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
+            closeDB(Database)
             Return "!" & ex.Message
         End Try
     End Function
