@@ -52,9 +52,11 @@ Partial Public Class WelriNia
         If dbLocation = "" Then dbLocation = "c:\pbsvb"
         If Right(dbLocation, 1) <> "\" Then dbLocation = dbLocation + "\"
 
+        Dim db1 As Microsoft.Office.Interop.Access.Dao.Database = Nothing
+        Dim db2 As Microsoft.Office.Interop.Access.Dao.Database = Nothing
         Try
-            Dim db1 As Microsoft.Office.Interop.Access.Dao.Database = DBEngine.OpenDatabase(dbLocation + "pbs.mdb", False, False, ";pwd=" + dbPwd)
-            Dim db2 As Microsoft.Office.Interop.Access.Dao.Database = DBEngine.OpenDatabase(dbLocation + "pbo.mdb", False, False, ";pwd=" + dbPwd)
+            db1 = DBEngine.OpenDatabase(dbLocation + "pbs.mdb", False, False, ";pwd=" + dbPwd)
+            db2 = DBEngine.OpenDatabase(dbLocation + "pbo.mdb", False, False, ";pwd=" + dbPwd)
 
             Dim rsInfo As Microsoft.Office.Interop.Access.Dao.Recordset = db1.OpenRecordset("Info")
             Dim rsBusinfo As Microsoft.Office.Interop.Access.Dao.Recordset = db1.OpenRecordset("Select Activated999 from Businfo")
@@ -108,7 +110,7 @@ Partial Public Class WelriNia
 
                     Dim tokens() As String = parts.Split(",")
 
-                    If tokens.Length > 0 Then
+                    If HasStockLine(rsStkTrans, rsProduct, tokens) Then
                         Dim pSlip As String = NextNumberSeriesDAO("CO", csgnArea, dbLocation, True)
 
                         For x As Integer = 0 To tokens.Length - 1
@@ -265,6 +267,8 @@ Partial Public Class WelriNia
 
         Catch ex As System.Exception
             PBS.LogError(Me.GetType().Name + " : " + System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
+            closeDB(db2)
+            closeDB(db1)
             Return retStr + ",!" + ex.Message
         End Try
 
