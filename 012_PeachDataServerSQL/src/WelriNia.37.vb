@@ -101,7 +101,7 @@ Partial Public Class WelriNia
                 sStrans = setDBOpenString(sStrans, dbLocation)
                 rsgi = dbBo.OpenRecordset(sStrans)
                 ' With no goods received in range, no order row is touched and the count stays 0.
-                If rsgi.RecordCount > 0 Then
+                If rsgi.RecordCount > 0 AndAlso (fnTrue(getO(sNodes, 1, "COBO")) OrElse fnTrue(getO(sNodes, 1, "COOnly")) OrElse fnTrue(getO(sNodes, 1, "BOOnly"))) Then
 
                     ' If more than one flag is true, the last match wins: BOOnly, then COOnly,
                     ' then COBO.
@@ -272,6 +272,7 @@ Partial Public Class WelriNia
             ' Errors are logged and returned with a leading "!" so callers can tell them from a
             ' count.
             GenerateOrdersAvailable = "!" & e.Message
+            closeDB(dbBo)
         End Try
     End Function
 
