@@ -296,9 +296,10 @@ Partial Public Class WelriNia
         ' Part.
         rsProduct.Index = "Part"
 
-        Dim dx As Date = CDate(dxDate)
+        Dim dx As Date
         Dim srchstr As String
         Try
+            dx = CDate(dxDate)
             If is999 Then
                 srchstr = "Select * from PBO.Stktrans"
             Else
@@ -310,9 +311,8 @@ Partial Public Class WelriNia
             srchstr &= " order by DueDate"
             srchstr = setDBOpenString(srchstr, dbLocation)
             rsStktrans = dbBase.OpenRecordset(srchstr)
-            ' Totals are reset only when there are products and at least one later transaction.
-            ' Otherwise the existing forward values are left as they are.
-            If rsProduct.RecordCount And rsStktrans.RecordCount > 0 Then
+            ' Totals are reset whenever there are products, also when no transaction is later.
+            If rsProduct.RecordCount > 0 Then
                 rsProduct.MoveFirst()
                 While rsProduct.EOF = False
                     EditRec(rsProduct)
@@ -364,6 +364,7 @@ Partial Public Class WelriNia
             If t = -1 Then
                 DBEngine.Rollback()
             End If
+            dbBase.Close()
             Return "!" & ex.Message
         End Try
     End Function
