@@ -34,6 +34,7 @@ Partial Public Class WelriNia
         Dim tbPBSTrans As Access.Dao.Recordset
         Dim tbStkTrans As Access.Dao.Recordset
         Dim tbBusInfo As Access.Dao.Recordset
+        Try
         dbServer = DBEngine.OpenDatabase(dbLocation & "pbs.mdb", False, False, ";pwd=" & dbPwd)
         tbPBSTrans = dbServer.OpenRecordset("Select PbsDate from Info")
         tbBusInfo = dbServer.OpenRecordset("Select Activated999 from Businfo")
@@ -43,11 +44,11 @@ Partial Public Class WelriNia
         Dim dxTransDate As Date = CDate(dxDate)
         tbPBSTrans.Close()
         If Month(dbDate) <> Month(dxTransDate) Or Year(dbDate) <> Year(dxTransDate) Then
+            dbServer.Close()
             Return "!The date should be in the month of " & dbDate.ToString
         End If
         dbRecordSet = dbServer.OpenRecordset("Product")
         dbRecordSet.Index = "Part"
-        Try
             Dim recnoFr As Double = 0
             Dim dxMonth As Date = Convert.ToDateTime(Format(dxTransDate, "01/MMM/yyyy"))
             Dim dxFrom As String = dxMonth.ToString("dd/MMM/yyyy")
@@ -69,7 +70,7 @@ Partial Public Class WelriNia
             If stkTran.RecordCount > 0 Then recnoFr = stkTran("stktransuid").Value
 
             If pbsTran.RecordCount > 0 Then
-                If pbsTran("stktransuid").Value < recnoFr Then
+                If pbsTran("stktransuid").Value < recnoFr Or recnoFr = 0 Then
                     recnoFr = pbsTran("stktransuid").Value
                 End If
             End If
