@@ -35,6 +35,7 @@ Partial Public Class WelriNia
     Private Function GenerateReplaceSales(ByVal orderO() As String, ByVal WHArea As String, ByVal DBLocation As String) As String
         'Essentially replace existing criteria from other tabs with selected in this tab.
         Dim msg As String
+        Dim cn As Microsoft.Office.Interop.Access.Dao.Database = Nothing
         Try
             Dim lockStatus As String = getLockStatus(DBLocation, "READ", "")
             If Mid(lockStatus, 1, 1) = "!" Then Return lockStatus
@@ -53,7 +54,7 @@ Partial Public Class WelriNia
             If DBLocation = "" Then DBLocation = "c:\pbsvb"
             If Right(DBLocation, 1) <> "\" Then DBLocation = DBLocation & "\"
 
-            Dim cn As Microsoft.Office.Interop.Access.Dao.Database = DBEngine.OpenDatabase(DBLocation + "\PBS.Mdb", False, True, ";pwd=" & dbPwd)
+            cn = DBEngine.OpenDatabase(DBLocation + "\PBS.Mdb", False, True, ";pwd=" & dbPwd)
             BusinessRs = cn.OpenRecordset("Info")
             DefaultsRs = cn.OpenRecordset("PBSInfo")
             LocationRs = cn.OpenRecordset("BusInfo")
@@ -148,6 +149,8 @@ Partial Public Class WelriNia
             End If
             If IsDate(getO(orderO, 1, "FromDate")) Then
                 SQL = SQL & " where  stktrans.duedate >= #" & getO(orderO, 1, "FromDate") & "#"
+            Else
+                SQL = SQL & " where 1=1"
             End If
             If IsDate(getO(orderO, 1, "ToDate")) Then
                 SQL = SQL & " and stktrans.duedate <= #" & getO(orderO, 1, "ToDate") & "#"
@@ -296,6 +299,13 @@ Partial Public Class WelriNia
                                     tempRowList(19) = 0
                                     tempRowList(20) = 0
                                     tempRowList(21) = 0
+                                    tempRowList(33) = 0
+                                    tempRowList(34) = 0
+                                    tempRowList(35) = 0
+                                    tempRowList(49) = 0
+                                    tempRowList(50) = 0
+                                    tempRowList(51) = 0
+                                    tempRowList(36) = 0
                                 End If 'noMatch
                             Else
                                 tempRowList(9) = formatN1(Val(IeRs.Fields("InStkQty").Value & ""))
@@ -391,6 +401,7 @@ Partial Public Class WelriNia
             Return msg
         Catch ex As Exception
             LogError(Me.GetType().Name & " : " & MethodBase.GetCurrentMethod().Name, ex.Message)
+            closeDB(cn)
             Return "!" & ex.Message
         End Try
     End Function
