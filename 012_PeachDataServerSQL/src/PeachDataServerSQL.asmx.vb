@@ -24,6 +24,7 @@ Partial Public Class WelriNia
 
 #Region "Business Transfer Stock Adjustments"
     Private Function GenerateBTReplaceSales(ByVal orderO() As String, ByVal fromArea As String, ByVal toArea As String, ByVal DBLocation As String) As String
+        Dim ProductDb As Microsoft.Office.Interop.Access.Dao.Database = Nothing
         Try
             Dim bdt As DateTime
             Dim edt As DateTime
@@ -48,7 +49,6 @@ Partial Public Class WelriNia
             Dim indexRs As Microsoft.Office.Interop.Access.Dao.Recordset
             Dim srcRs As Microsoft.Office.Interop.Access.Dao.Recordset
 
-            Dim ProductDb As Microsoft.Office.Interop.Access.Dao.Database
             Dim ProdCsgnRs As Microsoft.Office.Interop.Access.Dao.Recordset
             Dim ProdAltRs As Microsoft.Office.Interop.Access.Dao.Recordset
             Dim ProdcodeRs As Microsoft.Office.Interop.Access.Dao.Recordset
@@ -151,6 +151,8 @@ Partial Public Class WelriNia
 
             If IsDate(getO(orderO, 1, "FromDate")) Then
                 sqlStr = sqlStr & " where  stktrans.duedate >= #" & getO(orderO, 1, "FromDate") & "#"
+            Else
+                sqlStr = sqlStr & " where 1 = 1"
             End If
 
             If IsDate(getO(orderO, 1, "ToDate")) Then
@@ -308,6 +310,7 @@ Partial Public Class WelriNia
 
         Catch ex As Exception
             LogError(Me.GetType().Name + " : " + System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
+            closeDB(ProductDb)
             Return "!" & ex.Message
         End Try
     End Function
