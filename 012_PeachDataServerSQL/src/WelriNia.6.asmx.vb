@@ -118,7 +118,7 @@ Partial Public Class WelriNia
             Dim SuppInternalPart As String = ""
 
             If pbssysdt.Rows(0).Item("CustomerPart") = True Then
-                CustomerPart = SrchProductSQL.Split("'"c)(1).Replace("*", "")
+                If SrchProductSQL.Split("'"c).Length > 1 Then CustomerPart = SrchProductSQL.Split("'"c)(1).Replace("*", "")
                 If Len(Trim(CustomerPart)) > 1 Then
                     SrchProductSQL = "Select CustCode, CustPart, Product.Part as ProductPart from Custprce inner join Product on Product.Part = CustPrce.Part where CustCode ='" & Replace(CustCode, "'", "''") & "' and CustPart ='" & CustomerPart & "'"
                     ProdCounts = sqldb.getData(SrchProductSQL, "").Tables(0)
@@ -264,8 +264,8 @@ Partial Public Class WelriNia
             End If
 
             schrows = rowdv.Count
-            If schrows > SearchRecords Then
-                schrows = SearchRecords
+            If schrows > loadrecs Then
+                schrows = loadrecs
             End If
 
             cust = sqldb.getData("Select * from Customer where Custcode = '" & Replace(CustCode, "'", "''") & "'", "").Tables(0)
@@ -342,7 +342,7 @@ Partial Public Class WelriNia
                     If AllowShow Then
                         rowcount = rowcount + 1
                         ReDim Preserve RowArray(rowcount)
-                        If rowcount > SearchRecords Then
+                        If rowcount > loadrecs Then
                             Exit For
                         End If
 
