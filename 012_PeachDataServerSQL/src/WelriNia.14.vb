@@ -18,6 +18,7 @@ Partial Public Class WelriNia
         Dim strAreaWH As String = ""
         Dim blnCsgn As Boolean
         Dim maxrec As Integer
+        Dim db As DAO.Database = Nothing
         Dim strGetCount As String
         Dim strPicBase As String = System.AppDomain.CurrentDomain.BaseDirectory() + "pics\"
         Dim intRecPos As Integer
@@ -45,7 +46,7 @@ Partial Public Class WelriNia
                 Next
             End If
             If DBLocation = "" Then DBLocation = "c:\pbsvb"
-            Dim db As DAO.Database = DBEngine.OpenDatabase(DBLocation + "\PBS.Mdb", False, True, ";pwd=" + dbPwd)
+            db = DBEngine.OpenDatabase(DBLocation + "\PBS.Mdb", False, True, ";pwd=" + dbPwd)
 
             strSQL = strSQL.Replace("^", "&")
             strSQL = strSQL.Replace("`", "<")
@@ -206,7 +207,7 @@ Partial Public Class WelriNia
 
 
             Dim intRecCount As Integer = myview.Count
-            If intRecCount > SearchRecords Then intRecCount = SearchRecords
+            If intRecCount > maxrec Then intRecCount = maxrec
 
             rsinfo = db.OpenRecordset("Select * From Info")
             rsPBSINFO = db.OpenRecordset("Select * From PBSInfo")
@@ -247,7 +248,7 @@ Partial Public Class WelriNia
                     If blnIsInstock Then
 
                         If intRecPos > aryrows.Length - 1 Then ReDim Preserve aryrows(intRecPos)
-                        If intRecPos > SearchRecords Then Exit For
+                        If intRecPos > maxrec Then Exit For
                         dtrows = myview.Item(intRecPos)
 
                         arycols(1) = fnPad(dtrows("Part") & "")
@@ -276,7 +277,7 @@ Partial Public Class WelriNia
 
                         End If
 
-                        arycols(11) = Format(Val(dtrows("Price1") & ""), "#####0")
+                        arycols(11) = Format(Val(dtrows("Price1") & ""), "#####0.00")
                         arycols(12) = CStr(dtrows("Notes") & "")
                         arycols(13) = CStr(dtrows("PackSize") & "")
 
@@ -310,6 +311,7 @@ Partial Public Class WelriNia
 
         Catch e As System.Exception
             PBS.LogError(Me.GetType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name, e.Message + " " + strSQL)
+            closeDB(db)
             Return "!" & e.Message
 
         End Try
