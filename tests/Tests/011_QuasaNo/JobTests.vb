@@ -225,4 +225,12 @@ Public Class QuasaNoJobTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub RebalanceClearsForwardStockWithNoLaterTransactions()
+        Dim st As New QuasaNoStore()
+        st.Sql("update Product set FwdIEQty=5, FwdIEVal=50 where Part='P1'")
+        Assert.Equal("Success", st.F("rebalanceproducts", "10/03/2026", st.Dir))
+        Assert.Equal("0", st.Value("select FwdIEQty from Product where Part='P1'"))
+    End Sub
+
 End Class
