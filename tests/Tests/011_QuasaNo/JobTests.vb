@@ -241,4 +241,11 @@ Public Class QuasaNoJobTests
         Assert.Equal("4", st.Value("select STQty from Product where Part='P1'"))
     End Sub
 
+    <Fact>
+    Public Sub BackOrderRowWithNoStockLineMakesNoCustomerOrder()
+        Dim st As New QuasaNoStore()
+        Assert.Equal("", st.F("generatecofrombo", "CustCode~_PackSlip~_OrderNo~_Parts~|C1~_~_~_99", st.Dir, "", "", "", "false"))
+        Assert.Equal("0", st.Value("select count(*) from Pbstrans", "o"))
+    End Sub
+
 End Class
