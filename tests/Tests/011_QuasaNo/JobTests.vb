@@ -248,4 +248,13 @@ Public Class QuasaNoJobTests
         Assert.Equal("0", st.Value("select count(*) from Pbstrans", "o"))
     End Sub
 
+    <Fact>
+    Public Sub ProductSearchDefaultsToTenRowsWithPricesInCents()
+        Dim st As New QuasaNoStore()
+        st.Sql("update Product set Price1=20.5 where Part='P1'")
+        Dim rows() As String = st.F("getproductsearchdx", "Part like 'P*'", "", "", st.Dir, "0").Split({"~|"}, StringSplitOptions.None)
+        Assert.Equal(4, rows.Length)
+        Assert.Equal("20.50", rows(1).Split({"~_"}, StringSplitOptions.None)(11))
+    End Sub
+
 End Class
