@@ -172,4 +172,12 @@ Public Class QuasaNoPostingTests
         Assert.Equal("5", backup.Value("select InStkQty from Product where Part='P1'"))
     End Sub
 
+    <Fact>
+    Public Sub CustomerOrderFromBackOrdersReplaysFromTheLog()
+        Dim st As New QuasaNoStore()
+        st.F("generatecofrombo", "CustCode~_PackSlip~_OrderNo~_Parts~|C1~_~_~_99", st.Dir, "A", "", "", "false")
+        st.Sql("update BusInfo set LastPostingUID=0")
+        Assert.StartsWith("Processed: 1:Errors: 0", st.F("processpbspost", st.Dir, "100"))
+    End Sub
+
 End Class
