@@ -109,4 +109,12 @@ Public Class SqlEditionTests
         Assert.Equal("INV42", st.S("getnextnumberseriesdx", "IE", "", st.Dir))
     End Sub
 
+    <Fact>
+    Public Sub RebalanceClearsForwardStockWithNoLaterTransactions()
+        Dim st As New SqlEditionStore()
+        st.Sql("update Product set FwdIEQty=5, FwdIEVal=50 where Part='P1'")
+        Assert.Equal("Success", st.S("rebalanceproducts", "10/03/2026", st.Dir))
+        Assert.Equal("0", st.Value("select FwdIEQty from Product where Part='P1'"))
+    End Sub
+
 End Class
