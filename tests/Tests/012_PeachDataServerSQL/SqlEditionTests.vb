@@ -117,4 +117,12 @@ Public Class SqlEditionTests
         Assert.Equal("0", st.Value("select FwdIEQty from Product where Part='P1'"))
     End Sub
 
+    <Fact>
+    Public Sub ReconciliationCountsAStocktakeOnItsOwn()
+        Dim st As New SqlEditionStore()
+        st.Sql("insert into Stktrans (ID, Part, TrnType, Supp, Nett, DueDate) values ('ST1', 'P1', 'ST', 4, 40, #05/Mar/2026#)", "o")
+        Assert.Equal("Success", st.S("calcproductreconciliation", "10/03/2026", st.Dir))
+        Assert.Equal("4", st.Value("select STQty from Product where Part='P1'"))
+    End Sub
+
 End Class
