@@ -257,4 +257,12 @@ Public Class QuasaNoJobTests
         Assert.Equal("20.50", rows(1).Split({"~_"}, StringSplitOptions.None)(11))
     End Sub
 
+    <Fact>
+    Public Sub PriceSearchWithCustomerPartsOnTakesAFilterWithoutQuotes()
+        Dim st As New QuasaNoStore()
+        st.Sql("update PBSInfo set CustomerPart=true")
+        Dim rows() As String = st.F("getproductpricealtdx", "Price1 > 10", "Price1 > 10", "", st.Dir, "10", "C1", "false", "1").Split({"~|"}, StringSplitOptions.None)
+        Assert.Equal(4, rows.Length)
+    End Sub
+
 End Class
