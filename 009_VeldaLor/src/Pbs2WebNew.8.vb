@@ -393,8 +393,9 @@ Partial Public Class Pbs2WebNew
 
         Catch ex As Exception
             ' Every failure, including the "!Adding New Parts" exception, is returned as text
-            ' rather than raised to the caller.
+            ' starting with "!" rather than raised to the caller.
             importISWInvoice = ex.Message
+            If Mid(ex.Message, 1, 1) <> "!" Then importISWInvoice = "!" & ex.Message
             Exit Function
         End Try
     End Function 'importISWInvoice
