@@ -383,9 +383,10 @@ Partial Public Class Pbs2WebNew
             End If
             Return dsResponse.DataSetName
         Catch ex As Exception
-            ' Every failure comes back as plain text in the same return value as a success.
-            ' Callers tell them apart only by content; messages thrown above start with "!".
-            Return ex.Message
+            ' Every failure comes back as plain text in the same return value as a success,
+            ' always starting with "!".
+            If Mid(ex.Message, 1, 1) = "!" Then Return ex.Message
+            Return "!" & ex.Message
         End Try
     End Function
 
