@@ -352,6 +352,7 @@ Partial Public Class Pbs2WebNew
             End If
         Catch ex As Exception
             importChannelAdvisorInvoice = ex.Message
+            If Mid(ex.Message, 1, 1) <> "!" Then importChannelAdvisorInvoice = "!" & ex.Message
         End Try
 
     End Function
