@@ -311,6 +311,7 @@ Partial Public Class Pbs2WebNew
             Exit Function
         Catch ex As Exception
             importCustomerOrderDX = ex.Message
+            If Mid(ex.Message, 1, 1) <> "!" Then importCustomerOrderDX = "!" & ex.Message
             Exit Function
         End Try
 
