@@ -256,10 +256,8 @@ Partial Public Class Pbs2WebNew
                         rw2("RefPrice") = Val(inl(16) & "")       ' *****  ITEM PRICE   *****
                         rw2("Disc") = "0"
                         rw2("Price") = Val(inl(16) & "")       ' *****  ITEM PRICE  *********
-                        ' The two string fields are multiplied after implicit numeric conversion.
-                        ' Non-numeric text throws and ends in "!Format Incorrect". Example: price
-                        ' 12.50, qty 2 gives 25.
-                        rw2("Nett") = Val(inl(16) * inl(13) & "") ' ****** PRICE * QTY *******
+                        ' A blank price or quantity counts as 0. Example: price 12.50, qty 2 gives 25.
+                        rw2("Nett") = Val(inl(16) & "") * Val(inl(13) & "") ' ****** PRICE * QTY *******
                         rw2("StoreID") = Trim(Mid(inl(10), 1, 10) & "")
                         rw("Total") = Val(rw("Total") & "") + Val(rw2("Nett") & "")     ' ******** ITEMS TOTAL *****
                         StktransDT.Rows.Add(rw2)
