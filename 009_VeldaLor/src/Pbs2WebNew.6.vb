@@ -203,10 +203,8 @@ Partial Public Class Pbs2WebNew
                         newrow("RefPrice") = Val(DL(15) & "")
                         newrow("Disc") = "0"
                         newrow("Price") = Val(DL(15) & "")
-                        ' String times string makes VB convert both to Double, so a non-numeric
-                        ' price or quantity throws and the catch flags the whole file as
-                        ' incorrectly formatted. E.g. "2" * "12.50" gives 25.
-                        newrow("Nett") = Val(DL(15) * DL(14) & "")
+                        ' A blank price or quantity counts as 0. E.g. 2 x 12.50 gives 25.
+                        newrow("Nett") = Val(DL(15) & "") * Val(DL(14) & "")
                         newrow("StoreID") = Trim(Mid(DL(10), 1, 10) & "")
 
                         StktransDT.Rows.Add(newrow)
@@ -404,7 +402,7 @@ Partial Public Class Pbs2WebNew
                         newrow("RefPrice") = Val(DL(15) & "")
                         newrow("Disc") = "0"
                         newrow("Price") = Val(DL(15) & "")
-                        newrow("Nett") = Val(DL(15) * DL(13) & "")
+                        newrow("Nett") = Val(DL(15) & "") * Val(DL(13) & "")
                         ' StoreID is "p2w" plus the first 10 characters of the buyer ID.
                         newrow("StoreID") = "p2w" + Trim(Mid(DL(7), 1, 10) & "")
 
