@@ -14,7 +14,7 @@ Partial Public Class Pbs2WebNew
         Dim out As StreamReader = Nothing
         Try
             ' Shared read/write access lets the file open while another program still has it open.
-            Dim fs As FileStream = New FileStream(OrderFilename, FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite)
+            Dim fs As FileStream = New FileStream(OrderFilename, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
             out = New StreamReader(fs)
             Dim linetext As String = ""
             Dim Custcode As String = ""
@@ -232,7 +232,7 @@ Partial Public Class Pbs2WebNew
 
         Dim out As StreamReader = Nothing
         Try
-            Dim fs As FileStream = New FileStream(OrderFilename, FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite)
+            Dim fs As FileStream = New FileStream(OrderFilename, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
             out = New StreamReader(fs)
             Dim linetext As String = ""
             Dim Custcode As String = ""
