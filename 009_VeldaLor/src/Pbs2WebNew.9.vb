@@ -32,7 +32,7 @@ Partial Public Class Pbs2WebNew
         Dim sr As StreamReader = Nothing
         Try
 
-            Dim fs As New FileStream(OrderFilename, FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite)
+            Dim fs As New FileStream(OrderFilename, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
             sr = New StreamReader(fs)
             Dim OneLine As String
 
