@@ -24,7 +24,7 @@ Partial Public Class Pbs2WebNew
         Dim CustCode As String
         Try
             ' we have a ebay order to upload
-            Dim readFileStream As New FileStream(CType(OrderFilename, String), FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite)
+            Dim readFileStream As New FileStream(CType(OrderFilename, String), FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
             Dim streamReader As New StreamReader(readFileStream)
             Dim OrderData As String
             Dim SplitOrderData() As String
