@@ -217,7 +217,7 @@ Partial Public Class Pbs2WebNew
 
         Try
 
-            Dim fs As New IO.FileStream(CStr(OrderFilename), IO.FileMode.Open, IO.FileAccess.ReadWrite, IO.FileShare.ReadWrite)
+            Dim fs As New IO.FileStream(CStr(OrderFilename), IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.ReadWrite)
             sr = New IO.StreamReader(fs)
             Dim thisRowData As String = ""
             Dim Customer As String = ""
