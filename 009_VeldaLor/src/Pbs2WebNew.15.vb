@@ -23,7 +23,7 @@ Partial Public Class Pbs2WebNew
         Dim stringLine() As String
         Dim stringLineM As String
         Try
-            sFileData = New FileStream(CStr(OrderFilename), FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite)
+            sFileData = New FileStream(CStr(OrderFilename), FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
             ' Filestream goes into the streamreader
             Dim sr = New StreamReader(sFileData)
             stringLineM = ""
