@@ -11,7 +11,7 @@ Partial Public Class Pbs2WebNew
     Public Sub importMagnetoOrder(OrderFilename)
         Dim sr As IO.StreamReader = Nothing
         Try
-            Dim strm As New IO.FileStream(OrderFilename, IO.FileMode.Open, IO.FileAccess.ReadWrite, IO.FileShare.ReadWrite)
+            Dim strm As New IO.FileStream(OrderFilename, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.ReadWrite)
             sr = New IO.StreamReader(strm)
             Dim inline As String = ""
             Dim txtline As String = ""
