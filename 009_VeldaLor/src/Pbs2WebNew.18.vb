@@ -10,7 +10,7 @@ Partial Public Class Pbs2WebNew
         Try
 
             Dim fs As FileStream
-            fs = New FileStream(OrderFilename, FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite)
+            fs = New FileStream(OrderFilename, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
             dr = New StreamReader(fs)
             Dim RecordLine As String = ""
             Dim CustCode As String = ""
