@@ -103,5 +103,32 @@ Namespace VeldaLorTests
             db.Close()
             Assert.Equal({"BRK-10 107", "FLT-22 107"}, lines) ' 66 + 2 x 16.50 + freight 8, GST included
         End Sub
+        ' An eBay sales export, fields parted by |, dropped in the orders folder as the shop saves it; returns the folder.
+        Private Function ImportEbayOrder(store As String) As String
+            Dim orders As String = Directory.CreateDirectory(work & "/ebay").FullName
+            Dim fields As String() = Enumerable.Repeat("", 34).ToArray()
+            Dim values As String() = {"E501", "jsmith", "Jo Smith", "0400111222", "jo@example.com", "1 Main St", "", "Perth", "WA", "6000", "Australia",
+                                      "1234", "BRK-10", "T1", "Brake pad", "1", "AU $66.00", "AU $11.00", "", "", "AU $77.00", "PayPal"}
+            values.CopyTo(fields, 0)
+            File.WriteAllLines(orders & "/ebay1.txt", {"Sales Record Number|User Id|Buyer Fullname", String.Join("|", fields)})
+            Dim screen = OpenScreen(store)
+            screen.cboOrderDef.SelectedItem = "eBay"
+            screen.txtOrderImportLocation.Text = orders
+            Using New Dialogs() : screen.btnImportOrders.PerformClick() : End Using
+            screen.FindForm().Close()
+            Return orders
+        End Function
+
+        <Fact>
+        Public Sub EbayOrderWithGstInPricesKeepsItsTotal()
+            Dim store As String = ReportServiceHost.NewStore("insert into Product (Part, Descr, InStkQty, Price1) values ('BRK-10', 'Brake pad', 4, 66)", "update PBSInfo set GSTIncPrice = True, TaxRateG = 10")
+            ImportEbayOrder(store)
+            Dim db = New Microsoft.Office.Interop.Access.Dao.DBEngine().OpenDatabase(store & "/pbo.mdb")
+            Dim rs = db.OpenRecordset("select Total from Pbstrans where OrderNo = 'E501'")
+            Dim total As Double = rs.Fields("Total").Value
+            db.Close()
+            Assert.Equal(77.0, total) ' 66 + freight 11, GST included in both
+        End Sub
+
     End Class
 End Namespace
