@@ -130,5 +130,13 @@ Namespace VeldaLorTests
             Assert.Equal(77.0, total) ' 66 + freight 11, GST included in both
         End Sub
 
+        <Fact>
+        Public Sub EbayOrderFillsTheFastwayColumns()
+            Dim store As String = ReportServiceHost.NewStore("insert into Product (Part, Descr, InStkQty, Price1) values ('BRK-10', 'Brake pad', 4, 60)")
+            Dim orders As String = ImportEbayOrder(store)
+            Dim rows As String() = File.ReadAllLines(orders & "\Exports\FastWays.csv")
+            ' Account_Number .. Suburb, City N/A, Postcode, Phone, Mobile, Email_Address, Special_Instructions_1 ..
+            Assert.Equal("JO SMITH,1 MAIN ST,,PERTH,WA,6000,0400111222,,jo@example.com,AU", String.Join(",", rows(1).Split(","c).Skip(2).Take(10)))
+        End Sub
     End Class
 End Namespace
