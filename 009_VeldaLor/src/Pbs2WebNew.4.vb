@@ -30,9 +30,10 @@ Partial Public Class Pbs2WebNew
         Dim payRef As String
         Dim orderdate_From_Payment As String = ""
         Dim ExemptStkCode As String = "Gift Voucher"
+        Dim YourStreamReader As StreamReader = Nothing
         Try  ' ***** ERROR TRAPPER *********************************
             ' FileShare.ReadWrite lets the export be read while another program still has it open.
-            Dim YourStreamReader As New StreamReader(New FileStream(OrderFilename, FileMode.Open, FileAccess.Read, FileShare.ReadWrite))
+            YourStreamReader = New StreamReader(New FileStream(OrderFilename, FileMode.Open, FileAccess.Read, FileShare.ReadWrite))
             Dim line, colHdgs, codeName, colHdgs2, codeName2 As String
             Dim CustChecked As Boolean
             line = "" : lockNey = ""
@@ -313,6 +314,8 @@ Partial Public Class Pbs2WebNew
             ' Any failure while reading or converting is reported as a format error.
             PbstransDT.TableName = "!Format Incorrect" ' chk for !Format Incorrect
             Exit Sub
+        Finally
+            If YourStreamReader IsNot Nothing Then YourStreamReader.Close()
         End Try
     End Sub
 
