@@ -22,10 +22,11 @@ Partial Public Class Pbs2WebNew
     Public Sub importeBayOrder(ByVal OrderFilename As Object)
         Dim newOrder As Boolean = False
         Dim CustCode As String
+        Dim streamReader As StreamReader = Nothing
         Try
             ' we have a ebay order to upload
             Dim readFileStream As New FileStream(CType(OrderFilename, String), FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
-            Dim streamReader As New StreamReader(readFileStream)
+            streamReader = New StreamReader(readFileStream)
             Dim OrderData As String
             Dim SplitOrderData() As String
             Dim flag As Boolean
@@ -284,6 +285,8 @@ Partial Public Class Pbs2WebNew
             ' Any exception, including a missing file, is reported as a format error.
             PbstransDT.TableName = "!Format Incorrect"
             Return
+        Finally
+            If streamReader IsNot Nothing Then streamReader.Close()
         End Try
     End Sub
 
