@@ -299,7 +299,6 @@ Public Class CustomerPricing
 
             For cRow As Integer = 0 To cRows - 1
 
-                NewPrice = 0
                 PriceFound = False
                 Dim QtyBreakPass As Boolean = False
                 PriceVal = 0
