@@ -149,6 +149,22 @@ Public Class QuasaNoJobTests
     End Sub
 
     <Fact>
+    Public Sub PartIsNotMergedIntoItself()
+        Dim st As New QuasaNoStore()
+        Assert.StartsWith("!", st.F("changepartnumber", "P1", "P1", "1", st.Dir))
+        Assert.Equal("1", st.Value("select count(*) from Product where Part='P1'"))
+    End Sub
+
+    <Fact>
+    Public Sub MergedPartLeavesNoStatisticsBehind()
+        Dim st As New QuasaNoStore()
+        st.Sql("insert into ProdStat (Part) values ('P1')")
+        st.Sql("insert into ProdStat (Part) values ('P2')")
+        Assert.Equal("Success", st.F("changepartnumber", "P1", "P2", "1", st.Dir))
+        Assert.Equal("0", st.Value("select count(*) from ProdStat where Part='P1'"))
+    End Sub
+
+    <Fact>
     Public Sub SupplierOrderFillsUpToMaximum()
         Dim st As New QuasaNoStore()
         st.Sql("update Product set PrefSupp='SUP1', MinLvlQty=4, MaxLvlQty=10, InStkQty=1 where Part='P1'")
