@@ -165,6 +165,19 @@ Partial Public Class WelriNia
 
             Else
                 'Merge so full consolidation - no duplicates
+                If UCase(partFrom) = UCase(partTo) Then
+                    tmpfile.Close()
+                    PBSDB.Close()
+                    myresult = "!Part: " & partFrom & " cannot be merged into itself..."
+                    Exit Try
+                End If
+                tmpfile.Seek("=", partTo)
+                If tmpfile.NoMatch Then
+                    tmpfile.Close()
+                    PBSDB.Close()
+                    myresult = "!Part: " & partTo & " not found..."
+                    Exit Try
+                End If
                 'Product Graph File
                 Dim tmpProdGrphFile As Microsoft.Office.Interop.Access.Dao.Recordset = PBSDB.OpenRecordset("Select * from Prodgrph where Part ='" & sqlPartFrom & "'")
                 Dim tmpProdGrphFileTo As Microsoft.Office.Interop.Access.Dao.Recordset = PBSDB.OpenRecordset("Prodgrph")
