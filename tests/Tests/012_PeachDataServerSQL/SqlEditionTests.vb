@@ -125,4 +125,11 @@ Public Class SqlEditionTests
         Assert.Equal("4", st.Value("select STQty from Product where Part='P1'"))
     End Sub
 
+    <Fact>
+    Public Sub PartIsNotMergedIntoItself()
+        Dim st As New SqlEditionStore()
+        Assert.StartsWith("!", st.S("changepartnumber", "P1", "P1", "1", st.Dir))
+        Assert.Equal("1", st.Value("select count(*) from Product where Part='P1'"))
+    End Sub
+
 End Class
