@@ -116,6 +116,19 @@ Public Class QuasaNoPostingTests
     End Sub
 
     <Fact>
+    Public Sub CustomerOrderDeleteMarksEachLinesInvoiceRow()
+        Dim st As New QuasaNoStore()
+        st.Sql("insert into Pbstrans (ID, TrnType, CustCode) values ('CO5', 'CO', 'C1')", "o")
+        st.Sql("insert into Stktrans (ID, Part, Ord, Price) values ('CO5', 'P1', 1, 20)", "o")
+        st.Sql("insert into Stktrans (ID, Part, Ord, Price) values ('CO5', 'P2', 1, 20)", "o")
+        st.Sql("insert into COInv (CustCode, PackSlip, Part, Status) values ('C1', '5', 'P1', 'CO')")
+        st.Sql("insert into COInv (CustCode, PackSlip, Part, Status) values ('C1', '5', 'P2', 'CO')")
+        st.F("updatetransactiondx", "CO5", "COX", st.Dir)
+        Assert.Equal("0", st.Value("select count(*) from Pbstrans where ID='CO5'", "o"))
+        Assert.Equal("2", st.Value("select count(*) from COInv where Status='DEL'"))
+    End Sub
+
+    <Fact>
     Public Sub ConsignmentGoodsInAddsStock()
         Dim st As New QuasaNoStore()
         Assert.Equal("SC1", st.F("updatetransactiondx", QuasaNoStore.Dx(
