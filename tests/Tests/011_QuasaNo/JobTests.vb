@@ -97,6 +97,16 @@ Public Class QuasaNoJobTests
     End Sub
 
     <Fact>
+    Public Sub CustomersOwnRuleIsKeptWhenAnotherCodesRuleFollows()
+        Dim st As New QuasaNoStore()
+        st.Sql("insert into RefPart (Part, [Group], PriceA, PriceB, Cost) values ('R100', 'G1', 20, 30, 10)", "pbsref.mdb")
+        st.Sql("update Customer set PriceAs='C2' where CustCode='C1'")
+        st.Sql("insert into CustPrce (CustCode, [Group], Disc) values ('C1', 'G1', 'B10')")
+        st.Sql("insert into CustPrce (CustCode, [Group], SubGroup, Disc) values ('C2', 'G1', 'S1', 'B20')")
+        Assert.EndsWith("~_10~_27~_0", st.F("getcustomerrefpricingdx", "1~_RefUID~|1~_1", st.Dir, "C1"))
+    End Sub
+
+    <Fact>
     Public Sub ReferencePartBecomesAProduct()
         Dim st As New QuasaNoStore()
         st.Sql("insert into RefPart (Part, [Desc]) values ('R100', 'Ref part')", "pbsref.mdb")
