@@ -125,7 +125,7 @@ Class DeleteRFC
             ' The process working directory and drive are switched to dbLocation and restored
             ' afterwards. ChDrive takes the drive letter of paths such as D:\data.
             currentDir = CurDir()
-            ChDir(dbLocation)
+            If LCase(dbLocation) <> "sqlserver" Then ChDir(dbLocation)
             If Mid(dbLocation, 2, 1) = ":" Then
                 ChDrive(Mid(dbLocation, 1, 1))
             End If
