@@ -176,7 +176,7 @@ Class DeleteRFC
             Else
                 Businfoset.Fields("LastPostingUID").Value = PostingUID
             End If
-            UpdateRec(Businfoset)
+            If UpdateRec(Businfoset) = False Then Throw New Exception("Error Updating BusInfo " + errorMessage)
             Status = "Finalising Update ..."
             ' The flag is cleared before CommitTrans, so the catch block never calls Rollback once
             ' the commit has been attempted, including when CloseRecordsets fails afterwards.
@@ -255,8 +255,8 @@ Class DeleteRFC
     End Sub
 
     ''' <summary>
-    ''' The first Close that throws skips all later closes and returns False with the message in
-    ''' errorMessage.
+    ''' The first Close that throws skips the later recordset closes, still closes both databases,
+    ''' and returns False with the message in errorMessage.
     ''' </summary>
     Private Function CloseRecordsets() As Boolean
         Try
@@ -289,6 +289,8 @@ Class DeleteRFC
         Catch ex As Exception
             LogError(Me.GetType().Name + " : " + MethodInfo.GetCurrentMethod().Name, ex.Message)
             errorMessage = ex.Message
+            closeDB(Pbsdb)
+            closeDB(Pbodb)
             Return False
         End Try
     End Function
