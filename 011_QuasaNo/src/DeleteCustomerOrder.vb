@@ -337,7 +337,7 @@ Class DeleteCustomerOrder
             Else
                 Businfoset.Fields("LastPostingUID").Value = _PostingUID
             End If
-            UpdateRec(Businfoset)
+            If UpdateRec(Businfoset) = False Then Throw New Exception("Error Updating BusInfo " & PBS.errorMessage)
 
 
             Status = "Finalising Update ..." 'SC4579
