@@ -423,7 +423,7 @@ Friend Class DeleteSupplierOrder
             Else
                 Businfoset.Fields("LastPostingUID").Value = _PostingUID
             End If
-            UpdateRec(Businfoset)
+            If UpdateRec(Businfoset) = False Then Throw New Exception("Error Updating BusInfo " & PBS.errorMessage)
 
             Status = "Updating Ship Dates..."
             ' Runs after the lines are deleted and inside the transaction, so the deleted order's
