@@ -355,13 +355,12 @@ Friend Class DeleteSupplierOrder
                             ' LastCost 2.50 give 6 and 15.00.
                             Prodset.Fields("SuppOrdQty").Value = Val(Prodset.Fields("SuppOrdQty").Value & "") - pQty
                             Prodset.Fields("SuppOrdVal").Value = Val(Prodset.Fields("SuppOrdQty").Value & "") * Val(Prodset.Fields("LastCost").Value & "")
-                            Call UpdateRec(Prodset)
+                            If UpdateRec(Prodset) = False Then Throw New Exception("Error StkUpdate " & PBS.errorMessage)
                         End If
                         If CsgnYN = True And Area > "" Then
                             ProdCsgnSet.Seek("=", pPart, Area)
                             If Not ProdCsgnSet.NoMatch Then
-                                ' A lock failure here aborts the whole delete and rolls back; the
-                                ' product update above has no such check.
+                                ' A lock failure here aborts the whole delete and rolls back.
                                 If EditRec(ProdCsgnSet) = False Then Throw New Exception("Error StkUpdate " & PBS.errorMessage)
                                 ProdCsgnSet.Fields("SuppOrdQty").Value = Val(ProdCsgnSet.Fields("SuppOrdQty").Value & "") - pQty
                                 ProdCsgnSet.Fields("SuppOrdVal").Value = Val(ProdCsgnSet.Fields("SuppOrdQty").Value & "") * Val(Prodset.Fields("LastCost").Value & "")
