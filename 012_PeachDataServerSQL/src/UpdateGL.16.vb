@@ -149,11 +149,11 @@ Partial Friend Class UpdateGL
             PbsSet.Fields("GLBatch").Value = GLBatchNo
             UpdateRec(PbsSet)
 
-            ' The flag is cleared before commit so the catch does not call Rollback once the work
+            ' The flag is cleared right after commit so the catch does not call Rollback once the work
             ' is committed. For example, if GLBalance throws, the posting stays committed even
             ' though "!" is returned.
-            DBBeginTrans = False
             DBEngine.CommitTrans()
+            DBBeginTrans = False
             ' Rebalancing runs only when a trnid is given. It is flagged cross-month when the
             ' month of PBSDateDT differs from the month of DueDate.
             If trnid > "" Then
@@ -266,8 +266,8 @@ Partial Friend Class UpdateGL
             PbsSet.Fields("GLBatch").Value = GLBatchNo
             UpdateRec(PbsSet)
 
-            DBBeginTrans = False
             DBEngine.CommitTrans()
+            DBBeginTrans = False
             If trnid > "" Then
                 Dim crossmonthPost As Boolean = False
                 If Month(PBSDateDT) <> Month(PbsSet.Fields("DueDate").Value) Then crossmonthPost = True
