@@ -658,8 +658,11 @@ Module PBS
         If temp < 0 Then tsign = -1
         temp = Math.Abs(temp)
         If Int(RoundTo * 100) / 100 = 0.01 Then temp = Int((temp + 0.005) * 100) / 100 * tsign
-        If Int(RoundTo * 100) / 100 = 0.05 Then temp = Int((temp + 0.025) * 20) / 20 * tsign
-        If Int(RoundTo * 1000) / 1000 = 0.055 Then temp = Int(temp * 20 + 0.99) / 20 * tsign
+        If Int(RoundTo * 1000) / 1000 = 0.055 Then
+            temp = Int(temp * 20 + 0.99) / 20 * tsign
+        ElseIf Int(RoundTo * 100) / 100 = 0.05 Then
+            temp = Int((temp + 0.025) * 20) / 20 * tsign
+        End If
         If Int(RoundTo * 100) / 100 = 0.1 Then temp = Int((temp + 0.05) * 10) / 10 * tsign
         Rounding = temp
         Exit Function

@@ -268,9 +268,12 @@ RetrySQLLog:
         temp = Math.Abs(temp)
         If Int(RoundTo * 100) / 100 = 0.01 Then temp = Int((temp + 0.005) * 100) / 100 * toSgn
         ' 1.23 with 0.05: Int(1.255 * 20) = 25, then 25 / 20 = 1.25.
-        If Int(RoundTo * 100) / 100 = 0.05 Then temp = Int((temp + 0.025) * 20) / 20 * toSgn
         'Due to a bug in vb with passed values between 0.054 and 0.056
-        If Int(RoundTo * 1000) / 1000 = 0.055 Then temp = Int(temp * 20 + 0.99) / 20 * toSgn
+        If Int(RoundTo * 1000) / 1000 = 0.055 Then
+            temp = Int(temp * 20 + 0.99) / 20 * toSgn
+        ElseIf Int(RoundTo * 100) / 100 = 0.05 Then
+            temp = Int((temp + 0.025) * 20) / 20 * toSgn
+        End If
         ' 1.25 with 0.1: Int(1.30 * 10) = 13, giving 1.3.
         If Int(RoundTo * 100) / 100 = 0.1 Then temp = Int((temp + 0.05) * 10) / 10 * toSgn
         Rounding = temp
