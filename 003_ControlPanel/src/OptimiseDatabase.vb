@@ -799,7 +799,7 @@ Public Class OptimiseDatabase
                 DBConnection = ""
                 Selstatement = DBConnection & "Insert Into Pbstrans IN '" & _DBLocation & "\" & ToDBName & "' SELECT "
 
-                Selstatement = Selstatement & "UID,ID,TrnType,CustCode,BillTo,Date,DueDate,OrderNo,InvNo,Reference,PackSlip,TaxNumber,Area,BatchNo,"
+                Selstatement = Selstatement & "UID,ID,TrnType,CustCode,BillTo,Date,DueDate,OrderNo,InvNo,Reference,PackSlip,TaxNumber,Area,ToArea,BatchNo,"
                 Selstatement = Selstatement & "Name,Address1,Address2,Address3,DelNme,DelAd1,DelAd2,DelAd3,"
                 Selstatement = Selstatement & "SubTotal,Freight,Labour,SalesTax,GST,Total,Paid,UnPaid,Parts,TaxF,TaxG,TAXH,COGS,NSCOGS,Profit,RetailTax,"
                 Selstatement = Selstatement & "LastPdAmt,LastPaid,ChequeNo,PmtMethod,Tendered,Change,PayDays,PayDate,Terms,Received,"
@@ -814,9 +814,9 @@ Public Class OptimiseDatabase
                 Selstatement = Selstatement & "GLPosted,GLStatus,GLCode,GLCtrl,GLPresented,Period,Year,ABN, "
                 Selstatement = Selstatement & "Drawer,Bank,Branch,Disputed,Discount,PmtBatch,RefNote,Source,LastModified "
                 Selstatement = Selstatement & "FROM [pbstrans] "
-                ' IE rows whose EnteredFrom is anything other than IE or POS, including null. The
+                ' IE, CG and CT rows whose EnteredFrom is anything other than IE or POS, including null. The
                 ' filter does not overlap the two earlier passes.
-                sWhere = "Where ID Like 'IE*' and ((EnteredFrom<>'IE' and EnteredFrom<>'POS') or EnteredFrom is Null) "
+                sWhere = "Where (ID Like 'IE*' or ID Like 'CG*' or ID Like 'CT*') and ((EnteredFrom<>'IE' and EnteredFrom<>'POS') or EnteredFrom is Null) "
 
 
                 For item = 0 To ItemArray.Length - 2
