@@ -628,14 +628,15 @@ Partial Public Class Optimise
     Private Async Function getAsyncDataSetData(ByVal strParam As String, ByVal strUrl As String) As Task(Of String)
         Dim result As String
         Try
-            Dim client As New WTWebClient
-            client.Proxy = Nothing
-            client.Timeout = 290000
-            client.Headers.Add("Content-Type", "application/x-www-form-urlencoded")
-            Dim postData As Byte() = System.Text.Encoding.ASCII.GetBytes(GlobalSettings.fnKey(strParam))
-            Dim responseData As Byte() = Await client.UploadDataTaskAsync(New Uri(strUrl), "POST", postData)
-            result = System.Text.Encoding.ASCII.GetString(responseData)
-            Return result
+            Using client As New WTWebClient
+                client.Proxy = Nothing
+                client.Timeout = 290000
+                client.Headers.Add("Content-Type", "application/x-www-form-urlencoded")
+                Dim postData As Byte() = System.Text.Encoding.ASCII.GetBytes(GlobalSettings.fnKey(strParam))
+                Dim responseData As Byte() = Await client.UploadDataTaskAsync(New Uri(strUrl), "POST", postData)
+                result = System.Text.Encoding.ASCII.GetString(responseData)
+                Return result
+            End Using
         Catch ex As Exception
             result = "!" & ex.Message
             Return result
