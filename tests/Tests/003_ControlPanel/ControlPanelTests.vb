@@ -169,6 +169,25 @@ Public Class ControlPanelTests
     End Sub
 
     <Fact>
+    Public Sub Optimise_RebuildOfOptimisedFiles_KeepsCreditsAndWorkshopAreas()
+        WebHost.EnsureStarted()
+        Dim dir As String = Store()
+        ' an optimised store: its transactions go through CreatePbstrans; a credit entered from the ledger and a workshop invoice with a to-area
+        DataFolder.Exec(dir & "/pbs.mdb", "UPDATE BusInfo SET OptimiseDB = True, Activated999 = False",
+                        "INSERT INTO Pbstrans (ID, TrnType, DueDate, EnteredFrom) VALUES ('CG1', 'CG', #10/Mar/2024#, 'GL')",
+                        "INSERT INTO Pbstrans (ID, TrnType, DueDate, EnteredFrom, ToArea) VALUES ('IE2', 'IE', #11/Mar/2024#, 'WS', 'North')")
+        Dim opt = Open(Of ControlPanel.Optimise)(dir, WebHost.Address)
+        opt.txtDB.Text = dir
+        opt.btnConnect.PerformClick()
+        opt.txtPassWord.Text = "pbsadmin"
+        Using d As New Dialogs()
+            opt.cmdRebuild.PerformClick()
+            Assert.True(Dialogs.Until(Function() opt.lblStatus.Text = "Completed..." AndAlso Not IO.File.Exists(dir & "\Lock.PBS"), 120), opt.lblStatus.Text & String.Join("|", d.Texts))
+        End Using
+        Assert.Equal({"CG1 ", "IE2 North"}, StoreData.Rows(dir & "/pbs.mdb", "SELECT ID, ToArea FROM Pbstrans ORDER BY ID").Select(Function(r) r(0) & " " & r(1)))
+    End Sub
+
+    <Fact>
     Public Sub Optimise_RebuildWithoutAValidPassword_IsRefused()
         Dim dir As String = Store()
         Dim opt = Open(Of ControlPanel.Optimise)(dir)
