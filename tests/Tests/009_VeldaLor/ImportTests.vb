@@ -64,5 +64,51 @@ Namespace VeldaLorTests
             db.Close()
             Assert.Equal({"N1 Wiper blade", "N2 Spark plug", "N3 Fuel filter"}, found)
         End Sub
+
+        <Fact>
+        Public Sub UnchangedReferencePart_IsNotRewritten()
+            Dim store As String = ReportServiceHost.NewStore("update Info set Name='Acme Parts', PbsDate=#10/Mar/2026#")
+            ReportServiceHost.Exec(store & "/pbsref.mdb", "insert into RefPart (MfgCode, Part, [Desc], DateUpdated) values ('M1', 'R1', 'Rotor', #01/Jan/2020#)")
+            Dim sheet As String = Path.Combine(Path.GetTempPath(), "import-" & Guid.NewGuid.ToString("N") & ".xlsx")
+            Dim ef As New GemBox.Spreadsheet.ExcelFile
+            Dim ws = ef.Worksheets.Add("RefPart")
+            Dim rows = {({"MfgCode", "Part", "Desc"}), ({"M1", "R1", "Rotor"})}
+            For r As Integer = 0 To 1
+                For c As Integer = 0 To 2
+                    ws.Cells(r, c).Value = rows(r)(c)
+                Next
+            Next
+            ef.Save(sheet)
+
+            app.processFunction("storetoken", WebHost.ServerToken())
+            Dim panel As New PBSImportPanel
+            panel.readCommand({"pbsimport", store, WebHost.Address, "", "joe"})
+            panel.Show()
+            Dim screen As PBSImport = panel.Controls.OfType(Of PBSImport).First()
+            screen.cboType.SelectedItem = "Reference File - Mfg/Part"
+            ' The file name typed into the dialog, then Open; each message answered with OK.
+            Dim answer As New Timer With {.Interval = 300}
+            AddHandler answer.Tick, Sub()
+                                        Dim flags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance
+                                        Dim name = CType(GetType(FileDialog).GetField("fileNameComboBox", flags).GetValue(screen.OpenFileDialog1), ComboBox)
+                                        If name IsNot Nothing AndAlso name.Visible AndAlso name.Text = "" Then
+                                            name.Text = sheet
+                                            CType(GetType(FileDialog).GetField("openSaveButton", flags).GetValue(screen.OpenFileDialog1), Button).PerformClick()
+                                        End If
+                                        For Each box In Application.OpenForms.Cast(Of Form).Where(Function(f) f.GetType().Name = "MessageBoxForm").ToList()
+                                            box.Close()
+                                        Next
+                                    End Sub
+            answer.Start()
+            GetType(LinkLabel).GetMethod("OnLinkClicked", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).
+                Invoke(screen.lnkLoadXLS, {New LinkLabelLinkClickedEventArgs(screen.lnkLoadXLS.Links(0))})
+            screen.btnUpdate.PerformClick()
+            screen.btnAll.PerformClick()
+            answer.Stop()
+            panel.Dispose()
+
+            ' the sheet changes nothing, so the row keeps its date
+            Assert.Equal(#1/1/2020#, CDate(StoreData.Rows(store & "/pbsref.mdb", "SELECT DateUpdated FROM RefPart WHERE Part = 'R1'")(0)(0)))
+        End Sub
     End Class
 End Namespace
