@@ -52,7 +52,8 @@ Partial Public Class GenerateStatistics
         Dim activePartCount As Integer, inactivePartCount As Integer
 
         If rebuildGraphs Then
-            Me.GenerateProductGraphs(dbLocation, fromItem, toItem, maxRecords, currDate)
+            status = Me.GenerateProductGraphs(dbLocation, fromItem, toItem, maxRecords, currDate)
+            If status.StartsWith("!") Then Return status
         End If
 
         Dim eom As String = ""
