@@ -91,13 +91,16 @@ Partial Public Class GenerateStatistics
             SQL = "select top " & Str(maxRecords + 1) & " custcode from customer where custcode > '" & fromItem.Replace("'", "''") & "' order by custcode"
             dbCust = GetPBSData(SQL, "customer", dbLocation, "", 0, False, "", "", False, "").Tables(0)
             fromCustCode = fromItem
-            If dbCust.Rows.Count > maxRecords Then
+            If dbCust.Rows.Count > maxRecords And dbCust.Rows.Count > 1 Then
                 ' The extra row is left for the next call, which passes this code back as
                 ' fromItem.
                 ToItemCustCode = dbCust.Rows(dbCust.Rows.Count - 2).Item("custcode")
                 allCustomersDone = False
-            Else
+            ElseIf dbCust.Rows.Count > 0 Then
                 ToItemCustCode = dbCust.Rows(dbCust.Rows.Count - 1).Item("custcode")
+                allCustomersDone = (dbCust.Rows.Count <= maxRecords)
+            Else
+                ToItemCustCode = fromItem
                 allCustomersDone = True
             End If
 
@@ -329,11 +332,14 @@ endproc:
                 SQL = "select top " & Str(maxRecords + 1) & " CustCode from Customer where CustCode > '" & fromItem.Replace("'", "''") & "'order by CustCode"
                 dbCust = GetPBSData(SQL, "Customer", dbLocation, "", 0, False, "", "", False, "").Tables(0)
                 fromCustCode = fromItem
-                If dbCust.Rows.Count > maxRecords Then
+                If dbCust.Rows.Count > maxRecords And dbCust.Rows.Count > 1 Then
                     ToItemCustCode = dbCust.Rows(dbCust.Rows.Count - 2).Item("CustCode")
                     allCustomersDone = False
-                Else
+                ElseIf dbCust.Rows.Count > 0 Then
                     ToItemCustCode = dbCust.Rows(dbCust.Rows.Count - 1).Item("CustCode")
+                    allCustomersDone = (dbCust.Rows.Count <= maxRecords)
+                Else
+                    ToItemCustCode = fromItem
                     allCustomersDone = True
                 End If
             Else
