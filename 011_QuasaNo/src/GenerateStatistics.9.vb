@@ -60,14 +60,15 @@ Partial Public Class GenerateStatistics
             custSQL = "select top " & Str(maxRecords + 1) & " custcode from customer where custcode > '" & Replace(fromItem, "'", "''") & "' order by custcode"
             tCustomer = GetPBSData(custSQL, "Customer", dbLocation).Tables(0)
             fromItemVal = fromItem
-            If tCustomer.Rows.Count > maxRecords Then
+            If tCustomer.Rows.Count > maxRecords And tCustomer.Rows.Count > 1 Then
                 'have more records
                 toItemVal = tCustomer.Rows(tCustomer.Rows.Count - 2)("CustCode")
                 lastItem = False
-            Else
-                ' A range with no customers after fromItem also gives index -1 here and returns
-                ' through the catch.
+            ElseIf tCustomer.Rows.Count > 0 Then
                 toItemVal = tCustomer.Rows(tCustomer.Rows.Count - 1)("CustCode")
+                lastItem = (tCustomer.Rows.Count <= maxRecords)
+            Else
+                toItemVal = fromItem
                 lastItem = True
             End If
             swSelect.Stop()
@@ -228,12 +229,15 @@ Partial Public Class GenerateStatistics
             custSQL = "select top " & Str(maxRecords + 1) & " custcode from customer where custcode > '" & Replace(fromItem, "'", "''") & "' order by custcode"
             tCustomer = GetPBSData(custSQL, "Customer", dbLocation).Tables(0)
             fromItemVal = fromItem
-            If tCustomer.Rows.Count > maxRecords Then
+            If tCustomer.Rows.Count > maxRecords And tCustomer.Rows.Count > 1 Then
                 'have more records
                 toItemVal = tCustomer.Rows(tCustomer.Rows.Count - 2)("CustCode")
                 lastItem = False
-            Else
+            ElseIf tCustomer.Rows.Count > 0 Then
                 toItemVal = tCustomer.Rows(tCustomer.Rows.Count - 1)("CustCode")
+                lastItem = (tCustomer.Rows.Count <= maxRecords)
+            Else
+                toItemVal = fromItem
                 lastItem = True
             End If
             swSelect.Stop()
