@@ -50,13 +50,14 @@ Partial Public Class GenerateStatistics
             tSQL = Replace(fromItem, "'", "''")
             ' When the extra row comes back it is left for the next batch, and the code before it
             ' closes this one.
-            If dtSupp.Rows.Count > maxRecords Then
+            If dtSupp.Rows.Count > maxRecords And dtSupp.Rows.Count > 1 Then
                 toCode = dtSupp.Rows(dtSupp.Rows.Count - 2)("SuppCode")
                 allCodes = False
-            Else
-                ' If no supplier follows fromItem this index is -1, and the error is returned
-                ' through the Catch as text starting with "!".
+            ElseIf dtSupp.Rows.Count > 0 Then
                 toCode = dtSupp.Rows(dtSupp.Rows.Count - 1)("SuppCode")
+                allCodes = (dtSupp.Rows.Count <= maxRecords)
+            Else
+                toCode = fromItem
                 allCodes = True
             End If
             st2.Stop()
