@@ -201,6 +201,13 @@ Public Class QuasaNoJobTests
     End Sub
 
     <Fact>
+    Public Sub SupplierBalancesRunInBatchesOfTheDefaultSize()
+        Dim st As New QuasaNoStore()
+        Assert.Equal("SUP1", st.F("generatesupplierbalances", st.Dir, "false", "", "", "0"))
+        Assert.Equal("", st.F("generatesupplierbalances", st.Dir, "false", "SUP1", "", "0"))
+    End Sub
+
+    <Fact>
     Public Sub LedgerOpeningBalancesFillTheYear()
         Dim st As New QuasaNoStore()
         st.Sql("update GLInfo set YearStartDate=#01/Jul/2025#, GLDate=#10/Mar/2026#")
