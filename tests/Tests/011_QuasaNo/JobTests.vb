@@ -208,6 +208,12 @@ Public Class QuasaNoJobTests
     End Sub
 
     <Fact>
+    Public Sub ProductStatisticsEndAfterTheLastPart()
+        Dim st As New QuasaNoStore()
+        Assert.Equal("", st.F("generateproductstatistics", st.Dir, "false", "P3", "", "1"))
+    End Sub
+
+    <Fact>
     Public Sub LedgerOpeningBalancesFillTheYear()
         Dim st As New QuasaNoStore()
         st.Sql("update GLInfo set YearStartDate=#01/Jul/2025#, GLDate=#10/Mar/2026#")
