@@ -214,6 +214,14 @@ Public Class QuasaNoJobTests
     End Sub
 
     <Fact>
+    Public Sub RebuiltGraphsGiveTheFirstPartItsSales()
+        Dim st As New QuasaNoStore()
+        st.Sql("insert into Stktrans (ID, Part, TrnType, Supp, PreTaxPrice, DueDate, Suspended) values ('IE1', 'P1', 'IE', 3, 20, #05/Mar/2026#, false)", "o")
+        Assert.Equal("", st.F("generateproductstatistics", st.Dir, "false", "", "", "100", "", "false", "true"))
+        Assert.Equal("3", st.Value("select SalQtyMTD from Product where Part='P1'"))
+    End Sub
+
+    <Fact>
     Public Sub LedgerOpeningBalancesFillTheYear()
         Dim st As New QuasaNoStore()
         st.Sql("update GLInfo set YearStartDate=#01/Jul/2025#, GLDate=#10/Mar/2026#")
