@@ -328,13 +328,15 @@ Partial Public Class GenerateStatistics
                 actualFrom = fromItem
                 ' With more than maxRecords rows, the last row belongs to the next batch, so the
                 ' row before it ends this one. For example, 51 rows with maxRecords = 50 ends at
-                ' row 50. If no customer follows fromItem, or maxRecords is 0, the row index
-                ' becomes -1 and the call returns "!".
-                If tblCust.Rows.Count > maxRecords Then
+                ' row 50.
+                If tblCust.Rows.Count > maxRecords And tblCust.Rows.Count > 1 Then
                     actualTo = tblCust.Rows(tblCust.Rows.Count - 2)("CustCode")
                     moreCustsAvail = False
-                Else
+                ElseIf tblCust.Rows.Count > 0 Then
                     actualTo = tblCust.Rows(tblCust.Rows.Count - 1)("CustCode")
+                    moreCustsAvail = (tblCust.Rows.Count <= maxRecords)
+                Else
+                    actualTo = fromItem
                     moreCustsAvail = True
                 End If
             Else
