@@ -350,7 +350,7 @@ Partial Public Class GenerateStatistics
             strUpdate = strUpdate & ",p1=0,p2=0,p3=0,p4=0,p5=0,p6=0,p7=0,p8=0,p9=0,p10=0,p11=0,p12=0"
             strUpdate = strUpdate & ",p13=0,p14=0,p15=0,p16=0,p17=0,p18=0,p19=0,p20=0,p21=0,p22=0,p23=0,p24=0"
             ' s1–s24 and p1–p24 are cleared for the whole range before the months are refilled.
-            strUpdate = strUpdate & " where  CustStat.CustCode >='" & actualFrom.Replace("'", "''") & "' and CustStat.CustCode <='" & actualTo.Replace("'", "''") & "'"
+            strUpdate = strUpdate & " where  CustStat.CustCode >'" & actualFrom.Replace("'", "''") & "' and CustStat.CustCode <='" & actualTo.Replace("'", "''") & "'"
             If sqldb.UpdateData(strUpdate) = False Then
                 Throw New Exception(sqldb.ErrorMessage)
             End If
@@ -407,6 +407,7 @@ Partial Public Class GenerateStatistics
             Return actualTo
         Catch ex As Exception
             PBS.LogError("DataAccess : " & Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
+            CloseQuietly(db, rs)
             Return ("!" & ex.Message)
         End Try
     End Function
