@@ -91,7 +91,7 @@ Partial Public Class GenerateStatistics
             rs2.Index = "part"
 
             cmd = "Select product.part from product"
-            cmd &= " where product.part > '" & SqlFromItem & "' and product.part <= '" & SqlToItem & "'"
+            cmd &= " where product.part >= '" & SqlFromItem & "' and product.part <= '" & SqlToItem & "'"
             cmd &= " order by product.part"
             Dim dt As DataTable = sqldb.getData(cmd, "").Tables(0)
 
@@ -117,16 +117,16 @@ Partial Public Class GenerateStatistics
                 Else
                     cmd = "Select part,reference,duedate,trntype,ord,supp,price,pretaxprice,nett,profit,cost,enteredfrom from stktrans "
                 End If
-                cmd &= " where part >'" & SqlFromItem & "' and part <= '" & SqlToItem & "'"
+                cmd &= " where part >='" & SqlFromItem & "' and part <= '" & SqlToItem & "'"
                 cmd &= " and duedate>=#" & StartDateOrig & "# and duedate <=#" & EndDateOrig & "#"
                 cmd &= " and suspended=false"
                 Dim dt2 As DataTable = sqldb.getData(cmd, "").Tables(0)
 
                 ' Rows are only rewritten below for parts that have transactions this month, so
                 ' the whole range is zeroed first.
-                Dim updCmd As String = "Update ProdGrph set SalesQty=0,SalesVal=0,ProfitVal=0,PurchQty=0,PurchVal=0"
+                Dim updCmd As String = "Update ProdGrph set SalesQty=0,UsageQty=0,SalesVal=0,ProfitVal=0,PurchQty=0,PurchVal=0"
                 updCmd &= " where ProdGrph.year=" & CurrentYear & " And ProdGrph.month=" & CurrentMonth
-                updCmd &= " and part >'" & SqlFromItem & "' and part <= '" & SqlToItem & "'"
+                updCmd &= " and part >='" & SqlFromItem & "' and part <= '" & SqlToItem & "'"
                 db.Execute(updCmd)
 
                 ' Sorting by Part keeps each part's transactions adjacent, so the scan below can
@@ -222,6 +222,7 @@ Partial Public Class GenerateStatistics
             GenerateProductGraphs = ReportToProductItem
         Catch ex As Exception
             LogError("DataAccess : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
+            CloseQuietly(db, rs, rs2)
             errorMessage = "!" & ex.Message
             GenerateProductGraphs = "!" & ex.Message
         End Try
