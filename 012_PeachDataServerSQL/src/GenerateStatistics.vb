@@ -238,11 +238,13 @@ Partial Public Class GenerateStatistics
             Dim activated999 As Boolean = CBool(drInfo("Activated999"))
 
             ' One extra row shows whether more supplier codes follow this batch.
-            sqlText = "select top " & Str(maxRecords + 1) & " SuppCode from Supplier" &
+            sqlText = "select " & If(maxRecords > 0, "top " & Str(maxRecords + 1) & " ", "") & "SuppCode from Supplier" &
                            " where SuppCode > '" & EscapeSqlLiteral(fromItem) & "' order by SuppCode"
             Dim drC As DataTable = sqldb.getData(sqlText, "").Tables(0)
             fromVal = fromItem
-            If drC.Rows.Count > maxRecords Then
+            If drC.Rows.Count = 0 Then
+                Return ""
+            ElseIf maxRecords > 0 And drC.Rows.Count > maxRecords Then
                 toVal = CStr(drC.Rows(drC.Rows.Count - 2)("SuppCode"))
                 lastRecord = False
             Else
@@ -355,6 +357,7 @@ Partial Public Class GenerateStatistics
             Return toVal
         Catch ex As Exception
             PBS.LogError("DataAccess : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
+            CloseQuietly(oDB, rs)
             PBS.errorMessage = "!" & ex.Message
             Return "!" & ex.Message
         End Try
