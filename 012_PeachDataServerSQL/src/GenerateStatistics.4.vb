@@ -48,12 +48,14 @@ Partial Public Class GenerateStatistics
             ' the batch stops at the row before it, and that code is returned so the caller can
             ' resume from it. With maxRecords = 100 and 101 rows, the batch ends at the 100th
             ' code. With 40 rows it ends at the 40th, and "" is returned to mark the last batch.
-            ' An empty result gives row index -1, which throws and comes back as a "!" message.
-            If dr.Rows.Count > maxRecords Then
+            If dr.Rows.Count > maxRecords And dr.Rows.Count > 1 Then
                 strToItem = dr.Rows(dr.Rows.Count - 2)("CustCode")
                 ExitedEarly = False
-            Else
+            ElseIf dr.Rows.Count > 0 Then
                 strToItem = dr.Rows(dr.Rows.Count - 1)("CustCode")
+                ExitedEarly = (dr.Rows.Count <= maxRecords)
+            Else
+                strToItem = fromItem
                 ExitedEarly = True
             End If
             SelectStopwatch.Stop()
@@ -178,11 +180,14 @@ Partial Public Class GenerateStatistics
             fromstr = fromItem
             ' The extra row only shows that more codes exist. The batch ends at the row before it,
             ' and "" is returned when no extra row came back.
-            If dr.Rows.Count > maxRecords Then
+            If dr.Rows.Count > maxRecords And dr.Rows.Count > 1 Then
                 strToItem = dr.Rows(dr.Rows.Count - 2)("CustCode")
                 ExitedEarly = False
-            Else
+            ElseIf dr.Rows.Count > 0 Then
                 strToItem = dr.Rows(dr.Rows.Count - 1)("CustCode")
+                ExitedEarly = (dr.Rows.Count <= maxRecords)
+            Else
+                strToItem = fromItem
                 ExitedEarly = True
             End If
             SelectStopwatch.Stop()
@@ -314,11 +319,14 @@ Partial Public Class GenerateStatistics
             fromstr = fromItem
             ' The extra row marks that more suppliers remain. Otherwise the last supplier fetched
             ' ends the run and "" is returned.
-            If dr.Rows.Count > maxRecords Then
+            If dr.Rows.Count > maxRecords And dr.Rows.Count > 1 Then
                 strToItem = dr.Rows(dr.Rows.Count - 2)("SuppCode")
                 ExitedEarly = False
-            Else
+            ElseIf dr.Rows.Count > 0 Then
                 strToItem = dr.Rows(dr.Rows.Count - 1)("SuppCode")
+                ExitedEarly = (dr.Rows.Count <= maxRecords)
+            Else
+                strToItem = fromItem
                 ExitedEarly = True
             End If
             SelectStopwatch.Stop()
