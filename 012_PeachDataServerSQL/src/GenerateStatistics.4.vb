@@ -100,13 +100,13 @@ Partial Public Class GenerateStatistics
             strUpdate = " (SELECT  billto,"
             ' Each bucket compares the due date's month index with mths. Current is the same
             ' month, thirtydays one month earlier and sixtydays two. Ninetydays is three or more
-            ' months earlier and 120Days five or more. Total is everything up to this month and
+            ' months earlier and 120Days four or more. Total is everything up to this month and
             ' future is anything later.
             strUpdate = strUpdate & " sum( iif(month(duedate)+year(duedate)*12= " & mths & ",unpaid,0)) AS [current] "
             strUpdate = strUpdate & ", sum( iif(month(duedate)+year(duedate)*12= " & mths - 1 & ",unpaid,0)) AS thirtydays "
             strUpdate = strUpdate & ", sum( iif(month(duedate)+year(duedate)*12= " & mths - 2 & ",unpaid,0)) AS sixtydays "
             strUpdate = strUpdate & ", sum( iif(month(duedate)+year(duedate)*12<= " & mths - 3 & ",unpaid,0)) AS ninetydays"
-            strUpdate = strUpdate & ", sum( iif(month(duedate)+year(duedate)*12<= " & mths - 5 & ",unpaid,0)) AS [120Days] "
+            strUpdate = strUpdate & ", sum( iif(month(duedate)+year(duedate)*12<= " & mths - 4 & ",unpaid,0)) AS [120Days] "
             strUpdate = strUpdate & ", sum( iif(month(duedate)+year(duedate)*12<= " & mths & ",unpaid,0)) AS total "
             strUpdate = strUpdate & ", sum( iif(month(duedate)+year(duedate)*12> " & mths & ",unpaid,0)) AS future "
             strUpdate = strUpdate & " from pbstrans where id like 'IE*' and Suspended = false and (unpaid<>0 and unpaid is NOT NULL)"
@@ -365,7 +365,7 @@ Partial Public Class GenerateStatistics
             strUpdate = strUpdate & ", sum( iif(month(duedate)+year(duedate)*12= " & mths - 1 & ",unpaid,0)) AS thirtydays "
             strUpdate = strUpdate & ", sum( iif(month(duedate)+year(duedate)*12= " & mths - 2 & ",unpaid,0)) AS sixtydays "
             strUpdate = strUpdate & ", sum( iif(month(duedate)+year(duedate)*12<= " & mths - 3 & ",unpaid,0)) AS ninetydays"
-            strUpdate = strUpdate & ", sum( iif(month(duedate)+year(duedate)*12<= " & mths - 5 & ",unpaid,0)) AS [120Days] "
+            strUpdate = strUpdate & ", sum( iif(month(duedate)+year(duedate)*12<= " & mths - 4 & ",unpaid,0)) AS [120Days] "
             strUpdate = strUpdate & ", sum( iif(month(duedate)+year(duedate)*12<= " & mths & ",unpaid,0)) AS total "
             strUpdate = strUpdate & ", sum( iif(month(duedate)+year(duedate)*12> " & mths & ",unpaid,0)) AS future "
             ' Unlike the customer query, rows marked dontpost are also left out.
