@@ -57,13 +57,15 @@ Partial Public Class GenerateStatistics
 
             strfrom = fromItem
             ' When the extra row came back, the batch ends on the row before it. Otherwise this is
-            ' the final batch. An empty result or a maxRecords of 0 reads row -1, which lands in
-            ' the Catch and returns a "!" message.
-            If tbl.Rows.Count > maxRecords Then
+            ' the final batch.
+            If tbl.Rows.Count > maxRecords And tbl.Rows.Count > 1 Then
                 strto = tbl.Rows(tbl.Rows.Count - 2).Item("SuppCode")
                 lastrow = False
-            Else
+            ElseIf tbl.Rows.Count > 0 Then
                 strto = tbl.Rows(tbl.Rows.Count - 1).Item("SuppCode")
+                lastrow = (tbl.Rows.Count <= maxRecords)
+            Else
+                strto = fromItem
                 lastrow = True
             End If
 
