@@ -76,6 +76,7 @@ Partial Public Class GenerateStatistics
             strUpdate &= ",fobvalmtd=0,fobvalytd=0,fobvally=0"
             strUpdate &= ",paidmtd=0,paidytd=0,paidly=0"
             strUpdate &= " where SuppCode >='" & Replace(strfrom, "'", "''") & "' and SuppCode <='" & Replace(strto, "'", "''") & "'"
+            If Not (sqldb.UpdateData(strUpdate)) Then Throw New Exception(sqldb.ErrorMessage)
 
             Dim yearendmth As Integer = 6
             ' A YearEndMth of zero, null or non-numeric text gives Val 0, which leaves the default
@@ -140,7 +141,7 @@ Partial Public Class GenerateStatistics
             strUpdate &= ", Supplier.[paidytd]=isnull(dvdt_suppgrph.[paidytd],0)"
             strUpdate &= ", Supplier.[paidly]=isnull(dvdt_suppgrph.[paidly],0)"
             ' Suppliers with no SuppGrph rows in the 24-month window are not touched by this
-            ' statement and keep their stored totals.
+            ' statement and keep the zeros set above.
             strUpdate &= "  from supplier INNER JOIN " & strDT & " ON supplier.suppcode=dvdt_suppgrph.suppcode"
 
 
