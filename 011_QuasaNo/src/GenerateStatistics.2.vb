@@ -430,6 +430,7 @@ Partial Public Class GenerateStatistics
 
         Catch ex As Exception
             PBS.LogError("DataAccess : " & MethodBase.GetCurrentMethod().Name, ex.Message)
+            CloseQuietly(db, suppRS, gstRS, supptransRS)
             Return "!" & ex.Message
         End Try
     End Function
