@@ -86,7 +86,7 @@ Partial Public Class GenerateStatistics
             ' Every customer in the batch is zeroed first because the join update below only
             ' reaches customers that have a row in tmpCustomer. A customer with no open invoices
             ' keeps these zeros rather than its previous balances.
-            SQL = "update customer set current =0,thirtydays=0, sixtydays=0,ninetydays=0,120days=0,total=0,future=0"
+            SQL = "update customer set current =0,thirtydays=0, sixtydays=0,ninetydays=0,[120days]=0,total=0,future=0"
 
             ' The range is inclusive at both ends. This means the fromItem customer from the
             ' previous batch is recalculated again.
