@@ -234,6 +234,14 @@ Public Class QuasaNoJobTests
     End Sub
 
     <Fact>
+    Public Sub SupplierStatisticsRebuildTheGraphsWithTheDefaultBatchSize()
+        Dim st As New QuasaNoStore()
+        st.Sql("insert into Pbstrans (ID, SuppCode, TrnType, DueDate, SubTotal) values ('GI1', 'SUP1', 'GI', #05/Mar/2026#, 50)", "o")
+        Assert.Equal("", st.F("generatesupplierstatistics", st.Dir, "false", "", "", "0", "", "true"))
+        Assert.Equal("50", st.Value("select PurValMtd from Supplier where SuppCode='SUP1'"))
+    End Sub
+
+    <Fact>
     Public Sub LedgerOpeningBalancesFillTheYear()
         Dim st As New QuasaNoStore()
         st.Sql("update GLInfo set YearStartDate=#01/Jul/2025#, GLDate=#10/Mar/2026#")
