@@ -242,6 +242,12 @@ Public Class QuasaNoJobTests
     End Sub
 
     <Fact>
+    Public Sub AreaStatisticsEndAfterTheLastPart()
+        Dim st As New QuasaNoStore()
+        Assert.Equal("", st.F("generateproductareastatistics", st.Dir, "false", "P3", "", "0"))
+    End Sub
+
+    <Fact>
     Public Sub LedgerOpeningBalancesFillTheYear()
         Dim st As New QuasaNoStore()
         st.Sql("update GLInfo set YearStartDate=#01/Jul/2025#, GLDate=#10/Mar/2026#")
