@@ -283,20 +283,18 @@ Partial Public Class GenerateStatistics
                 ' Fetches one more part than maxRecords, all strictly after fromItem, so the extra
                 ' row shows whether more parts remain. With maxRecords 100 and 101 rows back,
                 ' toPart is the 100th part and the 101st starts the next call.
-                Dim sql1 = "select top " & Str(maxRecords + 1) & " part from product where part > '" & Replace(fromItem, "'", "''") & "' order by part"
+                Dim sql1 = "select " & If(maxRecords > 0, "top " & Str(maxRecords + 1), "") & " part from product where part > '" & Replace(fromItem, "'", "''") & "' order by part"
                 Dim rs1 As DataTable
                 rs1 = GetPBSData(sql1, "Product", dbLocation, "", 0, False, "", "", False, "").Tables(0)
                 ' fromPart keeps fromItem itself and the range tests below use >=. So the part
                 ' that ended the previous batch is rebuilt again from the same area rows.
                 fromPart = fromItem
-                ' maxRecords must be 1 or more, and at least one part must follow fromItem.
-                ' Otherwise Rows(Count - 2) or Rows(Count - 1) asks for row -1 and the Catch
-                ' returns a "!" message.
-                If rs1.Rows.Count > maxRecords Then
+                ' maxRecords 0 takes every part; when no part follows fromItem, toPart is fromItem.
+                If maxRecords > 0 AndAlso rs1.Rows.Count > maxRecords Then
                     toPart = rs1.Rows(rs1.Rows.Count - 2)("Part")
                     SelectAll = False
                 Else
-                    toPart = rs1.Rows(rs1.Rows.Count - 1)("Part")
+                    If rs1.Rows.Count > 0 Then toPart = rs1.Rows(rs1.Rows.Count - 1)("Part") Else toPart = fromItem
                     SelectAll = True
                 End If
             Else
@@ -413,15 +411,15 @@ Partial Public Class GenerateStatistics
             SalesIncludeUsage = myProdRow("SalesIncludeUsage")
 
             If toItem = "" Then
-                Dim sql1 = "select top " & Str(maxRecords + 1) & " part from product where part > '" & Replace(fromItem, "'", "''") & "' order by part"
+                Dim sql1 = "select " & If(maxRecords > 0, "top " & Str(maxRecords + 1), "") & " part from product where part > '" & Replace(fromItem, "'", "''") & "' order by part"
                 Dim rs1 As DataTable
                 rs1 = GetPBSData(sql1, "Product", dbLocation, "", 0, False, "", "", False, "").Tables(0)
                 fromPart = fromItem
-                If rs1.Rows.Count > maxRecords Then
+                If maxRecords > 0 AndAlso rs1.Rows.Count > maxRecords Then
                     toPart = rs1.Rows(rs1.Rows.Count - 2)("Part")
                     SelectAll = False
                 Else
-                    toPart = rs1.Rows(rs1.Rows.Count - 1)("Part")
+                    If rs1.Rows.Count > 0 Then toPart = rs1.Rows(rs1.Rows.Count - 1)("Part") Else toPart = fromItem
                     SelectAll = True
                 End If
             Else
