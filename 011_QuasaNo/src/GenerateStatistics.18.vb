@@ -76,18 +76,17 @@ Partial Public Class GenerateStatistics
 
             ' Paging fetches one more part than maxRecords after fromItem. If that extra row
             ' exists, the batch ends at the row before it and more parts remain. Otherwise the
-            ' batch ends at the last part and fltYN marks the end. maxRecords must be at least 1
-            ' and some part must follow fromItem; otherwise the row index is -1 and the exception
-            ' comes back as a "!" message.
+            ' batch ends at the last part and fltYN marks the end. maxRecords 0 takes every part;
+            ' when no part follows fromItem, the batch ends at fromItem.
             If toItem = "" Then
-                sqlstring = "select top " & Str(maxRecords + 1) & " part from product where part > '" & Replace(fromItem, "'", "''") & "' order by part"
+                sqlstring = "select " & If(maxRecords > 0, "top " & Str(maxRecords + 1), "") & " part from product where part > '" & Replace(fromItem, "'", "''") & "' order by part"
                 dt = GetPBSData(sqlstring, "Product", dbLocation, "", 0, False, "", "", False, "").Tables(0)
                 firstItemSelected = fromItem
-                If dt.Rows.Count > maxRecords Then
+                If maxRecords > 0 AndAlso dt.Rows.Count > maxRecords Then
                     lastItemSelected = dt.Rows(dt.Rows.Count - 2)("Part")
                     fltYN = False
                 Else
-                    lastItemSelected = dt.Rows(dt.Rows.Count - 1)("Part")
+                    If dt.Rows.Count > 0 Then lastItemSelected = dt.Rows(dt.Rows.Count - 1)("Part") Else lastItemSelected = fromItem
                     fltYN = True
                 End If
             Else
@@ -286,14 +285,14 @@ Partial Public Class GenerateStatistics
             SalesIncludeUsage = InfoRow("SalesIncludeUsage")
 
 
-            sqlstring = "select top " & Str(maxRecords + 1) & " custcode from customer where custcode > '" & Replace(fromItem, "'", "''") & "' order by custcode"
+            sqlstring = "select " & If(maxRecords > 0, "top " & Str(maxRecords + 1), "") & " custcode from customer where custcode > '" & Replace(fromItem, "'", "''") & "' order by custcode"
             dt = GetPBSData(sqlstring, "customer", dbLocation, "", 0, False, "", "", False, "").Tables(0)
             firstItemSelected = fromItem
-            If dt.Rows.Count > maxRecords Then
+            If maxRecords > 0 AndAlso dt.Rows.Count > maxRecords Then
                 lastItemSelected = dt.Rows(dt.Rows.Count - 2)("custcode")
                 fltYN = False
             Else
-                lastItemSelected = dt.Rows(dt.Rows.Count - 1)("custcode")
+                If dt.Rows.Count > 0 Then lastItemSelected = dt.Rows(dt.Rows.Count - 1)("custcode") Else lastItemSelected = fromItem
                 fltYN = True
             End If
             fin = 6
@@ -447,14 +446,14 @@ Partial Public Class GenerateStatistics
 
             Dim sw2 As New Stopwatch
             sw2.Start()
-            sqlstring = "select top " & Str(maxRecords + 1) & " custcode from customer where custcode > '" & Replace(fromItem, "'", "''") & "' order by custcode"
+            sqlstring = "select " & If(maxRecords > 0, "top " & Str(maxRecords + 1), "") & " custcode from customer where custcode > '" & Replace(fromItem, "'", "''") & "' order by custcode"
             dt = GetPBSData(sqlstring, "customer", dbLocation, "", 0, False, "", "", False, "").Tables(0)
             firstItemSelected = fromItem
-            If dt.Rows.Count > maxRecords Then
+            If maxRecords > 0 AndAlso dt.Rows.Count > maxRecords Then
                 lastItemSelected = dt.Rows(dt.Rows.Count - 2)("custcode")
                 fltYN = False
             Else
-                lastItemSelected = dt.Rows(dt.Rows.Count - 1)("custcode")
+                If dt.Rows.Count > 0 Then lastItemSelected = dt.Rows(dt.Rows.Count - 1)("custcode") Else lastItemSelected = fromItem
                 fltYN = True
             End If
             sw2.Stop()
