@@ -49,11 +49,11 @@ Partial Public Class GenerateStatistics
             salesI = InfoRow.Item("SalesIncludeUsage")
 
             Dim mytimer2 As New Stopwatch : mytimer2.Start()
-            tSql = "select top " & Str(maxRecords + 1) & " suppcode from supplier where suppcode > '" & Replace(fromItem, "'", "''") & "' order by suppcode"
+            tSql = "select " & If(maxRecords > 0, "top " & Str(maxRecords + 1), "") & " suppcode from supplier where suppcode > '" & Replace(fromItem, "'", "''") & "' order by suppcode"
             Dim supptable As DataTable = GetPBSData(tSql, "supplier", dbLocation, "", 0, False, "", "", False, "").Tables(0)
             fromVal = fromItem
             If supptable.Rows.Count = 0 Then Return ""
-            If supptable.Rows.Count > maxRecords Then
+            If maxRecords > 0 AndAlso supptable.Rows.Count > maxRecords Then
                 toValPrev = supptable.Rows(supptable.Rows.Count - 2).Item("suppcode")
                 lastRecord = False
             Else
@@ -172,14 +172,14 @@ Partial Public Class GenerateStatistics
 
             Dim mytimer2 As New Stopwatch : mytimer2.Start()
 
-            tSql = "select top " & Str(maxRecords + 1) & " suppcode from supplier where suppcode > '" & Replace(fromItem, "'", "''") & "' order by suppcode"
+            tSql = "select " & If(maxRecords > 0, "top " & Str(maxRecords + 1), "") & " suppcode from supplier where suppcode > '" & Replace(fromItem, "'", "''") & "' order by suppcode"
             Dim supptable As DataTable = GetPBSData(tSql, "supplier", dbLocation, "", 0, False, "", "", False, "").Tables(0)
             retStr = fromItem
-            If supptable.Rows.Count > maxRecords Then
+            If maxRecords > 0 AndAlso supptable.Rows.Count > maxRecords Then
                 lastItem = supptable.Rows(supptable.Rows.Count - 2).Item("suppcode")
                 lastRecord = False
             Else
-                lastItem = supptable.Rows(supptable.Rows.Count - 1).Item("suppcode")
+                If supptable.Rows.Count > 0 Then lastItem = supptable.Rows(supptable.Rows.Count - 1).Item("suppcode") Else lastItem = fromItem
                 lastRecord = True
             End If
 
