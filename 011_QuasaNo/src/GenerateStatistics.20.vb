@@ -65,9 +65,8 @@ Partial Public Class GenerateStatistics
             sw2.Start()
 
             ' One row more than maxRecords is read to show whether parts remain beyond this batch.
-            ' maxRecords must be at least 1, and a part must exist after fromItem: otherwise an
-            ' index of -1 below throws.
-            SQLCmd = "select top " & Str(maxRecords + 1) & " part from product where part > '" & fromItem.Replace("'", "''") & "' order by part"
+            ' maxRecords 0 takes every part; when no part follows fromItem, the batch ends at it.
+            SQLCmd = "select " & If(maxRecords > 0, "top " & Str(maxRecords + 1), "") & " part from product where part > '" & fromItem.Replace("'", "''") & "' order by part"
             dtPrd = GetPBSData(SQLCmd, "Product", dbLocation, "", 0, False, "", "", False, "").Tables(0)
 
             ' The updates use >= fromPrd, so the part returned by the previous call is processed
@@ -77,11 +76,11 @@ Partial Public Class GenerateStatistics
             ' Example: with maxRecords 100 and 101 rows read, toPrd is the 100th part and more
             ' remain. Fewer rows means the table end was reached, and the return below is then
             ' empty.
-            If dtPrd.Rows.Count > maxRecords Then
+            If maxRecords > 0 AndAlso dtPrd.Rows.Count > maxRecords Then
                 toPrd = dtPrd.Rows(dtPrd.Rows.Count - 2)("Part")
                 bTruncated = False
             Else
-                toPrd = dtPrd.Rows(dtPrd.Rows.Count - 1)("Part")
+                If dtPrd.Rows.Count > 0 Then toPrd = dtPrd.Rows(dtPrd.Rows.Count - 1)("Part") Else toPrd = fromItem
                 bTruncated = True
             End If
             sw2.Stop()
@@ -390,16 +389,16 @@ Partial Public Class GenerateStatistics
 
             ' Batch limits come from the product table, not prodcsgn, so a batch covers all areas
             ' of its parts.
-            SQLCmd = "select top " & Str(maxRecords + 1) & " part from product where part > '" & fromItem.Replace("'", "''") & "' order by part"
+            SQLCmd = "select " & If(maxRecords > 0, "top " & Str(maxRecords + 1), "") & " part from product where part > '" & fromItem.Replace("'", "''") & "' order by part"
             dtPrd = GetPBSData(SQLCmd, "Product", dbLocation, "", 0, False, "", "", False, "").Tables(0)
 
             fromPrd = fromItem
 
-            If dtPrd.Rows.Count > maxRecords Then
+            If maxRecords > 0 AndAlso dtPrd.Rows.Count > maxRecords Then
                 toPrd = dtPrd.Rows(dtPrd.Rows.Count - 2)("Part")
                 bTruncated = False
             Else
-                toPrd = dtPrd.Rows(dtPrd.Rows.Count - 1)("Part")
+                If dtPrd.Rows.Count > 0 Then toPrd = dtPrd.Rows(dtPrd.Rows.Count - 1)("Part") Else toPrd = fromItem
                 bTruncated = True
             End If
             sw2.Stop()
