@@ -110,21 +110,21 @@ Partial Public Class GenerateStatistics
                     toPart = rs1.Fields("Part").Value & ""
                     count = count + 1
                     ' toPart is taken before this test, so on exit it holds the part at position
-                    ' maxRecords + 1. SelectAll is set only when fewer than maxRecords parts were
-                    ' counted. With exactly maxRecords left, one more call runs and ends on the
-                    ' last part.
+                    ' maxRecords + 1. SelectAll is set when the walk reached the end of the table,
+                    ' or when fewer than maxRecords parts were counted.
+                    rs1.MoveNext()
                     If count > maxRecords Then
                         Exit Do
                     End If
-                    rs1.MoveNext()
                 Loop
+                SelectAll = rs1.EOF
                 Catch
                     CloseQuietly(db, rs1)
                     Throw
                 End Try
                 rs1.Close()
                 db.Close()
-                If count < maxRecords Then
+                If SelectAll Or count < maxRecords Then
                     SelectAll = True
                 Else
                     SelectAll = False
