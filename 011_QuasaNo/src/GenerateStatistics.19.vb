@@ -293,16 +293,17 @@ Partial Public Class GenerateStatistics
                 While Not rsProd.EOF
                     toValPrev = rsProd.Fields("Part").Value & ""
                     ctr2 += 1
-                    If ctr2 > maxRecords Then Exit While
                     rsProd.MoveNext()
+                    If ctr2 > maxRecords Then Exit While
                 End While
+                lastRecord = rsProd.EOF
                 Catch
                     CloseQuietly(dbProduct, rsProd)
                     Throw
                 End Try
                 rsProd.Close()
                 dbProduct.Close()
-                If ctr2 < maxRecords Then lastRecord = True Else lastRecord = False
+                If lastRecord Or ctr2 < maxRecords Then lastRecord = True Else lastRecord = False
             Else
                 fromVal = fromItem
                 toValPrev = toItem
