@@ -235,14 +235,15 @@ Partial Public Class GenerateStatistics
                 While Not rsCsgn.EOF
                     toPrd = rsCsgn.Fields("Part").Value & ""
                     cnt += 1
-                    If cnt > maxRecords Then Exit While
                     rsCsgn.MoveNext()
+                    If cnt > maxRecords Then Exit While
                 End While
+                bTruncated = rsCsgn.EOF
                 rsCsgn.Close()
                 db.Close()
-                ' If exactly maxRecords parts remain, the last part is returned. The next call
-                ' then re-reads only that part and returns empty.
-                If cnt < maxRecords Then bTruncated = True Else bTruncated = False
+                ' The batch is the last when the walk reached the end of the table, or on a short
+                ' count.
+                If bTruncated Or cnt < maxRecords Then bTruncated = True Else bTruncated = False
             Else
                 fromPrd = fromItem
                 toPrd = toItem
