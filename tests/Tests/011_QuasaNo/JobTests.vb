@@ -248,6 +248,12 @@ Public Class QuasaNoJobTests
     End Sub
 
     <Fact>
+    Public Sub AreaOrdersEndOnTheLastPartWithNoBatchSize()
+        Dim st As New QuasaNoStore()
+        Assert.Equal("", st.F("generateproductareaorders", st.Dir, "false", "P2", "", "0"))
+    End Sub
+
+    <Fact>
     Public Sub LedgerOpeningBalancesFillTheYear()
         Dim st As New QuasaNoStore()
         st.Sql("update GLInfo set YearStartDate=#01/Jul/2025#, GLDate=#10/Mar/2026#")
