@@ -254,6 +254,15 @@ Public Class QuasaNoJobTests
     End Sub
 
     <Fact>
+    Public Sub SupplierOrderWithoutDueDateCountsAsOnOrder()
+        Dim st As New QuasaNoStore()
+        st.Sql("insert into ProdCsgn (Part, Area) values ('P1', 'MAIN')")
+        st.Sql("insert into Stktrans (ID, Part, FromArea, TrnType, Ord) values ('SO1', 'P1', 'MAIN', 'SO', 5)", "o")
+        Assert.Equal("", st.F("generateproductareaorders", st.Dir, "false", "", "", "10"))
+        Assert.Equal("5", st.Value("select SuppOrdQty from ProdCsgn where Part='P1'"))
+    End Sub
+
+    <Fact>
     Public Sub LedgerOpeningBalancesFillTheYear()
         Dim st As New QuasaNoStore()
         st.Sql("update GLInfo set YearStartDate=#01/Jul/2025#, GLDate=#10/Mar/2026#")
