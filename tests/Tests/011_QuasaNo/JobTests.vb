@@ -263,6 +263,12 @@ Public Class QuasaNoJobTests
     End Sub
 
     <Fact>
+    Public Sub CustomerStatisticsWithGraphsRunWithNoBatchSize()
+        Dim st As New QuasaNoStore()
+        Assert.Equal("", st.F("generatecustomerstatistics", st.Dir, "false", "", "", "0", "", "false", "true"))
+    End Sub
+
+    <Fact>
     Public Sub LedgerOpeningBalancesFillTheYear()
         Dim st As New QuasaNoStore()
         st.Sql("update GLInfo set YearStartDate=#01/Jul/2025#, GLDate=#10/Mar/2026#")
