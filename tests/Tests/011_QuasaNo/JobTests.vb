@@ -269,6 +269,14 @@ Public Class QuasaNoJobTests
     End Sub
 
     <Fact>
+    Public Sub MonthSummaryCountsAStocktakeWithoutPostings()
+        Dim st As New QuasaNoStore()
+        st.Sql("insert into Stktrans (ID, Part, TrnType, DueDate, Supp, Price) values ('ST1', 'P1', 'ST', #02/Mar/2026#, 2, 5)", "o")
+        Assert.Equal("Success", st.F("generateeomsummary", st.Dir))
+        Assert.Equal("10", st.Value("select stocktakemtd from Summary"))
+    End Sub
+
+    <Fact>
     Public Sub LedgerOpeningBalancesFillTheYear()
         Dim st As New QuasaNoStore()
         st.Sql("update GLInfo set YearStartDate=#01/Jul/2025#, GLDate=#10/Mar/2026#")
