@@ -134,11 +134,11 @@ Partial Public Class JalneRio
 
         If AccessDB = 0 Then AccessDB = accessVersion()
         If AccessDB = 12 Then
-            ' A path without "\12" gets "\12\" appended, and doubled backslashes are collapsed.
-            ' For example, "C:\data\" becomes "C:\data\12\".
+            ' A path without "\12" gets "\12\" appended, and the backslash doubled there is
+            ' collapsed. For example, "C:\data\" becomes "C:\data\12\".
             If InStr(strValue, "\12", CompareMethod.Binary) = 0 Then
                 strValue &= "\12\"
-                strValue = strValue.Replace("\\", "\")
+                strValue = strValue.Replace("\\12\", "\12\")
             End If
         End If
         Return strValue
