@@ -980,7 +980,7 @@ Module PBS
             If InStr(strValue, "\12", vbBinaryCompare) = 0 Then
                 'active database is old style- add /12 path
                 strValue = strValue & "\12\"
-                strValue = strValue.Replace("\\", "\")
+                strValue = strValue.Replace("\\12\", "\12\")
             End If
         End If
         Return strValue
