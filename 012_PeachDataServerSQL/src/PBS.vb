@@ -503,7 +503,7 @@ RetrySQLLog:
             ' "c:\data\" becomes "c:\data\12\", and the doubled backslash is collapsed.
             If InStr(strValue, "\12") = 0 Then
                 strValue = strValue & "\12\"
-                strValue = strValue.Replace("\\", "\")
+                strValue = strValue.Replace("\\12\", "\12\")
             End If
         End If
         Return strValue
