@@ -57,9 +57,8 @@ Partial Public Class GenerateStatistics
             dtSales = sqldb.getData(strSelect, "Stktrans").Tables(0)
             If dtSales.Rows.Count > 0 Then
                 ' This takes the lower uid of the first sale and the first stocktake. If the sales
-                ' query found nothing, STKUID is still 0 and no uid is lower. A stocktake alone
-                ' therefore never sets it, and all the gen totals below are written as 0.
-                If dtSales.Rows(0)("stktransuid") < STKUID Then
+                ' query found nothing, STKUID is still 0 and the stocktake's uid becomes it.
+                If STKUID = 0 OrElse dtSales.Rows(0)("stktransuid") < STKUID Then
                     STKUID = dtSales.Rows(0)("stktransuid")
                 End If
             End If
@@ -402,9 +401,9 @@ Partial Public Class GenerateStatistics
             If STKUID > 0 Then
                 strUpdate = "select"
                 strUpdate = strUpdate & " sum(ISNULL(supp,0)*ISNULL(price,0)) as purchasesgenmtd"
-                ' Purchases and stocktake use uid > STKUID, so the row at STKUID itself is left
-                ' out, while the sales gen totals above use >=.
-                strUpdate = strUpdate & " from stktrans where uid > " & STKUID
+                ' Purchases and stocktake use uid >= STKUID, so the row at STKUID itself is
+                ' included, as in the sales gen totals above.
+                strUpdate = strUpdate & " from stktrans where uid >= " & STKUID
                 strUpdate = strUpdate & " and (ID Like 'GI*' ) "
                 dtSales = sqldb.getData(strUpdate).Tables(0)
                 rowPBS = dtSales.Rows(0)
@@ -423,7 +422,7 @@ Partial Public Class GenerateStatistics
             If STKUID > 0 Then
                 strUpdate = "select"
                 strUpdate = strUpdate & " sum(ISNULL(supp,0)*ISNULL(price,0)) as stocktakemtd"
-                strUpdate = strUpdate & " from stktrans where uid > " & STKUID
+                strUpdate = strUpdate & " from stktrans where uid >= " & STKUID
                 strUpdate = strUpdate & " and (id like 'ST*' ) "
                 dtSales = sqldb.getData(strUpdate).Tables(0)
                 rowPBS = dtSales.Rows(0)
