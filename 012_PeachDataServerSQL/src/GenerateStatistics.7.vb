@@ -142,7 +142,7 @@ Partial Public Class GenerateStatistics
             If toItem = "" Then
                 ' Single quotes are doubled so a part code with an apostrophe stays one SQL
                 ' literal.
-                sqlQuery = "select top " & Str(maxRecords + 1) & " part from product where part > '" & Replace(fromItem, "'", "''") & "' order by part"
+                sqlQuery = "select " & If(maxRecords > 0, "top " & Str(maxRecords + 1), "") & " part from product where part > '" & Replace(fromItem, "'", "''") & "' order by part"
                 Dim tb As DataTable
                 tb = sqldb.getData(sqlQuery, "").Tables(0)
                 fItem = fromItem
@@ -150,11 +150,11 @@ Partial Public Class GenerateStatistics
                 ' parts remain; that row is left out of this batch. With maxRecords 500 and 501
                 ' rows back, tItem is row 500 and is returned as the next fromItem; fewer rows
                 ' means this is the last page and "" is returned.
-                If tb.Rows.Count > maxRecords Then
+                If maxRecords > 0 AndAlso tb.Rows.Count > maxRecords Then
                     tItem = tb.Rows(tb.Rows.Count - 2)("Part")
                     endofFile = False '10JUL2013
                 Else
-                    tItem = tb.Rows(tb.Rows.Count - 1)("Part")
+                    If tb.Rows.Count > 0 Then tItem = tb.Rows(tb.Rows.Count - 1)("Part") Else tItem = fromItem
                     endofFile = True
                 End If
             Else
@@ -266,15 +266,15 @@ Partial Public Class GenerateStatistics
             Dim activated999 As Boolean = CType(di("Activated999"), Boolean)
 
             If toItem = "" Then
-                sqlQuery = "select top " & Str(maxRecords + 1) & " part from product where part > '" & Replace(fromItem, "'", "''") & "' order by part"
+                sqlQuery = "select " & If(maxRecords > 0, "top " & Str(maxRecords + 1), "") & " part from product where part > '" & Replace(fromItem, "'", "''") & "' order by part"
                 Dim tb As DataTable
                 tb = sqldb.getData(sqlQuery, "").Tables(0)
                 fItem = fromItem
-                If tb.Rows.Count > maxRecords Then
+                If maxRecords > 0 AndAlso tb.Rows.Count > maxRecords Then
                     tItem = tb.Rows(tb.Rows.Count - 2)("Part")
                     endofFile = False '10JUL2013
                 Else
-                    tItem = tb.Rows(tb.Rows.Count - 1)("Part")
+                    If tb.Rows.Count > 0 Then tItem = tb.Rows(tb.Rows.Count - 1)("Part") Else tItem = fromItem
                     endofFile = True
                 End If
             Else
@@ -378,15 +378,15 @@ Partial Public Class GenerateStatistics
             ConsolidateMaxMins = CType(ci("ConsolidateMinMax"), Boolean)
 
             If toItem = "" Then
-                sqlQuery = "select top " & Str(maxRecords + 1) & " part from product where part > '" & Replace(fromItem, "'", "''") & "' order by part"
+                sqlQuery = "select " & If(maxRecords > 0, "top " & Str(maxRecords + 1), "") & " part from product where part > '" & Replace(fromItem, "'", "''") & "' order by part"
                 Dim tb As DataTable
                 tb = sqldb.getData(sqlQuery, "").Tables(0)
                 fItem = fromItem
-                If tb.Rows.Count > maxRecords Then
+                If maxRecords > 0 AndAlso tb.Rows.Count > maxRecords Then
                     tItem = tb.Rows(tb.Rows.Count - 2)("Part")
                     endofFile = False '10JUL2013
                 Else
-                    tItem = tb.Rows(tb.Rows.Count - 1)("Part")
+                    If tb.Rows.Count > 0 Then tItem = tb.Rows(tb.Rows.Count - 1)("Part") Else tItem = fromItem
                     endofFile = True
                 End If
             Else
