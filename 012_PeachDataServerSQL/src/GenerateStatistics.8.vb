@@ -198,19 +198,19 @@ Partial Public Class GenerateStatistics
 
             ' One row more than maxRecords is fetched to learn whether more codes follow this
             ' batch. Codes compare as text after quotes are doubled.
-            strSQL = "select top " & Str(maxRecords + 1) & " custcode from customer" & " where custcode > '" & Replace(fromItem, "'", "''") & "' order by custcode"
+            strSQL = "select " & If(maxRecords > 0, "top " & Str(maxRecords + 1), "") & " custcode from customer" & " where custcode > '" & Replace(fromItem, "'", "''") & "' order by custcode"
 
             Dim Table As DataTable = sqldb.getData(strSQL, "").Tables(0)
             fromCust = fromItem
 
             ' Example: with maxRecords 100 and 101 rows back, toCust is the 100th code and more
-            ' batches remain. A maxRecords of 0, or no codes after fromItem, makes the row index
-            ' negative and ends in the error return.
-            If Table.Rows.Count > maxRecords Then
+            ' batches remain. maxRecords 0 takes every code; with no codes after fromItem the
+            ' batch ends at fromItem.
+            If maxRecords > 0 AndAlso Table.Rows.Count > maxRecords Then
                 toCust = Table.Rows(Table.Rows.Count - 2)("custcode")
                 complete = False
             Else
-                toCust = Table.Rows(Table.Rows.Count - 1)("custcode")
+                If Table.Rows.Count > 0 Then toCust = Table.Rows(Table.Rows.Count - 1)("custcode") Else toCust = fromItem
                 complete = True
             End If
 
@@ -332,19 +332,18 @@ Partial Public Class GenerateStatistics
             Dim watMax As New Stopwatch()
             watMax.Start()
 
-            strSQL = "select top " & Str(maxRecords + 1) & " suppcode from supplier" & " where suppcode > '" & Replace(fromItem, "'", "''") & "' order by suppcode"
+            strSQL = "select " & If(maxRecords > 0, "top " & Str(maxRecords + 1), "") & " suppcode from supplier" & " where suppcode > '" & Replace(fromItem, "'", "''") & "' order by suppcode"
 
             Dim Table As DataTable = sqldb.getData(strSQL, "").Tables(0)
             fromSupp = fromItem
 
-            ' Example: with maxRecords 100 and 101 rows back, toSupp is the 100th code. A
-            ' maxRecords of 0, or no codes after fromItem, makes the row index negative and ends
-            ' in the error return.
-            If Table.Rows.Count > maxRecords Then
+            ' Example: with maxRecords 100 and 101 rows back, toSupp is the 100th code. maxRecords
+            ' 0 takes every code; with no codes after fromItem the batch ends at fromItem.
+            If maxRecords > 0 AndAlso Table.Rows.Count > maxRecords Then
                 toSupp = Table.Rows(Table.Rows.Count - 2)("suppcode")
                 complete = False
             Else
-                toSupp = Table.Rows(Table.Rows.Count - 1)("suppcode")
+                If Table.Rows.Count > 0 Then toSupp = Table.Rows(Table.Rows.Count - 1)("suppcode") Else toSupp = fromItem
                 complete = True
             End If
 
@@ -464,19 +463,18 @@ Partial Public Class GenerateStatistics
             Dim watMax As New Stopwatch()
             watMax.Start()
 
-            strSQL = "select top " & Str(maxRecords + 1) & " part from product" & " where part > '" & Replace(fromItem, "'", "''") & "' order by part"
+            strSQL = "select " & If(maxRecords > 0, "top " & Str(maxRecords + 1), "") & " part from product" & " where part > '" & Replace(fromItem, "'", "''") & "' order by part"
 
             Dim Table As DataTable = sqldb.getData(strSQL, "").Tables(0)
             fromProd = fromItem
 
-            ' Example: with maxRecords 100 and 101 rows back, toProd is the 100th part. A
-            ' maxRecords of 0, or no parts after fromItem, makes the row index negative and ends
-            ' in the error return.
-            If Table.Rows.Count > maxRecords Then
+            ' Example: with maxRecords 100 and 101 rows back, toProd is the 100th part. maxRecords
+            ' 0 takes every part; with no parts after fromItem the batch ends at fromItem.
+            If maxRecords > 0 AndAlso Table.Rows.Count > maxRecords Then
                 toProd = Table.Rows(Table.Rows.Count - 2)("Part")
                 complete = False
             Else
-                toProd = Table.Rows(Table.Rows.Count - 1)("Part")
+                If Table.Rows.Count > 0 Then toProd = Table.Rows(Table.Rows.Count - 1)("Part") Else toProd = fromItem
                 complete = True
             End If
 
