@@ -49,17 +49,16 @@ Partial Public Class GenerateStatistics
             sw2.Start()
             ' One row more than maxRecords is fetched so that an extra row shows that more
             ' products remain. The filter is strictly greater than fromItem.
-            strSQL = "select top " & Str(maxRecords + 1) & " part from product where part > '" & Replace(fromItem, "'", "''") & "' order by part"
+            strSQL = "select " & If(maxRecords > 0, "top " & Str(maxRecords + 1), "") & " part from product where part > '" & Replace(fromItem, "'", "''") & "' order by part"
             rstout = sqldb.getData(strSQL, "").Tables(0)
             FromPart = fromItem
-            ' If no product follows fromItem, the row index is -1. The exception is then returned
-            ' as a "!" message.
-            If rstout.Rows.Count > maxRecords Then
+            ' maxRecords 0 takes every product; if none follows fromItem, the batch ends at it.
+            If maxRecords > 0 AndAlso rstout.Rows.Count > maxRecords Then
                 'not all records, so set last part for paging
                 ToPart = rstout.Rows(rstout.Rows.Count - 2)("Part")
                 Completed = False
             Else
-                ToPart = rstout.Rows(rstout.Rows.Count - 1)("Part")
+                If rstout.Rows.Count > 0 Then ToPart = rstout.Rows(rstout.Rows.Count - 1)("Part") Else ToPart = fromItem
                 Completed = True
             End If
             sw2.Stop()
