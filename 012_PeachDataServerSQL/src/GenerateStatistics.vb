@@ -66,18 +66,18 @@ Partial Public Class GenerateStatistics
 
             ' Asking for one row more than maxRecords shows whether further codes exist beyond
             ' this batch.
-            sqlText = "select top " & Str(maxRecords + 1) & " custcode from customer" &
+            sqlText = "select " & If(maxRecords > 0, "top " & Str(maxRecords + 1), "") & " custcode from customer" &
                            " where custcode > '" & EscapeSqlLiteral(fromItem) & "' order by custcode"
             Dim drC As DataTable = sqldb.getData(sqlText, "").Tables(0)
             fromVal = fromItem
             ' With maxRecords 50 and 51 rows back, toVal is the 50th code (index 49) and the 51st
-            ' is left for the next call. With fewer rows this is the final batch. With no rows the
-            ' index is -1, and the exception comes back as "!" text.
-            If drC.Rows.Count > maxRecords Then
+            ' is left for the next call. With fewer rows this is the final batch. maxRecords 0
+            ' takes every code; with no rows the batch ends at fromItem.
+            If maxRecords > 0 AndAlso drC.Rows.Count > maxRecords Then
                 toVal = CStr(drC.Rows(drC.Rows.Count - 2)("custcode"))
                 lastRecord = False
             Else
-                toVal = CStr(drC.Rows(drC.Rows.Count - 1)("custcode"))
+                If drC.Rows.Count > 0 Then toVal = CStr(drC.Rows(drC.Rows.Count - 1)("custcode")) Else toVal = fromItem
                 lastRecord = True
             End If
 
