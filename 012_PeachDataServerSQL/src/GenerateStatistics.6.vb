@@ -317,9 +317,9 @@ Partial Public Class GenerateStatistics
             rs2.Index = "UID"
             If rs2.RecordCount > 0 Then
                 rs2.MoveLast()
-                EditRec(rsBUS)
+                If EditRec(rsBUS) = False Then Throw New Exception("Error EditRec BUSInfo - " & PBS.errorMessage)
                 rsBUS.Fields("lastmthuid").Value = Val(rs2.Fields("uid").Value & "")
-                UpdateRec(rsBUS)
+                If UpdateRec(rsBUS) = False Then Throw New Exception("Error UpdateRec BUSInfo - " & PBS.errorMessage)
             End If
 
             rs2.Close()
