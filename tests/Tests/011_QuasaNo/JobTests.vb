@@ -277,6 +277,16 @@ Public Class QuasaNoJobTests
     End Sub
 
     <Fact>
+    Public Sub BinLocationTakesTheStockItLacks()
+        Dim st As New QuasaNoStore()
+        st.Sql("insert into userlist (username, field, [value]) values ('v12Global', 'option_AllocateBinLocations', 'true')")
+        st.Sql("update Product set Location='B1', InStkQty=8 where Part='P1'")
+        st.Sql("insert into ProdLcn (Part, Area, CsgnArea, Location, InStkQty) values ('P1', '', '', 'B1', 3)")
+        Assert.Equal("", st.F("generateproductstatistics", st.Dir, "false", "", "", "10"))
+        Assert.Equal("8", st.Value("select InStkQty from ProdLcn where Part='P1'"))
+    End Sub
+
+    <Fact>
     Public Sub LedgerOpeningBalancesFillTheYear()
         Dim st As New QuasaNoStore()
         st.Sql("update GLInfo set YearStartDate=#01/Jul/2025#, GLDate=#10/Mar/2026#")
