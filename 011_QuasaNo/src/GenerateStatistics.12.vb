@@ -59,13 +59,16 @@ Partial Public Class GenerateStatistics
                 sqlText2 = "select top " & Str(maxRecords + 1) & " part from product where part > '" & Replace(fromItem, "'", "''") & "' order by part"
                 Dim productRecs As DataTable = GetPBSData(sqlText2, "Product", dbLocation, "", 0, False, "", "", False, "").Tables(0)
                 newFromItem = fromItem
-                If productRecs.Rows.Count > maxRecords Then ' if true there are more records then the max records
+                If productRecs.Rows.Count > maxRecords And productRecs.Rows.Count > 1 Then ' if true there are more records then the max records
                     newToItem = productRecs.Rows(productRecs.Rows.Count - 2)("Part")
                     moreRecordsExist = False
-                Else
+                ElseIf productRecs.Rows.Count > 0 Then
                     ' No look-ahead row came back, so this is the final batch and the method
                     ' returns "" at the end.
                     newToItem = productRecs.Rows(productRecs.Rows.Count - 1)("Part")
+                    moreRecordsExist = (productRecs.Rows.Count <= maxRecords)
+                Else
+                    newToItem = fromItem
                     moreRecordsExist = True
                 End If
             Else
