@@ -44,19 +44,21 @@ Partial Public Class GenerateStatistics
             consolidateMinMax = infoRow("ConsolidateMinMax") 'update minum option by minmax tables; update on; permanent disable off
             salesIncludeUsage = infoRow("SalesIncludeUsage") 'update ledger with minmax info
             ' With no toItem, one row beyond maxRecords is read to tell whether more parts remain.
-            ' If more rows come back than maxRecords, the batch ends at the maxRecords-th part. If
-            ' there are no rows, the index -1 throws and the catch returns a "!" message.
+            ' If more rows come back than maxRecords, the batch ends at the maxRecords-th part.
             If toItem = "" Then
                 maxRecSW = New Stopwatch
                 'get next item from product file; read by maxRecords parameter
                 sqlAX = "select top " & Str(maxRecords + 1) & " part from product where part > '" & Replace(fromItem, "'", "''") & "' order by part"
                 Dim tmpProduct As DataTable = GetPBSData(sqlAX, "Product", dbLocation, "", 0, False, "", "", False, "").Tables(0)
                 lastItem = fromItem
-                If tmpProduct.Rows.Count > maxRecords Then
+                If tmpProduct.Rows.Count > maxRecords And tmpProduct.Rows.Count > 1 Then
                     toItem = tmpProduct.Rows(tmpProduct.Rows.Count - 2).Item("Part")
                     processAllRec = False
-                Else
+                ElseIf tmpProduct.Rows.Count > 0 Then
                     toItem = tmpProduct.Rows(tmpProduct.Rows.Count - 1).Item("Part")
+                    processAllRec = (tmpProduct.Rows.Count <= maxRecords)
+                Else
+                    toItem = fromItem
                     processAllRec = True
                 End If
             Else
