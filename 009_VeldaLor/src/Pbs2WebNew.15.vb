@@ -19,11 +19,11 @@ Partial Public Class Pbs2WebNew
         Dim FormComplete As Boolean
         FormComplete = False
         Dim NewCustCode As String
-        Dim sFileData As FileStream
+        Dim sFileData As FileStream = Nothing
         Dim stringLine() As String
         Dim stringLineM As String
         Try
-            sFileData = New FileStream(CStr(OrderFilename), FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite)
+            sFileData = New FileStream(CStr(OrderFilename), FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
             ' Filestream goes into the streamreader
             Dim sr = New StreamReader(sFileData)
             stringLineM = ""
@@ -274,6 +274,8 @@ Partial Public Class Pbs2WebNew
             MsgBox(ex.Message, MsgBoxStyle.Critical)
             ' Any exception, not only a parse error, is reported as a format error.
             PbstransDT.TableName = "!Format Incorrect"
+        Finally
+            If sFileData IsNot Nothing Then sFileData.Close()
         End Try
     End Sub
 

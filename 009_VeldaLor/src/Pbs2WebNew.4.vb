@@ -30,9 +30,10 @@ Partial Public Class Pbs2WebNew
         Dim payRef As String
         Dim orderdate_From_Payment As String = ""
         Dim ExemptStkCode As String = "Gift Voucher"
+        Dim YourStreamReader As StreamReader = Nothing
         Try  ' ***** ERROR TRAPPER *********************************
             ' FileShare.ReadWrite lets the export be read while another program still has it open.
-            Dim YourStreamReader As New StreamReader(New FileStream(OrderFilename, FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite))
+            YourStreamReader = New StreamReader(New FileStream(OrderFilename, FileMode.Open, FileAccess.Read, FileShare.ReadWrite))
             Dim line, colHdgs, codeName, colHdgs2, codeName2 As String
             Dim CustChecked As Boolean
             line = "" : lockNey = ""
@@ -118,6 +119,7 @@ Partial Public Class Pbs2WebNew
                         If Mid(CustCode, 1, 1) = "!" Then
                             MsgBox("Error checking CustCode: " + CustCode)
                             PbstransDT.TableName = CustCode
+                            YourStreamReader.Close()
                             Return
                         Else
                             If NetObj.fnTrue(custRange) Then ' cust code tax Exempt
@@ -209,7 +211,7 @@ Partial Public Class Pbs2WebNew
                     Dim buyermsg As String = ""
                     ' The line was upper-cased, so an escaped newline arrives as \N. Both
                     ' spellings become real line breaks.
-                    If Trim(inl(11) & "") > "" Then buyermsg = vbNewLine + "  |  MSG from Buyer: " + Trim(inl(22).Replace("\n", vbNewLine).Replace("\N", vbNewLine) & "")
+                    If Trim(inl(22) & "") > "" Then buyermsg = vbNewLine + "  |  MSG from Buyer: " + Trim(inl(22).Replace("\n", vbNewLine).Replace("\N", vbNewLine) & "")
                     rw("Message") = "Est Delivery: " + estdelivery_date + " | Trans Created: " + transac_date + " | Buyer ID: " + Trim(inl(7) & "") + " | Payment: " + Trim(Mid(inl(20), 1, 10) & "") + buyermsg
                     rw("Freight") = Val(inl(17) & "")
                     rw("Status") = "F" ' As sales order
@@ -255,10 +257,8 @@ Partial Public Class Pbs2WebNew
                         rw2("RefPrice") = Val(inl(16) & "")       ' *****  ITEM PRICE   *****
                         rw2("Disc") = "0"
                         rw2("Price") = Val(inl(16) & "")       ' *****  ITEM PRICE  *********
-                        ' The two string fields are multiplied after implicit numeric conversion.
-                        ' Non-numeric text throws and ends in "!Format Incorrect". Example: price
-                        ' 12.50, qty 2 gives 25.
-                        rw2("Nett") = Val(inl(16) * inl(13) & "") ' ****** PRICE * QTY *******
+                        ' A blank price or quantity counts as 0. Example: price 12.50, qty 2 gives 25.
+                        rw2("Nett") = Val(inl(16) & "") * Val(inl(13) & "") ' ****** PRICE * QTY *******
                         rw2("StoreID") = Trim(Mid(inl(10), 1, 10) & "")
                         rw("Total") = Val(rw("Total") & "") + Val(rw2("Nett") & "")     ' ******** ITEMS TOTAL *****
                         StktransDT.Rows.Add(rw2)
@@ -314,6 +314,8 @@ Partial Public Class Pbs2WebNew
             ' Any failure while reading or converting is reported as a format error.
             PbstransDT.TableName = "!Format Incorrect" ' chk for !Format Incorrect
             Exit Sub
+        Finally
+            If YourStreamReader IsNot Nothing Then YourStreamReader.Close()
         End Try
     End Sub
 

@@ -11,10 +11,11 @@ Partial Public Class Pbs2WebNew
     ''' </summary>
     Sub importFSWebOrder(OrderFilename)
 
+        Dim out As StreamReader = Nothing
         Try
             ' Shared read/write access lets the file open while another program still has it open.
-            Dim fs As FileStream = New FileStream(OrderFilename, FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite)
-            Dim out As StreamReader = New StreamReader(fs)
+            Dim fs As FileStream = New FileStream(OrderFilename, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
+            out = New StreamReader(fs)
             Dim linetext As String = ""
             Dim Custcode As String = ""
             Dim Customer_Exists As Boolean = False
@@ -86,6 +87,8 @@ Partial Public Class Pbs2WebNew
                         ' A leading "!" marks a message rather than a customer code.
                         If Mid(Custcode, 1, 1) = "!" Then
                             MsgBox(Custcode)
+                            PbstransDT.TableName = Custcode
+                            Exit While
                         End If
                     End If
 
@@ -200,10 +203,8 @@ Partial Public Class Pbs2WebNew
                         newrow("RefPrice") = Val(DL(15) & "")
                         newrow("Disc") = "0"
                         newrow("Price") = Val(DL(15) & "")
-                        ' String times string makes VB convert both to Double, so a non-numeric
-                        ' price or quantity throws and the catch flags the whole file as
-                        ' incorrectly formatted. E.g. "2" * "12.50" gives 25.
-                        newrow("Nett") = Val(DL(15) * DL(14) & "")
+                        ' A blank price or quantity counts as 0. E.g. 2 x 12.50 gives 25.
+                        newrow("Nett") = Val(DL(15) & "") * Val(DL(14) & "")
                         newrow("StoreID") = Trim(Mid(DL(10), 1, 10) & "")
 
                         StktransDT.Rows.Add(newrow)
@@ -217,6 +218,8 @@ Partial Public Class Pbs2WebNew
             ' formatted.
             MsgBox(ex.Message, MsgBoxStyle.Critical)
             PbstransDT.TableName = "!Format Incorrect"
+        Finally
+            If out IsNot Nothing Then out.Close()
         End Try
 
     End Sub
@@ -227,9 +230,10 @@ Partial Public Class Pbs2WebNew
     ''' </summary>
     Sub importFoxWebOrder(OrderFilename)
 
+        Dim out As StreamReader = Nothing
         Try
-            Dim fs As FileStream = New FileStream(OrderFilename, FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite)
-            Dim out As StreamReader = New StreamReader(fs)
+            Dim fs As FileStream = New FileStream(OrderFilename, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
+            out = New StreamReader(fs)
             Dim linetext As String = ""
             Dim Custcode As String = ""
             Dim Customer_Exists As Boolean = False
@@ -398,7 +402,7 @@ Partial Public Class Pbs2WebNew
                         newrow("RefPrice") = Val(DL(15) & "")
                         newrow("Disc") = "0"
                         newrow("Price") = Val(DL(15) & "")
-                        newrow("Nett") = Val(DL(15) * DL(13) & "")
+                        newrow("Nett") = Val(DL(15) & "") * Val(DL(13) & "")
                         ' StoreID is "p2w" plus the first 10 characters of the buyer ID.
                         newrow("StoreID") = "p2w" + Trim(Mid(DL(7), 1, 10) & "")
 
@@ -416,6 +420,8 @@ Partial Public Class Pbs2WebNew
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Critical)
             PbstransDT.TableName = "!Format Incorrect"
+        Finally
+            If out IsNot Nothing Then out.Close()
         End Try
 
     End Sub

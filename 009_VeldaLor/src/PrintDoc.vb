@@ -80,7 +80,7 @@ Public Class PrintDoc
                 hidePrintingImage()
             Else
                 ' Messages start with "!", the same marker the report service uses in DataSetName.
-                Throw New ArgumentException("!Invalid Command Line: " & Command())
+                Throw New ArgumentException("!Invalid Command Line: " & printStr)
             End If
         Catch ex As Exception
             MsgBox(ex.Message, vbExclamation)
@@ -179,7 +179,8 @@ Public Class PrintDoc
                                 cmd = cmd & AND_str & " pbstrans.id = '" & SqlText(TransID) & "'" & sqlTail
                             End If
                         ElseIf InStr(cmd, "stktrans", CompareMethod.Text) > 0 Then
-                            cmd = cmd & AND_str & " stktrans.id = '" & SqlText(TransID) & "'"
+                            Dim sqlTail As String = cutSqlTail(cmd)
+                            cmd = cmd & AND_str & " stktrans.id = '" & SqlText(TransID) & "'" & sqlTail
                         ElseIf UCase(tbl) = "SUPPLIER" Then
                             cmd = cmd & AND_str & " supplier.suppcode = '" & SqlText(cust) & "'"
                         ElseIf UCase(tbl) = "CUSTOMER" Then

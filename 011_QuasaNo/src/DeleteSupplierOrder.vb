@@ -250,8 +250,10 @@ Friend Class DeleteSupplierOrder
         Try
             dxID = _dxTransaction
             myDir = CurDir()
-            ChDir(dbLocation)
-            If Mid(dbLocation, 2, 1) = ":" Then ChDrive(Mid(dbLocation, 1, 1))
+            If LCase(dbLocation) <> "sqlserver" Then
+                ChDir(dbLocation)
+                If Mid(dbLocation, 2, 1) = ":" Then ChDrive(Mid(dbLocation, 1, 1))
+            End If
             If dxID > "" Then
                 If LCase(dbLocation) = "sqlserver" Then
                     DeleteSupplierOrderSQL(dxID)
@@ -335,7 +337,7 @@ Friend Class DeleteSupplierOrder
                         DeleteSOParts &= Trim(stkSet.Fields("Part").Value & "")
                     End If
 
-                    SOInvSet.Seek("=", PartCode, Trim(SupplierOrdNo), pPart)
+                    SOInvSet.Seek("=", PartCode, Trim(stkSet.Fields("OrderNo").Value & ""), Trim(stkSet.Fields("Part").Value & ""))
                     If Not SOInvSet.NoMatch Then
                         Call EditRec(SOInvSet)
                         SOInvSet.Fields("Status").Value = "DEL"
@@ -353,13 +355,12 @@ Friend Class DeleteSupplierOrder
                             ' LastCost 2.50 give 6 and 15.00.
                             Prodset.Fields("SuppOrdQty").Value = Val(Prodset.Fields("SuppOrdQty").Value & "") - pQty
                             Prodset.Fields("SuppOrdVal").Value = Val(Prodset.Fields("SuppOrdQty").Value & "") * Val(Prodset.Fields("LastCost").Value & "")
-                            Call UpdateRec(Prodset)
+                            If UpdateRec(Prodset) = False Then Throw New Exception("Error StkUpdate " & PBS.errorMessage)
                         End If
                         If CsgnYN = True And Area > "" Then
                             ProdCsgnSet.Seek("=", pPart, Area)
                             If Not ProdCsgnSet.NoMatch Then
-                                ' A lock failure here aborts the whole delete and rolls back; the
-                                ' product update above has no such check.
+                                ' A lock failure here aborts the whole delete and rolls back.
                                 If EditRec(ProdCsgnSet) = False Then Throw New Exception("Error StkUpdate " & PBS.errorMessage)
                                 ProdCsgnSet.Fields("SuppOrdQty").Value = Val(ProdCsgnSet.Fields("SuppOrdQty").Value & "") - pQty
                                 ProdCsgnSet.Fields("SuppOrdVal").Value = Val(ProdCsgnSet.Fields("SuppOrdQty").Value & "") * Val(Prodset.Fields("LastCost").Value & "")
@@ -383,7 +384,7 @@ Friend Class DeleteSupplierOrder
                                 ' Lines flagged "O*" revert to "O" and all others lose their
                                 ' status. In both cases LaybyOrd and LaybyRef are cleared, so the
                                 ' customer lines no longer point at this supplier order.
-                                If orderRS.Fields("Status").Value = "O*" Then
+                                If orderRS.Fields("Status").Value & "" = "O*" Then
                                     orderRS.Fields("Status").Value = "O"
                                 Else
                                     orderRS.Fields("Status").Value = DBNull.Value
@@ -398,14 +399,14 @@ Friend Class DeleteSupplierOrder
                     End If
                     ' Each stock line is deleted only after its quantities and links have been
                     ' reversed, because those steps read the line's Part and Ord.
-                    DeleteRec(stkSet)
+                    If DeleteRec(stkSet) = False Then Throw New Exception("Error StkUpdate " & PBS.errorMessage)
                     stkSet.MoveNext()
                 End While
             End If
             stkSet.Close()
 
             ' Removes the order header that the Seek above positioned on.
-            DeleteRec(PboSet)
+            If DeleteRec(PboSet) = False Then Throw New Exception("Error StkUpdate " & PBS.errorMessage)
             _TransactionID = CStr(dxID)
             ' Lets the caller see that this transaction was processed as a delete of that ID.
             _dxTransaction = "Delete~_" & dxID
@@ -421,7 +422,7 @@ Friend Class DeleteSupplierOrder
             Else
                 Businfoset.Fields("LastPostingUID").Value = _PostingUID
             End If
-            UpdateRec(Businfoset)
+            If UpdateRec(Businfoset) = False Then Throw New Exception("Error Updating BusInfo " & PBS.errorMessage)
 
             Status = "Updating Ship Dates..."
             ' Runs after the lines are deleted and inside the transaction, so the deleted order's
@@ -566,7 +567,7 @@ Friend Class DeleteSupplierOrder
             sqlUpdate = ""
             sqlFields = ""
             sqlFields &= "Product.SuppOrdQty = IsNull(Product.SuppOrdQty,0) - Stktrans.Ord"
-            sqlFields &= ",Product.SuppOrdVal = IsNull(Product.SuppOrdQty,0) * Product.AveCost"
+            sqlFields &= ",Product.SuppOrdVal = (IsNull(Product.SuppOrdQty,0) - Stktrans.Ord) * Product.AveCost"
 
             sqlUpdate = "Update Product set " & sqlFields
             sqlUpdate &= " from Product inner Join Stktrans on Stktrans.Part = Product.Part"
@@ -576,7 +577,7 @@ Friend Class DeleteSupplierOrder
             If CsgnYN = True Then
                 sqlFields = ""
                 sqlFields &= "ProdCsgn.SuppOrdQty = IsNull(ProdCsgn.SuppOrdQty,0) - Stktrans.Ord"
-                sqlFields &= ",ProdCsgn.SuppOrdVal = IsNull(ProdCsgn.SuppOrdQty,0) * Product.AveCost"
+                sqlFields &= ",ProdCsgn.SuppOrdVal = (IsNull(ProdCsgn.SuppOrdQty,0) - Stktrans.Ord) * Product.AveCost"
                 sqlUpdate = "Update ProdCsgn set " & sqlFields
                 sqlUpdate &= " from Product inner Join Stktrans on Product.Part = Stktrans.Part inner Join ProdCsgn on ProdCsgn.Part = Product.Part"
                 sqlUpdate &= " where Stktrans.id ='" & SqlText(dxID) & "' and Area ='" & SqlText(CsgnList) & "'"
@@ -681,6 +682,8 @@ Friend Class DeleteSupplierOrder
         Catch ex As Exception
             PBS.LogError(Me.GetType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod.Name, ex.Message)
             PBS.errorMessage = ex.Message
+            closeDB(Pbsdb)
+            closeDB(Pbodb)
             Return False
         End Try
     End Function

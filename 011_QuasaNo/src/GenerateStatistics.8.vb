@@ -91,13 +91,16 @@ Partial Public Class GenerateStatistics
             SQL = "select top " & Str(maxRecords + 1) & " custcode from customer where custcode > '" & fromItem.Replace("'", "''") & "' order by custcode"
             dbCust = GetPBSData(SQL, "customer", dbLocation, "", 0, False, "", "", False, "").Tables(0)
             fromCustCode = fromItem
-            If dbCust.Rows.Count > maxRecords Then
+            If dbCust.Rows.Count > maxRecords And dbCust.Rows.Count > 1 Then
                 ' The extra row is left for the next call, which passes this code back as
                 ' fromItem.
                 ToItemCustCode = dbCust.Rows(dbCust.Rows.Count - 2).Item("custcode")
                 allCustomersDone = False
-            Else
+            ElseIf dbCust.Rows.Count > 0 Then
                 ToItemCustCode = dbCust.Rows(dbCust.Rows.Count - 1).Item("custcode")
+                allCustomersDone = (dbCust.Rows.Count <= maxRecords)
+            Else
+                ToItemCustCode = fromItem
                 allCustomersDone = True
             End If
 
@@ -245,6 +248,7 @@ Partial Public Class GenerateStatistics
         Catch ex As Exception
             LogError("DataAccess : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
             GenerateCustomerBalances = "!" & ex.Message
+            CloseQuietly(DB1, BalanceRS)
             Exit Function
         End Try
 endproc:
@@ -328,11 +332,14 @@ endproc:
                 SQL = "select top " & Str(maxRecords + 1) & " CustCode from Customer where CustCode > '" & fromItem.Replace("'", "''") & "'order by CustCode"
                 dbCust = GetPBSData(SQL, "Customer", dbLocation, "", 0, False, "", "", False, "").Tables(0)
                 fromCustCode = fromItem
-                If dbCust.Rows.Count > maxRecords Then
+                If dbCust.Rows.Count > maxRecords And dbCust.Rows.Count > 1 Then
                     ToItemCustCode = dbCust.Rows(dbCust.Rows.Count - 2).Item("CustCode")
                     allCustomersDone = False
-                Else
+                ElseIf dbCust.Rows.Count > 0 Then
                     ToItemCustCode = dbCust.Rows(dbCust.Rows.Count - 1).Item("CustCode")
+                    allCustomersDone = (dbCust.Rows.Count <= maxRecords)
+                Else
+                    ToItemCustCode = fromItem
                     allCustomersDone = True
                 End If
             Else
@@ -347,7 +354,7 @@ endproc:
             sqlIns = sqlIns & ",s13=0,s14=0,s15=0,s16=0,s17=0,s18=0,s19=0,s20=0,s21=0,s22=0,s23=0,s24=0"
             sqlIns = sqlIns & ",p1=0,p2=0,p3=0,p4=0,p5=0,p6=0,p7=0,p8=0,p9=0,p10=0,p11=0,p12=0"
             sqlIns = sqlIns & ",p13=0,p14=0,p15=0,p16=0,p17=0,p18=0,p19=0,p20=0,p21=0,p22=0,p23=0,p24=0"
-            sqlIns = sqlIns & " where  CustStat.CustCode >='" & fromCustCode.Replace("'", "''") & "' and CustStat.CustCode <='" & ToItemCustCode.Replace("'", "''") & "'"
+            sqlIns = sqlIns & " where  CustStat.CustCode >'" & fromCustCode.Replace("'", "''") & "' and CustStat.CustCode <='" & ToItemCustCode.Replace("'", "''") & "'"
             If UpdateSQL(sqlIns, dbLocation, "pbs.mdb", "", True, "") <> "Success" Then
                 GenerateCustStat24 = errorMessage
                 GoTo endofGenerateCust
@@ -409,9 +416,11 @@ endproc:
         Catch ex As Exception
             LogError("DataAccess : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
             GenerateCustStat24 = "!" & ex.Message
+            CloseQuietly(DB1, BalanceRS)
             Exit Function
         End Try
 endofGenerateCust:
+        CloseQuietly(DB1, BalanceRS)
     End Function
 
 End Class

@@ -60,14 +60,15 @@ Partial Public Class GenerateStatistics
             custSQL = "select top " & Str(maxRecords + 1) & " custcode from customer where custcode > '" & Replace(fromItem, "'", "''") & "' order by custcode"
             tCustomer = GetPBSData(custSQL, "Customer", dbLocation).Tables(0)
             fromItemVal = fromItem
-            If tCustomer.Rows.Count > maxRecords Then
+            If tCustomer.Rows.Count > maxRecords And tCustomer.Rows.Count > 1 Then
                 'have more records
                 toItemVal = tCustomer.Rows(tCustomer.Rows.Count - 2)("CustCode")
                 lastItem = False
-            Else
-                ' A range with no customers after fromItem also gives index -1 here and returns
-                ' through the catch.
+            ElseIf tCustomer.Rows.Count > 0 Then
                 toItemVal = tCustomer.Rows(tCustomer.Rows.Count - 1)("CustCode")
+                lastItem = (tCustomer.Rows.Count <= maxRecords)
+            Else
+                toItemVal = fromItem
                 lastItem = True
             End If
             swSelect.Stop()
@@ -85,7 +86,7 @@ Partial Public Class GenerateStatistics
             ' Every customer in the batch is zeroed first because the join update below only
             ' reaches customers that have a row in tmpCustomer. A customer with no open invoices
             ' keeps these zeros rather than its previous balances.
-            SQL = "update customer set current =0,thirtydays=0, sixtydays=0,ninetydays=0,120days=0,total=0,future=0"
+            SQL = "update customer set current =0,thirtydays=0, sixtydays=0,ninetydays=0,[120days]=0,total=0,future=0"
 
             ' The range is inclusive at both ends. This means the fromItem customer from the
             ' previous batch is recalculated again.
@@ -125,11 +126,11 @@ Partial Public Class GenerateStatistics
             SQL = SQL & ", sum( iif(month(duedate)+year(duedate)*12= " & currYM - 1 & ",unpaid,0)) AS thirtydays "
             SQL = SQL & ", sum( iif(month(duedate)+year(duedate)*12= " & currYM - 2 & ",unpaid,0)) AS sixtydays "
             ' The buckets overlap. ninetydays takes everything due three or more months back, so
-            ' it already contains every amount in 120days, which starts five months back. total
+            ' it already contains every amount in 120days, which starts four months back. total
             ' covers every month up to and including the current one, and future is left out of
             ' it.
             SQL = SQL & ", sum( iif(month(duedate)+year(duedate)*12<= " & currYM - 3 & ",unpaid,0)) AS ninetydays "
-            SQL = SQL & ", sum( iif(month(duedate)+year(duedate)*12<= " & currYM - 5 & ",unpaid,0)) AS [120days] "
+            SQL = SQL & ", sum( iif(month(duedate)+year(duedate)*12<= " & currYM - 4 & ",unpaid,0)) AS [120days] "
 
             SQL = SQL & ", sum( iif(month(duedate)+year(duedate)*12<= " & currYM & ",unpaid,0)) AS total "
             SQL = SQL & ", sum( iif(month(duedate)+year(duedate)*12> " & currYM & ",unpaid,0)) AS future "
@@ -228,12 +229,15 @@ Partial Public Class GenerateStatistics
             custSQL = "select top " & Str(maxRecords + 1) & " custcode from customer where custcode > '" & Replace(fromItem, "'", "''") & "' order by custcode"
             tCustomer = GetPBSData(custSQL, "Customer", dbLocation).Tables(0)
             fromItemVal = fromItem
-            If tCustomer.Rows.Count > maxRecords Then
+            If tCustomer.Rows.Count > maxRecords And tCustomer.Rows.Count > 1 Then
                 'have more records
                 toItemVal = tCustomer.Rows(tCustomer.Rows.Count - 2)("CustCode")
                 lastItem = False
-            Else
+            ElseIf tCustomer.Rows.Count > 0 Then
                 toItemVal = tCustomer.Rows(tCustomer.Rows.Count - 1)("CustCode")
+                lastItem = (tCustomer.Rows.Count <= maxRecords)
+            Else
+                toItemVal = fromItem
                 lastItem = True
             End If
             swSelect.Stop()

@@ -328,13 +328,15 @@ Partial Public Class GenerateStatistics
                 actualFrom = fromItem
                 ' With more than maxRecords rows, the last row belongs to the next batch, so the
                 ' row before it ends this one. For example, 51 rows with maxRecords = 50 ends at
-                ' row 50. If no customer follows fromItem, or maxRecords is 0, the row index
-                ' becomes -1 and the call returns "!".
-                If tblCust.Rows.Count > maxRecords Then
+                ' row 50.
+                If tblCust.Rows.Count > maxRecords And tblCust.Rows.Count > 1 Then
                     actualTo = tblCust.Rows(tblCust.Rows.Count - 2)("CustCode")
                     moreCustsAvail = False
-                Else
+                ElseIf tblCust.Rows.Count > 0 Then
                     actualTo = tblCust.Rows(tblCust.Rows.Count - 1)("CustCode")
+                    moreCustsAvail = (tblCust.Rows.Count <= maxRecords)
+                Else
+                    actualTo = fromItem
                     moreCustsAvail = True
                 End If
             Else
@@ -348,7 +350,7 @@ Partial Public Class GenerateStatistics
             strUpdate = strUpdate & ",p1=0,p2=0,p3=0,p4=0,p5=0,p6=0,p7=0,p8=0,p9=0,p10=0,p11=0,p12=0"
             strUpdate = strUpdate & ",p13=0,p14=0,p15=0,p16=0,p17=0,p18=0,p19=0,p20=0,p21=0,p22=0,p23=0,p24=0"
             ' s1–s24 and p1–p24 are cleared for the whole range before the months are refilled.
-            strUpdate = strUpdate & " where  CustStat.CustCode >='" & actualFrom.Replace("'", "''") & "' and CustStat.CustCode <='" & actualTo.Replace("'", "''") & "'"
+            strUpdate = strUpdate & " where  CustStat.CustCode >'" & actualFrom.Replace("'", "''") & "' and CustStat.CustCode <='" & actualTo.Replace("'", "''") & "'"
             If sqldb.UpdateData(strUpdate) = False Then
                 Throw New Exception(sqldb.ErrorMessage)
             End If
@@ -405,6 +407,7 @@ Partial Public Class GenerateStatistics
             Return actualTo
         Catch ex As Exception
             PBS.LogError("DataAccess : " & Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
+            CloseQuietly(db, rs)
             Return ("!" & ex.Message)
         End Try
     End Function

@@ -48,12 +48,14 @@ Partial Public Class GenerateStatistics
             ' the batch stops at the row before it, and that code is returned so the caller can
             ' resume from it. With maxRecords = 100 and 101 rows, the batch ends at the 100th
             ' code. With 40 rows it ends at the 40th, and "" is returned to mark the last batch.
-            ' An empty result gives row index -1, which throws and comes back as a "!" message.
-            If dr.Rows.Count > maxRecords Then
+            If dr.Rows.Count > maxRecords And dr.Rows.Count > 1 Then
                 strToItem = dr.Rows(dr.Rows.Count - 2)("CustCode")
                 ExitedEarly = False
-            Else
+            ElseIf dr.Rows.Count > 0 Then
                 strToItem = dr.Rows(dr.Rows.Count - 1)("CustCode")
+                ExitedEarly = (dr.Rows.Count <= maxRecords)
+            Else
+                strToItem = fromItem
                 ExitedEarly = True
             End If
             SelectStopwatch.Stop()
@@ -98,13 +100,13 @@ Partial Public Class GenerateStatistics
             strUpdate = " (SELECT  billto,"
             ' Each bucket compares the due date's month index with mths. Current is the same
             ' month, thirtydays one month earlier and sixtydays two. Ninetydays is three or more
-            ' months earlier and 120Days five or more. Total is everything up to this month and
+            ' months earlier and 120Days four or more. Total is everything up to this month and
             ' future is anything later.
             strUpdate = strUpdate & " sum( iif(month(duedate)+year(duedate)*12= " & mths & ",unpaid,0)) AS [current] "
             strUpdate = strUpdate & ", sum( iif(month(duedate)+year(duedate)*12= " & mths - 1 & ",unpaid,0)) AS thirtydays "
             strUpdate = strUpdate & ", sum( iif(month(duedate)+year(duedate)*12= " & mths - 2 & ",unpaid,0)) AS sixtydays "
             strUpdate = strUpdate & ", sum( iif(month(duedate)+year(duedate)*12<= " & mths - 3 & ",unpaid,0)) AS ninetydays"
-            strUpdate = strUpdate & ", sum( iif(month(duedate)+year(duedate)*12<= " & mths - 5 & ",unpaid,0)) AS [120Days] "
+            strUpdate = strUpdate & ", sum( iif(month(duedate)+year(duedate)*12<= " & mths - 4 & ",unpaid,0)) AS [120Days] "
             strUpdate = strUpdate & ", sum( iif(month(duedate)+year(duedate)*12<= " & mths & ",unpaid,0)) AS total "
             strUpdate = strUpdate & ", sum( iif(month(duedate)+year(duedate)*12> " & mths & ",unpaid,0)) AS future "
             strUpdate = strUpdate & " from pbstrans where id like 'IE*' and Suspended = false and (unpaid<>0 and unpaid is NOT NULL)"
@@ -178,11 +180,14 @@ Partial Public Class GenerateStatistics
             fromstr = fromItem
             ' The extra row only shows that more codes exist. The batch ends at the row before it,
             ' and "" is returned when no extra row came back.
-            If dr.Rows.Count > maxRecords Then
+            If dr.Rows.Count > maxRecords And dr.Rows.Count > 1 Then
                 strToItem = dr.Rows(dr.Rows.Count - 2)("CustCode")
                 ExitedEarly = False
-            Else
+            ElseIf dr.Rows.Count > 0 Then
                 strToItem = dr.Rows(dr.Rows.Count - 1)("CustCode")
+                ExitedEarly = (dr.Rows.Count <= maxRecords)
+            Else
+                strToItem = fromItem
                 ExitedEarly = True
             End If
             SelectStopwatch.Stop()
@@ -314,11 +319,14 @@ Partial Public Class GenerateStatistics
             fromstr = fromItem
             ' The extra row marks that more suppliers remain. Otherwise the last supplier fetched
             ' ends the run and "" is returned.
-            If dr.Rows.Count > maxRecords Then
+            If dr.Rows.Count > maxRecords And dr.Rows.Count > 1 Then
                 strToItem = dr.Rows(dr.Rows.Count - 2)("SuppCode")
                 ExitedEarly = False
-            Else
+            ElseIf dr.Rows.Count > 0 Then
                 strToItem = dr.Rows(dr.Rows.Count - 1)("SuppCode")
+                ExitedEarly = (dr.Rows.Count <= maxRecords)
+            Else
+                strToItem = fromItem
                 ExitedEarly = True
             End If
             SelectStopwatch.Stop()
@@ -357,7 +365,7 @@ Partial Public Class GenerateStatistics
             strUpdate = strUpdate & ", sum( iif(month(duedate)+year(duedate)*12= " & mths - 1 & ",unpaid,0)) AS thirtydays "
             strUpdate = strUpdate & ", sum( iif(month(duedate)+year(duedate)*12= " & mths - 2 & ",unpaid,0)) AS sixtydays "
             strUpdate = strUpdate & ", sum( iif(month(duedate)+year(duedate)*12<= " & mths - 3 & ",unpaid,0)) AS ninetydays"
-            strUpdate = strUpdate & ", sum( iif(month(duedate)+year(duedate)*12<= " & mths - 5 & ",unpaid,0)) AS [120Days] "
+            strUpdate = strUpdate & ", sum( iif(month(duedate)+year(duedate)*12<= " & mths - 4 & ",unpaid,0)) AS [120Days] "
             strUpdate = strUpdate & ", sum( iif(month(duedate)+year(duedate)*12<= " & mths & ",unpaid,0)) AS total "
             strUpdate = strUpdate & ", sum( iif(month(duedate)+year(duedate)*12> " & mths & ",unpaid,0)) AS future "
             ' Unlike the customer query, rows marked dontpost are also left out.

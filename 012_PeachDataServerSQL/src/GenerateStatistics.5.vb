@@ -57,13 +57,15 @@ Partial Public Class GenerateStatistics
 
             strfrom = fromItem
             ' When the extra row came back, the batch ends on the row before it. Otherwise this is
-            ' the final batch. An empty result or a maxRecords of 0 reads row -1, which lands in
-            ' the Catch and returns a "!" message.
-            If tbl.Rows.Count > maxRecords Then
+            ' the final batch.
+            If tbl.Rows.Count > maxRecords And tbl.Rows.Count > 1 Then
                 strto = tbl.Rows(tbl.Rows.Count - 2).Item("SuppCode")
                 lastrow = False
-            Else
+            ElseIf tbl.Rows.Count > 0 Then
                 strto = tbl.Rows(tbl.Rows.Count - 1).Item("SuppCode")
+                lastrow = (tbl.Rows.Count <= maxRecords)
+            Else
+                strto = fromItem
                 lastrow = True
             End If
 
@@ -74,6 +76,7 @@ Partial Public Class GenerateStatistics
             strUpdate &= ",fobvalmtd=0,fobvalytd=0,fobvally=0"
             strUpdate &= ",paidmtd=0,paidytd=0,paidly=0"
             strUpdate &= " where SuppCode >='" & Replace(strfrom, "'", "''") & "' and SuppCode <='" & Replace(strto, "'", "''") & "'"
+            If Not (sqldb.UpdateData(strUpdate)) Then Throw New Exception(sqldb.ErrorMessage)
 
             Dim yearendmth As Integer = 6
             ' A YearEndMth of zero, null or non-numeric text gives Val 0, which leaves the default
@@ -138,7 +141,7 @@ Partial Public Class GenerateStatistics
             strUpdate &= ", Supplier.[paidytd]=isnull(dvdt_suppgrph.[paidytd],0)"
             strUpdate &= ", Supplier.[paidly]=isnull(dvdt_suppgrph.[paidly],0)"
             ' Suppliers with no SuppGrph rows in the 24-month window are not touched by this
-            ' statement and keep their stored totals.
+            ' statement and keep the zeros set above.
             strUpdate &= "  from supplier INNER JOIN " & strDT & " ON supplier.suppcode=dvdt_suppgrph.suppcode"
 
 

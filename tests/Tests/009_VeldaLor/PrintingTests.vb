@@ -60,6 +60,16 @@ Namespace VeldaLorTests
             Assert.Contains("Closing Balance |  |  |  | 150.00", pdf)
         End Sub
 
+        ' No printer named: the statement goes to the default printer.
+        <Fact>
+        Public Sub StatementPrintsOnTheDefaultPrinter()
+            Dim answer As Timer = AnswerBoxes()
+            Dim r As String = app.processFunction("statement", "~c_stmt.rdl~C1~**Print Statement**~" & store & "~False~True~False~False~~~~~Jo Smith~~~~~~~0~False~~~False~")
+            answer.Stop()
+            Assert.Equal("Success", r)
+            Assert.Contains("Jo Smith", PrintedText("default"))
+        End Sub
+
         <Fact>
         Public Sub LabelsPrintProductRows()
             SignIn()
@@ -256,6 +266,20 @@ Namespace VeldaLorTests
             Assert.Equal("", app.processFunction("printxlsreport", "false~x|Stock~select part, descr from product~" & store & "~2~~~false~false~~false~false~false~false~false~Stock~~"))
             answer.Stop()
             Assert.Contains("P2|Brake pad", Cells(GlobalSettings.exportFolder & "\Stock.xlsx"))
+        End Sub
+
+        ' A file of the report's name in the working folder is not the export's, and stays.
+        <Fact>
+        Public Sub PrintXlsReportLeavesTheWorkingFolderAlone()
+            File.WriteAllText("Stock.xls", "kept")
+            Dim answer As Timer = AnswerBoxes()
+            Try
+                Assert.Equal("", app.processFunction("printxlsreport", "false~x|Stock~select part, descr from product~" & store & "~2~~~false~false~~false~false~false~false~false~Stock~~"))
+                Assert.True(File.Exists("Stock.xls"))
+            Finally
+                answer.Stop()
+                File.Delete("Stock.xls")
+            End Try
         End Sub
 
         <Fact>

@@ -97,6 +97,16 @@ Public Class QuasaNoJobTests
     End Sub
 
     <Fact>
+    Public Sub CustomersOwnRuleIsKeptWhenAnotherCodesRuleFollows()
+        Dim st As New QuasaNoStore()
+        st.Sql("insert into RefPart (Part, [Group], PriceA, PriceB, Cost) values ('R100', 'G1', 20, 30, 10)", "pbsref.mdb")
+        st.Sql("update Customer set PriceAs='C2' where CustCode='C1'")
+        st.Sql("insert into CustPrce (CustCode, [Group], Disc) values ('C1', 'G1', 'B10')")
+        st.Sql("insert into CustPrce (CustCode, [Group], SubGroup, Disc) values ('C2', 'G1', 'S1', 'B20')")
+        Assert.EndsWith("~_10~_27~_0", st.F("getcustomerrefpricingdx", "1~_RefUID~|1~_1", st.Dir, "C1"))
+    End Sub
+
+    <Fact>
     Public Sub ReferencePartBecomesAProduct()
         Dim st As New QuasaNoStore()
         st.Sql("insert into RefPart (Part, [Desc]) values ('R100', 'Ref part')", "pbsref.mdb")
@@ -149,6 +159,22 @@ Public Class QuasaNoJobTests
     End Sub
 
     <Fact>
+    Public Sub PartIsNotMergedIntoItself()
+        Dim st As New QuasaNoStore()
+        Assert.StartsWith("!", st.F("changepartnumber", "P1", "P1", "1", st.Dir))
+        Assert.Equal("1", st.Value("select count(*) from Product where Part='P1'"))
+    End Sub
+
+    <Fact>
+    Public Sub MergedPartLeavesNoStatisticsBehind()
+        Dim st As New QuasaNoStore()
+        st.Sql("insert into ProdStat (Part) values ('P1')")
+        st.Sql("insert into ProdStat (Part) values ('P2')")
+        Assert.Equal("Success", st.F("changepartnumber", "P1", "P2", "1", st.Dir))
+        Assert.Equal("0", st.Value("select count(*) from ProdStat where Part='P1'"))
+    End Sub
+
+    <Fact>
     Public Sub SupplierOrderFillsUpToMaximum()
         Dim st As New QuasaNoStore()
         st.Sql("update Product set PrefSupp='SUP1', MinLvlQty=4, MaxLvlQty=10, InStkQty=1 where Part='P1'")
@@ -172,6 +198,92 @@ Public Class QuasaNoJobTests
         st.Sql("update Info set PbsDate=#10/Apr/2026#")
         Assert.Equal("", st.F("generatecustomerbalances", st.Dir, "false", "", "", "100"))
         Assert.Equal("1~_Current~_ThirtyDays~|1~_0~_44", st.F("getdx", "select [Current], ThirtyDays from Customer where CustCode='C1'", st.Dir, "p"))
+    End Sub
+
+    <Fact>
+    Public Sub SupplierBalancesRunInBatchesOfTheDefaultSize()
+        Dim st As New QuasaNoStore()
+        Assert.Equal("SUP1", st.F("generatesupplierbalances", st.Dir, "false", "", "", "0"))
+        Assert.Equal("", st.F("generatesupplierbalances", st.Dir, "false", "SUP1", "", "0"))
+    End Sub
+
+    <Fact>
+    Public Sub ProductStatisticsEndAfterTheLastPart()
+        Dim st As New QuasaNoStore()
+        Assert.Equal("", st.F("generateproductstatistics", st.Dir, "false", "P3", "", "1"))
+    End Sub
+
+    <Fact>
+    Public Sub RebuiltGraphsGiveTheFirstPartItsSales()
+        Dim st As New QuasaNoStore()
+        st.Sql("insert into Stktrans (ID, Part, TrnType, Supp, PreTaxPrice, DueDate, Suspended) values ('IE1', 'P1', 'IE', 3, 20, #05/Mar/2026#, false)", "o")
+        Assert.Equal("", st.F("generateproductstatistics", st.Dir, "false", "", "", "100", "", "false", "true"))
+        Assert.Equal("3", st.Value("select SalQtyMTD from Product where Part='P1'"))
+    End Sub
+
+    <Fact>
+    Public Sub SalesHistoryBucketsEndAfterTheLastPart()
+        Dim st As New QuasaNoStore()
+        Assert.Equal("", st.F("generateprodstat24", st.Dir, "false", "P3", "", "0"))
+    End Sub
+
+    <Fact>
+    Public Sub OrderFiguresEndAfterTheLastPart()
+        Dim st As New QuasaNoStore()
+        Assert.Equal("", st.F("generateproductorders", st.Dir, "false", "P3", "", "0"))
+    End Sub
+
+    <Fact>
+    Public Sub SupplierStatisticsRebuildTheGraphsWithTheDefaultBatchSize()
+        Dim st As New QuasaNoStore()
+        st.Sql("insert into Pbstrans (ID, SuppCode, TrnType, DueDate, SubTotal) values ('GI1', 'SUP1', 'GI', #05/Mar/2026#, 50)", "o")
+        Assert.Equal("", st.F("generatesupplierstatistics", st.Dir, "false", "", "", "0", "", "true"))
+        Assert.Equal("50", st.Value("select PurValMtd from Supplier where SuppCode='SUP1'"))
+    End Sub
+
+    <Fact>
+    Public Sub AreaStatisticsEndAfterTheLastPart()
+        Dim st As New QuasaNoStore()
+        Assert.Equal("", st.F("generateproductareastatistics", st.Dir, "false", "P3", "", "0"))
+    End Sub
+
+    <Fact>
+    Public Sub AreaOrdersEndOnTheLastPartWithNoBatchSize()
+        Dim st As New QuasaNoStore()
+        Assert.Equal("", st.F("generateproductareaorders", st.Dir, "false", "P2", "", "0"))
+    End Sub
+
+    <Fact>
+    Public Sub SupplierOrderWithoutDueDateCountsAsOnOrder()
+        Dim st As New QuasaNoStore()
+        st.Sql("insert into ProdCsgn (Part, Area) values ('P1', 'MAIN')")
+        st.Sql("insert into Stktrans (ID, Part, FromArea, TrnType, Ord) values ('SO1', 'P1', 'MAIN', 'SO', 5)", "o")
+        Assert.Equal("", st.F("generateproductareaorders", st.Dir, "false", "", "", "10"))
+        Assert.Equal("5", st.Value("select SuppOrdQty from ProdCsgn where Part='P1'"))
+    End Sub
+
+    <Fact>
+    Public Sub CustomerStatisticsWithGraphsRunWithNoBatchSize()
+        Dim st As New QuasaNoStore()
+        Assert.Equal("", st.F("generatecustomerstatistics", st.Dir, "false", "", "", "0", "", "false", "true"))
+    End Sub
+
+    <Fact>
+    Public Sub MonthSummaryCountsAStocktakeWithoutPostings()
+        Dim st As New QuasaNoStore()
+        st.Sql("insert into Stktrans (ID, Part, TrnType, DueDate, Supp, Price) values ('ST1', 'P1', 'ST', #02/Mar/2026#, 2, 5)", "o")
+        Assert.Equal("Success", st.F("generateeomsummary", st.Dir))
+        Assert.Equal("10", st.Value("select stocktakemtd from Summary"))
+    End Sub
+
+    <Fact>
+    Public Sub BinLocationTakesTheStockItLacks()
+        Dim st As New QuasaNoStore()
+        st.Sql("insert into userlist (username, field, [value]) values ('v12Global', 'option_AllocateBinLocations', 'true')")
+        st.Sql("update Product set Location='B1', InStkQty=8 where Part='P1'")
+        st.Sql("insert into ProdLcn (Part, Area, CsgnArea, Location, InStkQty) values ('P1', '', '', 'B1', 3)")
+        Assert.Equal("", st.F("generateproductstatistics", st.Dir, "false", "", "", "10"))
+        Assert.Equal("8", st.Value("select InStkQty from ProdLcn where Part='P1'"))
     End Sub
 
     <Fact>
@@ -223,6 +335,46 @@ Public Class QuasaNoJobTests
             sink.Kill()
             IO.Directory.Delete(IO.Path.GetDirectoryName(rdl), True)
         End Try
+    End Sub
+
+    <Fact>
+    Public Sub RebalanceClearsForwardStockWithNoLaterTransactions()
+        Dim st As New QuasaNoStore()
+        st.Sql("update Product set FwdIEQty=5, FwdIEVal=50 where Part='P1'")
+        Assert.Equal("Success", st.F("rebalanceproducts", "10/03/2026", st.Dir))
+        Assert.Equal("0", st.Value("select FwdIEQty from Product where Part='P1'"))
+    End Sub
+
+    <Fact>
+    Public Sub ReconciliationCountsAStocktakeOnItsOwn()
+        Dim st As New QuasaNoStore()
+        st.Sql("insert into Stktrans (ID, Part, TrnType, Supp, Nett, DueDate) values ('ST1', 'P1', 'ST', 4, 40, #05/Mar/2026#)", "o")
+        Assert.Equal("Success", st.F("calcproductreconciliation", "10/03/2026", st.Dir))
+        Assert.Equal("4", st.Value("select STQty from Product where Part='P1'"))
+    End Sub
+
+    <Fact>
+    Public Sub BackOrderRowWithNoStockLineMakesNoCustomerOrder()
+        Dim st As New QuasaNoStore()
+        Assert.Equal("", st.F("generatecofrombo", "CustCode~_PackSlip~_OrderNo~_Parts~|C1~_~_~_99", st.Dir, "", "", "", "false"))
+        Assert.Equal("0", st.Value("select count(*) from Pbstrans", "o"))
+    End Sub
+
+    <Fact>
+    Public Sub ProductSearchDefaultsToTenRowsWithPricesInCents()
+        Dim st As New QuasaNoStore()
+        st.Sql("update Product set Price1=20.5 where Part='P1'")
+        Dim rows() As String = st.F("getproductsearchdx", "Part like 'P*'", "", "", st.Dir, "0").Split({"~|"}, StringSplitOptions.None)
+        Assert.Equal(4, rows.Length)
+        Assert.Equal("20.50", rows(1).Split({"~_"}, StringSplitOptions.None)(11))
+    End Sub
+
+    <Fact>
+    Public Sub PriceSearchWithCustomerPartsOnTakesAFilterWithoutQuotes()
+        Dim st As New QuasaNoStore()
+        st.Sql("update PBSInfo set CustomerPart=true")
+        Dim rows() As String = st.F("getproductpricealtdx", "Price1 > 10", "Price1 > 10", "", st.Dir, "10", "C1", "false", "1").Split({"~|"}, StringSplitOptions.None)
+        Assert.Equal(4, rows.Length)
     End Sub
 
 End Class

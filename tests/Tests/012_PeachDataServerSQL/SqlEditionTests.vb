@@ -109,4 +109,27 @@ Public Class SqlEditionTests
         Assert.Equal("INV42", st.S("getnextnumberseriesdx", "IE", "", st.Dir))
     End Sub
 
+    <Fact>
+    Public Sub RebalanceClearsForwardStockWithNoLaterTransactions()
+        Dim st As New SqlEditionStore()
+        st.Sql("update Product set FwdIEQty=5, FwdIEVal=50 where Part='P1'")
+        Assert.Equal("Success", st.S("rebalanceproducts", "10/03/2026", st.Dir))
+        Assert.Equal("0", st.Value("select FwdIEQty from Product where Part='P1'"))
+    End Sub
+
+    <Fact>
+    Public Sub ReconciliationCountsAStocktakeOnItsOwn()
+        Dim st As New SqlEditionStore()
+        st.Sql("insert into Stktrans (ID, Part, TrnType, Supp, Nett, DueDate) values ('ST1', 'P1', 'ST', 4, 40, #05/Mar/2026#)", "o")
+        Assert.Equal("Success", st.S("calcproductreconciliation", "10/03/2026", st.Dir))
+        Assert.Equal("4", st.Value("select STQty from Product where Part='P1'"))
+    End Sub
+
+    <Fact>
+    Public Sub PartIsNotMergedIntoItself()
+        Dim st As New SqlEditionStore()
+        Assert.StartsWith("!", st.S("changepartnumber", "P1", "P1", "1", st.Dir))
+        Assert.Equal("1", st.Value("select count(*) from Product where Part='P1'"))
+    End Sub
+
 End Class
