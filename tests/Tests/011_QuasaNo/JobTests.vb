@@ -361,6 +361,14 @@ Public Class QuasaNoJobTests
     End Sub
 
     <Fact>
+    Public Sub FuturePricesApplyOnTheirStartDay()
+        Dim st As New QuasaNoStore()
+        st.Sql("update Product set FutStartDT=#05/Mar/2026#, Future1=25 where Part='P1'")
+        st.F("applyfutureprices", st.Dir, "500", "", "", "", "", "05/03/2026", "true", "false", "false", "false", "false", "false", "false")
+        Assert.Equal("25", st.Value("select Price1 from Product where Part='P1'"))
+    End Sub
+
+    <Fact>
     Public Sub ProductSearchDefaultsToTenRowsWithPricesInCents()
         Dim st As New QuasaNoStore()
         st.Sql("update Product set Price1=20.5 where Part='P1'")
