@@ -184,17 +184,7 @@ Partial Public Class GLMYOB
             If Mid(updFinalStr, 1, 1) = "!" Then
                 Throw New Exception(updFinalStr)
             End If
-            ' The first save went out with UID 0. The row is read back so later saves carry its
-            ' UID instead of 0.
-            If optionsUID = 0 Then
-                Dim strSQL As String = "Select uid,username,field,value from userlist where username ='" & username & "' "
-                strSQL += "and field ='" & field & "' "
-                Dim ds As New DataSet
-                ds = NetObj.GetPBSDataDS(strSQL, DBLcn, "pbs.mdb", 0, True, ServerIP, "", False, "")
-                If ds.Tables(0).Rows.Count > 0 Then
-                    optionsUID = Val(ds.Tables(0).Rows(0).Item("UID") & "")
-                End If
-            End If
+            If optionsUID = 0 Then optionsUID = userlistUID(username, field, DBLcn, ServerIP)
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Critical)
 
@@ -292,17 +282,7 @@ Partial Public Class GLMYOB
             If Mid(updFinalStr, 1, 1) = "!" Then
                 Throw New Exception(updFinalStr)
             End If
-            ' The first save went out with UID 0. The row is read back so later saves carry its
-            ' UID instead of 0.
-            If crossoverUID = 0 Then
-                Dim strSQL As String = "Select uid,username,field,value from userlist where username ='" & username & "' "
-                strSQL += "and field ='" & field & "' "
-                Dim ds As New DataSet
-                ds = NetObj.GetPBSDataDS(strSQL, DBLcn, "pbs.mdb", 0, True, ServerIP, "", False, "")
-                If ds.Tables(0).Rows.Count > 0 Then
-                    crossoverUID = Val(ds.Tables(0).Rows(0).Item("UID") & "")
-                End If
-            End If
+            If crossoverUID = 0 Then crossoverUID = userlistUID(username, field, DBLcn, ServerIP)
             MsgBox("GL Definitions saved...", vbInformation)
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Critical)

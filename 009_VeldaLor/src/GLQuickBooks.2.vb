@@ -218,11 +218,7 @@ Partial Public Class GLQuickBooks
             If Mid(updValue, 1, 1) = "!" Then
                 Throw New Exception(updValue)
             End If
-            ' A first save goes out with UID 0; the new row's UID is read back for later saves.
-            If optionsUID = 0 Then
-                Dim ds As DataSet = GetPBSDataDS("Select uid from userlist where username ='" & username & "' and field ='" & field & "' ", DBLcn, "pbs.mdb", 0, True, ServerIP, "", False, "")
-                If ds.Tables(0).Rows.Count > 0 Then optionsUID = Val(ds.Tables(0).Rows(0).Item("UID") & "")
-            End If
+            If optionsUID = 0 Then optionsUID = userlistUID(username, field, DBLcn, ServerIP)
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Critical)
         End Try
@@ -339,19 +335,7 @@ Partial Public Class GLQuickBooks
                 Throw New Exception(updValue)
             End If
 
-            ' After a first save with UID 0, the row is read back so later saves carry its UID.
-            If crossoverUID = 0 Then
-                Dim ssql As String
-                ssql = "Select uid,username,field,value from userlist where username ='" & username & "' "
-                ssql = ssql & "and field ='" & field & "' "
-
-                Dim ds As New DataSet
-                ds = GetPBSDataDS(ssql, DBLcn, "pbs.mdb", 0, True, ServerIP, "", False, "")
-
-                If ds.Tables(0).Rows.Count > 0 Then
-                    crossoverUID = Val(ds.Tables(0).Rows(0).Item("UID") & "")
-                End If
-            End If
+            If crossoverUID = 0 Then crossoverUID = userlistUID(username, field, DBLcn, ServerIP)
 
             MsgBox("GL Definitions saved...", MsgBoxStyle.Information)
 

@@ -165,11 +165,7 @@ Partial Public Class GLXero
             If Mid(result, 1, 1) = "!" Then
                 Throw New Exception(result)
             End If
-            ' A first save goes out with UID 0; the new row's UID is read back for later saves.
-            If optionsUID = 0 Then
-                Dim ds As DataSet = NetObj.GetPBSDataDS("Select uid from userlist where username ='" & whr & "' and field ='" & fld & "' ", DBLcn, "pbs.mdb", 0, True, ServerIP, "", False, "")
-                If ds.Tables(0).Rows.Count > 0 Then optionsUID = Val(ds.Tables(0).Rows(0)("UID") & "")
-            End If
+            If optionsUID = 0 Then optionsUID = userlistUID(whr, fld, DBLcn, ServerIP)
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Critical)
         End Try
@@ -256,17 +252,7 @@ Partial Public Class GLXero
             If Mid(result, 1, 1) = "!" Then
                 Throw New Exception(result)
             End If
-            ' After the first save, the new row's UID is read back, so later saves send that UID
-            ' instead of 0.
-            If crossoverUID = 0 Then
-                Dim cmd2 As String = "Select uid,username,field,value from userlist where username ='" & whr & "' "
-                cmd2 &= "and field ='" & fld & "' "
-                Dim ds As New DataSet
-                ds = NetObj.GetPBSDataDS(cmd2, DBLcn, "pbs.mdb", 0, True, ServerIP, "", False, "")
-                If ds.Tables(0).Rows.Count > 0 Then
-                    crossoverUID = Val(ds.Tables(0).Rows(0)("UID") & "")
-                End If
-            End If
+            If crossoverUID = 0 Then crossoverUID = userlistUID(whr, fld, DBLcn, ServerIP)
             MsgBox("GL Definitions saved...", MsgBoxStyle.Information)
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Critical)

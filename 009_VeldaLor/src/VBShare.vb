@@ -20,6 +20,16 @@ Module VBShare
     End Function
 
     ''' <summary>
+    ''' The UID of a user's setting row in userlist, or 0 when there is none. A first save goes
+    ''' out with UID 0, so the new row's UID is read back for later saves.
+    ''' </summary>
+    Friend Function userlistUID(ByVal username As String, ByVal field As String, ByVal DBLcn As String, ByVal ServerIP As String) As Integer
+        Dim ds As DataSet = GetPBSDataDS("Select uid from userlist where username ='" & username & "' and field ='" & field & "' ", DBLcn, "pbs.mdb", 0, True, ServerIP, "", False, "")
+        If ds.Tables(0).Rows.Count > 0 Then Return Val(ds.Tables(0).Rows(0).Item("UID") & "")
+        Return 0
+    End Function
+
+    ''' <summary>
     ''' Returns "Success", or a message starting with "!" when the archive is missing or any step
     ''' throws. Files already written stay on disk after a failure.
     ''' </summary>
