@@ -227,33 +227,29 @@ Partial Public Class DorvaVex
                         End If
                     End If
                     Catch Ex As Exception
-                        If AutoStart Then
-                            WriteAction("UpdateProducts: " & Ex.Message, True)
-                            Valid = False
-                        Else
-                            If MsgBox(Ex.Message & ". Continue ?", vbYesNo, "Error...") = vbNo Then
-                                Valid = False
-                            End If
-                        End If
-                        Application.DoEvents()
+                        CoreLineError(Ex)
                     End Try
                     RefSet.MoveNext()
                 Loop
             Catch Ex As Exception
-                ' Unattended runs log and stop. Interactive runs ask, but the loop has already
-                ' been left either way.
-                If AutoStart Then
-                    WriteAction("UpdateProducts: " & Ex.Message, True)
-                    Valid = False
-                Else
-                    If MsgBox(Ex.Message & ". Continue ?", vbYesNo, "Error...") = vbNo Then
-                        Valid = False
-                    End If
-                End If
-                Application.DoEvents()
+                ' The loop has already been left here, whatever the answer.
+                CoreLineError(Ex)
             End Try
             RefSet.Close()
         End If
+    End Sub
+
+    ' Unattended runs log the error and stop. Interactive runs ask whether to go on.
+    Private Sub CoreLineError(ByVal Ex As Exception)
+        If AutoStart Then
+            WriteAction("UpdateProducts: " & Ex.Message, True)
+            Valid = False
+        Else
+            If MsgBox(Ex.Message & ". Continue ?", vbYesNo, "Error...") = vbNo Then
+                Valid = False
+            End If
+        End If
+        Application.DoEvents()
     End Sub
 
     Public Function lastRefFileDate() As String
