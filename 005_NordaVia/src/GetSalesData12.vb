@@ -284,15 +284,7 @@ Public Class GetSalesData12
             WriteLog(ex.Message, True)
             Application.DoEvents()
         Finally
-            ' Closing a database also closes the recordsets opened from it.
-            If Pbsdb IsNot Nothing Then
-                Pbsdb.Close()
-                Pbsdb = Nothing
-            End If
-            If Pbodb IsNot Nothing Then
-                Pbodb.Close()
-                Pbodb = Nothing
-            End If
+            CloseDatabases()
         End Try
     End Sub
 
@@ -435,15 +427,7 @@ Public Class GetSalesData12
             WriteLog(ex.Message, True)
             Application.DoEvents()
         Finally
-            ' Closing a database also closes the recordsets opened from it.
-            If Pbsdb IsNot Nothing Then
-                Pbsdb.Close()
-                Pbsdb = Nothing
-            End If
-            If Pbodb IsNot Nothing Then
-                Pbodb.Close()
-                Pbodb = Nothing
-            End If
+            CloseDatabases()
         End Try
 
     End Sub
@@ -549,6 +533,18 @@ Label:
         While sec = CInt(Now.TimeOfDay.TotalSeconds)
 
         End While
+    End Sub
+
+    ' Closing a database also closes the recordsets opened from it.
+    Private Sub CloseDatabases()
+        If Pbsdb IsNot Nothing Then
+            Pbsdb.Close()
+            Pbsdb = Nothing
+        End If
+        If Pbodb IsNot Nothing Then
+            Pbodb.Close()
+            Pbodb = Nothing
+        End If
     End Sub
 
 End Class
