@@ -104,7 +104,6 @@ Partial Public Class Pbs2WebNew
                         If Mid(CustCode, 1, 1) = "!" Then
                             MsgBox(CustCode)
                             PbstransDT.TableName = CustCode
-                            streamReader.Close()
                             Return
                         End If
 

@@ -119,7 +119,6 @@ Partial Public Class Pbs2WebNew
                         If Mid(CustCode, 1, 1) = "!" Then
                             MsgBox("Error checking CustCode: " + CustCode)
                             PbstransDT.TableName = CustCode
-                            YourStreamReader.Close()
                             Return
                         Else
                             If NetObj.fnTrue(custRange) Then ' cust code tax Exempt
