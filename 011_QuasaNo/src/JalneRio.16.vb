@@ -585,6 +585,7 @@ Partial Public Class JalneRio
                                 Columns(17) = "" 'Not Applicable to Products
                                 Columns(18) = Val(myData.Fields("UID").Value & "")
                                 Columns(19) = createAreaQty(WHArea, myData, PricingRS)
+                                Columns(20) = ""
                                 Columns(21) = myData.Fields("BarCode").Value & ""
                                 Columns(22) = myData.Fields("Brand").Value & ""
                                 Columns(23) = ""
@@ -653,7 +654,8 @@ Partial Public Class JalneRio
                             HiddenPartSQLstring = baseSearchString & " and product.hidden=true"  'In case dataset has to be checked for hidden items
                             myData = db1.OpenRecordset(HiddenPartSQLstring)
                             If myData.RecordCount > 0 Then
-                                HiddenPartCount = HiddenPartCount + myData.Fields(0).Value
+                                myData.MoveLast()
+                                HiddenPartCount = HiddenPartCount + myData.RecordCount
                             Else
                                 HiddenPartCount = HiddenPartCount + 0
                             End If
@@ -672,7 +674,7 @@ Partial Public Class JalneRio
                             ReDim dataRows(BrnchCount + 1)
                             'Add Product count and column header row
                             Columns = columnHeaders.Replace("~_", coldelimit).Split(coldelimit)
-                            Columns(0) = AltPartCount
+                            Columns(0) = BrnchCount
                             dataRows(0) = String.Join("~_", Columns)
                             dataRows(1) = columnDataTypes
                             BrnchNo = 0
@@ -721,6 +723,7 @@ Partial Public Class JalneRio
                                 Columns(17) = "" 'Not Applicable to Products
                                 Columns(18) = Val(myData.Fields("UID").Value & "")
                                 Columns(19) = createAreaQty(WHArea, myData, PricingRS)
+                                Columns(20) = ""
                                 Columns(21) = myData.Fields("BarCode").Value & ""
                                 Columns(22) = myData.Fields("Brand").Value & ""
                                 Columns(23) = Srch
@@ -835,6 +838,7 @@ Partial Public Class JalneRio
                                 Columns(17) = ""
                                 Columns(18) = Val(myData.Fields("UID").Value & "")
                                 Columns(19) = ""
+                                Columns(20) = ""
                                 Columns(21) = myData.Fields("BarCode").Value & ""
                                 Columns(22) = myData.Fields("Brand").Value & ""
                                 Columns(23) = ""
@@ -868,7 +872,6 @@ Partial Public Class JalneRio
 
                     baseSearchString = "Select count(*) from CustPrce inner Join Product on Product.Part = CustPrce.Part where CustCode ='" & custCodeSql & "' and CustPrce.CustPart Like '" & srchSql & "*'"
                     baseSearchString = baseSearchString & " and CustPrce.Part <> CustPrce.CustPart "
-                    PP_rs = db1.OpenRecordset(baseSearchString)
 
                     If Trim(sqlWhere) > "" Then
                         baseSearchString = baseSearchString & " and " & sqlWhere
@@ -887,6 +890,7 @@ Partial Public Class JalneRio
                         baseSearchString = baseSearchString & " and product.hidden=false"
                     End If
 
+                    PP_rs = db1.OpenRecordset(baseSearchString)
                     If PP_rs.RecordCount > 0 Then
                         custCodeCount = PP_rs.Fields(0).Value
                     Else
@@ -911,6 +915,7 @@ Partial Public Class JalneRio
                             baseSearchString = baseSearchString & " and " & sqlWhere
                         End If
 
+                        If SuppressHidden Then baseSearchString = baseSearchString & " and product.hidden=false"
                         If custCodeCount > 1 Then baseSearchString = baseSearchString & " Order By CustPart "
 
                         myData = db1.OpenRecordset(baseSearchString)
@@ -970,6 +975,7 @@ Partial Public Class JalneRio
                                 Columns(17) = Trim(myData.Fields("CustPart").Value & "")
                                 Columns(18) = Val(myData.Fields("UID").Value & "")
                                 Columns(19) = createAreaQty(WHArea, myData, PricingRS)
+                                Columns(20) = ""
                                 Columns(21) = myData.Fields("Barcode").Value & ""
                                 Columns(22) = myData.Fields("Brand").Value & ""
                                 Columns(23) = ""
@@ -1015,6 +1021,7 @@ Partial Public Class JalneRio
 
             Catch ex As Exception
                 PBS.LogError(Me.GetType().Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message & " " & Srch)
+                closeDB(db1)
 
                 retStr = "!" & ex.Message
             End Try
