@@ -33,10 +33,10 @@ Partial Public Class JalneRio
             updateInfoFields = getServerDataDX(remoteServerIP, getParams)
             Exit Function
         End If
+        Dim DBX As Microsoft.Office.Interop.Access.Dao.Database = Nothing
         Try
             dxInfo = dxInfo.Replace("^", "&").Replace("`", "<")
             Dim DT As New DataTable
-            Dim DBX As Microsoft.Office.Interop.Access.Dao.Database
             Dim rsBusInfo As Microsoft.Office.Interop.Access.Dao.Recordset
             DBX = DBEngine.OpenDatabase(dbLocation & "\pbs.mdb", False, False, ";pwd=" & dbPwd)
             rsBusInfo = DBX.OpenRecordset("BusInfo")
@@ -64,7 +64,9 @@ Partial Public Class JalneRio
                         rsWrk.Fields(fldName).Value = Val(fldValue)
                     End If
                     If rsWrk.Fields(fldName).Type = 8 Then  'a date
-                        If IsDate(fldValue) = True Then
+                        If Date.TryParseExact(fldValue, "dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture, System.Globalization.DateTimeStyles.None, DateVal) Then
+                            rsWrk.Fields(fldName).Value = DateVal
+                        ElseIf IsDate(fldValue) = True Then
                             DateVal = CDate(fldValue)
                             rsWrk.Fields(fldName).Value = DateVal
                         Else
@@ -190,10 +192,10 @@ Partial Public Class JalneRio
 
             Dim busPostUid As Double
             busPostUid = 0
-            EditRec(rsBusInfo)
+            If EditRec(rsBusInfo) = False Then Throw New Exception("Error EditRec BusInfo - " & errorMessage)
             rsBusInfo.Fields("LastPostingUID").Value = Val(rsBusInfo.Fields("LastPostingUID").Value & "") + 1
             busPostUid = rsBusInfo.Fields("LastPostingUID").Value
-            UpdateRec(rsBusInfo)
+            If UpdateRec(rsBusInfo) = False Then Throw New Exception("Error UpdateRec BusInfo - " & errorMessage)
             rsBusInfo.Close()
             DBX.Close()
             If suppressLogFile = False And processingPBSPostLog = False Then
@@ -211,6 +213,7 @@ Partial Public Class JalneRio
             updateInfoFields = "Success"
         Catch ex As Exception
             PBS.LogError(Me.GetType().Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod.Name, ex.Message)
+            closeDB(DBX)
             updateInfoFields = "!" & ex.Message
         End Try
     End Function
