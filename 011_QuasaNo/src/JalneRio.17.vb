@@ -310,7 +310,7 @@ Partial Public Class JalneRio
                     sData(63) = snpProduct.Fields("KitManual").Value
                     sData(51) = ""
                     If snpPBSInfo.Fields("CustomerPart").Value = True Then  'check for customer part
-                        snpTemp = ProdDB.OpenRecordset("Select custpart from custprce where custcode ='" & Replace(CustCode, "'", "''") & "' and part ='" & Trim(snpProduct.Fields("Part").Value & "") & "'")
+                        snpTemp = ProdDB.OpenRecordset("Select custpart from custprce where custcode ='" & Replace(CustCode, "'", "''") & "' and part ='" & Replace(Trim(snpProduct.Fields("Part").Value & ""), "'", "''") & "'")
                         If snpTemp.RecordCount > 0 Then
                             snpTemp.MoveFirst()
                             sData(51) = Trim(snpTemp.Fields("CustPart").Value & "")
@@ -325,7 +325,7 @@ Partial Public Class JalneRio
                     sData(66) = createpackingDetails(snpProdPack, Trim(snpProduct.Fields("Part").Value & ""))
                     sData(67) = "False"
                     If snpProduct.Fields("Tag").Value = True Then 'True = Messed with serial numbers on Transactions
-                        snpTemp = ProdDB.OpenRecordset("Select * from serialnumbers where part ='" & Trim(snpProduct.Fields("Part").Value & "") & "' and suppcode >'.' ")
+                        snpTemp = ProdDB.OpenRecordset("Select * from serialnumbers where part ='" & Replace(Trim(snpProduct.Fields("Part").Value & ""), "'", "''") & "' and suppcode >'.' ")
                         If snpTemp.RecordCount > 0 Then
                             sData(67) = "True"
                         End If
@@ -334,7 +334,7 @@ Partial Public Class JalneRio
 
                     ' nodes for altcount, codefield and Building Materials Barcode Entry info
                     Dim AltCount As Integer = 0
-                    snpTemp = ProdDB.OpenRecordset("Select distinct supppart from prodalt where suppprod ='" & Trim(snpProduct.Fields("Part").Value & "") & "' and supppart <>'" & Trim(snpProduct.Fields("Part").Value & "") & "' ")
+                    snpTemp = ProdDB.OpenRecordset("Select distinct supppart from prodalt where suppprod ='" & Replace(Trim(snpProduct.Fields("Part").Value & ""), "'", "''") & "' and supppart <>'" & Replace(Trim(snpProduct.Fields("Part").Value & ""), "'", "''") & "' ")
                     If snpTemp.RecordCount > 0 Then
                         snpTemp.MoveLast()
                         snpTemp.MoveFirst()
@@ -384,7 +384,7 @@ Partial Public Class JalneRio
                         ClearCustomerPLvl = False
                         BusinessPrice = CalcPrice(snpCustomer.Fields("PriceLvl").Value & "", BusinessPrice, snpInfo, snpProduct, snpCustomer, snpPBSInfo, snpBusinfo, PricingQty, PricingDate, FuturePricing)
                         If snpCustomer.Fields("PriceLastInvoiced").Value = True Then
-                            snpStkTrans = ProdDB.OpenRecordset("Select top 1 Part,RefPrice,Price from Stktrans where Reference ='" & Trim(snpCustomer.Fields("CustCode").Value & "") & "' and Part ='" & snpProduct.Fields("Part").Value & "'  and Trntype = 'IE' and DueDate>#" & Format(DateAdd("m", -3, snpInfo.Fields("PbsDate").Value & ""), "dd/MMM/yyyy") & "# Order By DueDate Desc ")
+                            snpStkTrans = ProdDB.OpenRecordset("Select top 1 Part,RefPrice,Price from Stktrans where Reference ='" & Trim(snpCustomer.Fields("CustCode").Value & "") & "' and Part ='" & Replace(snpProduct.Fields("Part").Value & "", "'", "''") & "'  and Trntype = 'IE' and DueDate>#" & Format(DateAdd("m", -3, snpInfo.Fields("PbsDate").Value & ""), "dd/MMM/yyyy") & "# Order By DueDate Desc ")
                             If snpStkTrans.RecordCount > 0 Then
                                 CRefPrice = Val(snpStkTrans.Fields("RefPrice").Value & "")
                                 BusinessPrice = Val(snpStkTrans.Fields("Price").Value & "")
@@ -418,7 +418,7 @@ Partial Public Class JalneRio
                             strCustPriceSQL = strCustPriceSQL & " or PromoCode = '" & snpCustomer.Fields("PromoAS").Value & "'"
                         End If
                         strCustPriceSQL = strCustPriceSQL & ")"
-                        strCustPriceSQL = strCustPriceSQL & " and (Part = '" & Trim(snpProduct.Fields("Part").Value & "") & "'"
+                        strCustPriceSQL = strCustPriceSQL & " and (Part = '" & Replace(Trim(snpProduct.Fields("Part").Value & ""), "'", "''") & "'"
                         If sPriceLevel > "" Then
                             strCustPriceSQL = strCustPriceSQL & " or Group = '" & sPriceLevel & "'"
                         End If
@@ -536,7 +536,7 @@ Partial Public Class JalneRio
                     End If
 
                     sSQL = ""
-                    snpTemp = ProdDB.OpenRecordset("Select KitPart,KitQty from Kit where KitCode ='" & Trim(snpProduct.Fields("Part").Value & "") & "' Order by KitPart")
+                    snpTemp = ProdDB.OpenRecordset("Select KitPart,KitQty from Kit where KitCode ='" & Replace(Trim(snpProduct.Fields("Part").Value & ""), "'", "''") & "' Order by KitPart")
                     If snpTemp.RecordCount > 0 Then
                         snpTemp.MoveFirst()
                         While Not snpTemp.EOF
@@ -570,6 +570,7 @@ Partial Public Class JalneRio
             Catch ex As Exception
                 PBS.LogError(Me.GetType().Name & " : " & MethodBase.GetCurrentMethod.Name, ex.Message & " " & srchPart)
                 GetSpecificProductDX = "!" & ex.Message
+                closeDB(ProdDB)
 
             End Try
 
