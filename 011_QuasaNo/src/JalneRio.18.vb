@@ -296,24 +296,24 @@ Partial Public Class JalneRio
             str2Parts(0) = str2Parts(0).Replace(Chr151, "~_")
             dx = String.Join("~|", str2Parts)
 
-            rtn = String.Join("~|", str2Parts)
-
-            tblInfo.Close()
-            tblPBS.Close()
-            tblBusInfo.Close()
-            tblCust.Close()
-            tblProd.Close()
-            tblSupp.Close()
-            tblCustPrice.Close()
-            tblMarkup.Close()
-            tblGroup.Close()
-            db.Close()
+            rtn = String.Join("~|", str2Parts).Replace(Chr151, "~_").Replace(Chr149, "~~")
 
             getGIPricesDXList = rtn
 
         Catch ex As Exception
             LogError(Me.GetType().Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
             getGIPricesDXList = "!" & ex.Message
+        Finally
+            closeRS(tblInfo)
+            closeRS(tblPBS)
+            closeRS(tblBusInfo)
+            closeRS(tblCust)
+            closeRS(tblProd)
+            closeRS(tblSupp)
+            closeRS(tblCustPrice)
+            closeRS(tblMarkup)
+            closeRS(tblGroup)
+            closeDB(db)
         End Try
     End Function
 #End Region
