@@ -21,7 +21,7 @@ Partial Public Class JalneRio
         Dim pbsPostRS As DAO.Recordset
 
         Dim postUID, newPostUID As Double
-        Dim pbsDbase As DAO.Database
+        Dim pbsDbase As DAO.Database = Nothing
 
 
         Dim price1, price2, price3, price4, price5, price6, cFloat, c1, c2, c3, c4, c5, hiCost As Double
@@ -182,7 +182,7 @@ Partial Public Class JalneRio
                     plvlCostRS.Index = "Code"
                 End If
                 AccessStr = "Select Part,GrpCode,PriceLvl, Markup, Price1,Price2,Price3,Price4,Price5,Price6,AveCost, LastCost,CurrCost"
-                AccessStr = AccessStr & ",TaxCode,FixPrice,OldPrice1,OldPrice2,OldPrice3,OldPrice4,OldPrice5,OldPrice6,PriceUpdated from Product"
+                AccessStr = AccessStr & ",TaxCode,FixPrice,OldPrice1,OldPrice2,OldPrice3,OldPrice4,OldPrice5,OldPrice6,PriceUpdated,PrefSupp from Product"
                 If part = "" Then
                     If PLvlCode <> "(ALL)" Then AccessStr = AccessStr & " where PriceLvl ='" & PLvlCode.Replace("'", "''") & "'"
                     AccessStr = AccessStr & " Order by Part"
@@ -330,11 +330,19 @@ Partial Public Class JalneRio
                                     If Not roundPrice2 Then
                                         If roundCode <> "D" Then roundCode = "N"
                                     End If
-                                    If Val(markupRS.Fields("Pc2").Value & "") <> 0 Then price2 = MURound(hiCost * (100 + Val(markupRS.Fields("Pc2").Value & "")) / 100 * pctMult, roundCode)
-                                    If Val(markupRS.Fields("Pc3").Value & "") <> 0 Then price3 = MURound(hiCost * (100 + Val(markupRS.Fields("Pc3").Value & "")) / 100 * pctMult, roundCode)
-                                    If Val(markupRS.Fields("Pc4").Value & "") <> 0 Then price4 = MURound(hiCost * (100 + Val(markupRS.Fields("Pc4").Value & "")) / 100 * pctMult, roundCode)
-                                    If Val(markupRS.Fields("Pc5").Value & "") <> 0 Then price5 = MURound(hiCost * (100 + Val(markupRS.Fields("Pc5").Value & "")) / 100 * pctMult, roundCode)
-                                    If Val(markupRS.Fields("Pc6").Value & "") <> 0 Then price6 = MURound(hiCost * (100 + Val(markupRS.Fields("Pc6").Value & "")) / 100 * pctMult, roundCode)
+                                    If (Val(markupRS.Fields("Pc2").Value & "") <> 0) And hiCost > 0 Then price2 = MURound(hiCost * (100 + Val(markupRS.Fields("Pc2").Value & "")) / 100 * pctMult, roundCode)
+                                    If (Val(markupRS.Fields("Pc3").Value & "") <> 0) And hiCost > 0 Then price3 = MURound(hiCost * (100 + Val(markupRS.Fields("Pc3").Value & "")) / 100 * pctMult, roundCode)
+                                    If (Val(markupRS.Fields("Pc4").Value & "") <> 0) And hiCost > 0 Then price4 = MURound(hiCost * (100 + Val(markupRS.Fields("Pc4").Value & "")) / 100 * pctMult, roundCode)
+                                    If (Val(markupRS.Fields("Pc5").Value & "") <> 0) And hiCost > 0 Then price5 = MURound(hiCost * (100 + Val(markupRS.Fields("Pc5").Value & "")) / 100 * pctMult, roundCode)
+                                    If (Val(markupRS.Fields("Pc6").Value & "") <> 0) And hiCost > 0 Then price6 = MURound(hiCost * (100 + Val(markupRS.Fields("Pc6").Value & "")) / 100 * pctMult, roundCode)
+                                    If markupHigherOnly Then
+                                        price1 = Math.Max(price1, Val(prodRS.Fields("Price1").Value & ""))
+                                        price2 = Math.Max(price2, Val(prodRS.Fields("Price2").Value & ""))
+                                        price3 = Math.Max(price3, Val(prodRS.Fields("Price3").Value & ""))
+                                        price4 = Math.Max(price4, Val(prodRS.Fields("Price4").Value & ""))
+                                        price5 = Math.Max(price5, Val(prodRS.Fields("Price5").Value & ""))
+                                        price6 = Math.Max(price6, Val(prodRS.Fields("Price6").Value & ""))
+                                    End If
 
                                     If part > "" Then
                                         updateData = "1~_Part~_Markup~_Price1~_Price2~_Price3~_Price4~_Price5~_Price6~_CurrCost"
@@ -415,6 +423,7 @@ Partial Public Class JalneRio
         Catch ex As Exception
             LogError(Me.GetType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod.Name, ex.Message)
             retStr = "!" & ex.Message
+            closeDB(pbsDbase)
         End Try
 
         Return retStr
