@@ -47,10 +47,11 @@ Partial Public Class JalneRio
         If Mid(f, 1, 1) = "!" Then
             Return f
         End If
-        If Not File.Exists(toLcn & "\pbsref.mdb") Then
+        If Not File.Exists((toLcn & "\pbsref.mdb").Replace("\", "/")) Then
             Try
-                File.Copy(fromLcn & "pbzref.mdb", toLcn & "\pbsref.mdb")
+                File.Copy((fromLcn & "pbzref.mdb").Replace("\", "/"), (toLcn & "\pbsref.mdb").Replace("\", "/"))
             Catch ex As Exception
+                Return "!" & ex.Message
             End Try
         Else
             f = RefreshDB(fromLcn & "pbzref.mdb", toLcn & "\pbsref.mdb")
@@ -77,6 +78,8 @@ Partial Public Class JalneRio
     End Function
     Friend Function CheckPBS(fromLcn As String, toLcn As String) As String
         Dim toUptoDate As Boolean = False
+        Dim pbssp As Dao.Database = Nothing
+        Dim pbzsp As Dao.Database = Nothing
         Try
             If Left(fromLcn, 2) = "./" Then
                 fromLcn = AppDomain.CurrentDomain.BaseDirectory & Mid(fromLcn, 3, Len(fromLcn) - 2)
@@ -96,8 +99,8 @@ Partial Public Class JalneRio
             If Not File.Exists(toLcn & "/pbs.mdb") Then
                 Return "!" & toLcn & "\pbs.mdb Not found."
             End If
-            Dim pbssp As Dao.Database = DBEngine.OpenDatabase(fromLcn & "pbz.mdb", False, True, ";pwd=" & dbPwd)
-            Dim pbzsp As Dao.Database = DBEngine.OpenDatabase(toLcn & "\pbs.mdb", False, False, ";pwd=" & dbPwd)
+            pbssp = DBEngine.OpenDatabase(fromLcn & "pbz.mdb", False, True, ";pwd=" & dbPwd)
+            pbzsp = DBEngine.OpenDatabase(toLcn & "\pbs.mdb", False, False, ";pwd=" & dbPwd)
             toUptoDate = True
 
             Dim pbsspinf As Dao.Recordset = pbzsp.OpenRecordset("Info")
@@ -113,6 +116,8 @@ Partial Public Class JalneRio
             End If
             Return "No RefreshDB Required"
         Catch ex As Exception
+            closeDB(pbzsp)
+            closeDB(pbssp)
             Call PBS.LogError(Me.GetType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
             Return "!" & ex.Message
         End Try
@@ -240,14 +245,17 @@ Partial Public Class JalneRio
 
             Return "Success"
         Catch ex As Exception
+            closeDB(toDBSH)
+            closeDB(fromDBSH)
             Call PBS.LogError(Me.GetType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
             Return "!" & ex.Message
         End Try
     End Function
     Friend Function updateuserlog(dbLocation As String, computerid As String, username As String, signin As Boolean) As String
 
+        Dim updateDB As Dao.Database = Nothing
         Try
-            Dim updateDB As Dao.Database = DBEngine.OpenDatabase(dbLocation & "\pbs.mdb", False, False, ";pwd=" & dbPwd)
+            updateDB = DBEngine.OpenDatabase(dbLocation & "\pbs.mdb", False, False, ";pwd=" & dbPwd)
             If computerid = "" Then computerid = userIP
             Dim infoSH As Dao.Recordset = updateDB.OpenRecordset("UserLog")
             infoSH.Index = "ComputerUser"
@@ -270,10 +278,10 @@ Partial Public Class JalneRio
             Dim postingUID As Double = 0
 
             infoSH = updateDB.OpenRecordset("Select LastPostingUID from BusInfo")
-            EditRec(infoSH)
+            If EditRec(infoSH) = False Then Throw New Exception(errorMessage)
             infoSH.Fields!LastPostingUID.Value = Val(infoSH.Fields!LastPostingUID.Value & "") + 1
             postingUID = infoSH.Fields!LastPostingUID.Value
-            UpdateRec(infoSH)
+            If UpdateRec(infoSH) = False Then Throw New Exception(errorMessage)
             infoSH.Close()
             updateDB.Close()
             If Not processingPBSPostLog Then
@@ -287,6 +295,7 @@ Partial Public Class JalneRio
             Return "Success"
 
         Catch ex As Exception
+            closeDB(updateDB)
             Call PBS.LogError(Me.GetType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
             Return "!" & ex.Message
         End Try
@@ -294,8 +303,9 @@ Partial Public Class JalneRio
 
     Friend Function flagDuplicates(db As String, tblName As String, indexName As String, fldName As String) As String
 
+        Dim updateDB As Dao.Database = Nothing
         Try
-            Dim updateDB As Dao.Database = DBEngine.OpenDatabase(db, False, False, ";pwd=" & dbPwd)
+            updateDB = DBEngine.OpenDatabase(db, False, False, ";pwd=" & dbPwd)
             Dim infoSH As Dao.Recordset = updateDB.OpenRecordset(tblName)
             infoSH.Index = indexName
             Dim prevIdx As String = ""
@@ -317,6 +327,7 @@ Partial Public Class JalneRio
             Return "Success"
 
         Catch ex As Exception
+            closeDB(updateDB)
             Call PBS.LogError(Me.GetType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
             Return "!" & ex.Message
         End Try
