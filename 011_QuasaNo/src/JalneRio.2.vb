@@ -417,9 +417,9 @@ Partial Public Class JalneRio
                 Dim t As String = rp(2)
                 Dim dbp As Integer = Val(rp(3))
                 Dim strw As String = ""
-                If rp.Length > 4 Then strw = rp(4)
+                If av > 4 Then strw = rp(4)
                 Dim x As Boolean = False
-                If rp.Length > 5 Then x = fnTrue(rp(5))
+                If av > 5 Then x = fnTrue(rp(5))
                 s = getuidarray(db, t, dbp, strw, x)
                 threadResult = s
                 Return s
@@ -478,7 +478,7 @@ Partial Public Class JalneRio
             If f = "compactreferencedatabase" Then 'compactReferenceDatabase(ByVal pd As String, Optional ByVal db As String = "")
                 Dim pd As String = rp(1)
                 Dim db As String = ""
-                If rp.Length > 2 Then db = rp(2)
+                If av > 2 Then db = rp(2)
                 s = CompactReferenceDatabase(pd, db)
                 threadResult = s
                 Return s
@@ -688,9 +688,9 @@ Partial Public Class JalneRio
                 Dim pd As String = rp(2)
                 Dim c As String = rp(3)
                 Dim cn As Integer = 0
-                If rp.Length > 4 Then cn = Val(rp(4))
+                If av > 4 Then cn = Val(rp(4))
                 Dim un As String = ""
-                If rp.Length > 5 Then un = rp(5)
+                If av > 5 Then un = rp(5)
                 s = generateproductcategoriesdx(pc, pd, c, cn, un)
                 threadResult = s
                 Return s
@@ -699,9 +699,9 @@ Partial Public Class JalneRio
                 Dim spc As String = rp(1)
                 Dim pd As String = rp(2)
                 Dim cn As Integer = 0
-                If rp.Length > 3 Then cn = Val(rp(3))
+                If av > 3 Then cn = Val(rp(3))
                 Dim un As String = ""
-                If rp.Length > 4 Then un = rp(4)
+                If av > 4 Then un = rp(4)
                 s = generateCustomerRewardsDX(spc, pd, cn, un)
                 threadResult = s
                 Return s
@@ -756,7 +756,7 @@ Partial Public Class JalneRio
                 Dim un As String = rp(2)
                 Dim fs As String = rp(3)
                 Dim fn As String = "pbs.mdb"
-                If rp.Length > 4 Then fn = rp(4)
+                If av > 4 Then fn = rp(4)
                 s = updateBulkChange(pd, un, fs, fn)
                 threadResult = s
                 Return s
@@ -1171,9 +1171,9 @@ Partial Public Class JalneRio
                 Dim t As String = rp(2)
                 Dim pd As String = rp(3)
                 Dim fld As Integer = 0
-                If rp.Length > 4 Then fld = Val(rp(4))
+                If av > 4 Then fld = Val(rp(4))
                 Dim cat As String = ""
-                If rp.Length > 5 Then cat = rp(5)
+                If av > 5 Then cat = rp(5)
                 s = GenerateMinMaxLevels(cs, t, pd, fld, cat)
                 threadResult = s
                 Return s
@@ -1224,7 +1224,7 @@ Partial Public Class JalneRio
                 Dim pck As String = Trim(rp(7))
                 Dim fld As String = Trim(rp(8))
                 Dim cf As String = "" 'comparison field
-                If rp.Length > 9 Then cf = Trim(rp(9))
+                If av > 9 Then cf = Trim(rp(9))
                 s = GetCustomerDataDX(strm, ord, s1, p0, pd, fn, pck, fld, cf)
                 If Mid(s, 1, 1) = "!" Then
                     If pck = "" Then
@@ -1655,8 +1655,8 @@ Partial Public Class JalneRio
                 Dim inc As Boolean
                 If fnTrue(rp(11)) = True Then inc = True Else inc = False
                 Dim mkp As String = Val(rp(12))
-                If rp.Length > 13 Then nm = rp(13)
-                If rp.Length > 14 Then aun = rp(14)
+                If av > 13 Then nm = rp(13)
+                If av > 14 Then aun = rp(14)
                 If rp.Length > 15 Then acp = fnTrue(rp(15))
                 If rp.Length > 16 Then actf = fnTrue(rp(16))
 
@@ -1879,7 +1879,7 @@ Partial Public Class JalneRio
                 Dim sca As String = rp(5)
                 Dim dbn As String = rp(6)
                 Dim un As String = ""
-                If rp.Length > 7 Then un = rp(7)
+                If av > 7 Then un = rp(7)
                 s = getRennezaVehiclesDX(cln, cmk, cmd, man, sca, dbn, un)
                 threadResult = s
                 Return s
@@ -1974,7 +1974,7 @@ Partial Public Class JalneRio
                 Dim fn As String = rp(3)
                 If pd = "p" Then pd = "c:\pbsvb"
                 Dim t As String = ""
-                If rp.Length > 4 Then t = rp(4)
+                If av > 4 Then t = rp(4)
                 s = GetRefProductPADX(u, pd, fn, t, 0)
                 threadResult = s
                 Return s
@@ -2316,6 +2316,7 @@ Partial Public Class JalneRio
             If f = "generateeomsummary" Then
                 Dim pd As String = rp(1)
                 s = generateEOMSummary(pd)
+                threadResult = s
                 Return s
             End If
             If f = "setnewperiod" Then
@@ -2365,7 +2366,7 @@ Partial Public Class JalneRio
                 Dim uid As String = rp(2)
                 Dim pd As String = rp(3)
                 Dim uf As String = ""
-                If rp.Length > 4 Then uf = rp(4)
+                If av > 4 Then uf = rp(4)
                 s = getMobileUserPDX(t, uid, pd, uf)
                 threadResult = s
                 Return s
