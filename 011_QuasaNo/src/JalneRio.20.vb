@@ -29,6 +29,7 @@ Partial Public Class JalneRio
         WHArea = WHArea.Replace("'", "<")
         CustCode = CustCode.Replace("^", "&")
         CustCode = CustCode.Replace("'", "<")
+        Dim DBCn As DAO.Database = Nothing
         Try
             If Left(DBLocation, 2) = "./" Then
                 DBLocation = AppDomain.CurrentDomain.BaseDirectory & Mid(DBLocation, 3, Len(DBLocation) - 2)
@@ -39,7 +40,6 @@ Partial Public Class JalneRio
                 DBLocation = DBLocation.Replace(".", "\")
             End If
             If DBLocation = "" Then DBLocation = "c:\pbsvb"
-            Dim DBCn As DAO.Database
             DBCn = DBEngine.OpenDatabase(DBLocation & "\" & "PBS.Mdb", False, True, ";pwd=" & dbPwd)
             Dim SQLstmt As String = ""
             If srchCatalog > "" Then
@@ -86,6 +86,7 @@ Partial Public Class JalneRio
                 SQLstmt += " Order By Product.Part "
             End If
             If srchPart > "" Then
+                SQLstmt = "Select  top " & Str(Records)
                 SQLstmt += " Part, OEM as RefPart, Descr, Price1,Price2,Price3,Price4,Price5,Price6, "
                 SQLstmt += " PriceLvl, GrpCode, SubGroup,Promo1,Promo2,Promo3,Promo4,Promo5,Promo6, Prostdate,ProFinDate,Future1,Future2,"
                 SQLstmt += " PQty1,PQty2,PQty3,PQty4,PQty5,PQty6, FixPrice, "
@@ -98,6 +99,7 @@ Partial Public Class JalneRio
                 SQLstmt += " Order By Product.Part "
             End If
             If srchWord > "" Then
+                SQLstmt = "Select  top " & Str(Records)
                 SQLstmt += " Part, OEM as RefPart, Descr, Price1,Price2,Price3,Price4,Price5,Price6, "
                 SQLstmt += " PriceLvl, GrpCode, SubGroup,Promo1,Promo2,Promo3,Promo4,Promo5,Promo6, Prostdate,ProFinDate,Future1,Future2,"
                 SQLstmt += " PQty1,PQty2,PQty3,PQty4,PQty5,PQty6, FixPrice, "
@@ -140,6 +142,12 @@ Partial Public Class JalneRio
                 PartsRs.Close()
                 InfoRs.Close()
                 CustRs.Close()
+                PBSInfoRs.Close()
+                BusRs.Close()
+                ProdAltRs.Close()
+                ProdCsgnRs.Close()
+                CatRs.Close()
+                DBCn.Close()
                 Return "!Customer Not Found..."
             End If
             CustSpecialPriceOverPQty = 0
@@ -194,7 +202,7 @@ Partial Public Class JalneRio
                     If RetVal = True Then
                         ndx += 1
                         If ndx > sXMLArr.Length - 1 Then ReDim Preserve sXMLArr(ndx)
-                        If ndx > SearchRecords Then Exit While
+                        If ndx > Records Then Exit While
                         Data(1) = fnPad(PartsRs.Fields("Part").Value & "")
                         Data(2) = fnPad(PartsRs.Fields("Descr").Value & "")
                         Data(3) = fnPad(PartsRs.Fields("GrpCode").Value & "") 'Grouping
@@ -369,6 +377,7 @@ Partial Public Class JalneRio
             Return sXmlMsg
         Catch ex As Exception
             PBS.LogError(Me.GetType().Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod.Name, ex.Message)
+            closeDB(DBCn)
             Return "!" & ex.Message
         End Try
     End Function
