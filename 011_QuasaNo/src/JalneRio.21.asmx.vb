@@ -213,6 +213,8 @@ Partial Public Class JalneRio
             Return xmlData
         Catch ex As Exception
             Dim retError As String = "!" & ex.Message
+            closeRS(rs1)
+            closeDB(db1)
             LogError("DataAccess : " & _
            System.Reflection.MethodBase.GetCurrentMethod().Name, _
            ex.Message & " " & sqlCmd)
