@@ -97,7 +97,7 @@ Partial Public Class JalneRio
                         If Val(ps.Fields("Future6").Value & "") > 0 Then Pprice6 = Val(ps.Fields("Future6").Value & "")
                         If Val(ps.Fields("FutCost").Value & "") > 0 Then NewCost = Val(ps.Fields("FutCost").Value & "")
 
-                        If Val(ps.Fields("Future1").Value & "") > 0 Then NewdiscA = Val(ps.Fields("Future1").Value & "")
+                        If Not (tempPriceLevel >= "B" And tempPriceLevel <= "F") And Val(ps.Fields("Future1").Value & "") > 0 Then NewdiscA = Val(ps.Fields("Future1").Value & "")
 
                         If tempPriceLevel = "A" And Val(ps.Fields("Future1").Value & "") > 0 Then NewdiscA = Val(ps.Fields("Future1").Value & "")
                         If tempPriceLevel = "B" And Val(ps.Fields("Future2").Value & "") > 0 Then NewdiscA = Val(ps.Fields("Future2").Value & "")
