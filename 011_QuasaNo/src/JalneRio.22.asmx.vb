@@ -41,18 +41,17 @@ Partial Public Class JalneRio
 
 RptDate = "17/08/2017"
 
+        Dim RS As Microsoft.Office.Interop.Access.Dao.Recordset = Nothing
+
+        Dim DB_ As Microsoft.Office.Interop.Access.Dao.Database = Nothing
 
         Try
 
             '----------------------------------------------------------------------
 
-            Dim RS As Microsoft.Office.Interop.Access.Dao.Recordset
-
             Dim DT As New DataTable
 
             Dim DR As DataRow
-
-            Dim DB_ As Microsoft.Office.Interop.Access.Dao.Database = Nothing
 
             Dim strKey As String = ""
             Dim strKey2 As String = ""
@@ -429,6 +428,9 @@ RptDate = "17/08/2017"
 
         Catch ex As Exception
 
+            closeRS(RS)
+            closeDB(DB_)
+
             Dim msg As String = ex.Message
             PBS.LogError("DataAccess : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
             ds.DataSetName = "!" & Mid(msg, 1, 250)
@@ -469,7 +471,7 @@ RptDate = "17/08/2017"
             Using webClient As New WebClient()
                 webClient.Proxy = Nothing
                 webClient.Headers.Add("Content-Type", "application/x-www-form-urlencoded")
-                Dim encoding As New ASCIIEncoding()
+                Dim encoding As New UTF8Encoding()
                 Dim postByts As Byte() = encoding.GetBytes(postData)
                 Dim result As Byte() = webClient.UploadData(New Uri(URL), "POST", postByts)
                 responseData = encoding.GetString(result)
