@@ -66,7 +66,7 @@ Partial Public Class JalneRio
                         If Val(dr("Future6") & "") > 0 Then Price6 = Val(dr("Future6") & "")
                         If Val(dr("FutCost") & "") > 0 Then CCost = Val(dr("FutCost") & "")
 
-                        If Val(dr("Future1") & "") > 0 Then D1 = Val(dr("Future1") & "")
+                        If (BaseLvl < "A" Or BaseLvl > "F") And Val(dr("Future1") & "") > 0 Then D1 = Val(dr("Future1") & "")
                         If BaseLvl = "A" And Val(dr("Future1") & "") > 0 Then D1 = Val(dr("Future1") & "")
                         If BaseLvl = "B" And Val(dr("Future2") & "") > 0 Then D1 = Val(dr("Future2") & "")
                         If BaseLvl = "C" And Val(dr("Future3") & "") > 0 Then D1 = Val(dr("Future3") & "")
@@ -123,7 +123,7 @@ Partial Public Class JalneRio
                 ' The current cost is used when it is positive and either not below the last cost
                 ' or CurrentCostAsBase is set. Otherwise the last cost is used.
                 If (CCost >= Val(dr("LastCost") & "") Or dtPBSInfo.Rows(0)("CurrentCostAsBase") = True) And CCost > 0 Then
-                    Cprice = Val(dr("CurrCost") & "") * (100 + Disc) / 100
+                    Cprice = CCost * (100 + Disc) / 100
                 Else
                     Cprice = Val(dr("LastCost") & "") * (100 + Disc) / 100
                 End If
