@@ -79,7 +79,7 @@ Partial Public Class JalneRio
 
             dbConnectionString = "Provider=Microsoft.JET.OLEDB.4.0;data source=" & dbLocation & db + ";Jet OLEDB:Database Password=DB_PASSWORD;"
             If IO.File.Exists(AppDomain.CurrentDomain.BaseDirectory & "dbVersion12.ini") Then
-                dbConnectionString = "Provider=Microsoft.ACE.OLEDB.12.0;data source=" & dbLocation & db + ";Jet OLEDB:Database Password=DB_PASSWORD;Mode = Read;"
+                dbConnectionString = "Provider=Microsoft.ACE.OLEDB.12.0;data source=" & dbLocation & db + ";Jet OLEDB:Database Password=DB_PASSWORD;"
             End If
             dbCnToExecute = New OleDb.OleDbConnection(dbConnectionString)
             dbCnToExecute.Open()
@@ -117,7 +117,7 @@ Partial Public Class JalneRio
                     FieldValues = FieldArray(TimesBack).Split(FieldDelim)  'Split the record into its field values
                     colct = FieldValues.GetUpperBound(0) + 1
 
-                    If FieldValues.Length < 1 Then Exit For
+                    If FieldArray(TimesBack) = "" Then Exit For
 
                     fieldStr = "" : valStr = "" : dxString = ""
                     For j = offset To colct - 1
@@ -147,6 +147,8 @@ Partial Public Class JalneRio
                                 If FieldValues(j) > "" Then
                                     If IsDate(FieldValues(j)) Then
                                         valueStr = "#" & FieldValues(j) & "#"
+                                    Else
+                                        Continue For
                                     End If
                                 Else
                                     valueStr = "NULL"
@@ -177,6 +179,7 @@ Partial Public Class JalneRio
 
                         End If
                     Next
+                    SQLToExecuteString = ""
                     If Val(FieldValues(offset)) < 0 Then
                         If InStr(LCase(DxTables(PBSCnTable)), "info") = 0 Then
                             SQLToExecuteString = "Delete from " & DxTables(PBSCnTable) & " where uid = " & Val(FieldValues(offset))
@@ -195,10 +198,12 @@ Partial Public Class JalneRio
                         End If
                     End If
 
-                    dbCommand.Connection = dbCnToExecute
-                    SQLToExecuteString = setDBOpenString(SQLToExecuteString, dbLocation)
-                    dbCommand.CommandText = SQLToExecuteString
-                    Dim rcdCt As Int32 = dbCommand.ExecuteNonQuery()
+                    If SQLToExecuteString > "" Then
+                        dbCommand.Connection = dbCnToExecute
+                        SQLToExecuteString = setDBOpenString(SQLToExecuteString, dbLocation)
+                        dbCommand.CommandText = SQLToExecuteString
+                        Dim rcdCt As Int32 = dbCommand.ExecuteNonQuery()
+                    End If
                 Next
             Next
             dbCommand.Dispose()
@@ -208,6 +213,8 @@ Partial Public Class JalneRio
 
         Catch ex As Exception
             LogError("DataAccess : " & System.Reflection.MethodBase.GetCurrentMethod.Name, ex.Message)
+            If dbCommand IsNot Nothing Then dbCommand.Dispose()
+            If dbCnToExecute IsNot Nothing Then dbCnToExecute.Close()
             Return "!" & ex.Message
         End Try
     End Function
@@ -361,6 +368,8 @@ Partial Public Class JalneRio
             If mycount = -1 Then
                 DBEngine.Rollback()
             End If
+            closeRS(RecordSet)
+            closeDB(DBase)
 
             Return "!" & ex.Message
         End Try
@@ -430,6 +439,8 @@ Partial Public Class JalneRio
 
         Catch ex As Exception
             LogError("DataAccess : " & System.Reflection.MethodBase.GetCurrentMethod.Name, ex.Message)
+            closeRS(RecordSet)
+            closeDB(DBase)
             Return "!" & ex.Message
         End Try
     End Function
@@ -440,6 +451,7 @@ Partial Public Class JalneRio
         Dim rsInfo As DAO.Recordset
         Dim sqlStr As String
         Dim yearEndmth As Integer
+        Dim rs As DAO.Recordset
 
         Try
             yearEndmth = 0
@@ -462,7 +474,7 @@ Partial Public Class JalneRio
             Dim lmth As String = Format(DateSerial(ToYear - 1, ThisMonth + 1, 0), "dd/MM/yyyy")
             Dim lytd As String = Format(DateSerial(LsYear - 1, ThisMonth + 2, 0), "dd/MM/yyyy")
 
-            Dim rs As DAO.Recordset = DBase.OpenRecordset("PbsInfo")
+            rs = DBase.OpenRecordset("PbsInfo")
             rs.MoveFirst()
 
             If EditRec(rs) = False Then Throw New Exception("Error-Edit " & rs.Name & "-" & errorMessage) 'Start - Replace date fields
@@ -479,6 +491,8 @@ Partial Public Class JalneRio
 
         Catch ex As Exception
             LogError("DataAccess : " & System.Reflection.MethodBase.GetCurrentMethod.Name, ex.Message)
+            closeRS(rs)
+            closeDB(DBase)
             Return "!" & ex.Message
         End Try
     End Function
