@@ -213,6 +213,7 @@ Partial Public Class JalneRio
             rs.MoveLast()
             rs.MoveFirst()
             For t = 0 To 100
+                If rs.EOF Then Exit For
                 If EditRec(rs) = False Then
                     Throw New Exception("Error-EditRec " & rs.Name & "-" & errorMessage)
                 End If
@@ -228,6 +229,7 @@ Partial Public Class JalneRio
             rs.MoveFirst()
 
             For t = 0 To dxF.Length - 1
+                If rs.EOF Then Exit For
                 If EditRec(rs) = False Then
                     Throw New Exception("Error-EditRec " & rs.Name & "-" & errorMessage)
                 End If
@@ -244,6 +246,8 @@ Partial Public Class JalneRio
 
         Catch ex As Exception
             PBS.LogError(Me.GetType.Name & " : " & MethodInfo.GetCurrentMethod.Name, ex.Message)
+            closeRS(rs)
+            closeDB(db2)
             Return "!" & ex.Message
         End Try
     End Function
@@ -257,7 +261,7 @@ Partial Public Class JalneRio
     End Function
     Public Function xTrue(ByVal s) As Boolean
         s = Trim(s & "")
-        If xVal(s) = True Or LCase(s) = "true" Or LCase(s) = "yes" Or LCase(s) = "y" Then Return True
+        If xVal(s) <> 0 Or LCase(s) = "true" Or LCase(s) = "yes" Or LCase(s) = "y" Then Return True
         Return False
     End Function
 
