@@ -217,13 +217,13 @@ Partial Public Class JalneRio
                         PartPrice = Val(ps.Fields("Price6").Value & "")
                     End If
 
-                    ' A future price applies only when PricingDate is on or after FutStartDT and
+                    ' A future price applies only when DateRef is on or after FutStartDT and
                     ' falls in the same calendar month and year. A zero future price keeps the
                     ' current one.
                     If FuturePricing = True And PricingDate > "" Then
                         If IsDBNull(ps.Fields("FutStartDT").Value) = False Then
                             If IsDate(ps.Fields("FutStartDT").Value) = True Then
-                                FutDate = CDate(PricingDate)
+                                FutDate = DateRef
                                 If FutDate >= ps.Fields("FutStartDT").Value And Month(FutDate) = Month(ps.Fields("FutStartDT").Value) And Year(FutDate) = Year(ps.Fields("FutStartDT").Value) Then
                                     If PL = "A" And Val((ps.Fields("Future1").Value) & "") > 0 Then
                                         PartPrice = Val((ps.Fields("Future1").Value & ""))
