@@ -213,6 +213,8 @@ Partial Public Class JalneRio
                         End If
                     End If
 
+                    getCustomerRefPriceArray = DiscountV
+
                 End If
 
             End If
