@@ -107,7 +107,6 @@ Partial Public Class JalneRio
             CustLongCode = False
             GenPrice = 0
             CustDisc = ""
-            ClearCustomerPLvl = False
 
             ' Check date
             If IsDate(dvCustPrce(i)(CustomerFuture)) Then
@@ -241,6 +240,7 @@ Partial Public Class JalneRio
                 End If
 
                 If PriceFound Then
+                    ClearCustomerPLvl = (cvtPriceLvl = "")
                     If cvtPriceLvl = "A" Then GenPrice = Val(dr("Price1") & "")
                     If cvtPriceLvl = "B" Then GenPrice = Val(dr("Price2") & "")
                     If cvtPriceLvl = "C" Then GenPrice = Val(dr("Price3") & "")
@@ -294,6 +294,7 @@ Partial Public Class JalneRio
                             If Val(dr("Price4") & "") < CurrentCustPrice Or CurrentCustPrice = 0 Then CurrentCustPrice = Val(dr("Price4") & "")
                             CustDisc = ""
                         End If
+                    End If
                         If cvtPriceLvl = "V" Then
                             CurrentCustPrice = Val(dr("AveCost") & "") * (100 + CFutr) / 100
                             CustDisc = ""
@@ -315,7 +316,6 @@ Partial Public Class JalneRio
                             End If
                         End If
 
-                    End If
 
                     'quick fix so no QtyPricing though Overriden price
                     If CustSpecialPriceOverPQty = True Then
