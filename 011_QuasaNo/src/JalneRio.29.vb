@@ -115,9 +115,9 @@ Partial Public Class JalneRio
                 End If
                 Me.QtyPriceLevels = ""
                 For Each BaseQty In Me.QtyPriceList
-                    ' The comma is added before the status check, so dropped entries still leave
-                    ' an empty field between commas.
-                    If Me.QtyPriceLevels > "" Then Me.QtyPriceLevels += ","
+                    ' The comma is added only for kept entries, so dropped entries leave no
+                    ' empty field between commas.
+                    If Me.QtyPriceLevels > "" And BaseQty.status <> "X" Then Me.QtyPriceLevels += ","
                     ' Str puts a leading space before positive numbers, which Trim removes. A
                     ' level reads like "5:9.5000".
                     If BaseQty.status <> "X" Then Me.QtyPriceLevels += Trim(Str(BaseQty.qty)) + ":" + Format(BaseQty.price, "f4")
@@ -130,9 +130,9 @@ Partial Public Class JalneRio
         End If
         Dim sPriceLvlType As String
 
-        ' This reads CustomerDisc as left by the last lookup, which is not always the winning one.
-        ' The winning discount is only restored at the end.
-        sPriceLvlType = UCase(Mid(CustomerDisc, 1, 1))
+        ' This reads the discount of the winning lookup.
+        ' The winning discount is copied back to CustomerDisc at the end.
+        sPriceLvlType = UCase(Mid(CDiscount, 1, 1))
 
         If dtPBSINfo.Rows(0).Item("PriceDecimal") = False Then BestCustomerPrice = Rounding(BestCustomerPrice, 0.01)
 
