@@ -58,12 +58,12 @@ Partial Public Class JalneRio
             If FromFile.Split("\").Length > 1 Then
                 filenameFrom = FromFile
                 FromFile = filenameFrom.Split("\")(filenameFrom.Split("\").Length - 1)
-                fromLocation = filenameFrom.Replace(FromFile, "")
+                fromLocation = filenameFrom.Substring(0, filenameFrom.Length - FromFile.Length)
             End If
             If ToFile.Split("\").Length > 1 Then
                 filenameTo = ToFile
                 ToFile = filenameTo.Split("\")(filenameTo.Split("\").Length - 1)
-                toLocation = filenameTo.Replace(ToFile, "")
+                toLocation = filenameTo.Substring(0, filenameTo.Length - ToFile.Length)
             End If
             If Left(fromLocation, 2) = "./" Then
                 fromLocation = System.AppDomain.CurrentDomain.BaseDirectory & Mid(fromLocation, 3, Len(fromLocation) - 2)
@@ -310,15 +310,21 @@ Partial Public Class JalneRio
 
             If System.IO.File.Exists(dbLocation & "\PBS.mdb") Then
                 db = DBEngine.OpenDatabase(dbLocation & "\PBS.mdb", True, False, ";pwd=" & dbPwd)
-                db.NewPassword(oldPwd, newpwd)
-                db.Close()
+                Try
+                    db.NewPassword(oldPwd, newpwd)
+                Finally
+                    db.Close()
+                End Try
             End If
 
 
             If System.IO.File.Exists(dbLocation & "\PBO.mdb") Then
                 db = DBEngine.OpenDatabase(dbLocation & "\PBO.mdb", True, False, ";pwd=" & dbPwd)
-                db.NewPassword(oldPwd, newpwd)
-                db.Close()
+                Try
+                    db.NewPassword(oldPwd, newpwd)
+                Finally
+                    db.Close()
+                End Try
             End If
 
             Return True
@@ -331,7 +337,7 @@ Partial Public Class JalneRio
 
     Friend Function createAppCacheManifest(strPage As String, strManifest As String) As String
         Try
-            Dim fs1 As FileStream = New FileStream(System.AppDomain.CurrentDomain.BaseDirectory() & strPage.Replace(".aspx", ".appcache"), FileMode.OpenOrCreate,
+            Dim fs1 As FileStream = New FileStream(System.AppDomain.CurrentDomain.BaseDirectory() & strPage.Replace(".aspx", ".appcache"), FileMode.Create,
                                       FileAccess.Write, FileShare.None)
             Dim sw1 As StreamWriter = New StreamWriter(fs1)
             Dim manifest() As String
@@ -364,7 +370,7 @@ Partial Public Class JalneRio
         Dim res As String = ""
         Dim s As String
 
-        PMdb = DBEngine.OpenDatabase("c:\pbsvb\pbs.mdb", False, False, ";pwd=" & dbPwd)
+        PMdb = DBEngine.OpenDatabase(Path.Combine(DBLocation, db), False, False, ";pwd=" & dbPwd)
 
         PMrs = PMdb.OpenRecordset(Tbl)
 
@@ -405,6 +411,8 @@ Partial Public Class JalneRio
             End If
         Next
 
+        PMrs.Close()
+        PMdb.Close()
         Return res
 
     End Function
