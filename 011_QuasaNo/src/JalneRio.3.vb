@@ -307,9 +307,9 @@ Partial Public Class JalneRio
                         If Mid(vm.Status, 1, 1) = "!" Then
                         End If
                     End If
-                    ' If the month's pbs.mdb does not exist, vm.Status still holds the
-                    ' current-period result.
-                    rMsg1 = rMsg1 & "~" & "PriorPeriodCR:" & vm.Status
+                    ' If the month's pbs.mdb does not exist, a "!" status is reported instead of
+                    ' vm.Status, which still holds the current-period result.
+                    If bOkay = True Then rMsg1 = rMsg1 & "~" & "PriorPeriodCR:" & vm.Status Else rMsg1 = rMsg1 & "~" & "PriorPeriodCR:" & "! Prior period database not found ..."
                 End If
 
             End If
