@@ -159,6 +159,7 @@ Partial Public Class JalneRio
     End Function
 
     Friend Function UpdateCustomerOrderAsFile(ByVal customerorderds As DataSet, ByVal DBLocation As String, ByVal PackSlipNo As String, ByVal orderLocation As String) As String
+        Dim fs As FileStream = Nothing
         Try
             Dim PBS = customerorderds.Tables("Pbstrans")
             Dim Stktrans = customerorderds.Tables("Stktrans")
@@ -251,7 +252,7 @@ Partial Public Class JalneRio
                 docnameNOdash = PostingUID & "-" & OrderID
             End If
 
-            Dim fs As FileStream = New FileStream(orderLocation & "\" & doc, FileMode.OpenOrCreate, FileAccess.Write, FileShare.None)
+            fs = New FileStream(orderLocation & "\" & doc, FileMode.Create, FileAccess.Write, FileShare.None)
             Dim sw As StreamWriter = New StreamWriter(fs)
 
             '1 UID
@@ -342,12 +343,14 @@ Partial Public Class JalneRio
             LogError(MyClass.GetType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
             Return "!" & ex.Message
         Finally
+            If fs IsNot Nothing Then fs.Close()
 
         End Try
     End Function
 
     Friend Function UpdateCustomerOrderAsCSV(ByVal customerorderds As DataSet, ByVal OrderPath As String, ByVal PackSlipNo As String) As String
 
+        Dim fs As FileStream = Nothing
         Try
             Dim PBS = customerorderds.Tables("Pbstrans")
             Dim Stktrans = customerorderds.Tables("Stktrans")
@@ -381,7 +384,7 @@ Partial Public Class JalneRio
             ' The file is named CO_<pack slip>.txt and uses "^" as its delimiter. Data parsed by
             ' UpdateCustomerOrderDX has already had every "^" turned into "&", so its values
             ' cannot contain the delimiter.
-            Dim fs As FileStream = New FileStream(OrderPath & "\CO_" & PackSlipNo & ".txt", FileMode.OpenOrCreate, FileAccess.Write, FileShare.None)
+            fs = New FileStream(OrderPath & "\CO_" & PackSlipNo & ".txt", FileMode.Create, FileAccess.Write, FileShare.None)
             Dim sw As StreamWriter = New StreamWriter(fs)
 
             FinalString = ""
@@ -430,6 +433,7 @@ Partial Public Class JalneRio
             LogError(MyClass.GetType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
             Return "!" & ex.Message
         Finally
+            If fs IsNot Nothing Then fs.Close()
 
         End Try
     End Function
