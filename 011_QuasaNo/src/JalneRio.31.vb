@@ -343,6 +343,8 @@ Partial Public Class JalneRio
         Dim colNote As DataColumn = New DataColumn("Note", GetType(System.String))
         Dim colSQL As DataColumn = New DataColumn("SQL", GetType(System.String))
         Dim colRecords As DataColumn = New DataColumn("Records", GetType(System.Int32))
+        Dim DbPw As Microsoft.Office.Interop.Access.Dao.Database = Nothing
+        Dim tabp As Microsoft.Office.Interop.Access.Dao.Recordset = Nothing
 
         Try
 
@@ -350,8 +352,8 @@ Partial Public Class JalneRio
             ' The database is opened non-exclusive and read-only, with dbPwd passed in the connect
             ' string. DBEngine and dbPwd must be set before this call. If they are not, the call
             ' fails into the Catch block.
-            Dim DbPw As Microsoft.Office.Interop.Access.Dao.Database = DBEngine.OpenDatabase(db, False, True, ";pwd=" & dbPwd)
-            Dim tabp As Microsoft.Office.Interop.Access.Dao.Recordset = DbPw.OpenRecordset(strSQL)
+            DbPw = DBEngine.OpenDatabase(db, False, True, ";pwd=" & dbPwd)
+            tabp = DbPw.OpenRecordset(strSQL)
 
             If tabp.RecordCount > 0 Then
                 ' DAO only counts the records it has visited, so moving to the last record makes
@@ -444,6 +446,8 @@ Partial Public Class JalneRio
             PBS.LogError(Me.GetType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod.Name, ex.Message)
             Dim sM As String = ex.Message
             PBS.LogError("Function:getDS sql=" & strSQL, ex.Message)
+            If tabp IsNot Nothing Then tabp.Close()
+            If DbPw IsNot Nothing Then DbPw.Close()
 
 
             ' On any failure the error is logged twice, the second time with the SQL text. The
