@@ -294,6 +294,13 @@ Partial Public Class JalneRio
             Return ds
         Catch ex As Exception
             Dim failureNote As String = ex.Message
+            closeRS(rsCustPrice)
+            closeRS(rsInfo)
+            closeRS(rsPbsInfo)
+            closeRS(rsBusInfo)
+            closeRS(rsCust)
+            closeRS(rsProduct)
+            closeDB(db)
             LogError(Me.GetType().Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name(), ex.Message & " " & strSQL)
             ds.DataSetName = "!" & Mid(failureNote, 1, 200)
             Return ds
