@@ -27,7 +27,8 @@ Partial Public Class JalneRio
                 If Mid(r, 1, 1) = "!" Then Throw New Exception(r)
             End If
 
-            sql = "Insert  INTO [" & PBS.fnULCase(tablename) & "] IN '" & lcn & "\" & toDB & "'  Select " & Mid(fldList, 5, Len(fldList) - 4) & " FROM [" & tablename & "]"
+            If UCase(Left(fldList, 4)) = "UID," Then fldList = Mid(fldList, 5)
+            sql = "Insert  INTO [" & PBS.fnULCase(tablename) & "] IN '" & lcn & "\" & toDB & "'  Select " & fldList & " FROM [" & tablename & "]"
 
             If whereSQL > "" Then sql = sql + " " & whereSQL
             If whereSQL = "" Then
@@ -54,7 +55,7 @@ Partial Public Class JalneRio
         Dim sqlReturn As String
         Dim found As Boolean = False
         Dim fld As String
-        Dim cn As Microsoft.Office.Interop.Access.Dao.Database
+        Dim cn As Microsoft.Office.Interop.Access.Dao.Database = Nothing
         Dim fl As Microsoft.Office.Interop.Access.Dao.Field
         Dim hasUid As Boolean
         Dim uidFieldName As String
@@ -87,7 +88,7 @@ Partial Public Class JalneRio
 
                     If found = False Then
                         If fldnamesx <> "" Then fldnamesx = fldnamesx + ","
-                        If includeTableName = False Then
+                        If includeTableName = False Or Left(fld, 1) = "[" Then
                             fldnamesx = fldnamesx + fld
                         Else
                             fldnamesx = fldnamesx + tblName + "." + fld
@@ -113,6 +114,7 @@ Partial Public Class JalneRio
             Dim errorMessage As String
             errorMessage = "!" + ex.Message
             sqlReturn = errorMessage
+            If cn IsNot Nothing Then cn.Close()
         End Try
 
         Return sqlReturn
@@ -130,9 +132,9 @@ Partial Public Class JalneRio
         tnames = sqlCmd.Split(CChar(dataXControlCharacter0))
         Dim fields As String = ""
         GetTableFieldsDX = ""
+        Dim cn As Microsoft.Office.Interop.Access.Dao.Database = Nothing
 
         Try
-            Dim cn As Microsoft.Office.Interop.Access.Dao.Database
             Dim c As Integer
             Dim dt As Microsoft.Office.Interop.Access.Dao.Field
             Dim nf As Integer
@@ -196,6 +198,7 @@ Partial Public Class JalneRio
             Dim errorMessage As String
             errorMessage = "!" + ex.Message
             GetTableFieldsDX = errorMessage
+            If cn IsNot Nothing Then cn.Close()
         End Try
     End Function
 
@@ -240,9 +243,9 @@ Partial Public Class JalneRio
     End Function
     Friend Function assignNextBarcode(dbLocation As String, db As String) As String
         Dim returnVal As String = ""
+        Dim cn As Microsoft.Office.Interop.Access.Dao.Database = Nothing
         Try
             Dim d As Integer
-            Dim cn As Microsoft.Office.Interop.Access.Dao.Database
             Dim rs As Microsoft.Office.Interop.Access.Dao.Recordset
             Dim bc1 As String
             Dim bc As Integer
@@ -306,7 +309,7 @@ Partial Public Class JalneRio
                     dbpl = RSet(Str(postRec), 10)
                     tmp = LSet("FX", 10)
                     sqlCmd = "f=assignnextbarcode&dblocation=" & dbLocation & "&db=" & db
-                    Dim FXstring As String = Now.ToString("dd/MM/yyyy hh:mm") + " FNX " + dbpl + " " + tmp + " " + sqlCmd.Replace(vbCr, "").Replace(vbLf, "")
+                    Dim FXstring As String = Now.ToString("dd/MM/yyyy HH:mm") + " FNX " + dbpl + " " + tmp + " " + sqlCmd.Replace(vbCr, "").Replace(vbLf, "")
 
                     updatePBSPostLog(dbLocation, FXstring)
                 End If
@@ -318,6 +321,7 @@ Partial Public Class JalneRio
         Catch ex As Exception
             PBS.LogError(Me.GetType().Name + " : " + System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
             returnVal = "!" + ex.Message
+            If cn IsNot Nothing Then cn.Close()
         End Try
         Return returnVal
     End Function
