@@ -51,6 +51,7 @@ Partial Public Class JalneRio
             productcontrolfields = productcontrolfields.Replace("[productcontrolfields]", " " + pubPrdStockFields + " ")
         End If
         Dim productcontrolfieldsReturn As String = productcontrolfields
+        Dim dbs As Microsoft.Office.Interop.Access.Dao.Database = Nothing
         Try
 
             If DBLocation = "." Then DBLocation = System.AppDomain.CurrentDomain.BaseDirectory
@@ -72,7 +73,7 @@ Partial Public Class JalneRio
             ' Open Database
             ' *********************************************************************
 
-            Dim dbs As Microsoft.Office.Interop.Access.Dao.Database = DBEngine.OpenDatabase(DBLocation & db, False, True, ";pwd=" & dbPwd)
+            dbs = DBEngine.OpenDatabase(DBLocation & db, False, True, ";pwd=" & dbPwd)
             Dim rs1 As Microsoft.Office.Interop.Access.Dao.Recordset
 
             Dim CsgnYN As Boolean
@@ -102,7 +103,7 @@ Partial Public Class JalneRio
             End If
             If navigate = 1 Then ' first
                 If filterSQL > "" Then
-                    retstr = "select top 1" & productcontrolfields & " from product where part > '.'" & filterSQL & " order by part ASC"
+                    retstr = "select top 1 " & productcontrolfields & " from product where part > '.'" & filterSQL & " order by part ASC"
                 Else
                     rs1 = dbs.OpenRecordset("Product")
                     rs1.Index = "Part"
@@ -124,10 +125,10 @@ Partial Public Class JalneRio
                         If part1 > "." Then
                             retstr = "select " & productcontrolfields & " from product where part = '" & sqlQuote(part1) & "'" & filterSQL
                         Else
-                            retstr = "select top 1" & productcontrolfields & " from product where part > '.'" & filterSQL & " order by part ASC"
+                            retstr = "select top 1 " & productcontrolfields & " from product where part > '.'" & filterSQL & " order by part ASC"
                         End If
                     Else
-                        retstr = "select top 1" & productcontrolfields & " from product where part > '.'" & filterSQL & " order by part ASC"
+                        retstr = "select top 1 " & productcontrolfields & " from product where part > '.'" & filterSQL & " order by part ASC"
                     End If
                     rs1.Close()
                 End If
@@ -232,15 +233,18 @@ Partial Public Class JalneRio
                 If UCase(part2) = UCase(part1) Then
                     retstr = "Select " & productcontrolfieldsReturn & " from ProdCsgn where Part = '" & sqlQuote(part1) & "'"
                     If UCase(Trim(Area)) <> "ALL" And Trim(Area) > "" Then
+                        retstr = retstr & " and Area ='" & sqlQuote(Trim(Area)) & "'"
                     End If
                 Else
                     If UCase(part2) >= UCase(part1) Then
                         retstr = "Select " & productcontrolfieldsReturn & " from ProdCsgn where Part >= '" & sqlQuote(part1) & "' and Part <= '" & sqlQuote(part2) & "'"
                         If UCase(Trim(Area)) <> "ALL" And Trim(Area) > "" Then
+                            retstr = retstr & " and Area ='" & sqlQuote(Trim(Area)) & "'"
                         End If
                     Else
                         retstr = "Select " & productcontrolfieldsReturn & " from ProdCsgn where Part >= '" & sqlQuote(part2) & "' and Part <= '" & sqlQuote(part1) & "'"
                         If UCase(Trim(Area)) <> "ALL" And Trim(Area) > "" Then
+                            retstr = retstr & " and Area ='" & sqlQuote(Trim(Area)) & "'"
                         End If
                     End If
                 End If
@@ -378,6 +382,7 @@ Partial Public Class JalneRio
             GetProductDataDX = productAll
 
         Catch ex As Exception
+            If dbs IsNot Nothing Then Call closeDB(dbs)
             PBS.LogError(Me.GetType().Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
 
             Return "!" & ex.Message
