@@ -13,8 +13,8 @@ Partial Public Class JalneRio
 
     Friend Function getNextCustCode(ByVal dbLocation As String, updateCounter As Boolean) As String
         Dim s As String = ""
-        Dim db As Database
-        Dim rst As Recordset
+        Dim db As Database = Nothing
+        Dim rst As Recordset = Nothing
 
         If dbLocation = "." Then dbLocation = System.AppDomain.CurrentDomain.BaseDirectory
         If Left(dbLocation, 2) = "./" Then
@@ -43,6 +43,8 @@ Partial Public Class JalneRio
             db.Close()
             Return s
         Catch ex As Exception
+            closeRS(rst)
+            closeDB(db)
             PBS.LogError(Me.GetType.Name + " : " + System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
             Return "!" & ex.Message
         End Try
@@ -50,8 +52,8 @@ Partial Public Class JalneRio
 
     Friend Function getNextSupplierCode(ByVal dbLocation As String, updateCounter As Boolean) As String
         Dim s As String = ""
-        Dim db As Database
-        Dim rst As Recordset
+        Dim db As Database = Nothing
+        Dim rst As Recordset = Nothing
 
         If dbLocation = "." Then dbLocation = System.AppDomain.CurrentDomain.BaseDirectory
         If Left(dbLocation, 2) = "./" Then
@@ -80,6 +82,8 @@ Partial Public Class JalneRio
             db.Close()
             Return s
         Catch ex As Exception
+            closeRS(rst)
+            closeDB(db)
             PBS.LogError(Me.GetType.Name + " : " + System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
             Return "!" & ex.Message
         End Try
@@ -144,10 +148,10 @@ Partial Public Class JalneRio
         dxValue = dxValue.Replace("`", "<")
         dxValue = dxValue.Replace("^", "&")
 
-        Dim readDB As Database
-        Dim rw As Recordset
+        Dim readDB As Database = Nothing
+        Dim rw As Recordset = Nothing
         Dim sq As String
-        Dim rst As Recordset
+        Dim rst As Recordset = Nothing
         Dim UID As Double
         If dbLocation = "." Then dbLocation = System.AppDomain.CurrentDomain.BaseDirectory
         If Left(dbLocation, 2) = "./" Then
@@ -191,29 +195,32 @@ Partial Public Class JalneRio
             UID = 0
             sq = "Select LastPostingUID from BusInfo"
             rst = readDB.OpenRecordset(sq)
-            EditRec(rst)
+            If EditRec(rst) = False Then Throw New Exception("Error-Edit BusInfo-" & errorMessage)
             rst.Fields("LastPostingUID").Value = Val(rst.Fields("LastPostingUID").Value & "") + 1
             UID = rst.Fields("LastPostingUID").Value
-            UpdateRec(rst)
+            If UpdateRec(rst) = False Then Throw New Exception("Error-Update BusInfo-" & errorMessage)
             rst.Close()
             readDB.Close()
             If Not processingPBSPostLog Then
                 Dim UIDs As String = RSet(Str(UID), 10)
                 Dim uid2 As String = LSet("FX", 10)
-                Dim cmd As String = "f=dupdatepbsfield&dblocation=" & dbLocation & "&db=" & db & "&dxindex=" & dxIndex & "&dxkey=" & dxKey & "&dxfield=" & dxField & "&dxvalue=" & dxValue
+                Dim cmd As String = "f=dupdatepbsfield&dblocation=" & dbLocation & "&db=" & db & "&dxtable=" & dxTable & "&dxindex=" & dxIndex & "&dxkey=" & dxKey & "&dxfield=" & dxField.Replace(d, "~~") & "&dxvalue=" & dxValue.Replace(d, "~~").Replace("<", "`").Replace("&", "^")
                 Dim logMessage As String = Now.ToString("dd/MM/yyyy hh:mm") & " FNX " & UIDs & " " & uid2 & " " & cmd.Replace(vbCr, "").Replace(vbLf, "")
                 Me.updatePBSPostLog(dbLocation, logMessage)
             End If
             Return Trim("Success")
         Catch ex As Exception
+            closeRS(rw)
+            closeRS(rst)
+            closeDB(readDB)
             PBS.LogError(Me.GetType.Name + " : " + System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
             Return "!" & ex.Message
         End Try
     End Function
 
     Friend Function DeletePBSField(ByVal dbLocation As String, db As String, dxTable As String, dxIndex As String, dxKey As String) As String
-        Dim readDB As Database
-        Dim rw As Recordset, rst As Recordset
+        Dim readDB As Database = Nothing
+        Dim rw As Recordset = Nothing, rst As Recordset = Nothing
         If dbLocation = "." Then dbLocation = System.AppDomain.CurrentDomain.BaseDirectory
         If Left(dbLocation, 2) = "./" Then
             dbLocation = System.AppDomain.CurrentDomain.BaseDirectory & Mid(dbLocation, 3, Len(dbLocation) - 2)
@@ -241,21 +248,24 @@ Partial Public Class JalneRio
 
             Dim sq As String = "Select LastPostingUID from BusInfo"
             rst = readDB.OpenRecordset(sq)
-            EditRec(rst)
+            If EditRec(rst) = False Then Throw New Exception("Error-Edit BusInfo-" & errorMessage)
             rst.Fields("LastPostingUID").Value = Val(rst.Fields("LastPostingUID").Value & "") + 1
             UID = rst.Fields("LastPostingUID").Value
-            UpdateRec(rst)
+            If UpdateRec(rst) = False Then Throw New Exception("Error-Update BusInfo-" & errorMessage)
             rst.Close()
             readDB.Close()
             If Not processingPBSPostLog Then
                 Dim UIDs As String = RSet(Str(UID), 10)
                 Dim uid2 As String = LSet("FX", 10)
-                Dim cmd As String = "f=deletepbsfield&dblocation=" & dbLocation & "&db=" & db & "&dxindex=" & dxIndex & "&dxkey=" & dxKey
+                Dim cmd As String = "f=deletepbsfield&dblocation=" & dbLocation & "&db=" & db & "&dxtable=" & dxTable & "&dxindex=" & dxIndex & "&dxkey=" & dxKey
                 Dim logMessage As String = Now.ToString("dd/MM/yyyy hh:mm") & " FNX " & UIDs & " " & uid2 & " " & cmd.Replace(vbCr, "").Replace(vbLf, "")
                 Me.updatePBSPostLog(dbLocation, logMessage)
             End If
             Return Trim("Success")
         Catch ex As Exception
+            closeRS(rw)
+            closeRS(rst)
+            closeDB(readDB)
             PBS.LogError(Me.GetType.Name + " : " + System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
             Return "!" & ex.Message
         End Try
