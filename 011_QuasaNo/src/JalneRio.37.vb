@@ -37,8 +37,8 @@ Partial Public Class JalneRio
                         If EditRec(rs) = False Then
                             Throw New Exception("Error-Edit " & rs.Name & "-" & errorMessage)
                         End If
+                        dxUpdated = True
                         If dxValue > "" Then
-                            dxUpdated = True
                             rs.Fields("Value").Value = dxValue
                         Else
                             rs.Fields("Value").Value = System.DBNull.Value
@@ -66,10 +66,14 @@ Partial Public Class JalneRio
 
             Dim LastPostingUID As Double = 0
             rs1 = dbD.OpenRecordset("Select LastPostingUID from BusInfo")
-            EditRec(rs1)
+            If EditRec(rs1) = False Then
+                Throw New Exception("Error-Edit " & rs1.Name & "-" & errorMessage)
+            End If
             rs1.Fields("LastPostingUID").Value = Val(rs1.Fields("LastPostingUID").Value & "") + 1
             LastPostingUID = rs1.Fields("LastPostingUID").Value
-            UpdateRec(rs1)
+            If UpdateRec(rs1) = False Then
+                Throw New Exception("Error-Update " & rs1.Name & "-" & errorMessage)
+            End If
             rs1.Close()
 
             dbD.Close()
@@ -78,9 +82,9 @@ Partial Public Class JalneRio
                 Dim dx1 As String = RSet(Str(LastPostingUID), 10)
                 Dim t As String = LSet("FX", 10)
                 Dim dx As String = "f=updatekeyvalues&dblocation=" & dbLocation & "&db=" & db _
-                & "&dxtable=" & dxTable & "&dxsearchfield=" & dxSearchField & "&dxvalue=" & dxValue & "&dxfield=" & dxField
+                & "&dxtable=" & dxTable & "&dxsearchfield=" & dxSearchField & "&dxsearchvalue=" & dxSearchValue & "&dxfield=" & dxField & "&dxvalue=" & dxValue.Replace("&", "^")
                 Dim ta(6) As String
-                ta(0) = Now.ToString("dd/MM/yyyy hh:mm")
+                ta(0) = Now.ToString("dd/MM/yyyy HH:mm")
                 ta(1) = " FNX "
                 ta(2) = dx1
                 ta(3) = " "
@@ -94,6 +98,9 @@ Partial Public Class JalneRio
             Return Trim("Success")
         Catch ex As Exception
             PBS.LogError(Me.GetType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod.Name, ex.Message)
+            closeRS(rs)
+            closeRS(rs1)
+            closeDB(dbD)
             Return "!" & ex.Message
         End Try
     End Function
@@ -117,7 +124,7 @@ Partial Public Class JalneRio
 
             Dim sql As String = "Select * from MyRpt where RptName ='" & Replace(rptName, "'", "''") & "' and rptType = '" & Replace(rptType, "'", "''") & "'"
             Dim rs As Recordset = dbRef.OpenRecordset(sql)
-            If Not rs.NoMatch Then
+            If rs.RecordCount > 0 Then
                 rs.MoveFirst()
                 myrptColumns = rs.Fields("RptColumns").Value
             Else
@@ -243,10 +250,14 @@ Partial Public Class JalneRio
 
             Dim LastPostingUID As Double = 0
             Dim rs1 As Recordset = dbPBS.OpenRecordset("Select LastPostingUID from BusInfo")
-            EditRec(rs1)
+            If EditRec(rs1) = False Then
+                Throw New Exception("Error-Edit " & rs1.Name & "-" & errorMessage)
+            End If
             rs1.Fields("LastPostingUID").Value = Val(rs1.Fields("LastPostingUID").Value & "") + 1
             LastPostingUID = rs1.Fields("LastPostingUID").Value
-            UpdateRec(rs1)
+            If UpdateRec(rs1) = False Then
+                Throw New Exception("Error-Update " & rs1.Name & "-" & errorMessage)
+            End If
             rs1.Close()
             dbPBS.Close()
 
@@ -256,7 +267,7 @@ Partial Public Class JalneRio
                 Dim dx As String = "f=deletemyrpt&dblocation=" & dbLocation & "&db=" & db _
                     & "&rptname=" & rptName & "&rpttype=" & rptType
                 Dim ta(6) As String
-                ta(0) = Now.ToString("dd/MM/yyyy hh:mm")
+                ta(0) = Now.ToString("dd/MM/yyyy HH:mm")
                 ta(1) = " FNX "
                 ta(2) = dx1
                 ta(3) = " "
@@ -270,6 +281,8 @@ Partial Public Class JalneRio
             Return Trim("Success")
         Catch ex As Exception
             PBS.LogError(Me.GetType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod.Name, ex.Message)
+            closeDB(dbRef)
+            closeDB(dbPBS)
             Return "!" & ex.Message
         End Try
     End Function
