@@ -94,6 +94,7 @@ Partial Public Class JalneRio
                             If Not Re.NoMatch Then
                                 If DeleteRec(Re) = False Then Throw New Exception("Error-Deleting " & Re.Name & "-" & errorMessage)
                             End If
+                            Continue For
                         Else
                             If Not Re.NoMatch Then
                                 If EditRec(Re) = False Then Throw New Exception("Error-Edit " & Re.Name & "-" & errorMessage)
@@ -131,11 +132,11 @@ Partial Public Class JalneRio
             Next
 
             Re = db2.OpenRecordset("Select LastPostingUID from businfo")
-            EditRec(Re)
+            If EditRec(Re) = False Then Throw New Exception("Error-Edit " & Re.Name & "-" & errorMessage)
             Re.Fields("LastPostingUID").Value = Val(Re.Fields("LastPostingUID").Value & "") + 1
 
             lastPostingUID = Re.Fields("LastPostingUID").Value
-            UpdateRec(Re)
+            If UpdateRec(Re) = False Then Throw New Exception("Error-Update " & Re.Name & "-" & errorMessage)
 
             Re.Close()
             DBEngine.CommitTrans()
@@ -144,6 +145,8 @@ Partial Public Class JalneRio
         Catch ex As Exception
             PBS.LogError(Me.GetType().Name + " : " + System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
             If openTransaction2 = -1 Then DBEngine.Rollback()
+            closeRS(Re)
+            closeDB(db2)
             response = "!" + ex.Message
         End Try
         UpdateTablesDX = response
@@ -151,13 +154,14 @@ Partial Public Class JalneRio
     Friend Function copyFileFromServer(ByVal serverURL As String, ByVal fileName As String) As String
         Dim response As String
         Try
-            Dim client As New WebClient
-            If Not File.Exists(fileName) Then
-                client.DownloadFile(serverURL, fileName)
-            Else
-                File.Delete(fileName)
-                client.DownloadFile(serverURL, fileName)
-            End If
+            Using client As New WebClient
+                If Not File.Exists(fileName) Then
+                    client.DownloadFile(serverURL, fileName)
+                Else
+                    File.Delete(fileName)
+                    client.DownloadFile(serverURL, fileName)
+                End If
+            End Using
             response = "Success"
         Catch ex As System.Net.HttpListenerException
             response = "!" & ex.Message
