@@ -240,9 +240,9 @@ Partial Public Class JalneRio
                 Using client = New System.Net.WebClient()
                     client.Proxy = Nothing
                     client.Headers.Add("Content-Type", "application/x-www-form-urlencoded")
-                    Dim postData As Byte() = System.Text.Encoding.ASCII.GetBytes(strrequest)
+                    Dim postData As Byte() = System.Text.Encoding.UTF8.GetBytes(strrequest)
                     Dim result As Byte() = client.UploadData(New Uri(neturl), "POST", postData)
-                    strResult = System.Text.Encoding.ASCII.GetString(result)
+                    strResult = System.Text.Encoding.UTF8.GetString(result)
                 End Using
 
             Else
