@@ -84,7 +84,7 @@ Partial Public Class JalneRio
                 ' removed so each post stays on one line. Example: PostingUID 1234 gives Str "
                 ' 1234", padded to "      1234"; a UID text or ID longer than its field is cut to
                 ' its leftmost characters.
-                Dim _dxPost As String = Now.ToString("dd/MM/yyyy hh:mm") & _ts & "SI  " & _PostingUID & " " & _Transaction &
+                Dim _dxPost As String = Now.ToString("dd/MM/yyyy HH:mm") & _ts & "SI  " & _PostingUID & " " & _Transaction &
                      (uSI.dxTransaction.Replace(vbCr, "")).Replace(vbLf, "")
                 updatePBSPostLog(DBLocation, _dxPost)
             End If
@@ -148,7 +148,7 @@ Partial Public Class JalneRio
                 Dim _PostingUID As String = RSet(Str(uCI.PostingUID), 10)
                 If IsNothing(uCI.TransactionID) Then uCI.TransactionID = "CI000"
                 Dim _Transaction As String = LSet(uCI.TransactionID, 11)
-                Dim _dxPost As String = Now.ToString("dd/MM/yyyy hh:mm") & _ts & "CI  " & _PostingUID & " " & _Transaction &
+                Dim _dxPost As String = Now.ToString("dd/MM/yyyy HH:mm") & _ts & "CI  " & _PostingUID & " " & _Transaction &
                      (uCI.dxTransaction.Replace(vbCr, "")).Replace(vbLf, "")
                 updatePBSPostLog(DBLocation, _dxPost)
             End If
@@ -213,7 +213,7 @@ Partial Public Class JalneRio
                 Dim _PostingUID As String = RSet(Str(uST.PostingUID), 10)
                 If IsNothing(uST.TransactionID) Then uST.TransactionID = "ST000"
                 Dim _Transaction As String = LSet(uST.TransactionID, 11)
-                Dim _dxPost As String = Now.ToString("dd/MM/yyyy hh:mm") & _ts & "ST  " & _PostingUID & " " & _Transaction &
+                Dim _dxPost As String = Now.ToString("dd/MM/yyyy HH:mm") & _ts & "ST  " & _PostingUID & " " & _Transaction &
                      (uST.dxTransaction.Replace(vbCr, "")).Replace(vbLf, "")
                 updatePBSPostLog(DBLocation, _dxPost)
             End If
@@ -273,7 +273,7 @@ Partial Public Class JalneRio
                 Dim _PostingUID As String = RSet(Str(uKM.PostingUID), 10)
                 If IsNothing(uKM.TransactionID) Then uKM.TransactionID = "KM000"
                 Dim _Transaction As String = LSet(uKM.TransactionID, 11)
-                Dim _dxPost As String = Now.ToString("dd/MM/yyyy hh:mm") & _ts & "KM  " & _PostingUID & " " & _Transaction &
+                Dim _dxPost As String = Now.ToString("dd/MM/yyyy HH:mm") & _ts & "KM  " & _PostingUID & " " & _Transaction &
                      (uKM.dxTransaction.Replace(vbCr, "")).Replace(vbLf, "")
                 updatePBSPostLog(DBLocation, _dxPost)
             End If
@@ -333,7 +333,7 @@ Partial Public Class JalneRio
                 Dim _PostingUID As String = RSet(Str(uGI.PostingUID), 10)
                 If IsNothing(uGI.TransactionID) Then uGI.TransactionID = "GIM000"
                 Dim _Transaction As String = LSet(uGI.TransactionID, 11)
-                Dim _dxPost As String = Now.ToString("dd/MM/yyyy hh:mm") & _ts & "GIM " & _PostingUID & " " & _Transaction &
+                Dim _dxPost As String = Now.ToString("dd/MM/yyyy HH:mm") & _ts & "GIM " & _PostingUID & " " & _Transaction &
                      (uGI.dxTransaction.Replace(vbCr, "")).Replace(vbLf, "")
                 updatePBSPostLog(DBLocation, _dxPost)
             End If
@@ -393,7 +393,7 @@ Partial Public Class JalneRio
                 Dim _PostingUID As String = RSet(Str(uDIS.PostingUID), 10)
                 If IsNothing(uDIS.TransactionID) Then uDIS.TransactionID = "DIS000"
                 Dim _Transaction As String = LSet(uDIS.TransactionID, 11)
-                Dim _dxPost As String = Now.ToString("dd/MM/yyyy hh:mm") & _ts & "DIS " & _PostingUID & " " & _Transaction &
+                Dim _dxPost As String = Now.ToString("dd/MM/yyyy HH:mm") & _ts & "DIS " & _PostingUID & " " & _Transaction &
                      (uDIS.dxTransaction.Replace(vbCr, "")).Replace(vbLf, "")
                 updatePBSPostLog(DBLocation, _dxPost)
             End If
@@ -451,7 +451,7 @@ Partial Public Class JalneRio
                 Dim _PostingUID As String = RSet(Str(uCO.PostingUID), 10)
                 If IsNothing(uCO.TransactionID) Then uCO.TransactionID = "CRO000"
                 Dim _Transaction As String = LSet(uCO.TransactionID, 11)
-                Dim _dxPost As String = Now.ToString("dd/MM/yyyy hh:mm") & _ts & "CRO " & _PostingUID & " " & _Transaction &
+                Dim _dxPost As String = Now.ToString("dd/MM/yyyy HH:mm") & _ts & "CRO " & _PostingUID & " " & _Transaction &
                      (uCO.dxTransaction.Replace(vbCr, "")).Replace(vbLf, "")
                 updatePBSPostLog(DBLocation, _dxPost)
             End If
@@ -512,7 +512,7 @@ Partial Public Class JalneRio
                 Dim _PostingUID As String = RSet(Str(uGLP.PostingUID), 10)
                 If IsNothing(uGLP.TransactionID) Then uGLP.TransactionID = "GLP000"
                 Dim _Transaction As String = LSet(uGLP.TransactionID, 11)
-                Dim _dxPost As String = Now.ToString("dd/MM/yyyy hh:mm") & _ts & "GLP " & _PostingUID & " " & _Transaction &
+                Dim _dxPost As String = Now.ToString("dd/MM/yyyy HH:mm") & _ts & "GLP " & _PostingUID & " " & _Transaction &
                      (uGLP.dxTransaction.Replace(vbCr, "")).Replace(vbLf, "")
                 updatePBSPostLog(DBLocation, _dxPost)
             End If
@@ -572,7 +572,7 @@ Partial Public Class JalneRio
                 Dim _PostingUID As String = RSet(Str(uGLJ.PostingUID), 10)
                 If IsNothing(uGLJ.TransactionID) Then uGLJ.TransactionID = "GLJ000"
                 Dim _Transaction As String = LSet(uGLJ.TransactionID, 11)
-                Dim _dxPost As String = Now.ToString("dd/MM/yyyy hh:mm") & _ts & "GLJ " & _PostingUID & " " & _Transaction &
+                Dim _dxPost As String = Now.ToString("dd/MM/yyyy HH:mm") & _ts & "GLJ " & _PostingUID & " " & _Transaction &
                      (uGLJ.dxTransaction.Replace(vbCr, "")).Replace(vbLf, "")
                 updatePBSPostLog(DBLocation, _dxPost)
             End If
@@ -632,7 +632,7 @@ Partial Public Class JalneRio
                 Dim _PostingUID As String = RSet(Str(uGLR.PostingUID), 10)
                 If IsNothing(uGLR.TransactionID) Then uGLR.TransactionID = "GLR000"
                 Dim _Transaction As String = LSet(uGLR.TransactionID, 11)
-                Dim _dxPost As String = Now.ToString("dd/MM/yyyy hh:mm") & _ts & "GLR " & _PostingUID & " " & _Transaction &
+                Dim _dxPost As String = Now.ToString("dd/MM/yyyy HH:mm") & _ts & "GLR " & _PostingUID & " " & _Transaction &
                      (uGLR.dxTransaction.Replace(vbCr, "")).Replace(vbLf, "")
                 updatePBSPostLog(DBLocation, _dxPost)
             End If
