@@ -28,6 +28,8 @@ Partial Public Class JalneRio
         Dim Option1 As Integer = 19
         Dim PriceList As Integer = 20
 
+        Dim Dbs As Dao.Database = Nothing
+        Dim DbsOnline As Dao.Database = Nothing
         Try
             Dim Warehouse As String = ""
             Dim MyNewTable As New DataTable()
@@ -53,8 +55,8 @@ Partial Public Class JalneRio
             If di.Exists Then
                 OEMCheckAllow = True
             End If
-            Dim Dbs As Dao.Database = dbEngine.OpenDatabase(DBLocation & "\" & "PBS.Mdb", False, True, ";pwd=" & dbPwd)
-            Dim DbsOnline As Dao.Database = dbEngine.OpenDatabase(DBLocation & "\" & "PBO.Mdb", False, True, ";pwd=" & dbPwd)
+            Dbs = dbEngine.OpenDatabase(DBLocation & "\" & "PBS.Mdb", False, True, ";pwd=" & dbPwd)
+            DbsOnline = dbEngine.OpenDatabase(DBLocation & "\" & "PBO.Mdb", False, True, ";pwd=" & dbPwd)
             Dim rs1 As Dao.Recordset = Dbs.OpenRecordset("Select * From Info")
             Dim rs3 As Dao.Recordset = Dbs.OpenRecordset("Select * From PBSInfo")
             Dim rs4 As Dao.Recordset = Dbs.OpenRecordset("Select * From BusInfo")
@@ -108,6 +110,10 @@ Partial Public Class JalneRio
                         'check if oem is part
                         rs0.Index = "OEM"
                         rs0.Seek("=", OemCode)
+                        If Not rs0.NoMatch Then
+                            prod = rs0.Fields("Part").Value & ""
+                            Flds(Part) = prod
+                        End If
                     End If
                 End If
                 If LCase(rs0.Index <> "part") Then
@@ -137,6 +143,7 @@ Partial Public Class JalneRio
                     If Len(Trim(prod)) > 3 Then '  check on ProductAlternative table.... 
                         rs5.Seek("=", prod)
                         If Not rs5.NoMatch Then
+                            rs0.Index = "Part"
                             rs0.Seek("=", Trim(rs5.Fields("SuppProd").Value & ""))
                             If Not rs0.NoMatch Then
                                 Flds(Part) = rs0.Fields("Part").Value & ""
@@ -150,6 +157,7 @@ Partial Public Class JalneRio
                     If Len(Trim(OemCode)) > 3 Then '  check on ProductAlternative table.... 
                         rs5.Seek("=", OemCode)
                         If Not rs5.NoMatch Then
+                            rs0.Index = "Part"
                             rs0.Seek("=", Trim(rs5.Fields("SuppProd").Value & ""))
                             If Not rs0.NoMatch Then
                                 Flds(Part) = rs0.Fields("Part").Value & ""
@@ -343,6 +351,8 @@ Partial Public Class JalneRio
             DbsOnline.Close()
             Return dx
         Catch ex As Exception
+            closeDB(DbsOnline)
+            closeDB(Dbs)
             LogError(Me.GetType().Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
             LogError("Function:GetProductStatus dx=" & dx, ex.Message)
             Return "! " & ex.Message
