@@ -198,11 +198,11 @@ BadBarcode:
                             Collumns(L12) = ""
 
 
-                            If Collumns.Length >= L18 Then
+                            If Collumns.Length > L18 Then
                                 Collumns(L18) = Trim(rs.Fields("PackSize").Value & "")
 
                                 ' Package Unit of Measure
-                                If PackUnitYN Then
+                                If PackUnitYN AndAlso Collumns.Length > L19 Then
                                     Collumns(L19) = Trim(rs.Fields("PackUnit").Value & "")
                                 End If
 
@@ -251,6 +251,7 @@ BadBarcode:
 
 
                     If rs1.RecordCount = 0 Then
+                        rs1.Close()
                         rs1 = db1.OpenRecordset("Select * from RefPart where Part ='" & SafePart & "' and (Status<>'DTS')",,,)
 
                     End If
@@ -290,11 +291,11 @@ BadBarcode:
                             Collumns(L12) = ""
 
 
-                            If Collumns.Length >= L18 Then
+                            If Collumns.Length > L18 Then
                                 Collumns(L18) = Trim(rs1.Fields("PackSize").Value & "")
 
                                 ' Package Unit of Measure
-                                If PackUnitYN Then
+                                If PackUnitYN AndAlso Collumns.Length > L19 Then
                                     Collumns(L19) = Trim(rs1.Fields("PackUnit").Value & "")
                                 End If
                             End If
@@ -345,6 +346,7 @@ BadBarcode:
 
             Lines(0) = Lines(0).Replace(SepCol, "~_")
             dx = String.Join("~|", Lines)
+            dx = dx.Replace(SepStart, "~~")
             rs.Close()
 
 
@@ -356,6 +358,11 @@ BadBarcode:
 
         Catch ex As Exception
             PBS.LogError(Me.GetType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod.Name, ex.Message)
+            closeRS(rs1)
+            closeRS(rs6)
+            closeRS(rs)
+            closeDB(db2)
+            closeDB(db1)
             Return "! " & ex.Message
         End Try
 
