@@ -44,7 +44,7 @@ Partial Public Class JalneRio
     Private Function fnPad(ByVal fld As String) As String
         If IsDBNull(fld) Then fld = ""
         fnPad = Trim(fld)
-        If fld = "" Then fnPad = " "
+        If fnPad = "" Then fnPad = " "
     End Function
     ''' <summary>
     ''' Only the exact RoundTo values 0.01, 0.05 and 0.9 change Temp, and any other value returns it
@@ -199,6 +199,7 @@ Partial Public Class JalneRio
         Dim pref As String = Trim(Buset.Fields("Prefix").Value & "")
         Dim opRecNo As Double
         Dim tempRecNo As Double
+        Try
         Dim filterCsgn As Boolean
         ' Per-area numbers apply only when an area is given and CsgnInvoiceNumbers is on. An area
         ' counter that is 0 or blank falls back to the shared Info counter.
@@ -242,12 +243,12 @@ Partial Public Class JalneRio
                         ' Batchno advance together. Otherwise the shared PackSlipNo and Recbatchno
                         ' in Info do.
                         If Val(CsgnSet.Fields("PackSlipNo").Value & "") > 0 Then
-                            EditRec(CsgnSet)
+                            If EditRec(CsgnSet) = False Then Throw New Exception("Error EditRec CsgnArea - " & errorMessage)
                             CsgnSet.Fields("PackSlipNo").Value = Val(CsgnSet.Fields("PackSlipNo").Value & "") + 1
                             opRecNo = Val(CsgnSet.Fields("PackSlipNo").Value & "")
                             tempRecNo = Val(CsgnSet.Fields("Batchno").Value & "") + 1
                             CsgnSet.Fields("Batchno").Value = tempRecNo
-                            UpdateRec(CsgnSet)
+                            If UpdateRec(CsgnSet) = False Then Throw New Exception("Error UpdateRec CsgnArea - " & errorMessage)
                         Else
                             If EditRec(Infoset) = False Then Throw New Exception("Error EditRec Info - " & errorMessage)
                             Infoset.Fields("PackSlipNo").Value = Val(Infoset.Fields("PackSlipNo").Value & "") + 1
@@ -355,11 +356,13 @@ Partial Public Class JalneRio
             End If
         End If
 
-        Infoset.Close()
-        pbsInfoSet.Close()
-        Buset.Close()
-        CsgnSet.Close()
-        db.Close()
+        Finally
+            Infoset.Close()
+            pbsInfoSet.Close()
+            Buset.Close()
+            CsgnSet.Close()
+            db.Close()
+        End Try
 
 
         ' Str puts a leading space before positive numbers, which Trim removes.
