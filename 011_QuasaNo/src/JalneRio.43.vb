@@ -13,6 +13,7 @@ Partial Public Class JalneRio
 
         Dim sRet As String = ""
         Dim ls As String
+        Dim dbs As Database = Nothing
         Try
             ls = getLockStatus(DBLocation, "READ", "")
             If Mid(ls, 1, 1) = "!" Then
@@ -38,7 +39,6 @@ Partial Public Class JalneRio
             If Right(DBLocation, 1) <> "\" Then
                 DBLocation = DBLocation & "\"
             End If
-            Dim dbs As Database
             dbs = DBEngine.OpenDatabase(DBLocation & "\PBS.Mdb", False, True, ";pwd=" & dbPwd)
 
             Dim infoRs As Recordset
@@ -204,6 +204,8 @@ Partial Public Class JalneRio
             If (productListRs.RecordCount > 0) Then
                 productListRs.MoveLast(0)
                 productListRs.MoveFirst()
+                hdrS(0) = productListRs.RecordCount
+                s(0) = String.Join("~_", hdrS)
                 Do While Not productListRs.EOF
                     qty = 0.0
                     If WHArea = "" Or Trim(UCase(WHArea)) = "CONSOLIDATED" Or Trim(UCase(WHArea)) = "ALL" Then
@@ -339,6 +341,13 @@ Partial Public Class JalneRio
                                 hdrS(19) = 0
                                 hdrS(20) = 0
                                 hdrS(21) = 0
+                                hdrS(33) = 0
+                                hdrS(34) = 0
+                                hdrS(35) = 0
+                                hdrS(49) = 0
+                                hdrS(50) = 0
+                                hdrS(51) = 0
+                                hdrS(36) = 0
                             End If
                         Else
                             hdrS(9) = Format(Val(productListRs.Fields("InStkQty").Value & ""), "#####0")
@@ -437,6 +446,7 @@ endPart:
             GenerateMinMaxOrder = sRet
         Catch ex As Exception
             LogError(Me.GetType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod.Name, ex.Message)
+            closeDB(dbs)
             GenerateMinMaxOrder = "!" & ex.Message
         End Try
     End Function
