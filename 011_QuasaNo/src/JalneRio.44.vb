@@ -5,6 +5,7 @@ Partial Public Class JalneRio
     Inherits System.Web.Services.WebService
 
     Private Function GenerateFillOrders(ByVal orderO() As String, ByVal WHArea As String, ByVal DBLocation As String) As String
+        Dim db As Microsoft.Office.Interop.Access.Dao.Database = Nothing
         Try
             Dim prapath As String = AppDomain.CurrentDomain.BaseDirectory + "pics\"
             If DBLocation = "." Then DBLocation = AppDomain.CurrentDomain.BaseDirectory
@@ -21,7 +22,6 @@ Partial Public Class JalneRio
             Dim shOrderFetchString, productString As String
             Dim i, p As Integer
 
-            Dim db As Microsoft.Office.Interop.Access.Dao.Database
             db = DBEngine.OpenDatabase(DBLocation + "\PBS.Mdb", False, True, ";pwd=" + dbPwd)
 
             Dim rsInfo As Microsoft.Office.Interop.Access.Dao.Recordset = db.OpenRecordset("Info")
@@ -273,6 +273,13 @@ Partial Public Class JalneRio
                                     valheaders(19) = 0
                                     valheaders(20) = 0
                                     valheaders(21) = 0
+                                    valheaders(33) = 0
+                                    valheaders(34) = 0
+                                    valheaders(35) = 0
+                                    valheaders(49) = 0
+                                    valheaders(50) = 0
+                                    valheaders(51) = 0
+                                    valheaders(36) = 0
                                 End If
                             Else
                                 valheaders(9) = formatN1(Val(rsProdT.Fields("InStkQty").Value & ""))
@@ -367,6 +374,7 @@ Partial Public Class JalneRio
         Catch ex As Exception
             LogError(Me.GetType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
             GenerateFillOrders = "!" + ex.Message
+            closeDB(db)
         End Try
     End Function
 End Class
