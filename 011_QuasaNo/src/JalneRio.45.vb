@@ -184,6 +184,8 @@ Partial Public Class JalneRio
             If rsProdDet.RecordCount > 0 Then
                 ' MoveLast then MoveFirst fully populates the recordset before the walk starts.
                 rsProdDet.MoveLast()
+                headers(0) = rsProdDet.RecordCount
+                rows(0) = String.Join("~_", headers)
                 rsProdDet.MoveFirst()
                 Do While Not rsProdDet.EOF
                     ' An empty area, CONSOLIDATED or ALL (any case) uses the product-level totals.
@@ -281,8 +283,8 @@ Partial Public Class JalneRio
 
                                     headers(36) = Format(Val(rsX.Fields("AveSale").Value & ""), "#####.#0")
                                 Else
-                                    ' With no area row, the local stock, level and order columns
-                                    ' are shown as zero.
+                                    ' With no area row, the local stock, level, order, sales and
+                                    ' usage columns are shown as zero.
                                     headers(9) = 0
                                     headers(10) = 0
                                     headers(17) = 0
@@ -290,6 +292,13 @@ Partial Public Class JalneRio
                                     headers(19) = 0
                                     headers(20) = 0
                                     headers(21) = 0
+                                    headers(33) = 0
+                                    headers(34) = 0
+                                    headers(35) = 0
+                                    headers(36) = 0
+                                    headers(49) = 0
+                                    headers(50) = 0
+                                    headers(51) = 0
                                 End If
                             Else
                                 headers(9) = Format(Val(rsProdDet.Fields("InStkQty").Value & ""), "#####0")
@@ -389,6 +398,8 @@ Partial Public Class JalneRio
             Return DBR
         Catch ex As Exception
             LogError(Me.GetType.Name + " : " + System.Reflection.MethodInfo.GetCurrentMethod.Name, ex.Message)
+            ' Closing the database also closes any recordsets still open on it.
+            closeDB(db)
             ' Errors use the same "!" prefix as the lock status, so callers can test the first
             ' character.
             Return "!" & ex.Message
