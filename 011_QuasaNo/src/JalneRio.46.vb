@@ -55,10 +55,10 @@ Partial Public Class JalneRio
 
         ' Each date bound is added only when it parses as a date. Both bounds are inclusive.
         If IsDate(PBS.getO(orderO, 1, "FromDate")) Then
-            filter = filter & " and  stktrans.duedate >= #" & PBS.getO(orderO, 1, "FromDate") & "#"
+            filter = filter & " and  stktrans.duedate >= #" & Format(CDate(PBS.getO(orderO, 1, "FromDate")), "yyyy-MM-dd") & "#"
         End If
         If IsDate(PBS.getO(orderO, 1, "ToDate")) Then
-            filter = filter & " and stktrans.duedate <= #" & PBS.getO(orderO, 1, "ToDate") & "#"
+            filter = filter & " and stktrans.duedate <= #" & Format(CDate(PBS.getO(orderO, 1, "ToDate")), "yyyy-MM-dd") & "#"
         End If
         ' SecondarySupplier matches the supplier against PrefSupp2 instead of PrefSupp. Single
         ' quotes are doubled so the value stays inside the literal.
