@@ -12,7 +12,7 @@ Partial Public Class JalneRio
         Dim Area As String
         GenerateMinMaxLevels = ""
         Dim Retval As String
-        Dim dbs As Microsoft.Office.Interop.Access.Dao.Database
+        Dim dbs As Microsoft.Office.Interop.Access.Dao.Database = Nothing
         Dim rs, rs1, rs2, rs3, rs4 As Microsoft.Office.Interop.Access.Dao.Recordset
         Dim SqlString As String
         Dim SOHQty(25) As Double, AveSOH As Double
@@ -148,8 +148,8 @@ Partial Public Class JalneRio
                                 If Val(rs4.Fields("MinStk").Value & "") > 0 Then MinDays = (Val(rs4.Fields("MinStk").Value & "")) * 7
                                 If Val(rs4.Fields("MaxStk").Value & "") > 0 Then MaxDays = (Val(rs4.Fields("MaxStk").Value & "")) * 7
                                 If rs1.Fields("AirSea").Value = True And rs.Fields("Sea").Value = True Then
-                                    If Val(rs4.Fields("MinStk").Value & "") > 0 Then MinDays = (Val(rs4.Fields("MinSea").Value & "")) * 7
-                                    If Val(rs4.Fields("MaxStk").Value & "") > 0 Then MaxDays = (Val(rs4.Fields("MaxSea").Value & "")) * 7
+                                    If Val(rs4.Fields("MinSea").Value & "") > 0 Then MinDays = (Val(rs4.Fields("MinSea").Value & "")) * 7
+                                    If Val(rs4.Fields("MaxSea").Value & "") > 0 Then MaxDays = (Val(rs4.Fields("MaxSea").Value & "")) * 7
                                 End If
                                 If Val(rs4.Fields("Averaging").Value & "") > 0 Then AveMonths = Val(rs4.Fields("Averaging").Value & "")
                             End If
@@ -323,6 +323,7 @@ Partial Public Class JalneRio
         Catch ex As Exception
 
             PBS.LogError(Me.GetType().Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
+            closeDB(dbs)
             Return "!" & ex.Message
 
         End Try
