@@ -34,6 +34,7 @@ Partial Public Class JalneRio
         Dim rsTrans As Microsoft.Office.Interop.Access.Dao.Recordset
         Dim rsProduct As Microsoft.Office.Interop.Access.Dao.Recordset
         Dim Average(25) As Double
+        Dim PBSDB As Microsoft.Office.Interop.Access.Dao.Database = Nothing
 
         Try
 
@@ -51,7 +52,6 @@ Partial Public Class JalneRio
             Dim x, m, y, MaxVal, MinVal As Integer
             Dim myOpts() As String
             Dim toDate As DateTime
-            Dim PBSDB As Microsoft.Office.Interop.Access.Dao.Database
             Dim packingFactor As Double
             Dim DX, Processed, SalesChanged, UsageChanged As Boolean
             Dim FileName, FileRef, DxContent, SuppCode, chrSom As String
@@ -151,7 +151,7 @@ Partial Public Class JalneRio
                 rsTrans.MoveFirst()
                 Do While rsTrans.EOF = False
                     m = m + 1
-                    If MaxRecords > 0 And m >= MaxRecords Then
+                    If MaxRecords > 0 And m > MaxRecords Then
                         errMess = Trim(rsTrans.Fields("Part").Value & "")
                         Exit Do
                     End If
@@ -296,6 +296,7 @@ Partial Public Class JalneRio
         Catch ex As Exception
             PBS.LogError(Me.GetType().Name & " : " & MethodBase.GetCurrentMethod().Name, ex.Message)
             generateproductcategoriesdx = "!" & ex.Message
+            closeDB(PBSDB)
         End Try
     End Function
 
@@ -320,6 +321,7 @@ Partial Public Class JalneRio
         Dim rsCustomer As Microsoft.Office.Interop.Access.Dao.Recordset
         Dim rsTrans As Microsoft.Office.Interop.Access.Dao.Recordset
         Dim rsInfo As Microsoft.Office.Interop.Access.Dao.Recordset
+        Dim PBSDB As Microsoft.Office.Interop.Access.Dao.Database = Nothing
 
         Try
 
@@ -329,7 +331,6 @@ Partial Public Class JalneRio
             Dim Parts, FromDate As String
             Dim myOpts() As String
             Dim PBSDate As DateTime
-            Dim PBSDB As Microsoft.Office.Interop.Access.Dao.Database
             Dim packingFactor As Double
             Dim CustCode As String
             Dim PointsPerDollar As Long
@@ -398,6 +399,8 @@ Partial Public Class JalneRio
             rsTrans = PBSDB.OpenRecordset(selstr)
             If rsTrans.RecordCount = 0 Then
                 generateCustomerRewardsDX = "!No Sales in range"
+                rsTrans.Close()
+                PBSDB.Close()
                 Exit Function
             End If
             rsCustomer = PBSDB.OpenRecordset("Customer")
@@ -478,6 +481,7 @@ Partial Public Class JalneRio
         Catch ex As Exception
             PBS.LogError(Me.GetType().Name & " : " & MethodBase.GetCurrentMethod().Name, ex.Message)
             generateCustomerRewardsDX = "!" & ex.Message
+            closeDB(PBSDB)
         End Try
     End Function
 
