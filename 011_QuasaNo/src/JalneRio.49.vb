@@ -16,7 +16,7 @@ Partial Public Class JalneRio
         Dim strResult As String = ""
         Dim tblPBSinfo As Recordset
         Dim rs As Recordset
-        Dim dbX As Database
+        Dim dbX As Database = Nothing
         Dim picLocation As String
         Try
             picLocation = AppDomain.CurrentDomain.BaseDirectory & "pics\"
@@ -87,6 +87,8 @@ Partial Public Class JalneRio
 
             If tblProdsStk.RecordCount > 0 Then
                 tblProdsStk.MoveLast()
+                arrLine(0) = tblProdsStk.RecordCount
+                arrProds(0) = String.Join("~_", arrLine)
                 tblProdsStk.MoveFirst()
                 lookOK = False
                 Do While Not tblProdsStk.EOF()
@@ -219,6 +221,7 @@ Partial Public Class JalneRio
 
         Catch ex As Exception
             LogError(Me.GetType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
+            closeDB(dbX)
             Return "!" & ex.Message
         End Try
     End Function
