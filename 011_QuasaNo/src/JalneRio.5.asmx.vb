@@ -117,7 +117,7 @@ Partial Public Class JalneRio
 
             cwConn = "Provider=Microsoft.JET.OLEDB.4.0;data source=" & DBLocation & "Catalog\" & db & ";Jet OLEDB:Database Password=YOUR_DB_PASSWORD;Mode = Read;"
             If System.IO.File.Exists(System.AppDomain.CurrentDomain.BaseDirectory & "dbVersion12.ini") Then
-                cwConn = "Provider=Microsoft.ACE.OLEDB.12.0;data source=" & DBLocation & db & ";Jet OLEDB:Database Password=YOUR_DB_PASSWORD;Mode = Read;"
+                cwConn = "Provider=Microsoft.ACE.OLEDB.12.0;data source=" & DBLocation & "Catalog\" & db & ";Jet OLEDB:Database Password=YOUR_DB_PASSWORD;Mode = Read;"
             End If
             myConn = New OleDbConnection(cwConn)
 
@@ -213,6 +213,7 @@ Partial Public Class JalneRio
                     GeneralVariables(26) = Ds5.Tables(0).Rows(r)("PartNote") & ""
                 End If
                 TmpStr = Ds5.Tables(0).Rows(r)("Part") & ""
+                QtyPriceLevels = ""
                 ProdEN_Rst0.Seek("=", TmpStr)
                 If Not ProdEN_Rst0.NoMatch Then
                     GeneralVariables(10) = Val(ProdEN_Rst0.Fields("InStkQty").Value & "")
@@ -493,6 +494,7 @@ Partial Public Class JalneRio
 
         Catch ex As Exception
             LogError(Me.GetType().Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
+            closeDB(In_Db)
             Return "!" & ex.Message
 
         End Try
