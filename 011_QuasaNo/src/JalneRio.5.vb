@@ -227,6 +227,7 @@ Partial Public Class JalneRio
             closeRS(rsInfo)
             closeRS(rsPBSInfo)
             closeRS(rsbusInfo)
+            closeRS(rsStkTrans)
             closeDB(db)
             Dim LastPostingUID As Double
             LastPostingUID = 0
@@ -251,6 +252,16 @@ Partial Public Class JalneRio
             Return "Success"
         Catch e As Exception
             PBS.LogError(Me.GetType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod.Name, e.Message)
+            closeRS(rs)
+            closeRS(rsCount)
+            closeRS(rsCsgn)
+            closeRS(rsCsgnArea)
+            closeRS(rsInfo)
+            closeRS(rsPBSInfo)
+            closeRS(rsbusInfo)
+            closeRS(rsStkTrans)
+            closeDB(db)
+            closeDB(dbPBO)
             Return "!" & e.Message
         End Try
 
@@ -301,8 +312,8 @@ Partial Public Class JalneRio
     End Function
 
     Friend Function getIndexNames(ByVal dbLocation As String, ByVal db As String, ByVal tableName As String) As String
+        Dim xdb As Microsoft.Office.Interop.Access.Dao.Database = Nothing
         Try
-            Dim xdb As Microsoft.Office.Interop.Access.Dao.Database
             xdb = DBEngine.OpenDatabase(dbLocation & "\" & db, False, False, ";pwd=" & dbPwd)
             Dim sCnt As Integer
             sCnt = xdb.TableDefs(tableName).Indexes.Count
@@ -316,6 +327,7 @@ Partial Public Class JalneRio
             Return s
         Catch e As Exception
             PBS.LogError(Me.GetType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod.Name, e.Message)
+            closeDB(xdb)
             Return ("!" & e.Message)
         End Try
     End Function
