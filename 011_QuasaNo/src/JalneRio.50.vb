@@ -84,6 +84,7 @@ Partial Public Class JalneRio
                 watch.Start()
                 watch.Stop()
             Else
+                PBS.LogError(Me.GetType().Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name, results.Errors(0).ErrorText)
                 watch.Start()
                 watch.Stop()
             End If
@@ -137,6 +138,7 @@ Partial Public Class JalneRio
             Dim FileReader As StreamReader
             FileReader = System.IO.File.OpenText(strBasePath & "/" & strRenneza)
             Dim rennezaLine As String
+            Try
             While FileReader.Peek() >= 0
                 rennezaLine = FileReader.ReadLine()
 
@@ -164,7 +166,9 @@ Partial Public Class JalneRio
                 End If
             End While
             If rennezaRefIP > "" And rennezaRefDB = "" Then rennezaRefDB = "PbsRef.mdb"
-            FileReader.Close()
+            Finally
+                FileReader.Close()
+            End Try
             rennezaReturn = True
         End If
 
@@ -216,7 +220,7 @@ Partial Public Class JalneRio
                             dtVehicle.Rows(index)("Details") = dtVehicleDetails
                         Next
                     Else
-                        Dim dtVehicleTemp = WS_PBS.VehicleQueryC(rennezaUser, rennezaPwd, returnField, make, model, year, series, arrEngines(subEngineIndex), True, False, False, False, True, True, True, True, False, True, False, userIP, "", rennezaAccount).Tables(0)
+                        Dim dtVehicleTemp = WS_PBS.VehicleQueryC(rennezaUser, rennezaPwd, returnField, make, model, year, series, arrEngines(subEngineIndex), True, False, False, False, True, True, True, True, False, True, False, userIP, custCode, rennezaAccount).Tables(0)
                         dtVehicleTemp.Columns.Add("Make", GetType(String))
                         dtVehicleTemp.Columns.Add("Model", GetType(String))
                         dtVehicleTemp.Columns.Add("Year", GetType(String))
