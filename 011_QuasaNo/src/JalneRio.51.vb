@@ -132,6 +132,7 @@ Partial Public Class JalneRio
 
             'Log searches
             Try
+                SyncLock _rennezaRegoLogLock
                 Dim _CSVFilePath As String = System.AppDomain.CurrentDomain.BaseDirectory
                 Dim _CSVFilename As String = "Renneza_Rego_Search.csv"
                 If Not File.Exists(_CSVFilePath & "\" & _CSVFilename) Then
@@ -148,7 +149,7 @@ Partial Public Class JalneRio
 
                 ' The UserID column holds csg, and the Rego column holds the full regoID with its
                 ' suffix.
-                Dim str As String = Now.ToString("dd/MMM/yy") & "," & csg & "," & regoID & "," & state & "," & s
+                Dim str As String = Now.ToString("dd/MMM/yy") & "," & EscapeRennezaCsvField(csg) & "," & EscapeRennezaCsvField(regoID) & "," & EscapeRennezaCsvField(state) & "," & EscapeRennezaCsvField(s)
                 Using _FileStream As New FileStream(_CSVFilePath & "\" & _CSVFilename, FileMode.Append, FileAccess.Write, FileShare.ReadWrite)
                     Using _StreamWriter As New StreamWriter(_FileStream)
                         _StreamWriter.WriteLine(str)
@@ -156,6 +157,7 @@ Partial Public Class JalneRio
                         _StreamWriter.Close()
                     End Using
                 End Using
+                End SyncLock
             Catch ex As Exception
             End Try
 
@@ -164,6 +166,16 @@ Partial Public Class JalneRio
             PBS.LogError(Me.GetType().Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod().Name, ex.Message)
             Return "!" & ex.Message
         End Try
+    End Function
+
+    Protected Shared ReadOnly _rennezaRegoLogLock As New Object
+
+    Protected Shared Function EscapeRennezaCsvField(value As String) As String
+        If value Is Nothing Then Return ""
+        If value.IndexOfAny(New Char() {","c, """"c, ControlChars.Cr, ControlChars.Lf}) >= 0 Then
+            Return """" & value.Replace("""", """""") & """"
+        End If
+        Return value
     End Function
 
     Friend Function getRennezaPicDimDX(partID As String) As String
