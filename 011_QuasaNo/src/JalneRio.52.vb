@@ -106,22 +106,22 @@ Partial Public Class JalneRio
             End If
             createAreaQtyDRV = createAreaQtyDRV & "["
             createAreaQtyDRV = createAreaQtyDRV & "'In Stk',"
-            createAreaQtyDRV = createAreaQtyDRV & PBS.fnDlm(formatN1(Val(drProduct.Item("Instkqty") & ""))) & ","
+            createAreaQtyDRV = createAreaQtyDRV & PBS.fnDlm(formatN1(Val(drProduct.Item("Instkqty") & "")))
             createAreaQtyDRV = createAreaQtyDRV & "]"
             createAreaQtyDRV = createAreaQtyDRV & ","
             createAreaQtyDRV = createAreaQtyDRV & "["
             createAreaQtyDRV = createAreaQtyDRV & "'C/Ord',"
-            createAreaQtyDRV = createAreaQtyDRV & PBS.fnDlm(formatN1(Val(drProduct.Item("CustOrdQty") & ""))) & ","
+            createAreaQtyDRV = createAreaQtyDRV & PBS.fnDlm(formatN1(Val(drProduct.Item("CustOrdQty") & "")))
             createAreaQtyDRV = createAreaQtyDRV & "]"
             createAreaQtyDRV = createAreaQtyDRV & ","
             createAreaQtyDRV = createAreaQtyDRV & "["
             createAreaQtyDRV = createAreaQtyDRV & "'BkOrd',"
-            createAreaQtyDRV = createAreaQtyDRV & PBS.fnDlm(formatN1(Val(drProduct.Item("BkOrdQty") & ""))) & ","
+            createAreaQtyDRV = createAreaQtyDRV & PBS.fnDlm(formatN1(Val(drProduct.Item("BkOrdQty") & "")))
             createAreaQtyDRV = createAreaQtyDRV & "]"
             createAreaQtyDRV = createAreaQtyDRV & ","
             createAreaQtyDRV = createAreaQtyDRV & "["
             createAreaQtyDRV = createAreaQtyDRV & "'S/Ord',"
-            createAreaQtyDRV = createAreaQtyDRV & PBS.fnDlm(formatN1(Val(drProduct.Item("SuppOrdQty") & ""))) & ","
+            createAreaQtyDRV = createAreaQtyDRV & PBS.fnDlm(formatN1(Val(drProduct.Item("SuppOrdQty") & "")))
             createAreaQtyDRV = createAreaQtyDRV & "]"
         End If
         createAreaQtyDRV = createAreaQtyDRV & "]"
