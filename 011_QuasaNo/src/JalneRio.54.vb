@@ -54,6 +54,7 @@ Partial Public Class JalneRio
 
             Dim tStrArray() As String = tData.Split(Chr(186))
             Dim tCount As Integer = 0
+            Dim tWritten As Integer = 0
             If tData > "" Then
                 If tStrArray.Length > 0 Then
                     Using tFile As New System.IO.FileStream(backupFolder & "/PBSPost.LOG", FileMode.Append, FileAccess.Write, FileShare.ReadWrite)
@@ -61,16 +62,19 @@ Partial Public Class JalneRio
                         tStr = ""
                         For tCount = 0 To tStrArray.Length - 1
                             tStr = tStrArray(tCount)
-                            If tStr <> "" Then SW.WriteLine(tStr)
+                            If tStr <> "" Then
+                                SW.WriteLine(tStr)
+                                tWritten += 1
+                            End If
                         Next
                         SW.Flush()
                         SW.Close()
                     End Using
                 End If
             End If
-            ' After the loop, tCount equals the number of split pieces, blank ones included. It
+            ' tWritten counts only the non-blank pieces written to the log. It
             ' stays 0 when no data came back.
-            Return "Success:" & Str(tCount)
+            Return "Success:" & Str(tWritten)
 
         Catch ex As Exception
             Return "!" & ex.Message
