@@ -146,6 +146,7 @@ Partial Public Class JalneRio
                     End If
 
 
+                    status = ""
                     dxArrayType = pstDate
                     Select Case dxArrayType
                         Case "IE"
