@@ -2,9 +2,9 @@ Imports Microsoft.Office.Interop.Access.Dao
 Partial Public Class JalneRio
 
     Friend Function deleteProduct(ByVal dbLocation As String, ByVal part As String) As String
+        Dim pbsDB As Database = Nothing
         Try
             Dim dbName As String = ""
-            Dim pbsDB As Database
             If dbLocation = "." Then dbLocation = AppDomain.CurrentDomain.BaseDirectory
             If Left(dbLocation, 2) = "./" Then
                 dbLocation = AppDomain.CurrentDomain.BaseDirectory & Mid(dbLocation, 3, Len(dbLocation) - 2)
@@ -82,6 +82,7 @@ Partial Public Class JalneRio
             End If
             Return "Success"
         Catch EX As Exception
+            closeDB(pbsDB)
             LogError(Me.GetType().Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod.Name, EX.Message)
             Return "!" & EX.Message
         End Try
@@ -90,11 +91,11 @@ Partial Public Class JalneRio
 
 
     Friend Function deleteCustomer(ByVal dbLocation As String, ByVal custcode As String) As String
+        Dim pbsDB As Database = Nothing
         Try
 
             Dim Activated999 As Boolean
             Dim PbsDate As Date
-            Dim pbsDB As Database
             If dbLocation = "." Then dbLocation = AppDomain.CurrentDomain.BaseDirectory
             If Left(dbLocation, 2) = "./" Then
                 dbLocation = AppDomain.CurrentDomain.BaseDirectory & Mid(dbLocation, 3, Len(dbLocation) - 2)
@@ -164,6 +165,7 @@ Partial Public Class JalneRio
             End If
             Return "Success"
         Catch EX As Exception
+            closeDB(pbsDB)
             LogError(Me.GetType().Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod.Name, EX.Message)
             Return "!" & EX.Message
         End Try
@@ -171,10 +173,10 @@ Partial Public Class JalneRio
     End Function
 
     Friend Function deleteSupplier(ByVal dbLocation As String, ByVal suppcode As String) As String
+        Dim pbsDB As Database = Nothing
         Try
             Dim Activated999 As Boolean
             Dim PbsDate As Date
-            Dim pbsDB As Database
             If dbLocation = "." Then dbLocation = AppDomain.CurrentDomain.BaseDirectory
             If Left(dbLocation, 2) = "./" Then
                 dbLocation = AppDomain.CurrentDomain.BaseDirectory & Mid(dbLocation, 3, Len(dbLocation) - 2)
@@ -244,6 +246,7 @@ Partial Public Class JalneRio
             End If
             Return "Success"
         Catch EX As Exception
+            closeDB(pbsDB)
             LogError(Me.GetType().Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod.Name, EX.Message)
             Return "!" & EX.Message
         End Try
