@@ -14,9 +14,9 @@ Partial Public Class JalneRio
         '(decided) - if the PC match, then what about the rest of the product master record - the startcycle/lastmodified must also updated as it is going to be updated
 
 
+        Dim pbsdb As Dao.Database = Nothing
         Try
 
-            Dim pbsdb As Dao.Database
             pbsdb = DBEngine.OpenDatabase(dbLocation + "\pbs.mdb")
 
             Dim infotbl As Dao.Recordset
@@ -177,6 +177,7 @@ Partial Public Class JalneRio
         Catch ex As Exception
 
             PBS.LogError(Me.GetType().Name + " : " + System.Reflection.MethodInfo.GetCurrentMethod().Name, ex.Message)
+            closeDB(pbsdb)
             updateProductMatchesFromReferenceDX = "!" + ex.Message
 
         End Try
@@ -188,12 +189,12 @@ Partial Public Class JalneRio
         'This is very powerful routine
         'we execute the filter sql manually
 
+        Dim pbsdb As Dao.Database = Nothing
+        Dim pbsrefdb As Dao.Database = Nothing
         Try
 
-            Dim pbsdb As Dao.Database
             pbsdb = DBEngine.OpenDatabase(dbLocation & "\pbs.mdb")
 
-            Dim pbsrefdb As Dao.Database
             pbsrefdb = DBEngine.OpenDatabase(dbLocation & "\pbsref.mdb")
 
             filterSQL = filterSQL.Replace("^", "&").Replace("`", "<")
@@ -232,7 +233,7 @@ Partial Public Class JalneRio
             If processingPBSPostLog = False Then
                 Dim strPostingUID As String = RSet(Str(lastPostingUID), 10)
                 Dim strPostingCode As String = LSet("FX", 10)
-                Dim optionString As String = "f=deletereferenceproducts&dblocation=" & dbLocation & "&filtersql=" & filterSQL
+                Dim optionString As String = "f=deletereferenceproducts&dblocation=" & dbLocation & "&filtersql=" & filterSQL.Replace("&", "^")
                 Dim postingString As String = Now.ToString("dd/MM/yyyy hh:mm") & " FNX " & strPostingUID & " " & strPostingCode & " " & optionString.Replace(vbCr, "").Replace(vbLf, "")
                 updatePBSPostLog(dbLocation, postingString)
             End If
@@ -242,6 +243,8 @@ Partial Public Class JalneRio
         Catch ex As Exception
 
             PBS.LogError(Me.GetType().Name + " : " + System.Reflection.MethodInfo.GetCurrentMethod().Name, ex.Message)
+            closeDB(pbsrefdb)
+            closeDB(pbsdb)
             DeleteReferenceProducts = "!" + ex.Message
 
         End Try
@@ -253,9 +256,9 @@ Partial Public Class JalneRio
         'data deletion applies to pbs.mdb only (pbsref cannot be deleted), (in any case, we want to filter and process poeple's own logic here rather than processing at pbsref level - we dont want to worry about managing the link)
         'also maybe better to limit the data deletion to one record per routine rather than the whole list
 
+        Dim pbsdb As Dao.Database = Nothing
         Try
 
-            Dim pbsdb As Dao.Database
             pbsdb = DBEngine.OpenDatabase(dbLocation & "\pbs.mdb")
 
             filterSQL = filterSQL.Replace("^", "&").Replace("`", "<")
@@ -304,7 +307,7 @@ Partial Public Class JalneRio
             If processingPBSPostLog = False Then
                 Dim strPostingUID As String = RSet(Str(lastPostingUID), 10)
                 Dim strPostingCode As String = LSet("FX", 10)
-                Dim optionString As String = "f=fileordeleteinactiveproducts&dblocation=" & dbLocation & "&fileToRefFile=" & fileToRefFile & "&filtersql=" & filterSQL
+                Dim optionString As String = "f=fileordeleteinactiveproducts&dblocation=" & dbLocation & "&fileToRefFile=" & fileToRefFile & "&filtersql=" & filterSQL.Replace("&", "^")
                 Dim postingString As String = Now.ToString("dd/MM/yyyy hh:mm") & " FNX " & strPostingUID & " " & strPostingCode & " " & optionString.Replace(vbCr, "").Replace(vbLf, "")
                 updatePBSPostLog(dbLocation, postingString)
             End If
@@ -314,6 +317,7 @@ Partial Public Class JalneRio
         Catch ex As Exception
 
             PBS.LogError(Me.GetType().Name + " : " + System.Reflection.MethodInfo.GetCurrentMethod().Name, ex.Message)
+            closeDB(pbsdb)
             FileOrDeleteInactiveProducts = "!" + ex.Message
 
         End Try
@@ -324,9 +328,9 @@ Partial Public Class JalneRio
 
         'this is a safe general routine for deleting records (not intended for use with dependant data links)
 
+        Dim db As Dao.Database = Nothing
         Try
 
-            Dim db As Dao.Database
             db = DBEngine.OpenDatabase(dbLocation & "\" & dbName)
 
             filterSQL = filterSQL.Replace("^", "&").Replace("`", "<")
@@ -366,7 +370,7 @@ Partial Public Class JalneRio
             If processingPBSPostLog = False Then
                 Dim strPostingUID As String = RSet(Str(lastPostingUID), 10)
                 Dim strPostingCode As String = LSet("FX", 10)
-                Dim optionString As String = "f=deleterecordsbyfilter&dblocation=" & dbLocation & "&dbname=" & dbName & "&tblname=" & tblName & "&filtersql=" & filterSQL
+                Dim optionString As String = "f=deleterecordsbyfilter&dblocation=" & dbLocation & "&dbname=" & dbName & "&tblname=" & tblName & "&filtersql=" & filterSQL.Replace("&", "^")
                 Dim postingString As String = Now.ToString("dd/MM/yyyy hh:mm") & " FNX " & strPostingUID & " " & strPostingCode & " " & optionString.Replace(vbCr, "").Replace(vbLf, "")
                 updatePBSPostLog(dbLocation, postingString)
             End If
@@ -376,6 +380,7 @@ Partial Public Class JalneRio
         Catch ex As Exception
 
             PBS.LogError(Me.GetType().Name + " : " + System.Reflection.MethodInfo.GetCurrentMethod().Name, ex.Message)
+            closeDB(db)
             DeleteRecordsByFilter = "!" + ex.Message
 
         End Try
