@@ -11,6 +11,8 @@ Partial Public Class JalneRio
 
     Friend Function updatePercPriceChange(dbLocation As String, selectSQL As String, updateDX As String, paramDX As String) As String
 
+        Dim db As Microsoft.Office.Interop.Access.Dao.Database = Nothing
+
         Try
 
             Dim usFieldDelimiter As String
@@ -32,8 +34,6 @@ Partial Public Class JalneRio
 
             If dbLocation = "" Then dbLocation = "c:\pbsvb"
             If Right(dbLocation, 1) <> "\" Then dbLocation = dbLocation & "\"
-
-            Dim db As Microsoft.Office.Interop.Access.Dao.Database
 
             db = DBEngine.OpenDatabase(dbLocation & "\pbs.mdb", False, False, ";pwd=" & dbPwd)
 
@@ -67,7 +67,7 @@ Partial Public Class JalneRio
             Dim percChgSignStr As String = paramDX.Replace("~|", usFieldQualifier)
             paramDXArr = percChgSignStr.Split(CChar(usFieldQualifier))
             Dim percChgSign As Integer
-            Dim percChgDecimals As Single
+            Dim percChgDecimals As Double
             Dim affectCurrentCost As Integer
             Dim affectLastCost As Integer
             Dim affectAveCost As Integer
@@ -208,6 +208,7 @@ Partial Public Class JalneRio
 
         Catch ex As Exception
 
+            closeDB(db)
             LogError(Me.GetType().Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
 
             Return "!" & ex.Message
@@ -217,6 +218,8 @@ Partial Public Class JalneRio
     End Function
 
     Friend Function updateBulkChange(dbLocation As String, selectSQL As String, updateDX As String, Optional db As String = "") As String
+
+        Dim dbbulk As Microsoft.Office.Interop.Access.Dao.Database = Nothing
 
         Try
 
@@ -241,8 +244,6 @@ Partial Public Class JalneRio
 
             If dbLocation = "" Then dbLocation = "c:\pbsvb"
             If Right(dbLocation, 1) <> "\" Then dbLocation = dbLocation & "\"
-
-            Dim dbbulk As Microsoft.Office.Interop.Access.Dao.Database
 
             dbbulk = DBEngine.OpenDatabase(dbLocation & db, False, False, ";pwd=" & dbPwd)
 
@@ -324,6 +325,7 @@ Partial Public Class JalneRio
 
         Catch ex As Exception
 
+            closeDB(dbbulk)
             LogError(Me.GetType().Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
 
             Return "!" & ex.Message
@@ -412,9 +414,10 @@ Partial Public Class JalneRio
 
     Friend Function getuidarray(db As String, tableName As String, maxItems As Integer, Optional filterSQL As String = "", Optional showRecordCount As Boolean = False) As String
 
+        Dim dbthis As Microsoft.Office.Interop.Access.Dao.Database = Nothing
+
         Try
 
-            Dim dbthis As Microsoft.Office.Interop.Access.Dao.Database
             dbthis = DBEngine.OpenDatabase(db, False, True, ";pwd=" & dbPwd)
 
             filterSQL = filterSQL.Replace("^", "&").Replace("`", "<")
@@ -454,6 +457,7 @@ Partial Public Class JalneRio
 
         Catch error_t As Exception
 
+            closeDB(dbthis)
             LogError(Me.GetType().Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name, error_t.Message)
 
             Return "!getUIDArray:" & error_t.Message
