@@ -96,6 +96,9 @@ Partial Public Class JalneRio
             mydbe.Close()
             Return "Success"
         Catch ex As Exception
+            closeRS(myTrans)
+            closeRS(mypbsTrans)
+            closeDB(mydbe)
             LogError(Me.GetType().Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
             Return "!" & ex.Message
         End Try
@@ -328,41 +331,50 @@ Partial Public Class JalneRio
                 ' rows matching the filter.
                 sql = sql & "Where ID ='XXINIT'"
                 retStr = UpdateSQL(sql, serverLcn, "pbz.mdb", "", True, "")
+                If Mid(retStr, 1, 1) = "!" Then Throw New Exception(retStr)
                 sql = "SELECT * INTO [Stktrans] IN '" & db2Sql & "' FROM [Stktrans] "
                 sql = sql & "Where ID ='XXINIT'"
                 retStr = UpdateSQL(sql, serverLcn, "pbz.mdb", "", True, "")
+                If Mid(retStr, 1, 1) = "!" Then Throw New Exception(retStr)
                 sql = "SELECT * INTO [COInv] IN '" & db2Sql & "' FROM [COInv] "
                 sql = sql & "Where UID =0"
                 retStr = UpdateSQL(sql, serverLcn, "pbz.mdb", "", True, "")
+                If Mid(retStr, 1, 1) = "!" Then Throw New Exception(retStr)
                 sql = "SELECT * INTO [SOInv] IN '" & db2Sql & "' FROM [SOInv] "
                 sql = sql & "Where UID =0"
                 retStr = UpdateSQL(sql, serverLcn, "pbz.mdb", "", True, "")
+                If Mid(retStr, 1, 1) = "!" Then Throw New Exception(retStr)
                 sql = "SELECT * INTO [InvPmt] IN '" & db2Sql & "' FROM [InvPmt] "
                 sql = sql & "Where UID =0"
                 retStr = UpdateSQL(sql, serverLcn, "pbz.mdb", "", True, "")
+                If Mid(retStr, 1, 1) = "!" Then Throw New Exception(retStr)
                 sql = "SELECT * INTO [GLTrn] IN '" & db2Sql & "' FROM [GLTrn] "
                 sql = sql & "Where UID =0"
                 retStr = UpdateSQL(sql, serverLcn, "pbz.mdb", "", True, "")
+                If Mid(retStr, 1, 1) = "!" Then Throw New Exception(retStr)
                 sql = "SELECT * INTO [ProdGrph] IN '" & db2Sql & "' FROM [ProdGrph] "
                 sql = sql & "Where UID =0"
                 retStr = UpdateSQL(sql, serverLcn, "pbz.mdb", "", True, "")
+                If Mid(retStr, 1, 1) = "!" Then Throw New Exception(retStr)
                 sql = "SELECT * INTO [CsgnGrph] IN '" & db2Sql & "' FROM [CsgnGrph] "
                 sql = sql & "Where UID =0"
                 retStr = UpdateSQL(sql, serverLcn, "pbz.mdb", "", True, "")
+                If Mid(retStr, 1, 1) = "!" Then Throw New Exception(retStr)
                 sql = "SELECT * INTO [CustGrph] IN '" & db2Sql & "' FROM [CustGrph] "
                 sql = sql & "Where UID =0"
                 retStr = UpdateSQL(sql, serverLcn, "pbz.mdb", "", True, "")
+                If Mid(retStr, 1, 1) = "!" Then Throw New Exception(retStr)
                 sql = "SELECT * INTO [SuppGrph] IN '" & db2Sql & "' FROM [SuppGrph] "
                 sql = sql & "Where UID =0"
                 retStr = UpdateSQL(sql, serverLcn, "pbz.mdb", "", True, "")
+                If Mid(retStr, 1, 1) = "!" Then Throw New Exception(retStr)
                 sql = "SELECT * INTO [GLGrph] IN '" & db2Sql & "' FROM [GLGrph] "
                 sql = sql & "Where UID =0"
                 retStr = UpdateSQL(sql, serverLcn, "pbz.mdb", "", True, "")
-                ' retStr holds only the GLGrph result at this point, since each call overwrites
-                ' it.
                 If Mid(retStr, 1, 1) = "!" Then Throw New Exception(retStr)
             End If
             retStr = RefreshDB(serverLcn & "pbz.mdb", db2)
+            If Mid(retStr, 1, 1) = "!" Then Throw New Exception(retStr)
             Return "Success"
         Catch ex As Exception
             LogError(Me.GetType().Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
