@@ -7,11 +7,13 @@ Imports GemBox.Spreadsheet
 Partial Public Class JalneRio
 
     Friend Function getdatelist(ByVal db As String, ByVal strSQL As String, ByVal maxItems As Integer) As String
+        Dim DB1 As Microsoft.Office.Interop.Access.Dao.Database = Nothing
+        Dim rs As Microsoft.Office.Interop.Access.Dao.Recordset = Nothing
         Try
-            Dim DB1 As Microsoft.Office.Interop.Access.Dao.Database = DBEngine.OpenDatabase(db, False, True, ";pwd=" & dbPwd)
+            DB1 = DBEngine.OpenDatabase(db, False, True, ";pwd=" & dbPwd)
             Dim result As String
             strSQL = strSQL.Replace("^", "&").Replace("`", "<")
-            Dim rs As Microsoft.Office.Interop.Access.Dao.Recordset = DB1.OpenRecordset(strSQL)
+            rs = DB1.OpenRecordset(strSQL)
             Dim n As Double, j As Double, str As String, lastdate As String
             Dim dtField As String = "DueDate"
             If InStr(LCase(strSQL), "trndate") > 0 Then dtField = "TrnDate"
@@ -30,6 +32,11 @@ Partial Public Class JalneRio
                         If IsDate(rs.Fields(dtField).Value) Then Exit Do
                         rs.MoveNext()
                     Loop
+                    If rs.EOF Then
+                        rs.Close()
+                        DB1.Close()
+                        Return ""
+                    End If
                 End If
                 result = Format(rs.Fields(dtField).Value, "dd/MMM/yyyy")
                 lastdate = Format(rs.Fields(dtField).Value, "dd/MMM/yyyy")
@@ -64,6 +71,8 @@ Partial Public Class JalneRio
         Catch ex As Exception
             LogError(Me.GetType().Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
 
+            closeRS(rs)
+            closeDB(DB1)
             Return "!getDateList:" & ex.Message
         End Try
 
@@ -253,11 +262,12 @@ Partial Public Class JalneRio
 
 
         Dim server As String = ""
-        Dim r As Microsoft.Office.Interop.Access.Dao.Recordset
+        Dim r As Microsoft.Office.Interop.Access.Dao.Recordset = Nothing
         Dim sql As String
+        Dim DB1 As Microsoft.Office.Interop.Access.Dao.Database = Nothing
         Try
-            Dim DB1 As Microsoft.Office.Interop.Access.Dao.Database = DBEngine.OpenDatabase(dbLocation & "\" & db, False, False, ";pwd=" & dbPwd)
-            If changeAdminUser = True And LCase(user).Split("_")(1) = "admin" Then
+            DB1 = DBEngine.OpenDatabase(dbLocation & "\" & db, False, False, ";pwd=" & dbPwd)
+            If changeAdminUser = True AndAlso LCase(user).Split("_")(1) = "admin" Then
                 Dim dbuser As String
                 r = DB1.OpenRecordset("Select * from userlist where username ='" & Replace(user, "'", "''") & "' and field = 'password' ")
                 dbuser = ""
@@ -293,6 +303,8 @@ Partial Public Class JalneRio
         Catch ex As Exception
             LogError(Me.GetType().Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
 
+            closeRS(r)
+            closeDB(DB1)
             Return "!verifyUser: " & ex.Message
         End Try
 
@@ -350,7 +362,7 @@ Partial Public Class JalneRio
                 Dim xmlWebServer As String = "http://" & POLWebServer & "/ipad/iPadServer.aspx"
                 If InStr(LCase(POLWebServer), "localhost:") > 0 Then xmlWebServer = "http://" & POLWebServer & "/iPadServer.aspx"
 
-                Dim sPostData As String = "f=getpolusercdx&u=" & username & "&pwd=" & pwd & "&usercookie=VerifyPOLUser"
+                Dim sPostData As String = "f=getpolusercdx&u=" & Uri.EscapeDataString(username) & "&pwd=" & Uri.EscapeDataString(pwd) & "&usercookie=VerifyPOLUser"
                 Using client As New System.Net.WebClient
                     client.Proxy = Nothing
                     client.Headers.Add("Content-Type", "application/x-www-form-urlencoded")
