@@ -29,11 +29,13 @@ Partial Public Class JalneRio
 		Dim SQL As New DataColumn("SQL", GetType(String))
 		Dim records As New DataColumn("Records", GetType(Integer))
 		Dim dt As DataTable = ds.Tables(0)
+		Dim dBase As Dao.Database = Nothing
+		Dim rs As Dao.Recordset = Nothing
 
 		Try
 			' The database is opened with the shared password for read and write.
-			Dim dBase As Dao.Database = DBEngine.OpenDatabase(db, False, False, ";pwd=" & dbPwd)
-			Dim rs As Dao.Recordset = dBase.OpenRecordset(TableName)
+			dBase = DBEngine.OpenDatabase(db, False, False, ";pwd=" & dbPwd)
+			rs = dBase.OpenRecordset(TableName)
 			Dim index As Dao.Index = Nothing
 			Dim index2P As Dao.Index = Nothing
 			index = dBase.TableDefs(TableName).Indexes(Index1)
@@ -74,10 +76,10 @@ Partial Public Class JalneRio
 							' When the exact seek misses and only the middle key part is blank,
 							' retry with Null there, because a blank string in the row does not
 							' equal a Null stored in the table.
-							If rs.NoMatch And dt.Rows(nxt).Item(index.Fields(1).Name) = "" And dt.Rows(nxt).Item(index.Fields(2).Name) > "" Then
+							If rs.NoMatch And dt.Rows(nxt).Item(index.Fields(1).Name) & "" = "" And dt.Rows(nxt).Item(index.Fields(2).Name) & "" > "" Then
 								rs.Seek("=", dt.Rows(nxt).Item(index.Fields(0).Name), DBNull.Value, dt.Rows(nxt).Item(index.Fields(2).Name))
 							End If
-							If rs.NoMatch And dt.Rows(nxt).Item(index.Fields(1).Name) > "" And dt.Rows(nxt).Item(index.Fields(2).Name) = "" Then
+							If rs.NoMatch And dt.Rows(nxt).Item(index.Fields(1).Name) & "" > "" And dt.Rows(nxt).Item(index.Fields(2).Name) & "" = "" Then
 								'-----------------------------------------------------------
 								rs.Seek("=", dt.Rows(nxt).Item(index.Fields(0).Name), dt.Rows(nxt).Item(index.Fields(1).Name), DBNull.Value)
 								'-----------------------------------------------------------
@@ -89,32 +91,32 @@ Partial Public Class JalneRio
 							' Each retry fires only while the record is still unmatched. The first
 							' key part is never replaced with Null. For example, a key of ("A",
 							' "B", "C", "") is retried as ("A", "B", "C", Null).
-							If rs.NoMatch And dt.Rows(nxt).Item(index.Fields(1).Name) > "" And dt.Rows(nxt).Item(index.Fields(2).Name) > "" And dt.Rows(nxt).Item(index.Fields(3).Name) = "" Then
+							If rs.NoMatch And dt.Rows(nxt).Item(index.Fields(1).Name) & "" > "" And dt.Rows(nxt).Item(index.Fields(2).Name) & "" > "" And dt.Rows(nxt).Item(index.Fields(3).Name) & "" = "" Then
 								rs.Seek("=", dt.Rows(nxt).Item(index.Fields(0).Name), dt.Rows(nxt).Item(index.Fields(1).Name), dt.Rows(nxt).Item(index.Fields(2).Name), DBNull.Value)
 							End If
-							If rs.NoMatch And dt.Rows(nxt).Item(index.Fields(1).Name) > "" And dt.Rows(nxt).Item(index.Fields(2).Name) = "" And dt.Rows(nxt).Item(index.Fields(3).Name) > "" Then
+							If rs.NoMatch And dt.Rows(nxt).Item(index.Fields(1).Name) & "" > "" And dt.Rows(nxt).Item(index.Fields(2).Name) & "" = "" And dt.Rows(nxt).Item(index.Fields(3).Name) & "" > "" Then
 								rs.Seek("=", dt.Rows(nxt).Item(index.Fields(0).Name), dt.Rows(nxt).Item(index.Fields(1).Name), DBNull.Value, dt.Rows(nxt).Item(index.Fields(3).Name))
 							End If
-							If rs.NoMatch And dt.Rows(nxt).Item(index.Fields(1).Name) = "" And dt.Rows(nxt).Item(index.Fields(2).Name) > "" And dt.Rows(nxt).Item(index.Fields(3).Name) > "" Then
+							If rs.NoMatch And dt.Rows(nxt).Item(index.Fields(1).Name) & "" = "" And dt.Rows(nxt).Item(index.Fields(2).Name) & "" > "" And dt.Rows(nxt).Item(index.Fields(3).Name) & "" > "" Then
 								'-----------------------------------------------------------
 								rs.Seek("=", dt.Rows(nxt).Item(index.Fields(0).Name), DBNull.Value, dt.Rows(nxt).Item(index.Fields(2).Name), dt.Rows(nxt).Item(index.Fields(3).Name))
 								'-----------------------------------------------------------
 							End If
-							If rs.NoMatch And dt.Rows(nxt).Item(index.Fields(1).Name) > "" And dt.Rows(nxt).Item(index.Fields(2).Name) = "" And dt.Rows(nxt).Item(index.Fields(3).Name) = "" Then
+							If rs.NoMatch And dt.Rows(nxt).Item(index.Fields(1).Name) & "" > "" And dt.Rows(nxt).Item(index.Fields(2).Name) & "" = "" And dt.Rows(nxt).Item(index.Fields(3).Name) & "" = "" Then
 								rs.Seek("=", dt.Rows(nxt).Item(index.Fields(0).Name), dt.Rows(nxt).Item(index.Fields(1).Name), DBNull.Value, DBNull.Value)
 							End If
 							' Blank parts in any mix are swapped for Null. For example, ("A", "",
 							' "", "X") is retried as ("A", Null, Null, "X").
-							If rs.NoMatch And dt.Rows(nxt).Item(index.Fields(1).Name) = "" And dt.Rows(nxt).Item(index.Fields(2).Name) = "" And dt.Rows(nxt).Item(index.Fields(3).Name) > "" Then
+							If rs.NoMatch And dt.Rows(nxt).Item(index.Fields(1).Name) & "" = "" And dt.Rows(nxt).Item(index.Fields(2).Name) & "" = "" And dt.Rows(nxt).Item(index.Fields(3).Name) & "" > "" Then
 								rs.Seek("=", dt.Rows(nxt).Item(index.Fields(0).Name), DBNull.Value, DBNull.Value, dt.Rows(nxt).Item(index.Fields(3).Name))
 							End If
-							If rs.NoMatch And dt.Rows(nxt).Item(index.Fields(1).Name) = "" And dt.Rows(nxt).Item(index.Fields(2).Name) > "" And dt.Rows(nxt).Item(index.Fields(3).Name) = "" Then
+							If rs.NoMatch And dt.Rows(nxt).Item(index.Fields(1).Name) & "" = "" And dt.Rows(nxt).Item(index.Fields(2).Name) & "" > "" And dt.Rows(nxt).Item(index.Fields(3).Name) & "" = "" Then
 								rs.Seek("=", dt.Rows(nxt).Item(index.Fields(0).Name), DBNull.Value, dt.Rows(nxt).Item(index.Fields(2).Name), DBNull.Value)
 							End If
 						End If
 						' -1 marks a match, and the recordset stays on the found record for the
 						' copy below.
-						If rs.NoMatch = False Then notf = -1
+						If inxCount <= 4 And rs.NoMatch = False Then notf = -1
 					End If
 				End If
 				' The alternate index is tried only when the primary index found nothing.
@@ -137,35 +139,35 @@ Partial Public Class JalneRio
 									'-----------------------------------------------------------
 									rs.Seek("=", dt.Rows(nxt).Item(index2P.Fields(0).Name), dt.Rows(nxt).Item(index2P.Fields(1).Name), dt.Rows(nxt).Item(index2P.Fields(2).Name))
 									'-----------------------------------------------------------
-									If rs.NoMatch And dt.Rows(nxt).Item(index2P.Fields(1).Name) = "" And dt.Rows(nxt).Item(index2P.Fields(2).Name) > "" Then
+									If rs.NoMatch And dt.Rows(nxt).Item(index2P.Fields(1).Name) & "" = "" And dt.Rows(nxt).Item(index2P.Fields(2).Name) & "" > "" Then
 										rs.Seek("=", dt.Rows(nxt).Item(index2P.Fields(0).Name), DBNull.Value, dt.Rows(nxt).Item(index2P.Fields(2).Name))
 									End If
-									If rs.NoMatch And dt.Rows(nxt).Item(index2P.Fields(1).Name) > "" And dt.Rows(nxt).Item(index2P.Fields(2).Name) = "" Then
+									If rs.NoMatch And dt.Rows(nxt).Item(index2P.Fields(1).Name) & "" > "" And dt.Rows(nxt).Item(index2P.Fields(2).Name) & "" = "" Then
 										rs.Seek("=", dt.Rows(nxt).Item(index2P.Fields(0).Name), dt.Rows(nxt).Item(index2P.Fields(1).Name), DBNull.Value)
 									End If
 								End If
 								If inxCount2P = 4 Then
 									rs.Seek("=", dt.Rows(nxt).Item(index2P.Fields(0).Name), dt.Rows(nxt).Item(index2P.Fields(1).Name), dt.Rows(nxt).Item(index2P.Fields(2).Name), dt.Rows(nxt).Item(index2P.Fields(3).Name))
-									If rs.NoMatch And dt.Rows(nxt).Item(index2P.Fields(1).Name) > "" And dt.Rows(nxt).Item(index2P.Fields(2).Name) > "" And dt.Rows(nxt).Item(index2P.Fields(3).Name) = "" Then
+									If rs.NoMatch And dt.Rows(nxt).Item(index2P.Fields(1).Name) & "" > "" And dt.Rows(nxt).Item(index2P.Fields(2).Name) & "" > "" And dt.Rows(nxt).Item(index2P.Fields(3).Name) & "" = "" Then
 										rs.Seek("=", dt.Rows(nxt).Item(index2P.Fields(0).Name), dt.Rows(nxt).Item(index2P.Fields(1).Name), dt.Rows(nxt).Item(index2P.Fields(2).Name), DBNull.Value)
 									End If
-									If rs.NoMatch And dt.Rows(nxt).Item(index2P.Fields(1).Name) > "" And dt.Rows(nxt).Item(index2P.Fields(2).Name) = "" And dt.Rows(nxt).Item(index2P.Fields(3).Name) > "" Then
+									If rs.NoMatch And dt.Rows(nxt).Item(index2P.Fields(1).Name) & "" > "" And dt.Rows(nxt).Item(index2P.Fields(2).Name) & "" = "" And dt.Rows(nxt).Item(index2P.Fields(3).Name) & "" > "" Then
 										rs.Seek("=", dt.Rows(nxt).Item(index2P.Fields(0).Name), dt.Rows(nxt).Item(index2P.Fields(1).Name), DBNull.Value, dt.Rows(nxt).Item(index2P.Fields(3).Name))
 									End If
-									If rs.NoMatch And dt.Rows(nxt).Item(index2P.Fields(1).Name) = "" And dt.Rows(nxt).Item(index2P.Fields(2).Name) > "" And dt.Rows(nxt).Item(index2P.Fields(3).Name) > "" Then
+									If rs.NoMatch And dt.Rows(nxt).Item(index2P.Fields(1).Name) & "" = "" And dt.Rows(nxt).Item(index2P.Fields(2).Name) & "" > "" And dt.Rows(nxt).Item(index2P.Fields(3).Name) & "" > "" Then
 										rs.Seek("=", dt.Rows(nxt).Item(index2P.Fields(0).Name), DBNull.Value, dt.Rows(nxt).Item(index2P.Fields(2).Name), dt.Rows(nxt).Item(index2P.Fields(3).Name))
 									End If
-									If rs.NoMatch And dt.Rows(nxt).Item(index2P.Fields(1).Name) > "" And dt.Rows(nxt).Item(index2P.Fields(2).Name) = "" And dt.Rows(nxt).Item(index2P.Fields(3).Name) = "" Then
+									If rs.NoMatch And dt.Rows(nxt).Item(index2P.Fields(1).Name) & "" > "" And dt.Rows(nxt).Item(index2P.Fields(2).Name) & "" = "" And dt.Rows(nxt).Item(index2P.Fields(3).Name) & "" = "" Then
 										rs.Seek("=", dt.Rows(nxt).Item(index2P.Fields(0).Name), dt.Rows(nxt).Item(index2P.Fields(1).Name), DBNull.Value, DBNull.Value)
 									End If
-									If rs.NoMatch And dt.Rows(nxt).Item(index2P.Fields(1).Name) = "" And dt.Rows(nxt).Item(index2P.Fields(2).Name) = "" And dt.Rows(nxt).Item(index2P.Fields(3).Name) > "" Then
+									If rs.NoMatch And dt.Rows(nxt).Item(index2P.Fields(1).Name) & "" = "" And dt.Rows(nxt).Item(index2P.Fields(2).Name) & "" = "" And dt.Rows(nxt).Item(index2P.Fields(3).Name) & "" > "" Then
 										rs.Seek("=", dt.Rows(nxt).Item(index2P.Fields(0).Name), DBNull.Value, DBNull.Value, dt.Rows(nxt).Item(index2P.Fields(3).Name))
 									End If
-									If rs.NoMatch And dt.Rows(nxt).Item(index2P.Fields(1).Name) = "" And dt.Rows(nxt).Item(index2P.Fields(2).Name) > "" And dt.Rows(nxt).Item(index2P.Fields(3).Name) = "" Then
+									If rs.NoMatch And dt.Rows(nxt).Item(index2P.Fields(1).Name) & "" = "" And dt.Rows(nxt).Item(index2P.Fields(2).Name) & "" > "" And dt.Rows(nxt).Item(index2P.Fields(3).Name) & "" = "" Then
 										rs.Seek("=", dt.Rows(nxt).Item(index2P.Fields(0).Name), DBNull.Value, dt.Rows(nxt).Item(index2P.Fields(2).Name), DBNull.Value)
 									End If
 								End If
-								If rs.NoMatch = False Then notf = -1
+								If inxCount2P <= 4 And rs.NoMatch = False Then notf = -1
 							End If
 						End If
 					End If
@@ -189,6 +191,8 @@ Partial Public Class JalneRio
 			' Errors are reported through the DataSet name: "!" followed by at most 99 characters
 			' of the message. Rows handled before the failure keep their copied values.
 			ds.DataSetName = "!" & Mid(mssg, 1, 99)
+			closeRS(rs)
+			closeDB(dBase)
 			Return ds
 		End Try
 
