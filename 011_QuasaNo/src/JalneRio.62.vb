@@ -9,7 +9,7 @@ Partial Public Class JalneRio
     Friend Function UpdateGLPost(ByVal DBLocation As String, Optional ByVal trnID As String = "", Optional ByVal maxRecords As Integer = 0) As String
         Dim c As New UpdateGL
 
-        Return c.GLPost(DBLocation, "", maxRecords, False)
+        Return c.GLPost(DBLocation, trnID, maxRecords, False)
     End Function
     Friend Function GLRebuild(ByVal DBLocation As String, ByVal GLFromDate As String, Optional ByVal repostTrading As Boolean = False, Optional ByVal GLToDate As String = "", Optional ByVal SalesOnly As Boolean = False) As String
 
