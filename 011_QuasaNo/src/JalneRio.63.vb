@@ -16,6 +16,7 @@ Partial Public Class JalneRio
         ' Quotes are doubled only for the SQL text. Seek calls use the raw values.
         Dim sqlCustFrom As String = custFrom.Replace("'", "''")
         Dim sqlCustTo As String = custTo.Replace("'", "''")
+        Dim DBConn As Microsoft.Office.Interop.Access.Dao.Database = Nothing
         Try
             Dim lockStatus As String
             lockStatus = getLockStatus(DBLocation, "WRITE", "")
@@ -35,7 +36,7 @@ Partial Public Class JalneRio
                 DBLocation = DBLocation.Replace("./", AppDomain.CurrentDomain.BaseDirectory)
                 DBLocation = DBLocation.Replace("/", "\")
             End If
-            Dim DBConn As Microsoft.Office.Interop.Access.Dao.Database = DBEngine.OpenDatabase(DBLocation & "\" & DBName, False, False, ";pwd=" & dbPwd)
+            DBConn = DBEngine.OpenDatabase(DBLocation & "\" & DBName, False, False, ";pwd=" & dbPwd)
 
             Dim rsX As Microsoft.Office.Interop.Access.Dao.Recordset = Nothing
             Dim debtorFlagYN As Object
@@ -75,7 +76,6 @@ Partial Public Class JalneRio
                 rsV.Index = "Rego"
                 rsV.Seek("=", custTo)
                 If Not rsV.NoMatch Then
-                    rs.Close()
                     rsV.Close()
                     DBConn.Close()
                     Return "!Conflicts with an existing Workshop ID."
@@ -88,6 +88,7 @@ Partial Public Class JalneRio
                 DBConn.Execute(scriptPBSpost)
 
                 scriptPBSpost = "UPDATE Customer Set PriceAS = '" & sqlCustTo & "' WHERE PriceAS = '" & sqlCustFrom & "' "
+                DBConn.Execute(scriptPBSpost)
                 scriptPBSpost = "UPDATE InvPmt Set CustSupp = '" & sqlCustTo & "' WHERE CustSupp = '" & sqlCustFrom & "' "
                 DBConn.Execute(scriptPBSpost)
 
@@ -135,6 +136,12 @@ Partial Public Class JalneRio
                 scriptPBSpost = "UPDATE Vehicle Set Billto = '" & sqlCustTo & "' WHERE Billto = '" & sqlCustFrom & "' "
                 DBConn.Execute(scriptPBSpost)
             Else
+                rs.Seek("=", custTo)
+                If rs.NoMatch Then
+                    rs.Close()
+                    DBConn.Close()
+                    Return "!CustCode: " & custTo & " not found..."
+                End If
                 Dim rs4 As Microsoft.Office.Interop.Access.Dao.Recordset
                 Dim rs4X As Microsoft.Office.Interop.Access.Dao.Recordset
                 rs4 = DBConn.OpenRecordset("Select * from CustGrph where CustCode ='" & sqlCustFrom & "'")
@@ -238,7 +245,12 @@ Partial Public Class JalneRio
                 scriptPBSpost = "UPDATE Customer Set Billto = '" & sqlCustTo & "' WHERE Billto = '" & sqlCustFrom & "' "
                 DBConn.Execute(scriptPBSpost)
                 scriptPBSpost = "UPDATE Customer Set PriceAS = '" & sqlCustTo & "' WHERE PriceAS = '" & sqlCustFrom & "' "
+                DBConn.Execute(scriptPBSpost)
                 scriptPBSpost = "UPDATE InvPmt Set CustSupp = '" & sqlCustTo & "' WHERE CustSupp = '" & sqlCustFrom & "' "
+                DBConn.Execute(scriptPBSpost)
+                scriptPBSpost = "UPDATE Contacts Set CustCode = '" & sqlCustTo & "' WHERE CustCode = '" & sqlCustFrom & "' "
+                DBConn.Execute(scriptPBSpost)
+                scriptPBSpost = "UPDATE CustPrce Set CustCode = '" & sqlCustTo & "' WHERE CustCode = '" & sqlCustFrom & "'"
                 DBConn.Execute(scriptPBSpost)
                 '' update pbstrans
                 scriptPBSpost = "UPDATE PbsTrans Set CustCode = '" & sqlCustTo & "' WHERE CustCode = '" & sqlCustFrom & "' and (trntype <>'GI'and  trntype <> 'SO' )"
@@ -309,7 +321,7 @@ Partial Public Class JalneRio
                 ' characters, so 42 becomes eight spaces followed by 42.
                 Dim UID As String = RSet(Str(LastUID), 10)
                 Dim Prefix As String = LSet("FX", 10)
-                Dim lineCommand As String = "f=changecustcode&custfrom=" & custFrom & "&custto=" & custTo & "&mergeyn=" & mergeYN & "&dblocation=" & DBLocation
+                Dim lineCommand As String = "f=changecustcode&custfrom=" & custFrom.Replace("&", "^") & "&custto=" & custTo.Replace("&", "^") & "&mergeyn=" & mergeYN & "&dblocation=" & DBLocation
                 ' The line is timestamp, FNX, UID, padded FX, then the command as a query string.
                 ' CR and LF are stripped so each entry stays on one line.
                 Dim line As String = Now.ToString("dd/MM/yyyy hh:mm") & " FNX " & UID & " " & Prefix & " " & lineCommand.Replace(vbCr, "").Replace(vbLf, "")
@@ -319,6 +331,7 @@ Partial Public Class JalneRio
         Catch ex As Exception
             Dim errMsg As String = ex.Message
             PBS.LogError("DataAccess : " & System.Reflection.MethodBase.GetCurrentMethod.Name, ex.Message)
+            closeDB(DBConn)
             changeCustCode = "!" & ex.Message
         End Try
 
