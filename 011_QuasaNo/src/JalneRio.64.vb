@@ -16,6 +16,7 @@ Partial Public Class JalneRio
         regoTo = regoTo.Replace("^", "&").Replace("`", "<")
         Dim regoFromSql As String = regoFrom.Replace("'", "''")
         Dim regoToSql As String = regoTo.Replace("'", "''")
+        Dim dbread As Microsoft.Office.Interop.Access.Dao.Database = Nothing
         Try
             Dim lockStatus As String = getLockStatus(DBLocation, "WRITE", "")
 
@@ -30,7 +31,7 @@ Partial Public Class JalneRio
                 DBLocation = DBLocation.Replace("./", AppDomain.CurrentDomain.BaseDirectory)
                 DBLocation = DBLocation.Replace("/", "\")
             End If
-            Dim dbread As Microsoft.Office.Interop.Access.Dao.Database = DBEngine.OpenDatabase(DBLocation & "\" & dbname, False, False, ";pwd=" & dbPwd)
+            dbread = DBEngine.OpenDatabase(DBLocation & "\" & dbname, False, False, ";pwd=" & dbPwd)
 
             Dim rstinfo As Microsoft.Office.Interop.Access.Dao.Recordset
             Dim rst As Microsoft.Office.Interop.Access.Dao.Recordset
@@ -89,6 +90,13 @@ Partial Public Class JalneRio
 
                     End If
                 Else
+                    vhcl.Seek("=", regoTo)
+                    If vhcl.NoMatch Then
+                        vhcl.Close()
+                        dbread.Close()
+                        changeRego = "!Rego: " & regoTo & " not found..."
+                        Exit Function
+                    End If
                     Dim vhclGraphFrom(200)
                     Dim vhclgrph As Microsoft.Office.Interop.Access.Dao.Recordset
                     vhclgrph = dbread.OpenRecordset("Vhclgrph")
@@ -186,6 +194,7 @@ Partial Public Class JalneRio
             Dim strerror As String
             strerror = ex.Message
             PBS.LogError("DataAccess : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
+            closeDB(dbread)
             changeRego = "!" & ex.Message
         End Try
     End Function
