@@ -61,8 +61,8 @@ Partial Public Class JalneRio
 
             If PrefSuppYN = True Then
                 'check if Supplier Code exists
-                Rs1.Seek("=", oldSuppCode)
-                If Rs1.NoMatch = True Then
+                If Trim(oldSuppCode) > "" Then Rs1.Seek("=", oldSuppCode)
+                If Trim(oldSuppCode) > "" AndAlso Rs1.NoMatch = True Then
                     Throw New System.Exception("Supplier Code: " & oldSuppCode & " does not exist.")
 
                 End If
@@ -88,8 +88,8 @@ Partial Public Class JalneRio
 
             If PrefSupp2YN = True Then
                 'check if Supplier Code exists
-                Rs1.Seek("=", oldSuppCode)
-                If Rs1.NoMatch = True Then
+                If Trim(oldSuppCode) > "" Then Rs1.Seek("=", oldSuppCode)
+                If Trim(oldSuppCode) > "" AndAlso Rs1.NoMatch = True Then
                     Throw New System.Exception("Supplier Code: " & oldSuppCode & " does not exist.")
 
                 End If
@@ -168,6 +168,9 @@ Partial Public Class JalneRio
                 SQL = "UPDATE Product Set PrefSupp = '" & newCodeSQL & "' WHERE PrefSupp = '" & oldCodeSQL & "'"
                 DB.Execute(SQL)
 
+                SQL = "UPDATE Product Set PrefSupp2 = '" & newCodeSQL & "' WHERE PrefSupp2 = '" & oldCodeSQL & "'"
+                DB.Execute(SQL)
+
                 SQL = "UPDATE INVPMT Set CustSupp = '" & newCodeSQL & "' WHERE trim(CustSupp) = '" & oldCodeSQL & "'"
                 DB.Execute(SQL)
 
@@ -212,6 +215,7 @@ Partial Public Class JalneRio
 
         Catch ex As Exception
             LogError("DataAccess : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
+            closeDB(DB)
             Return "!" & ex.Message
         End Try
 
@@ -289,6 +293,7 @@ Partial Public Class JalneRio
             LogError("DataAccess : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
             errorMessage = "!" & ex.Message
             Try
+                closeDB(daoDB)
 
             Catch exc As Exception
             End Try
@@ -386,6 +391,7 @@ Partial Public Class JalneRio
             Catch ex As Exception
                 errorMessage = "!" & ex.Message
                 Try
+                    closeDB(daoDB)
 
                 Catch exc As Exception
                 End Try
