@@ -66,13 +66,13 @@ Partial Public Class JalneRio
             dbLocation = setDBLcn(dbLocation)
         End If
 
+        Dim dbSpec As Microsoft.Office.Interop.Access.Dao.Database = Nothing
+        Dim rs As Microsoft.Office.Interop.Access.Dao.Recordset = Nothing
+
         Try
             Dim StartTime As Double
             Dim stopwatch As New System.Diagnostics.Stopwatch()
             stopwatch.Start()
-
-            Dim dbSpec As Microsoft.Office.Interop.Access.Dao.Database
-            Dim rs As Microsoft.Office.Interop.Access.Dao.Recordset
 
             dbSpec = Me.DBEngine.OpenDatabase(dbLocation + db, False, False, ";pwd=" & Me.dbPwd)
 
@@ -96,7 +96,7 @@ Partial Public Class JalneRio
                 Dim strRHS As String = RSet(Str(StartTime), 10)
                 Dim fn As String = LSet("FX", 10)
                 Dim strLog As String = "f=updatesqldx&sqlexec=" + sqlExec + "& dblocation=" + dbLocation + "&db=" + db
-                Dim strPBSPostLog As String = Now.ToString("dd/MM/yyyy hh:mm") + " " + "FNX" + " " + strRHS + " " + fn + " " + strLog.Replace(vbCr, "").Replace(vbLf, "")
+                Dim strPBSPostLog As String = Now.ToString("dd/MM/yyyy HH:mm") + " " + "FNX" + " " + strRHS + " " + fn + " " + strLog.Replace(vbCr, "").Replace(vbLf, "")
                 Me.updatePBSPostLog(dbLocation, strPBSPostLog)
             End If
 
@@ -108,6 +108,8 @@ Partial Public Class JalneRio
             Call LogError("DataAccess : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message & ":" & sqlExec)
             errorMessage = "!" & ex.Message
             Try
+                closeRS(rs)
+                closeDB(dbSpec)
             Catch exLogError As Exception
             End Try
             UpdateSQLDX = "!" & ex.Message
@@ -156,14 +158,16 @@ Partial Public Class JalneRio
             dbLocation = dbLocation + "\"
         End If
 
+        Dim cmd As System.Data.OleDb.OleDbCommand = New System.Data.OleDb.OleDbCommand
+        Dim Conn As System.Data.OleDb.OleDbConnection = Nothing
+
         Try
 
-            Dim cmd As System.Data.OleDb.OleDbCommand = New System.Data.OleDb.OleDbCommand
-            Dim connectString As String = "Provider=Microsoft.JET.OLEDB.4.0;data source=" & dbLocation & "\" & db & ";Jet OLEDB:Database Password=DB_PASSWORD_PLACEHOLDER;Mode = Read;"
+            Dim connectString As String = "Provider=Microsoft.JET.OLEDB.4.0;data source=" & dbLocation & "\" & db & ";Jet OLEDB:Database Password=DB_PASSWORD_PLACEHOLDER;Mode = ReadWrite;"
             If IO.File.Exists(AppDomain.CurrentDomain.BaseDirectory & "dbVersion12.ini") Then
-                connectString = "Provider=Microsoft.ACE.OLEDB.12.0;data source=" & dbLocation & db & ";Jet OLEDB:Database Password=DB_PASSWORD_PLACEHOLDER;Mode = Read;"
+                connectString = "Provider=Microsoft.ACE.OLEDB.12.0;data source=" & dbLocation & db & ";Jet OLEDB:Database Password=DB_PASSWORD_PLACEHOLDER;Mode = ReadWrite;"
             End If
-            Dim Conn As System.Data.OleDb.OleDbConnection = New System.Data.OleDb.OleDbConnection(connectString)
+            Conn = New System.Data.OleDb.OleDbConnection(connectString)
             cmd.Connection = Conn
             Conn.Open()
 
@@ -184,6 +188,8 @@ Partial Public Class JalneRio
             Call LogError("DataAccess : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
             errorMessage = "!" & ex.Message
             Try
+                If Conn IsNot Nothing Then Conn.Dispose()
+                cmd.Dispose()
             Catch exLogError As Exception
             End Try
             Return "!" & ex.Message
@@ -205,7 +211,7 @@ Partial Public Class JalneRio
                 & "db=" & db & "&" _
                 & "serverip=" & "&" _
                 & "ownerLock=" & ownerLock.ToString
-            parameters = fnPOLKey(parameters)
+            parameters = fnPOLKey(parameters).Replace("%", Chr(30))
 
             Using client As New System.Net.WebClient
 
@@ -238,7 +244,7 @@ Partial Public Class JalneRio
                 & "getsql=" & getSQL & "&" _
                 & "lcn=" & DBLocation & "&" _
                 & "db=" & db
-            parameters = fnPOLKey(parameters)
+            parameters = fnPOLKey(parameters).Replace("%", Chr(30))
 
             Using client As New System.Net.WebClient
 
@@ -262,14 +268,14 @@ Partial Public Class JalneRio
 
         Dim mydata As New DataSet
         Dim recordsSet As New System.Object
+        Dim qdf As Microsoft.Office.Interop.Access.Dao.Database = Nothing
+        Dim rsData As Microsoft.Office.Interop.Access.Dao.Recordset = Nothing
 
         Try
             Dim dt As DataTable
 
             Dim intRow As Integer, fld As Integer
 
-            Dim qdf As Microsoft.Office.Interop.Access.Dao.Database
-            Dim rsData As Microsoft.Office.Interop.Access.Dao.Recordset
             Dim i As Integer
             Dim TblNm As String
 
@@ -410,6 +416,8 @@ Partial Public Class JalneRio
             Dim errorTxt As String = ex.Message
             Call LogError("DataAccess : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message & " " & strSQL)
             mydata.DataSetName = "!" & Mid(errorTxt, 1, 250)
+            closeRS(rsData)
+            closeDB(qdf)
             Return mydata
         End Try
 
