@@ -203,14 +203,14 @@ Partial Public Class JalneRio
             newValue = 0
             If LCase(db) = "pbs.mdb" Then
                 r = dbFile.OpenRecordset("Select LastPostingUID from BusInfo")
-                EditRec(r)
+                If EditRec(r) = False Then Throw New Exception("Error-Edit " & r.Name & "-" & errorMessage)
                 r.Fields("LastPostingUID").Value = Val(r.Fields("LastPostingUID").Value & "") + 1
                 newValue = CDbl(r.Fields("LastPostingUID").Value)
-                UpdateRec(r)
+                If UpdateRec(r) = False Then Throw New Exception("Error-Update " & r.Name & "-" & errorMessage)
                 r.Close()
             End If
             DBEngine.CommitTrans()
-            z = 0
+            z = 1
             closeDB(dbFile)
             closeDB(dbPBO)
             If LCase(db) = "pbo.mdb" Then
@@ -229,7 +229,7 @@ Partial Public Class JalneRio
                     If Not processingPBSPostLog Then
                         eventLogRef = RSet(Str(newValue), 10)
                         eventLogText = LSet("DX", 10)
-                        pbsPostStr2 = Now.ToString("dd/MM/yyyy hh:mm") & " PDX " & eventLogRef & " " & eventLogText & " " & eventLogKey.Replace(vbCr, "").Replace(vbLf, "")
+                        pbsPostStr2 = Now.ToString("dd/MM/yyyy HH:mm") & " PDX " & eventLogRef & " " & eventLogText & " " & eventLogKey.Replace(vbCr, "").Replace(vbLf, "")
                         updatePBSPostLog(dbLocation, pbsPostStr2)
                     End If
                 End If
@@ -238,7 +238,16 @@ Partial Public Class JalneRio
         Catch ex As Exception
             PBS.LogError("DataAccess : " & MethodBase.GetCurrentMethod().Name, ex.Message)
             If z = -1 Then DBEngine.Rollback()
-            UpdatePBSDataDX = "!" & ex.Message
+            closeRS(tableProduct)
+            closeRS(r)
+            closeDB(dbPBS)
+            closeDB(dbFile)
+            closeDB(dbPBO)
+            If z = 1 Then
+                UpdatePBSDataDX = Trim("Success")
+            Else
+                UpdatePBSDataDX = "!" & ex.Message
+            End If
         End Try
     End Function
     Friend Function UpdatePDX(ByVal dx As String, ByVal dxTable As String, ByVal dbLocation As String, ByVal db As String) As String
