@@ -68,6 +68,7 @@ Partial Public Class JalneRio
             ' Underscores separate the lock file fields, so they are removed from the reason to
             ' keep the record at exactly four parts.
             lockReason = lockReason.Replace("_", "")
+            SyncLock GetType(JalneRio)
             Dim lockAvailable As String = getLockStatus(DBLocation, mode, lockReason)
             ' Any lock held by another process that has not expired stops the call here. The lock
             ' file below is written only when this check passes.
@@ -87,6 +88,7 @@ Partial Public Class JalneRio
                 LockWriter.Flush()
                 LockWriter.Close()
             End Using
+            End SyncLock
             Return "Success"
         Catch ex As Exception
             Dim errString As String = "!" & ex.Message
@@ -136,7 +138,7 @@ Partial Public Class JalneRio
                             If sessionLockReason.Split(CChar(":")).Length > 1 Then sessionLockReason = sessionLockReason.Split(CChar(":"))(1)
                             If lockReason > "" Then
                                 lockReason = lockReason.Replace("_", "")
-                                If lockReason.Split(CChar(":")).Length > 1 Then lockReasonstring = lockReason.Split(CChar(":"))(1)
+                                If lockReason.Split(CChar(":")).Length > 1 Then lockReasonstring = UCase(lockReason.Split(CChar(":"))(1))
                             End If
 
                             ' The same holder may take the lock again, even one that has not
