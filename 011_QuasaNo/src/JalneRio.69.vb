@@ -354,12 +354,12 @@ Partial Public Class JalneRio
 
             If hdrArr.Length > 0 Then rowCount = PBS.fnVal(hdrArr(0))
             For i = 1 To hdrArr.Length - 1
-                ' The codes are DAO field types: 1 is Boolean, 4 to 7 are numeric, and 8 is a
-                ' date. Any other code, such as 2 or 3, gives a String column.
+                ' The codes are DAO field types: 1 is Boolean, 2 to 7 are numeric, and 8 is a
+                ' date. Any other code gives a String column.
                 If Val(typeArr(i)) = 1 Then
                     ' Boolean column
                     dt.Columns.Add(hdrArr(i), System.Type.GetType("System.Boolean"))
-                ElseIf Val(typeArr(i)) = 4 Or Val(typeArr(i)) = 5 Or Val(typeArr(i)) = 6 Or Val(typeArr(i)) = 7 Then
+                ElseIf Val(typeArr(i)) = 2 Or Val(typeArr(i)) = 3 Or Val(typeArr(i)) = 4 Or Val(typeArr(i)) = 5 Or Val(typeArr(i)) = 6 Or Val(typeArr(i)) = 7 Then
                     ' Numeric columns
                     dt.Columns.Add(hdrArr(i), System.Type.GetType("System.Double"))
                 ElseIf Val(typeArr(i)) = 8 Then
@@ -379,7 +379,7 @@ Partial Public Class JalneRio
                     If Val(typeArr(j)) = 1 Then
                         ' Boolean column
                         row(j - 1) = PBS.fnTrue(strArr(j))
-                    ElseIf Val(typeArr(j)) = 4 Or Val(typeArr(j)) = 5 Or Val(typeArr(j)) = 6 Or Val(typeArr(j)) = 7 Then
+                    ElseIf Val(typeArr(j)) = 2 Or Val(typeArr(j)) = 3 Or Val(typeArr(j)) = 4 Or Val(typeArr(j)) = 5 Or Val(typeArr(j)) = 6 Or Val(typeArr(j)) = 7 Then
                         ' Numeric columns
                         If Trim(strArr(j)) = "" Then
                         Else
