@@ -21,6 +21,7 @@ Partial Public Class JalneRio
         srchPart = srchPart.Replace("^", "&").Replace("`", "<")
         CustCode = CustCode.Replace("^", "&").Replace("`", "<")
         SuppCode = SuppCode.Replace("^", "&").Replace("`", "<")
+        Dim db As Microsoft.Office.Interop.Access.Dao.Database = Nothing
         Try
             If Left(DBLocation, 2) = "./" Then
                 DBLocation = System.AppDomain.CurrentDomain.BaseDirectory & Mid(DBLocation, 3, Len(DBLocation) - 2)
@@ -35,7 +36,7 @@ Partial Public Class JalneRio
 
             If DBLocation = "" Then DBLocation = "c:\pbsvb"
 
-            Dim db As Microsoft.Office.Interop.Access.Dao.Database = DBEngine.OpenDatabase(DBLocation + "\PBS.Mdb", False, True, ";pwd=" + dbPwd)
+            db = DBEngine.OpenDatabase(DBLocation + "\PBS.Mdb", False, True, ";pwd=" + dbPwd)
             Dim InfoRs As Microsoft.Office.Interop.Access.Dao.Recordset = db.OpenRecordset("Select PbsDate, PriceLvl, PrntRetail, BaseCost, QtyPrice, PriceLvl2 from Info")
             Dim PBSInfoRs As Microsoft.Office.Interop.Access.Dao.Recordset = db.OpenRecordset("Select TaxRateG, Pos, RefPriceB, GSTIncPrice, CurrentCostAsBase, PriceBySupplier, PriceDecimal,CustomerPart from PBSInfo")
             Dim BusInfoRs As Microsoft.Office.Interop.Access.Dao.Recordset = db.OpenRecordset("Select UseLowestPriceAS,FixedPriceUsePriceLvl from BusInfo")
@@ -69,7 +70,7 @@ Partial Public Class JalneRio
                 fieldList(0) = 1 'section
                 fieldList(1) = Trim(ProductRs.Fields("Part").Value & "")
                 If PBSInfoRs.Fields("CustomerPart").Value = True Then
-                    Dim CustPartRs As Microsoft.Office.Interop.Access.Dao.Recordset = db.OpenRecordset("Select custpart from custprce where custcode ='" & Replace(CustCode, "'", "''") & "' and part ='" & Trim(ProductRs.Fields("Part").Value & "") & "'")
+                    Dim CustPartRs As Microsoft.Office.Interop.Access.Dao.Recordset = db.OpenRecordset("Select custpart from custprce where custcode ='" & Replace(CustCode, "'", "''") & "' and part ='" & Replace(Trim(ProductRs.Fields("Part").Value & ""), "'", "''") & "'")
                     If CustPartRs.RecordCount > 0 Then
                         CustPartRs.MoveFirst()
                         fieldList(51) = Trim(CustPartRs.Fields("CustPart").Value & "")
@@ -96,7 +97,7 @@ Partial Public Class JalneRio
                     ClearCustomerPLvl = False
                     SpecPrice = CalcPrice(CustRs.Fields("PriceLvl").Value & "", SpecPrice, InfoRs, ProductRs, CustRs, PBSInfoRs, BusInfoRs, PricingQty, PricingDate, FuturePricing)
                     If CustRs.Fields("PriceLastInvoiced").Value = True Then
-                        Dim IERs As Microsoft.Office.Interop.Access.Dao.Recordset = db.OpenRecordset("Select top 1 Part,RefPrice,Price from Stktrans where Reference ='" & Trim(CustRs.Fields("CustCode").Value & "") & "' and Part ='" & ProductRs.Fields("Part").Value & "'" _
+                        Dim IERs As Microsoft.Office.Interop.Access.Dao.Recordset = db.OpenRecordset("Select top 1 Part,RefPrice,Price from Stktrans where Reference ='" & Replace(Trim(CustRs.Fields("CustCode").Value & ""), "'", "''") & "' and Part ='" & Replace(ProductRs.Fields("Part").Value & "", "'", "''") & "'" _
                                                                                             & "  and Trntype = 'IE' and DueDate>#" & Format(DateAdd("m", -3, InfoRs.Fields("PbsDate").Value & ""), "dd/MMM/yyyy") & "# Order By DueDate Desc ")
 
                         If IERs.RecordCount > 0 Then
@@ -125,15 +126,15 @@ Partial Public Class JalneRio
                     End If
 
                     SQLString = "SELECT CustCode,Group,SubGroup,Disc,GrpPrice,Part,Price,QtyPrice,RefPrice,StartDate,EndDate,PromoCode,Brand FROM CustPrce "
-                    SQLString = SQLString & "WHERE ((CustCode = '" & Trim(CustRs.Fields("Custcode").Value & "") & "'"
-                    If Trim(CustRs.Fields("PriceAs").Value & "") > "" Then SQLString = SQLString & " or CustCode = '" & CustRs.Fields("PriceAs").Value & "'"
-                    If Trim(CustRs.Fields("PriceAs2").Value & "") > "" Then SQLString = SQLString & " or CustCode = '" & CustRs.Fields("PriceAs2").Value & "'"
-                    If Trim(CustRs.Fields("PromoAS").Value & "") > "" Then SQLString = SQLString & " or PromoCode = '" & CustRs.Fields("PromoAS").Value & "'"
+                    SQLString = SQLString & "WHERE ((CustCode = '" & Replace(Trim(CustRs.Fields("Custcode").Value & ""), "'", "''") & "'"
+                    If Trim(CustRs.Fields("PriceAs").Value & "") > "" Then SQLString = SQLString & " or CustCode = '" & Replace(CustRs.Fields("PriceAs").Value & "", "'", "''") & "'"
+                    If Trim(CustRs.Fields("PriceAs2").Value & "") > "" Then SQLString = SQLString & " or CustCode = '" & Replace(CustRs.Fields("PriceAs2").Value & "", "'", "''") & "'"
+                    If Trim(CustRs.Fields("PromoAS").Value & "") > "" Then SQLString = SQLString & " or PromoCode = '" & Replace(CustRs.Fields("PromoAS").Value & "", "'", "''") & "'"
                     SQLString = SQLString & ")"
-                    SQLString = SQLString & " and (Part = '" & Trim(ProductRs.Fields("Part").Value & "") & "'"
-                    If Group > "" Then SQLString = SQLString & " or Group = '" & Group & "'"
-                    If Trim(ProductRs.Fields("Brand").Value & "") > "" Then SQLString = SQLString & " or Brand = '" & Trim(ProductRs.Fields("Brand").Value & "") & "'"
-                    If Trim(ProductRs.Fields("SubGroup").Value & "") > "" And InStr(Trim(ProductRs.Fields("SubGroup").Value & ""), "|") = 0 Then SQLString = SQLString & " or (Group = '*' and subgroup='" & Trim(ProductRs.Fields("SubGroup").Value & "") & "')"
+                    SQLString = SQLString & " and (Part = '" & Replace(Trim(ProductRs.Fields("Part").Value & ""), "'", "''") & "'"
+                    If Group > "" Then SQLString = SQLString & " or Group = '" & Replace(Group, "'", "''") & "'"
+                    If Trim(ProductRs.Fields("Brand").Value & "") > "" Then SQLString = SQLString & " or Brand = '" & Replace(Trim(ProductRs.Fields("Brand").Value & ""), "'", "''") & "'"
+                    If Trim(ProductRs.Fields("SubGroup").Value & "") > "" And InStr(Trim(ProductRs.Fields("SubGroup").Value & ""), "|") = 0 Then SQLString = SQLString & " or (Group = '*' and subgroup='" & Replace(Trim(ProductRs.Fields("SubGroup").Value & ""), "'", "''") & "')"
                     SQLString = SQLString & "))"
 
                     SQLString = SQLString & " ORDER BY  Part, [Group] ASC, SubGroup,Brand, val(QtyPrice & '') ASC"
@@ -243,6 +244,7 @@ Partial Public Class JalneRio
 
         Catch ex As Exception
             PBS.LogError(Me.GetType().Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message & " " & srchPart)
+            closeDB(db)
             Return "!" & ex.Message
         End Try
     End Function
