@@ -57,6 +57,7 @@ Partial Public Class JalneRio
         If DBLocation = "" Then DBLocation = "c:\pbsvb"
 
         db = DBEngine.OpenDatabase(DBLocation + "\PBS.Mdb", False, True, ";pwd=" + dbPwd)
+        Try
 
         rsInfo = db.OpenRecordset("Select * From Info")
 
@@ -97,7 +98,7 @@ Partial Public Class JalneRio
 
         maxcount = dt.Rows.Count - 1
 
-        If maxPA > 0 Then maxcount = maxPA
+        If maxPA > 0 And maxPA < maxcount Then maxcount = maxPA
 
         For rowCount = 0 To maxcount
             CrossREf = ""
@@ -204,7 +205,7 @@ Partial Public Class JalneRio
                     If Len(Trim(oBarCode)) >= 10 Then
 
                         Dim sww As String
-                        sww = "Select Product.UID, SuppProd, SuppPart,SuppBCode from ProdAlt inner join product on product.part=prodalt.suppprod where prodalt.suppbcode = '" + oBarCode.Replace("'", "''") + "' and prodalt.Active ='*'"
+                        sww = "Select Product.UID, SuppProd, SuppPart,SuppBCode,Product.Brand from ProdAlt inner join product on product.part=prodalt.suppprod where prodalt.suppbcode = '" + oBarCode.Replace("'", "''") + "' and prodalt.Active ='*'"
                         Dim rsb As Recordset
                         rsb = db.OpenRecordset(sww)
                         If rsb.RecordCount > 0 Then
@@ -290,9 +291,9 @@ Partial Public Class JalneRio
                         Dim QpartInStk As Double, QpartLocs As String
                         QpartInStk = 0
                         QpartLocs = ""
-                        rsProdCsgn.Seek(">=", Part, DBNull.Value)
+                        rsProdCsgn.Seek(">=", Trim(rsProduct.Fields("Part").Value & ""), DBNull.Value)
                         If rsProdCsgn.NoMatch = False Then
-                            Do While Trim(rsProdCsgn.Fields("Part").Value & "") = Trim(Part)
+                            Do While Trim(rsProdCsgn.Fields("Part").Value & "") = Trim(rsProduct.Fields("Part").Value & "")
                                 If QpartLocs > "" Then
                                     QpartLocs = QpartLocs + ","
                                 End If
@@ -312,6 +313,7 @@ Partial Public Class JalneRio
                     QtyPriceLevels = ""
                     If CustCode > "" Then
                         rsCust = db.OpenRecordset("Select CustCode, PriceLvl, PriceAs, PriceAs2,PromoAS, Rebate, GSTExempt, NoPromo, PriceLastInvoiced,OverRideF8,PrimarySupplierPriceF,EnforcePriceF,Cycle from Customer where Custcode = '" + CustCode.Replace("'", "''") + "'")
+                        If rsCust.EOF = False Then
 
                         CRefPrice = Val(rsProduct.Fields("Price1").Value & "")
                         SinglePrice = Val(rsProduct.Fields("Price1").Value & "")
@@ -471,6 +473,9 @@ Partial Public Class JalneRio
 
                         dt.Rows(rowCount)("RefPrice") = CRefPrice
                         dt.Rows(rowCount)("Price") = SinglePrice
+                        Else
+                            rsCust.Close()
+                        End If
 
                     End If
 
@@ -537,6 +542,10 @@ Partial Public Class JalneRio
         rsAlt.Close()
         rsProdCsgn.Close()
         db.Close()
+        Catch
+            db.Close()
+            Throw
+        End Try
 
         sSQL = CreateDXFromDataTable(dt, 0)
 
