@@ -41,7 +41,7 @@ Partial Public Class JalneRio
                     DBLocation = LCase(AppDomain.CurrentDomain.BaseDirectory).Replace("beta", "")
                 End If
                 If InStr(LCase(AppDomain.CurrentDomain.BaseDirectory), "test") > 0 Then
-                    DBLocation = LCase(AppDomain.CurrentDomain.BaseDirectory).Replace("beta", "")
+                    DBLocation = LCase(AppDomain.CurrentDomain.BaseDirectory).Replace("test", "")
                 End If
             End If
 
@@ -110,8 +110,8 @@ Partial Public Class JalneRio
         Dim Result As String
         Try
             Dim delim As String = ","
-            Dim fs As New FileStream(AppDomain.CurrentDomain.BaseDirectory & "UserLog.txt", FileMode.Append, IO.FileAccess.Write, FileShare.ReadWrite)
-            Dim w As StreamWriter = New StreamWriter(fs)
+            Using fs As New FileStream(AppDomain.CurrentDomain.BaseDirectory & "UserLog.txt", FileMode.Append, IO.FileAccess.Write, FileShare.ReadWrite)
+            Using w As StreamWriter = New StreamWriter(fs)
             Dim str As String = ""
             str = str & dr.Item("Name") & delim
             str = str & dr.Item("UserName") & delim
@@ -123,6 +123,8 @@ Partial Public Class JalneRio
             w.Flush()
             w.Close()
             fs.Close()
+            End Using
+            End Using
 
             Result = "Success"
         Catch ex As Exception
