@@ -72,6 +72,7 @@ Partial Public Class JalneRio
             suppliercontrolfields = suppliercontrolfields.Replace("[suppliercontrolfields]", " " & defaultFields & " ")
         End If
 
+        Dim PbsDb As Access.Dao.Database = Nothing
         Try
             ' Create database connection 
 
@@ -90,8 +91,6 @@ Partial Public Class JalneRio
             If Right(DBLocation, 1) <> "\" Then
                 DBLocation = DBLocation & "\"
             End If
-            Dim PbsDb As Access.Dao.Database
-
             PbsDb = DBEngine.OpenDatabase(DBLocation & db, False, True, ";pwd=" & dbPwd)
 
             ' Get Date from Info table in Database...
@@ -147,7 +146,7 @@ Partial Public Class JalneRio
                 strSuppGrph = CreateTypedDXFromRecordset(rstSuppGrph, 0, "", 0, "")
                 rstSuppGrph.Close()
 
-                strSQL = "Select count(*) as contactsCount from Contacts where SuppCode >= '" & sqlCodeFrom & "' and SuppCode <= '" & sqlCodeTo & "'"
+                strSQL = "Select count(*) as contactsCount from Contacts where SuppCode >= '" & If(UCase(SuppCodeFrom) > UCase(SuppCodeTo), sqlCodeTo, sqlCodeFrom) & "' and SuppCode <= '" & If(UCase(SuppCodeFrom) > UCase(SuppCodeTo), sqlCodeFrom, sqlCodeTo) & "'"
                 rstSuppGrph = PbsDb.OpenRecordset(strSQL)
                 strContactsCount = CreateTypedDXFromRecordset(rstSuppGrph, 0, "", 0, "")
                 rstSuppGrph.Close()
@@ -181,6 +180,7 @@ Partial Public Class JalneRio
             PBS.LogError(Me.GetType().Name & " : " & System.Reflection.MethodBase.GetCurrentMethod.Name, ex.Message)
             Dim errMsg As String = "!" & ex.Message
             strReturn = errMsg
+            closeDB(PbsDb)
         End Try
 Escape:
         Return strReturn
