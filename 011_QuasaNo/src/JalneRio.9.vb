@@ -15,9 +15,9 @@ Partial Public Class JalneRio
         Dim p As Integer
         Dim dsMV As New System.Data.DataSet
         Dim strData As String
-        Dim PartDB As Access.Dao.Database
+        Dim PartDB As Access.Dao.Database = Nothing
         Dim dt1 As DataTable
-        Dim p1rs As Access.Dao.Recordset
+        Dim p1rs As Access.Dao.Recordset = Nothing
         Dim BaseDir As String = AppDomain.CurrentDomain.BaseDirectory
 
         dt1 = New DataTable
@@ -46,7 +46,7 @@ Partial Public Class JalneRio
 
             Dim ccStrng As String = "Provider=Microsoft.JET.OLEDB.4.0;data source=" & DBLocation & "Catalog\" & db & ";Jet OLEDB:Database Password=DB_PASSWORD_PLACEHOLDER;Mode = Read;"
             If IO.File.Exists(System.AppDomain.CurrentDomain.BaseDirectory & "dbVersion12.ini") Then
-                ccStrng = "Provider=Microsoft.ACE.OLEDB.12.0;data source=" & DBLocation & db & ";Jet OLEDB:Database Password=DB_PASSWORD_PLACEHOLDER;Mode = Read;"
+                ccStrng = "Provider=Microsoft.ACE.OLEDB.12.0;data source=" & DBLocation & "Catalog\" & db & ";Jet OLEDB:Database Password=DB_PASSWORD_PLACEHOLDER;Mode = Read;"
             End If
             Dim acn As OleDbConnection = New OleDbConnection(ccStrng)
             Dim m As Integer
@@ -192,6 +192,8 @@ Partial Public Class JalneRio
             timer1.Stop()
             Return strData
         Catch ex As Exception
+            closeRS(p1rs)
+            closeDB(PartDB)
             LogError(Me.GetType.Name & " : " & MethodBase.GetCurrentMethod().Name, ex.Message)
             Return "!" & ex.Message
         End Try
@@ -199,7 +201,9 @@ Partial Public Class JalneRio
 
     Friend Function GetDX(ByVal strSQL As String, ByVal DBLocation As String, ByVal db As String) As String
         Dim dataStr As String = ""
-        Dim rsdd As Access.Dao.Database
+        Dim rsdd As Access.Dao.Database = Nothing
+        Dim rsT As Access.Dao.Recordset = Nothing
+        Dim rs As Access.Dao.Recordset = Nothing
         Try
             If DBLocation = "." Then DBLocation = AppDomain.CurrentDomain.BaseDirectory
             If Left(DBLocation, 2) = "./" Then
@@ -228,7 +232,6 @@ Partial Public Class JalneRio
                 totalsql = "Select Count (*) " & Mid(strSQL, m, Len(strSQL) - m + 1)
             End If
             totalsql = setDBOpenString(totalsql, DBLocation)
-            Dim rsT As Access.Dao.Recordset
             rsT = rsdd.OpenRecordset(totalsql)
             Dim ReturnTotRecNo As String = CStr(0)
             If rsT.RecordCount > 0 Then
@@ -237,7 +240,6 @@ Partial Public Class JalneRio
             rsT.Close()
 
             strSQL = setDBOpenString(strSQL, DBLocation)
-            Dim rs As Access.Dao.Recordset
             rs = rsdd.OpenRecordset(strSQL)
             If rs.RecordCount > 0 Then
                 rs.MoveFirst()
@@ -280,6 +282,9 @@ Partial Public Class JalneRio
             rsdd.Close()
             Return dataStr
         Catch ex As Exception
+            closeRS(rsT)
+            closeRS(rs)
+            closeDB(rsdd)
             LogError(Me.GetType.Name & " : " & MethodBase.GetCurrentMethod().Name, ex.Message)
             Return "!" & ex.Message
         End Try
