@@ -423,10 +423,10 @@ Partial Public Class JalneRio
             If processingPBSPostLog = False Then
                 Dim uid As String = RSet(Str$(stat.PostingUID), 10)
                 If IsNothing(stat.TransactionID) Then
-                    stat.TransactionID = "IE000"
+                    stat.TransactionID = "WT000"
                 End If
                 Dim tid As String = LSet(stat.TransactionID, 11)
-                rStr = Date.Now.ToString("dd/MM/yyyy hh:mm") & star & "IE  " & uid & " " & tid & " " & stat.dxTransaction.Replace(Chr(13), "").Replace(Chr(10), "")
+                rStr = Date.Now.ToString("dd/MM/yyyy hh:mm") & star & "WT  " & uid & " " & tid & " " & stat.dxTransaction.Replace(Chr(13), "").Replace(Chr(10), "")
                 updatePBSPostLog(DBLocation, rStr)
             End If
             dxUpdateWI = stat.TransactionID
