@@ -284,6 +284,9 @@ Partial Public Class JalneRio
             Return ReturnString
         Catch ex As Exception
             PBS.LogError(Me.GetType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod.Name, ex.Message & " " & strSQL)
+            closeRS(rsSQL)
+            closeRS(dbRst)
+            closeDB(db)
             Return ("!" & ex.Message)
         End Try
 
