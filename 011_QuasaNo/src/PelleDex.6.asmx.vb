@@ -382,7 +382,7 @@ Partial Public Class JalneRio
                     ItemList(51) = ""
 
                     If rsPBSInfo.Fields("CustomerPart").Value = True And CustCode > "" Then
-                        Dim rsCPart As Access.Dao.Recordset = Pdb.OpenRecordset("Select custpart from custprce where custcode ='" & Replace(CustCode, "'", "''") & "' and part ='" & Trim(WHRSProduct.Fields("Part").Value & "") & "'")
+                        Dim rsCPart As Access.Dao.Recordset = Pdb.OpenRecordset("Select custpart from custprce where custcode ='" & Replace(CustCode, "'", "''") & "' and part ='" & Replace(Trim(WHRSProduct.Fields("Part").Value & ""), "'", "''") & "'")
                         If rsCPart.RecordCount > 0 Then
                             rsCPart.MoveFirst()
                             ItemList(51) = Trim(rsCPart.Fields("CustPart").Value & "")
@@ -427,7 +427,7 @@ Partial Public Class JalneRio
                         If Trim(rsCust.Fields("PriceAs2").Value & "") > "" Then prdSearch = prdSearch & " or CustCode = '" & rsCust.Fields("PriceAs2").Value & "'"
                         If Trim(rsCust.Fields("PromoAS").Value & "") > "" Then prdSearch = prdSearch & " or PromoCode = '" & rsCust.Fields("PromoAS").Value & "'"
                         prdSearch = prdSearch & ")"
-                        prdSearch = prdSearch & " and (Part = '" & Trim(WHRSProduct.Fields("Part").Value & "") & "'"
+                        prdSearch = prdSearch & " and (Part = '" & Replace(Trim(WHRSProduct.Fields("Part").Value & ""), "'", "''") & "'"
                         If prodLevel > "" Then
                             prdSearch = prdSearch & " or Group = '" & prodLevel & "'"
                         End If
@@ -458,7 +458,7 @@ Partial Public Class JalneRio
                         'Standard Price stuff
                         CProd_Price = CalcPrice(rsCust.Fields("PriceLvl").Value & "", CProd_Price, rsInfo, WHRSProduct, rsCust, rsPBSInfo, rsBusInfo, Qty, pricingDate, FuturePricing)
                         If rsCust.Fields("PriceLastInvoiced").Value = True Then
-                            Dim rsHist As Access.Dao.Recordset = Pdb.OpenRecordset("Select top 1 Part,RefPrice,Price from Stktrans where Reference ='" & Trim(rsCust.Fields("CustCode").Value & "") & "' and Part ='" & WHRSProduct.Fields("Part").Value & "'  and Trntype = 'IE' and DueDate>#" & Format(DateAdd("m", -3, rsInfo.Fields("PbsDate").Value & ""), "dd/MMM/yyyy") & "# Order By DueDate Desc ")
+                            Dim rsHist As Access.Dao.Recordset = Pdb.OpenRecordset("Select top 1 Part,RefPrice,Price from Stktrans where Reference ='" & Trim(rsCust.Fields("CustCode").Value & "") & "' and Part ='" & Replace(WHRSProduct.Fields("Part").Value & "", "'", "''") & "'  and Trntype = 'IE' and DueDate>#" & Format(DateAdd("m", -3, rsInfo.Fields("PbsDate").Value & ""), "dd/MMM/yyyy") & "# Order By DueDate Desc ")
                             If rsHist.RecordCount > 0 Then
                                 CRefPrice = Val(rsHist.Fields("RefPrice").Value & "")
                                 CProd_Price = Val(rsHist.Fields("Price").Value & "")
@@ -543,12 +543,12 @@ Partial Public Class JalneRio
                     End If
                     ItemList(67) = "False"
                     If WHRSProduct.Fields("Tag").Value = True Then
-                        Dim rsTag As Access.Dao.Recordset = Pdb.OpenRecordset("Select * from serialnumbers where part ='" & Trim(WHRSProduct.Fields("Part").Value & "") & "' and suppcode >'.' ")
+                        Dim rsTag As Access.Dao.Recordset = Pdb.OpenRecordset("Select * from serialnumbers where part ='" & Replace(Trim(WHRSProduct.Fields("Part").Value & ""), "'", "''") & "' and suppcode >'.' ")
                         If rsTag.RecordCount > 0 Then ItemList(67) = "True"
                         rsTag.Close()
                     End If
                     Dim numAlt As Integer = 0
-                    Dim rsAlt2 As Access.Dao.Recordset = Pdb.OpenRecordset("Select distinct supppart from prodalt where suppprod ='" & Trim(WHRSProduct.Fields("Part").Value & "") & "' and supppart <>'" & Trim(WHRSProduct.Fields("Part").Value & "") & "' ")
+                    Dim rsAlt2 As Access.Dao.Recordset = Pdb.OpenRecordset("Select distinct supppart from prodalt where suppprod ='" & Replace(Trim(WHRSProduct.Fields("Part").Value & ""), "'", "''") & "' and supppart <>'" & Replace(Trim(WHRSProduct.Fields("Part").Value & ""), "'", "''") & "' ")
                     If rsAlt2.RecordCount > 0 Then
                         rsAlt2.MoveLast() : rsAlt2.MoveFirst() : numAlt = rsAlt2.RecordCount
                     End If
@@ -567,7 +567,7 @@ Partial Public Class JalneRio
 
 
                     Dim kitpart As String = ""
-                    Dim rsKit As Access.Dao.Recordset = Pdb.OpenRecordset("Select KitPart,KitQty from Kit where KitCode ='" & Trim(WHRSProduct.Fields("Part").Value & "") & "' Order by KitPart")
+                    Dim rsKit As Access.Dao.Recordset = Pdb.OpenRecordset("Select KitPart,KitQty from Kit where KitCode ='" & Replace(Trim(WHRSProduct.Fields("Part").Value & ""), "'", "''") & "' Order by KitPart")
                     If rsKit.RecordCount > 0 Then
                         rsKit.MoveFirst()
                         Do Until rsKit.EOF
