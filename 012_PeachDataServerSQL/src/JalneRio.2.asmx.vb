@@ -41,8 +41,8 @@ Partial Public Class WelriNia
     ''' Errors come back as "!" plus the message.
     ''' </summary>
     Friend Function repriceProducts(ByVal dbLocation As String, ByVal GrpCode As String, ByVal PLvlCode As String, ByVal markupCode As String, Optional ByVal part As String = "", Optional ByVal price As Double = 0, Optional ByVal cost As Double = 0) As String
+        Dim db As DAO.Database = Nothing
         Try
-            Dim db As DAO.Database
             Dim prdct As DAO.Recordset, sSQL As String, strReturn As String
             sSQL = "" : strReturn = ""
             ' Path rules: "." is the site folder, "./a/b" becomes site folder + "a\b", and a bare
@@ -164,7 +164,7 @@ Partial Public Class WelriNia
                 ' passes two keys.
                 If MultiPlvl Then prvlRs.Index = "SuppCode" Else prvlRs.Index = "Code"
                 sSQL = "Select Part,GrpCode,PriceLvl, Markup, Price1,Price2,Price3,Price4,Price5,Price6,AveCost, LastCost,CurrCost"
-                sSQL &= ",TaxCode,FixPrice,OldPrice1,OldPrice2,OldPrice3,OldPrice4,OldPrice5,OldPrice6,PriceUpdated from Product"
+                sSQL &= ",TaxCode,FixPrice,OldPrice1,OldPrice2,OldPrice3,OldPrice4,OldPrice5,OldPrice6,PriceUpdated,PrefSupp from Product"
                 If part = "" Then
                     If PLvlCode <> "(ALL)" Then sSQL &= " where PriceLvl ='" & Strings.Replace(PLvlCode, "'", "''") & "'"
                     sSQL &= " Order by Part"
@@ -323,17 +323,25 @@ Partial Public Class WelriNia
                                     ' Example: cost 10, Pc1 40 and factor 1.15 give 10 * 140 / 100
                                     ' * 1.15 = 16.1 before MURound. A zero percent keeps the
                                     ' existing price.
-                                    If Val(mRs.Fields("Pc1").Value & "") <> 0 Then prc1 = MURound(cost2 * (100 + Val(mRs.Fields("Pc1").Value & "")) / 100 * TaxFactor, roundTo)
+                                    If Val(mRs.Fields("Pc1").Value & "") <> 0 And cost2 > 0 Then prc1 = MURound(cost2 * (100 + Val(mRs.Fields("Pc1").Value & "")) / 100 * TaxFactor, roundTo)
                                     ' This must stay after Price1: Price1 always uses the markup's
                                     ' RoundTo. When RoundPrice2 is off, Price2 to Price6 use "N"
                                     ' unless RoundTo is "D". Both conditions must hold for the
                                     ' reset.
                                     If Not roundPrice Then If roundTo <> "D" Then roundTo = "N"
-                                    If Val(mRs.Fields("Pc2").Value & "") <> 0 Then prc2 = MURound(cost2 * (100 + Val(mRs.Fields("Pc2").Value & "")) / 100 * TaxFactor, roundTo)
-                                    If Val(mRs.Fields("Pc3").Value & "") <> 0 Then prc3 = MURound(cost2 * (100 + Val(mRs.Fields("Pc3").Value & "")) / 100 * TaxFactor, roundTo)
-                                    If Val(mRs.Fields("Pc4").Value & "") <> 0 Then prc4 = MURound(cost2 * (100 + Val(mRs.Fields("Pc4").Value & "")) / 100 * TaxFactor, roundTo)
-                                    If Val(mRs.Fields("Pc5").Value & "") <> 0 Then prc5 = MURound(cost2 * (100 + Val(mRs.Fields("Pc5").Value & "")) / 100 * TaxFactor, roundTo)
-                                    If Val(mRs.Fields("Pc6").Value & "") <> 0 Then prc6 = MURound(cost2 * (100 + Val(mRs.Fields("Pc6").Value & "")) / 100 * TaxFactor, roundTo)
+                                    If Val(mRs.Fields("Pc2").Value & "") <> 0 And cost2 > 0 Then prc2 = MURound(cost2 * (100 + Val(mRs.Fields("Pc2").Value & "")) / 100 * TaxFactor, roundTo)
+                                    If Val(mRs.Fields("Pc3").Value & "") <> 0 And cost2 > 0 Then prc3 = MURound(cost2 * (100 + Val(mRs.Fields("Pc3").Value & "")) / 100 * TaxFactor, roundTo)
+                                    If Val(mRs.Fields("Pc4").Value & "") <> 0 And cost2 > 0 Then prc4 = MURound(cost2 * (100 + Val(mRs.Fields("Pc4").Value & "")) / 100 * TaxFactor, roundTo)
+                                    If Val(mRs.Fields("Pc5").Value & "") <> 0 And cost2 > 0 Then prc5 = MURound(cost2 * (100 + Val(mRs.Fields("Pc5").Value & "")) / 100 * TaxFactor, roundTo)
+                                    If Val(mRs.Fields("Pc6").Value & "") <> 0 And cost2 > 0 Then prc6 = MURound(cost2 * (100 + Val(mRs.Fields("Pc6").Value & "")) / 100 * TaxFactor, roundTo)
+                                    If MarkupHigherOnly Then
+                                        prc1 = Math.Max(prc1, Val(prdct.Fields("Price1").Value & ""))
+                                        prc2 = Math.Max(prc2, Val(prdct.Fields("Price2").Value & ""))
+                                        prc3 = Math.Max(prc3, Val(prdct.Fields("Price3").Value & ""))
+                                        prc4 = Math.Max(prc4, Val(prdct.Fields("Price4").Value & ""))
+                                        prc5 = Math.Max(prc5, Val(prdct.Fields("Price5").Value & ""))
+                                        prc6 = Math.Max(prc6, Val(prdct.Fields("Price6").Value & ""))
+                                    End If
                                     If part > "" Then
                                         strReturn = "1~_Part~_Markup~_Price1~_Price2~_Price3~_Price4~_Price5~_Price6~_CurrCost"
                                         strReturn &= "~|"
@@ -396,6 +404,7 @@ Partial Public Class WelriNia
             ' of an exception.
             LogError(Me.GetType.Name & " : " & GetCurrentMethod.Name, ex.Message)
             repriceProducts = "!" & ex.Message
+            closeDB(db)
         End Try
     End Function
 End Class
