@@ -2196,6 +2196,7 @@ Partial Public Class WelriNia
                 Case "generateeomsummary" 'v V2.2.8.2
                     companyname = rp(1)
                     MyResult = generateEOMSummary(companyname)
+                    threadResult = MyResult
                     getFunction = MyResult
                     Exit Function
                 Case "setnewperiod"
