@@ -157,9 +157,9 @@ Partial Public Class WelriNia
 
         If isSQLConnection(dbLocation, "") Then Return updateInfoFieldsSQL(dbLocation, dxInfo)
 
+        Dim dbPBS As Microsoft.Office.Interop.Access.Dao.Database = Nothing
         Try
             dxInfo = dxInfo.Replace("^", "&").Replace("`", "<")
-            Dim dbPBS As Microsoft.Office.Interop.Access.Dao.Database
             Dim rs As Microsoft.Office.Interop.Access.Dao.Recordset
             Dim rsBusInfo As Microsoft.Office.Interop.Access.Dao.Recordset
             Dim rsPBSInfo As Microsoft.Office.Interop.Access.Dao.Recordset
@@ -192,7 +192,7 @@ Partial Public Class WelriNia
                     If rs.Fields(fieldName).Type > 1 And rs.Fields(fieldName).Type < 8 Then rs.Fields(fieldName).Value = Val(fieldValue)
                     If rs.Fields(fieldName).Type = 8 Then
                         Dim d As Date
-                        d = CDate(fieldValue)
+                        If Not Date.TryParseExact(fieldValue, "dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture, System.Globalization.DateTimeStyles.None, d) Then d = CDate(fieldValue)
                         If IsDate(d) Then
                             rs.Fields(fieldName).Value = d
                         Else
@@ -317,10 +317,10 @@ Partial Public Class WelriNia
             End If
 
             Dim lastPostingUID As Double = 0
-            EditRec(rsBusInfo)
+            If EditRec(rsBusInfo) = False Then Throw New Exception("Error EditRec BusInfo - " & errorMessage)
             rsBusInfo.Fields("LastPostingUID").Value = CDbl(Val(rsBusInfo.Fields("LastPostingUID").Value & "")) + 1
             lastPostingUID = rsBusInfo.Fields("LastPostingUID").Value
-            UpdateRec(rsBusInfo)
+            If UpdateRec(rsBusInfo) = False Then Throw New Exception("Error UpdateRec BusInfo - " & errorMessage)
             rsBusInfo.Close()
             dbPBS.Close()
 
@@ -342,6 +342,7 @@ Partial Public Class WelriNia
             Return "Success"
         Catch ex As Exception
             LogError(Me.GetType().Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
+            closeDB(dbPBS)
             Return "!" & ex.Message
         End Try
     End Function
