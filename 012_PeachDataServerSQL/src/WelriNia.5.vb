@@ -200,6 +200,8 @@ Partial Public Class WelriNia
             End If
             Return "No RefreshDB Required"
         Catch e As Exception
+            closeDB(todbx)
+            closeDB(fromdbx)
             PBS.LogError(Me.GetType().Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name, e.Message)
             Return "!" & e.Message
         End Try
