@@ -22,8 +22,9 @@ Partial Public Class WelriNia
             Exit Function
         End If
 
+        Dim db1 As Database = Nothing
         Try
-            Dim db1 As Database = DBEngine.OpenDatabase(dbLocation & "\pbs.mdb", False, False, ";pwd=" & dbPwd)
+            db1 = DBEngine.OpenDatabase(dbLocation & "\pbs.mdb", False, False, ";pwd=" & dbPwd)
             If computerid = "" Then computerid = userIP
             Dim rs1 As Recordset = db1.OpenRecordset("UserLog")
             rs1.Index = "ComputerUser"
@@ -47,6 +48,7 @@ Partial Public Class WelriNia
             updateuserlog = "Success"
         Catch ex As Exception
             LogError(Me.GetType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod.Name, ex.Message)
+            closeDB(db1)
             updateuserlog = "!" & ex.Message
         End Try
 
@@ -85,8 +87,9 @@ Partial Public Class WelriNia
 
 
     Friend Function flagDuplicates(ByVal db As String, ByVal tblName As String, ByVal indexName As String, ByVal fldName As String) As String
+        Dim db1 As Database = Nothing
         Try
-            Dim db1 As Database = DBEngine.OpenDatabase(db, False, False, ";pwd=" & dbPwd)
+            db1 = DBEngine.OpenDatabase(db, False, False, ";pwd=" & dbPwd)
             Dim rs1 As Recordset = db1.OpenRecordset(tblName)
             rs1.Index = indexName
 
@@ -109,6 +112,7 @@ Partial Public Class WelriNia
 
         Catch ex As Exception
             LogError(Me.GetType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod.Name, ex.Message)
+            closeDB(db1)
             flagDuplicates = "!" & ex.Message
         End Try
     End Function
