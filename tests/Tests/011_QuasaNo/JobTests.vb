@@ -385,4 +385,22 @@ Public Class QuasaNoJobTests
         Assert.Equal(4, rows.Length)
     End Sub
 
+    <Fact>
+    Public Sub ProductWithAnApostropheInItsPartCodeIsLookedUp()
+        Dim st As New QuasaNoStore()
+        st.Sql("create index Part on ProdPack (Part)")
+        st.Sql("insert into Product (Part, Descr, Price1, CurrCost) values ('O''RING', 'O ring', 20, 10)")
+        Dim rows() As String = st.F("getspecificproductdx", "O'RING", "", st.Dir, "", "", "false", "1").Split({"~|"}, StringSplitOptions.None)
+        Assert.Equal("O'RING", rows(1).Split({"~_"}, StringSplitOptions.None)(1))
+    End Sub
+
+    <Fact>
+    Public Sub MarkupRepriceKeepsThePricesOfAProductWithoutCost()
+        Dim st As New QuasaNoStore()
+        st.Sql("insert into Markup (Code, Pc1, Pc2) values ('5', 50, 40)")
+        st.Sql("update Product set Markup=5, CurrCost=0, Price2=18 where Part='P1'")
+        Assert.Equal("Success", st.F("repriceproducts", st.Dir, "", "", "5"))
+        Assert.Equal("18", st.Value("select Price2 from Product where Part='P1'"))
+    End Sub
+
 End Class
