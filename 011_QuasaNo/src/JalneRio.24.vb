@@ -92,9 +92,6 @@ Partial Public Class JalneRio
             PartPrice = 0
             PGCode = ""
 
-            ' This is reset for every row, matching or not, so after the loop it reflects only the
-            ' last row. CustomerPLvl is not reset and keeps the last level-based match.
-            ClearCustomerPLvl = False
             ' When CustExist is True the row is out of date range: either DateUntil is before
             ' DateRef or DateFrom is after it. Both bounds count as in range on the day itself.
             If IsDate((custprceset)(DateUntil, x2) & "") Then
@@ -196,6 +193,7 @@ Partial Public Class JalneRio
                     PbQCode = Trim((custprceset)(CPPbQCode, x2) & "")
                 End If
                 If Exist = True Then
+                    ClearCustomerPLvl = (PL = "")
                     ' Letters A to F choose Price1 to Price6. Any other letter keeps PartPrice,
                     ' which is Price1 for level rules.
                     If PL = "A" Then
