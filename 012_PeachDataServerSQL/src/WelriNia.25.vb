@@ -224,6 +224,7 @@ Partial Public Class WelriNia
                             End If
                             CustomerDP = ""
                         End If
+                    End If
                         If PricePass = "V" Then
                             lItemPrice = Val(dr.Item("AveCost") & "") * (100 + NextDP) / 100
                             CustomerDP = ""
@@ -243,7 +244,6 @@ Partial Public Class WelriNia
                                 End If
                             End If
                         End If
-                    End If
                     ' The list is kept sorted by break quantity. A matching quantity replaces the
                     ' entry, so a later row overrides an earlier one, e.g. with breaks 1 and 10 a
                     ' break of 5 goes between them.
