@@ -116,7 +116,7 @@ Partial Public Class WelriNia
 
                 QtyPriceLevels = ""
                 For Each mRpt As qpList In Me.QtyPriceList
-                    If QtyPriceLevels > "" Then
+                    If QtyPriceLevels > "" And mRpt.status <> "X" Then
                         QtyPriceLevels &= ","
                     End If
                     If mRpt.status <> "X" Then
@@ -135,7 +135,7 @@ Partial Public Class WelriNia
         ' ended 9-9-2010
 
 
-        mCustLvlDisc = UCase(Mid(Me.CustomerDisc, 1, 1))
+        mCustLvlDisc = UCase(Mid(mBestPriceLvl, 1, 1))
 
         If dtPBSInfo.Rows(0).Item("PriceDecimal") = False Then
             ' When PriceDecimal is off, the price is rounded to the cent.
