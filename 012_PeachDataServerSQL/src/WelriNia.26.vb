@@ -244,9 +244,9 @@ Partial Public Class WelriNia
                 End If
                 QtyPriceLevels = ""
                 For Each qpl As qpList In QtyPriceList
-                    ' The comma is added before the X test. An entry marked X after the first one
-                    ' therefore leaves an empty item, as in "1:10.000,,5:8.000".
-                    If QtyPriceLevels > "" Then
+                    ' The comma is added only for an entry that is kept, so an entry marked X
+                    ' leaves no empty item.
+                    If QtyPriceLevels > "" And qpl.status <> "X" Then
                         QtyPriceLevels = QtyPriceLevels & ","
                     End If
                     If qpl.status <> "X" Then
