@@ -150,8 +150,8 @@ Partial Public Class JalneRio
                 End If
                 QtyPriceLevels = ""
                 For Each qp As qpList In QtyPriceList
-                    ' An entry marked X still adds a comma, so the string can hold empty slots.
-                    If QtyPriceLevels > "" Then QtyPriceLevels = QtyPriceLevels & ","
+                    ' An entry marked X adds no comma, so the string holds no empty slots.
+                    If QtyPriceLevels > "" And qp.status <> "X" Then QtyPriceLevels = QtyPriceLevels & ","
                     ' Str$ pads a positive number with a leading space, so it is trimmed. Prices
                     ' always show four decimals, for example 5:9.5000.
                     If qp.status <> "X" Then QtyPriceLevels = QtyPriceLevels & Trim(Str$(qp.qty)) & ":" & Format(qp.price, "f4")
