@@ -215,13 +215,13 @@ Partial Public Class WelriNia
                 'passed with path in file name
                 Dim fullFrom As String = FromFile
                 FromFile = fullFrom.Split("\")(fullFrom.Split("\").Length - 1)
-                filefrom = fullFrom.Replace(FromFile, "")
+                filefrom = fullFrom.Substring(0, fullFrom.Length - FromFile.Length)
             End If
             If ToFile.Split("\").Length > 1 Then
                 'passed with path in file name
                 Dim fullTo As String = ToFile
                 ToFile = fullTo.Split("\")(fullTo.Split("\").Length - 1)
-                fileto = fullTo.Replace(ToFile, "")
+                fileto = fullTo.Substring(0, fullTo.Length - ToFile.Length)
             End If
 
             If Left(filefrom, 2) = "./" Then
@@ -469,14 +469,20 @@ Partial Public Class WelriNia
             If System.IO.File.Exists(dbLocation + "\PBS.mdb") Then
                 Dim curdb As Microsoft.Office.Interop.Access.Dao.Database
                 curdb = DBEngine.OpenDatabase(dbLocation + "\PBS.mdb", True, False, ";pwd=" & dbPwd)
-                curdb.NewPassword(oldPwd, newpwd)
-                curdb.Close()
+                Try
+                    curdb.NewPassword(oldPwd, newpwd)
+                Finally
+                    curdb.Close()
+                End Try
             End If
             If System.IO.File.Exists(dbLocation + "\PBO.mdb") Then
                 Dim curdb As Microsoft.Office.Interop.Access.Dao.Database
                 curdb = DBEngine.OpenDatabase(dbLocation + "\PBO.mdb", True, False, ";pwd=" & dbPwd)
-                curdb.NewPassword(oldPwd, newpwd)
-                curdb.Close()
+                Try
+                    curdb.NewPassword(oldPwd, newpwd)
+                Finally
+                    curdb.Close()
+                End Try
             End If
 
             setPBSPasswords = True
