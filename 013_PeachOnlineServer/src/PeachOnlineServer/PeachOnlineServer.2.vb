@@ -296,12 +296,12 @@ Partial Public Class PeachOnlineServer
             If FromFile.Split("\").Length > 1 Then
                 Dim FF As String = FromFile
                 FromFile = FF.Split("\")(FF.Split("\").Length - 1)
-                FromLoc = FF.Replace(FromFile, "")
+                FromLoc = FF.Substring(0, FF.Length - FromFile.Length)
             End If
             If ToFile.Split("\").Length > 1 Then
                 Dim TF As String = ToFile
                 ToFile = TF.Split("\")(TF.Split("\").Length - 1)
-                ToLoc = TF.Replace(ToFile, "")
+                ToLoc = TF.Substring(0, TF.Length - ToFile.Length)
             End If
             If Left(FromLoc, 2) = "./" Then
                 FromLoc = System.AppDomain.CurrentDomain.BaseDirectory() & Mid(FromLoc, 3, Len(FromLoc) - 2)
