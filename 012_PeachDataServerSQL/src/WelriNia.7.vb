@@ -9,7 +9,7 @@ Partial Public Class WelriNia
 
     'Recordset check table
     Friend Function CreateTableCommand(ByVal Tbl As String, DBLocation As String, db As String) As String
-        Dim dbs As Database = DBEngine.OpenDatabase("c:\pbsvb\pbs.mdb", False, False, ";pwd=" & dbPwd)
+        Dim dbs As Database = DBEngine.OpenDatabase(Path.Combine(DBLocation, db), False, False, ";pwd=" & dbPwd)
         Dim rs As Recordset
         Dim fld As Field
         Dim SQL As String = ""
@@ -47,6 +47,8 @@ Partial Public Class WelriNia
                 SQL = SQL & " ON " & Tbl & "(" & idxs & ")"
             End If
         Next
+        rs.Close()
+        dbs.Close()
         Return SQL
     End Function
 
