@@ -527,7 +527,7 @@ Partial Public Class WelriNia
                     ' C:\pbsvb\March\pbs.mdb.
                     locationFolder = DBLocation & "\" & monthName
                     location = locationFolder & "\" & "pbs.mdb"
-                    ' A missing prior-month database is not an error. The copy is simply skipped.
+                    ' A missing prior-month database skips the copy.
                     If System.IO.File.Exists(location) Then PeriodCheck = True
                     If PeriodCheck Then
                         ' The same transaction object is reused with its location and PriorPeriod
@@ -539,11 +539,11 @@ Partial Public Class WelriNia
                         objTrn.PriorPeriod = True
                         objTrn.ProcessTransaction()
                     End If
-                    ' This is appended whenever the month difference is 1, even if the prior-month
-                    ' file is missing. In that case Status still holds the result of the
-                    ' current-period posting. Callers must split on "~PriorPeriodCR:" before
+                    ' This is appended whenever the month difference is 1. If the prior-month
+                    ' file is missing, a "!" status is reported instead of Status, which still holds
+                    ' the current-period result. Callers must split on "~PriorPeriodCR:" before
                     ' treating the result as a transaction ID.
-                    returnString = returnString & "~PriorPeriodCR:" & objTrn.Status
+                    If PeriodCheck Then returnString = returnString & "~PriorPeriodCR:" & objTrn.Status Else returnString = returnString & "~PriorPeriodCR:" & "! Prior period database not found ..."
                 End If
             End If
             Return returnString
