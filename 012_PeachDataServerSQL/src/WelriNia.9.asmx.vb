@@ -148,6 +148,7 @@ Partial Public Class WelriNia
     Friend Function UpdateCustomerOrderAsFile(ByVal customerorderds As DataSet, ByVal DBLocation As String, ByVal PackSlipNo As String, ByVal orderLocation As String) As String
 
         Dim rowno As Integer
+        Dim orderfile As FileStream = Nothing
 
         Try
             Dim customerorderTbl As DataTable = customerorderds.Tables("Pbstrans")
@@ -214,7 +215,7 @@ Partial Public Class WelriNia
 
             If strOrderNo > "." Then strShortPackslipNo = strCustBin & "-" & strOrderNo
 
-            Dim orderfile As New FileStream(orderLocation & "\" & strFilename, FileMode.OpenOrCreate, FileAccess.Write, FileShare.None)
+            orderfile = New FileStream(orderLocation & "\" & strFilename, FileMode.Create, FileAccess.Write, FileShare.None)
             Dim orderwriter As New StreamWriter(orderfile)
 
             strPBS = strPBS & "0" & strSeparator
@@ -275,6 +276,7 @@ Partial Public Class WelriNia
 
         Catch e As Exception
             PBS.LogError(Me.GetType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name, e.Message)
+            If orderfile IsNot Nothing Then orderfile.Close()
 
             Return "!" & e.Message
 
@@ -285,6 +287,7 @@ Partial Public Class WelriNia
     Friend Function UpdateCustomerOrderAsCSV(ByVal customerorderds As DataSet, ByVal OrderPath As String, ByVal PackSlipNo As String) As String
 
         Dim rowno As Integer
+        Dim flhorder As FileStream = Nothing
 
         Try
             Dim customerorderTbl As DataTable = customerorderds.Tables("Pbstrans")
@@ -310,7 +313,7 @@ Partial Public Class WelriNia
             strCourier = customerorderTbl.Rows(0).Item("Courier")
             strNotes = customerorderTbl.Rows(0).Item("Message")
 
-            Dim flhorder As New FileStream((OrderPath) & "\CO_" & PackSlipNo & ".txt", FileMode.OpenOrCreate, FileAccess.Write, FileShare.None)
+            flhorder = New FileStream((OrderPath) & "\CO_" & PackSlipNo & ".txt", FileMode.Create, FileAccess.Write, FileShare.None)
             Dim swhorder As New StreamWriter(flhorder)
             Dim strPart As String,
                 strOrd As String,
@@ -358,6 +361,7 @@ Partial Public Class WelriNia
 
         Catch e As Exception
             PBS.LogError(Me.GetType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name, e.Message)
+            If flhorder IsNot Nothing Then flhorder.Close()
 
             Return "!" & e.Message
 
