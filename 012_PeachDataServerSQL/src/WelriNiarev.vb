@@ -394,12 +394,12 @@ Partial Public Class WelriNia
         Dim dcMHNote As New DataColumn("Note", System.Type.GetType("System.String"))
         Dim dcMHSql As New DataColumn("SQL", System.Type.GetType("System.String"))
         Dim dcMHCount As New DataColumn("Records", System.Type.GetType("System.Int32"))
+        Dim db2 As Microsoft.Office.Interop.Access.Dao.Database = Nothing
 
         Try
             Dim dblType As Integer
             Dim strName As String
             Dim strDS As String
-            Dim db2 As Microsoft.Office.Interop.Access.Dao.Database
             ' The database opens non-exclusive and read-only, with the password passed in the
             ' connect string. DBEngine and dbPwd must be set before GetDS runs. If DBEngine is
             ' Nothing, the exception is caught and the caller gets an empty DataSet with no
@@ -476,6 +476,8 @@ Partial Public Class WelriNia
             ' The full SQL text is written to the log next to the message, so the failing query
             ' can be seen.
             PBS.LogError("Function:getDS sql=" & strSQL, ex.Message)
+            closeRS(rs)
+            closeDB(db2)
             Return rtnDS
         End Try
     End Function
