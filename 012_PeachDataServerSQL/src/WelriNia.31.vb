@@ -240,6 +240,14 @@ Partial Public Class WelriNia
          Return DS
       Catch ex As Exception
          Dim msg As String = ex.Message
+         closeRS(qtyPriceTable)
+         closeRS(Product)
+         closeRS(Info)
+         closeRS(PbsInfo)
+         closeRS(BusInfo)
+         closeRS(Cust)
+         closeRS(Products)
+         closeDB(Database)
          LogError(Me.GetType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod().Name, ex.Message & " " & strSQL)
          DS.DataSetName = "!" & Mid(msg, 1, 200)
          Return DS
