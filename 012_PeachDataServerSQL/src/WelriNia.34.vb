@@ -107,6 +107,7 @@ Partial Public Class WelriNia
             Return ret
         Catch ex As Exception
             PBS.LogError(Me.GetType().Name + " : " + MethodBase.GetCurrentMethod().Name, ex.Message)
+            closeDB(db0)
             Return "!" & ex.Message
         End Try
     End Function
