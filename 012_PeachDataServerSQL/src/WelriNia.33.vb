@@ -240,6 +240,7 @@ Partial Public Class WelriNia
         Dim lne As String = ""
         Dim fileList As String = ""
         sqlCmd = sqlCmd.Replace("~~", sep) : dx = sqlCmd.Split(sep)
+        Dim Db1 As Database = Nothing
 
 
         Try
@@ -259,7 +260,7 @@ Partial Public Class WelriNia
             If DBLocation = "" Then DBLocation = "c:\pbsvb"
             If Right(DBLocation, 1) <> "\" Then DBLocation = DBLocation + "\"
 
-            Dim Db1 As Database = DBEngine.OpenDatabase(DBLocation & db, False, True, ";pwd=" & dbPwd)
+            Db1 = DBEngine.OpenDatabase(DBLocation & db, False, True, ";pwd=" & dbPwd)
 
             Dim tblName As String = ""
 
@@ -299,6 +300,7 @@ Partial Public Class WelriNia
         Catch ex As Exception
             LogError(Me.GetType.Name + " : " + Reflection.MethodBase.GetCurrentMethod.Name, ex.Message)
             Dim err As String = "!" + ex.Message
+            closeDB(Db1)
             Return err
         End Try
 
