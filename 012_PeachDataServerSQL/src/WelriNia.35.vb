@@ -139,14 +139,17 @@ Partial Public Class WelriNia
                 If UCase(lPart) = UCase(tPart) Then
                     CmdProdCsgn = "Select " & CmdText & " from ProdCsgn where Part = '" & tPartSql & "'"
                     If UCase(Trim(Area)) <> "ALL" And Trim(Area) > "" Then
+                        CmdProdCsgn &= " and Area ='" & SqlText(Trim(Area)) & "'"
                     End If
                 ElseIf UCase(lPart) >= UCase(tPart) Then
                     CmdProdCsgn = "Select " & CmdText & " from ProdCsgn where Part >= '" & tPartSql & "' and Part <= '" & lPartSql & "'"
                     If UCase(Trim(Area)) <> "ALL" And Trim(Area) > "" Then
+                        CmdProdCsgn &= " and Area ='" & SqlText(Trim(Area)) & "'"
                     End If
                 Else
                     CmdProdCsgn = "Select " & CmdText & " from ProdCsgn where Part >= '" & lPartSql & "' and Part <= '" & tPartSql & "'"
                     If UCase(Trim(Area)) <> "ALL" And Trim(Area) > "" Then
+                        CmdProdCsgn &= " and Area ='" & SqlText(Trim(Area)) & "'"
                     End If
                 End If
                 CmdProdCsgn &= " order By Part, Area"
