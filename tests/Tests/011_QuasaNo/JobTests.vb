@@ -403,4 +403,23 @@ Public Class QuasaNoJobTests
         Assert.Equal("18", st.Value("select Price2 from Product where Part='P1'"))
     End Sub
 
+    <Fact>
+    Public Sub LastCostRulePricesAtCostPlusItsMarkup()
+        Dim st As New QuasaNoStore()
+        st.Sql("update Product set LastCost=10 where Part='P1'")
+        st.Sql("insert into CustPrce (CustCode, Part, Disc) values ('C1', 'P1', 'L10')")
+        Dim row() As String = st.F("getproductpricealtdx", "Part='P1'", "Part='P1'", "", st.Dir, "10", "C1", "false", "1").Split({"~|"}, StringSplitOptions.None)(1).Split({"~_"}, StringSplitOptions.None)
+        Assert.Equal("11.00", row(8))
+    End Sub
+
+    <Fact>
+    Public Sub ProductDataGivesTheStockOfTheAreaAskedFor()
+        Dim st As New QuasaNoStore()
+        st.Sql("insert into ProdCsgn (Part, Area, InStkQty) values ('P1', 'MAIN', 4)")
+        st.Sql("insert into ProdCsgn (Part, Area, InStkQty) values ('P1', 'VAN', 2)")
+        Dim csgn As String = st.F("getproductdatadx", "part, descr, specfile", "P1", "0", "1", st.Dir, "p", "MAIN", "false", "true", "false", "", "").Split({"~~"}, StringSplitOptions.None)(2)
+        Assert.Contains("~_MAIN~_", csgn)
+        Assert.DoesNotContain("~_VAN~_", csgn)
+    End Sub
+
 End Class
