@@ -422,4 +422,35 @@ Public Class QuasaNoJobTests
         Assert.DoesNotContain("~_VAN~_", csgn)
     End Sub
 
+    <Fact>
+    Public Sub KeyValueClearedByAnEmptyValueAddsNoSecondRow()
+        Dim st As New QuasaNoStore()
+        Assert.Equal("Success", st.F("updatekeyvalues", st.Dir, "pbs.mdb", "UserList", "username", "global", "option_Test", "5"))
+        Assert.Equal("Success", st.F("updatekeyvalues", st.Dir, "pbs.mdb", "UserList", "username", "global", "option_Test", ""))
+        Assert.Equal("1", st.Value("select count(*) from UserList where field='option_Test'"))
+    End Sub
+
+    <Fact>
+    Public Sub TableRowWithNegativeUidIsDeleted()
+        Dim st As New QuasaNoStore()
+        Assert.Equal("Success", st.F("updatetablesdx", "UID~_CustCode~|-1~_C2", "Customer", "CustCode", st.Dir, "pbs.mdb"))
+        Assert.Equal("0", st.Value("select count(*) from Customer where CustCode='C2'"))
+    End Sub
+
+    <Fact>
+    Public Sub ProductStatusFindsTheAlternateOfALongNumericCode()
+        Dim st As New QuasaNoStore()
+        st.Sql("insert into ProdAlt (SuppPart, SuppProd) values ('1234567890', 'P2')")
+        Dim row() As String = st.F("getproductstatus", "Lne~_Part~|1~_1234567890" & String.Concat(Enumerable.Repeat("~_", 19)), "", "C1", st.Dir, "false").Split({"~|"}, StringSplitOptions.None)(1).Split({"~_"}, StringSplitOptions.None)
+        Assert.Equal({"P2", "1234567890", "Part P2"}, {row(1).Trim(), row(2), row(3).Trim()})
+    End Sub
+
+    <Fact>
+    Public Sub OrderFileLineOfSeventeenColumnsIsPriced()
+        Dim st As QuasaNoStore = ServerStore()
+        Dim line As String = "1~_R100~_~_~_~_7~_7" & String.Concat(Enumerable.Repeat("~_", 10))
+        Assert.Equal("Lne~_Part~|1~_R100~_9300000000017~_Ref part~_5~_12~_12~_30.00~_~_12.00~_~_BRI:5,MEL:0,PER:12,Total:17~_~_~_~_~_",
+                     st.F("getproductrefstatus", "Lne~_Part~|" & line, "BRI", "", st.Dir, "false"))
+    End Sub
+
 End Class
