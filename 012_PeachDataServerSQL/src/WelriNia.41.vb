@@ -184,7 +184,7 @@ Partial Public Class WelriNia
                     ' 'DTS' are never matched. Quotes are doubled so they stay inside the SQL
                     ' literal.
                     rq = dbPeach.OpenRecordset("Select * from RefPart where SKU ='" & Replace(Part, "'", "''") & "' and (Status<>'DTS')")
-                    If rq.RecordCount = 0 Then rq = dbPeach.OpenRecordset("Select * from RefPart where Part ='" & Replace(Part, "'", "''") & "' and (Status<>'DTS')")
+                    If rq.RecordCount = 0 Then rq.Close() : rq = dbPeach.OpenRecordset("Select * from RefPart where Part ='" & Replace(Part, "'", "''") & "' and (Status<>'DTS')")
                     If rq.RecordCount > 0 Then
                         ' DAO only reports an exact RecordCount after moving to the last record.
                         rq.MoveLast()
@@ -251,6 +251,7 @@ Partial Public Class WelriNia
             ' Only the header's field separators are restored, because it was never split.
             s1(0) = s1(0).Replace(tilda, "~_")
             dx = String.Join("~|", s1)
+            dx = dx.Replace(tab, "~~")
             dbRefPart.Close()
             WHS.Close()
             dbRefPartRW.Close() : dbPeach.Close()
@@ -259,6 +260,10 @@ Partial Public Class WelriNia
             ' Any failure returns "! " plus the message instead of the list, so callers must check
             ' for that prefix.
             LogError(Me.GetType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod.Name, ex.Message) : GetProductRefStatus = "! " & ex.Message
+            Try
+                dbPeach.Close() : dbRefPartRW.Close()
+            Catch
+            End Try
         End Try
     End Function
 
