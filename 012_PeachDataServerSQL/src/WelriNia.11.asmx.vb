@@ -119,6 +119,7 @@ Partial Public Class WelriNia
                     If Len(Trim(SupOrdPart)) = 8 Then
                         recProduct.Index = "OEM"
                         recProduct.Seek("=", SupOrdPart)
+                        If Not recProduct.NoMatch Then CustPart = recProduct.Fields("Part").Value & "" : Line(aPart) = CustPart
                     End If
                 End If
 
@@ -149,6 +150,7 @@ Partial Public Class WelriNia
                     If Len(Trim(CustPart)) > 3 Then
                         recProductAlt.Seek("=", CustPart)
                         If Not recProductAlt.NoMatch Then
+                            recProduct.Index = "Part"
                             recProduct.Seek("=", Trim(recProductAlt.Fields("SuppProd").Value & ""))
                             If Not recProduct.NoMatch Then
                                 Line(aPart) = recProduct.Fields("Part").Value & ""
@@ -163,6 +165,7 @@ Partial Public Class WelriNia
                     If Len(Trim(SupOrdPart)) > 3 Then
                         recProductAlt.Seek("=", SupOrdPart)
                         If Not recProductAlt.NoMatch Then
+                            recProduct.Index = "Part"
                             recProduct.Seek("=", Trim(recProductAlt.Fields("SuppProd").Value & ""))
                             If Not recProduct.NoMatch Then
                                 Line(aPart) = recProduct.Fields("Part").Value & ""
@@ -336,6 +339,10 @@ Partial Public Class WelriNia
 
 
         Catch ex As Exception
+            Try
+                dbs.Close() : dbo.Close()
+            Catch
+            End Try
             LogError(Me.GetType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod.Name, ex.Message)
             LogError("Function:GetProductStatus dx=" & dx, ex.Message)
             Return "! " & ex.Message
