@@ -56,8 +56,8 @@ Partial Public Class WelriNia
 		If Right(dbLocation, 1) <> "\" Then
 			dbLocation = dbLocation & "\"
 		End If
+		Dim dbCurrentUpdate As Dao.Database = Nothing
 		Try
-			Dim dbCurrentUpdate As Dao.Database
 			dbCurrentUpdate = DBEngine.OpenDatabase(dbLocation & db, False, False, ";pwd=" & dbPwd)
 			DBEngine.BeginTrans()
 			uid = -1
@@ -106,6 +106,7 @@ Partial Public Class WelriNia
 							If Not (tblCurrentUpdate.NoMatch) Then
 								If DeleteRec(tblCurrentUpdate) = False Then Throw New Exception("Error-Deleting " & tblCurrentUpdate.Name & "-" & errorMessage)
 							End If
+							Continue For
 						Else
 							If Not (tblCurrentUpdate.NoMatch) Then
 								If EditRec(tblCurrentUpdate) = False Then Throw New Exception("Error-Edit " & tblCurrentUpdate.Name & "-" & errorMessage)
@@ -154,10 +155,10 @@ Partial Public Class WelriNia
 			Next
 
 			PBS = dbCurrentUpdate.OpenRecordset("Select LastPostingUID from businfo")
-			EditRec(PBS)
+			If EditRec(PBS) = False Then Throw New Exception("Error-Edit " & PBS.Name & "-" & errorMessage)
 			PBS.Fields("LastPostingUID").Value = Val(PBS.Fields("LastPostingUID").Value & "") + 1
 			sLastUpdateNumber = PBS.Fields("LastPostingUID").Value
-			UpdateRec(PBS)
+			If UpdateRec(PBS) = False Then Throw New Exception("Error-Update " & PBS.Name & "-" & errorMessage)
 			PBS.Close()
 			DBEngine.CommitTrans()
 			dbCurrentUpdate.Close()
@@ -165,6 +166,10 @@ Partial Public Class WelriNia
 		Catch myErr As Exception
 			LogError(Me.GetType().Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name, myErr.Message)
 			If uid = -1 Then DBEngine.Rollback()
+			Try
+				dbCurrentUpdate.Close()
+			Catch
+			End Try
 			sUpdateTable = "!" & myErr.Message
 		End Try
 		Return sUpdateTable
@@ -174,13 +179,14 @@ Partial Public Class WelriNia
 	Friend Function copyFileFromServer(serverURL As String, fileName As String) As String
 		Dim RetData As String
 		Try
-			Dim client As New WebClient
-			If Not (System.IO.File.Exists(fileName)) Then
-				client.DownloadFile(serverURL, fileName)
-			Else
-				System.IO.File.Delete(fileName)
-				client.DownloadFile(serverURL, fileName)
-			End If
+			Using client As New WebClient
+				If Not (System.IO.File.Exists(fileName)) Then
+					client.DownloadFile(serverURL, fileName)
+				Else
+					System.IO.File.Delete(fileName)
+					client.DownloadFile(serverURL, fileName)
+				End If
+			End Using
 			RetData = "Success"
 		Catch myExc As HttpListenerException
 			RetData = "!" & myExc.Message
