@@ -254,9 +254,9 @@ Partial Public Class WelriNia
                 Using wc As New System.Net.WebClient()
                     wc.Proxy = Nothing
                     wc.Headers.Add("Content-Type", "application/x-www-form-urlencoded")
-                    Dim requestData As Byte() = System.Text.Encoding.ASCII.GetBytes(dx)
+                    Dim requestData As Byte() = System.Text.Encoding.UTF8.GetBytes(dx)
                     Dim responseData = wc.UploadData(New System.Uri(ServerName), "POST", requestData)
-                    Response = System.Text.Encoding.ASCII.GetString(responseData)
+                    Response = System.Text.Encoding.UTF8.GetString(responseData)
                 End Using
             Else
                 Response = GetPBSDataDX(strSQL, POLDBLocation, POLdb, 0, False, "", "", False, "")
