@@ -34,7 +34,7 @@ Partial Public Class WelriNia
             Dim mySQL As String = "Select * from MyRpt where RptName ='" & Replace(rptName, "'", "''") & "' and rptType = '" & Replace(rptType, "'", "''") & "'"
             rs = dbs.OpenRecordset(mySQL)
 
-            If Not rs.NoMatch Then
+            If rs.RecordCount > 0 Then
                 rs.MoveFirst()
                 rtn = rs.Fields.Item("RptColumns").Value
             Else
@@ -174,6 +174,10 @@ Partial Public Class WelriNia
             Return Trim("Success")
         Catch ex As Exception
             LogError(Me.GetType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod.Name, ex.Message)
+            Try
+                dbs.Close()
+            Catch
+            End Try
             Return "!" & ex.Message
         End Try
     End Function
