@@ -48,9 +48,9 @@ Partial Public Class WelriNia
             Dim suuid = LSet(sp.TransactionID, 11)
             ' The log line is a 16-character timestamp, a 1-character retry flag, a 4-character
             ' type code, the 10-character uid, a space, the 11-character id, then the raw
-            ' transaction. "hh" is the 12-hour clock, and no AM/PM marker is written. CR and LF
+            ' transaction, the time on the 24-hour clock. CR and LF
             ' are removed so each posting stays on a single log line.
-            Dim postString = Now.ToString("dd/MM/yyyy hh:mm") + asterisk + "SP  " + suid + " " + suuid + sp.dxTransaction.Replace(vbCr, "").Replace(vbLf, "")
+            Dim postString = Now.ToString("dd/MM/yyyy HH:mm") + asterisk + "SP  " + suid + " " + suuid + sp.dxTransaction.Replace(vbCr, "").Replace(vbLf, "")
             updatePBSPostLog(DBLocation, postString)
             Return sp.TransactionID
         Catch ex As Exception
@@ -90,7 +90,7 @@ Partial Public Class WelriNia
             ' The placeholder id keeps the SI prefix, so log entries stay grouped by type.
             If IsNothing(si.TransactionID) Then si.TransactionID = "SI000"
             Dim ssuid = LSet(si.TransactionID, 11)
-            Dim postString = Now.ToString("dd/MM/yyyy hh:mm") + asterisk + "SI  " + suuid + " " + ssuid + si.dxTransaction.Replace(vbCr, "").Replace(vbLf, "")
+            Dim postString = Now.ToString("dd/MM/yyyy HH:mm") + asterisk + "SI  " + suuid + " " + ssuid + si.dxTransaction.Replace(vbCr, "").Replace(vbLf, "")
             updatePBSPostLog(DBLocation, postString)
             Return si.TransactionID
         Catch ex As Exception
@@ -127,7 +127,7 @@ Partial Public Class WelriNia
             Dim suuid = RSet(Str(ci.PostingUID), 10)
             If IsNothing(ci.TransactionID) Then ci.TransactionID = "CI000"
             Dim ssuid = LSet(ci.TransactionID, 11)
-            Dim postString = Now.ToString("dd/MM/yyyy hh:mm") + asterisk + "CI  " + suuid + " " + ssuid + ci.dxTransaction.Replace(vbCr, "").Replace(vbLf, "")
+            Dim postString = Now.ToString("dd/MM/yyyy HH:mm") + asterisk + "CI  " + suuid + " " + ssuid + ci.dxTransaction.Replace(vbCr, "").Replace(vbLf, "")
             updatePBSPostLog(DBLocation, postString)
             Return ci.TransactionID
         Catch ex As Exception
@@ -171,7 +171,7 @@ Partial Public Class WelriNia
             Dim suuid = RSet(Str(st.PostingUID), 10)
             If IsNothing(st.TransactionID) Then st.TransactionID = "ST000"
             Dim ssuid = LSet(st.TransactionID, 11)
-            Dim postString = Now.ToString("dd/MM/yyyy hh:mm") + asterisk + "ST  " + suuid + " " + ssuid + st.dxTransaction.Replace(vbCr, "").Replace(vbLf, "")
+            Dim postString = Now.ToString("dd/MM/yyyy HH:mm") + asterisk + "ST  " + suuid + " " + ssuid + st.dxTransaction.Replace(vbCr, "").Replace(vbLf, "")
             updatePBSPostLog(DBLocation, postString)
             Return st.TransactionID
         Catch ex As Exception
@@ -208,7 +208,7 @@ Partial Public Class WelriNia
             Dim suuid = RSet(Str(km.PostingUID), 10)
             If IsNothing(km.TransactionID) Then km.TransactionID = "KM000"
             Dim ssuid = LSet(km.TransactionID, 11)
-            Dim postString = Now.ToString("dd/MM/yyyy hh:mm") + asterisk + "KM  " + suuid + " " + ssuid + km.dxTransaction.Replace(vbCr, "").Replace(vbLf, "")
+            Dim postString = Now.ToString("dd/MM/yyyy HH:mm") + asterisk + "KM  " + suuid + " " + ssuid + km.dxTransaction.Replace(vbCr, "").Replace(vbLf, "")
             updatePBSPostLog(DBLocation, postString)
             Return km.TransactionID
         Catch ex As Exception
@@ -249,7 +249,7 @@ Partial Public Class WelriNia
             Dim ssuid = LSet(gim.TransactionID, 11)
             ' The three-letter code is padded with one space to keep the 4-character type column
             ' aligned.
-            Dim postString = Now.ToString("dd/MM/yyyy hh:mm") + asterisk + "GIM " + suuid + " " + ssuid + gim.dxTransaction.Replace(vbCr, "").Replace(vbLf, "")
+            Dim postString = Now.ToString("dd/MM/yyyy HH:mm") + asterisk + "GIM " + suuid + " " + ssuid + gim.dxTransaction.Replace(vbCr, "").Replace(vbLf, "")
             updatePBSPostLog(DBLocation, postString)
             Return gim.TransactionID
         Catch ex As Exception
@@ -285,7 +285,7 @@ Partial Public Class WelriNia
             Dim suuid = RSet(Str(dis.PostingUID), 10)
             If IsNothing(dis.TransactionID) Then dis.TransactionID = "DIS000"
             Dim ssuid = LSet(dis.TransactionID, 11)
-            Dim postString = Now.ToString("dd/MM/yyyy hh:mm") + asterisk + "DIS " + suuid + " " + ssuid + dis.dxTransaction.Replace(vbCr, "").Replace(vbLf, "")
+            Dim postString = Now.ToString("dd/MM/yyyy HH:mm") + asterisk + "DIS " + suuid + " " + ssuid + dis.dxTransaction.Replace(vbCr, "").Replace(vbLf, "")
             updatePBSPostLog(DBLocation, postString)
             Return dis.TransactionID
         Catch ex As Exception
@@ -321,7 +321,7 @@ Partial Public Class WelriNia
             Dim suuid = RSet(Str(cro.PostingUID), 10)
             If IsNothing(cro.TransactionID) Then cro.TransactionID = "CRO000"
             Dim ssuid = LSet(cro.TransactionID, 11)
-            Dim postString = Now.ToString("dd/MM/yyyy hh:mm") + asterisk + "CRO " + suuid + " " + ssuid + cro.dxTransaction.Replace(vbCr, "").Replace(vbLf, "")
+            Dim postString = Now.ToString("dd/MM/yyyy HH:mm") + asterisk + "CRO " + suuid + " " + ssuid + cro.dxTransaction.Replace(vbCr, "").Replace(vbLf, "")
             updatePBSPostLog(DBLocation, postString)
             Return cro.TransactionID
         Catch ex As Exception
@@ -360,7 +360,7 @@ Partial Public Class WelriNia
             Dim suuid = RSet(Str(glp.PostingUID), 10)
             If IsNothing(glp.TransactionID) Then glp.TransactionID = "GLP000"
             Dim ssuid = LSet(glp.TransactionID, 11)
-            Dim postString = Now.ToString("dd/MM/yyyy hh:mm") + asterisk + "GLP " + suuid + " " + ssuid + glp.dxTransaction.Replace(vbCr, "").Replace(vbLf, "")
+            Dim postString = Now.ToString("dd/MM/yyyy HH:mm") + asterisk + "GLP " + suuid + " " + ssuid + glp.dxTransaction.Replace(vbCr, "").Replace(vbLf, "")
             updatePBSPostLog(DBLocation, postString)
             Return glp.TransactionID
         Catch ex As Exception
@@ -397,7 +397,7 @@ Partial Public Class WelriNia
             Dim suuid = RSet(Str(glj.PostingUID), 10)
             If IsNothing(glj.TransactionID) Then glj.TransactionID = "GLJ000"
             Dim ssuid = LSet(glj.TransactionID, 11)
-            Dim postString = Now.ToString("dd/MM/yyyy hh:mm") + asterisk + "GLJ " + suuid + " " + ssuid + glj.dxTransaction.Replace(vbCr, "").Replace(vbLf, "")
+            Dim postString = Now.ToString("dd/MM/yyyy HH:mm") + asterisk + "GLJ " + suuid + " " + ssuid + glj.dxTransaction.Replace(vbCr, "").Replace(vbLf, "")
             updatePBSPostLog(DBLocation, postString)
             Return glj.TransactionID
         Catch ex As Exception
@@ -434,7 +434,7 @@ Partial Public Class WelriNia
             Dim suuid = RSet(Str(glr.PostingUID), 10)
             If IsNothing(glr.TransactionID) Then glr.TransactionID = "GLR000"
             Dim ssuid = LSet(glr.TransactionID, 11)
-            Dim postString = Now.ToString("dd/MM/yyyy hh:mm") + asterisk + "GLR " + suuid + " " + ssuid + glr.dxTransaction.Replace(vbCr, "").Replace(vbLf, "")
+            Dim postString = Now.ToString("dd/MM/yyyy HH:mm") + asterisk + "GLR " + suuid + " " + ssuid + glr.dxTransaction.Replace(vbCr, "").Replace(vbLf, "")
             updatePBSPostLog(DBLocation, postString)
             Return glr.TransactionID
         Catch ex As Exception
