@@ -205,7 +205,7 @@ Partial Public Class JalneRio
                 Dim UIDs As String = RSet(Str(UID), 10)
                 Dim uid2 As String = LSet("FX", 10)
                 Dim cmd As String = "f=dupdatepbsfield&dblocation=" & dbLocation & "&db=" & db & "&dxtable=" & dxTable & "&dxindex=" & dxIndex & "&dxkey=" & dxKey & "&dxfield=" & dxField.Replace(d, "~~") & "&dxvalue=" & dxValue.Replace(d, "~~").Replace("<", "`").Replace("&", "^")
-                Dim logMessage As String = Now.ToString("dd/MM/yyyy hh:mm") & " FNX " & UIDs & " " & uid2 & " " & cmd.Replace(vbCr, "").Replace(vbLf, "")
+                Dim logMessage As String = Now.ToString("dd/MM/yyyy HH:mm") & " FNX " & UIDs & " " & uid2 & " " & cmd.Replace(vbCr, "").Replace(vbLf, "")
                 Me.updatePBSPostLog(dbLocation, logMessage)
             End If
             Return Trim("Success")
@@ -258,7 +258,7 @@ Partial Public Class JalneRio
                 Dim UIDs As String = RSet(Str(UID), 10)
                 Dim uid2 As String = LSet("FX", 10)
                 Dim cmd As String = "f=deletepbsfield&dblocation=" & dbLocation & "&db=" & db & "&dxtable=" & dxTable & "&dxindex=" & dxIndex & "&dxkey=" & dxKey
-                Dim logMessage As String = Now.ToString("dd/MM/yyyy hh:mm") & " FNX " & UIDs & " " & uid2 & " " & cmd.Replace(vbCr, "").Replace(vbLf, "")
+                Dim logMessage As String = Now.ToString("dd/MM/yyyy HH:mm") & " FNX " & UIDs & " " & uid2 & " " & cmd.Replace(vbCr, "").Replace(vbLf, "")
                 Me.updatePBSPostLog(dbLocation, logMessage)
             End If
             Return Trim("Success")
