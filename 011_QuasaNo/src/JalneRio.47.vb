@@ -118,7 +118,7 @@ Partial Public Class JalneRio
                     x = x + 1
 
                     cntProdCount = cntProdCount + 1
-                    If MaxRecords > 0 And cntProdCount >= MaxRecords Then
+                    If MaxRecords > 0 And cntProdCount > MaxRecords Then
                         Retval = Trim(rs.Fields("Part").Value & "")
                         Exit Do
                     End If
