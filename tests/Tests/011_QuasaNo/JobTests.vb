@@ -453,4 +453,31 @@ Public Class QuasaNoJobTests
                      st.F("getproductrefstatus", "Lne~_Part~|" & line, "BRI", "", st.Dir, "false"))
     End Sub
 
+    <Fact>
+    Public Sub AreaOrderListZeroesTheSalesOfAPartWithoutAnAreaRow()
+        Dim st As New QuasaNoStore()
+        st.Sql("update Product set PrefSupp='SUP1' where Part in ('P1', 'P2')")
+        st.Sql("insert into ProdCsgn (Part, Area, SalQtyMtd) values ('P1', 'MAIN', 7)")
+        Dim rows() As String = st.F("generateorderdx", "GenerateType~_SuppCode~|5~_SUP1", "MAIN", st.Dir).Split({"~|"}, StringSplitOptions.None)
+        Dim head As List(Of String) = rows(0).Split({"~_"}, StringSplitOptions.None).ToList()
+        Assert.Equal("P2", rows(2).Split({"~_"}, StringSplitOptions.None)(1))
+        Assert.Equal("0", rows(2).Split({"~_"}, StringSplitOptions.None)(head.IndexOf("salqtymtd")))
+    End Sub
+
+    <Fact>
+    Public Sub FillOrderFromDateIsReadDayFirst()
+        Dim st As New QuasaNoStore()
+        st.Sql("update Product set PrefSupp='SUP1' where Part='P1'")
+        st.Sql("insert into Stktrans (ID, Part, TrnType, Ord, DueDate) values ('CO1', 'P1', 'CO', 2, #10/Mar/2026#)", "o")
+        Dim rows() As String = st.F("generateorderdx", "GenerateType~_SuppCode~_FillCO~_FromDate~|4~_SUP1~_1~_05/03/2026", "", st.Dir).Split({"~|"}, StringSplitOptions.None)
+        Assert.Equal(2, rows.Length)
+    End Sub
+
+    <Fact>
+    Public Sub ProductCategoriesMoveOnOnePartAtATime()
+        Dim st As New QuasaNoStore()
+        Assert.Equal("P2", st.F("generateproductcategoriesdx", "CatA~_CatB~_CatC~_CatD~|40~_30~_20~_10", "", st.Dir, "1"))
+        Assert.Equal("E", st.Value("select Category from Product where Part='P1'"))
+    End Sub
+
 End Class
