@@ -125,9 +125,9 @@ Partial Public Class JalneRio
 
 
 
-            If IsDate(getO(orderO, 1, "FromDate")) Then sqlstr = sqlstr & " where  stktrans.duedate >= #" & getO(orderO, 1, "FromDate") & "#" Else sqlstr = sqlstr & " where 1=1"
+            If IsDate(getO(orderO, 1, "FromDate")) Then sqlstr = sqlstr & " where  stktrans.duedate >= #" & Format(CDate(getO(orderO, 1, "FromDate")), "yyyy-MM-dd") & "#" Else sqlstr = sqlstr & " where 1=1"
 
-            If IsDate(getO(orderO, 1, "ToDate")) Then sqlstr = sqlstr & " and stktrans.duedate <= #" & getO(orderO, 1, "ToDate") & "#"
+            If IsDate(getO(orderO, 1, "ToDate")) Then sqlstr = sqlstr & " and stktrans.duedate <= #" & Format(CDate(getO(orderO, 1, "ToDate")), "yyyy-MM-dd") & "#"
 
 
             If Trim(getO(orderO, 1, "FromInvoice")) > "" Then sqlstr = sqlstr & " and stktrans.id >= 'IE" & Replace(getO(orderO, 1, "FromInvoice"), "'", "''") & "'"
