@@ -75,8 +75,8 @@ Partial Public Class JalneRio
                     "from pbs.stktrans inner join product on product.part = stktrans.part "
             End If
 
-            If IsDate(getO(orderO, 1, "FromDate")) Then sql = sql & " where  stktrans.duedate >= #" & getO(orderO, 1, "FromDate") & "#" Else sql = sql & " where 1 = 1"
-            If IsDate(getO(orderO, 1, "ToDate")) Then sql = sql & " and stktrans.duedate <= #" & getO(orderO, 1, "ToDate") & "#"
+            If IsDate(getO(orderO, 1, "FromDate")) Then sql = sql & " where  stktrans.duedate >= #" & Format(CDate(getO(orderO, 1, "FromDate")), "yyyy-MM-dd") & "#" Else sql = sql & " where 1 = 1"
+            If IsDate(getO(orderO, 1, "ToDate")) Then sql = sql & " and stktrans.duedate <= #" & Format(CDate(getO(orderO, 1, "ToDate")), "yyyy-MM-dd") & "#"
             If Trim(getO(orderO, 1, "GrpCode")) > "" Then
                 If Not fnTrue(getO(orderO, 1, "ExcludeGrpCode")) Then
                     sql = sql & " and Product.GrpCode = '" & Replace(Trim(getO(orderO, 1, "GrpCode")), "'", "''") & "'"
