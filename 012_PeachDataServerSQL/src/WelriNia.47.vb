@@ -39,8 +39,8 @@ Partial Public Class WelriNia
             End If
         End If
 
-        If IsDate(PBS.getO(orderO, 1, "FromDate")) Then OrderSQL &= " and  stktrans.duedate >= #" & PBS.getO(orderO, 1, "FromDate") & "#"
-        If IsDate(PBS.getO(orderO, 1, "ToDate")) Then OrderSQL &= " and stktrans.duedate <= #" & PBS.getO(orderO, 1, "ToDate") & "#"
+        If IsDate(PBS.getO(orderO, 1, "FromDate")) Then OrderSQL &= " and  stktrans.duedate >= #" & Format(CDate(PBS.getO(orderO, 1, "FromDate")), "yyyy-MM-dd") & "#"
+        If IsDate(PBS.getO(orderO, 1, "ToDate")) Then OrderSQL &= " and stktrans.duedate <= #" & Format(CDate(PBS.getO(orderO, 1, "ToDate")), "yyyy-MM-dd") & "#"
 
         ' SecondarySupplier matches on PrefSupp2 instead of PrefSupp. Values have their quotes
         ' doubled before going into the text.
