@@ -148,12 +148,12 @@ Partial Public Class WelriNia
                 SQL = "Select stktrans.part, sum(stktrans.supp) as unitSales from pbs.stktrans inner join product on product.part = stktrans.part "
             End If
             If IsDate(getO(orderO, 1, "FromDate")) Then
-                SQL = SQL & " where  stktrans.duedate >= #" & getO(orderO, 1, "FromDate") & "#"
+                SQL = SQL & " where  stktrans.duedate >= #" & Format(CDate(getO(orderO, 1, "FromDate")), "yyyy-MM-dd") & "#"
             Else
                 SQL = SQL & " where 1=1"
             End If
             If IsDate(getO(orderO, 1, "ToDate")) Then
-                SQL = SQL & " and stktrans.duedate <= #" & getO(orderO, 1, "ToDate") & "#"
+                SQL = SQL & " and stktrans.duedate <= #" & Format(CDate(getO(orderO, 1, "ToDate")), "yyyy-MM-dd") & "#"
             End If
             If Trim(getO(orderO, 1, "FromInvoice")) > "" Then
                 SQL = SQL & " and stktrans.id >= 'IE" & Replace(getO(orderO, 1, "FromInvoice"), "'", "''") & "'"
