@@ -150,13 +150,13 @@ Partial Public Class WelriNia
             End If
 
             If IsDate(getO(orderO, 1, "FromDate")) Then
-                sqlStr = sqlStr & " where  stktrans.duedate >= #" & getO(orderO, 1, "FromDate") & "#"
+                sqlStr = sqlStr & " where  stktrans.duedate >= #" & Format(CDate(getO(orderO, 1, "FromDate")), "yyyy-MM-dd") & "#"
             Else
                 sqlStr = sqlStr & " where 1 = 1"
             End If
 
             If IsDate(getO(orderO, 1, "ToDate")) Then
-                sqlStr = sqlStr & " and stktrans.duedate <= #" & getO(orderO, 1, "ToDate") & "#"
+                sqlStr = sqlStr & " and stktrans.duedate <= #" & Format(CDate(getO(orderO, 1, "ToDate")), "yyyy-MM-dd") & "#"
             End If
 
             If Trim(getO(orderO, 1, "GrpCode")) > "" Then ' ... Group Code
