@@ -54,10 +54,9 @@ Partial Public Class WelriNia
 
     Private Function fnPad(ByVal fld As String) As String
         If IsDBNull(fld) Then fld = ""
-        ' Returns the trimmed text. Only an exactly empty input gives a single space; all-space
-        ' input trims to empty.
+        ' Returns the trimmed text. Blank or all-space input gives a single space.
         fnPad = Trim(fld)
-        If fld = "" Then fnPad = " "
+        If fnPad = "" Then fnPad = " "
     End Function
 
     ''' <summary>
@@ -202,6 +201,7 @@ Partial Public Class WelriNia
         CSGNAreaSet.Index = "Area"
 
         Dim PfxSeries As String = Trim(BusInfoSet.Fields("Prefix").Value & "")
+        Try
 
         If WHArea > "" And BusInfoSet.Fields("CsgnInvoiceNumbers").Value = True Then
             CSGNAreaSet.Seek("=", WHArea, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Missing.Value)
@@ -227,14 +227,14 @@ Partial Public Class WelriNia
                         ' counter is positive, otherwise Info.
                         If Val(CSGNAreaSet.Fields("PackSlipNo").Value & "") > 0 Then
 
-                            EditRec(CSGNAreaSet)
+                            If EditRec(CSGNAreaSet) = False Then Throw New Exception("Error EditRec CsgnArea - " & PBS.errorMessage)
                             CSGNAreaSet.Fields("PackSlipNo").Value = Val(CSGNAreaSet.Fields("PackSlipNo").Value & "") + 1
                             OrderNumber = Val(CSGNAreaSet.Fields("PackSlipNo").Value & "")
 
                             BatchOrder = Val(CSGNAreaSet.Fields("Batchno").Value & "") + 1
                             CSGNAreaSet.Fields("Batchno").Value = BatchOrder
 
-                            UpdateRec(CSGNAreaSet)
+                            If UpdateRec(CSGNAreaSet) = False Then Throw New Exception("Error UpdateRec CsgnArea - " & PBS.errorMessage)
                         Else
                             If EditRec(Infoset) = False Then Throw New Exception("Error EditRec Info - " & PBS.errorMessage)
                             Infoset.Fields("PackSlipNo").Value = Val(Infoset.Fields("PackSlipNo").Value & "") + 1
@@ -287,11 +287,13 @@ Partial Public Class WelriNia
             If QOI = "JN" Then OrderNumber = Val(Infoset.Fields("JrnlNo").Value & "") + 1
         End If
 
-        Infoset.Close()
-        PBSInfoSet.Close()
-        BusInfoSet.Close()
-        CSGNAreaSet.Close()
-        dbO.Close()
+        Finally
+            Infoset.Close()
+            PBSInfoSet.Close()
+            BusInfoSet.Close()
+            CSGNAreaSet.Close()
+            dbO.Close()
+        End Try
 
         ' Str puts a leading space before a positive number and Trim removes it, so prefix "INV"
         ' and 42 give "INV42".
