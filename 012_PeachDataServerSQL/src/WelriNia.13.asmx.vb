@@ -13,6 +13,7 @@ Partial Public Class WelriNia
 
     Private Function GenerateMinMaxOrder(ByVal orderO() As String, ByVal WHArea As String, ByVal DBLocation As String) As String
         Dim returnstr As String = ""
+        Dim PBS1DB As Microsoft.Office.Interop.Access.Dao.Database = Nothing
         Try
             Dim LockedStatus = getLockStatus(DBLocation, "READ", "")
             If Mid(LockedStatus, 1, 1) = "!" Then Return LockedStatus 'if it is locked then return the lock message
@@ -27,7 +28,7 @@ Partial Public Class WelriNia
             If Microsoft.VisualBasic.Right(DBLocation, 1) <> "\" Then DBLocation = DBLocation & "\"
 
             Dim OpenString As String = DBLocation & "\PBS.Mdb"
-            Dim PBS1DB As Microsoft.Office.Interop.Access.Dao.Database = Me.DBEngine.OpenDatabase(OpenString, False, True, ";pwd=" & dbPwd)
+            PBS1DB = Me.DBEngine.OpenDatabase(OpenString, False, True, ";pwd=" & dbPwd)
 
             Dim setupRst As Microsoft.Office.Interop.Access.Dao.Recordset = PBS1DB.OpenRecordset("Info")
             Dim PBSRst As Microsoft.Office.Interop.Access.Dao.Recordset = PBS1DB.OpenRecordset("PBSInfo")
@@ -162,6 +163,8 @@ Partial Public Class WelriNia
 
             If Product.RecordCount > 0 Then
                 Product.MoveLast(0)
+                outputObjectNames(0) = Product.RecordCount
+                response(0) = String.Join("~_", outputObjectNames)
                 Product.MoveFirst()
                 While Not Product.EOF = True
                     qty = 0
@@ -268,6 +271,13 @@ Partial Public Class WelriNia
                                 outputObjectNames(19) = 0
                                 outputObjectNames(20) = 0
                                 outputObjectNames(21) = 0
+                                outputObjectNames(33) = 0
+                                outputObjectNames(34) = 0
+                                outputObjectNames(35) = 0
+                                outputObjectNames(49) = 0
+                                outputObjectNames(50) = 0
+                                outputObjectNames(51) = 0
+                                outputObjectNames(36) = 0
                             End If
                         Else
                             outputObjectNames(9) = Format(Val(Product.Fields("InStkQty").Value & ""), "#####0")
@@ -350,6 +360,7 @@ exit1:
         Catch ex As Exception
 
             LogError(Me.GetType().Name & " : " & MethodBase.GetCurrentMethod().Name, ex.Message)
+            closeDB(PBS1DB)
             Return "!" & ex.Message
         End Try
     End Function
