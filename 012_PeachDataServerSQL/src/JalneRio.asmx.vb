@@ -13,6 +13,7 @@ Partial Public Class WelriNia
     Private Function GenerateFillOrders(orderO() As String, WHArea As String, DBLocation As String) As String
         Dim picPath As String
         Dim sResult As String = ""
+        Dim dbBO As DAO.Database = Nothing
         Try
             Dim orderRS As DAO.Recordset
             Dim productRS As DAO.Recordset
@@ -22,7 +23,6 @@ Partial Public Class WelriNia
             Dim pBSInfoRS As DAO.Recordset
             Dim prodAltRS As DAO.Recordset
             Dim filterdata As String
-            Dim dbBO As DAO.Database
 
             picPath = AppDomain.CurrentDomain.BaseDirectory & "pics\"
             If DBLocation = "." Then DBLocation = AppDomain.CurrentDomain.BaseDirectory
@@ -220,6 +220,13 @@ Partial Public Class WelriNia
                                     resultSet(19) = 0
                                     resultSet(20) = 0
                                     resultSet(21) = 0
+                                    resultSet(33) = 0
+                                    resultSet(34) = 0
+                                    resultSet(35) = 0
+                                    resultSet(49) = 0
+                                    resultSet(50) = 0
+                                    resultSet(51) = 0
+                                    resultSet(36) = 0
                                 End If
                             Else
                                 resultSet(9) = formatN1(Val(productRS.Fields("InStkQty").Value & ""))
@@ -307,6 +314,7 @@ Partial Public Class WelriNia
         Catch ex As Exception
             LogError(Me.[GetType]().Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod.Name, ex.Message)
             GenerateFillOrders = "!" + ex.Message
+            closeDB(dbBO)
         End Try
 
     End Function
