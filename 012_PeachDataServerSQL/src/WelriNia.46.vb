@@ -183,6 +183,8 @@ Partial Public Class WelriNia
             rpl(0) = String.Join("~_", rp)
             If rsProduct.RecordCount > 0 Then
                 rsProduct.MoveLast(0)
+                rp(0) = rsProduct.RecordCount
+                rpl(0) = String.Join("~_", rp)
                 rsProduct.MoveFirst()
                 While Not rsProduct.EOF
                     If WHArea = "" Or Trim(UCase(WHArea)) = "CONSOLIDATED" Or Trim(UCase(WHArea)) = "ALL" Then
@@ -284,6 +286,13 @@ Partial Public Class WelriNia
                                 rp(19) = 0
                                 rp(20) = 0
                                 rp(21) = 0
+                                rp(33) = 0
+                                rp(34) = 0
+                                rp(35) = 0
+                                rp(49) = 0
+                                rp(50) = 0
+                                rp(51) = 0
+                                rp(36) = 0
                             End If
                         Else
                             rp(9) = Format(Val(rsProduct.Fields("InStkQty").Value & ""), "#####0")
@@ -371,6 +380,7 @@ Partial Public Class WelriNia
             Return rPartList
         Catch ex As Exception
             LogError(Me.GetType().Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod().Name, ex.Message)
+            closeDB(dbs)
             Return "!" & ex.Message
         End Try
     End Function
