@@ -8,6 +8,7 @@ Partial Public Class WelriNia
     ''' </summary>
     Private Function GenerateMinMaxLevels(ByVal strOptions As String, ByVal WHArea As String, ByVal DBLocation As String) As String
         ' WE JUST NEED TO LOOK AT THE SALES DATABASE AND SEE WHAT IS SELLING
+        Dim db0 As Microsoft.Office.Interop.Access.Dao.Database = Nothing
         Try
             Dim rsSalesHist As Microsoft.Office.Interop.Access.Dao.Recordset
             Dim rsSupplier As Microsoft.Office.Interop.Access.Dao.Recordset
@@ -60,7 +61,7 @@ Partial Public Class WelriNia
                 DBLocation = DBLocation & "\"
             End If
 
-            Dim db0 As Microsoft.Office.Interop.Access.Dao.Database = DBEngine.OpenDatabase(DBLocation & "\PBS.Mdb", False, False, ";pwd=" & dbPwd)
+            db0 = DBEngine.OpenDatabase(DBLocation & "\PBS.Mdb", False, False, ";pwd=" & dbPwd)
             rsInfo = db0.OpenRecordset("Info")
             rsProdCsgn = db0.OpenRecordset("ProdCsgn")
             rsProdCsgn.Index = "Part"
@@ -161,14 +162,13 @@ Partial Public Class WelriNia
                                 If Val(rsSupplier.Fields("MaxStk").Value & "") > 0 Then
                                     MaxWks = Val(rsSupplier.Fields("MaxStk").Value & "") * 7
                                 End If
-                                ' Sea values replace the stock values only when the matching
-                                ' MinStk or MaxStk is positive. A zero Sea value leaves 0 here,
-                                ' which the defaults below turn into 28.
+                                ' Sea values replace the stock values only when they are
+                                ' positive.
                                 If rsInfo.Fields("AirSea").Value = True And rsSalesHist.Fields("Sea").Value = True Then
-                                    If Val(rsSupplier.Fields("MinStk").Value & "") > 0 Then
+                                    If Val(rsSupplier.Fields("MinSea").Value & "") > 0 Then
                                         MinWks = Val(rsSupplier.Fields("MinSea").Value & "") * 7
                                     End If
-                                    If Val(rsSupplier.Fields("MaxStk").Value & "") > 0 Then
+                                    If Val(rsSupplier.Fields("MaxSea").Value & "") > 0 Then
                                         MaxWks = Val(rsSupplier.Fields("MaxSea").Value & "") * 7
                                     End If
                                 End If
@@ -354,6 +354,7 @@ Partial Public Class WelriNia
         Catch ex As Exception
             ' Failures are logged and then reported with the "!" prefix that callers test for.
             PBS.LogError(Me.GetType.Name & " : " & MethodBase.GetCurrentMethod.Name, ex.Message)
+            closeDB(db0)
             Return "!" & ex.Message
         End Try
     End Function
