@@ -40,12 +40,12 @@ Partial Public Class WelriNia
     ''' </summary>
     Private Function GenerateBTMinMaxLevels(orderO() As String, fromArea As String, toArea As String, DBLocation As String) As String
         Dim sResult As String = ""
+        Dim db As Dao.Database = Nothing
         Try
 
             Dim dbProduct As Dao.Recordset
             Dim dbInfo As Dao.Recordset
             Dim dbProdCsgn As Dao.Recordset
-            Dim db As Dao.Database
 
             Dim dbPBSInfo As Access.Dao.Recordset
 
@@ -161,6 +161,8 @@ Partial Public Class WelriNia
             If dbResult.RecordCount > 0 Then
                 Dim bAddToParts As Boolean = False
                 dbResult.MoveLast()
+                arFld(0) = dbResult.RecordCount
+                arRec(0) = Join(arFld, "~_")
                 dbResult.MoveFirst()
 
 
@@ -294,6 +296,7 @@ Partial Public Class WelriNia
         Catch ex As Exception
 
             LogError(Me.GetType().Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
+            closeDB(db)
 
             Return "!" & ex.Message
         End Try
