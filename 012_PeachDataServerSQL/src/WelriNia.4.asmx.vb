@@ -249,6 +249,7 @@ Partial Public Class WelriNia
                 End If
 
                 searchItem = ds.Tables(0).Rows(x)("Part") & ""
+                QtyPriceLevels = ""
 
                 rstProduct.Seek("=", searchItem)
 
@@ -588,6 +589,7 @@ Partial Public Class WelriNia
         Catch ex As Exception
 
             Call PBS.LogError(Me.GetType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
+            closeDB(dba)
             Return "!" & ex.Message
 
         End Try
