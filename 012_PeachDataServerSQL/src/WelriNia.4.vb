@@ -227,12 +227,15 @@ Partial Public Class WelriNia
             closeRS(rsInfo)
             closeRS(rsPBSInfo)
             closeRS(rsBusInfo)
+            closeRS(rsStkTrans)
             closeDB(db)
             closeDB(dbO)
             result = "Success"
         Catch ex As Exception
             ' Errors are logged and returned with the "!" prefix rather than thrown.
             LogError(Me.GetType().Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod.Name, ex.Message)
+            closeDB(db)
+            closeDB(dbO)
             result = "!" & ex.Message
         End Try
         Return result
