@@ -61,8 +61,9 @@ Partial Public Class WelriNia
     End Function
 
     Friend Function getIndexNames(dbLocation As String, db As String, tableName As String) As String
+        Dim dbConn As Microsoft.Office.Interop.Access.Dao.Database = Nothing
         Try
-            Dim dbConn As Microsoft.Office.Interop.Access.Dao.Database = DBEngine.OpenDatabase(dbLocation & "\" & db, False, False, ";pwd=" & dbPwd)
+            dbConn = DBEngine.OpenDatabase(dbLocation & "\" & db, False, False, ";pwd=" & dbPwd)
             ' An unknown table name throws here and comes back as a "!" result.
             Dim tableLen As Integer = dbConn.TableDefs(tableName).Indexes.Count
             Dim x As Integer
@@ -77,6 +78,7 @@ Partial Public Class WelriNia
             Return r
         Catch e As Exception
             PBS.LogError(Me.GetType().Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name, e.Message)
+            closeDB(dbConn)
             Return "!" & e.Message
         End Try
 
