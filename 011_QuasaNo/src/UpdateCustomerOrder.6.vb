@@ -32,7 +32,7 @@ Partial Class UpdateCustomerOrder
                         ' company-wide counter in Infoset instead. The area counter is used only
                         ' once it is above zero.
                         If Val(CsgnAreaSet.Fields("PackSlipNo").Value & "") > 0 Then
-                            EditRec(CsgnAreaSet)
+                            If EditRec(CsgnAreaSet) = False Then Throw New System.Exception("Error EditRec CsgnArea - " & PBS.errorMessage)
                             CsgnAreaSet.Fields("PackSlipNo").Value = Val(CsgnAreaSet.Fields("PackSlipNo").Value & "") + 1
                             NextNumber = Val(CsgnAreaSet.Fields("PackSlipNo").Value & "")
                             ' recBatchNo is a class field set as a side effect, and only the -1
@@ -63,7 +63,7 @@ Partial Class UpdateCustomerOrder
                             End If
 
 
-                            UpdateRec(CsgnAreaSet)
+                            If UpdateRec(CsgnAreaSet) = False Then Throw New System.Exception("Error UpdateRec CsgnArea - " & PBS.errorMessage)
                         Else
                             If EditRec(Infoset) = False Then Throw New System.Exception("Error EditRec Info - " & PBS.errorMessage)
                             Infoset.Fields("PackSlipNo").Value = Val(Infoset.Fields("PackSlipNo").Value & "") + 1
