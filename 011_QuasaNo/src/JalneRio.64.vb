@@ -184,7 +184,7 @@ Partial Public Class JalneRio
 
                 Dim UID As String = LSet("FX", 10)
 
-                Dim [rem] As String = "f=changerego&regofrom=" & regoFrom & "&regoto=" & regoTo & "&mergeyn=" & mergeYN & "&dblocation=" & DBLocation
+                Dim [rem] As String = "f=changerego&regofrom=" & regoFrom.Replace("&", "^") & "&regoto=" & regoTo.Replace("&", "^") & "&mergeyn=" & mergeYN & "&dblocation=" & DBLocation
 
                 Dim tranline As String = Now.ToString("dd/MM/yyyy hh:mm") & " FNX " & remDate & " " & UID & " " & [rem].Replace(vbCr, "").Replace(vbLf, "")
                 updatePBSPostLog(DBLocation, tranline)
