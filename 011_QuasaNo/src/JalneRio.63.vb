@@ -324,7 +324,7 @@ Partial Public Class JalneRio
                 Dim lineCommand As String = "f=changecustcode&custfrom=" & custFrom.Replace("&", "^") & "&custto=" & custTo.Replace("&", "^") & "&mergeyn=" & mergeYN & "&dblocation=" & DBLocation
                 ' The line is timestamp, FNX, UID, padded FX, then the command as a query string.
                 ' CR and LF are stripped so each entry stays on one line.
-                Dim line As String = Now.ToString("dd/MM/yyyy hh:mm") & " FNX " & UID & " " & Prefix & " " & lineCommand.Replace(vbCr, "").Replace(vbLf, "")
+                Dim line As String = Now.ToString("dd/MM/yyyy HH:mm") & " FNX " & UID & " " & Prefix & " " & lineCommand.Replace(vbCr, "").Replace(vbLf, "")
                 updatePBSPostLog(DBLocation, line)
             End If
             changeCustCode = "Success"
