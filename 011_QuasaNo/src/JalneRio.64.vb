@@ -186,7 +186,7 @@ Partial Public Class JalneRio
 
                 Dim [rem] As String = "f=changerego&regofrom=" & regoFrom.Replace("&", "^") & "&regoto=" & regoTo.Replace("&", "^") & "&mergeyn=" & mergeYN & "&dblocation=" & DBLocation
 
-                Dim tranline As String = Now.ToString("dd/MM/yyyy hh:mm") & " FNX " & remDate & " " & UID & " " & [rem].Replace(vbCr, "").Replace(vbLf, "")
+                Dim tranline As String = Now.ToString("dd/MM/yyyy HH:mm") & " FNX " & remDate & " " & UID & " " & [rem].Replace(vbCr, "").Replace(vbLf, "")
                 updatePBSPostLog(DBLocation, tranline)
             End If
             changeRego = "Success"
