@@ -205,7 +205,7 @@ Partial Public Class JalneRio
                 Dim tranData As String = "f=changesuppcodedblocation=" & DBLocation & "&oldsuppcode=" & oldSuppCode.Replace("&", "^") & "&newsuppcode=" & newSuppCode.Replace("&", "^") & "&prefsuppyn=" & PrefSuppYN & "&prefsupyn2=" & PrefSupp2YN &
                     "&groupcode=" & groupCode & "&subgroup=" & subGroup
 
-                PBSLogSQL = Now.ToString("dd/MM/yyyy hh:mm") & " FNX " & syncCode & " " & tranType & " " & tranData.Replace(vbCr, "").Replace(vbLf, "")
+                PBSLogSQL = Now.ToString("dd/MM/yyyy HH:mm") & " FNX " & syncCode & " " & tranType & " " & tranData.Replace(vbCr, "").Replace(vbLf, "")
                 updatePBSPostLog(DBLocation, PBSLogSQL)
 
             End If
