@@ -11,7 +11,7 @@ Partial Public Class WelriNia
     End Function
     Friend Function UpdateGLPost(ByVal DBLocation As String, Optional ByVal trnID As String = "", Optional ByVal maxRecords As Integer = 0) As String
         Dim ugl As New UpdateGL
-        Return ugl.GLPost(DBLocation, "", maxRecords, False)
+        Return ugl.GLPost(DBLocation, trnID, maxRecords, False)
     End Function
     Friend Function GLRebuild(ByVal DBLocation As String, ByVal GLFromDate As String, Optional ByVal repostTrading As Boolean = False, Optional ByVal GLToDate As String = "", Optional ByVal SalesOnly As Boolean = False) As String
         Dim ugl As New UpdateGL
