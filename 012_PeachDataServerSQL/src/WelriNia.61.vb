@@ -24,12 +24,14 @@ Partial Public Class WelriNia
         Dim Column3 As New DataColumn("SQL", GetType(String))
         Dim Column4 As New DataColumn("Records", GetType(Integer))
         Dim dtTable As DataTable = ds.Tables(0)
+        Dim db1 As Access.Dao.Database = Nothing
+        Dim rs As Access.Dao.Recordset = Nothing
 
         Try
             ' Opens shared (not exclusive) and writable, with the password from dbPwd. Seek needs
             ' a table-type recordset, which OpenRecordset on a local table name gives.
-            Dim db1 As Access.Dao.Database = DBEngine.OpenDatabase(db, False, False, ";pwd=" & dbPwd)
-            Dim rs As Access.Dao.Recordset = db1.OpenRecordset(TableName)
+            db1 = DBEngine.OpenDatabase(db, False, False, ";pwd=" & dbPwd)
+            rs = db1.OpenRecordset(TableName)
             Dim dx1, dx2 As Access.Dao.Index
             Dim q, i, dx3Count, dx4Count As Integer
             dx1 = Nothing
@@ -66,10 +68,10 @@ Partial Public Class WelriNia
                             ' position. The first key field is never swapped. For example, key
                             ' ("A", "", "X") is tried as ("A", "", "X") and then ("A", Null, "X").
                             ' If every trailing field is blank, or none is, there is no retry.
-                            If rs.NoMatch And dtTable.Rows(i).Item(dx1.Fields(1).Name) = "" And dtTable.Rows(i).Item(dx1.Fields(2).Name) > "" Then
+                            If rs.NoMatch And dtTable.Rows(i).Item(dx1.Fields(1).Name) & "" = "" And dtTable.Rows(i).Item(dx1.Fields(2).Name) & "" > "" Then
                                 rs.Seek("=", dtTable.Rows(i).Item(dx1.Fields(0).Name), DBNull.Value, dtTable.Rows(i).Item(dx1.Fields(2).Name))
                             End If
-                            If rs.NoMatch And dtTable.Rows(i).Item(dx1.Fields(1).Name) > "" And dtTable.Rows(i).Item(dx1.Fields(2).Name) = "" Then
+                            If rs.NoMatch And dtTable.Rows(i).Item(dx1.Fields(1).Name) & "" > "" And dtTable.Rows(i).Item(dx1.Fields(2).Name) & "" = "" Then
                                 rs.Seek("=", dtTable.Rows(i).Item(dx1.Fields(0).Name), dtTable.Rows(i).Item(dx1.Fields(1).Name), DBNull.Value)
                             End If
                         End If
@@ -79,27 +81,27 @@ Partial Public Class WelriNia
                             ' There are six retries, one per mix of blank and filled values in
                             ' fields 1 to 3. The conditions exclude each other, so at most one
                             ' runs. The NoMatch guard skips it once a seek has hit.
-                            If rs.NoMatch And dtTable.Rows(i).Item(dx1.Fields(1).Name) > "" And dtTable.Rows(i).Item(dx1.Fields(2).Name) > "" And dtTable.Rows(i).Item(dx1.Fields(3).Name) = "" Then
+                            If rs.NoMatch And dtTable.Rows(i).Item(dx1.Fields(1).Name) & "" > "" And dtTable.Rows(i).Item(dx1.Fields(2).Name) & "" > "" And dtTable.Rows(i).Item(dx1.Fields(3).Name) & "" = "" Then
                                 rs.Seek("=", dtTable.Rows(i).Item(dx1.Fields(0).Name), dtTable.Rows(i).Item(dx1.Fields(1).Name), dtTable.Rows(i).Item(dx1.Fields(2).Name), DBNull.Value)
                             End If
-                            If rs.NoMatch And dtTable.Rows(i).Item(dx1.Fields(1).Name) > "" And dtTable.Rows(i).Item(dx1.Fields(2).Name) = "" And dtTable.Rows(i).Item(dx1.Fields(3).Name) > "" Then
+                            If rs.NoMatch And dtTable.Rows(i).Item(dx1.Fields(1).Name) & "" > "" And dtTable.Rows(i).Item(dx1.Fields(2).Name) & "" = "" And dtTable.Rows(i).Item(dx1.Fields(3).Name) & "" > "" Then
                                 rs.Seek("=", dtTable.Rows(i).Item(dx1.Fields(0).Name), dtTable.Rows(i).Item(dx1.Fields(1).Name), DBNull.Value, dtTable.Rows(i).Item(dx1.Fields(3).Name))
                             End If
-                            If rs.NoMatch And dtTable.Rows(i).Item(dx1.Fields(1).Name) = "" And dtTable.Rows(i).Item(dx1.Fields(2).Name) > "" And dtTable.Rows(i).Item(dx1.Fields(3).Name) > "" Then
+                            If rs.NoMatch And dtTable.Rows(i).Item(dx1.Fields(1).Name) & "" = "" And dtTable.Rows(i).Item(dx1.Fields(2).Name) & "" > "" And dtTable.Rows(i).Item(dx1.Fields(3).Name) & "" > "" Then
                                 rs.Seek("=", dtTable.Rows(i).Item(dx1.Fields(0).Name), DBNull.Value, dtTable.Rows(i).Item(dx1.Fields(2).Name), dtTable.Rows(i).Item(dx1.Fields(3).Name))
                             End If
-                            If rs.NoMatch And dtTable.Rows(i).Item(dx1.Fields(1).Name) > "" And dtTable.Rows(i).Item(dx1.Fields(2).Name) = "" And dtTable.Rows(i).Item(dx1.Fields(3).Name) = "" Then
+                            If rs.NoMatch And dtTable.Rows(i).Item(dx1.Fields(1).Name) & "" > "" And dtTable.Rows(i).Item(dx1.Fields(2).Name) & "" = "" And dtTable.Rows(i).Item(dx1.Fields(3).Name) & "" = "" Then
                                 rs.Seek("=", dtTable.Rows(i).Item(dx1.Fields(0).Name), dtTable.Rows(i).Item(dx1.Fields(1).Name), DBNull.Value, DBNull.Value)
                             End If
-                            If rs.NoMatch And dtTable.Rows(i).Item(dx1.Fields(1).Name) = "" And dtTable.Rows(i).Item(dx1.Fields(2).Name) = "" And dtTable.Rows(i).Item(dx1.Fields(3).Name) > "" Then
+                            If rs.NoMatch And dtTable.Rows(i).Item(dx1.Fields(1).Name) & "" = "" And dtTable.Rows(i).Item(dx1.Fields(2).Name) & "" = "" And dtTable.Rows(i).Item(dx1.Fields(3).Name) & "" > "" Then
                                 rs.Seek("=", dtTable.Rows(i).Item(dx1.Fields(0).Name), DBNull.Value, DBNull.Value, dtTable.Rows(i).Item(dx1.Fields(3).Name))
                             End If
-                            If rs.NoMatch And dtTable.Rows(i).Item(dx1.Fields(1).Name) = "" And dtTable.Rows(i).Item(dx1.Fields(2).Name) > "" And dtTable.Rows(i).Item(dx1.Fields(3).Name) = "" Then
+                            If rs.NoMatch And dtTable.Rows(i).Item(dx1.Fields(1).Name) & "" = "" And dtTable.Rows(i).Item(dx1.Fields(2).Name) & "" > "" And dtTable.Rows(i).Item(dx1.Fields(3).Name) & "" = "" Then
                                 rs.Seek("=", dtTable.Rows(i).Item(dx1.Fields(0).Name), DBNull.Value, dtTable.Rows(i).Item(dx1.Fields(2).Name), DBNull.Value)
                             End If
                         End If
                         ' After the retries, NoMatch reflects only the last seek made.
-                        If Not rs.NoMatch Then Matched = -1
+                        If dx3Count <= 4 And Not rs.NoMatch Then Matched = -1
                     End If
                 End If
                 '
@@ -121,36 +123,36 @@ Partial Public Class WelriNia
                                 End If
                                 If dx4Count = 3 Then
                                     rs.Seek("=", dtTable.Rows(i).Item(dx2.Fields(0).Name), dtTable.Rows(i).Item(dx2.Fields(1).Name), dtTable.Rows(i).Item(dx2.Fields(2).Name))
-                                    If rs.NoMatch And dtTable.Rows(i).Item(dx2.Fields(1).Name) = "" And dtTable.Rows(i).Item(dx2.Fields(2).Name) > "" Then
+                                    If rs.NoMatch And dtTable.Rows(i).Item(dx2.Fields(1).Name) & "" = "" And dtTable.Rows(i).Item(dx2.Fields(2).Name) & "" > "" Then
                                         rs.Seek("=", dtTable.Rows(i).Item(dx2.Fields(0).Name), DBNull.Value, dtTable.Rows(i).Item(dx2.Fields(2).Name))
                                     End If
-                                    If rs.NoMatch And dtTable.Rows(i).Item(dx2.Fields(1).Name) > "" And dtTable.Rows(i).Item(dx2.Fields(2).Name) = "" Then
+                                    If rs.NoMatch And dtTable.Rows(i).Item(dx2.Fields(1).Name) & "" > "" And dtTable.Rows(i).Item(dx2.Fields(2).Name) & "" = "" Then
                                         rs.Seek("=", dtTable.Rows(i).Item(dx2.Fields(0).Name), dtTable.Rows(i).Item(dx2.Fields(1).Name), DBNull.Value)
                                     End If
                                 End If
                                 If dx4Count = 4 Then
                                     rs.Seek("=", dtTable.Rows(i).Item(dx2.Fields(0).Name), dtTable.Rows(i).Item(dx2.Fields(1).Name), dtTable.Rows(i).Item(dx2.Fields(2).Name), dtTable.Rows(i).Item(dx2.Fields(3).Name))
-                                    If rs.NoMatch And dtTable.Rows(i).Item(dx2.Fields(1).Name) > "" And dtTable.Rows(i).Item(dx2.Fields(2).Name) > "" And dtTable.Rows(i).Item(dx2.Fields(3).Name) = "" Then
+                                    If rs.NoMatch And dtTable.Rows(i).Item(dx2.Fields(1).Name) & "" > "" And dtTable.Rows(i).Item(dx2.Fields(2).Name) & "" > "" And dtTable.Rows(i).Item(dx2.Fields(3).Name) & "" = "" Then
                                         rs.Seek("=", dtTable.Rows(i).Item(dx2.Fields(0).Name), dtTable.Rows(i).Item(dx2.Fields(1).Name), dtTable.Rows(i).Item(dx2.Fields(2).Name), DBNull.Value)
                                     End If
-                                    If rs.NoMatch And dtTable.Rows(i).Item(dx2.Fields(1).Name) > "" And dtTable.Rows(i).Item(dx2.Fields(2).Name) = "" And dtTable.Rows(i).Item(dx2.Fields(3).Name) > "" Then
+                                    If rs.NoMatch And dtTable.Rows(i).Item(dx2.Fields(1).Name) & "" > "" And dtTable.Rows(i).Item(dx2.Fields(2).Name) & "" = "" And dtTable.Rows(i).Item(dx2.Fields(3).Name) & "" > "" Then
                                         rs.Seek("=", dtTable.Rows(i).Item(dx2.Fields(0).Name), dtTable.Rows(i).Item(dx2.Fields(1).Name), DBNull.Value, dtTable.Rows(i).Item(dx2.Fields(3).Name))
                                     End If
-                                    If rs.NoMatch And dtTable.Rows(i).Item(dx2.Fields(1).Name) = "" And dtTable.Rows(i).Item(dx2.Fields(2).Name) > "" And dtTable.Rows(i).Item(dx2.Fields(3).Name) > "" Then
+                                    If rs.NoMatch And dtTable.Rows(i).Item(dx2.Fields(1).Name) & "" = "" And dtTable.Rows(i).Item(dx2.Fields(2).Name) & "" > "" And dtTable.Rows(i).Item(dx2.Fields(3).Name) & "" > "" Then
                                         rs.Seek("=", dtTable.Rows(i).Item(dx2.Fields(0).Name), DBNull.Value, dtTable.Rows(i).Item(dx2.Fields(2).Name), dtTable.Rows(i).Item(dx2.Fields(3).Name))
                                     End If
-                                    If rs.NoMatch And dtTable.Rows(i).Item(dx2.Fields(1).Name) > "" And dtTable.Rows(i).Item(dx2.Fields(2).Name) = "" And dtTable.Rows(i).Item(dx2.Fields(3).Name) = "" Then
+                                    If rs.NoMatch And dtTable.Rows(i).Item(dx2.Fields(1).Name) & "" > "" And dtTable.Rows(i).Item(dx2.Fields(2).Name) & "" = "" And dtTable.Rows(i).Item(dx2.Fields(3).Name) & "" = "" Then
                                         rs.Seek("=", dtTable.Rows(i).Item(dx2.Fields(0).Name), dtTable.Rows(i).Item(dx2.Fields(1).Name), DBNull.Value, DBNull.Value)
                                     End If
-                                    If rs.NoMatch And dtTable.Rows(i).Item(dx2.Fields(1).Name) = "" And dtTable.Rows(i).Item(dx2.Fields(2).Name) = "" And dtTable.Rows(i).Item(dx2.Fields(3).Name) > "" Then
+                                    If rs.NoMatch And dtTable.Rows(i).Item(dx2.Fields(1).Name) & "" = "" And dtTable.Rows(i).Item(dx2.Fields(2).Name) & "" = "" And dtTable.Rows(i).Item(dx2.Fields(3).Name) & "" > "" Then
                                         rs.Seek("=", dtTable.Rows(i).Item(dx2.Fields(0).Name), DBNull.Value, DBNull.Value, dtTable.Rows(i).Item(dx2.Fields(3).Name))
                                     End If
-                                    If rs.NoMatch And dtTable.Rows(i).Item(dx2.Fields(1).Name) = "" And dtTable.Rows(i).Item(dx2.Fields(2).Name) > "" And dtTable.Rows(i).Item(dx2.Fields(3).Name) = "" Then
+                                    If rs.NoMatch And dtTable.Rows(i).Item(dx2.Fields(1).Name) & "" = "" And dtTable.Rows(i).Item(dx2.Fields(2).Name) & "" > "" And dtTable.Rows(i).Item(dx2.Fields(3).Name) & "" = "" Then
                                         rs.Seek("=", dtTable.Rows(i).Item(dx2.Fields(0).Name), DBNull.Value, dtTable.Rows(i).Item(dx2.Fields(2).Name), DBNull.Value)
                                     End If
                                 End If
 
-                                If Not rs.NoMatch Then Matched = -1
+                                If dx4Count <= 4 And Not rs.NoMatch Then Matched = -1
                             End If
                         End If
                     End If
@@ -182,6 +184,8 @@ Partial Public Class WelriNia
             ' Callers tell failure by the leading "!". The message is cut to at most 99
             ' characters. Rows updated before the error stay changed in the returned ds.
             ds.DataSetName = "!" + Mid(s, 1, 99)
+            closeRS(rs)
+            closeDB(db1)
             Return ds
         End Try
 
