@@ -11,13 +11,13 @@ Partial Public Class WelriNia
         newSuppCode = newSuppCode.Replace("^", "&").Replace("`", "<")
         Dim oldSuppSQL As String = oldSuppCode.Replace("'", "''")
         Dim newSuppSQL As String = newSuppCode.Replace("'", "''")
+        Dim db As Database = Nothing
         Try
             Dim lockResp As String = getLockStatus(DBLocation, "WRITE", "")
             If Mid(lockResp, 1, 1) = "!" Then
                 Return lockResp
             End If
 
-            Dim db As Database
             Dim pbsdb As String = "pbs.mdb"
             DBLocation = LCase(DBLocation)
             If Left(DBLocation, 2) = "./" Then
@@ -39,8 +39,8 @@ Partial Public Class WelriNia
             supprst = db.OpenRecordset("Supplier")
             supprst.Index = "SuppCode"
             If PrefSuppYN Then
-                supprst.Seek("=", oldSuppCode)
-                If supprst.NoMatch Then
+                If Trim(oldSuppCode) > "" Then supprst.Seek("=", oldSuppCode)
+                If Trim(oldSuppCode) > "" AndAlso supprst.NoMatch Then
                     Throw New Exception("Supplier Code: " & oldSuppCode & " does not exist.")
                 End If
                 supprst.Seek("=", newSuppCode)
@@ -61,8 +61,8 @@ Partial Public Class WelriNia
                 db.Execute(sqlExec)
             End If
             If PrefSupp2YN Then
-                supprst.Seek("=", oldSuppCode)
-                If supprst.NoMatch Then
+                If Trim(oldSuppCode) > "" Then supprst.Seek("=", oldSuppCode)
+                If Trim(oldSuppCode) > "" AndAlso supprst.NoMatch Then
                     Throw New Exception("Supplier Code: " & oldSuppCode & " does not exist.")
                 End If
                 supprst.Seek("=", newSuppCode)
@@ -125,6 +125,8 @@ Partial Public Class WelriNia
                 db.Execute(sqlExec)
                 sqlExec = "UPDATE Product Set PrefSupp = '" & newSuppSQL & "' WHERE PrefSupp = '" & oldSuppSQL & "'"
                 db.Execute(sqlExec)
+                sqlExec = "UPDATE Product Set PrefSupp2 = '" & newSuppSQL & "' WHERE PrefSupp2 = '" & oldSuppSQL & "'"
+                db.Execute(sqlExec)
 
                 sqlExec = "UPDATE INVPMT Set CustSupp = '" & newSuppSQL & "' WHERE trim(CustSupp) = '" & oldSuppSQL & "'"
                 db.Execute(sqlExec)
@@ -140,6 +142,7 @@ Partial Public Class WelriNia
             Return "Success"
         Catch ex As Exception
             LogError("DataAccess : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
+            closeDB(db)
             Return "!" & ex.Message
         End Try
     End Function
@@ -196,6 +199,7 @@ Partial Public Class WelriNia
         Catch ex As Exception
             LogError("DataAccess : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
             errorMessage = "!" & ex.Message
+            closeDB(ronDB)
             Return "!" & ex.Message
         End Try
     End Function
@@ -268,6 +272,7 @@ Partial Public Class WelriNia
         Catch ex As Exception
             LogError("DataAccess : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message & ":" & sqlExec)
             errorMessage = "!" & ex.Message
+            closeDB(ronDB)
             Return "!" & ex.Message
         End Try
     End Function
