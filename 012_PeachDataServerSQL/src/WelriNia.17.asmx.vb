@@ -34,6 +34,7 @@ Partial Public Class WelriNia
         ' custFrom and custTo.
         Dim custFromSql As String = custFrom.Replace("'", "''")
         Dim custToSql As String = custTo.Replace("'", "''")
+        Dim db As Dao.Database = Nothing
         Try
 
 
@@ -55,7 +56,6 @@ Partial Public Class WelriNia
                 DBLocation = DBLocation.Replace("/", "\")
             End If
 
-            Dim db As Dao.Database
             Dim rst, rstDup As Dao.Recordset
 
             Dim DBinfo As Dao.Recordset
@@ -217,6 +217,12 @@ Partial Public Class WelriNia
 
                 db.Close()
             Else
+                rstCust.Seek("=", custTo)
+                If rstCust.NoMatch Then
+                    rstCust.Close()
+                    db.Close()
+                    Return "!CustCode: " & custTo & " not found..."
+                End If
                 '     mergeYN is set true and both codes exist so need to merge the figures if both exist
 
                 ' ************** CustGrph first if from and to both exist - then add from to to  *******************************
@@ -382,6 +388,7 @@ Partial Public Class WelriNia
                 db.Execute(sSQL)
                 ' Now do any PriceAs
                 sSQL = "UPDATE Customer Set PriceAS = '" & custToSql & "' WHERE PriceAS = '" & custFromSql & "' "
+                db.Execute(sSQL)
                 sSQL = "UPDATE InvPmt Set CustSupp = '" & custToSql & "' WHERE CustSupp = '" & custFromSql & "' "
                 db.Execute(sSQL)
 
@@ -420,7 +427,8 @@ Partial Public Class WelriNia
                 'Already done CustGrph data first as it was easier to get at, by selecting into
                 'a recordset before deleting the uwanted records and updating the totals file....
 
-                'Custpice will retain the currnet customer prices... only one record to keep
+                sSQL = "UPDATE CustPrce Set CustCode = '" & custToSql & "' WHERE CustCode = '" & custFromSql & "'"
+                db.Execute(sSQL)
                 'ButIs CustStat going to run into trouble....
 
                 '                                           Edit any Collect fields
@@ -430,8 +438,8 @@ Partial Public Class WelriNia
                 '                                           Edit any CustMkt fields
                 sSQL = "UPDATE CustMkt Set CustCode = '" & custToSql & "' WHERE CustCode = '" & custFromSql & "'"
                 db.Execute(sSQL)
-                'leave contacts as the pricelist is just a convenience for duplicating people,
-                '  not an important file, but edit the others
+                sSQL = "UPDATE Contacts Set CustCode = '" & custToSql & "' WHERE CustCode = '" & custFromSql & "' "
+                db.Execute(sSQL)
                 '                                           Edit any vehicle fields
                 sSQL = "UPDATE Vehicle Set Billto = '" & custToSql & "' WHERE Billto = '" & custFromSql & "' "
                 db.Execute(sSQL)
@@ -458,6 +466,7 @@ Partial Public Class WelriNia
             LogError("DataAccess : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
             ' Every exception is logged and returned as "!" plus its message, so callers can tell
             ' failure from "Success" by the first character.
+            closeDB(db)
             chgMsg = "!" & ex.Message
         End Try
 
