@@ -67,7 +67,7 @@ Partial Public Class WelriNia
         Try
 
             'now create the database object:
-            sConnection = "Provider=Microsoft.JET.OLEDB.4.0;data source=" & dbLocation & "\" & db & ";Jet OLEDB:Database Password=YOUR_DB_PASSWORD;Mode = Read;"
+            sConnection = "Provider=Microsoft.JET.OLEDB.4.0;data source=" & dbLocation & "\" & db & ";Jet OLEDB:Database Password=YOUR_DB_PASSWORD;Mode = ReadWrite;"
             cn = New OleDb.OleDbConnection(sConnection)
             cm.Connection = cn
 
@@ -85,6 +85,8 @@ Partial Public Class WelriNia
             PBS.LogError("DataAccess : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
             PBS.errorMessage = "!" & ex.Message
             Try
+                cm.Dispose()
+                cn.Dispose()
             Catch ex2 As Exception
             End Try
             Return "!" & ex.Message
@@ -99,7 +101,7 @@ Partial Public Class WelriNia
 
             remoteStr = ""
             resultStr = "f=updatesql&sql=" & updSQL & "&lcn=" & DBLocation & "&db=" & db & "&serverip=" & "&ownerLock=" & ownerLock.ToString
-            resultStr = fnPOLKey(resultStr)
+            resultStr = fnPOLKey(resultStr).Replace("%", Chr(30))
 
             Using wClient As New Net.WebClient
                 wClient.Proxy = Nothing
@@ -127,7 +129,7 @@ Partial Public Class WelriNia
 
 
             resultStr = "f=insertdatasql&updsql=" & updSQL & "&getsql=" & getSQL & "&lcn=" & DBLocation & "&db=" & db
-            resultStr = fnPOLKey(resultStr)
+            resultStr = fnPOLKey(resultStr).Replace("%", Chr(30))
 
             Using wClient As New Net.WebClient
                 wClient.Proxy = Nothing
@@ -271,6 +273,8 @@ Partial Public Class WelriNia
             Dim msg As String = ex.Message
             PBS.LogError("DataAccess : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message & " " & strSQL)
             ds.DataSetName = "!" & Mid(msg, 1, 250)
+            closeRS(rsTemp)
+            closeDB(db1)
             Return ds
         End Try
     End Function
