@@ -480,4 +480,28 @@ Public Class QuasaNoJobTests
         Assert.Equal("E", st.Value("select Category from Product where Part='P1'"))
     End Sub
 
+    <Fact>
+    Public Sub RenamedCustomerStaysThePriceSourceOfOthers()
+        Dim st As New QuasaNoStore()
+        st.Sql("update Customer set PriceAS='C1' where CustCode='C2'")
+        Assert.Equal("Success", st.F("changecustcode", "C1", "C5", "0", st.Dir))
+        Assert.Equal("C5", st.Value("select PriceAS from Customer where CustCode='C2'"))
+    End Sub
+
+    <Fact>
+    Public Sub GroupGetsAPreferredSupplierWhereNoneWasSet()
+        Dim st As New QuasaNoStore()
+        st.Sql("update Product set GrpCode='BRK' where Part='P1'")
+        Assert.Equal("Success", st.F("changesuppcode", st.Dir, "", "SUP1", "true", "false", "BRK", ""))
+        Assert.Equal("SUP1", st.Value("select PrefSupp from Product where Part='P1'"))
+    End Sub
+
+    <Fact>
+    Public Sub RenamedSupplierStaysTheSecondPreferredSupplier()
+        Dim st As New QuasaNoStore()
+        st.Sql("update Product set PrefSupp2='SUP1' where Part='P1'")
+        Assert.Equal("Success", st.F("changesuppcode", st.Dir, "SUP1", "SUP9", "false", "false", "", ""))
+        Assert.Equal("SUP9", st.Value("select PrefSupp2 from Product where Part='P1'"))
+    End Sub
+
 End Class
