@@ -504,4 +504,12 @@ Public Class QuasaNoJobTests
         Assert.Equal("SUP9", st.Value("select PrefSupp2 from Product where Part='P1'"))
     End Sub
 
+    <Fact>
+    Public Sub CustomerIsNotMergedIntoAMissingCode()
+        Dim st As New QuasaNoStore()
+        st.Sql("insert into CustGrph (CustCode, [Year], [Month], SalesVal) values ('C1', 2026, 3, 40)")
+        Assert.Equal("!CustCode: C9 not found...", st.F("changecustcode", "C1", "C9", "1", st.Dir))
+        Assert.Equal("0", st.Value("select count(*) from CustGrph where CustCode='C9'"))
+    End Sub
+
 End Class
