@@ -512,4 +512,12 @@ Public Class QuasaNoJobTests
         Assert.Equal("0", st.Value("select count(*) from CustGrph where CustCode='C9'"))
     End Sub
 
+    <Fact>
+    Public Sub UpdateSentToTheServerKeepsAPercentSign()
+        WebHost.EnsureStarted()
+        Dim st As New QuasaNoStore()
+        Assert.Equal("Success", st.F("updatesql", "update Product set Descr='Filter 10%CASH' where Part='P1'", st.Dir, "p", WebHost.Address))
+        Assert.Equal("Filter 10%CASH", st.Value("select Descr from Product where Part='P1'"))
+    End Sub
+
 End Class
