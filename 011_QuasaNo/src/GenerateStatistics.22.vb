@@ -223,7 +223,7 @@ Partial Public Class GenerateStatistics
             url = "http://" & ServerIP & "/peachonline/peachonlineserver.aspx"
             response = ""
             postData = "f=updatesql&sql=" & updSQL & "&lcn=" & DBLocation & "&db=" & db & "&serverip=&ownerLock=" & ownerLock.ToString()
-            postData = fnPOLKey(postData)
+            postData = fnPOLKey(postData).Replace("%", Chr(30))
             Using client As New WebClient()
                 client.Proxy = Nothing
                 client.Headers.Add("Content-Type", "application/x-www-form-urlencoded")
