@@ -102,6 +102,7 @@ Partial Public Class WelriNia
                     sw.Stop()
                 End With
             Else
+                LogError(Me.GetType().Name + " : " + System.Reflection.MethodInfo.GetCurrentMethod.Name, objCom.Errors(0).ErrorText)
                 sw.Start()
                 sw.Stop()
             End If
@@ -149,6 +150,7 @@ Partial Public Class WelriNia
         If System.IO.File.Exists(currentLoc & "\" & rennezaFile) = True Then
             Dim theFile As StreamReader = File.OpenText(currentLoc & "\" & rennezaFile)
             Dim aLine As String
+            Try
             While theFile.Peek() >= 0
                 aLine = theFile.ReadLine
                 If InStr(LCase(aLine), "user") > 0 And rennezaUser = 0 Then rennezaUser = Val(aLine.Split("=")(1))
@@ -160,7 +162,9 @@ Partial Public Class WelriNia
             End While
 
             If rennezaRefIP > "" And rennezaRefDB = "" Then rennezaRefDB = "PBSRef.mdb"
-            theFile.Close()
+            Finally
+                theFile.Close()
+            End Try
             getRennezaUser = True
         End If
 
@@ -200,7 +204,7 @@ Partial Public Class WelriNia
                             dt.Rows(i).Item("Details") = newDetails
                         Next
                     Else
-                        Dim dt2 = drariLor.VehicleQueryC(rennezaUser, rennezaPwd, returnField, make, model, year, series, arrEngines(j), True, False, False, False, True, True, True, True, False, True, False, userIP, "", rennezaAccount).Tables(0)
+                        Dim dt2 = drariLor.VehicleQueryC(rennezaUser, rennezaPwd, returnField, make, model, year, series, arrEngines(j), True, False, False, False, True, True, True, True, False, True, False, userIP, custCode, rennezaAccount).Tables(0)
                         dt2.Columns.Add("Make", GetType(System.String))
                         dt2.Columns.Add("Model", GetType(System.String))
                         dt2.Columns.Add("Year", GetType(System.String))
