@@ -396,6 +396,7 @@ Partial Public Class WelriNia
             ds = dst.Tables(0)
             retStr = CreateDXFromDataTable(ds, 0)
             Try
+                SyncLock _rennezaRegoLogLock
                 Dim sPath As String = System.AppDomain.CurrentDomain.BaseDirectory
                 Dim sFile As String = "Renneza_Rego_Search.csv"
                 Dim theLine As String
@@ -408,13 +409,14 @@ Partial Public Class WelriNia
                         sw.Close()
                     End Using
                 End If
-                theLine = Now.ToString("dd/MMM/yy") & "," & s_userID & "," & regoID & "," & state & "," & retStr
+                theLine = Now.ToString("dd/MMM/yy") & "," & EscapeRennezaCsvField(s_userID) & "," & EscapeRennezaCsvField(regoID) & "," & EscapeRennezaCsvField(state) & "," & EscapeRennezaCsvField(retStr)
                 Using fs As New IO.FileStream(sPath & "\" & sFile, IO.FileMode.Append, IO.FileAccess.Write, IO.FileShare.ReadWrite)
                     Dim sw As New StreamWriter(fs)
                     sw.WriteLine(theLine)
                     sw.Flush()
                     sw.Close()
                 End Using
+                End SyncLock
             Catch exc As Exception
             End Try
             Return retStr
