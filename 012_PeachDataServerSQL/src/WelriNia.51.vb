@@ -323,25 +323,25 @@ Partial Public Class WelriNia
             End If
             createAreaQtyDRV = createAreaQtyDRV & "["
             createAreaQtyDRV = createAreaQtyDRV & "'In Stk'" & ","
-            createAreaQtyDRV = createAreaQtyDRV & fnDlm(formatN1(Val(drProduct("Instkqty") & "")), False) & ","
+            createAreaQtyDRV = createAreaQtyDRV & fnDlm(formatN1(Val(drProduct("Instkqty") & "")), False)
 
             createAreaQtyDRV = createAreaQtyDRV & "]"
             createAreaQtyDRV = createAreaQtyDRV & ","
             createAreaQtyDRV = createAreaQtyDRV & "["
             createAreaQtyDRV = createAreaQtyDRV & "'C/Ord'" & ","
-            createAreaQtyDRV = createAreaQtyDRV & fnDlm(formatN1(Val(drProduct("CustOrdQty") & "")), False) & ","
+            createAreaQtyDRV = createAreaQtyDRV & fnDlm(formatN1(Val(drProduct("CustOrdQty") & "")), False)
 
             createAreaQtyDRV = createAreaQtyDRV & "]"
             createAreaQtyDRV = createAreaQtyDRV & ","
             createAreaQtyDRV = createAreaQtyDRV & "["
             createAreaQtyDRV = createAreaQtyDRV & "'BkOrd'" & ","
-            createAreaQtyDRV = createAreaQtyDRV & fnDlm(formatN1(Val(drProduct("BkOrdQty") & "")), False) & ","
+            createAreaQtyDRV = createAreaQtyDRV & fnDlm(formatN1(Val(drProduct("BkOrdQty") & "")), False)
 
             createAreaQtyDRV = createAreaQtyDRV & "]"
             createAreaQtyDRV = createAreaQtyDRV & ","
             createAreaQtyDRV = createAreaQtyDRV & "["
             createAreaQtyDRV = createAreaQtyDRV & "'S/Ord'" & ","
-            createAreaQtyDRV = createAreaQtyDRV & fnDlm(formatN1(Val(drProduct("SuppOrdQty") & "")), False) & ","
+            createAreaQtyDRV = createAreaQtyDRV & fnDlm(formatN1(Val(drProduct("SuppOrdQty") & "")), False)
 
             createAreaQtyDRV = createAreaQtyDRV & "]"
         End If
