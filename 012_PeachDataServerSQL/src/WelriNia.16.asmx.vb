@@ -504,6 +504,7 @@ Partial Public Class WelriNia
 
                 Dim fileLine() As String = retstr.Split(Chr(186))
                 Dim retCnt As Integer = 0
+                Dim written As Integer = 0
                 If retstr > "" Then
                     If fileLine.Length > 0 Then
                         'add data to file
@@ -517,7 +518,7 @@ Partial Public Class WelriNia
                                 strline = fileLine(retCnt)
                                 If strline <> "" Then
                                     writer.WriteLine(strline)
-
+                                    written += 1
                                 End If
                             Next
                             writer.Flush()
@@ -527,7 +528,7 @@ Partial Public Class WelriNia
                     End If
                 End If
 
-                Return "Success:" & Str(retCnt)
+                Return "Success:" & Str(written)
             End If
         Catch ex As System.Exception
 
