@@ -113,6 +113,7 @@ Partial Public Class WelriNia
                         End If
                     End If
 
+                    printLog = ""
                     transactionType = PostingType
                     If transactionType = "IE" Then
                         Dim processInvoice As New UpdateInvoice()
