@@ -83,9 +83,9 @@ Partial Public Class WelriNia
     ''' order lines due in the past 24 months (counted from the first of the month).
     ''' </summary>
     Friend Function deleteProduct(dbLocation As String, part As String) As String
+        Dim dbs As Microsoft.Office.Interop.Access.Dao.Database = Nothing
         Try
             Dim lcn As String = ""
-            Dim dbs As Microsoft.Office.Interop.Access.Dao.Database
             Dim rs2 As Microsoft.Office.Interop.Access.Dao.Recordset, rs0 As Microsoft.Office.Interop.Access.Dao.Recordset
             ' Path rules: "." gives the application base directory, and "./a/b" gives the base
             ' directory plus "a\b". This check must stay before the dot-replacing block below; the
@@ -119,8 +119,6 @@ Partial Public Class WelriNia
             If rs2.NoMatch Then
                 rs2.Close()
                 dbs.Close()
-                ' Recordsets and the database are closed before each throw, because the catch
-                ' below does not close them.
                 Throw New Exception("Product:" & part & "  not found..")
             End If
 
@@ -183,6 +181,7 @@ Partial Public Class WelriNia
 
         Catch ex As Exception
             LogError(Me.GetType().Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod.Name, ex.Message)
+            closeDB(dbs)
             Return "!" & ex.Message
         End Try
     End Function
@@ -191,6 +190,7 @@ Partial Public Class WelriNia
     ''' RecYtd, by open CO/BO/QT lines, or by IE/CR/TI transactions in the past 24 months.
     ''' </summary>
     Friend Function deleteCustomer(dbLocation As String, custcode As String) As String
+        Dim dbs As Microsoft.Office.Interop.Access.Dao.Database, rs2 As Microsoft.Office.Interop.Access.Dao.Recordset, RS0 As Microsoft.Office.Interop.Access.Dao.Recordset
         Try
             If dbLocation = "." Then dbLocation = AppDomain.CurrentDomain.BaseDirectory
             If Left(dbLocation, 2) = "./" Then
@@ -203,7 +203,6 @@ Partial Public Class WelriNia
             End If
             If dbLocation = "" Then dbLocation = "c:\pbsvb"
             If Right(dbLocation, 1) <> "\" Then dbLocation = dbLocation & "\"
-            Dim dbs As Microsoft.Office.Interop.Access.Dao.Database, rs2 As Microsoft.Office.Interop.Access.Dao.Recordset, RS0 As Microsoft.Office.Interop.Access.Dao.Recordset
             dbs = DBEngine.OpenDatabase(dbLocation & "pbs.mdb", False, False, ";pwd=" & dbPwd)
             RS0 = dbs.OpenRecordset("Select PbsDate,Activated999 from Info,PbsInfo,Businfo")
             Dim active999 As Boolean = RS0.Fields("Activated999").Value
@@ -260,6 +259,7 @@ Partial Public Class WelriNia
 
         Catch ex As Exception
             LogError(Me.GetType().Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod.Name, ex.Message)
+            closeDB(dbs)
             Return "!" & ex.Message
         End Try
 
@@ -270,6 +270,7 @@ Partial Public Class WelriNia
     ''' transactions in the past 24 months.
     ''' </summary>
     Friend Function deleteSupplier(dbLocation As String, suppcode As String) As String
+        Dim dbs As Microsoft.Office.Interop.Access.Dao.Database, rs2 As Microsoft.Office.Interop.Access.Dao.Recordset, RS0 As Microsoft.Office.Interop.Access.Dao.Recordset
         Try
             If dbLocation = "." Then dbLocation = AppDomain.CurrentDomain.BaseDirectory
             If Left(dbLocation, 2) = "./" Then
@@ -282,7 +283,6 @@ Partial Public Class WelriNia
             End If
             If dbLocation = "" Then dbLocation = "c:\pbsvb"
             If Right(dbLocation, 1) <> "\" Then dbLocation = dbLocation & "\"
-            Dim dbs As Microsoft.Office.Interop.Access.Dao.Database, rs2 As Microsoft.Office.Interop.Access.Dao.Recordset, RS0 As Microsoft.Office.Interop.Access.Dao.Recordset
             dbs = DBEngine.OpenDatabase(dbLocation & "pbs.mdb", False, False, ";pwd=" & dbPwd)
             RS0 = dbs.OpenRecordset("Select PbsDate,Activated999 from Info,PbsInfo,Businfo")
             Dim active999 As Boolean = RS0.Fields("Activated999").Value
@@ -338,6 +338,7 @@ Partial Public Class WelriNia
             Return "Success"
         Catch ex As Exception
             LogError(Me.GetType().Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod.Name, ex.Message)
+            closeDB(dbs)
             Return "!" & ex.Message
         End Try
 
