@@ -12,9 +12,9 @@ Partial Public Class WelriNia
 #Region "merged code from Dim code in xxformsubs"
 
     Friend Function updatePercPriceChange(ByVal dbLocation As String, ByVal selectSQL As String, ByVal updateDX As String, ByVal paramDX As String) As String
+        Dim db1 As Microsoft.Office.Interop.Access.Dao.Database = Nothing
         Try
             Dim RecL1 As Microsoft.Office.Interop.Access.Dao.Recordset
-            Dim db1 As Microsoft.Office.Interop.Access.Dao.Database
             Dim Fld As String = Chr(151), Fld1 As String = Chr(155)
 
             If dbLocation = "." Then dbLocation = AppDomain.CurrentDomain.BaseDirectory
@@ -60,7 +60,7 @@ Partial Public Class WelriNia
             Dim costBuy As Integer = Val(prams(1).Replace("~_", Fld).Split(Fld)(5))
             Dim costEx As Integer = Val(prams(1).Replace("~_", Fld).Split(Fld)(6))
             Dim costSell As Integer = Val(prams(1).Replace("~_", Fld).Split(Fld)(7))
-            Dim jobRound As Single = Val(prams(1).Replace("~_", Fld).Split(Fld)(8))
+            Dim jobRound As Double = Val(prams(1).Replace("~_", Fld).Split(Fld)(8))
 
             newfield = LCase(newfield).Replace(" ", "")
             newfield = newfield.Replace("pricea", "price1")
@@ -154,14 +154,15 @@ Partial Public Class WelriNia
             Return "Success"
         Catch ex As Exception
             LogError(Me.GetType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod.Name, ex.Message)
+            closeDB(db1)
             Return "!" & ex.Message
         End Try
     End Function
 
     Friend Function updateBulkChange(ByVal dbLocation As String, ByVal selectSQL As String, ByVal updateDX As String) As String
+        Dim db1 As Microsoft.Office.Interop.Access.Dao.Database = Nothing
         Try
             Dim RecL1 As Microsoft.Office.Interop.Access.Dao.Recordset
-            Dim db1 As Microsoft.Office.Interop.Access.Dao.Database
             Dim Fld As String = Chr(151), Fld1 As String = Chr(155)
 
             If dbLocation = "." Then dbLocation = AppDomain.CurrentDomain.BaseDirectory
@@ -229,6 +230,7 @@ Partial Public Class WelriNia
             Return "Success"
         Catch ex As Exception
             LogError(Me.GetType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod.Name, ex.Message)
+            closeDB(db1)
             Return "!" & ex.Message
         End Try
     End Function
@@ -285,8 +287,9 @@ Partial Public Class WelriNia
     End Function
 
     Friend Function getuidarray(ByVal db As String, ByVal tableName As String, ByVal maxItems As Integer) As String
+        Dim db1 As Microsoft.Office.Interop.Access.Dao.Database = Nothing
         Try
-            Dim db1 As Microsoft.Office.Interop.Access.Dao.Database = DBEngine.OpenDatabase(db, False, True, ";pwd=" & dbPwd)
+            db1 = DBEngine.OpenDatabase(db, False, True, ";pwd=" & dbPwd)
             Dim RecL1 As Microsoft.Office.Interop.Access.Dao.Recordset = db1.OpenRecordset(tableName)
             RecL1.Index = "uid"
             Dim uidarray As String = "0", count As Double = 0, tempcount As Double = 0
@@ -307,6 +310,7 @@ Partial Public Class WelriNia
             Return uidarray
         Catch ex As Exception
             LogError(Me.GetType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod.Name, ex.Message)
+            closeDB(db1)
             Return "!getUIDArray:" & ex.Message
         End Try
     End Function
