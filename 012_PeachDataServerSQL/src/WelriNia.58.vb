@@ -316,8 +316,9 @@ Partial Public Class WelriNia
     End Function
 
     Friend Function getdatelist(ByVal db As String, ByVal strSQL As String, ByVal maxItems As Integer) As String
+        Dim db1 As Microsoft.Office.Interop.Access.Dao.Database = Nothing
         Try
-            Dim db1 As Microsoft.Office.Interop.Access.Dao.Database = DBEngine.OpenDatabase(db, False, True, ";pwd=" & dbPwd)
+            db1 = DBEngine.OpenDatabase(db, False, True, ";pwd=" & dbPwd)
             strSQL = strSQL.Replace("^", "&")
             strSQL = strSQL.Replace("`", "<")
             Dim RecL1 As Microsoft.Office.Interop.Access.Dao.Recordset = db1.OpenRecordset(strSQL)
@@ -337,6 +338,7 @@ Partial Public Class WelriNia
                         If IsDate(RecL1.Fields(uidfield).Value) Then Exit While
                         RecL1.MoveNext()
                     End While
+                    If RecL1.EOF Then RecL1.Close() : db1.Close() : Return ""
                 End If
                 uidarray = Format(RecL1.Fields(uidfield).Value, "dd/MMM/yyyy")
                 minDate = Format(RecL1.Fields(uidfield).Value, "dd/MMM/yyyy")
@@ -367,6 +369,7 @@ Partial Public Class WelriNia
             Return uidarray
         Catch ex As Exception
             LogError(Me.GetType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod.Name, ex.Message)
+            closeDB(db1)
             Return "!getDateList:" & ex.Message
         End Try
     End Function

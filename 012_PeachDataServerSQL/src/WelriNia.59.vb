@@ -199,6 +199,7 @@ Partial Public Class WelriNia
             Return returnval
         Catch ex As Exception
             LogError(Me.GetType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod.Name, ex.Message)
+            closeDB(database)
             Return "!verifyUser: " & ex.Message
         End Try
     End Function
@@ -278,7 +279,7 @@ Partial Public Class WelriNia
                 URL = "http://" & POLWebServer & "/ipad/iPadServer.aspx"
                 If InStr(LCase(POLWebServer), "localhost:") > 0 Then URL = "http://" & POLWebServer & "/iPadServer.aspx"
 
-                Dim strSend As String = "f=getpolusercdx&u=" & username & "&pwd=" & pwd
+                Dim strSend As String = "f=getpolusercdx&u=" & Uri.EscapeDataString(username) & "&pwd=" & Uri.EscapeDataString(pwd)
                 Using client As New Net.WebClient
                     client.Proxy = Nothing
 
