@@ -199,7 +199,7 @@ Partial Public Class JalneRio
                 Dim pbsPostLogCode, pbsPostLogTransCode, pbsPostLogStr As String
                 pbsPostLogCode = RSet(Str(LastPostingUID), 10)
                 pbsPostLogTransCode = LSet("FX", 10)
-                pbsPostLogStr = "f=updatepercpricechangedx&dblocation=" & dbLocation & "&selectsql=" & selectSQL & "&updatedx=" & updateDX & "&paramdx=" & paramDX
+                pbsPostLogStr = "f=updatepercpricechangedx&dblocation=" & dbLocation & "&selectsql=" & selectSQL.Replace("&", "^") & "&updatedx=" & updateDX.Replace("&", "^") & "&paramdx=" & paramDX
                 pbsPostLogStr = Now.ToString("dd/MM/yyyy hh:mm") & " FNX " & pbsPostLogCode & " " & pbsPostLogTransCode & " " & pbsPostLogStr.Replace(vbCr, "").Replace(vbLf, "")
                 updatePBSPostLog(dbLocation, pbsPostLogStr)
             End If
@@ -316,7 +316,7 @@ Partial Public Class JalneRio
                 Dim pbsPostLogCode, pbsPostLogTransCode, pbsPostLogStr As String
                 pbsPostLogCode = RSet(Str(LastPostingUID), 10)
                 pbsPostLogTransCode = LSet("FX", 10)
-                pbsPostLogStr = "f=updatebulkchangedx&dblocation=" & dbLocation & "&selectsql=" & selectSQL & "&updatedx=" & updateDX & "&db=" & db
+                pbsPostLogStr = "f=updatebulkchangedx&dblocation=" & dbLocation & "&selectsql=" & selectSQL.Replace("&", "^") & "&updatedx=" & updateDX.Replace("&", "^") & "&db=" & db
                 pbsPostLogStr = Now.ToString("dd/MM/yyyy hh:mm") & " FNX " & pbsPostLogCode & " " & pbsPostLogTransCode & " " & pbsPostLogStr.Replace(vbCr, "").Replace(vbLf, "")
                 updatePBSPostLog(dbLocation, pbsPostLogStr)
             End If
