@@ -46,41 +46,53 @@ Partial Public Class WelriNia
                 SQL = "SELECT * INTO [Pbstrans] IN '" + newmdb + "' FROM [Pbstrans] "
                 SQL = SQL + "Where ID ='XXINIT'"
                 mstr = UpdateSQL(SQL, trnPath, "pbz.mdb", "", True, "")
+                If Mid(mstr, 1, 1) = "!" Then Throw New Exception(mstr)
                 SQL = "SELECT * INTO [Stktrans] IN '" + newmdb + "' FROM [Stktrans] "
                 SQL = SQL + "Where ID ='XXINIT'"
                 mstr = UpdateSQL(SQL, trnPath, "pbz.mdb", "", True, "")
+                If Mid(mstr, 1, 1) = "!" Then Throw New Exception(mstr)
                 SQL = "SELECT * INTO [COInv] IN '" + newmdb + "' FROM [COInv] "
                 SQL = SQL + "Where UID =0"
                 mstr = UpdateSQL(SQL, trnPath, "pbz.mdb", "", True, "")
+                If Mid(mstr, 1, 1) = "!" Then Throw New Exception(mstr)
                 SQL = "SELECT * INTO [SOInv] IN '" + newmdb + "' FROM [SOInv] "
                 SQL = SQL + "Where UID =0"
                 mstr = UpdateSQL(SQL, trnPath, "pbz.mdb", "", True, "")
+                If Mid(mstr, 1, 1) = "!" Then Throw New Exception(mstr)
                 SQL = "SELECT * INTO [InvPmt] IN '" + newmdb + "' FROM [InvPmt] "
                 SQL = SQL + "Where UID =0"
                 mstr = UpdateSQL(SQL, trnPath, "pbz.mdb", "", True, "")
+                If Mid(mstr, 1, 1) = "!" Then Throw New Exception(mstr)
                 SQL = "SELECT * INTO [GLTrn] IN '" + newmdb + "' FROM [GLTrn] "
                 SQL = SQL + "Where UID =0"
                 mstr = UpdateSQL(SQL, trnPath, "pbz.mdb", "", True, "")
+                If Mid(mstr, 1, 1) = "!" Then Throw New Exception(mstr)
                 SQL = "SELECT * INTO [ProdGrph] IN '" + newmdb + "' FROM [ProdGrph] "
                 SQL = SQL + "Where UID =0"
                 mstr = UpdateSQL(SQL, trnPath, "pbz.mdb", "", True, "")
+                If Mid(mstr, 1, 1) = "!" Then Throw New Exception(mstr)
                 SQL = "SELECT * INTO [CsgnGrph] IN '" + newmdb + "' FROM [CsgnGrph] "
                 SQL = SQL + "Where UID =0"
                 mstr = UpdateSQL(SQL, trnPath, "pbz.mdb", "", True, "")
+                If Mid(mstr, 1, 1) = "!" Then Throw New Exception(mstr)
                 SQL = "SELECT * INTO [CustGrph] IN '" + newmdb + "' FROM [CustGrph] "
                 SQL = SQL + "Where UID =0"
                 mstr = UpdateSQL(SQL, trnPath, "pbz.mdb", "", True, "")
+                If Mid(mstr, 1, 1) = "!" Then Throw New Exception(mstr)
                 SQL = "SELECT * INTO [SuppGrph] IN '" + newmdb + "' FROM [SuppGrph] "
                 SQL = SQL + "Where UID =0"
                 mstr = UpdateSQL(SQL, trnPath, "pbz.mdb", "", True, "")
+                If Mid(mstr, 1, 1) = "!" Then Throw New Exception(mstr)
                 SQL = "SELECT * INTO [GLGrph] IN '" + newmdb + "' FROM [GLGrph] "
                 SQL = SQL + "Where UID =0"
                 mstr = UpdateSQL(SQL, trnPath, "pbz.mdb", "", True, "")
+                If Mid(mstr, 1, 1) = "!" Then Throw New Exception(mstr)
 
 
             End If
             ret = RefreshDB(trnPath + "pbz.mdb", newmdb)
             If Mid(ret, 1, 1) = "!" Then
+                Throw New Exception(ret)
             End If
 
             Return "Success"
