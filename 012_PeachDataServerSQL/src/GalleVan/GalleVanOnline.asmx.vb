@@ -120,8 +120,9 @@ Partial Public Class WelriNia
     Friend Function flagUnpaidStktrans(ByVal db As String, ByVal fromdate As String, ByVal todate As String) As String
 
         '....Flags unpaid transactions....
+        Dim db1 As Database = Nothing
         Try
-            Dim db1 As Database = DBEngine.OpenDatabase(db, False, False, ";pwd=" & dbPwd)
+            db1 = DBEngine.OpenDatabase(db, False, False, ";pwd=" & dbPwd)
             Dim rs1 As Recordset = db1.OpenRecordset("Pbstrans")
             rs1.Index = "ID"
 
@@ -188,6 +189,7 @@ Partial Public Class WelriNia
 
         Catch ex As Exception
             LogError(Me.GetType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod.Name, ex.Message)
+            closeDB(db1)
             flagUnpaidStktrans = "!" & ex.Message
         End Try
     End Function
