@@ -520,4 +520,19 @@ Public Class QuasaNoJobTests
         Assert.Equal("Filter 10%CASH", st.Value("select Descr from Product where Part='P1'"))
     End Sub
 
+    <Fact>
+    Public Sub PercentPriceChangeRoundsUpToFiveCents()
+        Dim st As New QuasaNoStore()
+        Assert.Equal("Success", st.F("updatepercpricechangedx", st.Dir, "select * from Product where Part='P1'",
+                                     "Price A~_133.3~_CurrCost~_0", "x~|0~_1~_0~_0~_0~_0~_0~_0~_0.05~_~_~_"))
+        Assert.Equal("13.35", st.Value("select Price1 from Product where Part='P1'"))
+    End Sub
+
+    <Fact>
+    Public Sub UserWithoutAnUnderscoreSignsIn()
+        Dim st As New QuasaNoStore()
+        st.Sql("insert into userlist (username, field, [value]) values ('jo', 'password', 'pw1')")
+        Assert.False(st.F("verifyuser", st.Dir, "pbs.mdb", "jo", "pw1").StartsWith("!"))
+    End Sub
+
 End Class
