@@ -388,7 +388,6 @@ Public Class QuasaNoJobTests
     <Fact>
     Public Sub ProductWithAnApostropheInItsPartCodeIsLookedUp()
         Dim st As New QuasaNoStore()
-        st.Sql("create index Part on ProdPack (Part)")
         st.Sql("insert into Product (Part, Descr, Price1, CurrCost) values ('O''RING', 'O ring', 20, 10)")
         Dim rows() As String = st.F("getspecificproductdx", "O'RING", "", st.Dir, "", "", "false", "1").Split({"~|"}, StringSplitOptions.None)
         Assert.Equal("O'RING", rows(1).Split({"~_"}, StringSplitOptions.None)(1))
