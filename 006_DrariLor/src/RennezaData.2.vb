@@ -776,7 +776,7 @@ Partial Friend Class RennezaData
                 If strRet > "" Then
                     Dim trp As String = " "
                     If retryPost = True Then trp = "*"
-                    Dim PostLine As String = Date.Now.ToString("dd/MM/yyyy hh:mm") & trp & "OWS " & PBSTotalTrans & " " & PBSID & strRet.Replace(vbCr, "").Replace(vbLf, "")
+                    Dim PostLine As String = Date.Now.ToString("dd/MM/yyyy HH:mm") & trp & "OWS " & PBSTotalTrans & " " & PBSID & strRet.Replace(vbCr, "").Replace(vbLf, "")
                     updatePBSPostLog(dbLcn, PostLine)
                 End If
             Catch ex As Exception
