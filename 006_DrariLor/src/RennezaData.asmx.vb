@@ -695,7 +695,7 @@ Partial Friend Class RennezaData12
                ' CR and LF are removed so each posting stays on one log line. A "*" after the
                ' time marks a retried post, and a space marks a first post. Header and lines
                ' are separated by "~~".
-               transStr = Now.ToString("dd/MM/yyyy hh:mm") & retryStr & "OWS " & PostUIDStr & " " & PostIDStr & PeachPStr.Replace(vbCr, "").Replace(vbLf, "")
+               transStr = Now.ToString("dd/MM/yyyy HH:mm") & retryStr & "OWS " & PostUIDStr & " " & PostIDStr & PeachPStr.Replace(vbCr, "").Replace(vbLf, "")
                updatePBSPostLog(dbLcn, transStr)
             End If
          Catch ex As Exception
