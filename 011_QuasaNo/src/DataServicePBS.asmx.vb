@@ -359,7 +359,7 @@ Partial Public Class JalneRio
                 postingUID = RSet(Str(lastPostingUID), 10)
                 postUser = LSet("FX", 10)
                 postData = "f=changepartnumber&partfrom=" & partFrom & "&partto=" & partTo & "&mergeyn=" & mergeYN & "&dblocation=" & DBLocation
-                logLine = Now.ToString("dd/MM/yyyy hh:mm") & " FNX " & postingUID & " " & postUser & " " & postData.Replace(vbCr, "").Replace(vbLf, "")
+                logLine = Now.ToString("dd/MM/yyyy HH:mm") & " FNX " & postingUID & " " & postUser & " " & postData.Replace(vbCr, "").Replace(vbLf, "")
                 updatePBSPostLog(DBLocation, logLine)
             End If
             result = "Success"
