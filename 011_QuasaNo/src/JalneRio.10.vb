@@ -377,7 +377,7 @@ Partial Public Class JalneRio
                 Dim FXx As String = "f=setpricefrommatrix&dblocation=" & DBLocation & "&maxrecords=" & maxRecords & "&frompart=" & FromPart & "&grpcode=" & GrpCode & "&subgroup=" & SubGroup & "&prefsupp=" & PrefSupp
                 FXx = FXx & "&price1code=" & Price1Code & "&price2code=" & Price2Code & "&price3code=" & Price3Code & "&price4code=" & Price4Code & "&price5code=" & Price5Code & "&price6code=" & Price6Code
                 ' CR and LF are removed so the entry stays on one line.
-                Dim log As String = Now.ToString("dd/MM/yyyy hh:mm") + " FNX " + PostID + " " + code + " " + FXx.Replace(vbCr, "").Replace(vbLf, "")
+                Dim log As String = Now.ToString("dd/MM/yyyy HH:mm") + " FNX " + PostID + " " + code + " " + FXx.Replace(vbCr, "").Replace(vbLf, "")
 
                 updatePBSPostLog(DBLocation, log)
 
