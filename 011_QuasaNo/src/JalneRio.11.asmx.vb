@@ -319,7 +319,7 @@ Partial Public Class JalneRio
 
 
                 Dim sqlStr As String = "f=generatecofrombo&dxgenerate=" & dxGenerate & "&dblocation=" & dbLocation & "&csgnarea=" & csgnArea & "&suppliercode=" & supplierCode & "&partnumber=" & partNumber & "&stockedonly=" & CStr(stockedOnly)
-                procStr = Now.ToString("dd/MM/yyyy hh:mm") & " FNX " & uidStr & " " & statusStr & " " & sqlStr.Replace(vbCr, "").Replace(vbLf, "")
+                procStr = Now.ToString("dd/MM/yyyy HH:mm") & " FNX " & uidStr & " " & statusStr & " " & sqlStr.Replace(vbCr, "").Replace(vbLf, "")
                 updatePBSPostLog(dbLocation, procStr)
             End If
 
