@@ -194,7 +194,7 @@ Partial Public Class JalneRio
                 p = p & "&future1=" & Future1 & "&future2=" & Future2 & "&future3=" & Future3 & "&future4=" & Future4 & "&future5=" & Future5 & "&future6=" & Future6 & "&futcost=" & FutCost
 
                 ' Removing CR and LF keeps each log entry on one line.
-                msg = Now.ToString("dd/MM/yyyy hh:mm") & " FNX " & Processor & " " & Cmd & " " & p.Replace(vbCr, "").Replace(vbLf, "")
+                msg = Now.ToString("dd/MM/yyyy HH:mm") & " FNX " & Processor & " " & Cmd & " " & p.Replace(vbCr, "").Replace(vbLf, "")
                 Call updatePBSPostLog(DBLocation, msg)
             End If
 
