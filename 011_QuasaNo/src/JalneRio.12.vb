@@ -186,7 +186,7 @@ Partial Public Class JalneRio
 
 
                 Dim msg As String = "f=addproductsfromreffile&refSKUs=" & refSKUs & "&dblocation=" & DBLocation
-                Dim pbspostlogentry As String = Now.ToString("dd/MM/yyyy hh:mm") & _
+                Dim pbspostlogentry As String = Now.ToString("dd/MM/yyyy HH:mm") & _
                                 " FNX " & actionNoStr & " " & actionType & " " & msg.Replace(vbCr, "").Replace(vbLf, "")
                 updatePBSPostLog(DBLocation, pbspostlogentry)
 
