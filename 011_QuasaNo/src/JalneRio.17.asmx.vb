@@ -205,7 +205,7 @@ Partial Public Class JalneRio
                 retString = dxInfo
                 Using myFileStream As New System.IO.FileStream(dbLocation & "\PBSPost.LOG", System.IO.FileMode.Append, IO.FileAccess.Write, System.IO.FileShare.ReadWrite)
                     Dim fSWriter As New System.IO.StreamWriter(myFileStream)
-                    fSWriter.WriteLine(Now.ToString("dd/MM/yyyy hh:mm") & " PIX " & retValue & " " & retCmd & " " & retString.Replace(vbCr, "").Replace(vbLf, ""))
+                    fSWriter.WriteLine(Now.ToString("dd/MM/yyyy HH:mm") & " PIX " & retValue & " " & retCmd & " " & retString.Replace(vbCr, "").Replace(vbLf, ""))
                     fSWriter.Flush()
                     fSWriter.Close()
                 End Using
