@@ -409,7 +409,7 @@ Partial Public Class JalneRio
 
 
                 priceLogDesc = "f=repriceproducts&dblocation=" & dbLocation & "&grpcode=" & GrpCode & "&plvlcode=" & PLvlCode & "&markupcode=" & markupCode & "&part=" & part & "&price=" & price & "&cost=" & cost
-                logStr = Now.ToString("dd/MM/yyyy hh:mm") & " FNX " & logPostUID & " " & logOpCode & " " & priceLogDesc.Replace(vbCr, "").Replace(vbLf, "")
+                logStr = Now.ToString("dd/MM/yyyy HH:mm") & " FNX " & logPostUID & " " & logOpCode & " " & priceLogDesc.Replace(vbCr, "").Replace(vbLf, "")
                 Call updatePBSPostLog(dbLocation, logStr)
             End If
 
