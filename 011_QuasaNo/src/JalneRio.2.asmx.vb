@@ -288,7 +288,7 @@ Partial Public Class JalneRio
                 Dim argu As String = RSet(Str(postingUID), 10)
                 Dim commandX As String = LSet("FX", 10)
                 Dim param As String = "f=updateuserlog&dblocation=" & dbLocation & "&computerid=" & computerid & "&username=" & username & "&signin=" & signin
-                Dim th As String = Now().ToString("dd/MM/yyyy hh:mm") & " FNX " & argu & " " & commandX & " " & param.Replace(Chr(13), "").Replace(Chr(10), "")
+                Dim th As String = Now().ToString("dd/MM/yyyy HH:mm") & " FNX " & argu & " " & commandX & " " & param.Replace(Chr(13), "").Replace(Chr(10), "")
                 Call updatePBSPostLog(dbLocation, th)
             End If
 
