@@ -49,7 +49,7 @@ Partial Public Class JalneRio
                 If IsNothing(vm.TransactionID) Then vm.TransactionID = "JCX000"
                 Dim TransactionIDx As String : TransactionIDx = LSet(vm.TransactionID, 10)
                 ' CR and LF are removed so that each posting occupies exactly one line of the log.
-                Dim rMsg As String : rMsg = String.Join("", New String() {Now.ToString("dd/MM/yyyy hh:mm"), imsg, "JCX ", PostingUIDx, " ", TransactionIDx, vm.dxTransaction.Replace(vbCr, "").Replace(vbLf, ""), DescPart})
+                Dim rMsg As String : rMsg = String.Join("", New String() {Now.ToString("dd/MM/yyyy HH:mm"), imsg, "JCX ", PostingUIDx, " ", TransactionIDx, vm.dxTransaction.Replace(vbCr, "").Replace(vbLf, ""), DescPart})
                 updatePBSPostLog(DBLocation, rMsg)
             End If
             dxDeleteJC = vm.TransactionID : Exit Function
@@ -83,7 +83,7 @@ Partial Public Class JalneRio
                 Dim PostingUIDx As String : PostingUIDx = RSet(Str(vm.PostingUID), 10)
                 If IsNothing(vm.TransactionID) Then vm.TransactionID = "RFC000"
                 Dim TransactionIDx As String : TransactionIDx = LSet(vm.TransactionID, 10)
-                Dim rMsg As String : rMsg = String.Join("", New String() {Now.ToString("dd/MM/yyyy hh:mm"), imsg, "RFC ", PostingUIDx, " ", TransactionIDx, vm.dxTransaction.Replace(vbCr, "").Replace(vbLf, ""), DescPart})
+                Dim rMsg As String : rMsg = String.Join("", New String() {Now.ToString("dd/MM/yyyy HH:mm"), imsg, "RFC ", PostingUIDx, " ", TransactionIDx, vm.dxTransaction.Replace(vbCr, "").Replace(vbLf, ""), DescPart})
                 updatePBSPostLog(DBLocation, rMsg)
             End If
             dxDeleteRFC = vm.TransactionID : Exit Function
@@ -115,7 +115,7 @@ Partial Public Class JalneRio
                 Dim PostingUIDx As String : PostingUIDx = RSet(Str(vm.PostingUID), 10)
                 If IsNothing(vm.TransactionID) Then vm.TransactionID = "BTX000"
                 Dim TransactionIDx As String : TransactionIDx = LSet(vm.TransactionID, 10)
-                Dim rMsg As String : rMsg = String.Join("", New String() {Now.ToString("dd/MM/yyyy hh:mm"), imsg, "BTX ", PostingUIDx, " ", TransactionIDx, vm.dxTransaction.Replace(vbCr, "").Replace(vbLf, ""), DescPart})
+                Dim rMsg As String : rMsg = String.Join("", New String() {Now.ToString("dd/MM/yyyy HH:mm"), imsg, "BTX ", PostingUIDx, " ", TransactionIDx, vm.dxTransaction.Replace(vbCr, "").Replace(vbLf, ""), DescPart})
                 updatePBSPostLog(DBLocation, rMsg)
             End If
             dxDeleteBT = vm.TransactionID : Exit Function
@@ -155,7 +155,7 @@ Partial Public Class JalneRio
                 ' Update postings pad the ID to 11 characters, while delete postings pad it to 10.
                 ' The 4-character type codes ("SO  ") keep the columns aligned.
                 Dim TransactionIDx As String : TransactionIDx = LSet(vm.TransactionID, 11)
-                Dim rMsg As String : rMsg = String.Join("", New String() {Now.ToString("dd/MM/yyyy hh:mm"), imsg, "SO  ", PostingUIDx, " ", TransactionIDx, vm.dxTransaction.Replace(vbCr, "").Replace(vbLf, "")})
+                Dim rMsg As String : rMsg = String.Join("", New String() {Now.ToString("dd/MM/yyyy HH:mm"), imsg, "SO  ", PostingUIDx, " ", TransactionIDx, vm.dxTransaction.Replace(vbCr, "").Replace(vbLf, "")})
                 updatePBSPostLog(DBLocation, rMsg)
             End If
             dxUpdateSO = vm.TransactionID : Exit Function
@@ -187,7 +187,7 @@ Partial Public Class JalneRio
                 Dim PostingUIDx As String : PostingUIDx = RSet(Str(vm.PostingUID), 10)
                 If IsNothing(vm.TransactionID) Then vm.TransactionID = "SOX000"
                 Dim TransactionIDx As String : TransactionIDx = LSet(vm.TransactionID, 11)
-                Dim rMsg As String : rMsg = String.Join("", New String() {Now.ToString("dd/MM/yyyy hh:mm"), imsg, "SOX ", PostingUIDx, " ", TransactionIDx, vm.dxTransaction.Replace(vbCr, "").Replace(vbLf, ""), DescPart})
+                Dim rMsg As String : rMsg = String.Join("", New String() {Now.ToString("dd/MM/yyyy HH:mm"), imsg, "SOX ", PostingUIDx, " ", TransactionIDx, vm.dxTransaction.Replace(vbCr, "").Replace(vbLf, ""), DescPart})
                 updatePBSPostLog(DBLocation, rMsg)
             End If
             dxDeleteSO = vm.TransactionID : Exit Function
@@ -219,7 +219,7 @@ Partial Public Class JalneRio
                 Dim PostingUIDx As String : PostingUIDx = RSet(Str(vm.PostingUID), 10)
                 If IsNothing(vm.TransactionID) Then vm.TransactionID = "POS000"
                 Dim TransactionIDx As String : TransactionIDx = LSet(vm.TransactionID, 11)
-                Dim rMsg As String : rMsg = String.Join("", New String() {Now.ToString("dd/MM/yyyy hh:mm"), imsg, "POS ", PostingUIDx, " ", TransactionIDx, vm.dxTransaction.Replace(vbCr, "").Replace(vbLf, "")})
+                Dim rMsg As String : rMsg = String.Join("", New String() {Now.ToString("dd/MM/yyyy HH:mm"), imsg, "POS ", PostingUIDx, " ", TransactionIDx, vm.dxTransaction.Replace(vbCr, "").Replace(vbLf, "")})
                 updatePBSPostLog(DBLocation, rMsg)
             End If
             dxUpdatePOS = vm.TransactionID : Exit Function
@@ -260,7 +260,7 @@ Partial Public Class JalneRio
                 Dim PostingUIDx As String : PostingUIDx = RSet(Str(vm.PostingUID), 10)
                 If IsNothing(vm.TransactionID) Then vm.TransactionID = "CR000"
                 Dim TransactionIDx As String : TransactionIDx = LSet(vm.TransactionID, 11)
-                Dim rMsg As String : rMsg = String.Join("", New String() {Now.ToString("dd/MM/yyyy hh:mm"), imsg, "CR  ", PostingUIDx, " ", TransactionIDx, vm.dxTransaction.Replace(vbCr, "").Replace(vbLf, "")})
+                Dim rMsg As String : rMsg = String.Join("", New String() {Now.ToString("dd/MM/yyyy HH:mm"), imsg, "CR  ", PostingUIDx, " ", TransactionIDx, vm.dxTransaction.Replace(vbCr, "").Replace(vbLf, "")})
                 updatePBSPostLog(DBLocation, rMsg)
             End If
 
@@ -372,7 +372,7 @@ Partial Public Class JalneRio
                 Dim PostingUIDx As String : PostingUIDx = RSet(Str(vm.PostingUID), 10)
                 If IsNothing(vm.TransactionID) Then vm.TransactionID = "SP000"
                 Dim TransactionIDx As String : TransactionIDx = LSet(vm.TransactionID, 11)
-                Dim rMsg As String : rMsg = String.Join("", New String() {Now.ToString("dd/MM/yyyy hh:mm"), imsg, "SP  ", PostingUIDx, " ", TransactionIDx, vm.dxTransaction.Replace(vbCr, "").Replace(vbLf, "")})
+                Dim rMsg As String : rMsg = String.Join("", New String() {Now.ToString("dd/MM/yyyy HH:mm"), imsg, "SP  ", PostingUIDx, " ", TransactionIDx, vm.dxTransaction.Replace(vbCr, "").Replace(vbLf, "")})
                 updatePBSPostLog(DBLocation, rMsg)
             End If
             dxUpdateSP = vm.TransactionID : Exit Function
