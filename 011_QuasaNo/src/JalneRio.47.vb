@@ -312,7 +312,7 @@ Partial Public Class JalneRio
                 Dim stringUniqueID As String = RSet(Str(nextUID), 10)
                 Dim stringFunction As String = LSet("FX", 10)
                 Dim stringData As String = "f=generateminmaxlevelsdx&strOptions=" & strOptions & "&wharea=" & WHArea & "&dblocation=" & DBLocation & "&maxrecords=" & CStr(MaxRecords) & "&frompart=" & FromPart
-                Dim stringSavedValues As String = DateTime.Now.ToString("dd/MM/yyyy hh:mm") & " FNX " & stringUniqueID & " " & stringFunction & " " & stringData.Replace(vbCr, "").Replace(vbLf, "")
+                Dim stringSavedValues As String = DateTime.Now.ToString("dd/MM/yyyy HH:mm") & " FNX " & stringUniqueID & " " & stringFunction & " " & stringData.Replace(vbCr, "").Replace(vbLf, "")
                 updatePBSPostLog(DBLocation, stringSavedValues)
 
             End If
