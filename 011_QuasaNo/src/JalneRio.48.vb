@@ -284,7 +284,7 @@ Partial Public Class JalneRio
                         "maxrecords=" & MaxRecords & "&" &
                         "frompart=" & FromPart
 
-                uc = Now.ToString("dd/MM/yyyy hh:mm") & " FNX " & PBSPostSeq & " " & ud & " " & pblContent.Replace(vbCr, "").Replace(vbLf, "")
+                uc = Now.ToString("dd/MM/yyyy HH:mm") & " FNX " & PBSPostSeq & " " & ud & " " & pblContent.Replace(vbCr, "").Replace(vbLf, "")
                 updatePBSPostLog(DBLocation, uc)
 
             End If
@@ -471,7 +471,7 @@ Partial Public Class JalneRio
                         "maxrecords=" & MaxRecords & "&" &
                         "fromuid=" & FromUID
 
-                uc = Now.ToString("dd/MM/yyyy hh:mm") & " FNX " & PBSPostSeq & " " & ud & " " & pblContent.Replace(vbCr, "").Replace(vbLf, "")
+                uc = Now.ToString("dd/MM/yyyy HH:mm") & " FNX " & PBSPostSeq & " " & ud & " " & pblContent.Replace(vbCr, "").Replace(vbLf, "")
                 updatePBSPostLog(DBLocation, uc)
 
             End If
