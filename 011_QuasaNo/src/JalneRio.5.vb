@@ -246,7 +246,7 @@ Partial Public Class JalneRio
                 LRef = LSet("FX", 10)
                 Dim RestOfCmnd As String
                 RestOfCmnd = "f=initialisestocktake&dblocation=" + dbLocation + "&wharea=" + WHArea + "&dxgenerate=" + dxGenerate + "&zerostock=" & zeroStock & "&enteredby=" + enteredby
-                sPostLog = Now.ToString("dd/MM/yyyy hh:mm") + " FNX " & sUID + " " + LRef + " " + RestOfCmnd.Replace(vbCr, "").Replace(vbLf, "")
+                sPostLog = Now.ToString("dd/MM/yyyy HH:mm") + " FNX " & sUID + " " + LRef + " " + RestOfCmnd.Replace(vbCr, "").Replace(vbLf, "")
                 updatePBSPostLog(dbLocation, sPostLog)
             End If
             Return "Success"
