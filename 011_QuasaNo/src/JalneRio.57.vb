@@ -77,7 +77,7 @@ Partial Public Class JalneRio
                 Dim pUID As String = RSet(Str(PBSuid), 10)
                 Dim pFnName As String = LSet("FX", 10)
                 Dim pJSON As String = "f=deleteproduct&dblocation=" & dbLocation & "&part=" & part
-                Dim updString As String = Now.ToString("dd/MM/yyyy hh:mm") & " FNX " & pUID & " " & pFnName & " " & pJSON.Replace(vbCr, "").Replace(vbLf, "")
+                Dim updString As String = Now.ToString("dd/MM/yyyy HH:mm") & " FNX " & pUID & " " & pFnName & " " & pJSON.Replace(vbCr, "").Replace(vbLf, "")
                 updatePBSPostLog(dbLocation, updString)
             End If
             Return "Success"
@@ -160,7 +160,7 @@ Partial Public Class JalneRio
                 Dim pUID As String = RSet(Str(PBSuid), 10)
                 Dim pFnName As String = LSet("FX", 10)
                 Dim pJSON As String = "f=deletecustomer&dblocation=" & dbLocation & "&custcode=" & custcode
-                Dim updString As String = Now.ToString("dd/MM/yyyy hh:mm") & " FNX " & pUID & " " & pFnName & " " & pJSON.Replace(vbCr, "").Replace(vbLf, "")
+                Dim updString As String = Now.ToString("dd/MM/yyyy HH:mm") & " FNX " & pUID & " " & pFnName & " " & pJSON.Replace(vbCr, "").Replace(vbLf, "")
                 updatePBSPostLog(dbLocation, updString)
             End If
             Return "Success"
@@ -241,7 +241,7 @@ Partial Public Class JalneRio
                 Dim pUID As String = RSet(Str(PBSuid), 10)
                 Dim pFnName As String = LSet("FX", 10)
                 Dim pJSON As String = "f=deletesupplier&dblocation=" & dbLocation & "&suppcode=" & suppcode
-                Dim updString As String = Now.ToString("dd/MM/yyyy hh:mm") & " FNX " & pUID & " " & pFnName & " " & pJSON.Replace(vbCr, "").Replace(vbLf, "")
+                Dim updString As String = Now.ToString("dd/MM/yyyy HH:mm") & " FNX " & pUID & " " & pFnName & " " & pJSON.Replace(vbCr, "").Replace(vbLf, "")
                 updatePBSPostLog(dbLocation, updString)
             End If
             Return "Success"
