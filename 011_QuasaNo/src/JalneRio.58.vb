@@ -168,7 +168,7 @@ Partial Public Class JalneRio
                 Dim strPostingUID As String = RSet(Str(lastPostingUID), 10)
                 Dim strPostingCode As String = LSet("FX", 10)
                 Dim optionString As String = "f=updateproductmatchesfromreferencedx&dblocation=" & dbLocation & "&productDX=" & productDX & "&optionsDX=" & optionsDX
-                Dim postingString As String = Now.ToString("dd/MM/yyyy hh:mm") & " FNX " & strPostingUID & " " & strPostingCode & " " & optionString.Replace(vbCr, "").Replace(vbLf, "")
+                Dim postingString As String = Now.ToString("dd/MM/yyyy HH:mm") & " FNX " & strPostingUID & " " & strPostingCode & " " & optionString.Replace(vbCr, "").Replace(vbLf, "")
                 updatePBSPostLog(dbLocation, postingString)
             End If
 
@@ -234,7 +234,7 @@ Partial Public Class JalneRio
                 Dim strPostingUID As String = RSet(Str(lastPostingUID), 10)
                 Dim strPostingCode As String = LSet("FX", 10)
                 Dim optionString As String = "f=deletereferenceproducts&dblocation=" & dbLocation & "&filtersql=" & filterSQL.Replace("&", "^")
-                Dim postingString As String = Now.ToString("dd/MM/yyyy hh:mm") & " FNX " & strPostingUID & " " & strPostingCode & " " & optionString.Replace(vbCr, "").Replace(vbLf, "")
+                Dim postingString As String = Now.ToString("dd/MM/yyyy HH:mm") & " FNX " & strPostingUID & " " & strPostingCode & " " & optionString.Replace(vbCr, "").Replace(vbLf, "")
                 updatePBSPostLog(dbLocation, postingString)
             End If
 
@@ -308,7 +308,7 @@ Partial Public Class JalneRio
                 Dim strPostingUID As String = RSet(Str(lastPostingUID), 10)
                 Dim strPostingCode As String = LSet("FX", 10)
                 Dim optionString As String = "f=fileordeleteinactiveproducts&dblocation=" & dbLocation & "&fileToRefFile=" & fileToRefFile & "&filtersql=" & filterSQL.Replace("&", "^")
-                Dim postingString As String = Now.ToString("dd/MM/yyyy hh:mm") & " FNX " & strPostingUID & " " & strPostingCode & " " & optionString.Replace(vbCr, "").Replace(vbLf, "")
+                Dim postingString As String = Now.ToString("dd/MM/yyyy HH:mm") & " FNX " & strPostingUID & " " & strPostingCode & " " & optionString.Replace(vbCr, "").Replace(vbLf, "")
                 updatePBSPostLog(dbLocation, postingString)
             End If
 
@@ -371,7 +371,7 @@ Partial Public Class JalneRio
                 Dim strPostingUID As String = RSet(Str(lastPostingUID), 10)
                 Dim strPostingCode As String = LSet("FX", 10)
                 Dim optionString As String = "f=deleterecordsbyfilter&dblocation=" & dbLocation & "&dbname=" & dbName & "&tblname=" & tblName & "&filtersql=" & filterSQL.Replace("&", "^")
-                Dim postingString As String = Now.ToString("dd/MM/yyyy hh:mm") & " FNX " & strPostingUID & " " & strPostingCode & " " & optionString.Replace(vbCr, "").Replace(vbLf, "")
+                Dim postingString As String = Now.ToString("dd/MM/yyyy HH:mm") & " FNX " & strPostingUID & " " & strPostingCode & " " & optionString.Replace(vbCr, "").Replace(vbLf, "")
                 updatePBSPostLog(dbLocation, postingString)
             End If
 
