@@ -200,7 +200,7 @@ Partial Public Class JalneRio
                 pbsPostLogCode = RSet(Str(LastPostingUID), 10)
                 pbsPostLogTransCode = LSet("FX", 10)
                 pbsPostLogStr = "f=updatepercpricechangedx&dblocation=" & dbLocation & "&selectsql=" & selectSQL.Replace("&", "^") & "&updatedx=" & updateDX.Replace("&", "^") & "&paramdx=" & paramDX
-                pbsPostLogStr = Now.ToString("dd/MM/yyyy hh:mm") & " FNX " & pbsPostLogCode & " " & pbsPostLogTransCode & " " & pbsPostLogStr.Replace(vbCr, "").Replace(vbLf, "")
+                pbsPostLogStr = Now.ToString("dd/MM/yyyy HH:mm") & " FNX " & pbsPostLogCode & " " & pbsPostLogTransCode & " " & pbsPostLogStr.Replace(vbCr, "").Replace(vbLf, "")
                 updatePBSPostLog(dbLocation, pbsPostLogStr)
             End If
 
@@ -317,7 +317,7 @@ Partial Public Class JalneRio
                 pbsPostLogCode = RSet(Str(LastPostingUID), 10)
                 pbsPostLogTransCode = LSet("FX", 10)
                 pbsPostLogStr = "f=updatebulkchangedx&dblocation=" & dbLocation & "&selectsql=" & selectSQL.Replace("&", "^") & "&updatedx=" & updateDX.Replace("&", "^") & "&db=" & db
-                pbsPostLogStr = Now.ToString("dd/MM/yyyy hh:mm") & " FNX " & pbsPostLogCode & " " & pbsPostLogTransCode & " " & pbsPostLogStr.Replace(vbCr, "").Replace(vbLf, "")
+                pbsPostLogStr = Now.ToString("dd/MM/yyyy HH:mm") & " FNX " & pbsPostLogCode & " " & pbsPostLogTransCode & " " & pbsPostLogStr.Replace(vbCr, "").Replace(vbLf, "")
                 updatePBSPostLog(dbLocation, pbsPostLogStr)
             End If
 
