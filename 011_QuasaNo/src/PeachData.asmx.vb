@@ -284,7 +284,7 @@ exitSpin:
                 Dim postLogPostingID As String = RSet(Str(InStkQty), 10)
                 Dim postLogPostingTrnType As String = LSet("FX", 10)
                 Dim postLogPostingDX As String = "f=initialiseproductlocations&dblocation=" & dbLocation & "&dxinitialise=" & dxInitialise
-                Dim postLogData As String = Now.ToString("dd/MM/yyyy hh:mm") & " FNX " & postLogPostingID & " " & postLogPostingTrnType & " " & postLogPostingDX.Replace(vbCr, "").Replace(vbLf, "")
+                Dim postLogData As String = Now.ToString("dd/MM/yyyy HH:mm") & " FNX " & postLogPostingID & " " & postLogPostingTrnType & " " & postLogPostingDX.Replace(vbCr, "").Replace(vbLf, "")
                 updatePBSPostLog(dbLocation, postLogData)
             End If
 
