@@ -110,7 +110,7 @@ Partial Public Class JalneRio
                 Dim tranType As String = LSet("FX", 10)
                 Dim Data As String = "f=initialiseProdCsgn&dblocation=" & dbLocation & "&maxrecords=" & maxRecords & "&frompart=" & FromPart
                 ' Line breaks are stripped so each log record stays on one line.
-                Dim LogRec As String = Now.ToString("dd/MM/yyyy hh:mm") & " FNX " & postType & " " & tranType & " " & Data.Replace(vbCr, "").Replace(vbLf, "")
+                Dim LogRec As String = Now.ToString("dd/MM/yyyy HH:mm") & " FNX " & postType & " " & tranType & " " & Data.Replace(vbCr, "").Replace(vbLf, "")
                 updatePBSPostLog(dbLocation, LogRec)
             End If
 
