@@ -231,7 +231,7 @@ Partial Public Class JalneRio
                 Dim postingUID As String = RSet(Str(uid), 10)
                 Dim DBCode As String = LSet("FX", 10)
                 Dim postingLine As String = "f=deleteorderlinesdx&dxuid=" & dxUID & "&dblocation=" & DBLocation
-                updatePBSPostLog(DBLocation, Now.ToString("dd/MM/yyyy hh:mm") & " FNX " & postingUID & " " & DBCode & " " & postingLine.Replace(vbCr, "").Replace(vbLf, ""))
+                updatePBSPostLog(DBLocation, Now.ToString("dd/MM/yyyy HH:mm") & " FNX " & postingUID & " " & DBCode & " " & postingLine.Replace(vbCr, "").Replace(vbLf, ""))
             End If
 
 
