@@ -724,7 +724,7 @@ Partial Public Class JalneRio
                 retryFlag = " "
                 If retryPost Then retryFlag = "*"
 
-                textStr = Now.ToString("dd/MM/yyyy hh:mm") & retryFlag & "POL " & logText & " " & caption & dxTrn.Replace(vbCr, "").Replace(vbLf, "")
+                textStr = Now.ToString("dd/MM/yyyy HH:mm") & retryFlag & "POL " & logText & " " & caption & dxTrn.Replace(vbCr, "").Replace(vbLf, "")
 
                 updatePBSPostLog(DBLocation, textStr)
 
