@@ -386,7 +386,7 @@ Partial Public Class JalneRio
                 Dim postStr As String = RSet(Str(postingUID), 10)
                 Dim whse As String = LSet("FX", 10)
                 Dim strOut As String = "f=updateproductfromreferencedx" & "&dblocation=" & dbLocation & "&maxrecords=" & maxRecords & "&frompart=" & fromPart & "&mfgcode=" & mfgCode & "&updateProdDX=" & updateProdDX
-                Dim newpostEntry As String = Now.ToString("dd/MM/yyyy hh:mm") & " FNX " & postStr & " " & whse & " " & strOut.Replace(vbCr, "").Replace(vbLf, "")
+                Dim newpostEntry As String = Now.ToString("dd/MM/yyyy HH:mm") & " FNX " & postStr & " " & whse & " " & strOut.Replace(vbCr, "").Replace(vbLf, "")
                 updatePBSPostLog(dbLocation, newpostEntry)
             End If
 
