@@ -59,8 +59,8 @@ Partial Public Class WelriNia
             ' columns in the same place.
             Dim sTransactionID As String = LSet(objTrn.TransactionID, 11)
             ' Carriage returns and line feeds are stripped so that each posting stays on a single
-            ' log line. The time uses "hh", the 12-hour clock.
-            Dim nd As String = Now.ToString("dd/MM/yyyy hh:mm") & NullSpace & "IE  " & iPostingUID & " " & sTransactionID & objTrn.dxTransaction.Replace(vbCr, "").Replace(vbLf, "")
+            ' log line.
+            Dim nd As String = Now.ToString("dd/MM/yyyy HH:mm") & NullSpace & "IE  " & iPostingUID & " " & sTransactionID & objTrn.dxTransaction.Replace(vbCr, "").Replace(vbLf, "")
             ' The log is written only after a successful posting. Every failure path returns
             ' before reaching this line.
             updatePBSPostLog(DBLocation, nd)
@@ -96,7 +96,7 @@ Partial Public Class WelriNia
             Dim iPostingUID As String = RSet(Str(objTrn.PostingUID), 10)
             If IsNothing(objTrn.TransactionID) Then objTrn.TransactionID = "CO000"
             Dim sTransactionID As String = LSet(objTrn.TransactionID, 11)
-            Dim nd As String = Now.ToString("dd/MM/yyyy hh:mm") & NullSpace & "CO  " & iPostingUID & " " & sTransactionID & objTrn.dxTransaction.Replace(vbCr, "").Replace(vbLf, "")
+            Dim nd As String = Now.ToString("dd/MM/yyyy HH:mm") & NullSpace & "CO  " & iPostingUID & " " & sTransactionID & objTrn.dxTransaction.Replace(vbCr, "").Replace(vbLf, "")
             updatePBSPostLog(DBLocation, nd)
             Return objTrn.TransactionID
         Catch ex As Exception
@@ -137,7 +137,7 @@ Partial Public Class WelriNia
             Dim iPostingUID As String = RSet(Str(objTrn.PostingUID), 10)
             If IsNothing(objTrn.TransactionID) Then objTrn.TransactionID = "BT000"
             Dim sTransactionID As String = LSet(objTrn.TransactionID, 11)
-            Dim nd As String = Now.ToString("dd/MM/yyyy hh:mm") & NullSpace & "BT  " & iPostingUID & " " & sTransactionID & objTrn.dxTransaction.Replace(vbCr, "").Replace(vbLf, "")
+            Dim nd As String = Now.ToString("dd/MM/yyyy HH:mm") & NullSpace & "BT  " & iPostingUID & " " & sTransactionID & objTrn.dxTransaction.Replace(vbCr, "").Replace(vbLf, "")
             updatePBSPostLog(DBLocation, nd)
             Return objTrn.TransactionID
         Catch ex As Exception
@@ -180,7 +180,7 @@ Partial Public Class WelriNia
             ' Three-letter deletion codes use a 10-character ID field here. The 4-character code
             ' field already holds the extra letter.
             Dim sTransactionID As String = LSet(objTrn.TransactionID, 10)
-            Dim nd As String = Now.ToString("dd/MM/yyyy hh:mm") & NullSpace & "COX " & iPostingUID & " " & sTransactionID & objTrn.dxTransaction.Replace(vbCr, "").Replace(vbLf, "")
+            Dim nd As String = Now.ToString("dd/MM/yyyy HH:mm") & NullSpace & "COX " & iPostingUID & " " & sTransactionID & objTrn.dxTransaction.Replace(vbCr, "").Replace(vbLf, "")
             updatePBSPostLog(DBLocation, nd)
             Return objTrn.TransactionID
         Catch ex As Exception
@@ -221,7 +221,7 @@ Partial Public Class WelriNia
             Dim iPostingUID As String = RSet(Str(objTrn.PostingUID), 10)
             If IsNothing(objTrn.TransactionID) Then objTrn.TransactionID = "JCX000"
             Dim sTransactionID As String = LSet(objTrn.TransactionID, 10)
-            Dim nd As String = Now.ToString("dd/MM/yyyy hh:mm") & NullSpace & "JCX " & iPostingUID & " " & sTransactionID & objTrn.dxTransaction.Replace(vbCr, "").Replace(vbLf, "")
+            Dim nd As String = Now.ToString("dd/MM/yyyy HH:mm") & NullSpace & "JCX " & iPostingUID & " " & sTransactionID & objTrn.dxTransaction.Replace(vbCr, "").Replace(vbLf, "")
             updatePBSPostLog(DBLocation, nd)
             Return objTrn.TransactionID
         Catch ex As Exception
@@ -262,7 +262,7 @@ Partial Public Class WelriNia
             Dim iPostingUID As String = RSet(Str(objTrn.PostingUID), 10)
             If IsNothing(objTrn.TransactionID) Then objTrn.TransactionID = "RFC000"
             Dim sTransactionID As String = LSet(objTrn.TransactionID, 10)
-            Dim nd As String = Now.ToString("dd/MM/yyyy hh:mm") & NullSpace & "RFC " & iPostingUID & " " & sTransactionID & objTrn.dxTransaction.Replace(vbCr, "").Replace(vbLf, "")
+            Dim nd As String = Now.ToString("dd/MM/yyyy HH:mm") & NullSpace & "RFC " & iPostingUID & " " & sTransactionID & objTrn.dxTransaction.Replace(vbCr, "").Replace(vbLf, "")
             updatePBSPostLog(DBLocation, nd)
             Return objTrn.TransactionID
         Catch ex As Exception
@@ -302,7 +302,7 @@ Partial Public Class WelriNia
             Dim iPostingUID As String = RSet(Str(objTrn.PostingUID), 10)
             If IsNothing(objTrn.TransactionID) Then objTrn.TransactionID = "BTX000"
             Dim sTransactionID As String = LSet(objTrn.TransactionID, 10)
-            Dim nd As String = Now.ToString("dd/MM/yyyy hh:mm") & NullSpace & "BTX " & iPostingUID & " " & sTransactionID & objTrn.dxTransaction.Replace(vbCr, "").Replace(vbLf, "")
+            Dim nd As String = Now.ToString("dd/MM/yyyy HH:mm") & NullSpace & "BTX " & iPostingUID & " " & sTransactionID & objTrn.dxTransaction.Replace(vbCr, "").Replace(vbLf, "")
             updatePBSPostLog(DBLocation, nd)
             Return objTrn.TransactionID
         Catch ex As Exception
@@ -340,7 +340,7 @@ Partial Public Class WelriNia
             Dim iPostingUID As String = RSet(Str(objTrn.PostingUID), 10)
             If IsNothing(objTrn.TransactionID) Then objTrn.TransactionID = "SO000"
             Dim sTransactionID As String = LSet(objTrn.TransactionID, 11)
-            Dim nd As String = Now.ToString("dd/MM/yyyy hh:mm") & NullSpace & "SO  " & iPostingUID & " " & sTransactionID & objTrn.dxTransaction.Replace(vbCr, "").Replace(vbLf, "")
+            Dim nd As String = Now.ToString("dd/MM/yyyy HH:mm") & NullSpace & "SO  " & iPostingUID & " " & sTransactionID & objTrn.dxTransaction.Replace(vbCr, "").Replace(vbLf, "")
             updatePBSPostLog(DBLocation, nd)
             Return objTrn.TransactionID
         Catch ex As Exception
@@ -380,7 +380,7 @@ Partial Public Class WelriNia
             Dim iPostingUID As String = RSet(Str(objTrn.PostingUID), 10)
             If IsNothing(objTrn.TransactionID) Then objTrn.TransactionID = "SOX000"
             Dim sTransactionID As String = LSet(objTrn.TransactionID, 11)
-            Dim nd As String = Now.ToString("dd/MM/yyyy hh:mm") & NullSpace & "SOX " & iPostingUID & " " & sTransactionID & objTrn.dxTransaction.Replace(vbCr, "").Replace(vbLf, "")
+            Dim nd As String = Now.ToString("dd/MM/yyyy HH:mm") & NullSpace & "SOX " & iPostingUID & " " & sTransactionID & objTrn.dxTransaction.Replace(vbCr, "").Replace(vbLf, "")
             updatePBSPostLog(DBLocation, nd)
             Return objTrn.TransactionID
         Catch ex As Exception
@@ -417,7 +417,7 @@ Partial Public Class WelriNia
             Dim iPostingUID As String = RSet(Str(objTrn.PostingUID), 10)
             If IsNothing(objTrn.TransactionID) Then objTrn.TransactionID = "POS000"
             Dim sTransactionID As String = LSet(objTrn.TransactionID, 11)
-            Dim nd As String = Now.ToString("dd/MM/yyyy hh:mm") & NullSpace & "POS " & iPostingUID & " " & sTransactionID & objTrn.dxTransaction.Replace(vbCr, "").Replace(vbLf, "")
+            Dim nd As String = Now.ToString("dd/MM/yyyy HH:mm") & NullSpace & "POS " & iPostingUID & " " & sTransactionID & objTrn.dxTransaction.Replace(vbCr, "").Replace(vbLf, "")
             updatePBSPostLog(DBLocation, nd)
             Return objTrn.TransactionID
         Catch ex As Exception
@@ -467,7 +467,7 @@ Partial Public Class WelriNia
             Dim iPostingUID As String = RSet(Str(objTrn.PostingUID), 10)
             If IsNothing(objTrn.TransactionID) Then objTrn.TransactionID = "CR000"
             Dim sTransactionID As String = LSet(objTrn.TransactionID, 11)
-            Dim nd As String = Now.ToString("dd/MM/yyyy hh:mm") & NullSpace & "CR  " & iPostingUID & " " & sTransactionID & objTrn.dxTransaction.Replace(vbCr, "").Replace(vbLf, "")
+            Dim nd As String = Now.ToString("dd/MM/yyyy HH:mm") & NullSpace & "CR  " & iPostingUID & " " & sTransactionID & objTrn.dxTransaction.Replace(vbCr, "").Replace(vbLf, "")
             updatePBSPostLog(DBLocation, nd)
 
             'PBS Add on - to log transaction in Prior Period CR table if date matches Prior Period
