@@ -552,7 +552,7 @@ skip1:
             If dxTrn > "" And suppressLogFile = False Then
                 Dim tmpStr = " "
                 If retryPost = True Then tmpStr = "*"
-                Dim tmpStr2 As String = Now.ToString("dd/MM/yyyy hh:mm") & tmpStr & "POL " & strPst & " " & strTrn & dxTrn.Replace(vbCr, "").Replace(vbLf, "")  'REMOVE LINE FEEDS
+                Dim tmpStr2 As String = Now.ToString("dd/MM/yyyy HH:mm") & tmpStr & "POL " & strPst & " " & strTrn & dxTrn.Replace(vbCr, "").Replace(vbLf, "")  'REMOVE LINE FEEDS
                 updatePBSPostLog(DBLocation, tmpStr2)
             End If
 
