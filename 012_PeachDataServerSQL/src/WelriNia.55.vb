@@ -333,7 +333,7 @@ Partial Public Class WelriNia
                 Dim cj2 As String = dxInfo
                 Using newFile As IO.FileStream = New IO.FileStream(dbLocation & "\PBSPost.LOG", System.IO.FileMode.Append, System.IO.FileAccess.Write, IO.FileShare.ReadWrite)
                     Dim newWriter As IO.StreamWriter = New IO.StreamWriter(newFile)
-                    newWriter.WriteLine(Now.ToString("dd/MM/yyyy hh:mm") & " PIX " & pid & " " & err & " " & (cj2.Replace(vbCr, "").Replace(vbLf, "")))
+                    newWriter.WriteLine(Now.ToString("dd/MM/yyyy HH:mm") & " PIX " & pid & " " & err & " " & (cj2.Replace(vbCr, "").Replace(vbLf, "")))
                     newWriter.Flush()
                     newWriter.Close()
                 End Using
