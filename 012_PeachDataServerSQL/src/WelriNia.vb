@@ -193,7 +193,7 @@ Partial Public Class WelriNia
             myTransCode = LSet$(myUpdateData.TransactionID, 11)
 
 
-            Dim myPostLog As String = Now.ToString("dd/MM/yyyy hh:mm") + myDelay + "PDX " + myUID + " " + myTransCode + myUpdateData.dxTransaction.Replace(vbCr, "").Replace(vbLf, "")
+            Dim myPostLog As String = Now.ToString("dd/MM/yyyy HH:mm") + myDelay + "PDX " + myUID + " " + myTransCode + myUpdateData.dxTransaction.Replace(vbCr, "").Replace(vbLf, "")
 
             updatePBSPostLog(DBLocation, myPostLog)
             Return myUpdateData.TransactionID
@@ -236,7 +236,7 @@ Partial Public Class WelriNia
             myTransCode = LSet$(myUpdateData.TransactionID, 11)
 
 
-            Dim myPostLog As String = Now.ToString("dd/MM/yyyy hh:mm") + myDelay + "GI  " + myUID + " " + myTransCode + myUpdateData.dxTransaction.Replace(vbCr, "").Replace(vbLf, "")
+            Dim myPostLog As String = Now.ToString("dd/MM/yyyy HH:mm") + myDelay + "GI  " + myUID + " " + myTransCode + myUpdateData.dxTransaction.Replace(vbCr, "").Replace(vbLf, "")
             updatePBSPostLog(DBLocation, myPostLog)
             Dim myreply As String = myUpdateData.TransactionID
             Dim doPrior As Boolean = False
@@ -320,7 +320,7 @@ Partial Public Class WelriNia
             myTransCode = LSet$(myUpdateData.TransactionID, 10)
 
 
-            Dim myPostLog As String = Now.ToString("dd/MM/yyyy hh:mm") + myDelay + "SC  " + myUID + " " + myTransCode + myUpdateData.dxTransaction.Replace(vbCr, "").Replace(vbLf, "")
+            Dim myPostLog As String = Now.ToString("dd/MM/yyyy HH:mm") + myDelay + "SC  " + myUID + " " + myTransCode + myUpdateData.dxTransaction.Replace(vbCr, "").Replace(vbLf, "")
             updatePBSPostLog(DBLocation, myPostLog)
             Return myUpdateData.TransactionID
 
@@ -364,7 +364,7 @@ Partial Public Class WelriNia
             myTransCode = LSet$(myUpdateData.TransactionID, 10)
 
 
-            Dim myPostLog As String = Now.ToString("dd/MM/yyyy hh:mm") + myDelay + "RFC " + myUID + " " + myTransCode + myUpdateData.dxTransaction.Replace(vbCr, "").Replace(vbLf, "")
+            Dim myPostLog As String = Now.ToString("dd/MM/yyyy HH:mm") + myDelay + "RFC " + myUID + " " + myTransCode + myUpdateData.dxTransaction.Replace(vbCr, "").Replace(vbLf, "")
 
             updatePBSPostLog(DBLocation, myPostLog)
             Return myUpdateData.TransactionID
@@ -402,7 +402,7 @@ Partial Public Class WelriNia
             myTransCode = LSet$(myUpdateData.TransactionID, 11)
 
 
-            Dim myPostLog As String = Now.ToString("dd/MM/yyyy hh:mm") + myDelay + "IE  " + myUID + " " + myTransCode + myUpdateData.dxTransaction.Replace(vbCr, "").Replace(vbLf, "")
+            Dim myPostLog As String = Now.ToString("dd/MM/yyyy HH:mm") + myDelay + "IE  " + myUID + " " + myTransCode + myUpdateData.dxTransaction.Replace(vbCr, "").Replace(vbLf, "")
 
             updatePBSPostLog(DBLocation, myPostLog)
             Return myUpdateData.TransactionID
