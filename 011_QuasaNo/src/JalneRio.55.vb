@@ -533,9 +533,8 @@ Partial Public Class JalneRio
                     Else
                         processedOK += 1
                     End If
-                    ' The "hh" format gives a 12-hour time with no AM/PM marker. The status in
-                    ' this summary is cut to 200 characters.
-                    answer &= trnDt.ToString("dd/MMM/yy hh.mm") & " - " & pstUIDText & " - " & pstEntity & " - " & Mid(status, 1, 200) & vbCrLf
+                    ' The status in this summary is cut to 200 characters.
+                    answer &= trnDt.ToString("dd/MMM/yy HH.mm") & " - " & pstUIDText & " - " & pstEntity & " - " & Mid(status, 1, 200) & vbCrLf
 
 
                     'Lastpbsuidok
