@@ -501,7 +501,7 @@ Partial Public Class WelriNia
                         logCount += 1
 
                     End If
-                    printErrorLine = printErrorLine + processDate.ToString("dd/MMM/yy hh.mm") + " - " + lastPostingUID + " - " + TransactionID + " - " + Mid(printLog, 1, 200) + vbCrLf
+                    printErrorLine = printErrorLine + processDate.ToString("dd/MMM/yy HH.mm") + " - " + lastPostingUID + " - " + TransactionID + " - " + Mid(printLog, 1, 200) + vbCrLf
                     lastProcessedUID = Val(Mid(strRec, 22, 10))
 
                     ' The limit is checked only after a line has been handled. PostCount rises
