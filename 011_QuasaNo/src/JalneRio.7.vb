@@ -326,7 +326,7 @@ Partial Public Class JalneRio
 
                         If rsCust.Fields("PriceLastInvoiced").Value = True Then
                             Dim SqlPriceLastInvoiced As String, RsPriceLast As Recordset
-                            SqlPriceLastInvoiced = "Select top 1 Part,RefPrice,Price from Stktrans where Reference ='" + Trim(rsCust.Fields("CustCode").Value & "") + "' and Part ='" & rsProduct.Fields("Part").Value & "'  and Trntype = 'IE' and DueDate>#" & Format(DateAdd("m", -3, rsInfo.Fields("PbsDate").Value & ""), "dd/MMM/yyyy") & "# Order By DueDate Desc "
+                            SqlPriceLastInvoiced = "Select top 1 Part,RefPrice,Price from Stktrans where Reference ='" + Replace(Trim(rsCust.Fields("CustCode").Value & ""), "'", "''") + "' and Part ='" & Replace(rsProduct.Fields("Part").Value & "", "'", "''") & "'  and Trntype = 'IE' and DueDate>#" & Format(DateAdd("m", -3, rsInfo.Fields("PbsDate").Value & ""), "dd/MMM/yyyy") & "# Order By DueDate Desc "
                             RsPriceLast = db.OpenRecordset(SqlPriceLastInvoiced)
                             If RsPriceLast.RecordCount > 0 Then
                                 CRefPrice = Val(RsPriceLast.Fields("RefPrice").Value & "")
@@ -347,29 +347,29 @@ Partial Public Class JalneRio
 
                         Dim custcode2 As String
                         custcode2 = "SELECT CustCode,Group,SubGroup,Disc,GrpPrice,Part,Price,QtyPrice,RefPrice,StartDate,EndDate,PromoCode,Brand FROM CustPrce "
-                        custcode2 = custcode2 + "WHERE ((CustCode = '" + Trim(rsCust.Fields("Custcode").Value & "") + "'"
+                        custcode2 = custcode2 + "WHERE ((CustCode = '" + Replace(Trim(rsCust.Fields("Custcode").Value & ""), "'", "''") + "'"
 
                         If Trim(rsCust.Fields("PriceAs").Value & "") > "" Then
-                            custcode2 = custcode2 + " or CustCode = '" & rsCust.Fields("PriceAs").Value & "'"
+                            custcode2 = custcode2 + " or CustCode = '" & Replace(rsCust.Fields("PriceAs").Value & "", "'", "''") & "'"
                         End If
                         If Trim(rsCust.Fields("PriceAs2").Value & "") > "" Then
-                            custcode2 = custcode2 + " or CustCode = '" & rsCust.Fields("PriceAs2").Value & "'"
+                            custcode2 = custcode2 + " or CustCode = '" & Replace(rsCust.Fields("PriceAs2").Value & "", "'", "''") & "'"
                         End If
 
                         If Trim(rsCust.Fields("PromoAS").Value & "") > "" Then
-                            custcode2 = custcode2 + " or PromoCode = '" & rsCust.Fields("PromoAS").Value & "'"
+                            custcode2 = custcode2 + " or PromoCode = '" & Replace(rsCust.Fields("PromoAS").Value & "", "'", "''") & "'"
                         End If
                         custcode2 = custcode2 + ")"
 
-                        custcode2 = custcode2 + " and (Part = '" + Trim(rsProduct.Fields("Part").Value & "") + "'"
+                        custcode2 = custcode2 + " and (Part = '" + Replace(Trim(rsProduct.Fields("Part").Value & ""), "'", "''") + "'"
                         If PriceLvl > "" Then
-                            custcode2 = custcode2 + " or Group = '" + PriceLvl + "'"
+                            custcode2 = custcode2 + " or Group = '" + Replace(PriceLvl, "'", "''") + "'"
                         End If
                         If Trim(rsProduct.Fields("Brand").Value & "") > "" Then
-                            custcode2 = custcode2 + " or Brand = '" + Trim(rsProduct.Fields("Brand").Value & "") + "'"
+                            custcode2 = custcode2 + " or Brand = '" + Replace(Trim(rsProduct.Fields("Brand").Value & ""), "'", "''") + "'"
                         End If
                         If Trim(rsProduct.Fields("SubGroup").Value & "") > "" And InStr(Trim(rsProduct.Fields("SubGroup").Value & ""), "|") = 0 Then
-                            custcode2 = custcode2 + " or (Group = '*' and subgroup='" + Trim(rsProduct.Fields("SubGroup").Value & "") + "')"
+                            custcode2 = custcode2 + " or (Group = '*' and subgroup='" + Replace(Trim(rsProduct.Fields("SubGroup").Value & ""), "'", "''") + "')"
                         End If
                         custcode2 = custcode2 + "))"
 
@@ -495,7 +495,7 @@ Partial Public Class JalneRio
                         ChildQtyA = -1
                         ChildQtyB = -1
                         KitQtyMe = 0
-                        rsKit = db.OpenRecordset("Select * from Kit where KitCode ='" + fnPad(rsProduct.Fields("Part").Value & "") + "' and KitQty >=.001")
+                        rsKit = db.OpenRecordset("Select * from Kit where KitCode ='" + Replace(fnPad(rsProduct.Fields("Part").Value & ""), "'", "''") + "' and KitQty >=.001")
                         If rsKit.RecordCount > 0 Then
                             rsKit.MoveFirst()
                             rsProduct.Index = "Part"
