@@ -215,7 +215,7 @@ Partial Public Class JalneRio
                     collectData = CreateTypedDXFromRecordset(rs, 0, "", 0, "")
                     rs.Close()
 
-                    sql = "Select count(*) as contactsCount from Contacts where CustCode >= '" & lastSql & "' and CustCode <= '" & firstSql & "'"
+                    sql = "Select count(*) as contactsCount from Contacts where CustCode >= '" & If(UCase(lastCode) >= UCase(firstCode), firstSql, lastSql) & "' and CustCode <= '" & If(UCase(lastCode) >= UCase(firstCode), lastSql, firstSql) & "'"
                     rs = dbs.OpenRecordset(sql)
                     contactsData = CreateTypedDXFromRecordset(rs, 0, "", 0, "")
                     rs.Close()
