@@ -403,7 +403,7 @@ Partial Public Class WelriNia
                 CustomerDX3 = CreateDXFromDataTable(DTCustPrce, 0)
 
                 'Contacts
-                CmdCustPrce = "Select count(*) as contactsCount from Contacts where CustCode >= '" & lCustSql & "' and CustCode <= '" & tCustSql & "'"
+                CmdCustPrce = "Select count(*) as contactsCount from Contacts where CustCode >= '" & If(UCase(lCust) >= UCase(tCust), tCustSql, lCustSql) & "' and CustCode <= '" & If(UCase(lCust) >= UCase(tCust), lCustSql, tCustSql) & "'"
                 DTContact = sqldb.getData(CmdCustPrce, "").Tables(0)
                 ContactsDX = CreateDXFromDataTable(DTContact, 0)
 
