@@ -99,7 +99,7 @@ Partial Public Class WelriNia
         AAPI = ""
         Dim maxX As Integer
         maxX = dt1.Rows.Count - 1
-        If maxPA > 0 Then maxX = maxPA
+        If maxPA > 0 And maxPA < maxX Then maxX = maxPA
         For x = 0 To maxX
             AltPartPC = ""
             TargetPart = Trim(dt1.Rows(x)!Part)
@@ -190,7 +190,7 @@ Partial Public Class WelriNia
                 If rsPA.NoMatch = False Then
                     If Len(Trim(TargetBarcode)) >= 10 Then
                         Dim sqlstr As String = ""
-                        sqlstr = "Select Product.UID, SuppProd, SuppPart,SuppBCode from ProdAlt" _
+                        sqlstr = "Select Product.UID, SuppProd, SuppPart,SuppBCode,Product.Brand from ProdAlt" _
                         & " inner join product on product.part=prodalt.suppprod" _
                         & " where prodalt.suppbcode = '" & TargetBarcode.Replace("'", "''") & "' and prodalt.Active ='*'"
                         Dim rsPAL As Microsoft.Office.Interop.Access.Dao.Recordset = db.OpenRecordset(sqlstr)
@@ -266,9 +266,9 @@ Partial Public Class WelriNia
                         Dim Total As Double
                         Total = 0
                         Dim sAreas As String = ""
-                        rsPC.Seek(">=", TargetPart, DBNull.Value)
+                        rsPC.Seek(">=", Trim(rsP!Part & ""), DBNull.Value)
                         If rsPC.NoMatch = False Then
-                            Do While Trim(rsPC!Part & "") = Trim(TargetPart)
+                            Do While Trim(rsPC!Part & "") = Trim(rsP!Part & "")
                                 If sAreas > "" Then sAreas &= ","
                                 sAreas &= Trim(rsPC!Area & "") & ":" & Str(Val(rsPC!InStkQty & ""))
                                 Total += Val(rsPC!InStkQty & "")
@@ -285,6 +285,7 @@ Partial Public Class WelriNia
                     QtyPriceLevels = ""
                     If CustCode > "" Then
                         rsC = db.OpenRecordset("Select CustCode, PriceLvl, PriceAs, PriceAs2,PromoAS, Rebate, GSTExempt, NoPromo, PriceLastInvoiced,OverRideF8,PrimarySupplierPriceF,EnforcePriceF,Cycle from Customer where Custcode = '" & CustCode.Replace("'", "''") & "'")
+                        If rsC.EOF = False Then
                         CRefPrice = Val(rsP!Price1 & "")
                         Dim RefPrice As Double = Val(rsP!Price1 & "")
                         Dim PrntRetail As Single
@@ -393,6 +394,9 @@ Partial Public Class WelriNia
                         rsC.Close()
                         dt1.Rows(x)!RefPrice = CRefPrice
                         dt1.Rows(x)!Price = RefPrice
+                        Else
+                            rsC.Close()
+                        End If
                     End If
                     supp = False
                     If UCase(rsP!PrefSupp & "") = "PACK" Or UCase(rsP!PrefSupp2 & "") = "PACK" Then supp = True
