@@ -296,7 +296,7 @@ Partial Public Class WelriNia
                         '----------------------------------------PRICE LAST INVOICED---------------------------------------
                         If rsC!PriceLastInvoiced = True Then
                             Dim rsSt As Microsoft.Office.Interop.Access.Dao.Recordset
-                            rsSt = db.OpenRecordset("Select top 1 Part,RefPrice,Price from Stktrans where Reference ='" & Trim(rsC!CustCode & "") & "' and Part ='" & rsP!Part _
+                            rsSt = db.OpenRecordset("Select top 1 Part,RefPrice,Price from Stktrans where Reference ='" & Replace(Trim(rsC!CustCode & ""), "'", "''") & "' and Part ='" & Replace(rsP!Part & "", "'", "''") _
                             & "'  and Trntype = 'IE' and DueDate>#" & Format(DateAdd("m", -3, rsI!PbsDate & ""), "dd/MMM/yyyy") & "# Order By DueDate Desc ")
                             If rsSt.RecordCount > 0 Then
                                 CRefPrice = Val(rsSt!RefPrice & "")
@@ -315,15 +315,15 @@ Partial Public Class WelriNia
                             TCustPLvl = Trim(rsP!GrpCode & "")
                         End If
                         s = "SELECT CustCode,Group,SubGroup,Disc,GrpPrice,Part,Price,QtyPrice,RefPrice,StartDate,EndDate,PromoCode,Brand FROM CustPrce "
-                        s &= "WHERE ((CustCode = '" & Trim(rsC!Custcode & "") & "'"
-                        If Trim(rsC!PriceAs & "") > "" Then s &= " or CustCode = '" & rsC!PriceAs & "'"
-                        If Trim(rsC!PriceAs2 & "") > "" Then s &= " or CustCode = '" & rsC!PriceAs2 & "'"
-                        If Trim(rsC!PromoAS & "") > "" Then s &= " or PromoCode = '" & rsC!PromoAS & "'"
+                        s &= "WHERE ((CustCode = '" & Replace(Trim(rsC!Custcode & ""), "'", "''") & "'"
+                        If Trim(rsC!PriceAs & "") > "" Then s &= " or CustCode = '" & Replace(rsC!PriceAs & "", "'", "''") & "'"
+                        If Trim(rsC!PriceAs2 & "") > "" Then s &= " or CustCode = '" & Replace(rsC!PriceAs2 & "", "'", "''") & "'"
+                        If Trim(rsC!PromoAS & "") > "" Then s &= " or PromoCode = '" & Replace(rsC!PromoAS & "", "'", "''") & "'"
                         s &= ")"
-                        s &= " and (Part = '" & Trim(rsP!Part & "") & "'"
-                        If TCustPLvl > "" Then s &= " or Group = '" & TCustPLvl & "'"
-                        If Trim(rsP!Brand & "") > "" Then s &= " or Brand = '" & Trim(rsP!Brand & "") & "'"
-                        If Trim(rsP!SubGroup & "") > "" And InStr(Trim(rsP!SubGroup & ""), "|") = 0 Then s &= " or (Group = '*' and subgroup='" & Trim(rsP!SubGroup & "") & "')"
+                        s &= " and (Part = '" & Replace(Trim(rsP!Part & ""), "'", "''") & "'"
+                        If TCustPLvl > "" Then s &= " or Group = '" & Replace(TCustPLvl, "'", "''") & "'"
+                        If Trim(rsP!Brand & "") > "" Then s &= " or Brand = '" & Replace(Trim(rsP!Brand & ""), "'", "''") & "'"
+                        If Trim(rsP!SubGroup & "") > "" And InStr(Trim(rsP!SubGroup & ""), "|") = 0 Then s &= " or (Group = '*' and subgroup='" & Replace(Trim(rsP!SubGroup & ""), "'", "''") & "')"
                         s &= "))"
                         s &= " ORDER BY  Part, [Group] ASC, SubGroup,Brand, val(QtyPrice & '') ASC"
                         Dim rsPP As Microsoft.Office.Interop.Access.Dao.Recordset
@@ -407,7 +407,7 @@ Partial Public Class WelriNia
                         Dim mPK As Double = -1
                         Dim mNPK As Double = -1
                         Dim dKQty As Double = 0
-                        rsPK = db.OpenRecordset("Select * from Kit where KitCode ='" & fnPad(rsP.Fields("Part").Value & "") & "' and KitQty >=.001")
+                        rsPK = db.OpenRecordset("Select * from Kit where KitCode ='" & Replace(fnPad(rsP.Fields("Part").Value & ""), "'", "''") & "' and KitQty >=.001")
                         If rsPK.RecordCount > 0 Then
                             rsPK.MoveFirst()
                             rsP.Index = "Part"
