@@ -407,26 +407,26 @@ Partial Public Class JalneRio
                             End If
                         End If
                         strCustPriceSQL = "SELECT CustCode,Group,SubGroup,Disc,GrpPrice,Part,Price,QtyPrice,RefPrice,StartDate,EndDate,PromoCode,Brand FROM CustPrce "
-                        strCustPriceSQL = strCustPriceSQL & "WHERE ((CustCode = '" & Trim(snpCustomer.Fields("Custcode").Value & "") & "'"
+                        strCustPriceSQL = strCustPriceSQL & "WHERE ((CustCode = '" & Replace(Trim(snpCustomer.Fields("Custcode").Value & ""), "'", "''") & "'"
                         If Trim(snpCustomer.Fields("PriceAs").Value & "") > "" Then
-                            strCustPriceSQL = strCustPriceSQL & " or CustCode = '" & snpCustomer.Fields("PriceAs").Value & "'"
+                            strCustPriceSQL = strCustPriceSQL & " or CustCode = '" & Replace(snpCustomer.Fields("PriceAs").Value & "", "'", "''") & "'"
                         End If
                         If Trim(snpCustomer.Fields("PriceAs2").Value & "") > "" Then
-                            strCustPriceSQL = strCustPriceSQL & " or CustCode = '" & snpCustomer.Fields("PriceAs2").Value & "'"
+                            strCustPriceSQL = strCustPriceSQL & " or CustCode = '" & Replace(snpCustomer.Fields("PriceAs2").Value & "", "'", "''") & "'"
                         End If
                         If Trim(snpCustomer.Fields("PromoAS").Value & "") > "" Then
-                            strCustPriceSQL = strCustPriceSQL & " or PromoCode = '" & snpCustomer.Fields("PromoAS").Value & "'"
+                            strCustPriceSQL = strCustPriceSQL & " or PromoCode = '" & Replace(snpCustomer.Fields("PromoAS").Value & "", "'", "''") & "'"
                         End If
                         strCustPriceSQL = strCustPriceSQL & ")"
                         strCustPriceSQL = strCustPriceSQL & " and (Part = '" & Replace(Trim(snpProduct.Fields("Part").Value & ""), "'", "''") & "'"
                         If sPriceLevel > "" Then
-                            strCustPriceSQL = strCustPriceSQL & " or Group = '" & sPriceLevel & "'"
+                            strCustPriceSQL = strCustPriceSQL & " or Group = '" & Replace(sPriceLevel, "'", "''") & "'"
                         End If
                         If Trim(snpProduct.Fields("Brand").Value & "") > "" Then
-                            strCustPriceSQL = strCustPriceSQL & " or Brand = '" & Trim(snpProduct.Fields("Brand").Value & "") & "'"
+                            strCustPriceSQL = strCustPriceSQL & " or Brand = '" & Replace(Trim(snpProduct.Fields("Brand").Value & ""), "'", "''") & "'"
                         End If
                         If Trim(snpProduct.Fields("SubGroup").Value & "") > "" And InStr(Trim(snpProduct.Fields("SubGroup").Value & ""), "|") = 0 Then
-                            strCustPriceSQL = strCustPriceSQL & " or (Group = '*' and subgroup='" & Trim(snpProduct.Fields("SubGroup").Value & "") & "')"
+                            strCustPriceSQL = strCustPriceSQL & " or (Group = '*' and subgroup='" & Replace(Trim(snpProduct.Fields("SubGroup").Value & ""), "'", "''") & "')"
                         End If
                         strCustPriceSQL = strCustPriceSQL & "))"
 
