@@ -231,16 +231,16 @@ Partial Public Class JalneRio
                         ' Get Special Pricing
                         ' Modify to include '*' 
                         sqlstmt = "SELECT CustCode,Group,SubGroup,Disc,GrpPrice,Part,Price,QtyPrice,RefPrice,StartDate,EndDate,PromoCode,Brand FROM CustPrce "
-                        sqlstmt = sqlstmt & "WHERE ((CustCode = '" & Trim(CustRs.Fields("Custcode").Value & "") & "'"
-                        If Trim(CustRs.Fields("PriceAs").Value & "") > "" Then sqlstmt = sqlstmt & " or CustCode = '" & CustRs.Fields("PriceAs").Value & "'"
-                        If Trim(CustRs.Fields("PriceAs2").Value & "") > "" Then sqlstmt = sqlstmt & " or CustCode = '" & CustRs.Fields("PriceAs2").Value & "'"
-                        If Trim(CustRs.Fields("PromoAS").Value & "") > "" Then sqlstmt = sqlstmt & " or PromoCode = '" & CustRs.Fields("PromoAS").Value & "'"
+                        sqlstmt = sqlstmt & "WHERE ((CustCode = '" & Replace(Trim(CustRs.Fields("Custcode").Value & ""), "'", "''") & "'"
+                        If Trim(CustRs.Fields("PriceAs").Value & "") > "" Then sqlstmt = sqlstmt & " or CustCode = '" & Replace(CustRs.Fields("PriceAs").Value & "", "'", "''") & "'"
+                        If Trim(CustRs.Fields("PriceAs2").Value & "") > "" Then sqlstmt = sqlstmt & " or CustCode = '" & Replace(CustRs.Fields("PriceAs2").Value & "", "'", "''") & "'"
+                        If Trim(CustRs.Fields("PromoAS").Value & "") > "" Then sqlstmt = sqlstmt & " or PromoCode = '" & Replace(CustRs.Fields("PromoAS").Value & "", "'", "''") & "'"
                         sqlstmt = sqlstmt & ")"
-                        sqlstmt = sqlstmt & " and (Part = '" & Trim(PartsRs.Fields("Part").Value & "") & "'"
-                        If PrcLvl > "" Then sqlstmt = sqlstmt & " or Group = '" & PrcLvl & "'"
-                        If Trim(PartsRs.Fields("Brand").Value & "") > "" Then sqlstmt = sqlstmt & " or Brand = '" & Trim(PartsRs.Fields("Brand").Value & "") & "'"
+                        sqlstmt = sqlstmt & " and (Part = '" & Replace(Trim(PartsRs.Fields("Part").Value & ""), "'", "''") & "'"
+                        If PrcLvl > "" Then sqlstmt = sqlstmt & " or Group = '" & Replace(PrcLvl, "'", "''") & "'"
+                        If Trim(PartsRs.Fields("Brand").Value & "") > "" Then sqlstmt = sqlstmt & " or Brand = '" & Replace(Trim(PartsRs.Fields("Brand").Value & ""), "'", "''") & "'"
                         If Trim(PartsRs.Fields("SubGroup").Value & "") > "" And InStr(Trim(PartsRs.Fields("SubGroup").Value & ""), "|") = 0 Then
-                            sqlstmt = sqlstmt & " or (Group = '*' and subgroup='" & Trim(PartsRs.Fields("SubGroup").Value & "") & "')"
+                            sqlstmt = sqlstmt & " or (Group = '*' and subgroup='" & Replace(Trim(PartsRs.Fields("SubGroup").Value & ""), "'", "''") & "')"
                         End If
                         sqlstmt = sqlstmt & "))"
                         sqlstmt += " ORDER BY  Part, [Group] ASC, SubGroup,Brand, val(QtyPrice & '') ASC"
