@@ -422,22 +422,22 @@ Partial Public Class JalneRio
                             prodLevel = Trim(WHRSProduct.Fields("GrpCode").Value & "")
                         End If
                         Dim prdSearch0 As String = "SELECT CustCode,Group,SubGroup,Disc,GrpPrice,Part,Price,QtyPrice,RefPrice,StartDate,EndDate,PromoCode,Brand FROM CustPrce "
-                        prdSearch = prdSearch0 & "WHERE ((CustCode = '" & Trim(rsCust.Fields("Custcode").Value & "") & "'"
-                        If Trim(rsCust.Fields("PriceAs").Value & "") > "" Then prdSearch = prdSearch & " or CustCode = '" & rsCust.Fields("PriceAs").Value & "'"
-                        If Trim(rsCust.Fields("PriceAs2").Value & "") > "" Then prdSearch = prdSearch & " or CustCode = '" & rsCust.Fields("PriceAs2").Value & "'"
-                        If Trim(rsCust.Fields("PromoAS").Value & "") > "" Then prdSearch = prdSearch & " or PromoCode = '" & rsCust.Fields("PromoAS").Value & "'"
+                        prdSearch = prdSearch0 & "WHERE ((CustCode = '" & Replace(Trim(rsCust.Fields("Custcode").Value & ""), "'", "''") & "'"
+                        If Trim(rsCust.Fields("PriceAs").Value & "") > "" Then prdSearch = prdSearch & " or CustCode = '" & Replace(rsCust.Fields("PriceAs").Value & "", "'", "''") & "'"
+                        If Trim(rsCust.Fields("PriceAs2").Value & "") > "" Then prdSearch = prdSearch & " or CustCode = '" & Replace(rsCust.Fields("PriceAs2").Value & "", "'", "''") & "'"
+                        If Trim(rsCust.Fields("PromoAS").Value & "") > "" Then prdSearch = prdSearch & " or PromoCode = '" & Replace(rsCust.Fields("PromoAS").Value & "", "'", "''") & "'"
                         prdSearch = prdSearch & ")"
                         prdSearch = prdSearch & " and (Part = '" & Replace(Trim(WHRSProduct.Fields("Part").Value & ""), "'", "''") & "'"
                         If prodLevel > "" Then
-                            prdSearch = prdSearch & " or Group = '" & prodLevel & "'"
+                            prdSearch = prdSearch & " or Group = '" & Replace(prodLevel, "'", "''") & "'"
                         End If
 
                         If Trim(WHRSProduct.Fields("Brand").Value & "") > "" Then
-                            prdSearch = prdSearch & " or Brand = '" & Trim(WHRSProduct.Fields("Brand").Value & "") & "'"
+                            prdSearch = prdSearch & " or Brand = '" & Replace(Trim(WHRSProduct.Fields("Brand").Value & ""), "'", "''") & "'"
                         End If
 
                         If Trim(WHRSProduct.Fields("SubGroup").Value & "") > "" And InStr(Trim(WHRSProduct.Fields("SubGroup").Value & ""), "|") = 0 Then
-                            prdSearch = prdSearch & " or (Group = '*' and subgroup='" & Trim(WHRSProduct.Fields("SubGroup").Value & "") & "')"
+                            prdSearch = prdSearch & " or (Group = '*' and subgroup='" & Replace(Trim(WHRSProduct.Fields("SubGroup").Value & ""), "'", "''") & "')"
                         End If
                         prdSearch = prdSearch & "))"
                         prdSearch = prdSearch & " ORDER BY  Part, [Group] ASC, SubGroup,Brand, val(QtyPrice & '') ASC"
