@@ -313,23 +313,23 @@ Partial Public Class WelriNia
                             End If
                         End If
                         SearchSql = "SELECT CustCode,Group,SubGroup,Disc,GrpPrice,Part,Price,QtyPrice,RefPrice,StartDate,EndDate,PromoCode FROM CustPrce "
-                        SearchSql &= "WHERE ((CustCode = '" & Trim(LocalCust.Fields("Custcode").Value & "") & "'"
+                        SearchSql &= "WHERE ((CustCode = '" & Replace(Trim(LocalCust.Fields("Custcode").Value & ""), "'", "''") & "'"
                         If Trim(LocalCust.Fields("PriceAs").Value & "") > "" Then
-                            SearchSql &= " or CustCode = '" & LocalCust.Fields("PriceAs").Value & "'"
+                            SearchSql &= " or CustCode = '" & Replace(LocalCust.Fields("PriceAs").Value & "", "'", "''") & "'"
                         End If
                         If Trim(LocalCust.Fields("PriceAs2").Value & "") > "" Then
-                            SearchSql &= " or CustCode = '" & LocalCust.Fields("PriceAs2").Value & "'"
+                            SearchSql &= " or CustCode = '" & Replace(LocalCust.Fields("PriceAs2").Value & "", "'", "''") & "'"
                         End If
                         If Trim(LocalCust.Fields("PromoAS").Value & "") > "" Then
-                            SearchSql &= " or PromoCode = '" & LocalCust.Fields("PromoAS").Value & "'"
+                            SearchSql &= " or PromoCode = '" & Replace(LocalCust.Fields("PromoAS").Value & "", "'", "''") & "'"
                         End If
                         SearchSql &= ")"
-                        SearchSql &= " and (Part = '" & Trim(LocalProd.Fields("Part").Value & "") & "'"
+                        SearchSql &= " and (Part = '" & Replace(Trim(LocalProd.Fields("Part").Value & ""), "'", "''") & "'"
                         If CustFldName > "" Then
-                            SearchSql &= " or Group = '" & CustFldName & "'"
+                            SearchSql &= " or Group = '" & Replace(CustFldName, "'", "''") & "'"
                         End If
                         If Trim(LocalProd.Fields("SubGroup").Value & "") > "" And InStr(Trim(LocalProd.Fields("SubGroup").Value & ""), "|") = 0 Then
-                            SearchSql &= " or (Group = '*' and subgroup='" & Trim(LocalProd.Fields("SubGroup").Value & "") & "')"
+                            SearchSql &= " or (Group = '*' and subgroup='" & Replace(Trim(LocalProd.Fields("SubGroup").Value & ""), "'", "''") & "')"
                         End If
                         SearchSql &= "))"
                         SearchSql &= " ORDER BY  Part, [Group] ASC, SubGroup, val(QtyPrice & '') ASC"
