@@ -354,7 +354,7 @@ Partial Public Class PeachOnlineServer
                             Ref2 = UCase(message.Split("_")(1))
                             If Ref2.Split(":").Length > 1 Then Ref2 = Ref2.Split(":")(1)
                             If lockReason > "" Then
-                                If lockReason.Split(":").Length > 1 Then Ref1 = lockReason.Split(":")(1)
+                                If lockReason.Split(":").Length > 1 Then Ref1 = UCase(lockReason.Split(":")(1))
                             End If
 
                             If Ref2 > "" And Ref1 > "" Then
