@@ -290,7 +290,7 @@ Partial Public Class GenerateStatistics
                             End If
                             If lockReason > "" Then
                                 If lockReason.Split(":"c).Length > 1 Then
-                                    reasonOwner = lockReason.Split(":"c)(1)
+                                    reasonOwner = UCase(lockReason.Split(":"c)(1))
                                 End If
                             End If
                             If lockOwner > "" And reasonOwner > "" Then
