@@ -56,7 +56,7 @@ Partial Class UpdateInvoice
                             lockSheet = UCase(lockStatusText.Split("_")(1))  ' text from reason string (pos 1)
                             If lockSheet.Split(":").Length > 1 Then lockSheet = lockSheet.Split(":")(1)  ' pos 1 - from source contains sheet name
                             If lockReason > "" Then
-                                If lockReason.Split(":").Length > 1 Then reason = lockReason.Split(":")(1)  ' source reason text (used for invoice unlock check)
+                                If lockReason.Split(":").Length > 1 Then reason = UCase(lockReason.Split(":")(1))  ' source reason text (used for invoice unlock check)
                             End If
                             ' A caller whose reason text after ":" matches the sheet in the lock
                             ' passes even while the lock is live.
