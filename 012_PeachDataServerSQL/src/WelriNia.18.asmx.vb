@@ -52,15 +52,13 @@ Partial Public Class WelriNia
                             lockTask = UCase(lockString.Split("_"c)(1))
                             ' The task part may take a "prefix:name" form, and only the text after
                             ' the first colon is compared, so "Post:INVOICE" gives "INVOICE".
-                            ' lockTask is upper-cased but the caller's task is not, so the
-                            ' caller's name must be upper case to match.
                             If lockTask.Split(":"c).Length > 1 Then
                                 lockTask = lockTask.Split(":"c)(1)
 
                             End If
                             If lockReason > "" Then
                                 If lockReason.Split(":"c).Length > 1 Then
-                                    currTaskString = lockReason.Split(":"c)(1)
+                                    currTaskString = UCase(lockReason.Split(":"c)(1))
                                 End If
 
                             End If
