@@ -455,6 +455,7 @@ Partial Public Class WelriNia
             Else
                 lockTerm = "WRITE"
             End If
+            SyncLock GetType(WelriNia)
             t = getLockStatus(DBLocation, lockTerm, lockReason)
             If Mid(t, 1, 1) = "!" Then Throw New Exception(t)
 
@@ -470,6 +471,7 @@ Partial Public Class WelriNia
                 sw.Flush()
                 sw.Close()
             End Using
+            End SyncLock
             Return "Success"
         Catch ex As Exception
             Dim a As String = "!" & ex.Message
