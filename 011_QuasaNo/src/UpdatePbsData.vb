@@ -259,7 +259,7 @@ Class UpdatePbsData
             Dim bInfoRecords As Microsoft.Office.Interop.Access.Dao.Recordset
             bInfoRecords = d.OpenRecordset("BusInfo", , ,)
 
-            EditRec(bInfoRecords)
+            If EditRec(bInfoRecords) = False Then Throw New Exception("Error-Edit " & bInfoRecords.Name & "-" & errorMessage)
             ' A PostingUID of 0 takes the next counter value and stores it back in the property,
             ' so the caller can read it. For example, a LastPostingUID of 17 becomes 18. Any other
             ' PostingUID is written as given.
@@ -269,7 +269,7 @@ Class UpdatePbsData
             Else
                 bInfoRecords.Fields("LastPostingUID").Value = _PostingUID
             End If
-            UpdateRec(bInfoRecords)
+            If UpdateRec(bInfoRecords) = False Then Throw New Exception("Error-Update " & bInfoRecords.Name & "-" & errorMessage)
 
             bInfoRecords.Close()
 
