@@ -79,7 +79,7 @@ Partial Public Class WelriNia
                     DBLocation = LCase(System.AppDomain.CurrentDomain.BaseDirectory).Replace("beta", "")
                 End If
                 If InStr(LCase(System.AppDomain.CurrentDomain.BaseDirectory), "test") > 0 Then
-                    DBLocation = LCase(System.AppDomain.CurrentDomain.BaseDirectory).Replace("beta", "")
+                    DBLocation = LCase(System.AppDomain.CurrentDomain.BaseDirectory).Replace("test", "")
                 End If
             End If
             If Right(DBLocation, 1) <> "\" Then DBLocation = DBLocation & "\"
