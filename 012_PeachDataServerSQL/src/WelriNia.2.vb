@@ -54,13 +54,13 @@ Partial Public Class WelriNia
             Dim iPostingUID As String = RSet(Str(objTrn.PostingUID), 10)
             ' A placeholder ID is used when the posting class sets none, so the log line and the
             ' return value are never Nothing.
-            If IsNothing(objTrn.TransactionID) Then objTrn.TransactionID = "IE000"
+            If IsNothing(objTrn.TransactionID) Then objTrn.TransactionID = "WT000"
             ' LSet pads the ID to a fixed width or cuts it short, so every log line keeps its
             ' columns in the same place.
             Dim sTransactionID As String = LSet(objTrn.TransactionID, 11)
             ' Carriage returns and line feeds are stripped so that each posting stays on a single
             ' log line.
-            Dim nd As String = Now.ToString("dd/MM/yyyy HH:mm") & NullSpace & "IE  " & iPostingUID & " " & sTransactionID & objTrn.dxTransaction.Replace(vbCr, "").Replace(vbLf, "")
+            Dim nd As String = Now.ToString("dd/MM/yyyy HH:mm") & NullSpace & "WT  " & iPostingUID & " " & sTransactionID & objTrn.dxTransaction.Replace(vbCr, "").Replace(vbLf, "")
             ' The log is written only after a successful posting. Every failure path returns
             ' before reaching this line.
             updatePBSPostLog(DBLocation, nd)
