@@ -248,7 +248,7 @@ Partial Public Class PeachOnlineServer
             For i = 1 To ColumnNames.Length - 1
                 If Val(DataTypes(i)) = 1 Then
                     dt.Columns.Add(ColumnNames(i), Type.GetType("System.Boolean"))
-                ElseIf Val(DataTypes(i)) = 4 Or Val(DataTypes(i)) = 5 Or Val(DataTypes(i)) = 6 Or Val(DataTypes(i)) = 7 Then
+                ElseIf Val(DataTypes(i)) = 2 Or Val(DataTypes(i)) = 3 Or Val(DataTypes(i)) = 4 Or Val(DataTypes(i)) = 5 Or Val(DataTypes(i)) = 6 Or Val(DataTypes(i)) = 7 Then
                     dt.Columns.Add(ColumnNames(i), Type.GetType("System.Double"))
                 ElseIf Val(DataTypes(i)) = 8 Then
                     dt.Columns.Add(ColumnNames(i), Type.GetType("System.DateTime"))
@@ -262,7 +262,7 @@ Partial Public Class PeachOnlineServer
                 For i = 1 To Columns.Length - 1
                     If Val(DataTypes(i)) = 1 Then
                         dr(i - 1) = fnTrue(Columns(i))
-                    ElseIf Val(DataTypes(i)) = 4 Or Val(DataTypes(i)) = 5 Or Val(DataTypes(i)) = 6 Or Val(DataTypes(i)) = 7 Then
+                    ElseIf Val(DataTypes(i)) = 2 Or Val(DataTypes(i)) = 3 Or Val(DataTypes(i)) = 4 Or Val(DataTypes(i)) = 5 Or Val(DataTypes(i)) = 6 Or Val(DataTypes(i)) = 7 Then
                         If Trim(Columns(i)) = "" Then
                         Else
                             dr(i - 1) = Val(Columns(i))
