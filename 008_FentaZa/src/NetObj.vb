@@ -366,7 +366,7 @@ Module NetObj
             For lIX = 1 To fldName.Length - 1
                 If Val(ftyp(lIX)) = 1 Then
                     dt.Columns.Add(fldName(lIX), Type.GetType("System.Boolean"))
-                ElseIf (Val(ftyp(lIX)) = 4) Or (Val(ftyp(lIX)) = 5) Or (Val(ftyp(lIX)) = 6) Or (Val(ftyp(lIX)) = 7) Then
+                ElseIf (Val(ftyp(lIX)) = 2) Or (Val(ftyp(lIX)) = 3) Or (Val(ftyp(lIX)) = 4) Or (Val(ftyp(lIX)) = 5) Or (Val(ftyp(lIX)) = 6) Or (Val(ftyp(lIX)) = 7) Then
                     dt.Columns.Add(fldName(lIX), Type.GetType("System.Double"))
                 ElseIf Val(ftyp(lIX)) = 8 Then
                     dt.Columns.Add(fldName(lIX), Type.GetType("System.DateTime"))
@@ -381,7 +381,7 @@ Module NetObj
                 For lIX = 1 To ad.Length - 1
                     If Val(ftyp(lIX)) = 1 Then
                         dr(lIX - 1) = fnTrue(ad(lIX)) 'Boolean
-                    ElseIf (Val(ftyp(lIX)) = 4) Or (Val(ftyp(lIX)) = 5) Or (Val(ftyp(lIX)) = 6) Or (Val(ftyp(lIX)) = 7) Then
+                    ElseIf (Val(ftyp(lIX)) = 2) Or (Val(ftyp(lIX)) = 3) Or (Val(ftyp(lIX)) = 4) Or (Val(ftyp(lIX)) = 5) Or (Val(ftyp(lIX)) = 6) Or (Val(ftyp(lIX)) = 7) Then
                         If Trim(ad(lIX)) = "" Then Continue For
                         dr(lIX - 1) = Val(ad(lIX))
                     ElseIf Val(ftyp(lIX)) = 8 Then
