@@ -372,7 +372,7 @@ Module NetObj
             For colField = 1 To (dxTitle.Length - 1)
                 If Val(dxFieldType(colField)) = 1 Then
                     tableData.Columns.Add(dxTitle(colField), Type.GetType("System.Boolean"))
-                ElseIf Val(dxFieldType(colField)) = 4 Or Val(dxFieldType(colField)) = 5 Or Val(dxFieldType(colField)) = 6 Or Val(dxFieldType(colField)) = 7 Then
+                ElseIf Val(dxFieldType(colField)) = 2 Or Val(dxFieldType(colField)) = 3 Or Val(dxFieldType(colField)) = 4 Or Val(dxFieldType(colField)) = 5 Or Val(dxFieldType(colField)) = 6 Or Val(dxFieldType(colField)) = 7 Then
                     tableData.Columns.Add(dxTitle(colField), Type.GetType("System.Double"))
                 ElseIf Val(dxFieldType(colField)) = 8 Then
                     tableData.Columns.Add(dxTitle(colField), Type.GetType("System.DateTime"))
@@ -387,7 +387,7 @@ Module NetObj
                 For colField = 1 To (dxField.Length - 1)
                     If Val(dxFieldType(colField)) = 1 Then
                         rowData(colField - 1) = fnTrue(dxField(colField))
-                    ElseIf Val(dxFieldType(colField)) = 4 Or Val(dxFieldType(colField)) = 5 Or Val(dxFieldType(colField)) = 6 Or Val(dxFieldType(colField)) = 7 Then
+                    ElseIf Val(dxFieldType(colField)) = 2 Or Val(dxFieldType(colField)) = 3 Or Val(dxFieldType(colField)) = 4 Or Val(dxFieldType(colField)) = 5 Or Val(dxFieldType(colField)) = 6 Or Val(dxFieldType(colField)) = 7 Then
                         If Trim(dxField(colField)) = "" Then
                         Else
                             rowData(colField - 1) = Val(dxField(colField))
