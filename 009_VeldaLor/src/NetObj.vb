@@ -378,7 +378,7 @@ Module NetObj
 
                 If Val(types(i)) = 1 Then
                     dt.Columns.Add(fields(i), Type.GetType("System.Boolean"))
-                ElseIf Val(types(i)) = 4 Or Val(types(i)) = 5 Or Val(types(i)) = 6 Or Val(types(i)) = 7 Then
+                ElseIf Val(types(i)) = 2 Or Val(types(i)) = 3 Or Val(types(i)) = 4 Or Val(types(i)) = 5 Or Val(types(i)) = 6 Or Val(types(i)) = 7 Then
                     dt.Columns.Add(fields(i), Type.GetType("System.Double"))
                 ElseIf Val(types(i)) = 8 Then
                     dt.Columns.Add(fields(i), Type.GetType("System.DateTime"))
@@ -397,7 +397,7 @@ Module NetObj
                 For r = 1 To recs.Length - 1
                     If Val(types(r)) = 1 Then
                         dr(r - 1) = fnTrue(recs(r))
-                    ElseIf Val(types(r)) = 4 Or Val(types(r)) = 5 Or Val(types(r)) = 6 Or Val(types(r)) = 7 Then
+                    ElseIf Val(types(r)) = 2 Or Val(types(r)) = 3 Or Val(types(r)) = 4 Or Val(types(r)) = 5 Or Val(types(r)) = 6 Or Val(types(r)) = 7 Then
                         If Trim(recs(r)) = "" Then Continue For
                         dr(r - 1) = Val(recs(r))
                     ElseIf Val(types(r)) = 8 Then
