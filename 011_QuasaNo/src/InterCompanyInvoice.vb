@@ -530,7 +530,7 @@ Module InterCompanyInvoice
             For i = 1 To dxHeader.Length - 1
                 If Val(dxType(i)) = 1 Then
                     dt.Columns.Add(dxHeader(i), System.Type.GetType("System.Boolean"))
-                ElseIf Val(dxType(i)) = 4 Or Val(dxType(i)) = 5 Or Val(dxType(i)) = 6 Or Val(dxType(i)) = 7 Then
+                ElseIf Val(dxType(i)) = 2 Or Val(dxType(i)) = 3 Or Val(dxType(i)) = 4 Or Val(dxType(i)) = 5 Or Val(dxType(i)) = 6 Or Val(dxType(i)) = 7 Then
                     dt.Columns.Add(dxHeader(i), System.Type.GetType("System.Double"))
                 ElseIf Val(dxType(i)) = 8 Then
                     dt.Columns.Add(dxHeader(i), System.Type.GetType("System.DateTime"))
@@ -545,7 +545,7 @@ Module InterCompanyInvoice
                 For i = 1 To dxField.Length - 1
                     If Val(dxType(i)) = 1 Then
                         dr_new(i - 1) = fnTrue(dxField(i))
-                    ElseIf Val(dxType(i)) = 4 Or Val(dxType(i)) = 5 Or Val(dxType(i)) = 6 Or Val(dxType(i)) = 7 Then
+                    ElseIf Val(dxType(i)) = 2 Or Val(dxType(i)) = 3 Or Val(dxType(i)) = 4 Or Val(dxType(i)) = 5 Or Val(dxType(i)) = 6 Or Val(dxType(i)) = 7 Then
                         If Trim(dxField(i)) = "" Then
                         Else
                             dr_new(i - 1) = Val(dxField(i))
