@@ -206,7 +206,7 @@ Partial Class UpdateInvoice
             dx = dx.Replace("~|", sep3)
             rowData = dx.Split(sep3)
             hdr = rowData(0).Split(sep2)
-            ' The second row holds a type code per column: 1 Boolean, 4 to 7 Double, 8 DateTime,
+            ' The second row holds a type code per column: 1 Boolean, 2 to 7 Double, 8 DateTime,
             ' anything else String.
             col = rowData(1).Split(sep2)
             If hdr.Length > 0 Then
@@ -217,7 +217,7 @@ Partial Class UpdateInvoice
                 If Val(col(i)) = 1 Then
                     tdt.Columns.Add(hdr(i), Type.GetType("System.Boolean"))
                 Else
-                    If Val(col(i)) = 4 Or Val(col(i)) = 5 Or Val(col(i)) = 6 Or Val(col(i)) = 7 Then '--added pkag also
+                    If Val(col(i)) = 2 Or Val(col(i)) = 3 Or Val(col(i)) = 4 Or Val(col(i)) = 5 Or Val(col(i)) = 6 Or Val(col(i)) = 7 Then '--added pkag also
                         tdt.Columns.Add(hdr(i), Type.GetType("System.Double"))
                     Else
                         If Val(col(i)) = 8 Then
@@ -237,7 +237,7 @@ Partial Class UpdateInvoice
                     If Val(col(i)) = 1 Then
                         nr(i - 1) = PBS.fnTrue(rec(i))
                     Else
-                        If Val(col(i)) = 4 Or Val(col(i)) = 5 Or Val(col(i)) = 6 Or Val(col(i)) = 7 Then
+                        If Val(col(i)) = 2 Or Val(col(i)) = 3 Or Val(col(i)) = 4 Or Val(col(i)) = 5 Or Val(col(i)) = 6 Or Val(col(i)) = 7 Then
                             ' Blank numbers and unparseable dates leave the cell null.
                             If Trim(rec(i)) = "" Then
                             Else
