@@ -131,8 +131,8 @@ Partial Public Class WelriNia
     Friend Function UserLog(ByVal dr As DataRow) As String
         Try
             Dim del As String = ","
-            Dim fs As New FileStream(System.AppDomain.CurrentDomain.BaseDirectory & "UserLog.txt", FileMode.Append, FileAccess.Write, FileShare.ReadWrite)
-            Dim m_streamWriter As New StreamWriter(fs)
+            Using fs As New FileStream(System.AppDomain.CurrentDomain.BaseDirectory & "UserLog.txt", FileMode.Append, FileAccess.Write, FileShare.ReadWrite)
+            Using m_streamWriter As New StreamWriter(fs)
 
             Dim logMessage As String = ""
             logMessage &= dr.Item("Name") & del
@@ -145,6 +145,8 @@ Partial Public Class WelriNia
             m_streamWriter.Flush()
             m_streamWriter.Close()
             fs.Close()
+            End Using
+            End Using
             Return "Success"
         Catch ex As Exception
             PBS.LogError(Me.GetType().Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
