@@ -236,8 +236,8 @@ Partial Public Class PeachOnlineServer
     Friend Function UserLog(ByVal dr As DataRow, Optional ByVal userCookie As String = "", Optional ByVal meth As String = "", Optional sessionTime As String = "") As String
 
         Try
-            Dim fs As New FileStream(AppDomain.CurrentDomain.BaseDirectory & "UserLog.txt", FileMode.Append, FileAccess.Write, FileShare.ReadWrite)
-            Dim sw As New StreamWriter(fs)
+            Using fs As New FileStream(AppDomain.CurrentDomain.BaseDirectory & "UserLog.txt", FileMode.Append, FileAccess.Write, FileShare.ReadWrite)
+            Using sw As New StreamWriter(fs)
             Dim lst As New List(Of String)
             Dim listString As String
             Dim comma As String
@@ -259,6 +259,8 @@ Partial Public Class PeachOnlineServer
             sw.Flush()
             sw.Close()
             fs.Close()
+            End Using
+            End Using
             Return "Success"
         Catch ex As Exception
             LogError(Me.GetType().Name & " : " & MethodBase.GetCurrentMethod().Name, ex.Message)
