@@ -534,4 +534,28 @@ Public Class QuasaNoJobTests
         Assert.False(st.F("verifyuser", st.Dir, "pbs.mdb", "jo", "pw1").StartsWith("!"))
     End Sub
 
+    <Fact>
+    Public Sub LockHolderWithALowerCaseNameTakesItsLockAgain()
+        Dim st As New QuasaNoStore()
+        Assert.Equal("Success", st.F("lockdatabase", st.Dir, "LOCKWRITE", "optimise:admin", "600"))
+        Assert.Equal("Success", st.F("lockdatabase", st.Dir, "LOCKWRITE", "optimise:admin", "600"))
+    End Sub
+
+    <Fact>
+    Public Sub SupplierPageCountsTheContactsOfItsSuppliers()
+        Dim st As New QuasaNoStore()
+        st.Sql("insert into Supplier (SuppCode, [Name]) values ('SUP2', 'Parts Direct')")
+        st.Sql("insert into Contacts (SuppCode) values ('SUP1')")
+        st.Sql("insert into Contacts (SuppCode) values ('SUP2')")
+        Dim parts() As String = st.F("getsupplierdatadx", "suppcode, specfile", "", "1", "10", st.Dir, "p", "", "").Split({"~~"}, StringSplitOptions.None)
+        Assert.EndsWith("~_2", parts(4))
+    End Sub
+
+    <Fact>
+    Public Sub CustomerWithAnApostropheInItsCodeIsPriced()
+        Dim st As New QuasaNoStore()
+        st.Sql("insert into Customer (CustCode, [Name]) values ('O''NEIL', 'Pat O''Neil')")
+        Assert.Equal("1~_part~_orderqty~_refprice~_price~_disc~_qtypricelevels~_customerpricelevel~|1~_P1~_1~_20~_20~_~_~_", st.F("getspecificproductpricedx", "P1", "", st.Dir, "O'NEIL", "", "false", "1"))
+    End Sub
+
 End Class

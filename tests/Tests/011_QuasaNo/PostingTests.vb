@@ -193,4 +193,19 @@ Public Class QuasaNoPostingTests
         Assert.StartsWith("Processed: 1:Errors: 0", st.F("processpbspost", st.Dir, "100"))
     End Sub
 
+    <Fact>
+    Public Sub JobCardReplaysFromTheLogAsAJobCard()
+        Dim st As New QuasaNoStore(), backup As New QuasaNoStore()
+        st.Sql("insert into Vehicle (Rego, Billto) values ('C1', 'C1')")
+        backup.Sql("insert into Vehicle (Rego, Billto) values ('C1', 'C1')")
+        Assert.Equal("JC1", st.F("updatetransactiondx", QuasaNoStore.Dx(
+            "TransactionType~_CustCode~_BillTo~_DueDate~_PbsDate~_SubTotal~_SalesTax~_Total~_PbsUser~_BatchID~_InvType",
+            "WT~_C1~_C1~_10/03/2026~_10/03/2026~_40~_4~_44~_admin~_8~_J",
+            "Part~_Desc~_Supp~_Ord~_Nett~_Price~_UnitCost~_TaxCode~_PartsLabour~_UID",
+            "P2~_Part P2~_2~_2~_40~_20~_10~_G~_P~_0"), "WT", st.Dir))
+        Assert.Equal("Success: 1", st.F("appendpbspostdata", "", st.Dir, backup.Dir, "100"))
+        Assert.StartsWith("Processed: 1:Errors: 0", backup.F("processpbspost", backup.Dir, "100"))
+        Assert.Equal("2", backup.Value("select JCOrdQty from Product where Part='P2'"))
+    End Sub
+
 End Class
