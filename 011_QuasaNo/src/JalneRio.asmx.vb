@@ -76,7 +76,7 @@ Partial Public Class JalneRio
                 Dim tid As String = LSet(stat.TransactionID, 11)
                 ' CR and LF are stripped so each posting stays on one log line. The character
                 ' after the time is "*" for a retry success and a space for a first-try success.
-                rStr = Date.Now.ToString("dd/MM/yyyy hh:mm") & star & "PDX " & uid & " " & tid & " " & stat.dxTransaction.Replace(Chr(13), "").Replace(Chr(10), "")
+                rStr = Date.Now.ToString("dd/MM/yyyy HH:mm") & star & "PDX " & uid & " " & tid & " " & stat.dxTransaction.Replace(Chr(13), "").Replace(Chr(10), "")
                 updatePBSPostLog(DBLocation, rStr)
             End If
             ' On success the caller gets the transaction ID. Callers detect failure only by a
@@ -137,7 +137,7 @@ Partial Public Class JalneRio
                     stat.TransactionID = "GI000"
                 End If
                 Dim tid As String = LSet(stat.TransactionID, 11)
-                rStr = Date.Now.ToString("dd/MM/yyyy hh:mm") & star & "GI  " & uid & " " & tid & " " & stat.dxTransaction.Replace(Chr(13), "").Replace(Chr(10), "")
+                rStr = Date.Now.ToString("dd/MM/yyyy HH:mm") & star & "GI  " & uid & " " & tid & " " & stat.dxTransaction.Replace(Chr(13), "").Replace(Chr(10), "")
                 updatePBSPostLog(DBLocation, rStr)
             End If
             Dim ret As String = stat.TransactionID
@@ -257,7 +257,7 @@ Partial Public Class JalneRio
                 ' The ID column here is 10 characters wide, not the 11 used by the PDX, GI, IE, CO
                 ' and BT lines.
                 Dim tid As String = LSet(stat.TransactionID, 10)
-                rStr = Date.Now.ToString("dd/MM/yyyy hh:mm") & star & "SC  " & uid & " " & tid & " " & stat.dxTransaction.Replace(Chr(13), "").Replace(Chr(10), "")
+                rStr = Date.Now.ToString("dd/MM/yyyy HH:mm") & star & "SC  " & uid & " " & tid & " " & stat.dxTransaction.Replace(Chr(13), "").Replace(Chr(10), "")
                 updatePBSPostLog(DBLocation, rStr)
             End If
             dxUpdateSC = stat.TransactionID
@@ -321,7 +321,7 @@ Partial Public Class JalneRio
                     stat.TransactionID = "RFC000"
                 End If
                 Dim tid As String = LSet(stat.TransactionID, 10)
-                rStr = Date.Now.ToString("dd/MM/yyyy hh:mm") & star & "RFC " & uid & " " & tid & " " & stat.dxTransaction.Replace(Chr(13), "").Replace(Chr(10), "") & b4
+                rStr = Date.Now.ToString("dd/MM/yyyy HH:mm") & star & "RFC " & uid & " " & tid & " " & stat.dxTransaction.Replace(Chr(13), "").Replace(Chr(10), "") & b4
                 updatePBSPostLog(DBLocation, rStr)
             End If
             dxUpdateRFC = stat.TransactionID
@@ -374,7 +374,7 @@ Partial Public Class JalneRio
                     stat.TransactionID = "IE000"
                 End If
                 Dim tid As String = LSet(stat.TransactionID, 11)
-                rStr = Date.Now.ToString("dd/MM/yyyy hh:mm") & star & "IE  " & uid & " " & tid & " " & stat.dxTransaction.Replace(Chr(13), "").Replace(Chr(10), "")
+                rStr = Date.Now.ToString("dd/MM/yyyy HH:mm") & star & "IE  " & uid & " " & tid & " " & stat.dxTransaction.Replace(Chr(13), "").Replace(Chr(10), "")
                 updatePBSPostLog(DBLocation, rStr)
             End If
             dxUpdateIE = stat.TransactionID
@@ -426,7 +426,7 @@ Partial Public Class JalneRio
                     stat.TransactionID = "WT000"
                 End If
                 Dim tid As String = LSet(stat.TransactionID, 11)
-                rStr = Date.Now.ToString("dd/MM/yyyy hh:mm") & star & "WT  " & uid & " " & tid & " " & stat.dxTransaction.Replace(Chr(13), "").Replace(Chr(10), "")
+                rStr = Date.Now.ToString("dd/MM/yyyy HH:mm") & star & "WT  " & uid & " " & tid & " " & stat.dxTransaction.Replace(Chr(13), "").Replace(Chr(10), "")
                 updatePBSPostLog(DBLocation, rStr)
             End If
             dxUpdateWI = stat.TransactionID
@@ -480,7 +480,7 @@ Partial Public Class JalneRio
                     stat.TransactionID = "CO000"
                 End If
                 Dim tid As String = LSet(stat.TransactionID, 11)
-                rStr = Date.Now.ToString("dd/MM/yyyy hh:mm") & star & "CO  " & uid & " " & tid & " " & stat.dxTransaction.Replace(Chr(13), "").Replace(Chr(10), "")
+                rStr = Date.Now.ToString("dd/MM/yyyy HH:mm") & star & "CO  " & uid & " " & tid & " " & stat.dxTransaction.Replace(Chr(13), "").Replace(Chr(10), "")
                 updatePBSPostLog(DBLocation, rStr)
             End If
             dxUpdateCO = stat.TransactionID
@@ -534,7 +534,7 @@ Partial Public Class JalneRio
                     stat.TransactionID = "BT000"
                 End If
                 Dim tid As String = LSet(stat.TransactionID, 11)
-                rStr = Date.Now.ToString("dd/MM/yyyy hh:mm") & star & "BT  " & uid & " " & tid & " " & stat.dxTransaction.Replace(Chr(13), "").Replace(Chr(10), "")
+                rStr = Date.Now.ToString("dd/MM/yyyy HH:mm") & star & "BT  " & uid & " " & tid & " " & stat.dxTransaction.Replace(Chr(13), "").Replace(Chr(10), "")
                 updatePBSPostLog(DBLocation, rStr)
             End If
             dxUpdateBT = stat.TransactionID
@@ -597,7 +597,7 @@ Partial Public Class JalneRio
                 End If
                 ' The ID column here is 10 characters wide, as for RFC and SC.
                 Dim tid As String = LSet(stat.TransactionID, 10)
-                rStr = Date.Now.ToString("dd/MM/yyyy hh:mm") & star & "COX " & uid & " " & tid & " " & stat.dxTransaction.Replace(Chr(13), "").Replace(Chr(10), "") & b4
+                rStr = Date.Now.ToString("dd/MM/yyyy HH:mm") & star & "COX " & uid & " " & tid & " " & stat.dxTransaction.Replace(Chr(13), "").Replace(Chr(10), "") & b4
                 updatePBSPostLog(DBLocation, rStr)
             End If
             dxDeleteCO = stat.TransactionID
