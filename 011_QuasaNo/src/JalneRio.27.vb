@@ -258,10 +258,10 @@ Partial Public Class JalneRio
                                 ' same calendar month and year. A pricing date in the following
                                 ' month falls back to current prices.
                                 If chkFutDate >= dr("FutStartDT") And Month(chkFutDate) = Month(dr("FutStartDT")) And Year(chkFutDate) = Year(dr("FutStartDT")) Then
-                                    ' Future1 replaces the price whatever the level, and then the
+                                    ' Future1 replaces the price for a level outside A to F; a
                                     ' level's own future column replaces it when that column is
                                     ' set.
-                                    If Val(dr("Future1") & "") > 0 Then GenPrice = Val(dr("Future1") & "")
+                                    If (cvtPriceLvl < "A" Or cvtPriceLvl > "F") And Val(dr("Future1") & "") > 0 Then GenPrice = Val(dr("Future1") & "")
                                     If cvtPriceLvl = "A" And Val(dr("Future1") & "") > 0 Then GenPrice = Val(dr("Future1") & "")
                                     If cvtPriceLvl = "B" And Val(dr("Future2") & "") > 0 Then GenPrice = Val(dr("Future2") & "")
                                     If cvtPriceLvl = "C" And Val(dr("Future3") & "") > 0 Then GenPrice = Val(dr("Future3") & "")
