@@ -83,7 +83,7 @@ Partial Public Class WelriNia
                         If Val(ps.Fields("FutCost").Value & "") > 0 Then cost = Val(ps.Fields("FutCost").Value & "")
                         ' Future1 is the default for letters outside A to F. The CD comparison is
                         ' not repeated, so CD takes Future3 when it is set.
-                        If Val(ps.Fields("Future1").Value & "") > 0 Then lp = Val(ps.Fields("Future1").Value & "")
+                        If (cpl < "A" Or cpl > "F") And Val(ps.Fields("Future1").Value & "") > 0 Then lp = Val(ps.Fields("Future1").Value & "")
                         If cpl = "A" And Val(ps.Fields("Future1").Value & "") > 0 Then lp = Val(ps.Fields("Future1").Value & "")
                         If cpl = "B" And Val(ps.Fields("Future2").Value & "") > 0 Then lp = Val(ps.Fields("Future2").Value & "")
                         If cpl = "C" And Val(ps.Fields("Future3").Value & "") > 0 Then lp = Val(ps.Fields("Future3").Value & "")
