@@ -80,7 +80,7 @@ Partial Public Class WelriNia
 
                         If Val(dr.Item("FutCost") & "") > 0 Then CurrCost = Val(dr.Item("FutCost") & "")
 
-                        If Val(dr.Item("Future1") & "") > 0 Then basePrice = Val(dr.Item("Future1") & "")
+                        If (CustPriceLvl < "A" Or CustPriceLvl > "F") And Val(dr.Item("Future1") & "") > 0 Then basePrice = Val(dr.Item("Future1") & "")
                         If CustPriceLvl = "A" And Val(dr.Item("Future1") & "") > 0 Then basePrice = Val(dr.Item("Future1") & "")
                         If CustPriceLvl = "B" And Val(dr.Item("Future2") & "") > 0 Then basePrice = Val(dr.Item("Future2") & "")
                         If CustPriceLvl = "C" And Val(dr.Item("Future3") & "") > 0 Then basePrice = Val(dr.Item("Future3") & "")
@@ -145,7 +145,7 @@ Partial Public Class WelriNia
                 ' discount: X25 on a cost of 10.00 gives 12.50.
                 If (CurrCost >= Val(dr.Item("LastCost") & "") Or dtVELVATIXInfo.Rows(0).Item("CurrentCostAsBase") = True) And
                     CurrCost > 0 Then
-                    Cprice = Val(dr.Item("CurrCost") & "") * (100.0 + CustDiscP) / 100.0
+                    Cprice = CurrCost * (100.0 + CustDiscP) / 100.0
                 Else
                     Cprice = Val(dr.Item("LastCost") & "") * (100.0 + CustDiscP) / 100.0
                 End If
