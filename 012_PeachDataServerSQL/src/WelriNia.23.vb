@@ -161,8 +161,8 @@ Partial Public Class WelriNia
                     If cLvl = "E" Then DiscPrice = Val(ps.Fields("Price5").Value & "")
                     If cLvl = "F" Then DiscPrice = Val(ps.Fields("Price6").Value & "")
                     ' Future prices apply only on or after FutStartDT and within that same month
-                    ' and year. Future1 is taken first for any level and then replaced by the
-                    ' level's own future price.
+                    ' and year. Future1 is taken for a level outside A to F; a level's own
+                    ' future price replaces the level price.
                     If FuturePricing And PricingDate > "" Then
                         If Not IsDBNull(ps.Fields("FutStartDT").Value) Then
                             If IsDate(ps.Fields("FutStartDT").Value) Then
@@ -170,7 +170,7 @@ Partial Public Class WelriNia
                                 If (CompareDate1 >= ps.Fields("FutStartDT").Value And
                                         Month(CompareDate1) = Month(ps.Fields("FutStartDT").Value) And
                                     Year(CompareDate1) = Year(ps.Fields("FutStartDT").Value)) Then
-                                    If Val(ps.Fields("Future1").Value & "") > 0 Then DiscPrice = Val(ps.Fields("Future1").Value & "")
+                                    If (cLvl < "A" Or cLvl > "F") And Val(ps.Fields("Future1").Value & "") > 0 Then DiscPrice = Val(ps.Fields("Future1").Value & "")
                                     If cLvl = "A" And Val(ps.Fields("Future1").Value & "") > 0 Then DiscPrice = Val(ps.Fields("Future1").Value & "")
                                     If cLvl = "B" And Val(ps.Fields("Future2").Value & "") > 0 Then DiscPrice = Val(ps.Fields("Future2").Value & "")
                                     If cLvl = "C" And Val(ps.Fields("Future3").Value & "") > 0 Then DiscPrice = Val(ps.Fields("Future3").Value & "")
