@@ -44,6 +44,7 @@ Partial Public Class WelriNia
 
         CustCode = CustCode.Replace(Convert.ToChar("^"), "&")
         CustCode = CustCode.Replace(Convert.ToChar("'"), "<")
+        Dim dbPBS As Microsoft.Office.Interop.Access.Dao.Database = Nothing
         Try
             If Left$(DBLocation, 2) = "./" Then
                 DBLocation = System.AppDomain.CurrentDomain.BaseDirectory & Mid$(DBLocation, 3, Len(DBLocation) - 2)
@@ -58,7 +59,7 @@ Partial Public Class WelriNia
             End If
 
             If DBLocation = "" Then DBLocation = "c:\pbsvb"
-            Dim dbPBS As Microsoft.Office.Interop.Access.Dao.Database = DBEngine.OpenDatabase(DBLocation & "\PBS.Mdb", False, True, ";pwd=" & dbPwd)
+            dbPBS = DBEngine.OpenDatabase(DBLocation & "\PBS.Mdb", False, True, ";pwd=" & dbPwd)
 
             Dim SQLSelect As String = ""
             Dim GrpPrice As Double
@@ -122,6 +123,7 @@ Partial Public Class WelriNia
             End If
 
             If srchPart > "" Then
+                SQLSelect = "Select  top " & Str(MaxRecords)
                 SQLSelect = SQLSelect & " Part, OEM as RefPart, Descr, Price1,Price2,Price3,Price4,Price5,Price6, "
                 SQLSelect = SQLSelect & " PriceLvl, GrpCode, SubGroup,Promo1,Promo2,Promo3,Promo4,Promo5,Promo6, Prostdate,ProFinDate,Future1,Future2,"
                 SQLSelect = SQLSelect & " PQty1,PQty2,PQty3,PQty4,PQty5,PQty6, FixPrice, "
@@ -135,6 +137,7 @@ Partial Public Class WelriNia
             End If
 
             If srchWord > "" Then
+                SQLSelect = "Select  top " & Str(MaxRecords)
                 SQLSelect = SQLSelect & " Part, OEM as RefPart, Descr, Price1,Price2,Price3,Price4,Price5,Price6, "
                 SQLSelect = SQLSelect & " PriceLvl, GrpCode, SubGroup,Promo1,Promo2,Promo3,Promo4,Promo5,Promo6, Prostdate,ProFinDate,Future1,Future2,"
                 SQLSelect = SQLSelect & " PQty1,PQty2,PQty3,PQty4,PQty5,PQty6, FixPrice, "
@@ -179,6 +182,12 @@ Partial Public Class WelriNia
                 rsProd.Close()
                 rsInfo.Close()
                 rsCust.Close()
+                rsPBSInfo.Close()
+                rsBusInfo.Close()
+                rsAlt.Close()
+                rsCsgn.Close()
+                rsCat.Close()
+                dbPBS.Close()
                 GetCatProductPriceDX = "!Customer Not Found..."
                 Exit Function
             End If
@@ -238,7 +247,7 @@ Partial Public Class WelriNia
                         If Cnt > ArrString.Length - 1 Then
                             ReDim Preserve ArrString(Cnt)
                         End If
-                        If Cnt > SearchRecords Then Exit While
+                        If Cnt > MaxRecords Then Exit While
                         ArrRow(1) = fnPad(rsProd.Fields("Part").Value & "")
                         ArrRow(2) = fnPad(rsProd.Fields("Descr").Value & "")
                         ArrRow(3) = fnPad(rsProd.Fields("GrpCode").Value & "")
@@ -478,6 +487,7 @@ Partial Public Class WelriNia
 
         Catch ex As Exception
             LogError(Me.GetType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod.Name, ex.Message)
+            closeDB(dbPBS)
             GetCatProductPriceDX = "!" & ex.Message
         End Try
     End Function
