@@ -370,9 +370,9 @@ Partial Public Class WelriNia
             myWebClient = New WebClient()
             myWebClient.Proxy = Nothing 'to avoid proxy issues
             myWebClient.Headers.Add("Content-Type", "application/x-www-form-urlencoded")
-            Dim myPostData As Byte() = Encoding.ASCII.GetBytes(SendString)
+            Dim myPostData As Byte() = Encoding.UTF8.GetBytes(SendString)
             Dim myResponse As Byte() = myWebClient.UploadData(New Uri(strResult), "POST", myPostData)
-            ReceiveString = System.Text.Encoding.ASCII.GetString(myResponse)
+            ReceiveString = System.Text.Encoding.UTF8.GetString(myResponse)
 
             Return ReceiveString
 
