@@ -407,9 +407,9 @@ Partial Friend Class UpdateInvoice
 
                 client.Proxy = Nothing
                 client.Headers.Add("Content-Type", "application/x-www-form-urlencoded")
-                Dim strPost As Byte() = System.Text.Encoding.ASCII.GetBytes(q)
+                Dim strPost As Byte() = System.Text.Encoding.UTF8.GetBytes(q)
                 Dim receipt As Byte() = client.UploadData(New Uri(sIP), "POST", strPost)
-                Result = System.Text.Encoding.ASCII.GetString(receipt)
+                Result = System.Text.Encoding.UTF8.GetString(receipt)
 
                 Return Result
 
