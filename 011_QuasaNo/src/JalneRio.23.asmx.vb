@@ -395,9 +395,9 @@ Partial Public Class JalneRio
             Using myWebClient As New System.Net.WebClient
                 myWebClient.Proxy = Nothing
                 myWebClient.Headers.Add("Content-Type", "application/x-www-form-urlencoded")
-                Dim bytesToPost As Byte() = System.Text.Encoding.ASCII.GetBytes(myPostData)
+                Dim bytesToPost As Byte() = System.Text.Encoding.UTF8.GetBytes(myPostData)
                 Dim responseBytes As Byte() = myWebClient.UploadData(New Uri(ServerUrl), "POST", bytesToPost)
-                result = System.Text.Encoding.ASCII.GetString(responseBytes)
+                result = System.Text.Encoding.UTF8.GetString(responseBytes)
                 Return result
             End Using
 
