@@ -80,7 +80,7 @@ Partial Public Class JalneRio
 
                 If IsDate(ps.Fields("FutStartDT").Value) = True Then
 
-                    FutureStart = CDate(PricingDate)
+                    FutureStart = If(IsDate(PricingDate), CDate(PricingDate), CDate(Infoset.Fields("PbsDate").Value))
 
 
                     ' Future prices apply only from the start date to the end of that same
