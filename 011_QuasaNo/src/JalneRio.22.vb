@@ -53,7 +53,7 @@ Partial Public Class JalneRio
         If FuturePricing And PricingDate > "" Then
             If IsDBNull(dr("FutStartDT")) = False Then
                 If IsDate(dr("FutStartDT")) Then
-                    Dim PDate As Date = CDate(PricingDate)
+                    Dim PDate As Date = If(IsDate(PricingDate), CDate(PricingDate), CDate(dtInfo.Rows(0)("PbsDate")))
                     ' Future prices apply only from FutStartDT to the end of that calendar month.
                     ' A pricing date in a later month keeps the current prices. Zero future values
                     ' never replace a price.
