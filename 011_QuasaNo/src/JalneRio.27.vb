@@ -253,7 +253,7 @@ Partial Public Class JalneRio
                         'Future Pricing
                         If IsDBNull(dr("FutStartDT")) = False Then
                             If IsDate(dr("FutStartDT")) Then
-                                Dim chkFutDate As Date = PricingDate
+                                Dim chkFutDate As Date = PBSDate
                                 ' Future prices apply only on or after FutStartDT and within the
                                 ' same calendar month and year. A pricing date in the following
                                 ' month falls back to current prices.
