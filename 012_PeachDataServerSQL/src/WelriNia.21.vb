@@ -70,7 +70,7 @@ Partial Public Class WelriNia
             If Not IsDBNull(ps.Fields("FutStartDT").Value) Then
                 If IsDate(ps.Fields("FutStartDT").Value) Then
                     Dim cutoff As Date
-                    cutoff = PricingDate
+                    cutoff = If(IsDate(PricingDate), CDate(PricingDate), CDate(Infoset.Fields("PbsDate").Value))
                     If cutoff >= ps.Fields("FutStartDT").Value And Month(cutoff) = Month(CDate(ps.Fields("FutStartDT").Value)) And Year(cutoff) = Year(CDate(ps.Fields("FutStartDT").Value)) Then
                         ' A future value of zero or blank keeps the current price, so only the
                         ' filled columns change.
