@@ -60,9 +60,8 @@ Partial Public Class WelriNia
         If FuturePricing = True And PricingDate > "" Then
             If Not IsDBNull(dr.Item("FutStartDT")) Then
                 If IsDate(dr.Item("FutStartDT")) Then
-                    ' PricingDate is converted using the current culture and throws if it is not a
-                    ' valid date.
-                    Dim dtPricingDate As Date = PricingDate
+                    ' PricingDate is read in the current culture; one that is not a date gives pbsdate.
+                    Dim dtPricingDate As Date = If(IsDate(PricingDate), CDate(PricingDate), CDate(dtInfo.Rows(0).Item("PbsDate")))
 
                     ' Future prices apply only from FutStartDT to the end of that same calendar
                     ' month. A start on the 15th covers the 20th of that month but no day of the
