@@ -166,7 +166,7 @@ Partial Public Class WelriNia
                     If FuturePricing And PricingDate > "" Then
                         If Not IsDBNull(ps.Fields("FutStartDT").Value) Then
                             If IsDate(ps.Fields("FutStartDT").Value) Then
-                                Dim CompareDate1 As DateTime = CType(PricingDate, Date)
+                                Dim CompareDate1 As DateTime = CompareDate
                                 If (CompareDate1 >= ps.Fields("FutStartDT").Value And
                                         Month(CompareDate1) = Month(ps.Fields("FutStartDT").Value) And
                                     Year(CompareDate1) = Year(ps.Fields("FutStartDT").Value)) Then
