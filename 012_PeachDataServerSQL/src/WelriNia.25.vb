@@ -166,16 +166,15 @@ Partial Public Class WelriNia
                     If PricePass = "F" Then
                         TProceed = Val(dr.Item("Price6") & "")
                     End If
-                    ' Future prices apply only when PricingDate falls on or after FutStartDT
-                    ' within the same calendar month and year. PricingDate must convert to a date
-                    ' here.
+                    ' Future prices apply only when StartDT falls on or after FutStartDT
+                    ' within the same calendar month and year.
                     If FuturePricing And PricingDate > "" Then
                         If Not IsDBNull(dr.Item("FutStartDT")) Then
                             If IsDate(dr.Item("FutStartDT")) Then
                                 Dim PriceDT As Date
-                                PriceDT = PricingDate
+                                PriceDT = StartDT
                                 If (PriceDT >= dr.Item("FutStartDT") And Month(PriceDT) = Month(dr.Item("FutStartDT")) And Year(PriceDT) = Year(dr.Item("FutStartDT"))) Then
-                                    If Val(dr.Item("Future1") & "") > 0 Then
+                                    If (PricePass < "A" Or PricePass > "F") And Val(dr.Item("Future1") & "") > 0 Then
                                         TProceed = Val(dr.Item("Future1") & "")
                                     End If
                                     If PricePass = "A" And Val(dr.Item("Future1") & "") > 0 Then
