@@ -558,4 +558,18 @@ Public Class QuasaNoJobTests
         Assert.Equal("1~_part~_orderqty~_refprice~_price~_disc~_qtypricelevels~_customerpricelevel~|1~_P1~_1~_20~_20~_~_~_", st.F("getspecificproductpricedx", "P1", "", st.Dir, "O'NEIL", "", "false", "1"))
     End Sub
 
+    <Fact>
+    Public Sub UpdateEndingWithARowDelimiterSucceeds()
+        Dim st As New QuasaNoStore()
+        Assert.Equal("Success", st.F("updatepbsdatacdx", "UID~_Name~|1~_Jo Smyth~|", "Customer", st.Dir, "pbs.mdb"))
+        Assert.Equal("Jo Smyth", st.Value("select Name from Customer where CustCode='C1'"))
+    End Sub
+
+    <Fact>
+    Public Sub CustomerPriceSearchDefaultsToTenRows()
+        Dim st As New QuasaNoStore()
+        Dim rows() As String = st.F("getcatproductpricedx", "P", "", "", "", "", "", st.Dir, "0", "C1", "false", "1").Split({"~|"}, StringSplitOptions.None)
+        Assert.Equal(4, rows.Length)
+    End Sub
+
 End Class
