@@ -51,17 +51,16 @@ Partial Public Class WelriNia
             dbLocation = dbLocation & "\"
         End If
 
-
+        Dim SQLCmd As New OleDbCommand
+        Dim myConnection As OleDbConnection = Nothing
         Try
             Dim locked As Boolean = False
-            Dim SQLCmd As New OleDbCommand
             Dim SQLDa As OleDbDataAdapter
             Dim ds As DataSet
             Dim c As Integer
             Dim strFields As String = ""
             Dim ce As Integer
             Dim fldType As Type
-            Dim myConnection As OleDbConnection
             Dim myConnStr As String
             myConnStr = "Provider=Microsoft.JET.OLEDB.4.0;data source=" & dbLocation & db & ";Jet OLEDB:Database Password=YOUR_DB_PASSWORD;"
             myConnection = New OleDbConnection(myConnStr)
@@ -98,7 +97,7 @@ Partial Public Class WelriNia
                     cmd = ""
                     e = u(j).Split(cdxRowSplit)
                     s = e.GetUpperBound(0) + 1
-                    If e.Length < 1 Then Exit For
+                    If u(j) = "" Then Exit For
                     For y = startf To s - 1
                         v = LCase(x(y))
                         Dim strVal As String = ""
@@ -121,6 +120,8 @@ Partial Public Class WelriNia
                                 If e(y) > "" Then
                                     If (IsDate(e(y))) Then
                                         strVal = "#" & e(y) & "#"
+                                    Else
+                                        Continue For
                                     End If
                                 Else
                                     strVal = "NULL"
@@ -148,6 +149,7 @@ Partial Public Class WelriNia
                             End If
                         End If
                     Next
+                    updateStr = ""
                     If Val(e(startf)) < 0 Then
                         If InStr(LCase(t(b)), "info") = 0 Then
                             updateStr = "Delete from " & t(b) & " where uid = " & Val(e(startf))
@@ -165,10 +167,12 @@ Partial Public Class WelriNia
                             End If
                         End If
                     End If
-                    SQLCmd.Connection = myConnection
-                    updateStr = PBS.setDBOpenString(updateStr, dbLocation)
-                    SQLCmd.CommandText = updateStr
-                    c = SQLCmd.ExecuteNonQuery()
+                    If updateStr > "" Then
+                        SQLCmd.Connection = myConnection
+                        updateStr = PBS.setDBOpenString(updateStr, dbLocation)
+                        SQLCmd.CommandText = updateStr
+                        c = SQLCmd.ExecuteNonQuery()
+                    End If
                 Next
 
             Next
@@ -177,6 +181,8 @@ Partial Public Class WelriNia
             Return Trim("Success")
         Catch ex As Exception
             PBS.LogError("DataAccess : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
+            SQLCmd.Dispose()
+            If myConnection IsNot Nothing Then myConnection.Close()
             Return "!" & ex.Message
         End Try
     End Function
@@ -315,6 +321,8 @@ Partial Public Class WelriNia
             If trans = -1 Then
                 DBEngine.Rollback()
             End If
+            closeRS(rst)
+            closeDB(db1)
             Return "!" & ex.Message
         End Try
 
@@ -353,12 +361,11 @@ Partial Public Class WelriNia
         If PBS.isSQLConnection(dbLocation, "") Then
             Return refreshPbsDateSQL(dbLocation)
         Else
-
+            Dim db1 As Microsoft.Office.Interop.Access.Dao.Database = Nothing
+            Dim rst1 As Microsoft.Office.Interop.Access.Dao.Recordset = Nothing
             Try
                 Dim dbS As String
 
-                Dim db1 As Microsoft.Office.Interop.Access.Dao.Database
-                Dim rst1 As Microsoft.Office.Interop.Access.Dao.Recordset
 
                 Dim s As DateTime = Now.Date
                 Dim ed As DateTime
@@ -385,6 +392,8 @@ Partial Public Class WelriNia
                 Return ed.ToString("dd/MM/yyyy")
             Catch ex As Exception
                 PBS.LogError("DataAccess : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
+                closeRS(rst1)
+                closeDB(db1)
                 Return "!" & ex.Message
             End Try
         End If
