@@ -345,9 +345,9 @@ Partial Public Class WelriNia
             Using client As New WebClient
                 client.Proxy = Nothing
                 client.Headers.Add("Content-Type", "application/x-www-form-urlencoded")
-                Dim requestBytes As Byte() = Encoding.ASCII.GetBytes(remoteCmd)
+                Dim requestBytes As Byte() = Encoding.UTF8.GetBytes(remoteCmd)
                 Dim responseBytes As Byte() = client.UploadData(New Uri(URL), "POST", requestBytes)
-                responsebody = Encoding.ASCII.GetString(responseBytes)
+                responsebody = Encoding.UTF8.GetString(responseBytes)
                 Return responsebody
             End Using
 
