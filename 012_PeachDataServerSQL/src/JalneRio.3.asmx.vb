@@ -471,6 +471,8 @@ Partial Public Class WelriNia
 
         Catch ex As Exception
             Dim msg As String = "!" & ex.Message
+            closeRS(rsTemp)
+            closeDB(db1)
             PBS.LogError("DataAccess : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message & " " & sqlCmd)
             GetPBSDataDX = msg
             Exit Function
