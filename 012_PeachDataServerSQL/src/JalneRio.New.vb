@@ -324,6 +324,8 @@ Partial Public Class WelriNia
 
         Catch ex As Exception
             Dim strSub As String = ex.Message
+            closeRS(rs)
+            closeDB(db)
             LogError("DataAccess : " + MethodBase.GetCurrentMethod().Name, ex.Message)
             dsData.DataSetName = "!" + Mid(strSub, 1, 250)
             Return dsData
