@@ -219,7 +219,7 @@ Partial Friend Class UpdateInvoice
 
             Dim OpenSW As New Stopwatch
             OpenSW.Start()
-
+            Dim dbs As Database = Nothing
             Try
                 If DBLocation = "." Then DBLocation = System.AppDomain.CurrentDomain.BaseDirectory
 
@@ -241,7 +241,7 @@ Partial Friend Class UpdateInvoice
                 OpenTime.Stop()
 
 
-                Dim dbs As Database = DBEngine.OpenDatabase(DBLocation & db, False, True, ";pwd=" & dbPwd)
+                dbs = DBEngine.OpenDatabase(DBLocation & db, False, True, ";pwd=" & dbPwd)
 
                 OpenSW.Stop() 'open db timer
 
@@ -376,6 +376,7 @@ Partial Friend Class UpdateInvoice
 
             Catch ex As Exception
                 Dim strError As String = "!" & ex.Message
+                closeDB(dbs)
                 LogError("DataAccess : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message & " " & sqlCmd)
                 r = strError
             End Try
