@@ -29,6 +29,7 @@ Partial Public Class JalneRio
         WHArea = WHArea.Replace("'", "<")
         CustCode = CustCode.Replace("^", "&")
         CustCode = CustCode.Replace("'", "<")
+        Dim DBCn As DAO.Database = Nothing
         Try
             If Left(DBLocation, 2) = "./" Then
                 DBLocation = AppDomain.CurrentDomain.BaseDirectory & Mid(DBLocation, 3, Len(DBLocation) - 2)
@@ -39,7 +40,6 @@ Partial Public Class JalneRio
                 DBLocation = DBLocation.Replace(".", "\")
             End If
             If DBLocation = "" Then DBLocation = "c:\pbsvb"
-            Dim DBCn As DAO.Database
             DBCn = DBEngine.OpenDatabase(DBLocation & "\" & "PBS.Mdb", False, True, ";pwd=" & dbPwd)
             Dim SQLstmt As String = ""
             If srchCatalog > "" Then
@@ -86,6 +86,7 @@ Partial Public Class JalneRio
                 SQLstmt += " Order By Product.Part "
             End If
             If srchPart > "" Then
+                SQLstmt = "Select  top " & Str(Records)
                 SQLstmt += " Part, OEM as RefPart, Descr, Price1,Price2,Price3,Price4,Price5,Price6, "
                 SQLstmt += " PriceLvl, GrpCode, SubGroup,Promo1,Promo2,Promo3,Promo4,Promo5,Promo6, Prostdate,ProFinDate,Future1,Future2,"
                 SQLstmt += " PQty1,PQty2,PQty3,PQty4,PQty5,PQty6, FixPrice, "
@@ -98,6 +99,7 @@ Partial Public Class JalneRio
                 SQLstmt += " Order By Product.Part "
             End If
             If srchWord > "" Then
+                SQLstmt = "Select  top " & Str(Records)
                 SQLstmt += " Part, OEM as RefPart, Descr, Price1,Price2,Price3,Price4,Price5,Price6, "
                 SQLstmt += " PriceLvl, GrpCode, SubGroup,Promo1,Promo2,Promo3,Promo4,Promo5,Promo6, Prostdate,ProFinDate,Future1,Future2,"
                 SQLstmt += " PQty1,PQty2,PQty3,PQty4,PQty5,PQty6, FixPrice, "
@@ -140,6 +142,12 @@ Partial Public Class JalneRio
                 PartsRs.Close()
                 InfoRs.Close()
                 CustRs.Close()
+                PBSInfoRs.Close()
+                BusRs.Close()
+                ProdAltRs.Close()
+                ProdCsgnRs.Close()
+                CatRs.Close()
+                DBCn.Close()
                 Return "!Customer Not Found..."
             End If
             CustSpecialPriceOverPQty = 0
@@ -194,7 +202,7 @@ Partial Public Class JalneRio
                     If RetVal = True Then
                         ndx += 1
                         If ndx > sXMLArr.Length - 1 Then ReDim Preserve sXMLArr(ndx)
-                        If ndx > SearchRecords Then Exit While
+                        If ndx > Records Then Exit While
                         Data(1) = fnPad(PartsRs.Fields("Part").Value & "")
                         Data(2) = fnPad(PartsRs.Fields("Descr").Value & "")
                         Data(3) = fnPad(PartsRs.Fields("GrpCode").Value & "") 'Grouping
@@ -223,16 +231,16 @@ Partial Public Class JalneRio
                         ' Get Special Pricing
                         ' Modify to include '*' 
                         sqlstmt = "SELECT CustCode,Group,SubGroup,Disc,GrpPrice,Part,Price,QtyPrice,RefPrice,StartDate,EndDate,PromoCode,Brand FROM CustPrce "
-                        sqlstmt = sqlstmt & "WHERE ((CustCode = '" & Trim(CustRs.Fields("Custcode").Value & "") & "'"
-                        If Trim(CustRs.Fields("PriceAs").Value & "") > "" Then sqlstmt = sqlstmt & " or CustCode = '" & CustRs.Fields("PriceAs").Value & "'"
-                        If Trim(CustRs.Fields("PriceAs2").Value & "") > "" Then sqlstmt = sqlstmt & " or CustCode = '" & CustRs.Fields("PriceAs2").Value & "'"
-                        If Trim(CustRs.Fields("PromoAS").Value & "") > "" Then sqlstmt = sqlstmt & " or PromoCode = '" & CustRs.Fields("PromoAS").Value & "'"
+                        sqlstmt = sqlstmt & "WHERE ((CustCode = '" & Replace(Trim(CustRs.Fields("Custcode").Value & ""), "'", "''") & "'"
+                        If Trim(CustRs.Fields("PriceAs").Value & "") > "" Then sqlstmt = sqlstmt & " or CustCode = '" & Replace(CustRs.Fields("PriceAs").Value & "", "'", "''") & "'"
+                        If Trim(CustRs.Fields("PriceAs2").Value & "") > "" Then sqlstmt = sqlstmt & " or CustCode = '" & Replace(CustRs.Fields("PriceAs2").Value & "", "'", "''") & "'"
+                        If Trim(CustRs.Fields("PromoAS").Value & "") > "" Then sqlstmt = sqlstmt & " or PromoCode = '" & Replace(CustRs.Fields("PromoAS").Value & "", "'", "''") & "'"
                         sqlstmt = sqlstmt & ")"
-                        sqlstmt = sqlstmt & " and (Part = '" & Trim(PartsRs.Fields("Part").Value & "") & "'"
-                        If PrcLvl > "" Then sqlstmt = sqlstmt & " or Group = '" & PrcLvl & "'"
-                        If Trim(PartsRs.Fields("Brand").Value & "") > "" Then sqlstmt = sqlstmt & " or Brand = '" & Trim(PartsRs.Fields("Brand").Value & "") & "'"
+                        sqlstmt = sqlstmt & " and (Part = '" & Replace(Trim(PartsRs.Fields("Part").Value & ""), "'", "''") & "'"
+                        If PrcLvl > "" Then sqlstmt = sqlstmt & " or Group = '" & Replace(PrcLvl, "'", "''") & "'"
+                        If Trim(PartsRs.Fields("Brand").Value & "") > "" Then sqlstmt = sqlstmt & " or Brand = '" & Replace(Trim(PartsRs.Fields("Brand").Value & ""), "'", "''") & "'"
                         If Trim(PartsRs.Fields("SubGroup").Value & "") > "" And InStr(Trim(PartsRs.Fields("SubGroup").Value & ""), "|") = 0 Then
-                            sqlstmt = sqlstmt & " or (Group = '*' and subgroup='" & Trim(PartsRs.Fields("SubGroup").Value & "") & "')"
+                            sqlstmt = sqlstmt & " or (Group = '*' and subgroup='" & Replace(Trim(PartsRs.Fields("SubGroup").Value & ""), "'", "''") & "')"
                         End If
                         sqlstmt = sqlstmt & "))"
                         sqlstmt += " ORDER BY  Part, [Group] ASC, SubGroup,Brand, val(QtyPrice & '') ASC"
@@ -369,6 +377,7 @@ Partial Public Class JalneRio
             Return sXmlMsg
         Catch ex As Exception
             PBS.LogError(Me.GetType().Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod.Name, ex.Message)
+            closeDB(DBCn)
             Return "!" & ex.Message
         End Try
     End Function

@@ -80,7 +80,7 @@ Partial Public Class JalneRio
 
                 If IsDate(ps.Fields("FutStartDT").Value) = True Then
 
-                    FutureStart = CDate(PricingDate)
+                    FutureStart = If(IsDate(PricingDate), CDate(PricingDate), CDate(Infoset.Fields("PbsDate").Value))
 
 
                     ' Future prices apply only from the start date to the end of that same
@@ -97,7 +97,7 @@ Partial Public Class JalneRio
                         If Val(ps.Fields("Future6").Value & "") > 0 Then Pprice6 = Val(ps.Fields("Future6").Value & "")
                         If Val(ps.Fields("FutCost").Value & "") > 0 Then NewCost = Val(ps.Fields("FutCost").Value & "")
 
-                        If Val(ps.Fields("Future1").Value & "") > 0 Then NewdiscA = Val(ps.Fields("Future1").Value & "")
+                        If Not (tempPriceLevel >= "B" And tempPriceLevel <= "F") And Val(ps.Fields("Future1").Value & "") > 0 Then NewdiscA = Val(ps.Fields("Future1").Value & "")
 
                         If tempPriceLevel = "A" And Val(ps.Fields("Future1").Value & "") > 0 Then NewdiscA = Val(ps.Fields("Future1").Value & "")
                         If tempPriceLevel = "B" And Val(ps.Fields("Future2").Value & "") > 0 Then NewdiscA = Val(ps.Fields("Future2").Value & "")

@@ -92,9 +92,6 @@ Partial Public Class JalneRio
             PartPrice = 0
             PGCode = ""
 
-            ' This is reset for every row, matching or not, so after the loop it reflects only the
-            ' last row. CustomerPLvl is not reset and keeps the last level-based match.
-            ClearCustomerPLvl = False
             ' When CustExist is True the row is out of date range: either DateUntil is before
             ' DateRef or DateFrom is after it. Both bounds count as in range on the day itself.
             If IsDate((custprceset)(DateUntil, x2) & "") Then
@@ -196,6 +193,7 @@ Partial Public Class JalneRio
                     PbQCode = Trim((custprceset)(CPPbQCode, x2) & "")
                 End If
                 If Exist = True Then
+                    ClearCustomerPLvl = (PL = "")
                     ' Letters A to F choose Price1 to Price6. Any other letter keeps PartPrice,
                     ' which is Price1 for level rules.
                     If PL = "A" Then
@@ -217,13 +215,13 @@ Partial Public Class JalneRio
                         PartPrice = Val(ps.Fields("Price6").Value & "")
                     End If
 
-                    ' A future price applies only when PricingDate is on or after FutStartDT and
+                    ' A future price applies only when DateRef is on or after FutStartDT and
                     ' falls in the same calendar month and year. A zero future price keeps the
                     ' current one.
                     If FuturePricing = True And PricingDate > "" Then
                         If IsDBNull(ps.Fields("FutStartDT").Value) = False Then
                             If IsDate(ps.Fields("FutStartDT").Value) = True Then
-                                FutDate = CDate(PricingDate)
+                                FutDate = DateRef
                                 If FutDate >= ps.Fields("FutStartDT").Value And Month(FutDate) = Month(ps.Fields("FutStartDT").Value) And Year(FutDate) = Year(ps.Fields("FutStartDT").Value) Then
                                     If PL = "A" And Val((ps.Fields("Future1").Value) & "") > 0 Then
                                         PartPrice = Val((ps.Fields("Future1").Value & ""))

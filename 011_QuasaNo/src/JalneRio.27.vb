@@ -107,7 +107,6 @@ Partial Public Class JalneRio
             CustLongCode = False
             GenPrice = 0
             CustDisc = ""
-            ClearCustomerPLvl = False
 
             ' Check date
             If IsDate(dvCustPrce(i)(CustomerFuture)) Then
@@ -241,6 +240,7 @@ Partial Public Class JalneRio
                 End If
 
                 If PriceFound Then
+                    ClearCustomerPLvl = (cvtPriceLvl = "")
                     If cvtPriceLvl = "A" Then GenPrice = Val(dr("Price1") & "")
                     If cvtPriceLvl = "B" Then GenPrice = Val(dr("Price2") & "")
                     If cvtPriceLvl = "C" Then GenPrice = Val(dr("Price3") & "")
@@ -253,15 +253,15 @@ Partial Public Class JalneRio
                         'Future Pricing
                         If IsDBNull(dr("FutStartDT")) = False Then
                             If IsDate(dr("FutStartDT")) Then
-                                Dim chkFutDate As Date = PricingDate
+                                Dim chkFutDate As Date = PBSDate
                                 ' Future prices apply only on or after FutStartDT and within the
                                 ' same calendar month and year. A pricing date in the following
                                 ' month falls back to current prices.
                                 If chkFutDate >= dr("FutStartDT") And Month(chkFutDate) = Month(dr("FutStartDT")) And Year(chkFutDate) = Year(dr("FutStartDT")) Then
-                                    ' Future1 replaces the price whatever the level, and then the
+                                    ' Future1 replaces the price for a level outside A to F; a
                                     ' level's own future column replaces it when that column is
                                     ' set.
-                                    If Val(dr("Future1") & "") > 0 Then GenPrice = Val(dr("Future1") & "")
+                                    If (cvtPriceLvl < "A" Or cvtPriceLvl > "F") And Val(dr("Future1") & "") > 0 Then GenPrice = Val(dr("Future1") & "")
                                     If cvtPriceLvl = "A" And Val(dr("Future1") & "") > 0 Then GenPrice = Val(dr("Future1") & "")
                                     If cvtPriceLvl = "B" And Val(dr("Future2") & "") > 0 Then GenPrice = Val(dr("Future2") & "")
                                     If cvtPriceLvl = "C" And Val(dr("Future3") & "") > 0 Then GenPrice = Val(dr("Future3") & "")
@@ -294,6 +294,7 @@ Partial Public Class JalneRio
                             If Val(dr("Price4") & "") < CurrentCustPrice Or CurrentCustPrice = 0 Then CurrentCustPrice = Val(dr("Price4") & "")
                             CustDisc = ""
                         End If
+                    End If
                         If cvtPriceLvl = "V" Then
                             CurrentCustPrice = Val(dr("AveCost") & "") * (100 + CFutr) / 100
                             CustDisc = ""
@@ -315,7 +316,6 @@ Partial Public Class JalneRio
                             End If
                         End If
 
-                    End If
 
                     'quick fix so no QtyPricing though Overriden price
                     If CustSpecialPriceOverPQty = True Then

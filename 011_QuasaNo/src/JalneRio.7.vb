@@ -57,6 +57,7 @@ Partial Public Class JalneRio
         If DBLocation = "" Then DBLocation = "c:\pbsvb"
 
         db = DBEngine.OpenDatabase(DBLocation + "\PBS.Mdb", False, True, ";pwd=" + dbPwd)
+        Try
 
         rsInfo = db.OpenRecordset("Select * From Info")
 
@@ -97,7 +98,7 @@ Partial Public Class JalneRio
 
         maxcount = dt.Rows.Count - 1
 
-        If maxPA > 0 Then maxcount = maxPA
+        If maxPA > 0 And maxPA < maxcount Then maxcount = maxPA
 
         For rowCount = 0 To maxcount
             CrossREf = ""
@@ -204,7 +205,7 @@ Partial Public Class JalneRio
                     If Len(Trim(oBarCode)) >= 10 Then
 
                         Dim sww As String
-                        sww = "Select Product.UID, SuppProd, SuppPart,SuppBCode from ProdAlt inner join product on product.part=prodalt.suppprod where prodalt.suppbcode = '" + oBarCode.Replace("'", "''") + "' and prodalt.Active ='*'"
+                        sww = "Select Product.UID, SuppProd, SuppPart,SuppBCode,Product.Brand from ProdAlt inner join product on product.part=prodalt.suppprod where prodalt.suppbcode = '" + oBarCode.Replace("'", "''") + "' and prodalt.Active ='*'"
                         Dim rsb As Recordset
                         rsb = db.OpenRecordset(sww)
                         If rsb.RecordCount > 0 Then
@@ -290,9 +291,9 @@ Partial Public Class JalneRio
                         Dim QpartInStk As Double, QpartLocs As String
                         QpartInStk = 0
                         QpartLocs = ""
-                        rsProdCsgn.Seek(">=", Part, DBNull.Value)
+                        rsProdCsgn.Seek(">=", Trim(rsProduct.Fields("Part").Value & ""), DBNull.Value)
                         If rsProdCsgn.NoMatch = False Then
-                            Do While Trim(rsProdCsgn.Fields("Part").Value & "") = Trim(Part)
+                            Do While Trim(rsProdCsgn.Fields("Part").Value & "") = Trim(rsProduct.Fields("Part").Value & "")
                                 If QpartLocs > "" Then
                                     QpartLocs = QpartLocs + ","
                                 End If
@@ -312,6 +313,7 @@ Partial Public Class JalneRio
                     QtyPriceLevels = ""
                     If CustCode > "" Then
                         rsCust = db.OpenRecordset("Select CustCode, PriceLvl, PriceAs, PriceAs2,PromoAS, Rebate, GSTExempt, NoPromo, PriceLastInvoiced,OverRideF8,PrimarySupplierPriceF,EnforcePriceF,Cycle from Customer where Custcode = '" + CustCode.Replace("'", "''") + "'")
+                        If rsCust.EOF = False Then
 
                         CRefPrice = Val(rsProduct.Fields("Price1").Value & "")
                         SinglePrice = Val(rsProduct.Fields("Price1").Value & "")
@@ -324,7 +326,7 @@ Partial Public Class JalneRio
 
                         If rsCust.Fields("PriceLastInvoiced").Value = True Then
                             Dim SqlPriceLastInvoiced As String, RsPriceLast As Recordset
-                            SqlPriceLastInvoiced = "Select top 1 Part,RefPrice,Price from Stktrans where Reference ='" + Trim(rsCust.Fields("CustCode").Value & "") + "' and Part ='" & rsProduct.Fields("Part").Value & "'  and Trntype = 'IE' and DueDate>#" & Format(DateAdd("m", -3, rsInfo.Fields("PbsDate").Value & ""), "dd/MMM/yyyy") & "# Order By DueDate Desc "
+                            SqlPriceLastInvoiced = "Select top 1 Part,RefPrice,Price from Stktrans where Reference ='" + Replace(Trim(rsCust.Fields("CustCode").Value & ""), "'", "''") + "' and Part ='" & Replace(rsProduct.Fields("Part").Value & "", "'", "''") & "'  and Trntype = 'IE' and DueDate>#" & Format(DateAdd("m", -3, rsInfo.Fields("PbsDate").Value & ""), "dd/MMM/yyyy") & "# Order By DueDate Desc "
                             RsPriceLast = db.OpenRecordset(SqlPriceLastInvoiced)
                             If RsPriceLast.RecordCount > 0 Then
                                 CRefPrice = Val(RsPriceLast.Fields("RefPrice").Value & "")
@@ -345,29 +347,29 @@ Partial Public Class JalneRio
 
                         Dim custcode2 As String
                         custcode2 = "SELECT CustCode,Group,SubGroup,Disc,GrpPrice,Part,Price,QtyPrice,RefPrice,StartDate,EndDate,PromoCode,Brand FROM CustPrce "
-                        custcode2 = custcode2 + "WHERE ((CustCode = '" + Trim(rsCust.Fields("Custcode").Value & "") + "'"
+                        custcode2 = custcode2 + "WHERE ((CustCode = '" + Replace(Trim(rsCust.Fields("Custcode").Value & ""), "'", "''") + "'"
 
                         If Trim(rsCust.Fields("PriceAs").Value & "") > "" Then
-                            custcode2 = custcode2 + " or CustCode = '" & rsCust.Fields("PriceAs").Value & "'"
+                            custcode2 = custcode2 + " or CustCode = '" & Replace(rsCust.Fields("PriceAs").Value & "", "'", "''") & "'"
                         End If
                         If Trim(rsCust.Fields("PriceAs2").Value & "") > "" Then
-                            custcode2 = custcode2 + " or CustCode = '" & rsCust.Fields("PriceAs2").Value & "'"
+                            custcode2 = custcode2 + " or CustCode = '" & Replace(rsCust.Fields("PriceAs2").Value & "", "'", "''") & "'"
                         End If
 
                         If Trim(rsCust.Fields("PromoAS").Value & "") > "" Then
-                            custcode2 = custcode2 + " or PromoCode = '" & rsCust.Fields("PromoAS").Value & "'"
+                            custcode2 = custcode2 + " or PromoCode = '" & Replace(rsCust.Fields("PromoAS").Value & "", "'", "''") & "'"
                         End If
                         custcode2 = custcode2 + ")"
 
-                        custcode2 = custcode2 + " and (Part = '" + Trim(rsProduct.Fields("Part").Value & "") + "'"
+                        custcode2 = custcode2 + " and (Part = '" + Replace(Trim(rsProduct.Fields("Part").Value & ""), "'", "''") + "'"
                         If PriceLvl > "" Then
-                            custcode2 = custcode2 + " or Group = '" + PriceLvl + "'"
+                            custcode2 = custcode2 + " or Group = '" + Replace(PriceLvl, "'", "''") + "'"
                         End If
                         If Trim(rsProduct.Fields("Brand").Value & "") > "" Then
-                            custcode2 = custcode2 + " or Brand = '" + Trim(rsProduct.Fields("Brand").Value & "") + "'"
+                            custcode2 = custcode2 + " or Brand = '" + Replace(Trim(rsProduct.Fields("Brand").Value & ""), "'", "''") + "'"
                         End If
                         If Trim(rsProduct.Fields("SubGroup").Value & "") > "" And InStr(Trim(rsProduct.Fields("SubGroup").Value & ""), "|") = 0 Then
-                            custcode2 = custcode2 + " or (Group = '*' and subgroup='" + Trim(rsProduct.Fields("SubGroup").Value & "") + "')"
+                            custcode2 = custcode2 + " or (Group = '*' and subgroup='" + Replace(Trim(rsProduct.Fields("SubGroup").Value & ""), "'", "''") + "')"
                         End If
                         custcode2 = custcode2 + "))"
 
@@ -471,6 +473,9 @@ Partial Public Class JalneRio
 
                         dt.Rows(rowCount)("RefPrice") = CRefPrice
                         dt.Rows(rowCount)("Price") = SinglePrice
+                        Else
+                            rsCust.Close()
+                        End If
 
                     End If
 
@@ -490,7 +495,7 @@ Partial Public Class JalneRio
                         ChildQtyA = -1
                         ChildQtyB = -1
                         KitQtyMe = 0
-                        rsKit = db.OpenRecordset("Select * from Kit where KitCode ='" + fnPad(rsProduct.Fields("Part").Value & "") + "' and KitQty >=.001")
+                        rsKit = db.OpenRecordset("Select * from Kit where KitCode ='" + Replace(fnPad(rsProduct.Fields("Part").Value & ""), "'", "''") + "' and KitQty >=.001")
                         If rsKit.RecordCount > 0 Then
                             rsKit.MoveFirst()
                             rsProduct.Index = "Part"
@@ -537,6 +542,10 @@ Partial Public Class JalneRio
         rsAlt.Close()
         rsProdCsgn.Close()
         db.Close()
+        Catch
+            db.Close()
+            Throw
+        End Try
 
         sSQL = CreateDXFromDataTable(dt, 0)
 

@@ -219,7 +219,7 @@ Partial Friend Class UpdateInvoice
 
             Dim OpenSW As New Stopwatch
             OpenSW.Start()
-
+            Dim dbs As Database = Nothing
             Try
                 If DBLocation = "." Then DBLocation = System.AppDomain.CurrentDomain.BaseDirectory
 
@@ -241,7 +241,7 @@ Partial Friend Class UpdateInvoice
                 OpenTime.Stop()
 
 
-                Dim dbs As Database = DBEngine.OpenDatabase(DBLocation & db, False, True, ";pwd=" & dbPwd)
+                dbs = DBEngine.OpenDatabase(DBLocation & db, False, True, ";pwd=" & dbPwd)
 
                 OpenSW.Stop() 'open db timer
 
@@ -376,6 +376,7 @@ Partial Friend Class UpdateInvoice
 
             Catch ex As Exception
                 Dim strError As String = "!" & ex.Message
+                closeDB(dbs)
                 LogError("DataAccess : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message & " " & sqlCmd)
                 r = strError
             End Try
@@ -407,9 +408,9 @@ Partial Friend Class UpdateInvoice
 
                 client.Proxy = Nothing
                 client.Headers.Add("Content-Type", "application/x-www-form-urlencoded")
-                Dim strPost As Byte() = System.Text.Encoding.ASCII.GetBytes(q)
+                Dim strPost As Byte() = System.Text.Encoding.UTF8.GetBytes(q)
                 Dim receipt As Byte() = client.UploadData(New Uri(sIP), "POST", strPost)
-                Result = System.Text.Encoding.ASCII.GetString(receipt)
+                Result = System.Text.Encoding.UTF8.GetString(receipt)
 
                 Return Result
 

@@ -324,6 +324,8 @@ Partial Public Class WelriNia
 
         Catch ex As Exception
             Dim strSub As String = ex.Message
+            closeRS(rs)
+            closeDB(db)
             LogError("DataAccess : " + MethodBase.GetCurrentMethod().Name, ex.Message)
             dsData.DataSetName = "!" + Mid(strSub, 1, 250)
             Return dsData
@@ -370,9 +372,9 @@ Partial Public Class WelriNia
             myWebClient = New WebClient()
             myWebClient.Proxy = Nothing 'to avoid proxy issues
             myWebClient.Headers.Add("Content-Type", "application/x-www-form-urlencoded")
-            Dim myPostData As Byte() = Encoding.ASCII.GetBytes(SendString)
+            Dim myPostData As Byte() = Encoding.UTF8.GetBytes(SendString)
             Dim myResponse As Byte() = myWebClient.UploadData(New Uri(strResult), "POST", myPostData)
-            ReceiveString = System.Text.Encoding.ASCII.GetString(myResponse)
+            ReceiveString = System.Text.Encoding.UTF8.GetString(myResponse)
 
             Return ReceiveString
 

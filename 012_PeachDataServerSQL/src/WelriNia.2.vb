@@ -54,13 +54,13 @@ Partial Public Class WelriNia
             Dim iPostingUID As String = RSet(Str(objTrn.PostingUID), 10)
             ' A placeholder ID is used when the posting class sets none, so the log line and the
             ' return value are never Nothing.
-            If IsNothing(objTrn.TransactionID) Then objTrn.TransactionID = "IE000"
+            If IsNothing(objTrn.TransactionID) Then objTrn.TransactionID = "WT000"
             ' LSet pads the ID to a fixed width or cuts it short, so every log line keeps its
             ' columns in the same place.
             Dim sTransactionID As String = LSet(objTrn.TransactionID, 11)
             ' Carriage returns and line feeds are stripped so that each posting stays on a single
-            ' log line. The time uses "hh", the 12-hour clock.
-            Dim nd As String = Now.ToString("dd/MM/yyyy hh:mm") & NullSpace & "IE  " & iPostingUID & " " & sTransactionID & objTrn.dxTransaction.Replace(vbCr, "").Replace(vbLf, "")
+            ' log line.
+            Dim nd As String = Now.ToString("dd/MM/yyyy HH:mm") & NullSpace & "WT  " & iPostingUID & " " & sTransactionID & objTrn.dxTransaction.Replace(vbCr, "").Replace(vbLf, "")
             ' The log is written only after a successful posting. Every failure path returns
             ' before reaching this line.
             updatePBSPostLog(DBLocation, nd)
@@ -96,7 +96,7 @@ Partial Public Class WelriNia
             Dim iPostingUID As String = RSet(Str(objTrn.PostingUID), 10)
             If IsNothing(objTrn.TransactionID) Then objTrn.TransactionID = "CO000"
             Dim sTransactionID As String = LSet(objTrn.TransactionID, 11)
-            Dim nd As String = Now.ToString("dd/MM/yyyy hh:mm") & NullSpace & "CO  " & iPostingUID & " " & sTransactionID & objTrn.dxTransaction.Replace(vbCr, "").Replace(vbLf, "")
+            Dim nd As String = Now.ToString("dd/MM/yyyy HH:mm") & NullSpace & "CO  " & iPostingUID & " " & sTransactionID & objTrn.dxTransaction.Replace(vbCr, "").Replace(vbLf, "")
             updatePBSPostLog(DBLocation, nd)
             Return objTrn.TransactionID
         Catch ex As Exception
@@ -137,7 +137,7 @@ Partial Public Class WelriNia
             Dim iPostingUID As String = RSet(Str(objTrn.PostingUID), 10)
             If IsNothing(objTrn.TransactionID) Then objTrn.TransactionID = "BT000"
             Dim sTransactionID As String = LSet(objTrn.TransactionID, 11)
-            Dim nd As String = Now.ToString("dd/MM/yyyy hh:mm") & NullSpace & "BT  " & iPostingUID & " " & sTransactionID & objTrn.dxTransaction.Replace(vbCr, "").Replace(vbLf, "")
+            Dim nd As String = Now.ToString("dd/MM/yyyy HH:mm") & NullSpace & "BT  " & iPostingUID & " " & sTransactionID & objTrn.dxTransaction.Replace(vbCr, "").Replace(vbLf, "")
             updatePBSPostLog(DBLocation, nd)
             Return objTrn.TransactionID
         Catch ex As Exception
@@ -180,7 +180,7 @@ Partial Public Class WelriNia
             ' Three-letter deletion codes use a 10-character ID field here. The 4-character code
             ' field already holds the extra letter.
             Dim sTransactionID As String = LSet(objTrn.TransactionID, 10)
-            Dim nd As String = Now.ToString("dd/MM/yyyy hh:mm") & NullSpace & "COX " & iPostingUID & " " & sTransactionID & objTrn.dxTransaction.Replace(vbCr, "").Replace(vbLf, "")
+            Dim nd As String = Now.ToString("dd/MM/yyyy HH:mm") & NullSpace & "COX " & iPostingUID & " " & sTransactionID & objTrn.dxTransaction.Replace(vbCr, "").Replace(vbLf, "")
             updatePBSPostLog(DBLocation, nd)
             Return objTrn.TransactionID
         Catch ex As Exception
@@ -221,7 +221,7 @@ Partial Public Class WelriNia
             Dim iPostingUID As String = RSet(Str(objTrn.PostingUID), 10)
             If IsNothing(objTrn.TransactionID) Then objTrn.TransactionID = "JCX000"
             Dim sTransactionID As String = LSet(objTrn.TransactionID, 10)
-            Dim nd As String = Now.ToString("dd/MM/yyyy hh:mm") & NullSpace & "JCX " & iPostingUID & " " & sTransactionID & objTrn.dxTransaction.Replace(vbCr, "").Replace(vbLf, "")
+            Dim nd As String = Now.ToString("dd/MM/yyyy HH:mm") & NullSpace & "JCX " & iPostingUID & " " & sTransactionID & objTrn.dxTransaction.Replace(vbCr, "").Replace(vbLf, "")
             updatePBSPostLog(DBLocation, nd)
             Return objTrn.TransactionID
         Catch ex As Exception
@@ -262,7 +262,7 @@ Partial Public Class WelriNia
             Dim iPostingUID As String = RSet(Str(objTrn.PostingUID), 10)
             If IsNothing(objTrn.TransactionID) Then objTrn.TransactionID = "RFC000"
             Dim sTransactionID As String = LSet(objTrn.TransactionID, 10)
-            Dim nd As String = Now.ToString("dd/MM/yyyy hh:mm") & NullSpace & "RFC " & iPostingUID & " " & sTransactionID & objTrn.dxTransaction.Replace(vbCr, "").Replace(vbLf, "")
+            Dim nd As String = Now.ToString("dd/MM/yyyy HH:mm") & NullSpace & "RFC " & iPostingUID & " " & sTransactionID & objTrn.dxTransaction.Replace(vbCr, "").Replace(vbLf, "")
             updatePBSPostLog(DBLocation, nd)
             Return objTrn.TransactionID
         Catch ex As Exception
@@ -302,7 +302,7 @@ Partial Public Class WelriNia
             Dim iPostingUID As String = RSet(Str(objTrn.PostingUID), 10)
             If IsNothing(objTrn.TransactionID) Then objTrn.TransactionID = "BTX000"
             Dim sTransactionID As String = LSet(objTrn.TransactionID, 10)
-            Dim nd As String = Now.ToString("dd/MM/yyyy hh:mm") & NullSpace & "BTX " & iPostingUID & " " & sTransactionID & objTrn.dxTransaction.Replace(vbCr, "").Replace(vbLf, "")
+            Dim nd As String = Now.ToString("dd/MM/yyyy HH:mm") & NullSpace & "BTX " & iPostingUID & " " & sTransactionID & objTrn.dxTransaction.Replace(vbCr, "").Replace(vbLf, "")
             updatePBSPostLog(DBLocation, nd)
             Return objTrn.TransactionID
         Catch ex As Exception
@@ -340,7 +340,7 @@ Partial Public Class WelriNia
             Dim iPostingUID As String = RSet(Str(objTrn.PostingUID), 10)
             If IsNothing(objTrn.TransactionID) Then objTrn.TransactionID = "SO000"
             Dim sTransactionID As String = LSet(objTrn.TransactionID, 11)
-            Dim nd As String = Now.ToString("dd/MM/yyyy hh:mm") & NullSpace & "SO  " & iPostingUID & " " & sTransactionID & objTrn.dxTransaction.Replace(vbCr, "").Replace(vbLf, "")
+            Dim nd As String = Now.ToString("dd/MM/yyyy HH:mm") & NullSpace & "SO  " & iPostingUID & " " & sTransactionID & objTrn.dxTransaction.Replace(vbCr, "").Replace(vbLf, "")
             updatePBSPostLog(DBLocation, nd)
             Return objTrn.TransactionID
         Catch ex As Exception
@@ -380,7 +380,7 @@ Partial Public Class WelriNia
             Dim iPostingUID As String = RSet(Str(objTrn.PostingUID), 10)
             If IsNothing(objTrn.TransactionID) Then objTrn.TransactionID = "SOX000"
             Dim sTransactionID As String = LSet(objTrn.TransactionID, 11)
-            Dim nd As String = Now.ToString("dd/MM/yyyy hh:mm") & NullSpace & "SOX " & iPostingUID & " " & sTransactionID & objTrn.dxTransaction.Replace(vbCr, "").Replace(vbLf, "")
+            Dim nd As String = Now.ToString("dd/MM/yyyy HH:mm") & NullSpace & "SOX " & iPostingUID & " " & sTransactionID & objTrn.dxTransaction.Replace(vbCr, "").Replace(vbLf, "")
             updatePBSPostLog(DBLocation, nd)
             Return objTrn.TransactionID
         Catch ex As Exception
@@ -417,7 +417,7 @@ Partial Public Class WelriNia
             Dim iPostingUID As String = RSet(Str(objTrn.PostingUID), 10)
             If IsNothing(objTrn.TransactionID) Then objTrn.TransactionID = "POS000"
             Dim sTransactionID As String = LSet(objTrn.TransactionID, 11)
-            Dim nd As String = Now.ToString("dd/MM/yyyy hh:mm") & NullSpace & "POS " & iPostingUID & " " & sTransactionID & objTrn.dxTransaction.Replace(vbCr, "").Replace(vbLf, "")
+            Dim nd As String = Now.ToString("dd/MM/yyyy HH:mm") & NullSpace & "POS " & iPostingUID & " " & sTransactionID & objTrn.dxTransaction.Replace(vbCr, "").Replace(vbLf, "")
             updatePBSPostLog(DBLocation, nd)
             Return objTrn.TransactionID
         Catch ex As Exception
@@ -467,7 +467,7 @@ Partial Public Class WelriNia
             Dim iPostingUID As String = RSet(Str(objTrn.PostingUID), 10)
             If IsNothing(objTrn.TransactionID) Then objTrn.TransactionID = "CR000"
             Dim sTransactionID As String = LSet(objTrn.TransactionID, 11)
-            Dim nd As String = Now.ToString("dd/MM/yyyy hh:mm") & NullSpace & "CR  " & iPostingUID & " " & sTransactionID & objTrn.dxTransaction.Replace(vbCr, "").Replace(vbLf, "")
+            Dim nd As String = Now.ToString("dd/MM/yyyy HH:mm") & NullSpace & "CR  " & iPostingUID & " " & sTransactionID & objTrn.dxTransaction.Replace(vbCr, "").Replace(vbLf, "")
             updatePBSPostLog(DBLocation, nd)
 
             'PBS Add on - to log transaction in Prior Period CR table if date matches Prior Period
@@ -527,7 +527,7 @@ Partial Public Class WelriNia
                     ' C:\pbsvb\March\pbs.mdb.
                     locationFolder = DBLocation & "\" & monthName
                     location = locationFolder & "\" & "pbs.mdb"
-                    ' A missing prior-month database is not an error. The copy is simply skipped.
+                    ' A missing prior-month database skips the copy.
                     If System.IO.File.Exists(location) Then PeriodCheck = True
                     If PeriodCheck Then
                         ' The same transaction object is reused with its location and PriorPeriod
@@ -539,11 +539,11 @@ Partial Public Class WelriNia
                         objTrn.PriorPeriod = True
                         objTrn.ProcessTransaction()
                     End If
-                    ' This is appended whenever the month difference is 1, even if the prior-month
-                    ' file is missing. In that case Status still holds the result of the
-                    ' current-period posting. Callers must split on "~PriorPeriodCR:" before
+                    ' This is appended whenever the month difference is 1. If the prior-month
+                    ' file is missing, a "!" status is reported instead of Status, which still holds
+                    ' the current-period result. Callers must split on "~PriorPeriodCR:" before
                     ' treating the result as a transaction ID.
-                    returnString = returnString & "~PriorPeriodCR:" & objTrn.Status
+                    If PeriodCheck Then returnString = returnString & "~PriorPeriodCR:" & objTrn.Status Else returnString = returnString & "~PriorPeriodCR:" & "! Prior period database not found ..."
                 End If
             End If
             Return returnString

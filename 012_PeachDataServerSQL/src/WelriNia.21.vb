@@ -70,7 +70,7 @@ Partial Public Class WelriNia
             If Not IsDBNull(ps.Fields("FutStartDT").Value) Then
                 If IsDate(ps.Fields("FutStartDT").Value) Then
                     Dim cutoff As Date
-                    cutoff = PricingDate
+                    cutoff = If(IsDate(PricingDate), CDate(PricingDate), CDate(Infoset.Fields("PbsDate").Value))
                     If cutoff >= ps.Fields("FutStartDT").Value And Month(cutoff) = Month(CDate(ps.Fields("FutStartDT").Value)) And Year(cutoff) = Year(CDate(ps.Fields("FutStartDT").Value)) Then
                         ' A future value of zero or blank keeps the current price, so only the
                         ' filled columns change.
@@ -83,7 +83,7 @@ Partial Public Class WelriNia
                         If Val(ps.Fields("FutCost").Value & "") > 0 Then cost = Val(ps.Fields("FutCost").Value & "")
                         ' Future1 is the default for letters outside A to F. The CD comparison is
                         ' not repeated, so CD takes Future3 when it is set.
-                        If Val(ps.Fields("Future1").Value & "") > 0 Then lp = Val(ps.Fields("Future1").Value & "")
+                        If (cpl < "A" Or cpl > "F") And Val(ps.Fields("Future1").Value & "") > 0 Then lp = Val(ps.Fields("Future1").Value & "")
                         If cpl = "A" And Val(ps.Fields("Future1").Value & "") > 0 Then lp = Val(ps.Fields("Future1").Value & "")
                         If cpl = "B" And Val(ps.Fields("Future2").Value & "") > 0 Then lp = Val(ps.Fields("Future2").Value & "")
                         If cpl = "C" And Val(ps.Fields("Future3").Value & "") > 0 Then lp = Val(ps.Fields("Future3").Value & "")

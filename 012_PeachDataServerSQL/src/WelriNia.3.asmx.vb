@@ -46,41 +46,53 @@ Partial Public Class WelriNia
                 SQL = "SELECT * INTO [Pbstrans] IN '" + newmdb + "' FROM [Pbstrans] "
                 SQL = SQL + "Where ID ='XXINIT'"
                 mstr = UpdateSQL(SQL, trnPath, "pbz.mdb", "", True, "")
+                If Mid(mstr, 1, 1) = "!" Then Throw New Exception(mstr)
                 SQL = "SELECT * INTO [Stktrans] IN '" + newmdb + "' FROM [Stktrans] "
                 SQL = SQL + "Where ID ='XXINIT'"
                 mstr = UpdateSQL(SQL, trnPath, "pbz.mdb", "", True, "")
+                If Mid(mstr, 1, 1) = "!" Then Throw New Exception(mstr)
                 SQL = "SELECT * INTO [COInv] IN '" + newmdb + "' FROM [COInv] "
                 SQL = SQL + "Where UID =0"
                 mstr = UpdateSQL(SQL, trnPath, "pbz.mdb", "", True, "")
+                If Mid(mstr, 1, 1) = "!" Then Throw New Exception(mstr)
                 SQL = "SELECT * INTO [SOInv] IN '" + newmdb + "' FROM [SOInv] "
                 SQL = SQL + "Where UID =0"
                 mstr = UpdateSQL(SQL, trnPath, "pbz.mdb", "", True, "")
+                If Mid(mstr, 1, 1) = "!" Then Throw New Exception(mstr)
                 SQL = "SELECT * INTO [InvPmt] IN '" + newmdb + "' FROM [InvPmt] "
                 SQL = SQL + "Where UID =0"
                 mstr = UpdateSQL(SQL, trnPath, "pbz.mdb", "", True, "")
+                If Mid(mstr, 1, 1) = "!" Then Throw New Exception(mstr)
                 SQL = "SELECT * INTO [GLTrn] IN '" + newmdb + "' FROM [GLTrn] "
                 SQL = SQL + "Where UID =0"
                 mstr = UpdateSQL(SQL, trnPath, "pbz.mdb", "", True, "")
+                If Mid(mstr, 1, 1) = "!" Then Throw New Exception(mstr)
                 SQL = "SELECT * INTO [ProdGrph] IN '" + newmdb + "' FROM [ProdGrph] "
                 SQL = SQL + "Where UID =0"
                 mstr = UpdateSQL(SQL, trnPath, "pbz.mdb", "", True, "")
+                If Mid(mstr, 1, 1) = "!" Then Throw New Exception(mstr)
                 SQL = "SELECT * INTO [CsgnGrph] IN '" + newmdb + "' FROM [CsgnGrph] "
                 SQL = SQL + "Where UID =0"
                 mstr = UpdateSQL(SQL, trnPath, "pbz.mdb", "", True, "")
+                If Mid(mstr, 1, 1) = "!" Then Throw New Exception(mstr)
                 SQL = "SELECT * INTO [CustGrph] IN '" + newmdb + "' FROM [CustGrph] "
                 SQL = SQL + "Where UID =0"
                 mstr = UpdateSQL(SQL, trnPath, "pbz.mdb", "", True, "")
+                If Mid(mstr, 1, 1) = "!" Then Throw New Exception(mstr)
                 SQL = "SELECT * INTO [SuppGrph] IN '" + newmdb + "' FROM [SuppGrph] "
                 SQL = SQL + "Where UID =0"
                 mstr = UpdateSQL(SQL, trnPath, "pbz.mdb", "", True, "")
+                If Mid(mstr, 1, 1) = "!" Then Throw New Exception(mstr)
                 SQL = "SELECT * INTO [GLGrph] IN '" + newmdb + "' FROM [GLGrph] "
                 SQL = SQL + "Where UID =0"
                 mstr = UpdateSQL(SQL, trnPath, "pbz.mdb", "", True, "")
+                If Mid(mstr, 1, 1) = "!" Then Throw New Exception(mstr)
 
 
             End If
             ret = RefreshDB(trnPath + "pbz.mdb", newmdb)
             If Mid(ret, 1, 1) = "!" Then
+                Throw New Exception(ret)
             End If
 
             Return "Success"
@@ -215,13 +227,13 @@ Partial Public Class WelriNia
                 'passed with path in file name
                 Dim fullFrom As String = FromFile
                 FromFile = fullFrom.Split("\")(fullFrom.Split("\").Length - 1)
-                filefrom = fullFrom.Replace(FromFile, "")
+                filefrom = fullFrom.Substring(0, fullFrom.Length - FromFile.Length)
             End If
             If ToFile.Split("\").Length > 1 Then
                 'passed with path in file name
                 Dim fullTo As String = ToFile
                 ToFile = fullTo.Split("\")(fullTo.Split("\").Length - 1)
-                fileto = fullTo.Replace(ToFile, "")
+                fileto = fullTo.Substring(0, fullTo.Length - ToFile.Length)
             End If
 
             If Left(filefrom, 2) = "./" Then
@@ -469,14 +481,20 @@ Partial Public Class WelriNia
             If System.IO.File.Exists(dbLocation + "\PBS.mdb") Then
                 Dim curdb As Microsoft.Office.Interop.Access.Dao.Database
                 curdb = DBEngine.OpenDatabase(dbLocation + "\PBS.mdb", True, False, ";pwd=" & dbPwd)
-                curdb.NewPassword(oldPwd, newpwd)
-                curdb.Close()
+                Try
+                    curdb.NewPassword(oldPwd, newpwd)
+                Finally
+                    curdb.Close()
+                End Try
             End If
             If System.IO.File.Exists(dbLocation + "\PBO.mdb") Then
                 Dim curdb As Microsoft.Office.Interop.Access.Dao.Database
                 curdb = DBEngine.OpenDatabase(dbLocation + "\PBO.mdb", True, False, ";pwd=" & dbPwd)
-                curdb.NewPassword(oldPwd, newpwd)
-                curdb.Close()
+                Try
+                    curdb.NewPassword(oldPwd, newpwd)
+                Finally
+                    curdb.Close()
+                End Try
             End If
 
             setPBSPasswords = True

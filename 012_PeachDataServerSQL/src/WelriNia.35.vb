@@ -139,14 +139,17 @@ Partial Public Class WelriNia
                 If UCase(lPart) = UCase(tPart) Then
                     CmdProdCsgn = "Select " & CmdText & " from ProdCsgn where Part = '" & tPartSql & "'"
                     If UCase(Trim(Area)) <> "ALL" And Trim(Area) > "" Then
+                        CmdProdCsgn &= " and Area ='" & SqlText(Trim(Area)) & "'"
                     End If
                 ElseIf UCase(lPart) >= UCase(tPart) Then
                     CmdProdCsgn = "Select " & CmdText & " from ProdCsgn where Part >= '" & tPartSql & "' and Part <= '" & lPartSql & "'"
                     If UCase(Trim(Area)) <> "ALL" And Trim(Area) > "" Then
+                        CmdProdCsgn &= " and Area ='" & SqlText(Trim(Area)) & "'"
                     End If
                 Else
                     CmdProdCsgn = "Select " & CmdText & " from ProdCsgn where Part >= '" & lPartSql & "' and Part <= '" & tPartSql & "'"
                     If UCase(Trim(Area)) <> "ALL" And Trim(Area) > "" Then
+                        CmdProdCsgn &= " and Area ='" & SqlText(Trim(Area)) & "'"
                     End If
                 End If
                 CmdProdCsgn &= " order By Part, Area"
@@ -400,7 +403,7 @@ Partial Public Class WelriNia
                 CustomerDX3 = CreateDXFromDataTable(DTCustPrce, 0)
 
                 'Contacts
-                CmdCustPrce = "Select count(*) as contactsCount from Contacts where CustCode >= '" & lCustSql & "' and CustCode <= '" & tCustSql & "'"
+                CmdCustPrce = "Select count(*) as contactsCount from Contacts where CustCode >= '" & If(UCase(lCust) >= UCase(tCust), tCustSql, lCustSql) & "' and CustCode <= '" & If(UCase(lCust) >= UCase(tCust), lCustSql, tCustSql) & "'"
                 DTContact = sqldb.getData(CmdCustPrce, "").Tables(0)
                 ContactsDX = CreateDXFromDataTable(DTContact, 0)
 

@@ -102,6 +102,7 @@ Partial Public Class WelriNia
                     sw.Stop()
                 End With
             Else
+                LogError(Me.GetType().Name + " : " + System.Reflection.MethodInfo.GetCurrentMethod.Name, objCom.Errors(0).ErrorText)
                 sw.Start()
                 sw.Stop()
             End If
@@ -149,6 +150,7 @@ Partial Public Class WelriNia
         If System.IO.File.Exists(currentLoc & "\" & rennezaFile) = True Then
             Dim theFile As StreamReader = File.OpenText(currentLoc & "\" & rennezaFile)
             Dim aLine As String
+            Try
             While theFile.Peek() >= 0
                 aLine = theFile.ReadLine
                 If InStr(LCase(aLine), "user") > 0 And rennezaUser = 0 Then rennezaUser = Val(aLine.Split("=")(1))
@@ -160,7 +162,9 @@ Partial Public Class WelriNia
             End While
 
             If rennezaRefIP > "" And rennezaRefDB = "" Then rennezaRefDB = "PBSRef.mdb"
-            theFile.Close()
+            Finally
+                theFile.Close()
+            End Try
             getRennezaUser = True
         End If
 
@@ -200,7 +204,7 @@ Partial Public Class WelriNia
                             dt.Rows(i).Item("Details") = newDetails
                         Next
                     Else
-                        Dim dt2 = drariLor.VehicleQueryC(rennezaUser, rennezaPwd, returnField, make, model, year, series, arrEngines(j), True, False, False, False, True, True, True, True, False, True, False, userIP, "", rennezaAccount).Tables(0)
+                        Dim dt2 = drariLor.VehicleQueryC(rennezaUser, rennezaPwd, returnField, make, model, year, series, arrEngines(j), True, False, False, False, True, True, True, True, False, True, False, userIP, custCode, rennezaAccount).Tables(0)
                         dt2.Columns.Add("Make", GetType(System.String))
                         dt2.Columns.Add("Model", GetType(System.String))
                         dt2.Columns.Add("Year", GetType(System.String))
@@ -392,6 +396,7 @@ Partial Public Class WelriNia
             ds = dst.Tables(0)
             retStr = CreateDXFromDataTable(ds, 0)
             Try
+                SyncLock _rennezaRegoLogLock
                 Dim sPath As String = System.AppDomain.CurrentDomain.BaseDirectory
                 Dim sFile As String = "Renneza_Rego_Search.csv"
                 Dim theLine As String
@@ -404,13 +409,14 @@ Partial Public Class WelriNia
                         sw.Close()
                     End Using
                 End If
-                theLine = Now.ToString("dd/MMM/yy") & "," & s_userID & "," & regoID & "," & state & "," & retStr
+                theLine = Now.ToString("dd/MMM/yy") & "," & EscapeRennezaCsvField(s_userID) & "," & EscapeRennezaCsvField(regoID) & "," & EscapeRennezaCsvField(state) & "," & EscapeRennezaCsvField(retStr)
                 Using fs As New IO.FileStream(sPath & "\" & sFile, IO.FileMode.Append, IO.FileAccess.Write, IO.FileShare.ReadWrite)
                     Dim sw As New StreamWriter(fs)
                     sw.WriteLine(theLine)
                     sw.Flush()
                     sw.Close()
                 End Using
+                End SyncLock
             Catch exc As Exception
             End Try
             Return retStr

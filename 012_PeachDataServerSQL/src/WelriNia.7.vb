@@ -9,7 +9,7 @@ Partial Public Class WelriNia
 
     'Recordset check table
     Friend Function CreateTableCommand(ByVal Tbl As String, DBLocation As String, db As String) As String
-        Dim dbs As Database = DBEngine.OpenDatabase("c:\pbsvb\pbs.mdb", False, False, ";pwd=" & dbPwd)
+        Dim dbs As Database = DBEngine.OpenDatabase(Path.Combine(DBLocation, db), False, False, ";pwd=" & dbPwd)
         Dim rs As Recordset
         Dim fld As Field
         Dim SQL As String = ""
@@ -47,6 +47,8 @@ Partial Public Class WelriNia
                 SQL = SQL & " ON " & Tbl & "(" & idxs & ")"
             End If
         Next
+        rs.Close()
+        dbs.Close()
         Return SQL
     End Function
 
@@ -252,9 +254,9 @@ Partial Public Class WelriNia
                 Using wc As New System.Net.WebClient()
                     wc.Proxy = Nothing
                     wc.Headers.Add("Content-Type", "application/x-www-form-urlencoded")
-                    Dim requestData As Byte() = System.Text.Encoding.ASCII.GetBytes(dx)
+                    Dim requestData As Byte() = System.Text.Encoding.UTF8.GetBytes(dx)
                     Dim responseData = wc.UploadData(New System.Uri(ServerName), "POST", requestData)
-                    Response = System.Text.Encoding.ASCII.GetString(responseData)
+                    Response = System.Text.Encoding.UTF8.GetString(responseData)
                 End Using
             Else
                 Response = GetPBSDataDX(strSQL, POLDBLocation, POLdb, 0, False, "", "", False, "")

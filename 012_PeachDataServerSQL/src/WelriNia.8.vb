@@ -99,7 +99,7 @@ Partial Public Class WelriNia
         AAPI = ""
         Dim maxX As Integer
         maxX = dt1.Rows.Count - 1
-        If maxPA > 0 Then maxX = maxPA
+        If maxPA > 0 And maxPA < maxX Then maxX = maxPA
         For x = 0 To maxX
             AltPartPC = ""
             TargetPart = Trim(dt1.Rows(x)!Part)
@@ -190,7 +190,7 @@ Partial Public Class WelriNia
                 If rsPA.NoMatch = False Then
                     If Len(Trim(TargetBarcode)) >= 10 Then
                         Dim sqlstr As String = ""
-                        sqlstr = "Select Product.UID, SuppProd, SuppPart,SuppBCode from ProdAlt" _
+                        sqlstr = "Select Product.UID, SuppProd, SuppPart,SuppBCode,Product.Brand from ProdAlt" _
                         & " inner join product on product.part=prodalt.suppprod" _
                         & " where prodalt.suppbcode = '" & TargetBarcode.Replace("'", "''") & "' and prodalt.Active ='*'"
                         Dim rsPAL As Microsoft.Office.Interop.Access.Dao.Recordset = db.OpenRecordset(sqlstr)
@@ -266,9 +266,9 @@ Partial Public Class WelriNia
                         Dim Total As Double
                         Total = 0
                         Dim sAreas As String = ""
-                        rsPC.Seek(">=", TargetPart, DBNull.Value)
+                        rsPC.Seek(">=", Trim(rsP!Part & ""), DBNull.Value)
                         If rsPC.NoMatch = False Then
-                            Do While Trim(rsPC!Part & "") = Trim(TargetPart)
+                            Do While Trim(rsPC!Part & "") = Trim(rsP!Part & "")
                                 If sAreas > "" Then sAreas &= ","
                                 sAreas &= Trim(rsPC!Area & "") & ":" & Str(Val(rsPC!InStkQty & ""))
                                 Total += Val(rsPC!InStkQty & "")
@@ -285,6 +285,7 @@ Partial Public Class WelriNia
                     QtyPriceLevels = ""
                     If CustCode > "" Then
                         rsC = db.OpenRecordset("Select CustCode, PriceLvl, PriceAs, PriceAs2,PromoAS, Rebate, GSTExempt, NoPromo, PriceLastInvoiced,OverRideF8,PrimarySupplierPriceF,EnforcePriceF,Cycle from Customer where Custcode = '" & CustCode.Replace("'", "''") & "'")
+                        If rsC.EOF = False Then
                         CRefPrice = Val(rsP!Price1 & "")
                         Dim RefPrice As Double = Val(rsP!Price1 & "")
                         Dim PrntRetail As Single
@@ -295,7 +296,7 @@ Partial Public Class WelriNia
                         '----------------------------------------PRICE LAST INVOICED---------------------------------------
                         If rsC!PriceLastInvoiced = True Then
                             Dim rsSt As Microsoft.Office.Interop.Access.Dao.Recordset
-                            rsSt = db.OpenRecordset("Select top 1 Part,RefPrice,Price from Stktrans where Reference ='" & Trim(rsC!CustCode & "") & "' and Part ='" & rsP!Part _
+                            rsSt = db.OpenRecordset("Select top 1 Part,RefPrice,Price from Stktrans where Reference ='" & Replace(Trim(rsC!CustCode & ""), "'", "''") & "' and Part ='" & Replace(rsP!Part & "", "'", "''") _
                             & "'  and Trntype = 'IE' and DueDate>#" & Format(DateAdd("m", -3, rsI!PbsDate & ""), "dd/MMM/yyyy") & "# Order By DueDate Desc ")
                             If rsSt.RecordCount > 0 Then
                                 CRefPrice = Val(rsSt!RefPrice & "")
@@ -314,15 +315,15 @@ Partial Public Class WelriNia
                             TCustPLvl = Trim(rsP!GrpCode & "")
                         End If
                         s = "SELECT CustCode,Group,SubGroup,Disc,GrpPrice,Part,Price,QtyPrice,RefPrice,StartDate,EndDate,PromoCode,Brand FROM CustPrce "
-                        s &= "WHERE ((CustCode = '" & Trim(rsC!Custcode & "") & "'"
-                        If Trim(rsC!PriceAs & "") > "" Then s &= " or CustCode = '" & rsC!PriceAs & "'"
-                        If Trim(rsC!PriceAs2 & "") > "" Then s &= " or CustCode = '" & rsC!PriceAs2 & "'"
-                        If Trim(rsC!PromoAS & "") > "" Then s &= " or PromoCode = '" & rsC!PromoAS & "'"
+                        s &= "WHERE ((CustCode = '" & Replace(Trim(rsC!Custcode & ""), "'", "''") & "'"
+                        If Trim(rsC!PriceAs & "") > "" Then s &= " or CustCode = '" & Replace(rsC!PriceAs & "", "'", "''") & "'"
+                        If Trim(rsC!PriceAs2 & "") > "" Then s &= " or CustCode = '" & Replace(rsC!PriceAs2 & "", "'", "''") & "'"
+                        If Trim(rsC!PromoAS & "") > "" Then s &= " or PromoCode = '" & Replace(rsC!PromoAS & "", "'", "''") & "'"
                         s &= ")"
-                        s &= " and (Part = '" & Trim(rsP!Part & "") & "'"
-                        If TCustPLvl > "" Then s &= " or Group = '" & TCustPLvl & "'"
-                        If Trim(rsP!Brand & "") > "" Then s &= " or Brand = '" & Trim(rsP!Brand & "") & "'"
-                        If Trim(rsP!SubGroup & "") > "" And InStr(Trim(rsP!SubGroup & ""), "|") = 0 Then s &= " or (Group = '*' and subgroup='" & Trim(rsP!SubGroup & "") & "')"
+                        s &= " and (Part = '" & Replace(Trim(rsP!Part & ""), "'", "''") & "'"
+                        If TCustPLvl > "" Then s &= " or Group = '" & Replace(TCustPLvl, "'", "''") & "'"
+                        If Trim(rsP!Brand & "") > "" Then s &= " or Brand = '" & Replace(Trim(rsP!Brand & ""), "'", "''") & "'"
+                        If Trim(rsP!SubGroup & "") > "" And InStr(Trim(rsP!SubGroup & ""), "|") = 0 Then s &= " or (Group = '*' and subgroup='" & Replace(Trim(rsP!SubGroup & ""), "'", "''") & "')"
                         s &= "))"
                         s &= " ORDER BY  Part, [Group] ASC, SubGroup,Brand, val(QtyPrice & '') ASC"
                         Dim rsPP As Microsoft.Office.Interop.Access.Dao.Recordset
@@ -393,6 +394,9 @@ Partial Public Class WelriNia
                         rsC.Close()
                         dt1.Rows(x)!RefPrice = CRefPrice
                         dt1.Rows(x)!Price = RefPrice
+                        Else
+                            rsC.Close()
+                        End If
                     End If
                     supp = False
                     If UCase(rsP!PrefSupp & "") = "PACK" Or UCase(rsP!PrefSupp2 & "") = "PACK" Then supp = True
@@ -403,7 +407,7 @@ Partial Public Class WelriNia
                         Dim mPK As Double = -1
                         Dim mNPK As Double = -1
                         Dim dKQty As Double = 0
-                        rsPK = db.OpenRecordset("Select * from Kit where KitCode ='" & fnPad(rsP.Fields("Part").Value & "") & "' and KitQty >=.001")
+                        rsPK = db.OpenRecordset("Select * from Kit where KitCode ='" & Replace(fnPad(rsP.Fields("Part").Value & ""), "'", "''") & "' and KitQty >=.001")
                         If rsPK.RecordCount > 0 Then
                             rsPK.MoveFirst()
                             rsP.Index = "Part"

@@ -236,8 +236,8 @@ Partial Public Class PeachOnlineServer
     Friend Function UserLog(ByVal dr As DataRow, Optional ByVal userCookie As String = "", Optional ByVal meth As String = "", Optional sessionTime As String = "") As String
 
         Try
-            Dim fs As New FileStream(AppDomain.CurrentDomain.BaseDirectory & "UserLog.txt", FileMode.Append, FileAccess.Write, FileShare.ReadWrite)
-            Dim sw As New StreamWriter(fs)
+            Using fs As New FileStream(AppDomain.CurrentDomain.BaseDirectory & "UserLog.txt", FileMode.Append, FileAccess.Write, FileShare.ReadWrite)
+            Using sw As New StreamWriter(fs)
             Dim lst As New List(Of String)
             Dim listString As String
             Dim comma As String
@@ -259,6 +259,8 @@ Partial Public Class PeachOnlineServer
             sw.Flush()
             sw.Close()
             fs.Close()
+            End Using
+            End Using
             Return "Success"
         Catch ex As Exception
             LogError(Me.GetType().Name & " : " & MethodBase.GetCurrentMethod().Name, ex.Message)
@@ -354,7 +356,7 @@ Partial Public Class PeachOnlineServer
                             Ref2 = UCase(message.Split("_")(1))
                             If Ref2.Split(":").Length > 1 Then Ref2 = Ref2.Split(":")(1)
                             If lockReason > "" Then
-                                If lockReason.Split(":").Length > 1 Then Ref1 = lockReason.Split(":")(1)
+                                If lockReason.Split(":").Length > 1 Then Ref1 = UCase(lockReason.Split(":")(1))
                             End If
 
                             If Ref2 > "" And Ref1 > "" Then

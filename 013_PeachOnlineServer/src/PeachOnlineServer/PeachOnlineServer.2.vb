@@ -248,7 +248,7 @@ Partial Public Class PeachOnlineServer
             For i = 1 To ColumnNames.Length - 1
                 If Val(DataTypes(i)) = 1 Then
                     dt.Columns.Add(ColumnNames(i), Type.GetType("System.Boolean"))
-                ElseIf Val(DataTypes(i)) = 4 Or Val(DataTypes(i)) = 5 Or Val(DataTypes(i)) = 6 Or Val(DataTypes(i)) = 7 Then
+                ElseIf Val(DataTypes(i)) = 2 Or Val(DataTypes(i)) = 3 Or Val(DataTypes(i)) = 4 Or Val(DataTypes(i)) = 5 Or Val(DataTypes(i)) = 6 Or Val(DataTypes(i)) = 7 Then
                     dt.Columns.Add(ColumnNames(i), Type.GetType("System.Double"))
                 ElseIf Val(DataTypes(i)) = 8 Then
                     dt.Columns.Add(ColumnNames(i), Type.GetType("System.DateTime"))
@@ -262,7 +262,7 @@ Partial Public Class PeachOnlineServer
                 For i = 1 To Columns.Length - 1
                     If Val(DataTypes(i)) = 1 Then
                         dr(i - 1) = fnTrue(Columns(i))
-                    ElseIf Val(DataTypes(i)) = 4 Or Val(DataTypes(i)) = 5 Or Val(DataTypes(i)) = 6 Or Val(DataTypes(i)) = 7 Then
+                    ElseIf Val(DataTypes(i)) = 2 Or Val(DataTypes(i)) = 3 Or Val(DataTypes(i)) = 4 Or Val(DataTypes(i)) = 5 Or Val(DataTypes(i)) = 6 Or Val(DataTypes(i)) = 7 Then
                         If Trim(Columns(i)) = "" Then
                         Else
                             dr(i - 1) = Val(Columns(i))
@@ -296,12 +296,12 @@ Partial Public Class PeachOnlineServer
             If FromFile.Split("\").Length > 1 Then
                 Dim FF As String = FromFile
                 FromFile = FF.Split("\")(FF.Split("\").Length - 1)
-                FromLoc = FF.Replace(FromFile, "")
+                FromLoc = FF.Substring(0, FF.Length - FromFile.Length)
             End If
             If ToFile.Split("\").Length > 1 Then
                 Dim TF As String = ToFile
                 ToFile = TF.Split("\")(TF.Split("\").Length - 1)
-                ToLoc = TF.Replace(ToFile, "")
+                ToLoc = TF.Substring(0, TF.Length - ToFile.Length)
             End If
             If Left(FromLoc, 2) = "./" Then
                 FromLoc = System.AppDomain.CurrentDomain.BaseDirectory() & Mid(FromLoc, 3, Len(FromLoc) - 2)

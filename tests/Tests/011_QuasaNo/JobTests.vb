@@ -385,4 +385,191 @@ Public Class QuasaNoJobTests
         Assert.Equal(4, rows.Length)
     End Sub
 
+    <Fact>
+    Public Sub ProductWithAnApostropheInItsPartCodeIsLookedUp()
+        Dim st As New QuasaNoStore()
+        st.Sql("insert into Product (Part, Descr, Price1, CurrCost) values ('O''RING', 'O ring', 20, 10)")
+        Dim rows() As String = st.F("getspecificproductdx", "O'RING", "", st.Dir, "", "", "false", "1").Split({"~|"}, StringSplitOptions.None)
+        Assert.Equal("O'RING", rows(1).Split({"~_"}, StringSplitOptions.None)(1))
+    End Sub
+
+    <Fact>
+    Public Sub MarkupRepriceKeepsThePricesOfAProductWithoutCost()
+        Dim st As New QuasaNoStore()
+        st.Sql("insert into Markup (Code, Pc1, Pc2) values ('5', 50, 40)")
+        st.Sql("update Product set Markup=5, CurrCost=0, Price2=18 where Part='P1'")
+        Assert.Equal("Success", st.F("repriceproducts", st.Dir, "", "", "5"))
+        Assert.Equal("18", st.Value("select Price2 from Product where Part='P1'"))
+    End Sub
+
+    <Fact>
+    Public Sub LastCostRulePricesAtCostPlusItsMarkup()
+        Dim st As New QuasaNoStore()
+        st.Sql("update Product set LastCost=10 where Part='P1'")
+        st.Sql("insert into CustPrce (CustCode, Part, Disc) values ('C1', 'P1', 'L10')")
+        Dim row() As String = st.F("getproductpricealtdx", "Part='P1'", "Part='P1'", "", st.Dir, "10", "C1", "false", "1").Split({"~|"}, StringSplitOptions.None)(1).Split({"~_"}, StringSplitOptions.None)
+        Assert.Equal("11.00", row(8))
+    End Sub
+
+    <Fact>
+    Public Sub ProductDataGivesTheStockOfTheAreaAskedFor()
+        Dim st As New QuasaNoStore()
+        st.Sql("insert into ProdCsgn (Part, Area, InStkQty) values ('P1', 'MAIN', 4)")
+        st.Sql("insert into ProdCsgn (Part, Area, InStkQty) values ('P1', 'VAN', 2)")
+        Dim csgn As String = st.F("getproductdatadx", "part, descr, specfile", "P1", "0", "1", st.Dir, "p", "MAIN", "false", "true", "false", "", "").Split({"~~"}, StringSplitOptions.None)(2)
+        Assert.Contains("~_MAIN~_", csgn)
+        Assert.DoesNotContain("~_VAN~_", csgn)
+    End Sub
+
+    <Fact>
+    Public Sub KeyValueClearedByAnEmptyValueAddsNoSecondRow()
+        Dim st As New QuasaNoStore()
+        Assert.Equal("Success", st.F("updatekeyvalues", st.Dir, "pbs.mdb", "UserList", "username", "global", "option_Test", "5"))
+        Assert.Equal("Success", st.F("updatekeyvalues", st.Dir, "pbs.mdb", "UserList", "username", "global", "option_Test", ""))
+        Assert.Equal("1", st.Value("select count(*) from UserList where field='option_Test'"))
+    End Sub
+
+    <Fact>
+    Public Sub TableRowWithNegativeUidIsDeleted()
+        Dim st As New QuasaNoStore()
+        Assert.Equal("Success", st.F("updatetablesdx", "UID~_CustCode~|-1~_C2", "Customer", "CustCode", st.Dir, "pbs.mdb"))
+        Assert.Equal("0", st.Value("select count(*) from Customer where CustCode='C2'"))
+    End Sub
+
+    <Fact>
+    Public Sub ProductStatusFindsTheAlternateOfALongNumericCode()
+        Dim st As New QuasaNoStore()
+        st.Sql("insert into ProdAlt (SuppPart, SuppProd) values ('1234567890', 'P2')")
+        Dim row() As String = st.F("getproductstatus", "Lne~_Part~|1~_1234567890" & String.Concat(Enumerable.Repeat("~_", 19)), "", "C1", st.Dir, "false").Split({"~|"}, StringSplitOptions.None)(1).Split({"~_"}, StringSplitOptions.None)
+        Assert.Equal({"P2", "1234567890", "Part P2"}, {row(1).Trim(), row(2), row(3).Trim()})
+    End Sub
+
+    <Fact>
+    Public Sub OrderFileLineOfSeventeenColumnsIsPriced()
+        Dim st As QuasaNoStore = ServerStore()
+        Dim line As String = "1~_R100~_~_~_~_7~_7" & String.Concat(Enumerable.Repeat("~_", 10))
+        Assert.Equal("Lne~_Part~|1~_R100~_9300000000017~_Ref part~_5~_12~_12~_30.00~_~_12.00~_~_BRI:5,MEL:0,PER:12,Total:17~_~_~_~_~_",
+                     st.F("getproductrefstatus", "Lne~_Part~|" & line, "BRI", "", st.Dir, "false"))
+    End Sub
+
+    <Fact>
+    Public Sub AreaOrderListZeroesTheSalesOfAPartWithoutAnAreaRow()
+        Dim st As New QuasaNoStore()
+        st.Sql("update Product set PrefSupp='SUP1' where Part in ('P1', 'P2')")
+        st.Sql("insert into ProdCsgn (Part, Area, SalQtyMtd) values ('P1', 'MAIN', 7)")
+        Dim rows() As String = st.F("generateorderdx", "GenerateType~_SuppCode~|5~_SUP1", "MAIN", st.Dir).Split({"~|"}, StringSplitOptions.None)
+        Dim head As List(Of String) = rows(0).Split({"~_"}, StringSplitOptions.None).ToList()
+        Assert.Equal("P2", rows(2).Split({"~_"}, StringSplitOptions.None)(1))
+        Assert.Equal("0", rows(2).Split({"~_"}, StringSplitOptions.None)(head.IndexOf("salqtymtd")))
+    End Sub
+
+    <Fact>
+    Public Sub FillOrderFromDateIsReadDayFirst()
+        Dim st As New QuasaNoStore()
+        st.Sql("update Product set PrefSupp='SUP1' where Part='P1'")
+        st.Sql("insert into Stktrans (ID, Part, TrnType, Ord, DueDate) values ('CO1', 'P1', 'CO', 2, #10/Mar/2026#)", "o")
+        Dim rows() As String = st.F("generateorderdx", "GenerateType~_SuppCode~_FillCO~_FromDate~|4~_SUP1~_1~_05/03/2026", "", st.Dir).Split({"~|"}, StringSplitOptions.None)
+        Assert.Equal(2, rows.Length)
+    End Sub
+
+    <Fact>
+    Public Sub ProductCategoriesMoveOnOnePartAtATime()
+        Dim st As New QuasaNoStore()
+        Assert.Equal("P2", st.F("generateproductcategoriesdx", "CatA~_CatB~_CatC~_CatD~|40~_30~_20~_10", "", st.Dir, "1"))
+        Assert.Equal("E", st.Value("select Category from Product where Part='P1'"))
+    End Sub
+
+    <Fact>
+    Public Sub RenamedCustomerStaysThePriceSourceOfOthers()
+        Dim st As New QuasaNoStore()
+        st.Sql("update Customer set PriceAS='C1' where CustCode='C2'")
+        Assert.Equal("Success", st.F("changecustcode", "C1", "C5", "0", st.Dir))
+        Assert.Equal("C5", st.Value("select PriceAS from Customer where CustCode='C2'"))
+    End Sub
+
+    <Fact>
+    Public Sub GroupGetsAPreferredSupplierWhereNoneWasSet()
+        Dim st As New QuasaNoStore()
+        st.Sql("update Product set GrpCode='BRK' where Part='P1'")
+        Assert.Equal("Success", st.F("changesuppcode", st.Dir, "", "SUP1", "true", "false", "BRK", ""))
+        Assert.Equal("SUP1", st.Value("select PrefSupp from Product where Part='P1'"))
+    End Sub
+
+    <Fact>
+    Public Sub RenamedSupplierStaysTheSecondPreferredSupplier()
+        Dim st As New QuasaNoStore()
+        st.Sql("update Product set PrefSupp2='SUP1' where Part='P1'")
+        Assert.Equal("Success", st.F("changesuppcode", st.Dir, "SUP1", "SUP9", "false", "false", "", ""))
+        Assert.Equal("SUP9", st.Value("select PrefSupp2 from Product where Part='P1'"))
+    End Sub
+
+    <Fact>
+    Public Sub CustomerIsNotMergedIntoAMissingCode()
+        Dim st As New QuasaNoStore()
+        st.Sql("insert into CustGrph (CustCode, [Year], [Month], SalesVal) values ('C1', 2026, 3, 40)")
+        Assert.Equal("!CustCode: C9 not found...", st.F("changecustcode", "C1", "C9", "1", st.Dir))
+        Assert.Equal("0", st.Value("select count(*) from CustGrph where CustCode='C9'"))
+    End Sub
+
+    <Fact>
+    Public Sub UpdateSentToTheServerKeepsAPercentSign()
+        WebHost.EnsureStarted()
+        Dim st As New QuasaNoStore()
+        Assert.Equal("Success", st.F("updatesql", "update Product set Descr='Filter 10%CASH' where Part='P1'", st.Dir, "p", WebHost.Address))
+        Assert.Equal("Filter 10%CASH", st.Value("select Descr from Product where Part='P1'"))
+    End Sub
+
+    <Fact>
+    Public Sub PercentPriceChangeRoundsUpToFiveCents()
+        Dim st As New QuasaNoStore()
+        Assert.Equal("Success", st.F("updatepercpricechangedx", st.Dir, "select * from Product where Part='P1'",
+                                     "Price A~_133.3~_CurrCost~_0", "x~|0~_1~_0~_0~_0~_0~_0~_0~_0.05~_~_~_"))
+        Assert.Equal("13.35", st.Value("select Price1 from Product where Part='P1'"))
+    End Sub
+
+    <Fact>
+    Public Sub UserWithoutAnUnderscoreSignsIn()
+        Dim st As New QuasaNoStore()
+        st.Sql("insert into userlist (username, field, [value]) values ('jo', 'password', 'pw1')")
+        Assert.False(st.F("verifyuser", st.Dir, "pbs.mdb", "jo", "pw1").StartsWith("!"))
+    End Sub
+
+    <Fact>
+    Public Sub LockHolderWithALowerCaseNameTakesItsLockAgain()
+        Dim st As New QuasaNoStore()
+        Assert.Equal("Success", st.F("lockdatabase", st.Dir, "LOCKWRITE", "optimise:admin", "600"))
+        Assert.Equal("Success", st.F("lockdatabase", st.Dir, "LOCKWRITE", "optimise:admin", "600"))
+    End Sub
+
+    <Fact>
+    Public Sub SupplierPageCountsTheContactsOfItsSuppliers()
+        Dim st As New QuasaNoStore()
+        st.Sql("insert into Supplier (SuppCode, [Name]) values ('SUP2', 'Parts Direct')")
+        st.Sql("insert into Contacts (SuppCode) values ('SUP1')")
+        st.Sql("insert into Contacts (SuppCode) values ('SUP2')")
+        Dim parts() As String = st.F("getsupplierdatadx", "suppcode, specfile", "", "1", "10", st.Dir, "p", "", "").Split({"~~"}, StringSplitOptions.None)
+        Assert.EndsWith("~_2", parts(4))
+    End Sub
+
+    <Fact>
+    Public Sub CustomerWithAnApostropheInItsCodeIsPriced()
+        Dim st As New QuasaNoStore()
+        st.Sql("insert into Customer (CustCode, [Name]) values ('O''NEIL', 'Pat O''Neil')")
+        Assert.Equal("1~_part~_orderqty~_refprice~_price~_disc~_qtypricelevels~_customerpricelevel~|1~_P1~_1~_20~_20~_~_~_", st.F("getspecificproductpricedx", "P1", "", st.Dir, "O'NEIL", "", "false", "1"))
+    End Sub
+
+    <Fact>
+    Public Sub UpdateEndingWithARowDelimiterSucceeds()
+        Dim st As New QuasaNoStore()
+        Assert.Equal("Success", st.F("updatepbsdatacdx", "UID~_Name~|1~_Jo Smyth~|", "Customer", st.Dir, "pbs.mdb"))
+        Assert.Equal("Jo Smyth", st.Value("select Name from Customer where CustCode='C1'"))
+    End Sub
+
+    <Fact>
+    Public Sub CustomerPriceSearchDefaultsToTenRows()
+        Dim st As New QuasaNoStore()
+        Dim rows() As String = st.F("getcatproductpricedx", "P", "", "", "", "", "", st.Dir, "0", "C1", "false", "1").Split({"~|"}, StringSplitOptions.None)
+        Assert.Equal(4, rows.Length)
+    End Sub
+
 End Class
