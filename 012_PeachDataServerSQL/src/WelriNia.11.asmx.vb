@@ -339,10 +339,8 @@ Partial Public Class WelriNia
 
 
         Catch ex As Exception
-            Try
-                dbs.Close() : dbo.Close()
-            Catch
-            End Try
+            closeDB(dbs)
+            closeDB(dbo)
             LogError(Me.GetType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod.Name, ex.Message)
             LogError("Function:GetProductStatus dx=" & dx, ex.Message)
             Return "! " & ex.Message

@@ -174,10 +174,7 @@ Partial Public Class WelriNia
             Return Trim("Success")
         Catch ex As Exception
             LogError(Me.GetType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod.Name, ex.Message)
-            Try
-                dbs.Close()
-            Catch
-            End Try
+            closeDB(dbs)
             Return "!" & ex.Message
         End Try
     End Function

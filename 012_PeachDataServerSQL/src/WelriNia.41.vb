@@ -260,10 +260,8 @@ Partial Public Class WelriNia
             ' Any failure returns "! " plus the message instead of the list, so callers must check
             ' for that prefix.
             LogError(Me.GetType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod.Name, ex.Message) : GetProductRefStatus = "! " & ex.Message
-            Try
-                dbPeach.Close() : dbRefPartRW.Close()
-            Catch
-            End Try
+            closeDB(dbPeach)
+            closeDB(dbRefPartRW)
         End Try
     End Function
 
