@@ -391,7 +391,7 @@ Partial Public Class JalneRio
                                             tRef = Trim(dv.Item(vk).Item("PriceLvl01") & "")
                                             ' Customer type T reads PriceLvl02 and type D reads
                                             ' PriceLvl03. Any other type keeps PriceLvl01.
-                                            If cdt.Rows(0).Item("CustomerType") = "T" Then tRef = Trim(dtCat.Rows(vk).Item("PriceLvl02") & "") ' TRADE
+                                            If cdt.Rows(0).Item("CustomerType") = "T" Then tRef = Trim(dv.Item(vk).Item("PriceLvl02") & "") ' TRADE
                                             If cdt.Rows(0).Item("CustomerType") = "D" Then tRef = Trim(dv.Item(vk).Item("PriceLvl03") & "")
                                             If Trim(tRef) > "" Then
                                                 ' A tRef starting with "X" is a markup on cost, with
