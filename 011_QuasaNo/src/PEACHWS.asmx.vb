@@ -23,6 +23,9 @@ Partial Public Class JalneRio
         ' This method gets the product info from the Pricing.asp page
         ' with references inserted by PeachData
         If CustCode > "" Then CustCode = CustCode.Replace("^", "&").Replace("`", "<")
+        Dim dbsv As Microsoft.Office.Interop.Access.Dao.Database = Nothing
+        Dim rsWH As Microsoft.Office.Interop.Access.Dao.Recordset = Nothing
+        Dim rsDB As Microsoft.Office.Interop.Access.Dao.Recordset = Nothing
         Try
             Dim strStatus As String
             strStatus = getLockStatus(DBLocation, "READ", "")
@@ -48,7 +51,7 @@ Partial Public Class JalneRio
                 Next
             End If
 
-            Dim dbsv As Microsoft.Office.Interop.Access.Dao.Database = DBEngine.OpenDatabase(DBLocation & "\" & db, False, True, ";pwd=" & dbPwd)
+            dbsv = DBEngine.OpenDatabase(DBLocation & "\" & db, False, True, ";pwd=" & dbPwd)
 
             Dim custPrice As New CustomerPricing
             custPrice.dbLocation = DBLocation
@@ -69,7 +72,6 @@ Partial Public Class JalneRio
                 End If
             Next
 
-            Dim rsWH As Microsoft.Office.Interop.Access.Dao.Recordset
             If whstockExists = True Then
                 rsWH = dbsv.OpenRecordset("WHStock")
                 rsWH.Index = "SKU"
@@ -77,7 +79,7 @@ Partial Public Class JalneRio
                 rsWH = Nothing
             End If
 
-            Dim rsDB As Microsoft.Office.Interop.Access.Dao.Recordset = dbsv.OpenRecordset("RefPart")
+            rsDB = dbsv.OpenRecordset("RefPart")
             Dim packAvailable As Boolean = False
             Dim fldPackUnit As Microsoft.Office.Interop.Access.Dao.Field
             For Each fldPackUnit In rsDB.Fields
@@ -235,7 +237,7 @@ Partial Public Class JalneRio
                             rowPrice("Price5") = Val(rsDB.Fields("PriceE").Value & "")
                             rowPrice("Price6") = Val(rsDB.Fields("PriceF").Value & "")
                             rowPrice("CurrCost") = Val(rsDB.Fields("Cost").Value & "")
-                            rowPrice("Brand") = Val(rsDB.Fields("Brand").Value & "")
+                            rowPrice("Brand") = Trim(rsDB.Fields("Brand").Value & "")
 
                             Dim strPrice As String = Trim((custPrice.getPrice(rowPrice)) & "")
                             If Mid(strPrice, 1, 1) = "!" Then
@@ -273,6 +275,9 @@ Partial Public Class JalneRio
 
         Catch ex As Exception
             PBS.LogError(Me.GetType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
+            closeRS(rsWH)
+            closeRS(rsDB)
+            closeDB(dbsv)
             Return "!" & Mid(ex.Message, 1, 100)
         End Try
     End Function
