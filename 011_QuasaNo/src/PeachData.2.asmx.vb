@@ -283,6 +283,7 @@ Partial Public Class JalneRio
             Return getGIPricesDX
         Catch ex As Exception
             PBS.LogError(Me.GetType().Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
+            closeDB(db)
             Return "!" & ex.Message
         End Try
     End Function
