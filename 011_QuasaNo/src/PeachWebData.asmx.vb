@@ -46,6 +46,9 @@ Partial Public Class JalneRio
         part = ""
         fsoPart = ""
 
+        Dim PBSdb As Microsoft.Office.Interop.Access.Dao.Database = Nothing
+        Dim PBOdb As Microsoft.Office.Interop.Access.Dao.Database = Nothing
+
         Try
 
             If Left(DBLocation, 2) = "./" Then
@@ -66,7 +69,6 @@ Partial Public Class JalneRio
             End If
 
 
-            Dim PBSdb, PBOdb As Microsoft.Office.Interop.Access.Dao.Database
             PBSdb = DBEngine.OpenDatabase(DBLocation + "\PBS.Mdb", False, True, ";pwd=" & dbPwd)
             PBOdb = DBEngine.OpenDatabase(DBLocation + "\PBO.Mdb", False, True, ";pwd=" & dbPwd)
 
@@ -525,6 +527,8 @@ Partial Public Class JalneRio
 
 
             Call PBS.LogError(Me.GetType().Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod.Name, ex.Message)
+            closeDB(PBSdb)
+            closeDB(PBOdb)
             GetStktransProductDX = "!" & ex.Message
         End Try
 
