@@ -54,6 +54,7 @@ Partial Public Class JalneRio
             wsql = fnPOLKey(wsql)
             busdv = getServerData(ServerIP, wsql).Tables(0)
         End If
+        Dim SrvLocation As String = DBLocation
         Try
             If Mid(DBLocation, 1, 2) = "./" Then
                 DBLocation = AppDomain.CurrentDomain.BaseDirectory & Mid(DBLocation, 3, Len(DBLocation) - 2)
@@ -80,7 +81,7 @@ Partial Public Class JalneRio
             If ServerIP = "" Then
                 customerdv = GetPBSData(sql, "Customer", DBLocation).Tables(0)
             Else
-                Dim wsql As String = "f=getpbsdatadx&sql=" & sql & "&lcn=" & DBLocation & "&db=pbs.mdb&serverIP=&typData=true"
+                Dim wsql As String = "f=getpbsdatadx&sql=" & sql & "&lcn=" & SrvLocation & "&db=pbs.mdb&serverIP=&typData=true"
                 wsql = fnPOLKey(wsql)
                 customerdv = getServerData(ServerIP, wsql).Tables(0)
             End If
@@ -243,15 +244,15 @@ Partial Public Class JalneRio
             End If
 
             Dim wsql1 As String = "SELECT CustCode,Group,SubGroup,Disc,GrpPrice,Part,Price,QtyPrice,RefPrice,StartDate,EndDate,PromoCode,Brand,Note,CustPart FROM CustPrce "
-            wsql1 += "WHERE (CustCode = '" & Trim(customerdv.Rows(0)!CustCode & "'")
+            wsql1 += "WHERE (CustCode = '" & Replace(Trim(customerdv.Rows(0)!CustCode & ""), "'", "''") & "'"
             If Trim(customerdv.Rows(0)!PriceAs & "") > "" Then
-                wsql1 = wsql1 & " or CustCode = '" & Trim(customerdv.Rows(0)!PriceAs & "'")
+                wsql1 = wsql1 & " or CustCode = '" & Replace(Trim(customerdv.Rows(0)!PriceAs & ""), "'", "''") & "'"
             End If
             If Trim(customerdv.Rows(0)!PriceAs2 & "") > "" Then
-                wsql1 = wsql1 & " or CustCode = '" & Trim(customerdv.Rows(0)!PriceAs2 & "'")
+                wsql1 = wsql1 & " or CustCode = '" & Replace(Trim(customerdv.Rows(0)!PriceAs2 & ""), "'", "''") & "'"
             End If
             If Trim(customerdv.Rows(0)!PromoAs & "") > "" Then
-                wsql1 += " or PromoCode = '" & Trim(customerdv.Rows(0)!PromoAS & "'")
+                wsql1 += " or PromoCode = '" & Replace(Trim(customerdv.Rows(0)!PromoAS & ""), "'", "''") & "'"
             End If
             wsql1 += ")"
 
@@ -261,7 +262,7 @@ Partial Public Class JalneRio
             If ServerIP = "" Then
                 custpricedv = GetPBSData(sql, "CustPrce", DBLocation).Tables(0)
             Else
-                Dim wsql As String = "f=getpbsdatadx&sql=" & sql & "&lcn=" & DBLocation & "&db=pbs.mdb&serverIP=&typData=true"
+                Dim wsql As String = "f=getpbsdatadx&sql=" & sql & "&lcn=" & SrvLocation & "&db=pbs.mdb&serverIP=&typData=true"
                 wsql = fnPOLKey(wsql)
                 custpricedv = getServerData(ServerIP, wsql).Tables(0)
             End If
@@ -397,25 +398,25 @@ Partial Public Class JalneRio
                                     If wsql > "" Then
                                         wsql += " or "
                                     End If
-                                    wsql += "part = '" & drRowV("Part") & "'"
+                                    wsql += "part = '" & Replace(drRowV("Part") & "", "'", "''") & "'"
                                 End If
                                 If f_group >= 0 Then
                                     If wsql > "" Then
                                         wsql += " or "
                                     End If
-                                    wsql += "group = '" & pricllvl & "'"
+                                    wsql += "group = '" & Replace(pricllvl, "'", "''") & "'"
                                 End If
                                 If f_subgroup >= 0 Then
                                     If wsql > "" Then
                                         wsql += " or "
                                     End If
-                                    wsql += "subgroup = '" & drRowV("SubGroup") & "'"
+                                    wsql += "subgroup = '" & Replace(drRowV("SubGroup") & "", "'", "''") & "'"
                                 End If
                                 If f_brand >= 0 Then
                                     If wsql > "" Then
                                         wsql += " or "
                                     End If
-                                    wsql += "brand = '" & drRowV("brand") & "'"
+                                    wsql += "brand = '" & Replace(drRowV("brand") & "", "'", "''") & "'"
                                 End If
 
 
@@ -429,7 +430,7 @@ Partial Public Class JalneRio
                                     End If
 
                                     If f_part >= 0 Then
-                                        wsqldtVW.RowFilter = "part = '" & drRowV("Part") & "'"
+                                        wsqldtVW.RowFilter = "part = '" & Replace(drRowV("Part") & "", "'", "''") & "'"
                                         For i As Integer = 0 To wsqldtVW.Count - 1
                                             If Trim(wsqldtVW(i)!CustPart & "") > "" Then
                                                 custItem = Trim(wsqldtVW(i)!CustPart & "")
@@ -505,6 +506,8 @@ Partial Public Class JalneRio
 
                         price1 = 0
                         custItem = ""
+                        targetF8 = 0
+                        QtyPriceLevels = ""
                     End If
 
                     dtProduct.Rows(rows)!CustomerPrice = price1
@@ -521,6 +524,8 @@ Partial Public Class JalneRio
 
         Catch ex As Exception
             PBS.LogError(Me.GetType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod.Name, ex.Message)
+            closeRS(wrs)
+            closeDB(wdb)
             wmsg = ex.Message
             dtProduct.TableName = "!" & Mid(wmsg, 1, 200)
             Return dtProduct
