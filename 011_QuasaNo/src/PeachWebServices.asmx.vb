@@ -29,8 +29,9 @@ Partial Public Class JalneRio
     Friend Function initialiseProdCsgn(ByVal dbLocation As String, ByVal maxRecords As Integer, ByVal FromPart As String)
         Dim NxtPart As String = ""
         Dim ToCtr As Integer = 0
+        Dim PBS As Microsoft.Office.Interop.Access.Dao.Database = Nothing
         Try
-            Dim PBS As Microsoft.Office.Interop.Access.Dao.Database = DBEngine.OpenDatabase(dbLocation & "\pbs.mdb", False, False, ";pwd=" & dbPwd)
+            PBS = DBEngine.OpenDatabase(dbLocation & "\pbs.mdb", False, False, ";pwd=" & dbPwd)
             Dim PBSInfo As Microsoft.Office.Interop.Access.Dao.Recordset = PBS.OpenRecordset("Info")
             Dim PBSBusInfo As Microsoft.Office.Interop.Access.Dao.Recordset = PBS.OpenRecordset("BusInfo")
 
@@ -94,14 +95,15 @@ Partial Public Class JalneRio
 
             Dim PBSPostingUID As Double = 0
             PBSBusInfo = PBS.OpenRecordset("Select LastPostingUID from BusInfo")
-            EditRec(PBSBusInfo)
+            If EditRec(PBSBusInfo) = False Then Throw New Exception(errorMessage)
             ' A null LastPostingUID counts as 0, so the first posting gets 1.
             PBSBusInfo.Fields("LastPostingUID").Value = Val(PBSBusInfo.Fields("LastPostingUID").Value & "") + 1
             PBSPostingUID = PBSBusInfo.Fields("LastPostingUID").Value
-            UpdateRec(PBSBusInfo)
+            If UpdateRec(PBSBusInfo) = False Then Throw New Exception(errorMessage)
             PBSBusInfo.Close()
 
             PBS.Close()
+            PBS = Nothing
 
             If processingPBSPostLog = False Then
                 ' Str adds a leading sign space, and RSet right-aligns in 10 characters. UID 42
@@ -118,6 +120,7 @@ Partial Public Class JalneRio
 
         Catch ex As Exception
             LogError(Me.GetType.Name & " : " & MethodInfo.GetCurrentMethod.Name, ex.Message)
+            If PBS IsNot Nothing Then PBS.Close()
             Return "!" & ex.Message
         End Try
     End Function
@@ -129,9 +132,9 @@ Partial Public Class JalneRio
     Friend Function GenerateProductShipDates(ByVal dbLocation As String, ByVal maxRecords As Integer, ByVal FromPart As String)
         Dim NxtPart As String = ""
         Dim ToCtr As Integer = 0
+        Dim PBS As Microsoft.Office.Interop.Access.Dao.Database = Nothing
+        Dim PBO As Microsoft.Office.Interop.Access.Dao.Database = Nothing
         Try
-            Dim PBS As Microsoft.Office.Interop.Access.Dao.Database
-            Dim PBO As Microsoft.Office.Interop.Access.Dao.Database
             Dim SQLstring As String
             PBS = DBEngine.OpenDatabase(dbLocation & "\pbs.mdb", False, False, ";pwd=" & dbPwd)
             PBO = DBEngine.OpenDatabase(dbLocation & "\pbo.mdb", False, False, ";pwd=" & dbPwd)
@@ -229,11 +232,15 @@ Partial Public Class JalneRio
 
             ProductSet.Close()
             PBS.Close()
+            PBS = Nothing
             PBO.Close()
+            PBO = Nothing
             Return NxtPart
 
         Catch ex As Exception
             LogError(Me.GetType.Name & " : " & MethodInfo.GetCurrentMethod.Name, ex.Message)
+            If PBS IsNot Nothing Then PBS.Close()
+            If PBO IsNot Nothing Then PBO.Close()
             Return "!" & ex.Message
         End Try
     End Function
