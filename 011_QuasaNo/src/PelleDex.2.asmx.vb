@@ -7,7 +7,7 @@ Partial Public Class JalneRio
 
         Dim retval As String = ""
 
-        Dim dbPBS As DAO.Database
+        Dim dbPBS As DAO.Database = Nothing
         Dim recBusInfo As DAO.Recordset
         Dim recInfo As DAO.Recordset
         Dim recPBSInfo As DAO.Recordset
@@ -142,10 +142,16 @@ Partial Public Class JalneRio
             If MarkupYN And Trim(MUCode) > "" Then
 
                 recMarkup.Seek("=", MUCode)
+                If recMarkup.NoMatch = False Then
                 LessPerc = 1
                 TPrice1 = newCost
                 If recPBSInfo!GSTIncPrice = True Then
-                    TString = TaxPC(recProd!TaxCode & "", recPBSInfo)
+                    recProd.Seek("=", srchPart)
+                    If recProd.NoMatch = False Then
+                        TString = TaxPC(recProd!TaxCode & "", recPBSInfo)
+                    Else
+                        TString = TaxPC("G", recPBSInfo)
+                    End If
                     TaxPerc = (100 + TString) / 100
                 Else
                     TaxPerc = 1
@@ -159,6 +165,7 @@ Partial Public Class JalneRio
                 If Val(recMarkup!Pc4 & "") > 0 Then CalcPrice4 = MURound(TPrice1 * (100 + Val(recMarkup!Pc4 & "")) / 100 * TaxPerc, TString)
                 If Val(recMarkup!Pc5 & "") > 0 Then CalcPrice5 = MURound(TPrice1 * (100 + Val(recMarkup!Pc5 & "")) / 100 * TaxPerc, TString)
                 If Val(recMarkup!Pc6 & "") > 0 Then CalcPrice6 = MURound(TPrice1 * (100 + Val(recMarkup!Pc6 & "")) / 100 * TaxPerc, TString)
+                End If
 
             End If
 
@@ -259,6 +266,7 @@ Partial Public Class JalneRio
         Catch ex As Exception
             PBS.LogError(Me.GetType.Name + " : " + System.Reflection.MethodInfo.GetCurrentMethod.Name, ex.Message)
             getCalculatedPricesDX = "!" + ex.Message
+            closeDB(dbPBS)
         End Try
 
 
