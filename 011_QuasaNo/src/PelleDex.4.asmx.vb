@@ -188,6 +188,7 @@ Partial Public Class JalneRio
             If rstDebtor.NoMatch Then
                 DBEngine.Rollback()
                 result = "!Error - No Matching Customer - " + tempRef
+                errYN = 1
                 Exit Try
             End If
 
@@ -202,6 +203,7 @@ Partial Public Class JalneRio
                 If rstPBSTrans.NoMatch Then
                     DBEngine.Rollback()
                     result = "!Error - No Matching Packing Slip - " + Trim(tempPackSlip)
+                    errYN = 1
                     Exit Try
                 End If
 
@@ -239,7 +241,7 @@ Partial Public Class JalneRio
                                 rstProduct.Fields("CustOrdQty").Value = Val(rstProduct.Fields("CustOrdQty").Value & "") - BackOrderQty
                                 rstProduct.Fields("CustOrdVal").Value = _
                                        Val(rstProduct.Fields("CustOrdVal").Value & "") - BackOrderQty * _
-                                      Val(rstStkTrans.Fields("Price").Value & "")
+                                      Val(rstCODetInfo.Fields("Price").Value & "")
 
                                 rstProduct.Fields("LocalQty").Value = calcLocalQty(SPItemPart,
                                     rstProduct, rstControlInfo, rstProdCSGN) - Val(rstProduct.Fields("CustOrdQty").Value & "")
@@ -278,8 +280,8 @@ Partial Public Class JalneRio
 
                                     rstProdCSGN.Fields("CustOrdQty").Value = Val(rstProdCSGN.Fields("CustOrdQty").Value & "") - BackOrderQty
                                     rstProdCSGN.Fields("CustOrdVal").Value = _
-                                           Val(rstProduct.Fields("CustOrdVal").Value & "") - BackOrderQty * _
-                                           Val(rstStkTrans.Fields("Price").Value & "")
+                                           Val(rstProdCSGN.Fields("CustOrdVal").Value & "") - BackOrderQty * _
+                                           Val(rstCODetInfo.Fields("Price").Value & "")
                                     rstProdCSGN.Fields("LocalQty").Value = Val(rstProdCSGN.Fields("InStkQty").Value & "") - Val(rstProdCSGN.Fields("CustOrdQty").Value & "")
                                     rstProdCSGN.Fields("LocalVal").Value = Val(rstProdCSGN.Fields("InStkQty").Value & "") * Val(rstProdCSGN.Fields("AveCost").Value & "")
                                     If UpdateRec(rstProdCSGN) = False Then
@@ -289,14 +291,15 @@ Partial Public Class JalneRio
                             End If
 
                         End If
-                        EditRec(rstCODetInfo)
+                        If EditRec(rstCODetInfo) = False Then Throw New Exception("Error-Edit " + rstCODetInfo.Name + "-" + errorMessage)
                         rstCODetInfo.Fields("BatchNo").Value = 0
-                        UpdateRec(rstCODetInfo)
+                        If UpdateRec(rstCODetInfo) = False Then Throw New Exception("Error-Update " + rstCODetInfo.Name + "-" + errorMessage)
                         rstCODetInfo.MoveNext()
                     Loop
 
                 End If
                 rstCODetInfo.Close()
+                rstCODetInfo = Nothing
             End If
 
             '-----------------------------------------------------
@@ -399,14 +402,12 @@ Partial Public Class JalneRio
                     Else
                         rstStkTrans.Seek("=", Val(dtProd.Rows(count).Item("UID")))
                         If rstStkTrans.NoMatch Then
-                            DBEngine.Rollback()
                             Throw New Exception("Error - No Matching Packing Slip UID - " + Trim(CStr(Val(dtProd.Rows(count).Item("UID")))))
                         End If
                         If suppressLogFile Then
                             If Trim(CStr(rstStkTrans.Fields("TrnType").Value & "")) <> "CO" Or
                                 Trim(CStr(rstStkTrans.Fields("Part").Value & "")) <> Trim(SPItemPart) Or
                                 Trim(CStr(rstStkTrans.Fields("Reference").Value & "")) <> Trim(tempRef) Then
-                                DBEngine.Rollback()
                                 Throw New Exception("!Error - No Matching Packing Slip UID - " + Trim(CStr(Val(dtProd.Rows(count).Item("UID")))))
                             End If
                         End If
@@ -465,6 +466,7 @@ Partial Public Class JalneRio
                             If Trim(CStr(rstStkTrans.Fields("TaxCode").Value & "")) = "F" Then
                                 ' Freight tax code uses the freight tax rate
                                 tempRefPrice = CSng(Val(rstPBSInfo.Fields("TaxRateF").Value & ""))
+                                CurGST = CurGST + LineTaxAmount(Val(rstStkTrans.Fields("Nett").Value & ""), tempRefPrice, GSTCode <> 0) - LineTaxAmount(Val(rstStkTrans.Fields("Nett").Value & ""), GSTAdj, GSTCode <> 0)
                             End If
                             rstStkTrans.Fields("Cost").Value = Val(rstProduct.Fields("AveCost").Value & "")
                             If Trim(CStr(rstProduct.Fields("Location").Value & "")) > "" Then rstStkTrans.Fields("Location").Value = Left(Trim(CStr(rstProduct.Fields("Location").Value & "")), rstStkTrans.Fields("Location").Size)
@@ -538,7 +540,7 @@ Partial Public Class JalneRio
                                 End If
 
                                 rstProdCSGN.Fields("CustOrdQty").Value = CDbl(Val(rstProdCSGN.Fields("CustOrdQty").Value & "")) + CDbl(Val(rstStkTrans.Fields("supp").Value & ""))
-                                rstProdCSGN.Fields("CustOrdVal").Value = Val(rstProduct.Fields("CustOrdVal").Value & "") + _
+                                rstProdCSGN.Fields("CustOrdVal").Value = Val(rstProdCSGN.Fields("CustOrdVal").Value & "") + _
                                            Val(rstStkTrans.Fields("Supp").Value & "") * _
                                            Val(rstStkTrans.Fields("Price").Value & "")
                                 rstProdCSGN.Fields("LocalQty").Value = Val(rstProdCSGN.Fields("InStkQty").Value & "") - Val(rstProdCSGN.Fields("CustOrdQty").Value & "")
@@ -585,12 +587,12 @@ Partial Public Class JalneRio
                     If Val(dtProd.Rows(count).Item("UID")) > 0 And Val(dtCust.Rows(0).Item("PackSlip")) > 0 Then
                         rstInvTrans.Seek("=", Val(dtProd.Rows(count).Item("UID")))
                         If rstInvTrans.NoMatch Then
-                            AddNewRec(rstCOInv)
+                            If AddNewRec(rstCOInv) = False Then Throw New Exception("Error-AddNew " + rstCOInv.Name + "-" + errorMessage)
                         Else
-                            EditRec(rstCOInv)
+                            If EditRec(rstCOInv) = False Then Throw New Exception("Error-Edit " + rstCOInv.Name + "-" + errorMessage)
                         End If
                     Else
-                        AddNewRec(rstCOInv)
+                        If AddNewRec(rstCOInv) = False Then Throw New Exception("Error-AddNew " + rstCOInv.Name + "-" + errorMessage)
                     End If
 
                     If dtCust.Rows(0).Item("CustCode") > "" Then rstCOInv.Fields("CustCode").Value = dtCust.Rows(0).Item("CustCode")
@@ -604,7 +606,7 @@ Partial Public Class JalneRio
                     rstCOInv.Fields("PriceOrdered").Value = Val(dtProd.Rows(count).Item("Price") & "")
                     rstCOInv.Fields("Lne").Value = count
                     rstCOInv.Fields("Status").Value = Trim(Left(CStr(dtCust.Rows(0).Item("UserID")), 9)) + "*"
-                    UpdateRec(rstCOInv)
+                    If UpdateRec(rstCOInv) = False Then Throw New Exception("Error-Update " + rstCOInv.Name + "-" + errorMessage)
 
                 End If
             Next count
@@ -615,10 +617,10 @@ Partial Public Class JalneRio
             tempFreight = 0
             If CurFreight > 0 Then
                 If rstPBSInfo.Fields("GSTIncPrice").Value = False Then
-                    tempFreight = CurFreight * tempRefPrice / 100
+                    tempFreight = CurFreight * GSTAdj / 100
                     CurGST = CurGST + tempFreight
                 Else
-                    tempFreight = CurFreight / ((100 + tempRefPrice) / 100) * tempRefPrice / 100
+                    tempFreight = CurFreight / ((100 + GSTAdj) / 100) * GSTAdj / 100
                     CurFreight = CurFreight - tempFreight
                     CurGST = CurGST + tempFreight
                 End If
@@ -640,6 +642,7 @@ Partial Public Class JalneRio
 
                 End If
                 rstPBOCheck.Close()
+                rstPBOCheck = Nothing
             End If
 
             rstPBSTrans.Fields("Period").Value = Val(rstControlInfo.Fields("PeriodNo").Value & "")
@@ -689,7 +692,7 @@ Partial Public Class JalneRio
                 Throw New Exception("Error-Update " + rstPBSTrans.Name + "-" + errorMessage)
             End If
 
-            EditRec(rstCOInfo)
+            If EditRec(rstCOInfo) = False Then Throw New Exception("Error-Edit " + rstCOInfo.Name + "-" + errorMessage)
             If _postingUID = 0 Then
                 ' need to treat as the WAN version used to (this applies to posting packingslip into PBS.pbstrid which is joined to PBO.PBSTRANS.UNIQUEID
                 rstCOInfo.Fields("LastPostingUID").Value = Val(rstCOInfo.Fields("LastPostingUID").Value & "") + 1
@@ -697,9 +700,10 @@ Partial Public Class JalneRio
             Else
                 rstCOInfo.Fields("LastPostingUID").Value = _postingUID
             End If
-            UpdateRec(rstCOInfo)
+            If UpdateRec(rstCOInfo) = False Then Throw New Exception("Error-Update " + rstCOInfo.Name + "-" + errorMessage)
 
             DBEngine.CommitTrans()
+            errYN = 0
 
             rstPBSInfo.Close()
             rstCOInfo.Close()
@@ -748,6 +752,8 @@ Partial Public Class JalneRio
                 rstProdCSGN.Close()
                 rstCOInv.Close()
                 rstInvTrans.Close()
+                If rstCODetInfo IsNot Nothing Then rstCODetInfo.Close()
+                If rstPBOCheck IsNot Nothing Then rstPBOCheck.Close()
                 dbsPBS.Close()
                 dbsPBO.Close()
             End If
@@ -755,8 +761,30 @@ Partial Public Class JalneRio
 
         End Try
 
+        If errYN = 1 Then
+            rstPBSInfo.Close()
+            rstCOInfo.Close()
+            rstControlInfo.Close()
+            rstDebtor.Close()
+            rstProduct.Close()
+            rstPBSTrans.Close()
+            rstStkTrans.Close()
+            rstPbsGrph.Close()
+            rstProdGrph.Close()
+            rstProdCSGN.Close()
+            rstCOInv.Close()
+            rstInvTrans.Close()
+            dbsPBS.Close()
+            dbsPBO.Close()
+        End If
+
         Return result
 
+    End Function
+
+    Private Function LineTaxAmount(ByVal nett As Double, ByVal rate As Double, ByVal incPrice As Boolean) As Double
+        If incPrice Then Return (nett / ((100 + rate) / 100)) * rate / 100
+        Return nett * rate / 100
     End Function
 
 End Class
