@@ -41,7 +41,7 @@ Partial Public Class JalneRio
                 Else
                     emailHostLogon = Trim(set1.Tables(0).Rows(0).Item("EmailUserID") & "")
                     emailPassword = Trim(set1.Tables(0).Rows(0).Item("EmailPassword") & "")
-                    If InStr(Trim(set1.Tables(0).Rows(0).Item("EmailFrom") & ""), "@") = 0 Or InStr(Trim(set1.Tables(0).Rows(0).Item("EmailName") & ""), "@") = 0 Then
+                    If InStr(Trim(set1.Tables(0).Rows(0).Item("EmailFrom") & ""), "@") = 0 And InStr(Trim(set1.Tables(0).Rows(0).Item("EmailName") & ""), "@") = 0 Then
                         Return "!Incorrect Email Details on Server"
                     Else
 
@@ -59,7 +59,7 @@ Partial Public Class JalneRio
                             emailBCCList = Trim(set1.Tables(0).Rows(0).Item("EmailBCC") & "")
                         End If
                         Try
-                            Dim myMessage As New MailMessage
+                            Using myMessage As New MailMessage
                             If InStr(eEmailTo, ",") > 0 Then
                                 If eEmailTo.Split(",").Length > 1 Then
                                     For a = 0 To eEmailTo.Split(",").Length - 1
@@ -99,13 +99,17 @@ Partial Public Class JalneRio
                             End If
                             myMessage.DeliveryNotificationOptions = DeliveryNotificationOptions.OnFailure Or DeliveryNotificationOptions.Delay
 
-                            Dim mySmtpClient As New SmtpClient()
+                            Using mySmtpClient As New SmtpClient()
                             Dim basicAuthenticationInfo As New System.Net.NetworkCredential(emailHostLogon, emailPassword)
                             mySmtpClient.Host = EmailHostSMTP
                             mySmtpClient.UseDefaultCredentials = False
                             mySmtpClient.Credentials = basicAuthenticationInfo
                             If transactionID > "." Then
-                                Dim ms As New MemoryStream(getBytePDF(transactionID, reportName, DBLocation))
+                                Dim pdfBytes As Byte() = getBytePDF(transactionID, reportName, DBLocation)
+                                If pdfBytes Is Nothing Then
+                                    Return "!Error in Email:Report could not be generated"
+                                End If
+                                Dim ms As New MemoryStream(pdfBytes)
                                 ms.Seek(0, SeekOrigin.Begin)
                                 ' create the attachment with the stream
                                 Dim AttachFile As New System.Net.Mail.Attachment(ms, transactionID & ".pdf")
@@ -113,6 +117,8 @@ Partial Public Class JalneRio
                             End If
                             mySmtpClient.Send(myMessage)
                             Return "Success"
+                            End Using
+                            End Using
 
                         Catch ex As Exception
                             Return "!Error in Email:" & ex.Message
@@ -143,7 +149,7 @@ Partial Public Class JalneRio
         Try
 
             Dim appPath0 As String = System.AppDomain.CurrentDomain.BaseDirectory
-            Dim report1 As LocalReport = New LocalReport()
+            Using report1 As LocalReport = New LocalReport()
             report1.ReportPath = appPath0 & "PeachReports/" & reportName & ".rdl"
             Dim doc As New XmlDocument
             doc.XmlResolver = Nothing
@@ -177,10 +183,13 @@ Partial Public Class JalneRio
             deviceInfo = "<DeviceInfo><SimplePageHeaders>True</SimplePageHeaders></DeviceInfo>"
             bytes = report1.Render("PDF", Nothing, mimeType, encoding, extension, streamIds, warnings)
             Return bytes
+            End Using
 
         Catch ex As Exception
             LogError(Me.GetType().Name & " : " & MethodInfo.GetCurrentMethod().Name, ex.Message)
             Return bytes
+        Finally
+            report.Dispose()
         End Try
     End Function
 

@@ -44,6 +44,7 @@ Namespace Microsoft.Reporting.WebForms
 
     Public Class LocalReport
         Inherits Report
+        Implements IDisposable
         Public ReadOnly Property DataSources As New ReportDataSourceCollection
 
         Public Function GetDefaultPageSettings() As ReportPageSettings
@@ -56,6 +57,9 @@ Namespace Microsoft.Reporting.WebForms
             warnings = New Warning() {}
             Return RenderBytes(format, DataSources, mimeType, fileNameExtension)
         End Function
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+        End Sub
     End Class
 
     ''' <summary>The viewer web control: holds a local report; renders nothing of its own into the page.</summary>
