@@ -16,9 +16,11 @@ Partial Public Class JalneRio
 
 
     Private Function UpdateProductFromReferenceDX(ByVal dbLocation As String, ByVal maxRecords As Integer, ByVal fromPart As String, ByVal mfgCode As String, ByVal updateProdDX As String) As String
+        Dim DB As Microsoft.Office.Interop.Access.Dao.Database = Nothing
+        Dim DBREF As Microsoft.Office.Interop.Access.Dao.Database = Nothing
         Try
-            Dim DB As Microsoft.Office.Interop.Access.Dao.Database = DBEngine.OpenDatabase(dbLocation & "\pbs.mdb")
-            Dim DBREF As Microsoft.Office.Interop.Access.Dao.Database = DBEngine.OpenDatabase(dbLocation & "\pbsref.mdb")
+            DB = DBEngine.OpenDatabase(dbLocation & "\pbs.mdb")
+            DBREF = DBEngine.OpenDatabase(dbLocation & "\pbsref.mdb")
             Dim InfoTbl As Microsoft.Office.Interop.Access.Dao.Recordset = DB.OpenRecordset("Info")
             Dim PBSInfoTbl As Microsoft.Office.Interop.Access.Dao.Recordset = DB.OpenRecordset("PBSInfo")
             Dim ProdAltTbl As Microsoft.Office.Interop.Access.Dao.Recordset = DB.OpenRecordset("ProdAlt")
@@ -246,7 +248,7 @@ Partial Public Class JalneRio
                                     If Val(RefPartTbl.Fields("PriceF").Value & "") > 0 Then ProdTbl.Fields("Price6").Value = Val(RefPartTbl.Fields("PriceF").Value & "") / divBy
                                 End If
                             Else
-                                If UpdatePriceA And Val(RefPartTbl.Fields("PriceA").Value & "") > 0 Then ProdTbl.Fields("Future1").Value = Val(RefPartTbl.Fields("PriceA").Value & "") / divBy
+                                If UpdatePriceA And (UpdateOnlyWherePriceAIncreaseGreaterThan = 0 Or Val(RefPartTbl.Fields("PriceA").Value & "") - Val(ProdTbl.Fields("Price1").Value & "") >= UpdateOnlyWherePriceAIncreaseGreaterThan) And Val(RefPartTbl.Fields("PriceA").Value & "") > 0 Then ProdTbl.Fields("Future1").Value = Val(RefPartTbl.Fields("PriceA").Value & "") / divBy
                                 If UpdatePriceB And Val(RefPartTbl.Fields("PriceB").Value & "") > 0 Then ProdTbl.Fields("Future2").Value = Val(RefPartTbl.Fields("PriceB").Value & "") / divBy
                                 If UpdatePriceC And Val(RefPartTbl.Fields("PriceC").Value & "") > 0 Then ProdTbl.Fields("Future3").Value = Val(RefPartTbl.Fields("PriceC").Value & "") / divBy
                                 If UpdatePriceD And Val(RefPartTbl.Fields("PriceD").Value & "") > 0 Then ProdTbl.Fields("Future4").Value = Val(RefPartTbl.Fields("PriceD").Value & "") / divBy
@@ -394,6 +396,8 @@ Partial Public Class JalneRio
 
         Catch ex As Exception
             LogError(Me.GetType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod.Name, ex.Message)
+            closeDB(DBREF)
+            closeDB(DB)
             Return "!" & ex.Message
         End Try
     End Function
