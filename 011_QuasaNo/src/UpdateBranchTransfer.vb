@@ -193,10 +193,10 @@ Class UpdateBranchTransfer
     ''' and set back after it.
     ''' </summary>
     Public Sub ProcessTransaction()
+        Dim CurPath As String = CurDir()
         Try
             Dim ss() As String
             Dim dxTr As String = _dxTransaction
-            Dim CurPath As String = CurDir()
             ChDir(dbLocation)
             ' ChDir does not change the drive, so for a path like "D:\..." the drive is set too.
             If Mid(dbLocation, 2, 1) = ":" Then ChDrive(Mid(dbLocation, 1, 1))
@@ -228,6 +228,11 @@ Class UpdateBranchTransfer
             PBS.LogError(Me.GetType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod.Name, ex.Message)
             ' A leading "!" marks a failure in every status this class reports.
             Status = "!" & ex.Message
+            Try
+                If Mid(CurPath, 2, 1) = ":" Then ChDrive(Mid(CurPath, 1, 1))
+                ChDir(CurPath)
+            Catch
+            End Try
         End Try
 
     End Sub
@@ -286,11 +291,9 @@ Class UpdateBranchTransfer
 
             Status = "Finalising Update ..."
 
-            ' From here on, the catch block no longer calls Rollback.
-            DBBeginTrans = 0
 
 
-            EditRec(Businfoset)
+            If EditRec(Businfoset) = False Then Throw New Exception("Error EditRec BusInfo - " & PBS.errorMessage)
             ' A PostingUID of 0 asks for the next number. Example: LastPostingUID 41 becomes 42,
             ' and 42 is returned through PostingUID. A value other than zero passed in by the
             ' caller is written over the counter as it is.
@@ -301,8 +304,10 @@ Class UpdateBranchTransfer
                 Businfoset.Fields("LastPostingUID").Value = _PostingUID
             End If
 
-            UpdateRec(Businfoset)
+            If UpdateRec(Businfoset) = False Then Throw New Exception("Error UpdateRec BusInfo - " & PBS.errorMessage)
             DBEngine.CommitTrans(0)
+            ' From here on, the catch block no longer calls Rollback.
+            DBBeginTrans = 0
 
             ' If a close fails after the commit, the data stays written, but Status still ends up
             ' starting with "!".
@@ -460,7 +465,8 @@ Class UpdateBranchTransfer
 
     End Sub
     ''' <summary>
-    ''' The first close that fails stops the rest and returns False.
+    ''' The first close that fails stops the remaining closes, except that both databases are
+    ''' still closed, and returns False.
     ''' </summary>
     Private Function CloseRecordsets() As Boolean
         Try
@@ -482,6 +488,8 @@ Class UpdateBranchTransfer
         Catch ex As Exception
             PBS.LogError(Me.GetType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod.Name, ex.Message)
             PBS.errorMessage = ex.Message
+            closeDB(Pbsdb)
+            closeDB(Pbodb)
             Return False
         End Try
 
@@ -721,7 +729,7 @@ Class UpdateBranchTransfer
                                         LcnSet.Fields("CsgnArea").Value = FromA
                                         LcnSet.Fields("Location").Value = Lcn
                                     End If
-                                    LcnSet.Fields("InStkQty").Value = Val(LcnSet.Fields("InStkQty").Value & "") + Supp
+                                    LcnSet.Fields("InStkQty").Value = Val(LcnSet.Fields("InStkQty").Value & "") + Ref
                                     LcnSet.Fields("LastUpdated").Value = Now.Date.ToString("dd/MMM/yyyy")
                                     UpdateRec(LcnSet)
                                 End If
