@@ -321,7 +321,7 @@ Class UpdateCashOpen
             DBEngine.CommitTrans()
             ' This bit of code decides whether to flag transactions for GL update
             Dim blnGLLoad As Boolean = False
-            Dim rsTranType As DAO.Recordset = Pbsdb.OpenRecordset("Select GLDirectUpdate from GLInfo'")
+            Dim rsTranType As DAO.Recordset = Pbsdb.OpenRecordset("Select GLDirectUpdate from GLInfo")
             If rsTranType.RecordCount > 0 Then
                 rsTranType.MoveFirst()
                 blnGLLoad = CBool(rsTranType.Fields("GLDirectUpdate").Value)
@@ -397,23 +397,23 @@ Class UpdateCashOpen
         Businfoset.MoveFirst()
     End Sub
     ''' <summary>
-    ''' Stops at the first Close that fails and returns False with PBS.errorMessage set.
+    ''' Closes every recordset and both databases, carrying on past any Close that fails.
     ''' </summary>
     Private Function CloseRecordsets() As Boolean
         Try
-            Infoset.Close()
-            Pbsinfoset.Close()
-            Businfoset.Close()
-            CustSet.Close()
-            pbsset.Close()
-            StkSet.Close()
-            InvPmtSet.Close()
-            CGrphSet.Close()
-            csgnareaset.Close()
-            GLInfoSet.Close()
-            GLSet.Close()
-            Pbsdb.Close()
-            Pbodb.Close()
+            closeRS(Infoset)
+            closeRS(Pbsinfoset)
+            closeRS(Businfoset)
+            closeRS(CustSet)
+            closeRS(pbsset)
+            closeRS(StkSet)
+            closeRS(InvPmtSet)
+            closeRS(CGrphSet)
+            closeRS(csgnareaset)
+            closeRS(GLInfoSet)
+            closeRS(GLSet)
+            closeDB(Pbsdb)
+            closeDB(Pbodb)
             Return True
         Catch ex As Exception
             PBS.LogError(Me.GetType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
@@ -718,6 +718,7 @@ Class UpdateCashOpen
             If Trim(PBS.getO(pbsO, 1, "ExternalGUID")) > "" Then pbsset.Fields("Note1").Value = Trim(PBS.getO(pbsO, 1, "ExternalGUID"))
             If Trim(PBS.getO(pbsO, 1, "ExportBatchID")) > "" Then pbsset.Fields("StockID").Value = Trim(PBS.getO(pbsO, 1, "ExportBatchID")) ' Used to identify the batch when exporting data to the GL
             If CsgnYN Then ' If Consignment is active
+                CustSet.Seek("=", CustomerCode)
                 If Trim(CustSet.Fields("MktCode").Value & "") > "" Then
                     Dim csgnareaset As DAO.Recordset = Pbsdb.OpenRecordset("CsgnArea")
                     csgnareaset.Index = "Area"
@@ -909,7 +910,7 @@ Class UpdateCashOpen
             pbsset.Fields("TaxC").Value = 0
             pbsset.Fields("TaxD").Value = 0
             pbsset.Fields("TaxE").Value = 0
-            pbsset.Fields("TaxF").Value = 0
+            If CustSet.Fields("GSTExempt").Value = False Then pbsset.Fields("TaxF").Value = 0
             pbsset.Fields("ShiftNo").Value = Val(Infoset.Fields("ShiftNo").Value & "") + 1
             If PBSUser > "" Then pbsset.Fields("UserID").Value = Left(PBSUser, pbsset.Fields("UserID").Size)
             pbsset.Fields("Enteredfrom").Value = "CR"
