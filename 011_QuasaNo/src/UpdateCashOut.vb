@@ -257,7 +257,7 @@ Class UpdateCashOut
             Else
                 Businfoset.Fields("LastPostingUID").Value = _PostingUID
             End If
-            UpdateRec(Businfoset)
+            If UpdateRec(Businfoset) = False Then Throw New Exception("Error UpdateRec BusInfo - " & PBS.errorMessage)
 
             Status = "Finalising Update ..."
             ' The flag is cleared before the commit, so a later failure in the GL lookup or the
@@ -267,7 +267,7 @@ Class UpdateCashOut
 
             Dim DoGL As Boolean = False
             Dim GLTrans As Microsoft.Office.Interop.Access.Dao.Recordset = Pbsdb.OpenRecordset("Select GLDirectUpdate from " & _
-                                                                                               "GLInfo'")
+                                                                                               "GLInfo")
             ' Only the first GLInfo row decides. An empty table means no GL posting.
             If GLTrans.RecordCount > 0 Then
                 GLTrans.MoveFirst()
@@ -330,8 +330,8 @@ Class UpdateCashOut
     End Sub
 
     ''' <summary>
-    ''' Closing stops at the first failure, leaving the later objects open, and returns False with
-    ''' PBS.errorMessage set.
+    ''' Closing stops at the first failure, leaving the later recordsets open but still closing both
+    ''' databases, and returns False with PBS.errorMessage set.
     ''' </summary>
     Private Function CloseRecordsets() As Boolean
 
@@ -346,6 +346,8 @@ Class UpdateCashOut
         Catch ex As Exception
             LogError(Me.GetType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod.Name, ex.Message)
             PBS.errorMessage = ex.Message
+            closeDB(Pbsdb)
+            closeDB(Pbodb)
             Return False
         End Try
 
@@ -436,7 +438,7 @@ Class UpdateCashOut
             PbsTrans.Fields("EnteredFrom").Value = "POS"
             PbsTrans.Fields("Source").Value = "v12"
 
-            UpdateRec(PbsTrans)
+            If UpdateRec(PbsTrans) = False Then Throw New Exception("Error UpdateRec PbsTrans - " & PBS.errorMessage)
 
             AddNewRec(PbsTrans)
             PbsTrans.Fields("CustCode").Value = Infoset.Fields("CashCust").Value & ""
@@ -482,7 +484,7 @@ Class UpdateCashOut
             PbsTrans.Fields("EnteredFrom").Value = "POS"
             PbsTrans.Fields("Source").Value = "v12"
 
-            UpdateRec(PbsTrans)
+            If UpdateRec(PbsTrans) = False Then Throw New Exception("Error UpdateRec PbsTrans - " & PBS.errorMessage)
 
             PbsTrans.Close()
             Return True
@@ -562,7 +564,7 @@ Class UpdateCashOut
             'GL Integration
             If Pbsinfoset.Fields("GLSalesYN").Value = True And Pbsinfoset.Fields("NoReceiptIntegration").Value = False Then PbsTrans.Fields("GLStatus").Value = "PBS"
 
-            UpdateRec(PbsTrans)
+            If UpdateRec(PbsTrans) = False Then Throw New Exception("Error UpdateRec PbsTrans - " & PBS.errorMessage)
 
             PbsTrans.Close()
             Return True
@@ -595,7 +597,7 @@ Class UpdateCashOut
                 If UpdateCounter = -1 Then
                     EditRec(CsgnAreaSet)
                     CsgnAreaSet.Fields("Batchno").Value = recBatchNo
-                    UpdateRec(CsgnAreaSet)
+                    If UpdateRec(CsgnAreaSet) = False Then Throw New Exception("Error UpdateRec CsgnArea - " & PBS.errorMessage)
                 End If
             Else
                 ' An area missing from CsgnArea gives batch 0, nothing is stored, and the ID
