@@ -252,7 +252,7 @@ Class UpdateCustomerCI
             ' "Completed:" followed by the "!" message.
             DBEngine.CommitTrans()
             Dim SetCommitPostDB As Boolean = False
-            Dim YN As Dao.Recordset = Pbsdb.OpenRecordset("Select GLDirectUpdate from GLInfo'")
+            Dim YN As Dao.Recordset = Pbsdb.OpenRecordset("Select GLDirectUpdate from GLInfo")
             If YN.RecordCount > 0 Then
                 YN.MoveFirst()
                 SetCommitPostDB = YN.Fields("GLDirectUpdate").Value
@@ -322,23 +322,23 @@ Class UpdateCustomerCI
         Businfoset.MoveFirst()
     End Sub
     ''' <summary>
-    ''' Closing stops at the first failure, leaving later recordsets open, and returns False.
+    ''' Each recordset and database is closed in turn; one that is missing or already closed is skipped.
     ''' </summary>
     Private Function CloseRecordsets() As Boolean
         Try
-            Infoset.Close()
-            Pbsinfoset.Close()
-            Businfoset.Close()
-            GLInfoSet.Close()
-            CustSet.Close()
-            InvPmtSet.Close()
-            CashSet.Close()
-            CGrphSet.Close()
-            PbsSet.Close()
-            StkSet.Close()
-            CsgnAreaSet.Close()
-            Pbsdb.Close()
-            Pbodb.Close()
+            closeRS(Infoset)
+            closeRS(Pbsinfoset)
+            closeRS(Businfoset)
+            closeRS(GLInfoSet)
+            closeRS(CustSet)
+            closeRS(InvPmtSet)
+            closeRS(CashSet)
+            closeRS(CGrphSet)
+            closeRS(PbsSet)
+            closeRS(StkSet)
+            closeRS(CsgnAreaSet)
+            closeDB(Pbsdb)
+            closeDB(Pbodb)
             Return True
         Catch Ex As Exception
             LogError(Me.GetType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name, Ex.Message)
@@ -435,7 +435,7 @@ Class UpdateCustomerCI
             If Trim(getO(pbsO, 1, "Note")) > "" Then PbsSet.Fields("Message").Value = Left(Trim(getO(pbsO, 1, "Note")), PbsSet.Fields("Message").Size)
             If Trim(getO(pbsO, 1, "SalesMan")) > "" Then PbsSet.Fields("SalesMan").Value = Left(Trim(getO(pbsO, 1, "SalesMan")), PbsSet.Fields("SalesMan").Size)
 
-            UpdateRec(PbsSet)
+            If UpdateRec(PbsSet) = False Then Throw New Exception("Error UpdateRec PbsTrans - " & errorMessage)
             Return True
         Catch Ex As Exception
             LogError(Me.GetType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name, Ex.Message)
@@ -548,7 +548,7 @@ Class UpdateCustomerCI
                 If M2 > M1 Then CustSet.Fields("Future").Value = Val(CustSet.Fields("Future").Value & "") + Total
                 CustSet.Fields("LastModified").Value = PbsDateDT.ToString("dd/MMM/yyyy")
                 CustSet.Fields("BatchNo").Value = recBatchNo
-                UpdateRec(CustSet)
+                If UpdateRec(CustSet) = False Then Throw New Exception("Error UpdateRec Customer - " & errorMessage)
             End If
             Return True
         Catch Ex As Exception
