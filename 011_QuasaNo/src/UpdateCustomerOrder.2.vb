@@ -133,8 +133,7 @@ Partial Class UpdateCustomerOrder
             End If
             'Update Business Record....
             Status = "Finalising Update ..."
-            DBBeginTrans = 0
-            EditRec(Businfoset)
+            If EditRec(Businfoset) = False Then Throw New Exception("Error EditRec BusInfo - " & errorMessage)
 
             ' A new posting takes the next number, so a LastPostingUID of 41 gives 42. A
             ' re-posting writes its own UID back as LastPostingUID.
@@ -145,9 +144,10 @@ Partial Class UpdateCustomerOrder
                 Businfoset.Fields("LastPostingUID").Value = _PostingUID
             End If
 
-            UpdateRec(Businfoset)
+            If UpdateRec(Businfoset) = False Then Throw New Exception("Error UpdateRec BusInfo - " & errorMessage)
 
             DBEngine.CommitTrans(0)
+            DBBeginTrans = 0
 
             Try
                 ' This runs outside the transaction, and any failure is ignored.
@@ -197,9 +197,8 @@ Partial Class UpdateCustomerOrder
 
         Catch ex As Exception
             LogError(Me.GetType().Name & " : " & System.Reflection.MethodBase.GetCurrentMethod.Name, ex.Message & " : " & _dxTransaction)
-            ' DBBeginTrans holds -1 only between BeginTrans and the reset before the business
-            ' record update, and True converts to -1 here, so Rollback runs only for failures
-            ' inside that span.
+            ' DBBeginTrans holds -1 only between BeginTrans and the commit, and True converts
+            ' to -1 here, so Rollback runs only for failures inside that span.
             If DBBeginTrans = True Then
                 DBEngine.Rollback()
             End If
@@ -303,7 +302,7 @@ Partial Class UpdateCustomerOrder
                 rs = Pbsdb.OpenRecordset(strTest)
                 If rs.RecordCount > 0 Then
                     rs.MoveFirst()
-                    Do While Not rs.EOF
+                    Do While Not rs.EOF AndAlso mQty <> 0
                         availQty = Val(rs.Fields("InStkQty").Value & "") - Val(rs.Fields("CustOrdQty").Value & "")
                         If availQty > 0 Then
                             If availQty > mQty Then
