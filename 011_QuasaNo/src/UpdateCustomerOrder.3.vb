@@ -36,9 +36,9 @@ Partial Class UpdateCustomerOrder
                                         ProdCode = Trim(StkOrderSet("Part").Value & "")
                                         'Check if stk exists
                                         Prodset.Seek("=", ProdCode)
-                                        ' A row with a FromArea uses that branch, and the value
-                                        ' stays in Area for later rows that have none.
-                                        If Trim(StkOrderSet("FromArea").Value & "") > "" Then Area = Trim(StkOrderSet("FromArea").Value & "")
+                                        ' A row with a FromArea uses that branch, and a row
+                                        ' with none uses the default area.
+                                        If Trim(StkOrderSet("FromArea").Value & "") > "" Then Area = Trim(StkOrderSet("FromArea").Value & "") Else Area = CsgnList
                                         If Not Prodset.NoMatch Then
                                             If EditRec(Prodset) = False Then Throw New System.Exception("Error StkUpdate " & errorMessage)
                                             If StkOrderSet("Trntype").Value & "" = "CO" Then
