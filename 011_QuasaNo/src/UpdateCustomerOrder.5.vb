@@ -252,10 +252,10 @@ Partial Class UpdateCustomerOrder
                 rsLL.Seek("=", lid)
 
                 If rsLL.NoMatch Then
-                    AddNewRec(rsLL)
+                    If AddNewRec(rsLL) = False Then Throw New Exception("Error StkUpdate " & PBS.errorMessage)
                     rsLL.Fields("ID").Value = lid
                 Else
-                    EditRec(rsLL)
+                    If EditRec(rsLL) = False Then Throw New Exception("Error StkUpdate " & PBS.errorMessage)
                 End If
 
                 rsLL.Fields("CustCode").Value = PBS.getO(pbsO, 1, "CustCode")
@@ -274,7 +274,7 @@ Partial Class UpdateCustomerOrder
 
                 rsLL.Fields("DueDate").Value = DueDateDT.ToString("dd/MMM/yyyy")
 
-                UpdateRec(rsLL)
+                If UpdateRec(rsLL) = False Then Throw New Exception("Error StkUpdate " & PBS.errorMessage)
 
                 rsLL.Close()
             End If
