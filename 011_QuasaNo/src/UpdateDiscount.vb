@@ -296,7 +296,7 @@ Friend Class UpdateDiscount
             DBEngine.CommitTrans(0)
             Dim bGLUpdate As Boolean = False
             Dim GLInfoSet As DAO.Recordset
-            GLInfoSet = Pbsdb.OpenRecordset("Select GLDirectUpdate from GLInfo'")
+            GLInfoSet = Pbsdb.OpenRecordset("Select GLDirectUpdate from GLInfo")
             If GLInfoSet.RecordCount > 0 Then
                 GLInfoSet.MoveFirst()
                 bGLUpdate = GLInfoSet.Fields("GLDirectUpdate").Value
@@ -378,8 +378,8 @@ Friend Class UpdateDiscount
     End Sub
 
     ''' <summary>
-    ''' Closing stops at the first failure, and anything after it is left open. closeRS and closeDB
-    ''' swallow errors instead.
+    ''' Closing stops at the first failure, and recordsets after it are left open, but both databases
+    ''' are then closed. closeRS and closeDB swallow errors instead.
     ''' </summary>
     Private Function CloseRecordsets() As Boolean
         Try
@@ -400,6 +400,8 @@ Friend Class UpdateDiscount
         Catch ex As Exception
             PBS.LogError(Me.GetType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
             PBS.errorMessage = ex.Message
+            closeDB(Pbsdb)
+            closeDB(Pbodb)
             Return False
         End Try
 
@@ -501,7 +503,7 @@ Friend Class UpdateDiscount
             ' disabled.
             If Pbsinfoset.Fields("GLSalesYN").Value = True And Pbsinfoset.Fields("NoReceiptIntegration").Value = False Then PbsSet.Fields("GLStatus").Value = "PBS"
 
-            UpdateRec(PbsSet)
+            If UpdateRec(PbsSet) = False Then Throw New System.Exception("Error UpdateRec PbsTrans - " & PBS.errorMessage)
             AddNewRec(StkSet)
             StkSet.Fields("Duedate").Value = DueDateDT
             StkSet.Fields("Reference").Value = Trim(PBS.getO(pbsO, 1, "CustCode"))
@@ -550,6 +552,7 @@ Friend Class UpdateDiscount
             CsgnIEGI = PBS.getO(pbsO, 1, "CsgnGI")
             CsgnList = PBS.getO(pbsO, 1, "CsgnGI")
             CsgnFrom = PBS.getO(pbsO, 1, "CsgnGI")
+            PBSUser = PBS.getO(pbsO, 1, "PBSUser")
             ' CsgnIEGI must be set before this call, because it picks the batch counter. The
             ' record ID is built from this batch number.
             recBatchNo = NextBatchNo(True)
@@ -566,6 +569,7 @@ Friend Class UpdateDiscount
             ' "GI57".
             PbsSet.Fields("ID").Value = "GI" & Trim(Str(recBatchNo))
             PostingID = PbsSet.Fields("Id").Value
+            _TransactionID = PbsSet.Fields("Id").Value
             PbsSet.Fields("InvNo").Value = "Disc"
             PbsSet.Fields("TrnType").Value = "GI"
             PbsSet.Fields("GLCode").Value = Trim(GLInfoSet.Fields("DiscRecCtrl").Value & "")
@@ -715,7 +719,7 @@ Friend Class UpdateDiscount
                     End If
                     recBatchNo = Val(CsgnAreaSet.Fields("Batchno").Value & "") + 1
                     CsgnAreaSet.Fields("Batchno").Value = recBatchNo
-                    UpdateRec(CsgnAreaSet)
+                    If UpdateRec(CsgnAreaSet) = False Then Throw New System.Exception("Error UpdateRec CsgnArea - " & PBS.errorMessage)
                 Else
                     If QOI = "I" Then NextNo = Val(CsgnAreaSet.Fields("InvoiceNo").Value & "") + 1
                     If QOI = "C" Then NextNo = Val(CsgnAreaSet.Fields("CreditNo").Value & "") + 1
