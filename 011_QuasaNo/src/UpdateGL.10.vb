@@ -114,15 +114,15 @@ Partial Friend Class UpdateGL
             PbsSet.Fields("GLBatch").Value = GLBatchNo
             If UpdateRec(PbsSet) = False Then Throw New System.Exception(errorMessage)
 
-            ' The flag is cleared before committing, so a later failure (for example in GLBalance)
-            ' skips Rollback and still returns "!", though the posting is already committed.
-            DBBeginTrans = False
+            ' The flag is cleared after committing, so a later failure (for example in GLBalance)
+            ' skips Rollback and the committed posting is reported as "Success".
             DBEngine.CommitTrans()
+            DBBeginTrans = False
             If trnid > "" Then
                 Dim Deptupdate As Boolean = False
-                ' Only month numbers are compared, so the same month in different years does not
-                ' set Deptupdate.
-                If DateAndTime.Month(PBSDateDT) <> DateAndTime.Month(PbsSet.Fields("DueDate").Value) Then Deptupdate = True
+                ' Month and year are compared, so the same month in different years sets
+                ' Deptupdate.
+                If DateAndTime.Month(PBSDateDT) <> DateAndTime.Month(PbsSet.Fields("DueDate").Value) Or DateAndTime.Year(PBSDateDT) <> DateAndTime.Year(PbsSet.Fields("DueDate").Value) Then Deptupdate = True
                 GLBalance(dbLocation, GLAdded, Deptupdate)
             End If
             JNUpdate = "Success"
@@ -131,7 +131,7 @@ Partial Friend Class UpdateGL
             ' Rollback runs only while the transaction is still open.
             If DBBeginTrans = True Then DBEngine.Rollback()
             errorMessage = ex.Message
-            JNUpdate = "!" & errorMessage
+            If DBBeginTrans = True Then JNUpdate = "!" & errorMessage Else JNUpdate = "Success"
         End Try
     End Function
 
