@@ -10,7 +10,7 @@ Partial Class UpdateGL
     Public Function KMUpdate(exrate As Single, Optional trnid As String = "") As String
         Dim TrnNo As Double, Total As Double
         Dim glDebit As String, glCredit As String, glTotal As String = "", Description As String, GLID As String
-        Dim CreditSet As Microsoft.Office.Interop.Access.Dao.Recordset
+        Dim CreditSet As Microsoft.Office.Interop.Access.Dao.Recordset = Nothing
         KMUpdate = ""
         ' Cash-basis ledgers post nothing here, and the caller gets an empty string rather than
         ' "Success".
@@ -194,6 +194,7 @@ Partial Class UpdateGL
                 DBBeginTrans = False
                 DBEngine.CommitTrans()
                 CreditSet.Close()
+                CreditSet = Nothing
                 ' Balances are recalculated only when a trnid is supplied.
                 If trnid > "" Then GLBalance(dbLocation, glTotal, True)
             End If
@@ -205,6 +206,8 @@ Partial Class UpdateGL
             If DBBeginTrans = True Then DBEngine.Rollback()
             errorMessage = ex.Message
             KMUpdate = "!" & errorMessage
+        Finally
+            closeRS(CreditSet)
         End Try
     End Function
 End Class
