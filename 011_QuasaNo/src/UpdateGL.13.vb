@@ -13,7 +13,7 @@ Partial Friend Class UpdateGL
         Dim stGLCode As String
         Dim typeOfSale As String
         Dim glType As String
-        Dim rs As Access.Dao.Recordset
+        Dim rs As Access.Dao.Recordset = Nothing
         ' On a cash-basis ledger nothing is posted, and the caller gets an empty string, not
         ' "Success".
         If Pbsinfoset.Fields("GLCashBasis").Value = True Then Return ""
@@ -23,7 +23,7 @@ Partial Friend Class UpdateGL
             If maxRecords = 0 Then
                 strSQL = "Select * from Stktrans where Reference = 'STOCKTAKE+' and GLStatus='PBS' order by DueDate ASC"
             Else
-                strSQL = "Select top " & Str(maxRecords) & " * from Stktrans where Reference = 'STOCKTAKE+' and GLStatus='PBS' order by DueDate ASC"
+                strSQL = "Select top " & Str(If(trnid = "", maxRecords + 1, maxRecords)) & " * from Stktrans where Reference = 'STOCKTAKE+' and GLStatus='PBS' order by DueDate ASC"
             End If
             ' The flag decides which database holds Stktrans, so both the selection and the posted
             ' marking go to that one.
@@ -47,10 +47,10 @@ Partial Friend Class UpdateGL
                     ' ?)It is intended not to do a recreate. If a user does a full run and there 
                     '   are postings to clear then the runs are usually small.
                     c += 1
-                    ' The limit applies only when trnid is empty. The record that reaches the
-                    ' count is left unposted: with maxRecords = 5, four are posted, the fifth
+                    ' The limit applies only when trnid is empty. One record beyond the count is
+                    ' selected and left unposted: with maxRecords = 5, five are posted, the sixth
                     ' stays pending and the result is "POSTAGAIN".
-                    If trnid = "" And maxRecords > 0 And c >= maxRecords Then
+                    If trnid = "" And maxRecords > 0 And c > maxRecords Then
                         overmax = True
                         Exit Do
                     End If
@@ -243,6 +243,7 @@ Partial Friend Class UpdateGL
 
 
                 rs.Close()
+                rs = Nothing
 
                 ' Balances are recalculated only for a single-transaction call, after the commit,
                 ' over the accounts gathered in postLines.
@@ -250,6 +251,9 @@ Partial Friend Class UpdateGL
                     GLBalance(dbLocation, postLines, True)
                 End If
 
+            Else
+                rs.Close()
+                rs = Nothing
             End If
             Dim result As String
             ' "POSTAGAIN" tells the caller that records remain and another run is needed.
@@ -263,6 +267,8 @@ Partial Friend Class UpdateGL
         Catch ex As Exception
             PBS.LogError(Me.GetType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
             If DBBeginTrans Then DBEngine.Rollback()
+            DBBeginTrans = False
+            If rs IsNot Nothing Then rs.Close()
             errorMessage = ex.Message
             ' Errors come back as the message prefixed with "!", after the rollback.
             Return "!" & errorMessage
