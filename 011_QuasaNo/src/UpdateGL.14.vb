@@ -347,6 +347,7 @@ Partial Friend Class UpdateGL
                 GLTrnSet.Fields("Reference").Value = "Daily Transfer"
                 GLTrnSet.Fields("Debit").Value = Val(GLTrnSet.Fields("Debit").Value & "") + (Val(PbsSet.Fields("COGS").Value & "") - Val(PbsSet.Fields("NSCOGS").Value & "")) * exrate
                 GLTrnSet.Fields("GLStatus").Value = "GLC"
+                GLTrnSet.Fields("ExchangeRate").Value = exrate
                 GLTrnSet.Fields("Batch").Value = GLBatchNo
                 GLTrnSet.Fields("TransID").Value = transid
                 If UpdateRec(GLTrnSet) = False Then
@@ -393,6 +394,7 @@ Partial Friend Class UpdateGL
                 ' under "GJT".
                 GLTrnSet.Fields("Credit").Value = Val(GLTrnSet.Fields("Credit").Value & "") + Val(PbsSet.Fields("NSCOGS").Value & "") * exrate
                 GLTrnSet.Fields("GLStatus").Value = "GLC"
+                GLTrnSet.Fields("ExchangeRate").Value = exrate
                 GLTrnSet.Fields("Batch").Value = GLBatchNo
                 GLTrnSet.Fields("TransID").Value = transid
                 If UpdateRec(GLTrnSet) = False Then
