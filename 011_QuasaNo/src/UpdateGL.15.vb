@@ -61,9 +61,9 @@ Partial Class UpdateGL
             End If
 
             ' GST is taken out of the gross amount paid, not added to it. At a TaxRateG of 15,
-            ' Received 115 gives 115 * 15 / 115 = 15 of GST. The rate comes straight from
-            ' TaxRateG, not from GSTRate.
-            GSTTAX = (Val(PbsSet.Fields("Received").Value & "") * Val(Pbsinfoset.Fields("TaxRateG").Value & "") / (100 + Val(Pbsinfoset.Fields("TaxRateG").Value & "")))
+            ' Received 115 gives 115 * 15 / 115 = 15 of GST. The rate comes from GSTRate,
+            ' which is zero for a supplier not eligible for GST.
+            GSTTAX = (Val(PbsSet.Fields("Received").Value & "") * GSTRate / (100 + GSTRate))
 
             If AddNewRec(GLTrnSet) = False Then Throw New Exception(errorMessage)
 
@@ -190,11 +190,11 @@ Partial Class UpdateGL
             DBEngine.CommitTrans()
 
             ' Balances are rebuilt only when trnid is non-blank. Graph data is refreshed when the
-            ' posting month differs from the due-date month.
+            ' posting month or year differs from the due-date month or year.
             If trnid > "" Then
 
                 updategraph = False
-                If Month(PBSDateDT) <> Month(PbsSet.Fields("DueDate").Value) Then updategraph = True
+                If Month(PBSDateDT) <> Month(PbsSet.Fields("DueDate").Value) Or Year(PBSDateDT) <> Year(PbsSet.Fields("DueDate").Value) Then updategraph = True
 
 
 
