@@ -275,7 +275,7 @@ Partial Class UpdateGL
 
                 bsamemonth = False
 
-                If Month(PBSDateDT) <> Month(PbsSet.Fields("DueDate").Value) Then bsamemonth = True ' Not the Same Month - do not delete Pending Records
+                If Month(PBSDateDT) <> Month(PbsSet.Fields("DueDate").Value) Or Year(PBSDateDT) <> Year(PbsSet.Fields("DueDate").Value) Then bsamemonth = True ' Not the Same Month - do not delete Pending Records
 
                 GLBalance(dbLocation, sRes, bsamemonth)
             End If
