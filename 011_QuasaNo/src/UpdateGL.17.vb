@@ -307,11 +307,11 @@ Partial Friend Class UpdateGL
             DBBeginTrans = False
             DBEngine.CommitTrans(0)
 
-            ' Rebalancing runs only when trnid is given, and only after commit. Only the month is
-            ' compared, so the same month in another year is not flagged.
+            ' Rebalancing runs only when trnid is given, and only after commit. Month and year are
+            ' both compared, so the same month in another year is flagged.
             If trnid > "" Then
                 Dim monposted As Boolean = False
-                If Month(PBSDateDT) <> Month(PbsSet.Fields("DueDate").Value) Then monposted = True
+                If Month(PBSDateDT) <> Month(PbsSet.Fields("DueDate").Value) Or Year(PBSDateDT) <> Year(PbsSet.Fields("DueDate").Value) Then monposted = True
                 GLBalance(dbLocation, outstr, monposted)
             End If
 
