@@ -88,9 +88,9 @@ Partial Class UpdateGL
         ' The balance update runs only for a non-empty trnid.
         If trnid > "" Then
             Dim mthendflag As Boolean = False
-            ' Only the month number is compared, so dates in the same month of different years do
-            ' not set the flag.
-            If Month(PBSDateDT) <> Month(PbsSet.Fields("DueDate").Value) Then mthendflag = True
+            ' The month and the year are both compared, so dates in the same month of different
+            ' years set the flag.
+            If Month(PBSDateDT) <> Month(PbsSet.Fields("DueDate").Value) OrElse Year(PBSDateDT) <> Year(PbsSet.Fields("DueDate").Value) Then mthendflag = True
 
             ''Call to accumulate the GL balance
             GLBalance(dbLocation, gltranid, mthendflag)
