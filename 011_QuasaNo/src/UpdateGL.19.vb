@@ -59,10 +59,10 @@ Partial Class UpdateGL
 			' Total. For example, Total 1150, Freight 50, Labour 200 and GST 100 give 800. With
 			' the customer debit of 1150, the credits 800 + 200 + 100 + 50 balance the batch.
 			GLTrnSet.Fields("Credit").Value = Val(GLTrnSet.Fields("Credit").Value & "") _
-			  + Val(PbsSet.Fields("Total").Value & "") _
+			  + (Val(PbsSet.Fields("Total").Value & "") _
 			- Val(PbsSet.Fields("Freight").Value & "") _
 			- Val(PbsSet.Fields("Labour").Value & "") _
-			- Val(PbsSet.Fields("GST").Value & "")
+			- Val(PbsSet.Fields("GST").Value & "")) * exrate
 			GLTrnSet.Fields("GLStatus").Value = "GLC"
 			GLTrnSet.Fields("ExchangeRate").Value = exrate
 			GLTrnSet.Fields("Batch").Value = GLBatchNo
