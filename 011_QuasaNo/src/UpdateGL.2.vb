@@ -18,10 +18,12 @@ Partial Friend Class UpdateGL
         Dim logLine As String
         Dim logFields As List(Of String)
         Dim writer As StreamWriter
+        Dim postedIDs As List(Of String)
         Try
             sw = New Stopwatch
             sw.Start()
             postAgain = False
+            postedIDs = New List(Of String)
             OpenRecordsets(dbLocation, True)
             If trnID > "" Then
                 ' Doubling single quotes keeps the ID a valid SQL string literal.
@@ -49,14 +51,6 @@ Partial Friend Class UpdateGL
                 PbsSet.MoveFirst()
                 Do While Not PbsSet.EOF
                     cnt = cnt + 1
-                    ' cnt is a class field that this method never resets, so the count carries
-                    ' over from earlier calls on the same instance. The check runs before the row
-                    ' is posted: with maxRecords = 5 and cnt starting at 0, four rows post and the
-                    ' fifth sets post again.
-                    If trnID = "" And maxRecords > 0 And cnt >= maxRecords Then
-                        postAgain = True
-                        Exit Do
-                    End If
                     ' Tracking runs only when this log file already exists. Creating the file
                     ' turns tracking on, and each run appends to it.
                     If File.Exists(dbLocation & "\TrackGLSales.log") Then
@@ -193,13 +187,29 @@ Partial Friend Class UpdateGL
                             End If
                         End If
                     End If
+                    postedIDs.Add(PbsSet.Fields("ID").Value & "")
+                    ' cnt is a class field that this method never resets, so the count carries
+                    ' over from earlier calls on the same instance. The check runs after the row
+                    ' is posted: with maxRecords = 5 and cnt starting at 0, five rows post and the
+                    ' fifth sets post again.
+                    If trnID = "" And maxRecords > 0 And cnt >= maxRecords Then
+                        postAgain = True
+                        Exit Do
+                    End If
                     PbsSet.MoveNext()
                 Loop
                 ' On a cash-basis full run, every row still marked PBS is cleared, not only the
                 ' ones posted. Types with no cash-basis rule are therefore not picked up again.
+                ' When a batch limit stopped the run, only the rows reached in this batch are cleared.
                 If trnID = "" Then
                     If Pbsinfoset.Fields("GLCashBasis").Value = True Then
-                        If Activated999 Then
+                        If postAgain Then
+                            Dim clearQd As Microsoft.Office.Interop.Access.Dao.QueryDef = If(Activated999, Pbodb, Pbsdb).CreateQueryDef("", "PARAMETERS pID Text ( 255 ); Update pbstrans set GLStatus = Null where GLStatus ='PBS' and id = pID")
+                            For Each postedID As String In postedIDs
+                                clearQd.Parameters("pID").Value = postedID
+                                clearQd.Execute()
+                            Next
+                        ElseIf Activated999 Then
                             Pbodb.Execute("Update pbstrans set GLStatus = Null where GLStatus ='PBS'")
                         Else
                             Pbsdb.Execute("Update pbstrans set GLStatus = Null where GLStatus ='PBS'")
@@ -239,6 +249,8 @@ Partial Friend Class UpdateGL
             errorMessage = ex.Message
             ' Callers see the same "!" prefix convention that the posting routines use.
             returnValue = "!" & errorMessage
+            closeRS(PbsSet)
+            closeRecordSets(True)
         End Try
         Return returnValue
     End Function
