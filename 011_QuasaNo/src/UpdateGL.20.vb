@@ -164,6 +164,7 @@ Partial Friend Class UpdateGL
                     PostGraph(AccCode, DueDate, "Pmt", (Amount - gst) * exrate, -1)
 
                     Postings = AddGLPost(Postings, AccCode)
+                    Postings = AddGLPost(Postings, Trim(ctrlBank))
 
                     PostGraph(Trim(ctrlBank), DueDate, "Pmt", (Amount) * exrate, 0)
 
@@ -172,8 +173,8 @@ Partial Friend Class UpdateGL
                 End If
             Next
 
-            ' The bank and GST control accounts are added once, after the loop, so GLBalance
-            ' rebalances them along with each line's account.
+            ' Each posted line's bank account is added in the loop. The GST control account is
+            ' added once, after the loop, so GLBalance rebalances it along with each line's account.
             Postings = AddGLPost(Postings, Trim(ctrlBank))
             Postings = AddGLPost(Postings, Trim(cntrlGSTInput))
 
@@ -351,6 +352,7 @@ Partial Friend Class UpdateGL
                     PostGraph(AccCode, Duedate, "Rcpt", (Amount - gst) * exrate, 0)
 
                     Postings = AddGLPost(Postings, AccCode)
+                    Postings = AddGLPost(Postings, Trim(ctrlBank))
 
                     PostGraph(Trim(ctrlBank), Duedate, "Rcpt", (Amount) * exrate, -1)
 
