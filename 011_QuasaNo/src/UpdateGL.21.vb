@@ -59,6 +59,7 @@ Partial Friend Class UpdateGL
 
             '######CREATE NEW GLTRN RECORD 
 
+            pmtMthYear = False
             For lstk = 1 To stkO.Length - 1
 
                 Dim lGlid As String = Trim(getO(stkO, lstk, "GLID"))
@@ -107,6 +108,7 @@ Partial Friend Class UpdateGL
                     PostGraph(GLCode, JnlDueDate, "Jnl", (ldebit - lcredit) * exrate, -1)
                     ' Collects the posted codes so GLBalance can recalculate only those.
                     lmonth = AddGLPost(lmonth, GLCode)
+                    If Month(JnlDueDate) <> Month(GLDate) Or Year(JnlDueDate) <> Year(GLDate) Then pmtMthYear = True
                 End If
             Next
 
@@ -127,9 +129,7 @@ Partial Friend Class UpdateGL
 
             ' This runs after the commit, so recalculating balances is not part of the
             ' transaction.
-            pmtMthYear = False
-            ' JnlDueDate holds the due date of the last line read, not of every line.
-            If Month(JnlDueDate) <> Month(GLDate) Then pmtMthYear = True
+            ' pmtMthYear is True when any posted line's due date is in another month or year.
             GLBalance(dbLocation, lmonth, pmtMthYear)
 
 
@@ -152,11 +152,11 @@ Partial Friend Class UpdateGL
 
 
     ''' <summary>
-    ''' Deletes the CP lines of a batch and backs their amounts out of the graph using the rate the
-    ''' caller passes. An empty batch returns True without rebalancing.
+    ''' Deletes the CP lines of a batch and backs their stored amounts, which are already converted,
+    ''' out of the graph. An empty batch returns True without rebalancing.
     ''' </summary>
     Private Function GLPayUndo(ByVal exRate As Single, ByVal batch As Double) As Boolean
-        Dim rs As Recordset
+        Dim rs As Recordset = Nothing
 
         Dim GLCode As String
 
@@ -172,9 +172,9 @@ Partial Friend Class UpdateGL
                     ' Debit lines are sent with flag -1 and credit lines with 0, each amount
                     ' negated.
                     If Val(rs.Fields("Debit").Value & "") <> 0 Then
-                        PostGraph(GLCode, rs.Fields("DueDate").Value, "Pmt", -Val(rs.Fields("Debit").Value & "") * exRate, -1)
+                        PostGraph(GLCode, rs.Fields("DueDate").Value, "Pmt", -Val(rs.Fields("Debit").Value & ""), -1)
                     Else
-                        PostGraph(GLCode, rs.Fields("DueDate").Value, "Pmt", -Val(rs.Fields("Credit").Value & "") * exRate, 0)
+                        PostGraph(GLCode, rs.Fields("DueDate").Value, "Pmt", -Val(rs.Fields("Credit").Value & ""), 0)
                     End If
                     DeleteRec(rs)
                     rs.MoveNext()
@@ -187,6 +187,8 @@ Partial Friend Class UpdateGL
             Return True
 
         Catch ex As Exception
+
+            closeRS(rs)
 
             LogError(Me.GetType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
 
@@ -203,7 +205,7 @@ Partial Friend Class UpdateGL
     ''' Same as GLPayUndo, but for CR lines posted as "Rcpt".
     ''' </summary>
     Private Function GLRecUndo(ByVal exRate As Single, ByVal batch As Double) As Boolean
-        Dim rs As Recordset
+        Dim rs As Recordset = Nothing
 
         Dim GLCode As String
 
@@ -217,9 +219,9 @@ Partial Friend Class UpdateGL
                 Do While Not rs.EOF
                     GLCode = Trim(rs.Fields("GLCode").Value & "")
                     If Val(rs.Fields("Debit").Value & "") <> 0 Then
-                        PostGraph(GLCode, rs.Fields("DueDate").Value, "Rcpt", -Val(rs.Fields("Debit").Value & "") * exRate, -1)
+                        PostGraph(GLCode, rs.Fields("DueDate").Value, "Rcpt", -Val(rs.Fields("Debit").Value & ""), -1)
                     Else
-                        PostGraph(GLCode, rs.Fields("DueDate").Value, "Rcpt", -Val(rs.Fields("Credit").Value & "") * exRate, 0)
+                        PostGraph(GLCode, rs.Fields("DueDate").Value, "Rcpt", -Val(rs.Fields("Credit").Value & ""), 0)
                     End If
                     DeleteRec(rs)
                     rs.MoveNext()
@@ -231,6 +233,8 @@ Partial Friend Class UpdateGL
             Return True
 
         Catch ex As Exception
+
+            closeRS(rs)
 
             LogError(Me.GetType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
 
@@ -248,7 +252,7 @@ Partial Friend Class UpdateGL
     ''' transaction when a batch is replaced.
     ''' </summary>
     Private Function GLJnlUndo(ByVal exRate As Single, ByVal batch As Double) As Boolean
-        Dim rs As Recordset
+        Dim rs As Recordset = Nothing
 
         Dim GLCode As String
 
@@ -262,9 +266,9 @@ Partial Friend Class UpdateGL
                 Do While Not rs.EOF
                     GLCode = Trim(rs.Fields("GLCode").Value & "")
                     If Val(rs.Fields("Debit").Value & "") <> 0 Then
-                        PostGraph(GLCode, rs.Fields("DueDate").Value, "Jnl", -Val(rs.Fields("Debit").Value & "") * exRate, -1)
+                        PostGraph(GLCode, rs.Fields("DueDate").Value, "Jnl", -Val(rs.Fields("Debit").Value & ""), -1)
                     Else
-                        PostGraph(GLCode, rs.Fields("DueDate").Value, "Jnl", -Val(rs.Fields("Credit").Value & "") * exRate, 0)
+                        PostGraph(GLCode, rs.Fields("DueDate").Value, "Jnl", -Val(rs.Fields("Credit").Value & ""), 0)
                     End If
                     DeleteRec(rs)
                     rs.MoveNext()
@@ -276,6 +280,8 @@ Partial Friend Class UpdateGL
             Return True
 
         Catch ex As Exception
+
+            closeRS(rs)
 
             LogError(Me.GetType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
 
