@@ -11,6 +11,9 @@ Partial Friend Class UpdateGL
     Friend Function GLBalance(ByVal DBLocation As String,
                               ByVal GLCode As String,
                               Optional ByVal globyn As Boolean = False) As String
+        Dim Glinfo As Recordset = Nothing
+        Dim dailyinfo As Recordset = Nothing
+        Dim GraphInfo As Recordset = Nothing
         Try
 
 
@@ -134,12 +137,12 @@ Partial Friend Class UpdateGL
                     Sql = "Select * from GLedger where GLCode IN " & inSql
                 End If
             End If
-            Dim Glinfo As Recordset = Pbsdb.OpenRecordset(Sql)
+            Glinfo = Pbsdb.OpenRecordset(Sql)
             Dim BSDebit As Double = 0.0
             Dim ANLY As Double = 0.0
             Dim Amt As Double = 0.0
             Dim PandLDebit As Double = 0.0
-            Glinfo.MoveFirst()
+            If Glinfo.RecordCount > 0 Then Glinfo.MoveFirst()
             Do While Not Glinfo.EOF
                 GLTypeSet.Seek("=", Glinfo.Fields("Type").Value & "")
                 ' An account whose type is not found in GLTypeSet is handled as Debitinfo -1 and
@@ -209,8 +212,8 @@ Partial Friend Class UpdateGL
                     Sql = "Select * from GLTRN where DueDate >#" & Format(GLDate, "dd/MMM/yyyy") & "# "
                     Sql = Sql & " and Month(DueDate)= " & CStr(Month(GLDate))
                     Sql = Sql & " and Year(DueDate)= " & CStr(Year(GLDate))
-                    Sql = Sql & " and GLCode ='" & Glinfo.Fields("GLCode").Value & "'"
-                    Dim dailyinfo As Recordset = Pbsdb.OpenRecordset(Sql)
+                    Sql = Sql & " and GLCode ='" & Replace(Glinfo.Fields("GLCode").Value & "", "'", "''") & "'"
+                    dailyinfo = Pbsdb.OpenRecordset(Sql)
                     ' The count is checked before MoveFirst because DAO raises an error on
                     ' MoveFirst over an empty recordset.
                     If dailyinfo.RecordCount > 0 Then
@@ -257,17 +260,17 @@ Partial Friend Class UpdateGL
                         Loop
                     End If
                     dailyinfo.Close()
+                    dailyinfo = Nothing
                 End If
 
 
-                Dim GraphInfo As Recordset
                 ' Without a cut-off month, all summary rows for the account are read. Otherwise
                 ' reading starts at GLFileDate's month, whose Balance column carries the opening
                 ' figure.
                 If Year(GLFileDate) < 2000 Then
-                    GraphInfo = Pbsdb.OpenRecordset("Select * from GLGrph where GLCode = '" & Glinfo.Fields("GLCode").Value & "' order By Year , Month ")
+                    GraphInfo = Pbsdb.OpenRecordset("Select * from GLGrph where GLCode = '" & Replace(Glinfo.Fields("GLCode").Value & "", "'", "''") & "' order By Year , Month ")
                 Else
-                    GraphInfo = Pbsdb.OpenRecordset("Select * from GLGrph where GLCode = '" & Glinfo.Fields("GLCode").Value & "' and (Year >" & Year(GLFileDate) & " or (year=" & Year(GLFileDate) & " and month >= " & Month(GLFileDate) & ")) order By Year , Month ")
+                    GraphInfo = Pbsdb.OpenRecordset("Select * from GLGrph where GLCode = '" & Replace(Glinfo.Fields("GLCode").Value & "", "'", "''") & "' and (Year >" & Year(GLFileDate) & " or (year=" & Year(GLFileDate) & " and month >= " & Month(GLFileDate) & ")) order By Year , Month ")
                 End If
 
                 If GraphInfo.RecordCount > 0 Then
@@ -438,6 +441,7 @@ Partial Friend Class UpdateGL
                     Loop
                 End If
                 GraphInfo.Close()
+                GraphInfo = Nothing
 
 
                 ' The locals BalYtd and BalLY are profit totals (income minus expenses), not the
@@ -498,12 +502,13 @@ Partial Friend Class UpdateGL
                 Glinfo.MoveNext()
             Loop
             Glinfo.Close()
+            Glinfo = Nothing
 
             ' This runs only for "ALL", because the profit totals are complete only when every
             ' account was read. The control account's row is read again after the loop has already
             ' rewritten it.
             If GLCode = "ALL" And Trim(CStr(GLInfoSet.Fields("ProfitCtrl").Value & "")) > "" Then
-                Sql = "Select * from GLedger where GLCode ='" & Trim(CStr(GLInfoSet.Fields("ProfitCtrl").Value & "")) & "'"
+                Sql = "Select * from GLedger where GLCode ='" & Replace(Trim(CStr(GLInfoSet.Fields("ProfitCtrl").Value & "")), "'", "''") & "'"
                 Glinfo = Pbsdb.OpenRecordset(Sql)
                 If Glinfo.RecordCount > 0 Then
 
@@ -534,6 +539,7 @@ Partial Friend Class UpdateGL
                     Throw New Exception("The Profit & Loss G/L Control Account is not valid. ")
                 End If
                 Glinfo.Close()
+                Glinfo = Nothing
             End If
 
             If GLCode = "ALL" Or globyn Then
@@ -548,6 +554,9 @@ Partial Friend Class UpdateGL
         Catch ex As Exception
             ' The error is logged and returned as text instead of rethrown.
             PBS.LogError(Me.GetType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod.Name, ex.Message)
+            closeRS(GraphInfo)
+            closeRS(dailyinfo)
+            closeRS(Glinfo)
             Return "!" & ex.Message
         End Try
 
