@@ -30,6 +30,7 @@ Partial Class UpdateGL
         Dim gls As String = GLCode
 
         Dim glArray As String() = gls.Split(",")
+        Dim glcodesrs As Recordset = Nothing
         Try
             Dim glsql As String
             ' With "ALL" or more than ten codes, the list is ignored and every account in GLedger
@@ -48,7 +49,7 @@ Partial Class UpdateGL
                 strSQL = "Select * from GLedger where " & glsql
             End If
 
-            Dim glcodesrs As Recordset = Pbsdb.OpenRecordset(strSQL)
+            glcodesrs = Pbsdb.OpenRecordset(strSQL)
             Dim obal As Double
             Dim balamt As Double
             obal = 0
@@ -140,7 +141,7 @@ Partial Class UpdateGL
 
             ' This second pass reuses the same account list, seeding from OBalLY into the twelve
             ' months one year earlier. It does not delete any "BTOPEN" entry.
-            glcodesrs.MoveFirst()
+            If Not (glcodesrs.BOF And glcodesrs.EOF) Then glcodesrs.MoveFirst()
             While Not glcodesrs.EOF
                 balamt = Val(glcodesrs.Fields("OBalLY").Value & "")
                 Dim GLyear, glMonth As Integer
@@ -214,6 +215,7 @@ Partial Class UpdateGL
 
             CreateGLOBalances = "Success"
         Catch ex As Exception
+            closeRS(glcodesrs)
             PBS.LogError(Me.GetType().Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
             ' Callers detect failure by the leading "!". Records already updated before the error
             ' are not rolled back here.
@@ -238,6 +240,7 @@ Partial Class UpdateGL
             DBLocation = System.AppDomain.CurrentDomain.BaseDirectory & Mid(DBLocation, 3, Len(DBLocation) - 2)
             DBLocation = DBLocation.Replace("/", "\")
         End If
+        Dim glrs As Recordset = Nothing
         Try
             OpenRecordsets(DBLocation, False)
             GLSet.Seek("=", GLCode)
@@ -272,7 +275,6 @@ Partial Class UpdateGL
                 csql = "Select * from GLTRN where DueDate >=#" & Format(backdte, "01/MMM/yyyy") & "# and  DueDate <=#" & Format(backdte, "dd/MMM/yyyy") & "# "
                 csql &= " and GLCode ='" & Replace(GLCode, "'", "''") & "'"
                 csql = PBS.setDBOpenString(csql, DBLocation)
-                Dim glrs As Recordset
                 glrs = Pbsdb.OpenRecordset(csql)
                 If glrs.RecordCount > 0 Then
                     glrs.MoveFirst()
@@ -289,6 +291,8 @@ Partial Class UpdateGL
             closeRecordSets(False)
             calcGLBalance = totalamt
         Catch ex As Exception
+            closeRS(glrs)
+            closeRecordSets(False)
             PBS.LogError(Me.GetType().Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
             calcGLBalance = "!" & ex.Message
         End Try
@@ -334,9 +338,9 @@ Partial Class UpdateGL
     End Function
 
     Private Function AddGLPost(ByVal GLCodesToPost As String, ByVal GLCode As String) As String
-        ' The check is on substrings, so a code that appears inside one already listed is not
-        ' added. For example, "10" is skipped when "1000" is present.
-        If InStr(GLCodesToPost, GLCode) = 0 Then
+        ' The check is on whole comma-separated codes, so "10" is still added when "1000" is
+        ' present.
+        If InStr("," & GLCodesToPost & ",", "," & GLCode & ",") = 0 Then
             If GLCodesToPost > "" Then GLCodesToPost = GLCodesToPost & ","
             GLCodesToPost = GLCodesToPost & GLCode
         End If
