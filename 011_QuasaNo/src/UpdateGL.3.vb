@@ -128,7 +128,7 @@ Partial Class UpdateGL
                     If Val("" & pbsrst.Fields("GST").Value) <> 0.0 Then
                         GlDiv = SetGLDiv(Trim("" & GLCTRLInfoSet.Fields("GSTPayableCtrl").Value))
                         GLTrnSet.Seek("=", "GJI" & Format(pbsrst.Fields("DueDate").Value, "ddMMyy"), GlDiv)
-                        If GLTrnSet.NoMatch Then
+                        If GLTrnSet.NoMatch OrElse GLTrnSet.Fields("Exported").Value = True Then
                             If AddNewRec(GLTrnSet) = False Then Throw New Exception(errorMessage)
                             TransID += 1
                             GLTrnSet.Fields("GLCode").Value = GlDiv
@@ -321,7 +321,7 @@ Partial Class UpdateGL
 
             ' Clear the Grphset
             SQL = "Update GLGrph Set pmt=0,inv=0,rcpt=0,jnl=0,nett=0,openbal=0,balance=0"
-            SQL = SQL & " where Month=" & Month(GLFromDate) & " And Year = " & Year(GLFromDate)
+            SQL = SQL & " where ([Year]*100+[Month]) >= " & (Year(GLFromDate) * 100 + Month(GLFromDate)) & " And ([Year]*100+[Month]) <= " & (Year(GLTodate) * 100 + Month(GLTodate))
             Pbsdb.Execute(SQL)
 
             Dim GLTrnRst As Recordset ''Snapshot ''Dynaset
@@ -401,6 +401,7 @@ Partial Class UpdateGL
             Return "Success"
         Catch ex As Exception
             PBS.LogError(Me.GetType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod.Name, ex.Message)
+            closeRecordSets(True)
             Return "!" & ex.Message
         End Try
     End Function
