@@ -54,12 +54,15 @@ Partial Friend Class UpdateGL
 
             If DBLocation = "" Then DBLocation = "c:\pbsvb"
 
+            Dim Pbsdb As Access.Dao.Database = Nothing
+            Dim PboDatabase As Access.Dao.Database = Nothing
+
             Try
                 ' Only date values may be placed into the SQL statements
                 If Not IsDate(GLFromDate) Or (GLToDate > "" AndAlso Not IsDate(GLToDate)) Then Throw New Exception("Invalid date")
 
-                Dim Pbsdb As Access.Dao.Database = DBEngine.OpenDatabase(DBLocation & "\PBS.Mdb", False, False, ";pwd=" & dbPwd)
-                Dim PboDatabase As Access.Dao.Database = DBEngine.OpenDatabase(DBLocation & "\PBO.Mdb", False, False, ";pwd=" & dbPwd)
+                Pbsdb = DBEngine.OpenDatabase(DBLocation & "\PBS.Mdb", False, False, ";pwd=" & dbPwd)
+                PboDatabase = DBEngine.OpenDatabase(DBLocation & "\PBO.Mdb", False, False, ";pwd=" & dbPwd)
 
 
                 ' This is an optimisation to read only once.
@@ -106,7 +109,11 @@ Partial Friend Class UpdateGL
                     Else
 
                         SQLString = "Update Pbstrans Set GLStatus = 'PBS', GLBatch=0 Where Duedate>#" & GLFromDate & "# and GLSTATUS = 'GLC' "
-                        Pbsdb.Execute(SQLString)
+                        If Activated999 Then
+                            PboDatabase.Execute(SQLString)
+                        Else
+                            Pbsdb.Execute(SQLString)
+                        End If
 
                         ' Do the Stock Take
                         SQLString = "UPDATE Stktrans Set GLSTATUS = 'PBS', Reference = 'STOCKTAKE+' where " & _
@@ -130,6 +137,8 @@ Partial Friend Class UpdateGL
                     ' Get the list of indexes for GLTRN
                     Dim IndexNames As New List(Of String)
                     Dim IndexSQL As New List(Of String)
+                    Dim IndexUnique As New List(Of Boolean)
+                    Dim IndexPrimary As New List(Of Boolean)
                     Dim indx As Access.Dao.Index
                     Dim SQLStrings As String = ""
                     Dim fld As Access.Dao.Field
@@ -148,6 +157,8 @@ Partial Friend Class UpdateGL
                                     SQLStrings &= fld.Name
                                 Next
                                 IndexSQL.Add(SQLStrings)
+                                IndexUnique.Add(indx.Unique)
+                                IndexPrimary.Add(indx.Primary)
 
                                 SQLString = "DROP Index " & indx.Name & " on GLTrn"
                                 Pbsdb.Execute(SQLString)
@@ -172,7 +183,7 @@ Partial Friend Class UpdateGL
                         ' Re-Establish the Indexes
                         For Each NewIndx As String In IndexNames
                             ' Re-establish the index
-                            SQLString = "CREATE Index " & NewIndx & " on GLTrn(" & IndexSQL(indxNum) & ")"
+                            SQLString = "CREATE " & If(IndexUnique(indxNum), "UNIQUE ", "") & "Index " & NewIndx & " on GLTrn(" & IndexSQL(indxNum) & ")" & If(IndexPrimary(indxNum), " WITH PRIMARY", "")
                             Pbsdb.Execute(SQLString)
                             indxNum += 1
                         Next
@@ -348,7 +359,9 @@ Partial Friend Class UpdateGL
                 GLSet.Close()
 
                 Pbsdb.Close()
+                Pbsdb = Nothing
                 PboDatabase.Close()
+                PboDatabase = Nothing
 
                 ' Now Rebuild the Balances.
                 UpdateGLBalance(DBLocation, "ALL", True)
@@ -356,6 +369,8 @@ Partial Friend Class UpdateGL
 
             Catch ex As Exception
                 PBS.LogError(Me.GetType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod.Name, ex.Message)
+                closeDB(PboDatabase)
+                closeDB(Pbsdb)
                 Return "!" & ex.Message
 
             End Try
