@@ -135,11 +135,11 @@ Partial Friend Class UpdateGL
         myPayTot = Val(PbsSet.Fields("Received").Value & "")
 
         ' Backs the tax out of a tax-inclusive receipt: Received × rate / (100 + rate). At 15%,
-        ' 115 received gives 115 × 15 / 115 = 15 GST. The rate comes from Pbsinfoset, not GSTRate,
-        ' so the customer's GstExempt flag has no effect on this figure.
+        ' 115 received gives 115 × 15 / 115 = 15 GST. The rate comes from GSTRate, so a customer
+        ' flagged GstExempt gives zero GST on this figure.
         GST = Val(PbsSet.Fields("Received").Value & "") *
-            Val(Pbsinfoset.Fields("TaxRateG").Value & "") /
-            (100 + Val(Pbsinfoset.Fields("TaxRateG").Value & ""))
+            GSTRate /
+            (100 + GSTRate)
       Else
         myPayTot = Val(PbsSet.Fields("Total").Value & "")
         GST = Val(PbsSet.Fields("GST").Value & "")
@@ -309,9 +309,9 @@ Partial Friend Class UpdateGL
         ' Balances are recalculated only when a trnid is supplied.
         MonthEnd = False
 
-        ' Compares only the month number, so the same month in different years does not set
+        ' Compares the month and the year, so the same month in different years also sets
         ' MonthEnd.
-        If Month(PBSDateDT) <> Month(PbsSet.Fields("DueDate").Value) Then
+        If Month(PBSDateDT) <> Month(PbsSet.Fields("DueDate").Value) OrElse Year(PBSDateDT) <> Year(PbsSet.Fields("DueDate").Value) Then
           MonthEnd = True
         End If
 
