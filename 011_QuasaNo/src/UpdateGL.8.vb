@@ -285,7 +285,7 @@ Partial Friend Class UpdateGL
 
                 ' Floor plan cost is taken out of stock cost because it is posted to its own pair
                 ' of accounts below.
-                If Trim(GLInfoSet.Fields("FloorPlanCtrl").Value & "") > "" And Trim(GLInfoSet.Fields("FloorPlanStockCtrl").Value & "") > "" Then
+                If Trim(GLCTRLInfoSet.Fields("FloorPlanCtrl").Value & "") > "" And Trim(GLCTRLInfoSet.Fields("FloorPlanStockCtrl").Value & "") > "" Then
                     StockCost = StockCost - Val(PbsSet.Fields("FloorPlanCost").Value & "")
                 End If
 
