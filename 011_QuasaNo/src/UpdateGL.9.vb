@@ -119,11 +119,10 @@ Partial Friend Class UpdateGL
             GLTrnSet.Fields("ExchangeRate").Value = exrate
             GLTrnSet.Fields("Batch").Value = GLBatchNo
             GLTrnSet.Fields("TransID").Value = glTransID
-            ' cogsValue is the amount sent to the sales account graph. It subtracts only Freight,
-            ' Labour and GST, so it is larger than the credited amount when AgentCost, OtherCost
-            ' or Duty is non-zero. For example, with AgentCost 20 the credit is 830 but the graph
-            ' gets 850.
-            cogsValue = (Val(PbsSet.Fields("Total").Value & "") - Val(PbsSet.Fields("Freight").Value & "") - Val(PbsSet.Fields("Labour").Value & "") - Val(PbsSet.Fields("GST").Value & "")) * exrate
+            ' cogsValue is the amount sent to the sales account graph. It subtracts the same
+            ' charges as the credit above, so the graph gets the credited amount. For example,
+            ' with AgentCost 20 the credit and the graph are both 830.
+            cogsValue = (Val(PbsSet.Fields("Total").Value & "") - Val(PbsSet.Fields("Freight").Value & "") - Val(PbsSet.Fields("Labour").Value & "") - Val(PbsSet.Fields("GST").Value & "") - Val(PbsSet.Fields("AgentCost").Value & "") - Val(PbsSet.Fields("OtherCost").Value & "") - Val(PbsSet.Fields("Duty").Value & "")) * exrate
             If UpdateRec(GLTrnSet) = False Then Throw New Exception(errorMessage)
             ' Credit lines pass 0 and debit lines pass -1 as the last PostGraph argument.
             If DontPostGraph = False Then
@@ -645,9 +644,9 @@ Partial Friend Class UpdateGL
             ' covers the accounts collected in accountsPostedTo.
             If trnID > "" Then
                 Dim AccPeriod As Boolean = False
-                ' Only the month numbers are compared, so the year is not considered. A due date
-                ' in a different month from PBSDateDT makes GLBalance refresh with AccPeriod set.
-                If Month(PBSDateDT) <> Month(PbsSet.Fields("DueDate").Value) Then AccPeriod = True
+                ' The month and year are compared. A due date in a different month or year from
+                ' PBSDateDT makes GLBalance refresh with AccPeriod set.
+                If Month(PBSDateDT) <> Month(PbsSet.Fields("DueDate").Value) Or Year(PBSDateDT) <> Year(PbsSet.Fields("DueDate").Value) Then AccPeriod = True
                 GLBalance(dbLocation, accountsPostedTo, AccPeriod)
             End If
             result = "Success"
