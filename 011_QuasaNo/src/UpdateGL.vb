@@ -203,11 +203,13 @@ Partial Class UpdateGL
     End Sub
 
     Private Sub UpdateGLTransaction()
+        Dim opened As Boolean = False
         Try
 
             If Not OpenRecordsets(dbLocation, False) Then
                 Throw New Exception("Error-Closing Recordsets " & errorMessage)
             End If
+            opened = True
 
             ' The posting date comes from the current GLInfoSet record right after the recordsets
             ' open.
@@ -233,6 +235,7 @@ Partial Class UpdateGL
                     Throw New Exception("Error-GL Journals " & errorMessage)
                 End If
             End If
+            opened = False
             If Not closeRecordSets(False) Then
                 Throw New Exception("Error-Closing Recordsets " & errorMessage)
             End If
@@ -240,6 +243,7 @@ Partial Class UpdateGL
             Status = "Completed..."
 
         Catch ex As Exception
+            If opened Then closeRecordSets(False)
             PBS.LogError(Me.GetType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod.Name, ex.Message)
             Status = "!" & ex.Message
         End Try
