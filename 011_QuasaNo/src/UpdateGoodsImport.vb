@@ -508,7 +508,7 @@ Friend Class UpdateGoodsImport
 
             Dim GLDirectUpdate As Boolean = False
             Dim GLPost As Microsoft.Office.Interop.Access.Dao.Recordset
-            GLPost = Pbsdb.OpenRecordset("Select GLDirectUpdate from GLInfo'")
+            GLPost = Pbsdb.OpenRecordset("Select GLDirectUpdate from GLInfo")
             If GLPost.RecordCount > 0 Then
                 GLPost.MoveFirst()
                 GLDirectUpdate = GLPost.Fields("GLDirectUpdate").Value
@@ -606,30 +606,31 @@ Friend Class UpdateGoodsImport
     End Sub
 
     ''' <summary>
-    ''' Returns False with the message in PBS.errorMessage when a Close fails.
+    ''' Each recordset and database is closed in turn. One that is unset or already closed is
+    ''' skipped, and closing carries on with the rest.
     ''' </summary>
     Private Function CloseRecordsets() As Boolean
         Try
-            Infoset.Close()
-            Pbsinfoset.Close()
-            Businfoset.Close()
-            Prodset.Close()
-            PbsSet.Close()
-            GIStkSet.Close()
-            Suppset.Close()
-            PGrphSet.Close()
-            CsgnSet.Close()
-            CsgnGrphSet.Close()
-            SGrphset.Close()
-            Altset.Close()
-            csgnAreaSet.Close()
-            StkOrderSet.Close()
-            GLInfoset.Close()
-            PboSet.Close()
-            InvPmtSet.Close()
-            SOInvSet.Close()
-            Pbsdb.Close()
-            Pbodb.Close()
+            closeRS(Infoset)
+            closeRS(Pbsinfoset)
+            closeRS(Businfoset)
+            closeRS(Prodset)
+            closeRS(PbsSet)
+            closeRS(GIStkSet)
+            closeRS(Suppset)
+            closeRS(PGrphSet)
+            closeRS(CsgnSet)
+            closeRS(CsgnGrphSet)
+            closeRS(SGrphset)
+            closeRS(Altset)
+            closeRS(csgnAreaSet)
+            closeRS(StkOrderSet)
+            closeRS(GLInfoset)
+            closeRS(PboSet)
+            closeRS(InvPmtSet)
+            closeRS(SOInvSet)
+            closeDB(Pbsdb)
+            closeDB(Pbodb)
 
             Return True
         Catch ex As Exception
@@ -841,7 +842,7 @@ Friend Class UpdateGoodsImport
 
                 ' Supplier "S01" and reference "R55" give "GIS01-R55", cut to the column size.
                 InvPmtSet.Fields("Reference").Value = Left("GI" & SuppCode & "-" & Trim(PBS.getO(pbsO, 1, "Reference")), InvPmtSet.Fields("Reference").Size)
-                InvPmtSet.Fields("Amount").Value = Val(total)
+                InvPmtSet.Fields("Amount").Value = total - Val(PBS.getO(pbsO, 1, "Duty")) - Val(PBS.getO(pbsO, 1, "AgentCost")) - Val(PBS.getO(pbsO, 1, "Insurance")) - Val(PBS.getO(pbsO, 1, "Freight"))
                 If Trim(PBS.getO(pbsO, 1, "Invno")) > "" Then InvPmtSet.Fields("Invno").Value = Left(PBS.getO(pbsO, 1, "Invno"), InvPmtSet.Fields("InvNo").Size)
                 InvPmtSet.Fields("GST").Value = 0
                 InvPmtSet.Fields("Batch").Value = recBatchNo
@@ -1041,6 +1042,7 @@ Friend Class UpdateGoodsImport
                                     Else
                                         rc = updateLcnDAO(prod, Trim(CsgnList), Trim(CsgnSet.Fields("Location").Value & ""), oSupp)
                                     End If
+                                    If Not rc Then Throw New Exception("Error-StkUpdate " & PBS.errorMessage)
                                 End If
                                 If UpdateRec(CsgnSet) = False Then Throw New Exception("Error-StkUpdate " & PBS.errorMessage)
                                 ' CsgnSet is moved off the CsgnList row here and again inside
@@ -1062,6 +1064,7 @@ Friend Class UpdateGoodsImport
                                 If Businfoset.Fields("SyncLocationQty").Value = True Then
                                     If Trim(Prodset.Fields("Location").Value & "") = "" Then Prodset.Fields("Location").Value = "TBA"
                                     rc = updateLcnDAO(prod, "", Trim(Prodset.Fields("Location").Value & ""), oSupp)
+                                    If Not rc Then Throw New Exception("Error-StkUpdate " & PBS.errorMessage)
                                 End If
                                 ' Stock less customer and job order quantities, e.g. 40 - 12 - 3 =
                                 ' 25.
@@ -1266,20 +1269,21 @@ Friend Class UpdateGoodsImport
                             If txtchar = "," Or i = Len(SerialNumbers) Then
                                 If i = Len(SerialNumbers) Then Txt = Txt & txtchar
                                 LnNo = LnNo + 1
-                                AddNewRec(RSsn)
+                                If AddNewRec(RSsn) = False Then Throw New Exception("Error-StkUpdate " & PBS.errorMessage)
                                 RSsn.Fields("SerialNumber").Value = Txt
                                 RSsn.Fields("Part").Value = Trim(PBS.getO(stkO, Ent, "Part"))
                                 RSsn.Fields("SuppCode").Value = PBS.getO(pbsO, 1, "SuppCode")
                                 RSsn.Fields("PurchaseDate").Value = DueDateDT.ToString("dd/MMM/yyyy")
                                 RSsn.Fields("PurchaseInvoice").Value = PBS.getO(pbsO, 1, "InvNo")
                                 RSsn.Fields("Reference").Value = PBS.getO(pbsO, 1, "OrderNo")
-                                UpdateRec(RSsn)
+                                If UpdateRec(RSsn) = False Then Throw New Exception("Error-StkUpdate " & PBS.errorMessage)
                                 Txt = ""
 
                             Else
                                 Txt = Txt & txtchar
                             End If
                         Next
+                        RSsn.Close()
                     End If
                     If UpdateRec(GIStkSet) = False Then Throw New Exception("Error-StkUpdate " & PBS.errorMessage)
                 End If
@@ -1461,10 +1465,10 @@ Friend Class UpdateGoodsImport
                 If CsgnYN And CsgnList > "" Then
                     CsgnSet.Seek("=", PartNumber, areaList)
                     If Not CsgnSet.NoMatch Then
-                        EditRec(CsgnSet)
+                        If EditRec(CsgnSet) = False Then Throw New Exception("Error-PbsUpdate " & PBS.errorMessage)
                         CsgnSet.Fields("SuppOrdQty").Value = Val(CsgnSet.Fields("SuppOrdQty").Value & "") - SOqty
                         CsgnSet.Fields("SuppOrdVal").Value = Val(CsgnSet.Fields("SuppOrdQty").Value & "") * Val(Prodset.Fields("LastCost").Value & "")
-                        UpdateRec(CsgnSet)
+                        If UpdateRec(CsgnSet) = False Then Throw New Exception("Error-PbsUpdate " & PBS.errorMessage)
                     End If
                 End If
             End If
@@ -1552,10 +1556,10 @@ Friend Class UpdateGoodsImport
                 End If
                 If UpdateCounter = -1 Then
                     If Val(csgnAreaSet.Fields("Batchno").Value & "") > 0 Then
-                        EditRec(csgnAreaSet)
+                        If EditRec(csgnAreaSet) = False Then Throw New Exception("Error EditRec CsgnArea - " & PBS.errorMessage)
                         recBatchNo = Val(csgnAreaSet.Fields("Batchno").Value & "") + 1
                         csgnAreaSet.Fields("Batchno").Value = recBatchNo
-                        UpdateRec(csgnAreaSet)
+                        If UpdateRec(csgnAreaSet) = False Then Throw New Exception("Error UpdateRec CsgnArea - " & PBS.errorMessage)
                     Else
                         If EditRec(Infoset) = False Then Throw New Exception("Error EditRec Info - " & PBS.errorMessage)
                         recBatchNo = Val(Infoset.Fields("Recbatchno").Value & "") + 1
@@ -1705,9 +1709,9 @@ Friend Class UpdateGoodsImport
                 crs.Seek("=", Part, DBNull.Value, lcn)
             End If
             If Not crs.NoMatch Then
-                EditRec(crs)
+                If EditRec(crs) = False Then Throw New Exception(PBS.errorMessage)
             Else
-                AddNewRec(crs)
+                If AddNewRec(crs) = False Then Throw New Exception(PBS.errorMessage)
                 crs.Fields("Part").Value = Part
                 crs.Fields("CsgnArea").Value = Area
                 crs.Fields("Location").Value = lcn
@@ -1715,10 +1719,11 @@ Friend Class UpdateGoodsImport
             crs.Fields("InStkQty").Value = Val(crs.Fields("InStkQty").Value & "") + qty
             ' Stamped with the machine's current date, not the posting date.
             crs.Fields("LastUpdated").Value = Now.Date.ToString("dd/MMM/yyyy")
-            UpdateRec(crs)
+            If UpdateRec(crs) = False Then Throw New Exception(PBS.errorMessage)
             crs.Close()
             Return True
         Catch ex As Exception
+            closeRS(crs)
             PBS.errorMessage = ex.Message
             Return False
         End Try
