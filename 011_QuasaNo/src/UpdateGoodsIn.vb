@@ -193,7 +193,7 @@ Partial Friend Class UpdateGoodsin
 
             Dim GLPost As Boolean = False
             ' The flag comes from the first GLInfo row; with no rows, no GL posting happens.
-            Dim GLrs As DAO.Recordset = Pbsdb.OpenRecordset("Select GLDirectUpdate from GLInfo'")
+            Dim GLrs As DAO.Recordset = Pbsdb.OpenRecordset("Select GLDirectUpdate from GLInfo")
             If GLrs.RecordCount > 0 Then
                 GLrs.MoveFirst()
                 GLPost = GLrs.Fields("GLDirectUpdate").Value
@@ -319,6 +319,8 @@ Partial Friend Class UpdateGoodsin
             Return True
 
         Catch ex As Exception
+            closeDB(Pbsdb)
+            closeDB(Pbodb)
             PBS.LogError(Me.GetType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod.Name, ex.Message)
             PBS.errorMessage = ex.Message
             Return False
