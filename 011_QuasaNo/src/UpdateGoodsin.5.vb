@@ -237,6 +237,7 @@ Partial Class UpdateGoodsin
                     ' StockID.
                     QryString = "Select * from Vehicle where Make='" & _
                     Replace(Make, "'", "''") & "' and Model='" & Replace(Model, "'", "''") & "' and StockID >'0' Order By Rego"
+                    dsSales.Close()
                     dsSales = Pbsdb.OpenRecordset(QryString)
                     If dsSales.RecordCount > 0 Then
                         dsSales.MoveFirst()
@@ -305,7 +306,7 @@ Partial Class UpdateGoodsin
                 ds = Pbodb.OpenRecordset(QryString)
                 If ds.RecordCount > 0 Then
                     ds.MoveFirst()
-                    Dim OneOrder As Single
+                    Dim OneOrder As Double
                     While Not ds.EOF
                         ' Ord is read before it is zeroed, because this amount is what comes off
                         ' the product and consignment totals.
