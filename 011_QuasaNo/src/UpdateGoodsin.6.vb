@@ -9,6 +9,8 @@ Partial Class UpdateGoodsin
         ' For each goods-in line whose part is a kit with a non-zero quantity, this posts each
         ' component out and then re-costs the kit. Any failure throws to the Catch, which stops
         ' all remaining lines and returns False.
+        Dim CsgnRst As Dao.Recordset = Nothing
+        Dim KitQry As Dao.QueryDef = Nothing
         Try
             Dim PSupp As Single
             Dim LineCst As Double
@@ -20,8 +22,6 @@ Partial Class UpdateGoodsin
             Dim KitAvCst, TotAvCst As Double
             Dim OldEx As Double
             Dim OldStk As Double
-            Dim CsgnRst As Dao.Recordset
-            Dim KitQry As Dao.QueryDef
             Dim Part As String
             Dim KPart As String
             Dim KQty As Single
@@ -379,6 +379,9 @@ Partial Class UpdateGoodsin
                                     End If
                                 End If
                                 CsgnRst.Close()
+                                CsgnRst = Nothing
+                                KitQry.Close()
+                                KitQry = Nothing
                             End If
                         End If
                     End If
@@ -391,6 +394,9 @@ Partial Class UpdateGoodsin
             LogError(Me.GetType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod.Name, ex.Message)
             errorMessage = ex.Message
             Return False
+        Finally
+            If CsgnRst IsNot Nothing Then CsgnRst.Close()
+            If KitQry IsNot Nothing Then KitQry.Close()
         End Try
     End Function
 
