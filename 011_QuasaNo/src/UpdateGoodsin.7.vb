@@ -27,13 +27,13 @@ Partial Friend Class UpdateGoodsin
 
                     If Val(csgnareaset.Fields("Batchno").Value & "") > 0 Then
 
-                        EditRec(csgnareaset)
+                        If EditRec(csgnareaset) = False Then Throw New Exception("Error EditRec CsgnArea - " & errorMessage)
 
                         ' The value is read again once the record is in edit, so the stored number
                         ' comes from the edited record rather than from the preview read above.
                         recBatchNo = Val(csgnareaset.Fields("Batchno").Value & "") + 1
                         csgnareaset.Fields("Batchno").Value = recBatchNo
-                        UpdateRec(csgnareaset)
+                        If UpdateRec(csgnareaset) = False Then Throw New Exception("Error UpdateRec CsgnArea - " & errorMessage)
                     Else
 
 
@@ -132,7 +132,7 @@ Partial Friend Class UpdateGoodsin
             Else
                 ' An empty area returns 0.
                 If Area > "" Then
-                    CsgnSet.Seek(">=", CGPart, Area)
+                    CsgnSet.Seek("=", CGPart, Area)
                     If Not CsgnSet.NoMatch Then
                         getInStkQtyDAO = Val(CsgnSet.Fields("InStkQty").Value & "")
                     End If
@@ -174,9 +174,10 @@ Partial Friend Class UpdateGoodsin
                                     If Trim(StkOrderSet.Fields("Reference").Value & "") = Trim(getO(pbsO, 1, "SuppCode")) Then
                                         Dim CGpart As String = Trim(StkOrderSet.Fields("Part").Value & "")
                                         Prodset.Seek("=", CGpart)
+                                        lcsgnfrom = CsgnList
                                         If Trim(StkOrderSet.Fields("FromArea").Value & "") > "" Then
-                                            ' lcsgnfrom is not reset per line, so once a line has
-                                            ' a FromArea, later lines without one keep that area.
+                                            ' lcsgnfrom is reset per line, so a line without a
+                                            ' FromArea uses CsgnList.
                                             lcsgnfrom = Trim(StkOrderSet.Fields("FromArea").Value & "")
                                         End If
                                         If Not Prodset.NoMatch Then
@@ -208,7 +209,7 @@ Partial Friend Class UpdateGoodsin
 
                                         End If
 
-                                        DeleteRec(StkOrderSet)
+                                        If DeleteRec(StkOrderSet) = False Then Throw New Exception("Error StkUpdate " & errorMessage)
 
                                     End If
                                 End If
@@ -232,10 +233,10 @@ Partial Friend Class UpdateGoodsin
 
     ''Update Stocklocation
     Public Function updateLcnDAO(Part As String, Area As String, lcn As String, qty As Single) As Boolean
+        Dim InventoryLCNset As Access.Dao.Recordset = Nothing
         Try
             ' A blank location records nothing and counts as success.
             If Trim(lcn) = "" Then Return True
-            Dim InventoryLCNset As Access.Dao.Recordset
             InventoryLCNset = Pbsdb.OpenRecordset("ProdLcn")
             InventoryLCNset.Index = "Part"
             InventoryLCNset.Seek("=", Part, Area, lcn)
@@ -246,9 +247,9 @@ Partial Friend Class UpdateGoodsin
 
 
             If Not InventoryLCNset.NoMatch Then
-                EditRec(InventoryLCNset)
+                If EditRec(InventoryLCNset) = False Then Throw New Exception("Error EditRec Lcn - " & errorMessage)
             Else
-                AddNewRec(InventoryLCNset)
+                If AddNewRec(InventoryLCNset) = False Then Throw New Exception("Error AddNewRec Lcn - " & errorMessage)
                 InventoryLCNset.Fields("Part").Value = Part
                 InventoryLCNset.Fields("CsgnArea").Value = Area
                 InventoryLCNset.Fields("Location").Value = lcn
@@ -260,12 +261,13 @@ Partial Friend Class UpdateGoodsin
             InventoryLCNset.Fields("InStkQty").Value = Val(InventoryLCNset.Fields("InStkQty").Value & "") + qty
             ' The date is stored as text in dd/MMM/yyyy form.
             InventoryLCNset.Fields("LastUpdated").Value = Now.Date.ToString("dd/MMM/yyyy")
-            UpdateRec(InventoryLCNset)
+            If UpdateRec(InventoryLCNset) = False Then Throw New Exception("Error UpdateRec Lcn - " & errorMessage)
             InventoryLCNset.Close()
             Return True
         Catch ex As Exception
             LogError(Me.GetType().Name + " : " + System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
             errorMessage = ex.Message
+            closeRS(InventoryLCNset)
             Return False
         End Try
     End Function
