@@ -61,10 +61,13 @@ Partial Class UpdateInvoice
                     If Infoset.Fields("BOSystem").Value = False Then
                         strSql = "Select * from stktrans where ID = '" & Replace(Trim(PboSet.Fields("ID").Value & ""), "'", "''") & "'"
                         Invset = Pbodb.OpenRecordset(strSql)
-                        If Invset.RecordCount = 0 Then
-                            If DeleteRec(PboSet) = False Then Throw New Exception("Error PbsDelete " & errorMessage)
-                        End If
-                        Invset.Close()
+                        Try
+                            If Invset.RecordCount = 0 Then
+                                If DeleteRec(PboSet) = False Then Throw New Exception("Error PbsDelete " & errorMessage)
+                            End If
+                        Finally
+                            Invset.Close()
+                        End Try
                     Else
                         If DeleteRec(PboSet) = False Then Throw New Exception("Error PbsDelete " & errorMessage)
                     End If
@@ -160,7 +163,7 @@ Partial Class UpdateInvoice
             Else
                 ' An empty area with consignment on gives 0.
                 If Area > "" Then
-                    CsgnSet.Seek(">=", CGPart, Area)
+                    CsgnSet.Seek("=", CGPart, Area)
                     If CsgnSet.NoMatch = False Then getInStkQtyDAO = Val(CsgnSet.Fields("InStkQty").Value & "")
                 End If
             End If
