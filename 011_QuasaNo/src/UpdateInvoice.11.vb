@@ -5,10 +5,11 @@ Imports GemBox.Spreadsheet
 Partial Class UpdateInvoice
 
     Public Function updateKitLcnDAO(Part As String, Area As String, lcn As String, qty As Single) As Boolean
+        Dim rs As Access.Dao.Recordset = Nothing
         Try
             ' A blank location counts as success and changes no stock.
             If Trim(lcn) = "" Then Return True
-            Dim rs As Access.Dao.Recordset = Pbsdb.OpenRecordset("ProdLcn")
+            rs = Pbsdb.OpenRecordset("ProdLcn")
             rs.Index = "Part"
             rs.Seek("=", Part, Area, lcn)
             ' Rows may hold a Null area instead of an empty one, so a blank Area is retried
@@ -33,6 +34,7 @@ Partial Class UpdateInvoice
         Catch ex As Exception
             LogError(Me.GetType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod.Name, ex.Message)
             errorMessage = ex.Message
+            closeRs(rs)
             Return False
         End Try
     End Function
@@ -46,6 +48,11 @@ Partial Class UpdateInvoice
         Else
             Return strFld
         End If
+    End Function
+    Private Function headerExists(hdr As Access.Dao.Recordset, id As String) As Boolean
+        hdr.Index = "ID"
+        hdr.Seek("=", id)
+        Return Not hdr.NoMatch
     End Function
     Public Function generateIntercoIE(ID As String, fromFolder As String, ToFolder As String) As Boolean
         Return True
@@ -101,9 +108,10 @@ Partial Class UpdateInvoice
                 rec.MoveFirst()
                 Do While Not rec.EOF
                     ct = ct + 1
+                    finalqty = 0
                     ' The header row is written once, from the first line, since every line of the
-                    ' invoice carries the same header fields.
-                    If ct = 1 Then 'get primary info from 1st transaction record - all records have same info
+                    ' invoice carries the same header fields; a rerun finds it already there.
+                    If ct = 1 AndAlso Not headerExists(ptmp, "TI" & rec("Invno").Value & "") Then 'get primary info from 1st transaction record - all records have same info
                         If AddNewRec(ptmp) = False Then
                             Throw New Exception("Error GenerateTI " & errorMessage)
                         End If
@@ -198,8 +206,8 @@ Partial Class UpdateInvoice
                             End If
                         End If
                     End If
-                    ' finalqty is not reset per line, so a line whose part is skipped or not found
-                    ' in Product records the previous line's figure, or 0 before any.
+                    ' finalqty is reset per line, so a line whose part is skipped or not found
+                    ' in Product records 0.
                     stmp("InStkQty").Value = finalqty 'allows stock query on one tran input per part 
                     stmp("WHQty").Value = finalqty
                     If UpdateRec(stmp) = False Then
@@ -217,8 +225,8 @@ Partial Class UpdateInvoice
                     rec.MoveNext()
                 Loop
             End If
-            ' This is reached only when every line succeeds; the catch path returns without
-            ' closing these recordsets or databases.
+            ' This is reached only when every line succeeds; the catch path closes these
+            ' recordsets and databases as well.
             rec.Close()
             ptmp.Close()
             stmp.Close()
@@ -234,6 +242,15 @@ Partial Class UpdateInvoice
             ' No transaction wraps the loop, so lines written before a failure stay written and
             ' stay marked InterCo; a rerun copies only the unmarked ones.
             errorMessage = "!The primary invoice has updated but the TI transaction was not processed..." & ex.Message
+            closeRs(rec)
+            closeRs(ptmp)
+            closeRs(stmp)
+            closeRs(csgntmp)
+            closeRs(prodtmp)
+            closeDb(fromdb)
+            closeDb(staff)
+            closeDb(todb)
+            closeDb(staffto)
             Return False
         End Try
     End Function
