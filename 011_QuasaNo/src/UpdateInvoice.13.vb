@@ -286,10 +286,10 @@ Partial Class UpdateInvoice
                     header(ticker) = Trim(Str(repCount))
                     For headerCounter = 0 To numFields - 1
                         ticker += 1
-                        header(ticker) = recordsArray(headerCounter, repCount) & ""
+                        header(ticker) = (recordsArray(headerCounter, repCount) & "").Replace("~", "-")
 
-                        ' Here a tilde is replaced only when the value holds "~_", "~|)_" or
-                        ' "~~)_"; any other tilde passes through unchanged.
+                        ' Every tilde in every value becomes "-", so no field can contain the
+                        ' "~_", "~|" or "~%" separators.
                         If InStr(recordsArray(headerCounter, repCount) & "", "~") > 0 Then
                             If InStr(recordsArray(headerCounter, repCount) & "", "~_") > 0 Then
                                 header(ticker) = (recordsArray(headerCounter, repCount) & "").Replace("~", "-")
