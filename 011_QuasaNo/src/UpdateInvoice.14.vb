@@ -107,9 +107,9 @@ Partial Class UpdateInvoice
         End If
     End Sub
     Private Sub Qrec(ByVal tbl As DAO.Recordset, ByVal fld As String, ByVal SrchFor As String, ByVal qty As Double)
-        ' Appending "" turns a Null field into "", and Val("") is 0, so an empty quantity counts
+        ' Converting invariantly turns a Null field into "", and Val("") is 0, so an empty quantity counts
         ' as zero.
-        tbl.Fields(fld).Value = Val(tbl.Fields(fld).Value & "") + qty
+        tbl.Fields(fld).Value = Val(Convert.ToString(tbl.Fields(fld).Value, System.Globalization.CultureInfo.InvariantCulture)) + qty
     End Sub
 
 End Class
