@@ -238,7 +238,7 @@ Partial Class UpdateInvoice
 
             Dim GLDirectUpdate As Boolean = False
             ' GLDirectUpdate stays False when GLInfo has no row.
-            Dim GLSet As Microsoft.Office.Interop.Access.Dao.Recordset = Pbsdb.OpenRecordset("Select GLDirectUpdate from GLInfo'")
+            Dim GLSet As Microsoft.Office.Interop.Access.Dao.Recordset = Pbsdb.OpenRecordset("Select GLDirectUpdate from GLInfo")
             If GLSet.RecordCount > 0 Then
                 GLSet.MoveFirst()
                 GLDirectUpdate = GLSet.Fields("GLDirectUpdate").Value
