@@ -229,8 +229,10 @@ Partial Class UpdateInvoice
                 Custset.Fields("BatchNo").Value = recBatchNo
                 ' The stored number is one past LastROInvoice.
                 If LastROInvoice > "" Then Custset.Fields("LastROInvoice").Value = Val(LastROInvoice) + 1
-                If IsDate(LastRODate) Then Custset.Fields("LastRODate").Value = Val(LastRODate)
-                UpdateRec(Custset)
+                If IsDate(LastRODate) Then Custset.Fields("LastRODate").Value = CDate(LastRODate).ToString("dd/MMM/yyyy")
+                If UpdateRec(Custset) = False Then
+                    Throw New Exception("Error CustomerUpdate " & errorMessage)
+                End If
                 '******************************************************************************
                 'now the CustGraph data
                 Yr = Year(DueDateDT)
