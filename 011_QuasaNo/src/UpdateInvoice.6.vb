@@ -319,6 +319,7 @@ Partial Class UpdateInvoice
                         Else
                             ' Without a stock adjustment, area sales and profit are still posted,
                             ' but the area stock is untouched.
+                            StockQty = Val(Prodset.Fields("InStkQty").Value & "")
                             If CsgnYN = True Then
                                 CsgnSet.Seek("=", trns, CsgnList)
                                 If Not CsgnSet.NoMatch Then
@@ -338,6 +339,13 @@ Partial Class UpdateInvoice
                                 Qrec(CsgnSet, "PftValYtd", "", Profit * recs)
                                 If UpdateRec(CsgnSet) = False Then Throw New Exception("Error StkUpdate " & errorMessage)
 
+                                CsgnSet.Seek("=", trns, CsgnWH)
+                                If Not CsgnSet.NoMatch Then
+                                    StockQty = Val(CsgnSet.Fields("InStkqty").Value & "")
+                                Else
+                                    StockQty = 0
+                                End If
+
                             End If
                         End If
 
@@ -356,7 +364,7 @@ Partial Class UpdateInvoice
                             End If
 
                         ElseIf InvType = "Z" Then
-                            Prodset.Fields("CustCsgnQty").Value = Pon * recs
+                            Prodset.Fields("CustCsgnQty").Value = Val(Prodset.Fields("CustCsgnQty").Value & "") + Pon * recs
                             CustCsgnSet.Seek("=", trns, DBNull.Value, Trim(PBS.getO(pbsO, 1, "CustCode")))
                             If CustCsgnSet.NoMatch Then
                                 If AddNewRec(CustCsgnSet) = False Then Throw New Exception("Error CustCsgn " & errorMessage)
