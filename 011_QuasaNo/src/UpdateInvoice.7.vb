@@ -61,14 +61,14 @@ Partial Friend Class UpdateInvoice
                             COrderSet.Seek("=", Val(PBS.getO(stkO, i, "UID")))
                             If Not COrderSet.NoMatch Then
                                 custordval = Val(COrderSet.Fields("Price").Value & "")
-                                EditRec(Prodset)
+                                If EditRec(Prodset) = False Then Throw New Exception("Error StkUpdate " & errorMessage)
                                 Prodset.Fields("CustOrdQty").Value = Val(Prodset.Fields("CustOrdQty").Value & "") - Val(COrderSet.Fields("Ord").Value & "")
                                 Prodset.Fields("CustOrdVal").Value = Val(Prodset.Fields("CustOrdVal").Value & "") - Val(COrderSet.Fields("Ord").Value & "") * custordval
                                 ' Clamped so cancelling more than is recorded leaves zero, not a
                                 ' negative.
                                 If Val(Prodset.Fields("CustOrdQty").Value & "") < 0 Then Prodset.Fields("CustOrdQty").Value = 0
                                 If Val(Prodset.Fields("CustOrdVal").Value & "") < 0 Then Prodset.Fields("CustOrdVal").Value = 0
-                                UpdateRec(Prodset)
+                                If UpdateRec(Prodset) = False Then Throw New Exception("Error StkUpdate " & errorMessage)
 
                                 CsgnSet.Fields("CustOrdQty").Value = Val(CsgnSet.Fields("CustOrdQty").Value & "") - Val(COrderSet.Fields("Ord").Value & "")
                                 CsgnSet.Fields("CustOrdVal").Value = Val(CsgnSet.Fields("CustOrdVal").Value & "") - Val(COrderSet.Fields("Ord").Value & "") * custordval
@@ -76,7 +76,7 @@ Partial Friend Class UpdateInvoice
                                 If Val(CsgnSet.Fields("CustOrdVal").Value & "") < 0 Then CsgnSet.Fields("CustOrdVal").Value = 0
 
                                 ' LocalQty is recomputed because CustOrdQty has just dropped.
-                                CsgnSet.Fields("LocalQty").Value = Val(CsgnSet.Fields("InStkQty").Value & "") - CsgnSet.Fields("CustOrdQty").Value
+                                CsgnSet.Fields("LocalQty").Value = Val(CsgnSet.Fields("InStkQty").Value & "") - Val(CsgnSet.Fields("CustOrdQty").Value & "") - Val(CsgnSet.Fields("JCOrdQty").Value & "")
                                 CsgnSet.Fields("LocalVal").Value = Val(CsgnSet.Fields("LocalQty").Value & "") * Val(Prodset.Fields("AveCost").Value & "")
                                 If EditRec(COrderSet) = False Then Throw New Exception("Error StkUpdate " & errorMessage)
                                 ' Setting ID and TrnType to "XX" marks the back-order record as
