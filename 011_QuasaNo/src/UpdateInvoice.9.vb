@@ -62,7 +62,7 @@ Partial Class UpdateInvoice
                                     InvNumber = NewNumber
                                 End If
                             End If
-                            UpdateRec(CsgnAreaSet)
+                            If UpdateRec(CsgnAreaSet) = False Then Throw New Exception("Error UpdateRec CsgnArea - " & errorMessage)
                         Else
                             If EditRec(Infoset) = False Then Throw New Exception("Error EditRec Info - " & errorMessage)
                             Infoset.Fields("InvoiceNo").Value = Val(Infoset.Fields("InvoiceNo").Value & "") + 1
@@ -101,7 +101,7 @@ Partial Class UpdateInvoice
                                     InvNumber = NewNumber
                                 End If
                             End If
-                            UpdateRec(CsgnAreaSet)
+                            If UpdateRec(CsgnAreaSet) = False Then Throw New Exception("Error UpdateRec CsgnArea - " & errorMessage)
                         Else
                             If EditRec(Infoset) = False Then Throw New Exception("Error EditRec Info - " & errorMessage)
                             Infoset.Fields("CreditNo").Value = Val(Infoset.Fields("CreditNo").Value & "") + 1
@@ -130,7 +130,7 @@ Partial Class UpdateInvoice
                             InvNumber = Val(CsgnAreaSet.Fields("TransferNo").Value & "")
                             recBatchNo = Val(CsgnAreaSet.Fields("Batchno").Value & "") + 1
                             CsgnAreaSet.Fields("Batchno").Value = recBatchNo
-                            UpdateRec(CsgnAreaSet)
+                            If UpdateRec(CsgnAreaSet) = False Then Throw New Exception("Error UpdateRec CsgnArea - " & errorMessage)
                         Else
                             If EditRec(Infoset) = False Then Throw New Exception("Error Info EditRec-" & errorMessage)
                             Infoset.Fields("TransferNo").Value = Val(Infoset.Fields("TransferNo").Value & "") + 1
