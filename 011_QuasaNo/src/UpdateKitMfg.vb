@@ -239,11 +239,11 @@ Class UpdateKitMfg
     ''' ones are restored afterwards. A failure is reported through a Status that starts with "!".
     ''' </summary>
     Public Sub ProcessTransaction()
+        Dim currDir As String = CurDir()
         Try
             Dim dxO() As String
             Dim dxT As String = _dxTransaction
 
-            Dim currDir As String = CurDir()
             ChDir(dbLocation)
             ' ChDir does not switch drives, so for a path like "D:\Data" the drive is changed
             ' separately. UNC paths skip this step.
@@ -270,14 +270,14 @@ Class UpdateKitMfg
                 Status = "Empty dxTransaction ..."
             End If
 
+        Catch ex As Exception
+            LogError(Me.GetType().Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod().Name, ex.Message)
+            Me.Status = "!" & ex.Message
+        Finally
             If Mid(currDir, 2, 1) = ":" Then
                 ChDrive(Mid(currDir, 1, 1))
             End If
             ChDir(currDir)
-
-        Catch ex As Exception
-            LogError(Me.GetType().Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod().Name, ex.Message)
-            Me.Status = "!" & ex.Message
         End Try
     End Sub
 
@@ -360,7 +360,7 @@ Class UpdateKitMfg
             Dim runGLUpdate As Boolean = False
             ' The GL flag is read after the stock changes are committed. A failing GL posting
             ' leaves the stock posting in place and shows up only as a "Completed:!..." status.
-            Dim GLrs As Recordset = Pbsdb.OpenRecordset("Select GLDirectUpdate from GLInfo'", , ,)
+            Dim GLrs As Recordset = Pbsdb.OpenRecordset("Select GLDirectUpdate from GLInfo", , ,)
             If GLrs.RecordCount > 0 Then
                 GLrs.MoveFirst()
                 runGLUpdate = GLrs.Fields("GLDirectUpdate").Value
@@ -456,25 +456,25 @@ Class UpdateKitMfg
     End Sub
 
     ''' <summary>
-    ''' Closing stops at the first failure, leaving later recordsets open, and returns False with
-    ''' errorMessage set.
+    ''' Each recordset and database is closed in turn. One that is unset or already closed is
+    ''' skipped, and closing carries on with the rest.
     ''' </summary>
     Private Function CloseRecordsets() As Boolean
         Try
-            Infoset.Close()
-            Pbsinfoset.Close()
-            Businfoset.Close()
-            Prodset.Close()
-            CsgnSet.Close()
-            PGrphSet.Close()
-            CsgnGrphSet.Close()
-            GIStkSet.Close()
-            KitInvSet.Close()
+            closeRS(Infoset)
+            closeRS(Pbsinfoset)
+            closeRS(Businfoset)
+            closeRS(Prodset)
+            closeRS(CsgnSet)
+            closeRS(PGrphSet)
+            closeRS(CsgnGrphSet)
+            closeRS(GIStkSet)
+            closeRS(KitInvSet)
 
-            csgnareaset.Close()
+            closeRS(csgnareaset)
 
-            Pbsdb.Close()
-            Pbodb.Close()
+            closeDB(Pbsdb)
+            closeDB(Pbodb)
 
             Return True
         Catch ex As Exception
@@ -530,7 +530,9 @@ Class UpdateKitMfg
                     If Mid(Trim(GIStkSet.Fields.Item("ID").Value & ""), 1, 2) <> "JC" Then
                         Throw New Exception("Cannot Delete ID :" & JCID)
                     End If
-                    DeleteJCDAO(JCID)
+                    If Not DeleteJCDAO(JCID) Then
+                        Throw New Exception("Error DeleteJC " & PBS.errorMessage)
+                    End If
                     PostingID = "JCDELETE"
                     _TransactionID = JCID
                     Return True
@@ -539,7 +541,9 @@ Class UpdateKitMfg
 
             ' Rows listed in DeletedRows have their job-card on-order quantity backed out and are
             ' removed before the remaining lines are posted again.
-            JCDeleteRowsDAO()
+            If Not JCDeleteRowsDAO() Then
+                Throw New Exception("Error JCDeleteRows " & PBS.errorMessage)
+            End If
 
             If UID > 0 Then
                 GIStkSet.Seek("=", UID)
@@ -576,9 +580,9 @@ Class UpdateKitMfg
 
                     UID = Val(getO(stkO, stkLINE, "UID"))
                     loc = ""
-                    ' For a line already posted as JC, the line quantity in this payload is taken
+                    ' For a line already posted as JC, the quantity stored on that line is taken
                     ' off the job-card on-order of the product and of its recorded area. The JC
-                    ' branch below then adds the quantity back.
+                    ' branch below then adds the payload quantity.
                     If UID > 0 Then
                         GIStkSet.Seek("=", UID)
                         If GIStkSet.NoMatch = False Then
@@ -590,7 +594,7 @@ Class UpdateKitMfg
                                     End If
                                     ' JCOrdVal is rebuilt as on-order quantity times the current
                                     ' average cost rather than adjusted, e.g. 8 × 2.50 = 20.
-                                    Prodset.Fields.Item("JCOrdQty").Value = Val(Prodset.Fields.Item("JCOrdQty").Value & "") - (KitPartQty * KitQty * OrderQty)
+                                    Prodset.Fields.Item("JCOrdQty").Value = Val(Prodset.Fields.Item("JCOrdQty").Value & "") - Val(GIStkSet.Fields.Item("Ord").Value & "")
                                     Prodset.Fields.Item("JCOrdVal").Value = Val(Prodset.Fields.Item("JCOrdQty").Value & "") * Val(Prodset.Fields.Item("AveCost").Value & "")
                                     Prodset.Fields.Item("LastModified").Value = PBSDateDT.ToString("dd/MMM/yyyy")
                                     If UpdateRec(Prodset) = False Then
@@ -605,7 +609,7 @@ Class UpdateKitMfg
                                             If EditRec(CsgnSet) = False Then
                                                 Throw New Exception("Error UpdateKits " & PBS.errorMessage)
                                             End If
-                                            CsgnSet.Fields.Item("JCOrdQty").Value = Val(CsgnSet.Fields.Item("JCOrdQty").Value & "") - (KitPartQty * KitQty * OrderQty)
+                                            CsgnSet.Fields.Item("JCOrdQty").Value = Val(CsgnSet.Fields.Item("JCOrdQty").Value & "") - Val(GIStkSet.Fields.Item("Ord").Value & "")
                                             CsgnSet.Fields.Item("JCOrdVal").Value = Val(CsgnSet.Fields.Item("JCOrdQty").Value & "") * Val(Prodset.Fields.Item("AveCost").Value & "")
                                             If UpdateRec(CsgnSet) = False Then
                                                 Throw New Exception("Error UpdateKits " & PBS.errorMessage)
@@ -689,6 +693,9 @@ Class UpdateKitMfg
                                     Else
                                         rc = updateLcnDAO(CGPart, CsgnList, Trim(CsgnSet.Fields.Item("Location").Value & ""), -(KitPartQty * KitQty * OrderQty))
                                     End If
+                                    If rc = False Then
+                                        Throw New Exception("Error UpdateKits " & PBS.errorMessage)
+                                    End If
                                 End If
                             End If
 
@@ -719,6 +726,9 @@ Class UpdateKitMfg
                                         Prodset.Fields.Item("Location").Value = "TBA"
                                     End If
                                     rc = updateLcnDAO(CGPart, "", Trim(Prodset.Fields.Item("Location").Value & ""), -(KitPartQty * KitQty * OrderQty))
+                                    If rc = False Then
+                                        Throw New Exception("Error UpdateKits " & PBS.errorMessage)
+                                    End If
                                 End If
                                 loc = Trim(Prodset.Fields.Item("Location").Value & "")
                             End If
@@ -952,6 +962,9 @@ Class UpdateKitMfg
                             Else
                                 rc = updateLcnDAO(SuppPart, CsgnList, Trim(CsgnSet.Fields.Item("Location").Value & ""), KitQty * OrderQty)
                             End If
+                            If rc = False Then
+                                Throw New Exception("Error UpdateKits " & PBS.errorMessage)
+                            End If
                         End If
                     End If
                     If CsgnList = CsgnWH Then
@@ -972,6 +985,9 @@ Class UpdateKitMfg
                         End If
                         If lDirection = "KM" Then
                             rc = updateLcnDAO(SuppPart, "", Trim(Prodset.Fields.Item("Location").Value & ""), KitQty * OrderQty)
+                            If rc = False Then
+                                Throw New Exception("Error UpdateKits " & PBS.errorMessage)
+                            End If
                         End If
                     End If
                     loc = Trim(Prodset.Fields.Item("Location").Value & "")
@@ -1090,7 +1106,9 @@ Class UpdateKitMfg
         Try
             JobNo = Trim(getO(pbsO, 1, "JobNo") & "")
             If JobNo > "" Then
-                ReverseJCDAO("JC" & JobNo)
+                If Not ReverseJCDAO("JC" & JobNo) Then
+                    Throw New Exception("Error ReverseJC " & PBS.errorMessage)
+                End If
                 recBatchNo = NextBatchNoDAO(-1)
             Else
                 If lDirection = "JC" Then
@@ -1190,6 +1208,9 @@ Class UpdateKitMfg
                                                         Else
                                                             rc = updateLcnDAO(KitPart, KitFromArea, Trim(CsgnSet.Fields.Item("Location").Value & ""), -(KitQty * Qty * OrderQty))
                                                         End If
+                                                        If rc = False Then
+                                                            Throw New Exception("Error UpdateKits " & PBS.errorMessage)
+                                                        End If
                                                     End If
                                                 End If
                                                 If lDirection = "JC" Then
@@ -1218,6 +1239,9 @@ Class UpdateKitMfg
                                                             Prodset.Fields.Item("Location").Value = "TBA"
                                                         End If
                                                         rc = updateLcnDAO(KitPart, "", Trim(Prodset.Fields.Item("Location").Value & ""), -(KitQty * Qty * OrderQty))
+                                                        If rc = False Then
+                                                            Throw New Exception("Error UpdateKits " & PBS.errorMessage)
+                                                        End If
                                                     End If
                                                     loc = Trim(Prodset.Fields.Item("Location").Value & "")
                                                     Prodset.Fields.Item("Instkqty").Value = Val(Prodset.Fields.Item("InStkqty").Value & "") - (KitQty * Qty * OrderQty)
@@ -1410,6 +1434,9 @@ Class UpdateKitMfg
                                                 Else
                                                     rc = updateLcnDAO(SuppPart, KitFromArea, Trim(CsgnSet.Fields.Item("Location").Value & ""), Qty * OrderQty)
                                                 End If
+                                                If rc = False Then
+                                                    Throw New Exception("Error UpdateKits " & PBS.errorMessage)
+                                                End If
                                             End If
                                         End If
                                         If UpdateRec(CsgnSet) = False Then
@@ -1431,6 +1458,9 @@ Class UpdateKitMfg
                                                     Prodset.Fields.Item("Location").Value = "TBA"
                                                 End If
                                                 rc = updateLcnDAO(SuppPart, "", Trim(Prodset.Fields.Item("Location").Value & ""), Qty * OrderQty)
+                                                If rc = False Then
+                                                    Throw New Exception("Error UpdateKits " & PBS.errorMessage)
+                                                End If
                                             End If
                                         End If
                                     End If
@@ -1644,6 +1674,7 @@ Class UpdateKitMfg
                                 Dim CGPart As String = Trim(GIStkSet.Fields("Part").Value & "")
 
                                 Prodset.Seek("=", CGPart)
+                                CsgnLocation = CsgnList
                                 If Trim(GIStkSet.Fields("FromArea").Value & "") > "" Then
                                     CsgnLocation = Trim(GIStkSet.Fields("FromArea").Value & "")
                                 End If
@@ -1660,7 +1691,7 @@ Class UpdateKitMfg
                                         Throw New Exception("Error JCDeleteRows " & PBS.errorMessage)
                                     End If
                                     If CsgnYN = True Then
-                                        CsgnSet.Seek("=", CGPart, CsgnList)
+                                        CsgnSet.Seek("=", CGPart, CsgnLocation)
                                         If CsgnSet.NoMatch = False Then
                                             If EditRec(CsgnSet) = False Then
                                                 Throw New Exception("Error JCDeleteRows " & PBS.errorMessage)
@@ -1715,6 +1746,7 @@ Class UpdateKitMfg
                     Dim CGPart As String = Trim(Rs.Fields("Part").Value & "")
 
                     Prodset.Seek("=", CGPart)
+                    Location = CsgnList
                     If Trim(Rs.Fields("FromArea").Value & "") > "" Then
                         Location = Trim(Rs.Fields("FromArea").Value & "")
                     End If
@@ -1730,7 +1762,7 @@ Class UpdateKitMfg
                             Throw New Exception("Error JCDeleteRows " & PBS.errorMessage)
                         End If
                         If CsgnYN = True Then
-                            CsgnSet.Seek("=", CGPart, CsgnList)
+                            CsgnSet.Seek("=", CGPart, Location)
                             If CsgnSet.NoMatch = False Then
                                 If EditRec(CsgnSet) = False Then
                                     Throw New Exception("Error JCDeleteRows " & PBS.errorMessage)
@@ -1743,7 +1775,9 @@ Class UpdateKitMfg
                             End If
                         End If
                     End If 'No Match
-                    DeleteRec(Rs)
+                    If DeleteRec(Rs) = False Then
+                        Throw New Exception("Error JCDeleteRows " & PBS.errorMessage)
+                    End If
                     ' DAO allows MoveNext after deleting the current record, which continues from
                     ' the deleted row's position.
                     Rs.MoveNext()
@@ -1812,7 +1846,9 @@ Class UpdateKitMfg
             End If
             If csgnareaset.NoMatch = False Then
                 If UpdateCounter = -1 Then
-                    EditRec(csgnareaset)
+                    If EditRec(csgnareaset) = False Then
+                        Throw New Exception("Error EditRec CsgnArea - " & PBS.errorMessage)
+                    End If
                     If QOI = "I" Then
                         csgnareaset.Fields("InvoiceNo").Value = Val(csgnareaset.Fields("InvoiceNo").Value & "") + 1
                         MaxNo = Val(csgnareaset.Fields("InvoiceNo").Value & "")
@@ -1833,7 +1869,9 @@ Class UpdateKitMfg
                     recBatchNo = Val(csgnareaset.Fields("Batchno").Value & "") + 1
                     csgnareaset.Fields("Batchno").Value = recBatchNo
 
-                    UpdateRec(csgnareaset)
+                    If UpdateRec(csgnareaset) = False Then
+                        Throw New Exception("Error UpdateRec CsgnArea - " & PBS.errorMessage)
+                    End If
                 Else
                     If QOI = "I" Then
                         MaxNo = Val(csgnareaset.Fields("InvoiceNo").Value & "") + 1
@@ -1941,7 +1979,7 @@ Class UpdateKitMfg
                     End While
                 End If
             ElseIf Area > "" Then
-                CsgnSet.Seek(">=", CGPart, Area)
+                CsgnSet.Seek("=", CGPart, Area)
                 If CsgnSet.NoMatch = False Then
                     lInstkQty = Val(CsgnSet.Fields.Item("InStkQty").Value & "")
                 End If
@@ -1973,21 +2011,28 @@ Class UpdateKitMfg
             End If
 
             If rs.NoMatch = False Then
-                EditRec(rs)
+                If EditRec(rs) = False Then
+                    Throw New Exception("Error UpdateLcn " & PBS.errorMessage)
+                End If
             Else
-                AddNewRec(rs)
+                If AddNewRec(rs) = False Then
+                    Throw New Exception("Error UpdateLcn " & PBS.errorMessage)
+                End If
                 rs.Fields("Part").Value = Part
                 rs.Fields("CsgnArea").Value = Area
                 rs.Fields("Location").Value = lcn
             End If
             rs.Fields("InStkQty").Value = Val(rs.Fields("InStkQty").Value & "") + qty
             rs.Fields("LastUpdated").Value = Now.Date.ToString("dd/MMM/yyyy")
-            UpdateRec(rs)
+            If UpdateRec(rs) = False Then
+                Throw New Exception("Error UpdateLcn " & PBS.errorMessage)
+            End If
             rs.Close()
             Return True
         Catch ex As Exception
             LogError(Me.GetType().Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod().Name, ex.Message)
             errorMessage = ex.Message
+            closeRS(rs)
             Return False
         End Try
     End Function
