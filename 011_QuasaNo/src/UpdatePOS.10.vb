@@ -16,6 +16,7 @@ Partial Friend Class UpdatePOS
         ' is 1.
         If CsgnIE > "" And Businfoset.Fields("CsgnInvoiceNumbers").Value = True Then              'Consignment Controlled
             CsgnArea = pbsdb.OpenRecordset("CsgnArea")                        'Load A/C number from Area
+            Try
             CsgnArea.Index = "Area"
             CsgnArea.Seek("=", CsgnIE)
             If Not CsgnArea.NoMatch Then
@@ -33,6 +34,9 @@ Partial Friend Class UpdatePOS
                 End If
             Else : recBatchNo = 0
             End If
+            Finally
+                closeRS(CsgnArea)
+            End Try
         Else
             recBatchNo = Val("" & Infoset.Fields("Recbatchno").Value) + 1                        'Else our invoice numbers
             If UpdateCounter = True Then
@@ -91,13 +95,13 @@ Partial Friend Class UpdatePOS
                     Loop
                 End If
             ElseIf Area > "" Then
-                CsgnSet.Seek(">=", CGPart, Area)
+                CsgnSet.Seek("=", CGPart, Area)
                 If Not CsgnSet.NoMatch Then getInStkQtyDAO = Val("" & CsgnSet.Fields("InStkQty").Value)
             End If
         End If
     End Function
     Function updateLcnDAO(ByVal Part As String, ByVal Area As String, ByVal lcn As String, ByVal qty As Single) As Boolean
-        Dim LcnSet As DAO.Recordset
+        Dim LcnSet As DAO.Recordset = Nothing
         Try
             ' A blank location is treated as done and touches no record.
             If Trim(lcn) = "" Then Return (True)
@@ -110,9 +114,13 @@ Partial Friend Class UpdatePOS
                 LcnSet.Seek("=", Part, DBNull.Value, lcn)
             End If
             If Not LcnSet.NoMatch Then
-                EditRec(LcnSet)
+                If EditRec(LcnSet) = False Then
+                    Throw New System.Exception("Error EditRec ProdLcn - " & PBS.errorMessage)
+                End If
             Else
-                AddNewRec(LcnSet)                                           'Create a new record if not found
+                If AddNewRec(LcnSet) = False Then                           'Create a new record if not found
+                    Throw New System.Exception("Error AddNewRec ProdLcn - " & PBS.errorMessage)
+                End If
                 LcnSet.Fields("Part").Value = Part
                 LcnSet.Fields("CsgnArea").Value = Area
                 LcnSet.Fields("Location").Value = lcn
@@ -122,10 +130,13 @@ Partial Friend Class UpdatePOS
             ' The date is stored as text in dd/MMM/yyyy form.
             LcnSet.Fields("LastUpdated").Value = Now.Date.ToString("dd/MMM/yyyy")
 
-            UpdateRec(LcnSet)
+            If UpdateRec(LcnSet) = False Then
+                Throw New System.Exception("Error UpdateRec ProdLcn - " & PBS.errorMessage)
+            End If
             LcnSet.Close()
             Return True
         Catch ex As Exception
+            If LcnSet IsNot Nothing Then closeRS(LcnSet)
             PBS.LogError(Me.GetType().Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
             PBS.errorMessage = ex.Message
             Return False
