@@ -196,13 +196,13 @@ Partial Friend Class UpdatePOS
             Status = "Finalising Update ..."
             EditRec(Businfoset)
             ' A new posting takes the next UID, for example LastPostingUID 41 becomes 42. A
-            ' re-post writes its own UID back. Both happen inside the transaction, so a rollback
-            ' undoes them.
+            ' re-post writes its own UID back only when it is higher. Both happen inside the
+            ' transaction, so a rollback undoes them.
             If _PostingUID = 0 Then
                 Businfoset.Fields("LastPostingUID").Value = Val(Businfoset.Fields("LastPostingUID").Value & "") + 1
                 _PostingUID = Businfoset.Fields("LastPostingUID").Value
             Else
-                Businfoset.Fields("LastPostingUID").Value = _PostingUID
+                If _PostingUID > Val(Businfoset.Fields("LastPostingUID").Value & "") Then Businfoset.Fields("LastPostingUID").Value = _PostingUID
             End If
             UpdateRec(Businfoset)
 
@@ -212,7 +212,7 @@ Partial Friend Class UpdatePOS
             DBBeginTrans = 0
             DBEngine.CommitTrans()
             Dim DoUpdateGL As Boolean = False
-            Dim rstGLI As Access.Dao.Recordset = Pbsdb.OpenRecordset("Select GLDirectUpdate from GLInfo'")
+            Dim rstGLI As Access.Dao.Recordset = Pbsdb.OpenRecordset("Select GLDirectUpdate from GLInfo")
             If rstGLI.RecordCount > 0 Then rstGLI.MoveFirst() : DoUpdateGL = rstGLI.Fields("GLDirectUpdate").Value
             rstGLI.Close()
 
@@ -300,7 +300,8 @@ Partial Friend Class UpdatePOS
         GLInfoset = Pbsdb.OpenRecordset("GLInfo")
     End Sub
     ''' <summary>
-    ''' The first failing Close stops the remaining closes. The error is returned through
+    ''' The first failing Close stops the remaining recordset closes, and both databases are then
+    ''' closed. The error is returned through
     ''' errorMessage rather than thrown.
     ''' </summary>
     Private Function CloseRecordsets() As Boolean
@@ -331,6 +332,8 @@ Partial Friend Class UpdatePOS
         Catch ex As Exception
             LogError(Me.GetType().Name & " : " & MethodBase.GetCurrentMethod().Name, ex.Message)
             errorMessage = ex.Message
+            closeDB(Pbsdb)
+            closeDB(Pbodb)
             Return False
         End Try
     End Function
