@@ -177,11 +177,11 @@ Partial Class UpdatePOS
                 DB.Fields("ID").Value = "CO" & Trim(PackSlipNo)
                 DB.Fields("PackSlip").Value = PackSlipNo
                 DB.Fields("TrnType").Value = "CO"
+                DB.Fields("ShipDate").Value = DueDateDT.ToString("dd/MMM/yyyy")
                 If Val(Infoset.Fields("LayByWks").Value & "") > 0.01 Then
                     Dim RecDate = DueDateDT
                     If IsDate(RecDate) = True Then RecDate = DateAdd("ww", Val(Infoset.Fields("LayByWks").Value & ""), RecDate) : DB.Fields("ShipDate").Value = RecDate
                 End If
-                DB.Fields("ShipDate").Value = DueDateDT.ToString("dd/MMM/yyyy")
 
             ElseIf QOIType = "Q" Then
                 DB.Fields("ID").Value = "QT" & Trim(QuoteNo)
@@ -223,7 +223,7 @@ Partial Class UpdatePOS
                 Else
 
                     P8 = Val(Freight)
-                    TExcST = Val(Freight) * ((100 + PrimaryGSTRate) / 100)
+                    TExcST = Val(Freight) * PrimaryGSTRate / 100
                     CalcSalesTax = SalesTax + TExcST
                 End If
             End If
@@ -301,7 +301,7 @@ Partial Class UpdatePOS
             ' Labour is treated as GST-inclusive and stored ex tax: 110 of labour at a rate of 10
             ' stores 100.
             DB.Fields("Labour").Value = (PackLabour + POSLabour) / ((100 + PrimaryGSTRate) / 100) * Recup
-            DB.Fields("Parts").Value = (Val(SubTotal) - Val(DB.Fields("Labour").Value & "") - Prepayments) * Recup
+            DB.Fields("Parts").Value = (Val(SubTotal) - Val(DB.Fields("Labour").Value & "") * Recup - Prepayments) * Recup
 
             If UCase(Trim(Pbsinfoset.Fields("IndustryStyle").Value & "")) <> "POSPD" Then
                 If InvoiceTotal > 0 Then DB.Fields("Prepayments").Value = InvoiceTotal Else DB.Fields("Prepayments").Value = Prior * Recup
