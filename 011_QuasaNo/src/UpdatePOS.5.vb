@@ -46,7 +46,7 @@ Partial Class UpdatePOS
                     ' order quantities, any other value means job card quantities.
                     ONum = rs.Fields("Suspended").Value
                     Pbodb.Execute("Delete * from Pbstrans where ID ='" & "CO" & Replace(Trim$(PackSlipNo), "'", "''") & "'")
-                    ProdReverse(ONum)
+                    If ProdReverse(ONum) = False Then Throw New Exception("Error-ProdReverse " & errorMessage)
                 End If
                 rs.Close()
             Else
@@ -78,9 +78,9 @@ Partial Class UpdatePOS
     End Function
 
     Private Function UpdateReceipt() As Boolean
+        Dim rs As Access.Dao.Recordset = Nothing
         Try
 
-            Dim rs As Access.Dao.Recordset
             ' Activated999 decides which database receives the receipt: Pbodb when set, Pbsdb
             ' otherwise.
             If Activated999 = False Then
@@ -124,7 +124,7 @@ Partial Class UpdatePOS
             End If
 
             rs.Fields("PackSlip").Value = PackSlipNo
-            rs.Fields("Reference").Value = PackSlipNo
+            If Trim$(rs.Fields("Reference").Value & "") = "" Then rs.Fields("Reference").Value = PackSlipNo
             rs.Fields("EnteredFrom").Value = "POS"
             rs.Fields("Source").Value = "v12"
 
@@ -148,12 +148,14 @@ Partial Class UpdatePOS
             LogError(Me.GetType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod.Name, ex.Message)
             errorMessage = ex.Message
             Return False
+        Finally
+            If rs IsNot Nothing Then rs.Close()
         End Try
     End Function
     Private Function ProdReverse(Suspended As Integer) As Boolean
         'to cancel prodution
+        Dim rs As Access.Dao.Recordset = Nothing
         Try
-            Dim rs As Access.Dao.Recordset
             Dim RSQL As String = ""
             ' When both numbers are present, the pack slip query below replaces this one.
             If Trim(getO(pbsO, 1, "QuoteNo")) > "" Then RSQL = "SELECT * FROM stktrans " &
@@ -220,6 +222,8 @@ Partial Class UpdatePOS
             LogError(Me.GetType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod.Name, ex.Message)
             errorMessage = ex.Message
             Return False
+        Finally
+            If rs IsNot Nothing Then rs.Close()
         End Try
     End Function
 End Class
