@@ -10,10 +10,12 @@ Partial Friend Class UpdatePOS
     ''' </summary>
     Private Function UpdateKits() As Boolean
 
+        Dim kitrs As Dao.Recordset = Nothing
+        Dim bf As Dao.Recordset = Nothing
+
         Try
 
             Dim CurrCost, AveCost, CostDif As Double
-            Dim kitrs As Dao.Recordset
             Dim part, position, psuppCode, fromarea As String
             Dim pos, k, mfrInd As Integer
             Dim psupp As Single
@@ -21,7 +23,6 @@ Partial Friend Class UpdatePOS
             Dim updaterc As Boolean
             Dim currMfr As Single
             Dim sql As String
-            Dim bf As Dao.Recordset
             Dim partAveCost, newCost As Double
             Dim partQty, newQty As Single
             Dim areaAveCost, areaQty, areaNewQty As Double
@@ -149,6 +150,7 @@ Partial Friend Class UpdatePOS
                                         If InvType = "C" Then mfrInd = -1
 
                                         psuppCode = Trim(kitrs.Fields("KitPart").Value & "")
+                                        CostDif = 0
 
                                         ' This is the quantity of the component per kit. The
                                         ' quantity moved is currMfr * psupp * mfrInd. For example,
@@ -302,6 +304,9 @@ Partial Friend Class UpdatePOS
                                                 currQty = Val(Prodset("InStkQty").Value & "")
 
                                                 updaterc = UpdateRec(Prodset)
+                                                If updaterc = False Then
+                                                    Throw New System.Exception("Error UpdateKits " & errorMessage)
+                                                End If
 
                                             End If
 
@@ -406,6 +411,7 @@ Partial Friend Class UpdatePOS
                                 End If
 
                                 kitrs.Close()
+                                kitrs = Nothing
 
                                 ' The sign is set again here because the loop above does not run
                                 ' for a kit with no component rows, which would leave mfrInd unset
@@ -623,6 +629,8 @@ Partial Friend Class UpdatePOS
             ' saved by this method are not undone here.
             LogError(Me.GetType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
             errorMessage = ex.Message
+            If kitrs IsNot Nothing Then kitrs.Close()
+            If bf IsNot Nothing Then bf.Close()
             Return False
         End Try
 
