@@ -9,12 +9,13 @@ Partial Friend Class UpdatePOS
     ''' reset on each call, and it returns False on the first failure.
     ''' </summary>
     Private Function StkUpdate() As Boolean
+        Dim sRecord As Access.Dao.Recordset = Nothing
+        Dim rpSet As Access.Dao.Recordset = Nothing
         Try
             Dim Prod, Des, Disc, Pack As String
             Dim prodUID, Creditline As Boolean
             Dim BOrd As Single
             Dim Price, TaxPerc As Double
-            Dim sRecord As Access.Dao.Recordset
             Dim DCode, PValue, NBOrd, Pc As Single
             Dim UnitCost, Nett As Double
             Dim PftVal, QtyVal, TaxVal As Double
@@ -23,7 +24,6 @@ Partial Friend Class UpdatePOS
             Dim CSFac, CPFac As Integer
             Dim SignFac As Integer
             Dim pat As String
-            Dim rpSet As Access.Dao.Recordset
             ' Invoice and credit transactions go to Pbsdb unless Activated999 is set. All other
             ' document types always use Pbodb.
             If QOIType = "I" Or QOIType = "C" Then
@@ -419,6 +419,7 @@ Partial Friend Class UpdatePOS
                             If UpdateRec(rpSet) = False Then Throw New Exception("Error StkUpdate " & errorMessage)
                         End If
                         rpSet.Close()
+                        rpSet = Nothing
                     End If
                 End If
 
@@ -433,6 +434,8 @@ Partial Friend Class UpdatePOS
             ' UpdateRec calls are not undone here.
             LogError(Me.GetType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod.Name, ex.Message)
             errorMessage = ex.Message
+            If rpSet IsNot Nothing Then rpSet.Close()
+            If sRecord IsNot Nothing Then sRecord.Close()
             Return False
         End Try
     End Function
