@@ -16,6 +16,7 @@ Partial Class UpdatePOS
             If CsgnIE > "" And Businfoset.Fields("CsgnInvoiceNumbers").Value = True Then
                 Dim Csgnrs As Microsoft.Office.Interop.Access.Dao.Recordset
                 Csgnrs = Pbsdb.OpenRecordset("CsgnArea")
+                Try
                 ' Seek needs the table opened with the "Area" index set first. NoMatch then tells
                 ' whether the area row exists.
                 Csgnrs.Index = "Area"
@@ -59,7 +60,7 @@ Partial Class UpdatePOS
                                         RecNo = AA
                                     End If
                                 End If
-                                UpdateRec(Csgnrs)
+                                If UpdateRec(Csgnrs) = False Then Throw New Exception("Error UpdateRec CsgnArea - " & PBS.errorMessage)
                             Else
                                 ' On the company counters, a failed edit or save is raised as an
                                 ' exception carrying PBS.errorMessage.
@@ -110,7 +111,7 @@ Partial Class UpdatePOS
                                 End If
 
 
-                                UpdateRec(Csgnrs)
+                                If UpdateRec(Csgnrs) = False Then Throw New Exception("Error UpdateRec CsgnArea - " & PBS.errorMessage)
 
                             Else
                                 If EditRec(Infoset) = False Then Throw New Exception("Error EditRec Info - " & PBS.errorMessage)
@@ -156,7 +157,7 @@ Partial Class UpdatePOS
                                 End If
 
 
-                                UpdateRec(Csgnrs)
+                                If UpdateRec(Csgnrs) = False Then Throw New Exception("Error UpdateRec CsgnArea - " & PBS.errorMessage)
 
                             Else
                                 If EditRec(Infoset) = False Then Throw New Exception("Error EditRec Info - " & PBS.errorMessage)
@@ -201,7 +202,7 @@ Partial Class UpdatePOS
                                         RecNo = AA
                                     End If
                                 End If
-                                UpdateRec(Csgnrs)
+                                If UpdateRec(Csgnrs) = False Then Throw New Exception("Error UpdateRec CsgnArea - " & PBS.errorMessage)
                             Else
                                 If EditRec(Infoset) = False Then Throw New Exception("Error EditRec Info - " & PBS.errorMessage)
                                 Infoset.Fields("QuoteNo").Value = Val(Infoset.Fields("QuoteNo").Value & "") + 1
@@ -288,7 +289,9 @@ Partial Class UpdatePOS
                 End If
                 ' Closed on every consignment path, including preview and no-match, since this
                 ' recordset is opened on each call.
-                Csgnrs.Close()
+                Finally
+                    Csgnrs.Close()
+                End Try
             Else
                 ' On the company path a single EditRec/UpdateRec pair covers both the document
                 ' counter and Recbatchno.
