@@ -277,8 +277,9 @@ Partial Friend Class UpdatePOS
         ' Seek works only with an Index set on a table-type recordset. IDLine is searched on id,
         ' P/L flag and line number.
         IDLinerec.Index = "IDLine"
+        Dim setrec As Microsoft.Office.Interop.Access.Dao.Recordset = Nothing
         Try
-            Dim setrec As Microsoft.Office.Interop.Access.Dao.Recordset = Pbodb.OpenRecordset("Stktrans")
+            setrec = Pbodb.OpenRecordset("Stktrans")
             setrec.Index = "UID"
             For i As Integer = 1 To stkO.Length - 1
                 ' Rows with no uid, or a uid of 0 or less, are not checked.
@@ -326,6 +327,7 @@ Partial Friend Class UpdatePOS
             PBS.LogError(Me.GetType().Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod.Name, ex.Message)
             PBS.errorMessage = ex.Message
             ok = False
+            If setrec IsNot Nothing Then setrec.Close()
         End Try
         ' IDLinerec is closed on both the success and the error path.
         IDLinerec.Close()
