@@ -630,6 +630,10 @@ Friend Class UpdatePmtOpen
                 PbsSet.Fields("Received").Value = Val(PBS.getO(pbsO, 1, "Received"))
                 If Val(PBS.getO(pbsO, 1, "Discount")) = 0 Then
                     PbsSet.Fields("Discount").Value = 0
+                    SuppSet.Seek("=", Bill2Supp)
+                    If SuppSet.NoMatch Then
+                        Throw New Exception("ErrorUpdate No Matching Supplier Code: " & Bill2Supp)
+                    End If
                 Else
                     Dim DiscGST As Double = 0
                     SuppSet.Seek("=", Bill2Supp)
@@ -800,8 +804,8 @@ Friend Class UpdatePmtOpen
             End If
             ArInvSet.Close()
 
-            ' This seek is repeated because SuppSet was positioned above only when a discount was
-            ' present.
+            ' This seek is repeated because SuppSet was positioned above only when an SP header was
+            ' written.
             SuppSet.Seek("=", Bill2Supp)
             If SuppSet.NoMatch Then
                 Throw New Exception("ErrorUpdate No Matching Supplier Code: " & Bill2Supp)
