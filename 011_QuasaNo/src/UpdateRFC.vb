@@ -350,7 +350,7 @@ Friend Class UpdateRFC
             Status = "Updating Supplier..."
             If Not SupplierUpdateDAO() Then Throw New Exception("ErrorSupplierUpdate " & PBS.errorMessage)
             Status = "Finalising Update ..."
-            EditRec(Businfoset)
+            If EditRec(Businfoset) = False Then Throw New Exception("Error EditRec BusInfo - " & PBS.errorMessage)
             ' A new posting takes the next LastPostingUID. A reposting writes its own UID back
             ' into LastPostingUID, even when that is lower than the stored counter.
             If _PostingUID = 0 Then
@@ -359,7 +359,7 @@ Friend Class UpdateRFC
             Else
                 Businfoset.Fields("LastPostingUID").Value = _PostingUID
             End If
-            UpdateRec(Businfoset)
+            If UpdateRec(Businfoset) = False Then Throw New Exception("Error UpdateRec BusInfo - " & PBS.errorMessage)
             Status = "Finalising Update ..."
             ' Clear the flag before committing, so a failure inside CommitTrans is not followed by
             ' a Rollback on a transaction that is no longer open.
@@ -537,10 +537,10 @@ Friend Class UpdateRFC
         Else
             If UpdateCounter = -1 Then
                 If QOI = "R" Then
-                    EditRec(Pbsinfoset)
+                    If EditRec(Pbsinfoset) = False Then Throw New Exception("Error EditRec PBSInfo - " & PBS.errorMessage)
                     Pbsinfoset.Fields("RfcNo").Value = Val(Pbsinfoset.Fields("RfcNo").Value & "") + 1
                     issueNumber = Val(Pbsinfoset.Fields("RfcNo").Value & "")
-                    UpdateRec(Pbsinfoset)
+                    If UpdateRec(Pbsinfoset) = False Then Throw New Exception("Error UpdateRec PBSInfo - " & PBS.errorMessage)
                 End If
                 ' In this branch the batch counter advances even when QOI is not "R".
                 If EditRec(Infoset) = False Then Throw New Exception("Error EditRec Info - " & PBS.errorMessage)
@@ -1042,7 +1042,7 @@ Friend Class UpdateRFC
                                         ' applied. Stored Supp is already negated, so negating it
                                         ' again puts the returned quantity back into stock. For
                                         ' example, stored Supp -2 passes +2.
-                                        updateProduct(wpart, wsupp * -1, wnett * -1, adjustRFCStock)
+                                        updateProduct(Trim(GIStkSet.Fields("Part").Value & ""), wsupp * -1, wnett * -1, adjustRFCStock)
                                         If Trim(GIStkSet.Fields("PackSlip").Value & "") > "" Then
                                             stmt = "Select * from Stktrans in " & trn999DB & " where ID  = '" & sqlText(Trim(GIStkSet.Fields("PackSlip").Value & "")) & "' and Part = '" & sqlText(Trim(GIStkSet.Fields("Part").Value & "")) & "'"
                                             Dim rsd As DAO.Recordset = Pbsdb.OpenRecordset(stmt)
@@ -1122,11 +1122,12 @@ Friend Class UpdateRFC
                     GIStkSet.Fields("GST").Value() = (Val(getO(stkO, i, "SalesTax")) * -1)
                     GIStkSet.Fields("Nett").Value() = (Val(getO(stkO, i, "Nett")) * -1)
                     If Not riorsr Then
-                        ' CommitVal and CommitQty are the payload amounts less vd and qd, negated.
+                        ' CommitVal and CommitQty are the payload amounts plus vd and qd (the stored,
+                        ' negative amounts), negated.
                         ' vd and qd are non-zero only when a stock-adjusting line was reversed
                         ' above.
-                        GIStkSet.Fields("CommitVal").Value() = ((Val(getO(stkO, i, "Nett"))) - vd) * -1
-                        GIStkSet.Fields("CommitQty").Value() = ((Val(getO(stkO, i, "Supp"))) - qd) * -1
+                        GIStkSet.Fields("CommitVal").Value() = ((Val(getO(stkO, i, "Nett"))) + vd) * -1
+                        GIStkSet.Fields("CommitQty").Value() = ((Val(getO(stkO, i, "Supp"))) + qd) * -1
                     End If
                     If Not Mid(getO(pbsO, 1, "InvNo"), 1, 3) = "RFC" Then
                     End If
@@ -1281,7 +1282,7 @@ Friend Class UpdateRFC
                                                 rsd.Close()
                                             End If
                                         End If
-                                        DeleteRec(GIStkSet)
+                                        If DeleteRec(GIStkSet) = False Then Throw New Exception("Error StkDeleteRows " & PBS.errorMessage)
                                     End If
                                 End If
                             End If
@@ -1338,6 +1339,7 @@ Friend Class UpdateRFC
                             rsd.Fields("RfcQty").Value = Val(rsd.Fields("rfcQty").Value & "") - (Val(rsto.Fields("Supp").Value & "") * -1)
                             UpdateRec(rsd)
                         End If
+                        rsd.Close()
                     End If
                     DeleteRec(rsto)
                     rsto.MoveNext()
@@ -1350,14 +1352,14 @@ Friend Class UpdateRFC
             _TransactionID = dxID
             _dxTransaction = "Delete~_" & dxID
             Status = "Finalising Update ..."
-            EditRec(Businfoset)
+            If EditRec(Businfoset) = False Then Throw New Exception("Error EditRec BusInfo - " & PBS.errorMessage)
             If _PostingUID = 0 Then
                 Businfoset.Fields("LastPostingUID").Value = Val(Businfoset.Fields("LastPostingUID").Value & "") + 1
                 _PostingUID = Businfoset.Fields("LastPostingUID").Value
             Else
                 Businfoset.Fields("LastPostingUID").Value = _PostingUID
             End If
-            UpdateRec(Businfoset)
+            If UpdateRec(Businfoset) = False Then Throw New Exception("Error UpdateRec BusInfo - " & PBS.errorMessage)
             Status = "Finalising Update ..."
             DBBeginTrans = 0
             DBEngine.CommitTrans()
@@ -1439,7 +1441,7 @@ Friend Class UpdateRFC
                 End If
             ElseIf Area > "" Then
                 'Stock for only one area
-                CsgnSet.Seek(">=", CGPart, Area)
+                CsgnSet.Seek("=", CGPart, Area)
                 If Not CsgnSet.NoMatch Then
                     InStkQty = Val(CsgnSet.Fields("InStkQty").Value & "")
                 End If
@@ -1466,16 +1468,16 @@ Friend Class UpdateRFC
             ' string.
             If CLS.NoMatch And Area = "" Then CLS.Seek("=", Part, System.DBNull.Value, lcn)
             If Not CLS.NoMatch Then
-                EditRec(CLS)
+                If EditRec(CLS) = False Then Throw New Exception("Error UpdateLcn " & PBS.errorMessage)
             Else
-                AddNewRec(CLS)
+                If AddNewRec(CLS) = False Then Throw New Exception("Error UpdateLcn " & PBS.errorMessage)
                 CLS.Fields("Part").Value = Part
                 CLS.Fields("CsgnArea").Value = Area
                 CLS.Fields("Location").Value = lcn
             End If
             CLS.Fields("InStkQty").Value = Val(CLS.Fields("InStkQty").Value & "") + qty
             CLS.Fields("LastUpdated").Value = Now.Date.ToString("dd/MMM/yyyy")
-            UpdateRec(CLS)
+            If UpdateRec(CLS) = False Then Throw New Exception("Error UpdateLcn " & PBS.errorMessage)
             CLS.Close()
             Return True
         Catch ex As Exception
