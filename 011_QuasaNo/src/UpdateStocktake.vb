@@ -182,10 +182,10 @@ Friend Class UpdateStocktake
     ''' </summary>
     Public Sub ProcessTransaction()
         Dim c() As String
+        Dim MyWorkingDirectory As String = ""
 
         Try
 
-            Dim MyWorkingDirectory As String
             Dim ln As String
 
             ln = dxTransaction
@@ -219,15 +219,18 @@ Friend Class UpdateStocktake
             Else
                 Status = "Empty dxTransaction ..."
             End If
-            ' set the working directory back to the original directory
-            If Mid(MyWorkingDirectory, 2, 1) = ":" Then
-                ChDrive(Mid(MyWorkingDirectory, 1, 1))
-            End If
-            ChDir(MyWorkingDirectory)
 
         Catch ex As Exception
             LogError(Me.GetType().Name & " : " & System.Reflection.MethodBase.GetCurrentMethod.Name, ex.Message)
             Status = "!" & ex.Message
+        Finally
+            ' set the working directory back to the original directory
+            If MyWorkingDirectory > "" Then
+                If Mid(MyWorkingDirectory, 2, 1) = ":" Then
+                    ChDrive(Mid(MyWorkingDirectory, 1, 1))
+                End If
+                ChDir(MyWorkingDirectory)
+            End If
         End Try
 
     End Sub
@@ -290,7 +293,7 @@ Friend Class UpdateStocktake
             ' It is only reported as "Completed:" followed by the error.
             ML = False
             Dim GLRS As DAO.Recordset
-            GLRS = Pbsdb.OpenRecordset("Select GLDirectUpdate from GLInfo'")
+            GLRS = Pbsdb.OpenRecordset("Select GLDirectUpdate from GLInfo")
             If GLRS.RecordCount > 0 Then
                 GLRS.MoveFirst()
                 ML = GLRS.Fields("GLDirectUpdate").Value
@@ -378,16 +381,16 @@ Friend Class UpdateStocktake
 
         Try
 
-            Infoset.Close()
-            Pbsinfoset.Close()
-            Businfoset.Close()
-            ProdSet.Close()
-            CsgnSet.Close()
-            StkSet.Close()
-            csgnareaset.Close()
+            If Infoset IsNot Nothing Then Infoset.Close()
+            If Pbsinfoset IsNot Nothing Then Pbsinfoset.Close()
+            If Businfoset IsNot Nothing Then Businfoset.Close()
+            If ProdSet IsNot Nothing Then ProdSet.Close()
+            If CsgnSet IsNot Nothing Then CsgnSet.Close()
+            If StkSet IsNot Nothing Then StkSet.Close()
+            If csgnareaset IsNot Nothing Then csgnareaset.Close()
 
-            Pbsdb.Close()
-            Pbodb.Close()
+            If Pbsdb IsNot Nothing Then Pbsdb.Close()
+            If Pbodb IsNot Nothing Then Pbodb.Close()
 
             CloseRecordsets = True
         Catch ex As Exception
@@ -835,9 +838,9 @@ Friend Class UpdateStocktake
             End If
 
             If Not LcnSet.NoMatch Then
-                EditRec(LcnSet)
+                If EditRec(LcnSet) = False Then Throw New Exception("Error updateLcn " & errorMessage)
             Else
-                AddNewRec(LcnSet) 'got to this the LCN is in the product list but no in the product lcn list as yet
+                If AddNewRec(LcnSet) = False Then Throw New Exception("Error updateLcn " & errorMessage) 'got to this the LCN is in the product list but no in the product lcn list as yet
                 LcnSet.Fields("Part").Value = Part
                 LcnSet.Fields("CsgnArea").Value = Area
                 LcnSet.Fields("Location").Value = lcn
@@ -850,7 +853,7 @@ Friend Class UpdateStocktake
             ' LastUpdated uses today's date, not the database's PbsDate.
             LcnSet.Fields("LastUpdated").Value = Now.Date.ToString("dd/MMM/yyyy")
 
-            UpdateRec(LcnSet)
+            If UpdateRec(LcnSet) = False Then Throw New Exception("Error updateLcn " & errorMessage)
 
             LcnSet.Close()
 
