@@ -146,9 +146,9 @@ Friend Class UpdateSupplierBI
         End Try
     End Sub
     Public Sub ProcessTransaction()
+        Dim curpath As String = FileSystem.CurDir()
         Try
             Dim pstr As String = _dxTransaction
-            Dim curpath As String = FileSystem.CurDir()
             ' The current directory and drive are process-wide. They are switched to dbLocation
             ' for the run and restored below.
             FileSystem.ChDir(dbLocation)
@@ -174,6 +174,11 @@ Friend Class UpdateSupplierBI
             LogError(Me.GetType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod.Name, ex.Message)
             ' A leading "!" in Status marks an error, the same convention used for GL messages.
             Status = "!" & ex.Message
+            Try
+                If Mid(curpath, 2, 1) = ":" Then FileSystem.ChDrive(Mid(curpath, 1, 1))
+                FileSystem.ChDir(curpath)
+            Catch
+            End Try
         End Try
     End Sub
     Private Sub UpdateSupplierBIDAO()
@@ -203,7 +208,7 @@ Friend Class UpdateSupplierBI
             If Not SupplierBIUpdate() Then
                 Throw New Exception("Error-Supplier Batch Invoice Update " & errorMessage)
             End If
-            EditRec(Businfoset)
+            If EditRec(Businfoset) = False Then Throw New Exception("ErrorUpdate " & errorMessage)
             ' A fresh posting takes the next LastPostingUID (17 becomes 18) and keeps it in
             ' PostingUID. A repost writes its given UID back as the last one.
             If _PostingUID = 0 Then
@@ -213,7 +218,7 @@ Friend Class UpdateSupplierBI
                 Businfoset.Fields("LastPostingUID").Value = _PostingUID
             End If
 
-            UpdateRec(Businfoset)
+            If UpdateRec(Businfoset) = False Then Throw New Exception("ErrorUpdate " & errorMessage)
 
             Status = "Finalising Update ..."
             ' The flag is cleared before CommitTrans, so the handler never calls Rollback once the
@@ -227,7 +232,7 @@ Friend Class UpdateSupplierBI
 
             Dim rs As Microsoft.Office.Interop.Access.Dao.Recordset
             'see if we need to process Account Payable posting
-            rs = Pbsdb.OpenRecordset("Select GLDirectUpdate from GLInfo'")
+            rs = Pbsdb.OpenRecordset("Select GLDirectUpdate from GLInfo")
             If rs.RecordCount > 0 Then
                 rs.MoveFirst()
                 GLY = rs.Fields("GLDirectUpdate").Value
@@ -316,6 +321,8 @@ Friend Class UpdateSupplierBI
         Catch ex As Exception
             LogError(Me.GetType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod.Name, ex.Message)
             errorMessage = ex.Message
+            closeDB(Pbsdb)
+            closeDB(Pbodb)
             Return False
         End Try
     End Function
@@ -503,10 +510,10 @@ Friend Class UpdateSupplierBI
             End If
             If UpdateCounter = True Then
                 If Val(csgnareaset.Fields("Batchno").Value & "") > 0 Then
-                    EditRec(csgnareaset)
+                    If EditRec(csgnareaset) = False Then Throw New Exception("Error EditRec CsgnArea - " & errorMessage)
                     recBatchNo = Val(csgnareaset.Fields("Batchno").Value & "") + 1
                     csgnareaset.Fields("Batchno").Value = recBatchNo
-                    UpdateRec(csgnareaset)
+                    If UpdateRec(csgnareaset) = False Then Throw New Exception("Error UpdateRec CsgnArea - " & errorMessage)
                 Else
                     If EditRec(Infoset) = False Then Throw New Exception("Error EditRec Info - " & errorMessage)
                     recBatchNo = Val(Infoset.Fields("Recbatchno").Value & "") + 1
