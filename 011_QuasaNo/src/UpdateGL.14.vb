@@ -552,10 +552,10 @@ Partial Friend Class UpdateGL
             ' although the postings above are already committed.
             If trnid > "" Then
                 postvariance = False
-                ' Only the month numbers of the posting date and the due date are compared. A
+                ' The months and years of the posting date and the due date are compared. A
                 ' transfer posted in a different month from its due date asks GLBalance to post
                 ' the variance.
-                If Month(PBSDateDT) <> Month(PbsSet.Fields("DueDate").Value) Then
+                If Month(PBSDateDT) <> Month(PbsSet.Fields("DueDate").Value) Or Year(PBSDateDT) <> Year(PbsSet.Fields("DueDate").Value) Then
                     postvariance = True
                 End If
                 GLBalance(dbLocation, GLAutoPost, postvariance)
