@@ -313,9 +313,9 @@ Partial Class UpdateGL
 			' Rebalancing runs only when a trnid is passed, and only after the commit.
 			If trnid > "" Then
 				incompleteGL = False
-				' The posting is flagged as incomplete when the month of the posting date differs
-				' from the month of the due date.
-				If Month(PBSDateDT) <> Month(PbsSet.Fields("DueDate").Value) Then incompleteGL = True
+				' The posting is flagged as incomplete when the month or year of the posting date
+				' differs from that of the due date.
+				If Month(PBSDateDT) <> Month(PbsSet.Fields("DueDate").Value) Or Year(PBSDateDT) <> Year(PbsSet.Fields("DueDate").Value) Then incompleteGL = True
 				GLBalance(dbLocation, pglcode, incompleteGL)
 			End If
 			IEInternalUpdate = "Success"
