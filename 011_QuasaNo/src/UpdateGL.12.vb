@@ -217,9 +217,9 @@ Partial Friend Class UpdateGL
             ' an error here returns "!" while the postings stay in place.
             If trnid > "" Then
                 Dim M0 As Boolean = False
-                ' Only the month numbers are compared, not the years. The same month in different
-                ' years gives False.
-                If Month(PBSDateDT) <> Month(PbsSet.Fields("DueDate").Value) Then M0 = True
+                ' The months and the years are compared. The same month in different years gives
+                ' True.
+                If Month(PBSDateDT) <> Month(PbsSet.Fields("DueDate").Value) Or Year(PBSDateDT) <> Year(PbsSet.Fields("DueDate").Value) Then M0 = True
                 GLBalance(dbLocation, PostGL, M0)
             End If
             PostStr = "Success"
