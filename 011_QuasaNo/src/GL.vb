@@ -184,9 +184,9 @@ Partial Class UpdateGL
             ' error here still returns "!" while the posting stays saved.
             If trnid > "" Then
                 balstart = False
-                ' This compares month numbers only. A March posting date with a February due
+                ' This compares months and years. A March posting date with a February due
                 ' date sets balstart.
-                If Month(PBSDateDT) <> Month(PbsSet.Fields.Item("DueDate").Value) Then
+                If Month(PBSDateDT) <> Month(PbsSet.Fields.Item("DueDate").Value) Or Year(PBSDateDT) <> Year(PbsSet.Fields.Item("DueDate").Value) Then
                     balstart = True
                 End If
                 GLBalance(dbLocation, glpostnos, balstart)
@@ -307,7 +307,7 @@ Partial Class UpdateGL
 
             If trnid > "" Then
                 balstart = False
-                If Month(PBSDateDT) <> Month(PbsSet.Fields.Item("DueDate").Value) Then
+                If Month(PBSDateDT) <> Month(PbsSet.Fields.Item("DueDate").Value) Or Year(PBSDateDT) <> Year(PbsSet.Fields.Item("DueDate").Value) Then
                     balstart = True
                 End If
                 GLBalance(dbLocation, glpostnos, balstart)
