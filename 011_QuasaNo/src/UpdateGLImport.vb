@@ -259,8 +259,8 @@ Partial Class UpdateGL
 
             If trnid > "" Then
                 Dim anotherTeller As Boolean = False
-                ' Only the month numbers of the posting date and the due date are compared.
-                If Month(PBSDateDT) <> Month(PbsSet.Fields("DueDate").Value) Then anotherTeller = True
+                ' The months and years of the posting date and the due date are compared.
+                If Month(PBSDateDT) <> Month(PbsSet.Fields("DueDate").Value) Or Year(PBSDateDT) <> Year(PbsSet.Fields("DueDate").Value) Then anotherTeller = True
 
                 GLBalance(dbLocation, GLPostedStr, anotherTeller)
             End If
