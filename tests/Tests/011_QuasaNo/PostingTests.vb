@@ -208,4 +208,17 @@ Public Class QuasaNoPostingTests
         Assert.Equal("2", backup.Value("select JCOrdQty from Product where Part='P2'"))
     End Sub
 
+    <Fact>
+    Public Sub LedgerJournalRebalancesACodeThatIsPartOfAnother()
+        Dim st As New QuasaNoStore()
+        st.Sql("update GLInfo set GLDate=#10/Mar/2026#, YearStartDate=#01/Jul/2025#, YearEndDate=#30/Jun/2026#, DateLocked=#28/Feb/2026#, YearNo=2026, PeriodNo=3")
+        st.Sql("insert into GLType (GLType, Debit) values ('A', true)")
+        st.Sql("insert into GLedger (GLCode, [Name], Type) values ('1000', 'Stock', 'A')")
+        st.Sql("insert into GLedger (GLCode, [Name], Type) values ('100', 'Bank', 'A')")
+        Assert.Equal("1", st.F("updatetransactiondx", "GLCode~_Debit~_Credit~_DueDate~_Reference~_GLID~|" &
+                               "1000~_10~_0~_10/03/2026~_J1~_1~|100~_0~_10~_10/03/2026~_J1~_1", "GLJ", st.Dir))
+        Assert.Equal("10", st.Value("select JnlMtd from GLedger where GLCode='1000'"))
+        Assert.Equal("-10", st.Value("select JnlMtd from GLedger where GLCode='100'"))
+    End Sub
+
 End Class
