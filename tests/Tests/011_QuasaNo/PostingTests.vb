@@ -221,4 +221,16 @@ Public Class QuasaNoPostingTests
         Assert.Equal("-10", st.Value("select JnlMtd from GLedger where GLCode='100'"))
     End Sub
 
+    <Fact>
+    Public Sub CashBasisPaymentClaimsNoGSTFromASupplierNotEligible()
+        Dim st As New QuasaNoStore()
+        st.Sql("update GLInfo set GLDate=#10/Mar/2026#, YearStartDate=#01/Jul/2025#, YearEndDate=#30/Jun/2026#, DateLocked=#28/Feb/2026#, PurchCtrl='400', BankCtrl1='100', GSTInputCtrl='420'")
+        st.Sql("update PBSInfo set GLCashBasis=true, TaxRateG=15")
+        st.Sql("update Supplier set GstEligible=false where SuppCode='SUP1'")
+        st.Sql("insert into Pbstrans (ID, TrnType, SuppCode, [Name], Received, ChequeNo, DueDate, [Date], GLStatus, Suspended) values ('SP1', 'SP', 'SUP1', 'Parts Wholesale', 115, '5', #10/Mar/2026#, #10/Mar/2026#, 'PBS', false)", "o")
+        Assert.Equal("Success", st.F("updateglpost", st.Dir, "SP1"))
+        Assert.Equal("115", st.Value("select Debit from GLTrn where GLCode='400'"))
+        Assert.Equal("0", st.Value("select Debit from GLTrn where GLCode='420'"))
+    End Sub
+
 End Class
