@@ -231,6 +231,15 @@ Public Class QuasaNoPostingTests
         Assert.Equal("Success", st.F("updateglpost", st.Dir, "SP1"))
         Assert.Equal("115", st.Value("select Debit from GLTrn where GLCode='400'"))
         Assert.Equal("0", st.Value("select Debit from GLTrn where GLCode='420'"))
+    Public Sub PointOfSaleCreditSplitsPartsFromLabour()
+        Dim st As New QuasaNoStore()
+        Assert.Equal("IE1", st.F("updatetransactiondx", QuasaNoStore.Dx(
+            "TransactionType~_CustCode~_DueDate~_PbsDate~_SubTotal~_SalesTax~_Total~_UserID~_BatchID~_Paymethod~_InvPaid~_Tendered~_POSLabour~_InvType~_QOIType",
+            "POS~_C2~_10/03/2026~_10/03/2026~_30~_0~_30~_admin~_9~_1~_30~_30~_10~_C~_C",
+            "Part~_Desc~_Supp~_Ord~_Nett~_Price~_UnitCost~_TaxCode~_UID",
+            "P2~_Part P2~_1~_1~_30~_30~_10~_G~_0"), "POS", st.Dir))
+        Assert.Equal("-10", st.Value("select Labour from Pbstrans where ID='IE1'", "o"))
+        Assert.Equal("-20", st.Value("select Parts from Pbstrans where ID='IE1'", "o"))
     End Sub
 
 End Class
