@@ -242,4 +242,17 @@ Public Class QuasaNoPostingTests
         Assert.Equal("-20", st.Value("select Parts from Pbstrans where ID='IE1'", "o"))
     End Sub
 
+    <Fact>
+    Public Sub LayByOrderShipsAfterTheLayByWeeks()
+        Dim st As New QuasaNoStore()
+        st.Sql("update Info set LayByWks=2")
+        st.Sql("update PBSInfo set POSOrders=true")
+        Assert.Equal("CO1", st.F("updatetransactiondx", QuasaNoStore.Dx(
+            "TransactionType~_CustCode~_DueDate~_PbsDate~_SubTotal~_SalesTax~_Total~_OrderTotal~_UserID~_BatchID~_Paymethod~_InvPaid~_QOIType",
+            "POS~_C2~_10/03/2026~_10/03/2026~_0~_0~_0~_22~_admin~_9~_1~_0~_I",
+            "Part~_Desc~_Supp~_Ord~_BOrd~_Nett~_Price~_UnitCost~_TaxCode~_UID",
+            "P2~_Part P2~_0~_1~_1~_20~_20~_10~_G~_0"), "POS", st.Dir))
+        Assert.Equal("24/03/2026", CDate(st.Value("select ShipDate from Pbstrans where ID='CO1'", "o")).ToString("dd/MM/yyyy"))
+    End Sub
+
 End Class
