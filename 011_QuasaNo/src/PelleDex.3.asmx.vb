@@ -238,6 +238,8 @@ Partial Public Class JalneRio
             Return "Success"
         Catch ex As Exception
             PBS.LogError(Me.GetType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod.Name, ex.Message)
+            closeDB(PBSMDB)
+            closeDB(ptranssMDB)
             Return "!" & ex.Message
         End Try
     End Function
