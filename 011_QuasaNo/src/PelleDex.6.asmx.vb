@@ -24,6 +24,8 @@ Partial Public Class JalneRio
         Dim unitqty As Integer = 3
 
         CustCode = CustCode.Replace("^", "&").Replace("`", "<").Replace("~", "=")
+        Dim Pdb As Access.Dao.Database = Nothing
+        Dim Pbo As Access.Dao.Database = Nothing
         Try
 
             Dim Part_str As String
@@ -44,8 +46,8 @@ Partial Public Class JalneRio
             End If
 
             If DBLocation = "" Then DBLocation = "c:\pbsvb"
-            Dim Pdb As Access.Dao.Database = DBEngine.OpenDatabase(DBLocation & "\PBS.Mdb", False, True, ";pwd=" & dbPwd)
-            Dim Pbo As Access.Dao.Database = DBEngine.OpenDatabase(DBLocation & "\PBO.Mdb", False, True, ";pwd=" & dbPwd)
+            Pdb = DBEngine.OpenDatabase(DBLocation & "\PBS.Mdb", False, True, ";pwd=" & dbPwd)
+            Pbo = DBEngine.OpenDatabase(DBLocation & "\PBO.Mdb", False, True, ";pwd=" & dbPwd)
             Dim rsInfo As Access.Dao.Recordset = Pdb.OpenRecordset("Select * From Info")
             Dim rsPBSInfo As Access.Dao.Recordset = Pdb.OpenRecordset("Select * From PBSInfo")
             Dim rsBusInfo As Access.Dao.Recordset = Pdb.OpenRecordset("Select * From BusInfo")
@@ -268,7 +270,7 @@ Partial Public Class JalneRio
                     End If
                 End If
 
-                For i As Integer = 1 To ItemList.GetUpperBound(0)
+                For i As Integer = 0 To ItemList.GetUpperBound(0)
                     ItemList(i) = "" 'Clear rest of line
                 Next i
 
@@ -610,6 +612,8 @@ Partial Public Class JalneRio
 
             LogError(Me.GetType.Name & " : " & MethodInfo.GetCurrentMethod.Name, Ex.Message)
             GetProductDetailsDX = "! " & Ex.Message
+            closeDB(Pbo)
+            closeDB(Pdb)
 
         End Try
     End Function
