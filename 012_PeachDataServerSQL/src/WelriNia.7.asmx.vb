@@ -111,10 +111,12 @@ Partial Public Class WelriNia
             End If
             If MarkupYN = True And Trim(MUCode) > "" Then
                 dbMarkup.Seek("=", MUCode)
+                If dbMarkup.NoMatch = False Then
                 CcFactor = 1
                 CcCost = newCost
                 If dbPBSInfo.Fields("GSTIncPrice").Value = True Then
-                    Dim GSTAmount As String = TaxPC(dbProduct.Fields("TaxCode").Value & "", dbPBSInfo)
+                    dbProduct.Seek("=", srchPart)
+                    Dim GSTAmount As String = TaxPC(If(dbProduct.NoMatch, "G", dbProduct.Fields("TaxCode").Value & ""), dbPBSInfo)
                     CcPC = (100 + CDbl(GSTAmount)) / 100
                 Else
                     CcPC = 1
@@ -138,6 +140,7 @@ Partial Public Class WelriNia
                 End If
                 If Val(dbMarkup.Fields("Pc6").Value & "") > 0 Then
                     Pric6Val = MURound(CcCost * (100 + Val(dbMarkup.Fields("Pc6").Value & "")) / 100 * CcPC, rTo)
+                End If
                 End If
             End If
             If dbPBSInfo.Fields("GroupDiscount").Value = True And GrpCode > "" And Pric1Val > 0 Then
