@@ -166,7 +166,7 @@ Partial Public Class WelriNia
                                 If EditRec(RS4) = False Then Throw New Exception("Error-Edit " & RS4.Name & "-" & errorMessage)
 
                                 RS4.Fields("CustOrdQty").Value = Val(RS4.Fields("CustOrdQty").Value & "") - supp1
-                                RS4.Fields("CustOrdVal").Value = Val(RS4.Fields("CustOrdVal").Value & "") - (supp1 * Val(RS6.Fields("Price").Value & ""))
+                                RS4.Fields("CustOrdVal").Value = Val(RS4.Fields("CustOrdVal").Value & "") - (supp1 * Val(rsPbo.Fields("Price").Value & ""))
                                 RS4.Fields("LocalQty").Value = (calcLocalQty(Part1, RS4, RS2, rsProdCsgn) - Val(RS4.Fields("CustOrdQty").Value & ""))
                                 RS4.Fields("LocalVal").Value = (Val(RS4.Fields("InStkQty").Value & "") * Val(RS4.Fields("AveCost").Value & "")) '49d1
                                 If UpdateRec(RS4) = False Then Throw New Exception("Error-Update " & RS4.Name & "-" & errorMessage)
@@ -186,7 +186,7 @@ Partial Public Class WelriNia
                                     If Val(rsProdCsgn.Fields("AveCost").Value & "") = 0 And Val(RS4.Fields("AveCost").Value & "") > 0 Then rsProdCsgn.Fields("AveCost").Value = Val(RS4.Fields("AveCost").Value & "")
                                     If Val(rsProdCsgn.Fields("LastCost").Value & "") = 0 And Val(RS4.Fields("LastCost").Value & "") > 0 Then rsProdCsgn.Fields("LastCost").Value = Val(RS4.Fields("LastCost").Value & "")
                                     rsProdCsgn.Fields("CustOrdQty").Value = Val(rsProdCsgn.Fields("CustOrdQty").Value & "") - supp1
-                                    rsProdCsgn.Fields("CustOrdVal").Value = Val(RS4.Fields("CustOrdVal").Value & "") - (supp1 * Val(RS6.Fields("Price").Value & ""))
+                                    rsProdCsgn.Fields("CustOrdVal").Value = Val(rsProdCsgn.Fields("CustOrdVal").Value & "") - (supp1 * Val(rsPbo.Fields("Price").Value & ""))
                                     rsProdCsgn.Fields("LocalQty").Value = Val(rsProdCsgn.Fields("InStkQty").Value & "") - Val(rsProdCsgn.Fields("CustOrdQty").Value & "")
                                     rsProdCsgn.Fields("LocalVal").Value = Val(rsProdCsgn.Fields("InStkQty").Value & "") * Val(rsProdCsgn.Fields("AveCost").Value & "")
 
@@ -194,9 +194,9 @@ Partial Public Class WelriNia
                                 End If
                             End If
                         End If
-                        EditRec(rsPbo)
+                        If EditRec(rsPbo) = False Then Throw New Exception("Error-Edit " & rsPbo.Name & "-" & errorMessage)
                         rsPbo.Fields("BatchNo").Value = 0
-                        UpdateRec(rsPbo)
+                        If UpdateRec(rsPbo) = False Then Throw New Exception("Error-Update " & rsPbo.Name & "-" & errorMessage)
                         rsPbo.MoveNext()
                     Loop
                 End If
@@ -300,14 +300,14 @@ Partial Public Class WelriNia
                     Else
                         RS6.Seek("=", Val(dtTrans.Rows(X).Item("UID")))
 
-                        If RS6.NoMatch = True Then DBEngine.Rollback() : Throw New Exception("Error - No Matching Packing Slip UID - " & Trim(Val(dtTrans.Rows(X).Item("UID"))))
+                        If RS6.NoMatch = True Then Throw New Exception("Error - No Matching Packing Slip UID - " & Trim(Val(dtTrans.Rows(X).Item("UID"))))
 
                         ' Use this to suppress editreqd for CG screen
                         If suppressLogFile = True Then
                             If Trim(RS6.Fields("TrnType").Value & "") <> "CO" Or
                                Trim(RS6.Fields("Part").Value & "") <> Trim(Part) Or
                                Trim(RS6.Fields("Reference").Value & "") <> Trim(strCustCode) Then
-                                DBEngine.Rollback() : Throw New Exception("!Error - No Matching Packing Slip UID - " & Trim(Val(dtTrans.Rows(X).Item("UID"))))
+                                Throw New Exception("!Error - No Matching Packing Slip UID - " & Trim(Val(dtTrans.Rows(X).Item("UID"))))
                             End If
                         End If
 
@@ -355,6 +355,7 @@ Partial Public Class WelriNia
                     If RS4.NoMatch = False Then
                         If Trim(RS4.Fields("TaxCode").Value & "") > "" Then RS6.Fields("TaxCode").Value = Trim(RS4.Fields("TaxCode").Value & "")
                         If Trim(RS6.Fields("TaxCode").Value & "") = "F" Then temp = Val(RS.Fields("TaxRateF").Value & "")
+                        If RS.Fields("GSTIncPrice").Value = False Then FrtTax = FrtTax + RS6.Fields("Nett").Value * (temp - GstRate) / 100 Else FrtTax = FrtTax + RS6.Fields("Nett").Value / ((100 + temp) / 100) * temp / 100 - RS6.Fields("Nett").Value / ((100 + GstRate) / 100) * GstRate / 100
                         RS6.Fields("Cost").Value = Val(RS4.Fields("AveCost").Value & "")
 
                         If Trim(RS4.Fields("Location").Value & "") > "" Then RS6.Fields("Location").Value = Left(Trim(RS4.Fields("Location").Value & ""), RS6.Fields("Location").Size)
@@ -402,7 +403,7 @@ Partial Public Class WelriNia
                             If Val(rsProdCsgn.Fields("AveCost").Value & "") = 0 And Val(RS4.Fields("AveCost").Value & "") > 0 Then rsProdCsgn.Fields("AveCost").Value = Val(RS4.Fields("AveCost").Value & "")
                             If Val(rsProdCsgn.Fields("LastCost").Value & "") = 0 And Val(RS4.Fields("LastCost").Value & "") > 0 Then rsProdCsgn.Fields("LastCost").Value = Val(RS4.Fields("LastCost").Value & "")
                             rsProdCsgn.Fields("CustOrdQty").Value = Val(rsProdCsgn.Fields("CustOrdQty").Value & "") + Val(RS6.Fields("supp").Value & "")
-                            rsProdCsgn.Fields("CustOrdVal").Value = Val(RS4.Fields("CustOrdVal").Value & "") + (Val(RS6.Fields("Supp").Value & "") * Val(RS6.Fields("Price").Value & ""))
+                            rsProdCsgn.Fields("CustOrdVal").Value = Val(rsProdCsgn.Fields("CustOrdVal").Value & "") + (Val(RS6.Fields("Supp").Value & "") * Val(RS6.Fields("Price").Value & ""))
                             rsProdCsgn.Fields("LocalQty").Value = Val(rsProdCsgn.Fields("InStkQty").Value & "") - Val(rsProdCsgn.Fields("CustOrdQty").Value & "")
                             rsProdCsgn.Fields("LocalVal").Value = Val(rsProdCsgn.Fields("InStkQty").Value & "") * Val(rsProdCsgn.Fields("AveCost").Value & "") '49d1
 
@@ -438,12 +439,12 @@ skip1:
                         rsStkTrans.Seek("=", Val(dtTrans.Rows(X).Item("UID")))
 
                         If rsStkTrans.NoMatch = True Then
-                            AddNewRec(rsCOInv)
+                            If AddNewRec(rsCOInv) = False Then Throw New Exception("Error-AddNew " & rsCOInv.Name & "-" & errorMessage)
                         Else
-                            EditRec(rsCOInv)
+                            If EditRec(rsCOInv) = False Then Throw New Exception("Error-Edit " & rsCOInv.Name & "-" & errorMessage)
                         End If
                     Else
-                        AddNewRec(rsCOInv)
+                        If AddNewRec(rsCOInv) = False Then Throw New Exception("Error-AddNew " & rsCOInv.Name & "-" & errorMessage)
                     End If
                     If dtPbs.Rows(0).Item("CustCode") > "" Then rsCOInv.Fields("CustCode").Value = dtPbs.Rows(0).Item("CustCode") '#42,#43
                     rsCOInv.Fields("PackSlip").Value = Trim(Str(PackSlip))
@@ -457,17 +458,17 @@ skip1:
                     rsCOInv.Fields("Lne").Value = X
                     ' mark as ordered by 
                     rsCOInv.Fields("Status").Value = Trim(Left(dtPbs.Rows(0).Item("UserID"), 9)) & "*" '311c
-                    UpdateRec(rsCOInv)
+                    If UpdateRec(rsCOInv) = False Then Throw New Exception("Error-Update " & rsCOInv.Name & "-" & errorMessage)
                 End If
             Next
 
             GStAmount = 0
             If Freight2 > 0 Then
                 If RS.Fields("GSTIncPrice").Value = False Then
-                    GStAmount = Freight2 * temp / 100
+                    GStAmount = Freight2 * GstRate / 100
                     FrtTax = FrtTax + GStAmount
                 Else
-                    GStAmount = Freight2 / ((100 + temp) / 100) * temp / 100
+                    GStAmount = Freight2 / ((100 + GstRate) / 100) * GstRate / 100
                     Freight2 = Freight2 - GStAmount
                     FrtTax = FrtTax + GStAmount
                 End If
@@ -532,15 +533,15 @@ skip1:
             If Val(dtPbs.Rows(0).Item("CashDiscAmount")) > 0 Then RS5.Fields("CashDiscAmount").Value = dtPbs.Rows(0).Item("CashDiscAmount") '& (39i)
 
             If UpdateRec(RS5) = False Then Throw New Exception("Error-Update " & RS5.Name & "-" & errorMessage)
-            EditRec(RS1) '49h#10
+            If EditRec(RS1) = False Then Throw New Exception("Error-Edit " & RS1.Name & "-" & errorMessage) '49h#10
             If _postingUID = 0 Then '49h
                 RS1.Fields("LastPostingUID").Value = Val(RS1.Fields("LastPostingUID").Value & "") + 1 '49h
                 _postingUID = RS1.Fields("LastPostingUID").Value '49h
             Else
                 RS1.Fields("LastPostingUID").Value = _postingUID '49h
             End If
-            UpdateRec(RS1) '49h#10
-            DBEngine.CommitTrans()
+            If UpdateRec(RS1) = False Then Throw New Exception("Error-Update " & RS1.Name & "-" & errorMessage) '49h#10
+            DBEngine.CommitTrans() : e = 0
 
             RS.Close() : RS1.Close() : RS2.Close() : RS3.Close() : RS4.Close() : RS5.Close() : RS6.Close() : RS8.Close() : RS9.Close()
             rsProdCsgn.Close() : rsCOInv.Close() : rsStkTrans.Close() : db.Close() : db1.Close() '49h
