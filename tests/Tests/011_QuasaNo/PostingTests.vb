@@ -253,6 +253,18 @@ Public Class QuasaNoPostingTests
             "Part~_Desc~_Supp~_Ord~_BOrd~_Nett~_Price~_UnitCost~_TaxCode~_UID",
             "P2~_Part P2~_0~_1~_1~_20~_20~_10~_G~_0"), "POS", st.Dir))
         Assert.Equal("24/03/2026", CDate(st.Value("select ShipDate from Pbstrans where ID='CO1'", "o")).ToString("dd/MM/yyyy"))
+    Public Sub CustomerOrderRepostTakesOffTheOldLinesValue()
+        Dim st As New QuasaNoStore()
+        st.Sql("insert into Stktrans (ID, Part, TrnType, Supp, Price) values ('IE9', 'P2', 'IE', 1, 99)", "o")
+        Dim co = Function(slip As String, uid As String) st.F("updatecustomerorderdx", QuasaNoStore.Dx(
+            "UID~_CustCode~_BillTo~_DelName~_DelAd1~_DelAd2~_DelAd3~_PackSlip~_OrderNo~_DueDate~_Reference~_SalesMan~_Courier~_ConNote~_Cartons~_Weight~_Message~_Freight~_Area~_Status~_UserID~_Paid~_Tendered~_Change~_InvoicedBy~_PackedBy~_CheckedBy~_CashDiscRate~_CashDiscAmount~_CommRate~_CommAmount~_PayDays~_PayDate~_DeptCode~_GLCode",
+            "0~_C1~_C1~_~_~_~_~_" & slip & "~_ORD1~_10/03/2026~_~_~_~_~_~_~_~_0~_~_Final~_admin~_0~_0~_0~_~_~_~_~_~_~_~_~_~_~_",
+            "RecordCount~_Part~_RefPart~_Description~_Status~_Ord~_Supp~_RefPrice~_Disc~_Price~_Total~_UID",
+            "1~_P1~_~_Part P1~_ORD~_2~_2~_20~_~_20~_40~_" & uid), st.Dir)
+        Dim slipNo As String = co("", "0")
+        Assert.Equal("40", st.Value("select CustOrdVal from Product where Part='P1'"))
+        Assert.Equal(slipNo, co(slipNo, st.Value("select UID from Stktrans where ID='CO" & slipNo & "'", "o")))
+        Assert.Equal("40", st.Value("select CustOrdVal from Product where Part='P1'"))
     End Sub
 
 End Class
