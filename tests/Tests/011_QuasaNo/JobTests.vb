@@ -572,4 +572,18 @@ Public Class QuasaNoJobTests
         Assert.Equal(4, rows.Length)
     End Sub
 
+    <Fact>
+    Public Sub MailGoesFromAnAddressWithAPlainSenderName()
+        Dim st As New QuasaNoStore(), mail As String = IO.Path.Combine(st.Dir, "mail")
+        st.Sql("update Info set EmailHost='127.0.0.1', EmailFrom='shop@acme.example', EmailName='Acme Parts'")
+        Dim sink As Process = Process.Start("mono", IO.Path.Combine(st.Root, "stubs/SmtpSink/bin/Debug/SmtpSink.exe") & " " & New Net.Mail.SmtpClient().Port & " " & mail)
+        Try
+            Threading.Thread.Sleep(1500)
+            Assert.Equal("Success", st.F("emaildx", ".", "", st.Dir, "jo@example.com", "", "Thanks"))
+            Assert.Contains("Subject: Message from Acme Parts", IO.File.ReadAllText(IO.Directory.GetFiles(mail, "*.eml").Single()))
+        Finally
+            sink.Kill()
+        End Try
+    End Sub
+
 End Class
