@@ -96,7 +96,9 @@ Partial Public Class WelriNia
                                 mySmtpClient.Credentials = basicAuthenticationInfo
 
                                 If transactionID > "." Then
-                                    Dim thePDFFileNew As MemoryStream = New MemoryStream(getBytePDF(transactionID, reportName, DBLocation))
+                                    Dim pdfBytes As Byte() = getBytePDF(transactionID, reportName, DBLocation)
+                                    If pdfBytes Is Nothing Then Return "!Error in Email:Report could not be generated"
+                                    Dim thePDFFileNew As MemoryStream = New MemoryStream(pdfBytes)
                                     thePDFFileNew.Seek(0, SeekOrigin.Begin)
 
                                     'with file name as second parameter
