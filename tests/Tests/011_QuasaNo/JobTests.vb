@@ -586,4 +586,11 @@ Public Class QuasaNoJobTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub CalculatedPricesIgnoreAnUnknownMarkupCode()
+        Dim st As New QuasaNoStore()
+        Assert.StartsWith("recordcount~_part~_price1~_price2~_price3~_price4~_price5~_price6~_uid~_customerprice~|1~_P1~_25~_0~_",
+                          st.F("getcalculatedpricesdx", "P1", "10", "ZZ", "true", "false", "false", "25", "", "", "", "", "", "", st.Dir))
+    End Sub
+
 End Class
