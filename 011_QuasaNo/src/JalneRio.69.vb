@@ -114,9 +114,9 @@ Partial Public Class JalneRio
                     strArr(d) = Trim(Str(i))
                     For j = 0 To colCount - 1
                         d = d + 1
-                        strArr(d) = rows(j, i) & ""
-                        ' When a value contains "~_" or one of the other listed sequences, every
-                        ' tilde in it becomes "-".
+                        ' Every tilde in every value becomes "-", so no field can contain the
+                        ' "~_", "~|" or "~~" separators.
+                        strArr(d) = (rows(j, i) & "").Replace("~", "-")
                         If InStr(rows(j, i) & "", "~") > 0 Then
                             If InStr(rows(j, i) & "", "~_") > 0 Then strArr(d) = (rows(j, i) & "").Replace("~", "-")
                             If InStr(rows(j, i) & "", "~|)_") > 0 Then strArr(d) = (rows(j, i) & "").Replace("~", "-")
