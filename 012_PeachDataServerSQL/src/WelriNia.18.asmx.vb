@@ -428,9 +428,9 @@ Partial Public Class WelriNia
 
                     For p = 0 To fields - 1
                         f += 1
-                        ' Unlike CreateDXFromRecordset, "~" is replaced only when the value
-                        ' contains "~_", "~|)_" or "~~)_". A lone "~" is sent as is.
-                        strInfo(f) = recData(p, i) & ""
+                        ' As in CreateDXFromRecordset, every "~" becomes "-" so a value cannot
+                        ' add a delimiter.
+                        strInfo(f) = (recData(p, i) & "").Replace("~", "-")
 
                         If InStr(recData(p, i) & "", "~") > 0 Then
                             If InStr(recData(p, i) & "", "~_") > 0 Then
