@@ -250,7 +250,7 @@ Class UpdateZeroInvoice
             DBEngine.CommitTrans()
             Dim GLDir As Boolean = False
             Dim InfoSet4 As Microsoft.Office.Interop.Access.Dao.Recordset
-            InfoSet4 = Pbsdb.OpenRecordset("Select GLDirectUpdate from GLInfo'", ,)
+            InfoSet4 = Pbsdb.OpenRecordset("Select GLDirectUpdate from GLInfo", ,)
             If InfoSet4.RecordCount > 0 Then
                 InfoSet4.MoveFirst()
                 GLDir = InfoSet4.Fields("GLDirectUpdate").Value
