@@ -265,6 +265,16 @@ Public Class QuasaNoPostingTests
         Assert.Equal("40", st.Value("select CustOrdVal from Product where Part='P1'"))
         Assert.Equal(slipNo, co(slipNo, st.Value("select UID from Stktrans where ID='CO" & slipNo & "'", "o")))
         Assert.Equal("40", st.Value("select CustOrdVal from Product where Part='P1'"))
+    Public Sub CustomerConsignmentAddsToTheProductsConsignedQuantity()
+        Dim st As New QuasaNoStore()
+        For Each slip In {"A101", "A102"}
+            Assert.StartsWith("CC", st.F("updatetransactiondx", QuasaNoStore.Dx(
+                "TransactionType~_CustCode~_BillTo~_DueDate~_PbsDate~_PackSlip~_SubTotal~_SalesTax~_Total~_PbsUser~_BatchID~_InvType~_Paymethod~_InvPaid~_AdjustStock",
+                "IE~_C1~_C1~_10/03/2026~_10/03/2026~_" & slip & "~_40~_4~_44~_admin~_7~_Z~_0~_0~_1",
+                "Part~_Desc~_Supp~_Ord~_Nett~_Price~_UnitCost~_TaxCode~_UID",
+                "P1~_Part P1~_2~_2~_40~_20~_10~_G~_0"), "IE", st.Dir))
+        Next
+        Assert.Equal("4", st.Value("select CustCsgnQty from Product where Part='P1'"))
     End Sub
 
 End Class
