@@ -277,4 +277,18 @@ Public Class QuasaNoPostingTests
         Assert.Equal("4", st.Value("select CustCsgnQty from Product where Part='P1'"))
     End Sub
 
+    <Fact>
+    Public Sub InvoiceWithoutStockAdjustmentKeepsTheLocalQuantityOfAnOrderedPart()
+        Dim st As New QuasaNoStore()
+        st.Sql("update Product set InStkQty=5, CustOrdQty=2 where Part='P1'")
+        st.Sql("insert into Stktrans (ID, TrnType, Reference, Part, Ord, Price) values ('CO5', 'CO', 'C1', 'P1', 2, 20)", "o")
+        Dim uid As String = st.Value("select UID from Stktrans where ID='CO5'", "o")
+        Assert.Equal("IE1", st.F("updatetransactiondx", QuasaNoStore.Dx(
+            "TransactionType~_CustCode~_BillTo~_DueDate~_PbsDate~_PackSlip~_SubTotal~_SalesTax~_Total~_PbsUser~_BatchID~_InvType~_Paymethod~_InvPaid~_AdjustStock",
+            "IE~_C1~_C1~_10/03/2026~_10/03/2026~_A100~_40~_4~_44~_admin~_7~_I~_0~_0~_0",
+            "Part~_Desc~_Supp~_Ord~_Nett~_Price~_UnitCost~_TaxCode~_UID",
+            "P1~_Part P1~_2~_2~_40~_20~_10~_G~_" & uid), "IE", st.Dir))
+        Assert.Equal("5", st.Value("select LocalQty from Product where Part='P1'"))
+    End Sub
+
 End Class
