@@ -1218,7 +1218,7 @@ Class UpdateBranchTransfer
                 End If
             Else
                 If Area > "" Then
-                    CsgnSet.Seek(">=", CGPart, Area)
+                    CsgnSet.Seek("=", CGPart, Area)
                     If CsgnSet.NoMatch = False Then
                         getInstkQty = Val(CsgnSet.Fields("InStkQty").Value & "")
                     End If
