@@ -1423,7 +1423,7 @@ Class UpdateSupplierCsgn
                     Loop
                 End If
             ElseIf Area > "" Then
-                CsgnSet.Seek(">=", CGPart, Area)
+                CsgnSet.Seek("=", CGPart, Area)
                 If Not CsgnSet.NoMatch Then getInStkQtyDAO = Val(CsgnSet.Fields("InStkQty").Value & "")
             End If
         End If
