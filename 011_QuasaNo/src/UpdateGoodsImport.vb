@@ -1681,7 +1681,7 @@ Friend Class UpdateGoodsImport
                 End If
             Else
                 If Area > "" Then
-                    CsgnSet.Seek(">=", CGPart, Area)
+                    CsgnSet.Seek("=", CGPart, Area)
                     If Not CsgnSet.NoMatch Then
                         qty = Val(CsgnSet.Fields("InStkQty").Value & "")
                     End If
