@@ -856,7 +856,7 @@ Class DeleteRFC
                 End While
             End If
         ElseIf Area > "" Then
-            CsgnSet.Seek(">=", CGPart, Area)
+            CsgnSet.Seek("=", CGPart, Area)
             If Not CsgnSet.NoMatch Then
                 qty = Val(CsgnSet.Fields("InStkQty").Value & "")
             End If
