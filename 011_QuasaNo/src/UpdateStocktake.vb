@@ -804,7 +804,7 @@ Friend Class UpdateStocktake
                 End If
 
             ElseIf Area > "" Then
-                CsgnSet.Seek(">=", CGPart, Area)
+                CsgnSet.Seek("=", CGPart, Area)
                 If Not CsgnSet.NoMatch Then
                     qty = Val(CsgnSet.Fields("InStkQty").Value & "")
                 End If
