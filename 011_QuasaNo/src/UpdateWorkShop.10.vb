@@ -146,7 +146,7 @@ Partial Friend Class UpdateWorkShop
                     End While
                 End If
             ElseIf Area > "" Then
-                CsgnSet.Seek(">=", CGPart, Area)
+                CsgnSet.Seek("=", CGPart, Area)
                 If Not CsgnSet.NoMatch Then
                     Return Val(CsgnSet.Fields("InStkQty").Value & "")
                 End If
