@@ -220,7 +220,7 @@ Partial Friend Class UpdatePOS
             Dim FlagGLDirectUpdate As Boolean = False
             ' GLDirectUpdate is read after the commit and before CloseRecordsets closes Pbsdb. GL
             ' posting is outside the transaction, so a GL failure leaves the posting committed.
-            Dim mGLinfoset As Microsoft.Office.Interop.Access.Dao.Recordset = Pbsdb.OpenRecordset("Select GLDirectUpdate from GLInfo'")
+            Dim mGLinfoset As Microsoft.Office.Interop.Access.Dao.Recordset = Pbsdb.OpenRecordset("Select GLDirectUpdate from GLInfo")
             If mGLinfoset.RecordCount > 0 Then
                 mGLinfoset.MoveFirst()
                 FlagGLDirectUpdate = mGLinfoset.Fields("GLDirectUpdate").Value
