@@ -377,7 +377,7 @@ Partial Friend Class UpdatePOS
                                             ' apart.
                                             Qtrn(bf, "ID", "KM" & Trim(InvoiceNo))
                                             Qtrn(bf, "Reference", Trim(getO(pbsO, 1, "CustCode")))
-                                            Qtrn(bf, "OrderNo", Trim(getO(pbsO, 1, "OrderNumber")))
+                                            Qtrn(bf, "OrderNo", Trim(getO(pbsO, 1, "OrderNo")))
                                             Qtrn(bf, "InvNo", InvoiceNo)
                                             Qtrn(bf, "DueDate", DueDateDT.ToString("dd/MMM/yyyy"))
                                             Qtrn(bf, "TrnType", "KM")
