@@ -280,7 +280,7 @@ Partial Friend Class UpdateWorkShop
                                                 ' invoice number ID, linking them to one invoice.
                                                 Qtrn(StkSet, "ID", "KM" + Trim(InvoiceNo))
                                                 Qtrn(StkSet, "Reference", Trim(PBS.getO(pbsO, 1, "CustCode")))
-                                                Qtrn(StkSet, "OrderNo", Trim(PBS.getO(pbsO, 1, "OrderNumber")))
+                                                Qtrn(StkSet, "OrderNo", Trim(PBS.getO(pbsO, 1, "OrderNo")))
                                                 Qtrn(StkSet, "InvNo", InvoiceNo)
                                                 Qtrn(StkSet, "DueDate", DueDateDT.ToString("dd/MMM/yyyy"))
                                                 Qtrn(StkSet, "TrnType", "KM")
