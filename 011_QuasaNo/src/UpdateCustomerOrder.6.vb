@@ -92,7 +92,7 @@ Partial Class UpdateCustomerOrder
 
                     If QOI = "Q" Then
                         If Val(CsgnAreaSet.Fields("QuoteNo").Value & "") > 0 Then
-                            EditRec(CsgnAreaSet)
+                            If EditRec(CsgnAreaSet) = False Then Throw New System.Exception("Error EditRec CsgnArea - " & PBS.errorMessage)
                             CsgnAreaSet.Fields("QuoteNo").Value = Val(CsgnAreaSet.Fields("QuoteNo").Value & "") + 1
                             NextNumber = Val(CsgnAreaSet.Fields("QuoteNo").Value & "")
                             recBatchNo = Val(CsgnAreaSet.Fields("Batchno").Value & "") + 1
@@ -112,7 +112,7 @@ Partial Class UpdateCustomerOrder
                                 'end setting the transaction id in preference to next auto-number
                             End If
 
-                            UpdateRec(CsgnAreaSet)
+                            If UpdateRec(CsgnAreaSet) = False Then Throw New System.Exception("Error UpdateRec CsgnArea - " & PBS.errorMessage)
                         Else
                             If EditRec(Infoset) = False Then Throw New System.Exception("Error EditRec Info - " & PBS.errorMessage)
                             Infoset.Fields("QuoteNo").Value = Val(Infoset.Fields("QuoteNo").Value & "") + 1
@@ -324,7 +324,7 @@ Partial Class UpdateCustomerOrder
             Else
                 ' An empty Area returns 0.
                 If Area > "" Then
-                    CsgnSet.Seek(">=", CGPart, Area)
+                    CsgnSet.Seek("=", CGPart, Area)
                     If Not CsgnSet.NoMatch Then CGInStk = Val(CsgnSet.Fields("InStkQty").Value & "")
                 End If
             End If
