@@ -313,7 +313,7 @@ Class UpdateCashOpen
             Else
                 Businfoset.Fields("LastPostingUID").Value = _PostingUID
             End If
-            UpdateRec(Businfoset)
+            If UpdateRec(Businfoset) = False Then Throw New System.Exception("Error UpdateRec BusInfo - " & PBS.errorMessage)
             Status = "Finalising Update ..."
             ' Cleared before CommitTrans, so an error after this point does not call Rollback.
             ' Errors from here on set a "!" status, but the receipt stays committed.
