@@ -244,7 +244,7 @@ Class UpdateCustomerCI
             Else
                 Businfoset.Fields("LastPostingUID").Value = _PostingUID
             End If
-            UpdateRec(Businfoset)
+            If UpdateRec(Businfoset) = False Then Throw New Exception("Error UpdateRec BusInfo - " & errorMessage)
             Status = "Finalising Update ..."
             DBBeginTrans = False
             ' The GL post runs after the commit and after all recordsets and both databases are
