@@ -288,7 +288,7 @@ Friend Class UpdateDiscount
             Else
                 Businfoset.Fields("LastPostingUID").Value = _PostingUID
             End If
-            UpdateRec(Businfoset)
+            If UpdateRec(Businfoset) = False Then Throw New System.Exception("Error UpdateRec BusInfo - " & PBS.errorMessage)
             Status = "Finalising Update ..."
             ' Cleared before commit so that failures after this point (reading the GL flag,
             ' closing, GL posting) never call Rollback.
