@@ -289,6 +289,27 @@ Public Class QuasaNoPostingTests
             "Part~_Desc~_Supp~_Ord~_Nett~_Price~_UnitCost~_TaxCode~_UID",
             "P1~_Part P1~_2~_2~_40~_20~_10~_G~_" & uid), "IE", st.Dir))
         Assert.Equal("5", st.Value("select LocalQty from Product where Part='P1'"))
+    Public Sub SupplierPaymentWithoutDiscountTakesNoOtherSuppliersBank()
+        Dim st As New QuasaNoStore()
+        st.Sql("insert into Supplier (SuppCode, [Name], BSBNo, AcctNo) values ('ABC', 'Other Supplies', '062-000', '1234')")
+        GoodsIn(st)
+        Assert.Equal("SP2", st.F("updatetransactiondx", QuasaNoStore.Dx(
+            "TransactionType~_SuppCode~_DueDate~_PbsDate~_Received~_Discount~_Presented~_PBSUser~_BatchID",
+            "SP~_SUP1~_10/03/2026~_10/03/2026~_30~_0~_0~_admin~_3", "ID~_Amount~_Apply~_UID", "GI1~_0~_30~_1"), "SP", st.Dir))
+        Assert.Equal("", st.Value("select Bank from Pbstrans where ID='SP2'", "o"))
+    End Sub
+
+    <Fact>
+    Public Sub BranchTransferResavedInTransitPutsTheOldQuantityBackInTheBin()
+        Dim st As New QuasaNoStore()
+        st.Sql("update BusInfo set SyncLocationQty=true")
+        Dim header = "TransactionType~_FromArea~_ToArea~_Status~_DueDate~_PbsDate~_UserID~_UID", lineHeader = "Part~_Desc~_Qty~_Lne~_UID~_idline"
+        Assert.Equal("BT1", st.F("updatetransactiondx", QuasaNoStore.Dx(header, "BT~_A~_B~_T~_10/03/2026~_10/03/2026~_admin~_0",
+                                 lineHeader, "P1~_Part P1~_2~_1~_0~_"), "BT", st.Dir).Trim())
+        Dim lineUid = st.Value("select UID from Stktrans where ID='BT1'", "o"), uid = st.Value("select UID from Pbstrans where ID='BT1'", "o")
+        Assert.Equal("BT1", st.F("updatetransactiondx", QuasaNoStore.Dx(header, "BT~_A~_B~_T~_10/03/2026~_10/03/2026~_admin~_" & uid,
+                                 lineHeader, "P1~_Part P1~_3~_1~_" & lineUid & "~_BT1:BT:0"), "BT", st.Dir).Trim())
+        Assert.Equal("-3", st.Value("select sum(InStkQty) from ProdLcn where Part='P1' and CsgnArea='A'"))
     End Sub
 
 End Class
