@@ -231,6 +231,9 @@ Public Class QuasaNoPostingTests
         Assert.Equal("Success", st.F("updateglpost", st.Dir, "SP1"))
         Assert.Equal("115", st.Value("select Debit from GLTrn where GLCode='400'"))
         Assert.Equal("0", st.Value("select Debit from GLTrn where GLCode='420'"))
+    End Sub
+
+    <Fact>
     Public Sub PointOfSaleCreditSplitsPartsFromLabour()
         Dim st As New QuasaNoStore()
         Assert.Equal("IE1", st.F("updatetransactiondx", QuasaNoStore.Dx(
@@ -253,6 +256,9 @@ Public Class QuasaNoPostingTests
             "Part~_Desc~_Supp~_Ord~_BOrd~_Nett~_Price~_UnitCost~_TaxCode~_UID",
             "P2~_Part P2~_0~_1~_1~_20~_20~_10~_G~_0"), "POS", st.Dir))
         Assert.Equal("24/03/2026", CDate(st.Value("select ShipDate from Pbstrans where ID='CO1'", "o")).ToString("dd/MM/yyyy"))
+    End Sub
+
+    <Fact>
     Public Sub CustomerOrderRepostTakesOffTheOldLinesValue()
         Dim st As New QuasaNoStore()
         st.Sql("insert into Stktrans (ID, Part, TrnType, Supp, Price) values ('IE9', 'P2', 'IE', 1, 99)", "o")
@@ -265,6 +271,9 @@ Public Class QuasaNoPostingTests
         Assert.Equal("40", st.Value("select CustOrdVal from Product where Part='P1'"))
         Assert.Equal(slipNo, co(slipNo, st.Value("select UID from Stktrans where ID='CO" & slipNo & "'", "o")))
         Assert.Equal("40", st.Value("select CustOrdVal from Product where Part='P1'"))
+    End Sub
+
+    <Fact>
     Public Sub CustomerConsignmentAddsToTheProductsConsignedQuantity()
         Dim st As New QuasaNoStore()
         For Each slip In {"A101", "A102"}
@@ -289,6 +298,9 @@ Public Class QuasaNoPostingTests
             "Part~_Desc~_Supp~_Ord~_Nett~_Price~_UnitCost~_TaxCode~_UID",
             "P1~_Part P1~_2~_2~_40~_20~_10~_G~_" & uid), "IE", st.Dir))
         Assert.Equal("5", st.Value("select LocalQty from Product where Part='P1'"))
+    End Sub
+
+    <Fact>
     Public Sub SupplierPaymentWithoutDiscountTakesNoOtherSuppliersBank()
         Dim st As New QuasaNoStore()
         st.Sql("insert into Supplier (SuppCode, [Name], BSBNo, AcctNo) values ('ABC', 'Other Supplies', '062-000', '1234')")
@@ -310,6 +322,30 @@ Public Class QuasaNoPostingTests
         Assert.Equal("BT1", st.F("updatetransactiondx", QuasaNoStore.Dx(header, "BT~_A~_B~_T~_10/03/2026~_10/03/2026~_admin~_" & uid,
                                  lineHeader, "P1~_Part P1~_3~_1~_" & lineUid & "~_BT1:BT:0"), "BT", st.Dir).Trim())
         Assert.Equal("-3", st.Value("select sum(InStkQty) from ProdLcn where Part='P1' and CsgnArea='A'"))
+    End Sub
+
+    <Fact>
+    Public Sub CreditNoteOfAGstExemptCustomerKeepsItsGstFreeAmount()
+        Dim st As New QuasaNoStore()
+        st.Sql("update Customer set GSTExempt=true where CustCode='C2'")
+        Assert.DoesNotMatch("^!", st.F("updatetransactiondx", QuasaNoStore.Dx(
+            "TransactionType~_CustCode~_DueDate~_PbsDate~_Received~_Discount~_PmtType~_PBSUser~_BatchID",
+            "CR~_C2~_10/03/2026~_10/03/2026~_10~_0~_1~_admin~_3", "ID~_Amount~_Apply~_UID", "~_10~_0~_0"), "CR", st.Dir))
+        Assert.Equal("10", st.Value("select TaxF from Pbstrans where TrnType='IE'", "o"))
+    End Sub
+
+    <Fact>
+    Public Sub ConsignmentReceiptTakesTheAreaOfItsOwnCustomer()
+        Dim st As New QuasaNoStore()
+        st.Sql("update Info set CsgnYN=true")
+        st.Sql("update GLInfo set CustCtrl='1200-00'")
+        st.Sql("insert into GLedger (GLCode, [Name]) values ('1200-05', 'Debtors North')")
+        st.Sql("insert into CsgnArea (Area, GLDiv) values ('N', '05')")
+        st.Sql("update Customer set MktCode='N' where CustCode='C1'")
+        Assert.DoesNotMatch("^!", st.F("updatetransactiondx", QuasaNoStore.Dx(
+            "TransactionType~_CustCode~_DueDate~_PbsDate~_Received~_Discount~_PmtType~_PBSUser~_BatchID",
+            "CR~_C2~_10/03/2026~_10/03/2026~_30~_0~_1~_admin~_3", "ID~_Amount~_Apply~_UID", "~_0~_30~_0"), "CR", st.Dir))
+        Assert.Equal("", st.Value("select GLCode from Pbstrans where TrnType='CR'", "o"))
     End Sub
 
 End Class
