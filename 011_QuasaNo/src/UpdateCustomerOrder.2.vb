@@ -432,8 +432,8 @@ Partial Class UpdateCustomerOrder
 
 
     ''' <summary>
-    ''' The first failing Close stops the rest, leaving later recordsets and databases open, and
-    ''' returns False.
+    ''' The first failing Close stops the remaining recordset closes, but both databases are still
+    ''' closed, and returns False.
     ''' </summary>
     Private Function CloseRecordsets() As Boolean
         Try
@@ -457,6 +457,8 @@ Partial Class UpdateCustomerOrder
         Catch ex As Exception
             LogError(Me.GetType().Name & " : " & System.Reflection.MethodBase.GetCurrentMethod.Name, ex.Message)
             errorMessage = ex.Message
+            closeDB(Pbsdb)
+            closeDB(Pbodb)
             Return False
         End Try
 
