@@ -1451,7 +1451,7 @@ Class UpdateSupplierCsgn
                                     If Trim(StkOrderSet.Fields("Reference").Value & "") = Trim(PBS.getO(pbsO, 1, "SuppCode")) Then
                                         Part = Trim(StkOrderSet.Fields("Part").Value & "")
                                         Prodset.Seek("=", Part)
-                                        If Trim(StkOrderSet.Fields("FromArea").Value & "") > "" Then suppcsgn = Trim(StkOrderSet.Fields("FromArea").Value & "")
+                                        If Trim(StkOrderSet.Fields("FromArea").Value & "") > "" Then suppcsgn = Trim(StkOrderSet.Fields("FromArea").Value & "") Else suppcsgn = CsgnList
                                         If Not Prodset.NoMatch Then
                                             If EditRec(Prodset) = False Then Throw New Exception("Error StkUpdate " & PBS.errorMessage)
                                             Prodset.Fields("SuppOrdQty").Value = Val(Prodset.Fields("SuppOrdQty").Value & "") - Val(StkOrderSet.Fields("Ord").Value & "")
