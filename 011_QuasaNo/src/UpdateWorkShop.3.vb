@@ -35,9 +35,9 @@ Partial Class UpdateWorkShop
                                         'stkDeliv part
                                         partNo = Trim(CStr(COrderSet.Fields("Part").Value & ""))
                                         Prodset.Seek("=", partNo)
-                                        ' Once a line sets FromArea, stkF keeps that area for the
-                                        ' following lines too.
-                                        If Trim(CStr(COrderSet.Fields("FromArea").Value & "")) > "" Then stkF = Trim(CStr(COrderSet.Fields("FromArea").Value & ""))
+                                        ' A line with a FromArea uses that area, and a line with
+                                        ' none uses the default area.
+                                        If Trim(CStr(COrderSet.Fields("FromArea").Value & "")) > "" Then stkF = Trim(CStr(COrderSet.Fields("FromArea").Value & "")) Else stkF = CsgnList
                                         If Not Prodset.NoMatch Then
                                             ' If this throws, the lines already handled in this
                                             ' call stay changed and deleted.
