@@ -188,11 +188,10 @@ Class UpdateCashOpen
     ''' through Status, with a leading "!" on failure.
     ''' </summary>
     Public Sub ProcessTransaction() ' This process the class and is to be called externally
+        Dim CD As String = CurDir()
         Try
-            Dim CD As String
             Dim TheseTables() As String
             Dim dxTranLocal As String = _dxTransaction
-            CD = CurDir()
             ChDir(dbLocation) 'First change to the drive/directory
             ' ChDir does not change the current drive, so a path with a drive letter also needs
             ' ChDrive.
@@ -224,6 +223,11 @@ Class UpdateCashOpen
         Catch ex As Exception
             PBS.LogError(Me.GetType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
             Status = "!" & ex.Message
+            Try
+                If Mid(CD, 2, 1) = ":" Then ChDrive(Mid(CD, 1, 1))
+                ChDir(CD)
+            Catch
+            End Try
         End Try
     End Sub
     ''' <summary>
