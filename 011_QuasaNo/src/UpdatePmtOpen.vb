@@ -143,12 +143,12 @@ Friend Class UpdatePmtOpen
     End Sub
 
     Public Sub ProcessTransaction()
+        Dim tempOut As String = CurDir()
         Try
-            Dim tempOut, Transaction As String
+            Dim Transaction As String
             Dim tempArr() As String
 
             Transaction = _dxTransaction
-            tempOut = CurDir()
 
             ' The working directory and drive switch to the database folder for the run.
             ChDir(dbLocation)
@@ -187,6 +187,11 @@ Friend Class UpdatePmtOpen
         Catch ex As Exception
             PBS.LogError(Me.GetType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod.Name, ex.Message)
             Status = "!" + ex.Message
+            Try
+                If Mid(tempOut, 2, 1) = ":" Then ChDrive(Mid(tempOut, 1, 1))
+                ChDir(tempOut)
+            Catch
+            End Try
 
         End Try
     End Sub
