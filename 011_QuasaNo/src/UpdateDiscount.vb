@@ -202,15 +202,14 @@ Friend Class UpdateDiscount
     End Sub
 
     Public Sub ProcessTransaction()
+        Dim pCurDir As String = CurDir()
         Try
             ' Decode transaction Info
             Dim dxO() As String
             Dim dxLine As String
-            Dim pCurDir As String
 
             dxLine = _dxTransaction
 
-            pCurDir = CurDir()
             ' The working directory is switched to the data folder. If the path starts with a
             ' drive letter such as "D:", the drive is switched too.
             ChDir(dbLocation)
@@ -244,6 +243,11 @@ Friend Class UpdateDiscount
         Catch ex As Exception
             PBS.LogError(Me.GetType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
             Status = "!" & ex.Message
+            Try
+                If Mid(pCurDir, 2, 1) = ":" Then ChDrive(Mid(pCurDir, 1, 1))
+                ChDir(pCurDir)
+            Catch
+            End Try
         End Try
 
     End Sub
