@@ -141,6 +141,7 @@ Partial Class UpdateGoodsin
                                                         ' The negative quantity takes the components out of
                                                         ' the chosen location.
                                                         rc = updateLcnDAO(KPart, Csgn, CsgnLoc, -KQty * PSupp * UseSign)
+                                                        If rc = False Then Throw New System.Exception("Error UpdateKits " & errorMessage)
                                                     End If
                                                 End If
                                                 ' The area record is saved here because the Seek
@@ -165,6 +166,7 @@ Partial Class UpdateGoodsin
                                                         If Trim(Prodset.Fields("Location").Value & "") = "" Then Prodset.Fields("Location").Value = "TBA"
                                                         If CsgnLoc = "" Then CsgnLoc = Trim(Prodset.Fields("Location").Value & "")
                                                         rc = updateLcnDAO(KPart, "", CsgnLoc, -KQty * PSupp * UseSign)
+                                                        If rc = False Then Throw New System.Exception("Error UpdateKits " & errorMessage)
                                                     End If
                                                 End If
                                                 ' Outside area mode, the product quantity is
@@ -350,6 +352,7 @@ Partial Class UpdateGoodsin
                                                 ' A positive quantity adds the received kits to the
                                                 ' location.
                                                 rc = updateLcnDAO(Part, Csgn, CsgnLoc, PSupp * UseSign)
+                                                If rc = False Then Throw New System.Exception("Error UpdateKits " & errorMessage)
                                             End If
                                             If UpdateRec(CsgnSet) = False Then Throw New System.Exception("Error UpdateKits " & errorMessage)
                                             ' Now update the warehouse
@@ -368,6 +371,7 @@ Partial Class UpdateGoodsin
                                                 If Trim(Prodset.Fields("Location").Value & "") = "" Then Prodset.Fields("Location").Value = "TBA"
                                                 If CsgnLoc = "" Then CsgnLoc = Trim(Prodset.Fields("Location").Value & "")
                                                 rc = updateLcnDAO(Part, "", CsgnLoc, PSupp * UseSign)
+                                                If rc = False Then Throw New System.Exception("Error UpdateKits " & errorMessage)
                                             End If
                                             CsgnQty = Val(Prodset.Fields("InstkQty").Value & "")
                                         End If
