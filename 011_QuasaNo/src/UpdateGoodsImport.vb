@@ -1651,8 +1651,8 @@ Friend Class UpdateGoodsImport
     ''' <summary>
     ''' Without consignment, returns the product's InStkQty and leaves Prodset on that part. With
     ''' consignment, "ALL" sums the part's area rows, skipping areas containing "#", areas marked
-    ''' Exclude and areas missing from CsgnArea. Any other area reads the first ProdCsgn row at or
-    ''' after that part and area. An empty area returns 0. CsgnSet and csgnAreaSet are left moved.
+    ''' Exclude and areas missing from CsgnArea. Any other area reads the ProdCsgn row of that part
+    ''' and area, or 0 when there is none. An empty area returns 0. CsgnSet and csgnAreaSet are left moved.
     ''' </summary>
     Public Function getInStkQtyDAO(CGPart As String, Area As String, CsgnYN As Boolean) As Single
         Dim qty As Single = 0
