@@ -1395,7 +1395,7 @@ Class UpdateSupplierCsgn
     ''' <summary>
     ''' Returns the product quantity when not in consignment mode. With "ALL", it sums the part's
     ''' area rows, skipping areas whose name contains "#", areas flagged Exclude, and areas missing
-    ''' from CsgnArea. With a named area, it positions with Seek "&gt;=". Either way CsgnSet moves,
+    ''' from CsgnArea. With a named area, it seeks that area's row. Either way CsgnSet moves,
     ''' so callers must save CsgnSet edits first.
     ''' </summary>
     Function getInStkQtyDAO(CGPart As String, Area As String, CsgnYN As Boolean) As Single
