@@ -115,7 +115,7 @@ Class UpdatePbsData
             Dim dxNew As String = _dxTransaction.Replace("||", xD)
             Dim table As String = dxNew.Split(xD)(0)
             Dim dx As String = dxNew.Split(xD)(1)
-            UpdatePBSDataDX(dx, table, _dbLocation, "pbs.mdb")
+            Status = UpdatePBSDataDX(dx, table, _dbLocation, "pbs.mdb")
         Catch ex As Exception
             LogError(Me.GetType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
             ' The "!" prefix marks an error, the same as the return value of UpdatePBSDataDX.
@@ -152,6 +152,7 @@ Class UpdatePbsData
         Dim c As Integer
         Dim shortD() As String
         Dim fieldName As String
+        Dim bInfoRecords As Microsoft.Office.Interop.Access.Dao.Recordset
 
         ' Path forms: "." becomes the program folder. "./a/b" becomes the program folder plus
         ' "a\b". "data" becomes "\data\". Dots in a path with no backslash become backslashes. An
@@ -256,7 +257,6 @@ Class UpdatePbsData
                 tbl.Close()
             Next c
 
-            Dim bInfoRecords As Microsoft.Office.Interop.Access.Dao.Recordset
             bInfoRecords = d.OpenRecordset("BusInfo", , ,)
 
             If EditRec(bInfoRecords) = False Then Throw New Exception("Error-Edit " & bInfoRecords.Name & "-" & errorMessage)
@@ -281,7 +281,10 @@ Class UpdatePbsData
             ' looper is set to -1 only after BeginTrans, so a failure while opening the database
             ' does not call Rollback. A failure after that point undoes every row change and the
             ' posting counter together.
+            closeRS(bInfoRecords)
+            closeRS(tbl)
             If looper = -1 Then DBEngine.Rollback()
+            closeDB(d)
             Return "!" & ex.Message
         End Try
 
