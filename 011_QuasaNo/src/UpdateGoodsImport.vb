@@ -451,7 +451,7 @@ Friend Class UpdateGoodsImport
             If Not result Then Throw New Exception("Error-SuppUpdate " & PBS.errorMessage)
 
             Status = "Finalising Update ..."
-            EditRec(Businfoset)
+            If EditRec(Businfoset) = False Then Throw New Exception("Error EditRec BusInfo - " & PBS.errorMessage)
             ' A first posting takes the next number, e.g. LastPostingUID 41 becomes 42, which is
             ' kept in _PostingUID. A re-post writes its own number back.
             If _PostingUID = 0 Then
@@ -460,7 +460,7 @@ Friend Class UpdateGoodsImport
             Else
                 Businfoset.Fields("LastPostingUID").Value = _PostingUID
             End If
-            UpdateRec(Businfoset)
+            If UpdateRec(Businfoset) = False Then Throw New Exception("Error UpdateRec BusInfo - " & PBS.errorMessage)
 
             Status = "Finalising Update ..."
             DBBeginTrans = 0
