@@ -143,7 +143,7 @@ Partial Friend Class UpdateGoodsin
 
             'CS323 Update Businfo Last updated
             Status = "Finalising Update ..."
-            EditRec(Businfoset)
+            If EditRec(Businfoset) = False Then Throw New Exception("Error EditRec BusInfo - " & PBS.errorMessage)
             ' A new posting takes the next number, e.g. 41 becomes 42. A re-post writes its own
             ' UID back. This runs inside the transaction, so a rollback also undoes the increment.
             If _PostingUID = 0 Then
@@ -152,7 +152,7 @@ Partial Friend Class UpdateGoodsin
             Else
                 Businfoset.Fields("LastPostingUID").Value = _PostingUID
             End If
-            UpdateRec(Businfoset)
+            If UpdateRec(Businfoset) = False Then Throw New Exception("Error UpdateRec BusInfo - " & PBS.errorMessage)
 
             'CS323
             Status = "Finalising Update ..."
