@@ -338,7 +338,9 @@ Class UpdateKitMfg
             End If
 
             Status = "Finalising Update ..."
-            EditRec(Businfoset)
+            If EditRec(Businfoset) = False Then
+                Throw New Exception("Error EditRec BusInfo - " & PBS.errorMessage)
+            End If
             ' LastPostingUID is advanced inside the transaction, e.g. 41 becomes 42, and
             ' PostingUID then reads 42 for the caller. A Null value counts as 0. A posting that
             ' already has a UID writes it back unchanged.
@@ -348,7 +350,9 @@ Class UpdateKitMfg
             Else
                 Businfoset.Fields("LastPostingUID").Value = _PostingUID
             End If
-            UpdateRec(Businfoset)
+            If UpdateRec(Businfoset) = False Then
+                Throw New Exception("Error UpdateRec BusInfo - " & PBS.errorMessage)
+            End If
 
             Status = "Finalising Update ..."
             ' DBBeginTrans is cleared before committing. A failure from here on (the commit
