@@ -272,7 +272,7 @@ Friend Class UpdateStocktake
 
             If Not StocktakeUpdate() Then Throw New Exception("Error-Stocktake Update " & errorMessage)
 
-            EditRec(Businfoset)
+            If EditRec(Businfoset) = False Then Throw New Exception("Error EditRec BusInfo - " & errorMessage)
             ' A new posting takes LastPostingUID + 1, for example 57 becomes 58. A supplied
             ' PostingUID is written back as the counter value instead.
             If _PostingUID = 0 Then
@@ -281,7 +281,7 @@ Friend Class UpdateStocktake
             Else
                 Businfoset.Fields("LastPostingUID").Value = _PostingUID
             End If
-            UpdateRec(Businfoset)
+            If UpdateRec(Businfoset) = False Then Throw New Exception("Error UpdateRec BusInfo - " & errorMessage)
 
             Status = "Finalising Update ..."
             ' The flag is cleared before the commit so that a failure after this point never calls
