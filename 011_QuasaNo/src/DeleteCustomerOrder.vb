@@ -327,7 +327,7 @@ Class DeleteCustomerOrder
             ' holds the ID.
             _dxTransaction = "Delete~_" & dxID
             Status = "Finalising Update ..."
-            EditRec(Businfoset) 'Pdke p20
+            If EditRec(Businfoset) = False Then Throw New Exception("Error EditRec BusInfo - " & PBS.errorMessage) 'Pdke p20
             ' A PostingUID of 0 means the next number is taken from BusInfo, so 41 becomes 42 and
             ' is handed back through PostingUID. A nonzero value supplied by the caller is stored
             ' as LastPostingUID.
