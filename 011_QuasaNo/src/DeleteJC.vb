@@ -230,7 +230,7 @@ Friend Class DeleteJC
             Status = "Finalising Update ..."
 
             Dim OldPostingUID As Double = PostingUID
-            EditRec(Businfoset)
+            If EditRec(Businfoset) = False Then Throw New Exception("Error EditRec BusInfo - " & errorMessage)
             ' A PostingUID of zero means a new one is taken from the counter. For example, a
             ' stored 41 becomes 42 and PostingUID becomes 42. A nonzero PostingUID overwrites the
             ' stored counter as given. The appended "" turns a Null field into an empty string,
