@@ -166,7 +166,7 @@ Class DeleteRFC
             If StkDeleteDAO(rfcID) = False Then Throw New Exception("Error- StkDeleteDAO() " + errorMessage)
 
             Status = "Finalising Update ..."
-            EditRec(Businfoset)
+            If EditRec(Businfoset) = False Then Throw New Exception("Error EditRec BusInfo - " & errorMessage)
             ' A PostingUID of 0 means allocate the next one. For example, LastPostingUID 41
             ' becomes 42 and PostingUID reads back 42. A nonzero PostingUID is written as the
             ' counter value as it stands.
