@@ -413,7 +413,7 @@ Friend Class DeleteSupplierOrder
 
             Status = "Finalising Update ..."
 
-            EditRec(Businfoset)
+            If EditRec(Businfoset) = False Then Throw New Exception("Error EditRec BusInfo - " & PBS.errorMessage)
             ' A zero PostingUID takes the next counter value, e.g. stored 41 becomes 42. A preset
             ' PostingUID is written as the counter instead.
             If _PostingUID = 0 Then
