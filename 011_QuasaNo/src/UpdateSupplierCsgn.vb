@@ -442,14 +442,14 @@ Class UpdateSupplierCsgn
             Status = "Finalising Update ..."
             ' A new posting increments LastPostingUID and takes the result as its UID. A repost
             ' writes its own UID back into the counter.
-            EditRec(Businfoset)
+            If EditRec(Businfoset) = False Then Throw New Exception("Error EditRec BusInfo - " & PBS.errorMessage)
             If _PostingUID = 0 Then
                 Businfoset.Fields("LastPostingUID").Value = Val(Businfoset.Fields("LastPostingUID").Value & "") + 1
                 _PostingUID = Businfoset.Fields("LastPostingUID").Value
             Else
                 Businfoset.Fields("LastPostingUID").Value = _PostingUID
             End If
-            UpdateRec(Businfoset)
+            If UpdateRec(Businfoset) = False Then Throw New Exception("Error UpdateRec BusInfo - " & PBS.errorMessage)
 
             Status = "Finalising Update ..."
 
