@@ -416,7 +416,7 @@ Class UpdateSupplierOrder
             Status = "Updating Supplier..."
             If SupplierUpdateDAO() = False Then Throw New Exception("ErrorSupplierUpdate " & PBS.errorMessage)
             Status = "Finalising Update ..."
-            EditRec(Businfoset)
+            If EditRec(Businfoset) = False Then Throw New Exception("Error EditRec BusInfo - " & PBS.errorMessage)
             ' A new posting takes the next LastPostingUID inside the same transaction. A repost
             ' writes its own UID back.
             If _PostingUID = 0 Then
@@ -425,7 +425,7 @@ Class UpdateSupplierOrder
             Else
                 Businfoset!LastPostingUID = _PostingUID
             End If
-            UpdateRec(Businfoset)
+            If UpdateRec(Businfoset) = False Then Throw New Exception("Error UpdateRec BusInfo - " & PBS.errorMessage)
             Status = "Finalising Update ..."
             ' This is reset before CommitTrans, so if the commit itself throws, the catch block
             ' does not call Rollback.
