@@ -270,7 +270,7 @@ Partial Class UpdateWorkShop
             End If
 
             Status = "Finalising Update ..."
-            EditRec(Businfoset)
+            If EditRec(Businfoset) = False Then Throw New Exception("Error EditRec BusInfo - " & errorMessage)
             ' A new posting takes LastPostingUID + 1. A repost writes its own UID back. This
             ' happens inside the transaction, so a failure rolls the counter back too.
             If _PostingUID = 0 Then
@@ -279,7 +279,7 @@ Partial Class UpdateWorkShop
             Else
                 Businfoset.Fields("LastPostingUID").Value = _PostingUID
             End If
-            UpdateRec(Businfoset)
+            If UpdateRec(Businfoset) = False Then Throw New Exception("Error UpdateRec BusInfo - " & errorMessage)
 
             ' The flag is cleared before CommitTrans, so if the commit itself throws, the catch
             ' block does not try a rollback.
