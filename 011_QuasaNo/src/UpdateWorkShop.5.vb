@@ -392,10 +392,10 @@ Partial Class UpdateWorkShop
 
             ' LastUID takes the UID that PbsSet holds at this point, before PbsSet's own UpdateRec
             ' further down.
-            EditRec(Businfoset)
+            If EditRec(Businfoset) = False Then Throw New Exception("Error EditRec BusInfo - " & PBS.errorMessage)
             Businfoset.Fields("LastUID").Value = Val(PbsSet.Fields("UID").Value & "")
 
-            UpdateRec(Businfoset)
+            If UpdateRec(Businfoset) = False Then Throw New Exception("Error UpdateRec BusInfo - " & PBS.errorMessage)
 
             ' A failed save throws, and the Catch turns it into a False return with the message
             ' kept.
