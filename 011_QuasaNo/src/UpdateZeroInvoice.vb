@@ -229,7 +229,7 @@ Class UpdateZeroInvoice
             End If
             Status = "Finalising Update ..."
 
-            EditRec(Businfoset)
+            If EditRec(Businfoset) = False Then Throw New Exception("Error EditRec BusInfo - " & PBS.errorMessage)
             ' A zero PostingUID means none was supplied, so the stored LastPostingUID is
             ' incremented and adopted: 41 becomes 42, and PostingUID is 42. A non-zero value is
             ' written back as the new LastPostingUID exactly as given.
@@ -240,7 +240,7 @@ Class UpdateZeroInvoice
             Else
                 Businfoset.Fields("LastPostingUID").Value = _PostingUID
             End If
-            UpdateRec(Businfoset)
+            If UpdateRec(Businfoset) = False Then Throw New Exception("Error UpdateRec BusInfo - " & PBS.errorMessage)
             Status = "Finalising Update ..."
 
             ' The flag is cleared before CommitTrans so that, if anything later in this method
