@@ -346,6 +346,36 @@ Public Class QuasaNoPostingTests
             "TransactionType~_CustCode~_DueDate~_PbsDate~_Received~_Discount~_PmtType~_PBSUser~_BatchID",
             "CR~_C2~_10/03/2026~_10/03/2026~_30~_0~_1~_admin~_3", "ID~_Amount~_Apply~_UID", "~_0~_30~_0"), "CR", st.Dir))
         Assert.Equal("", st.Value("select GLCode from Pbstrans where TrnType='CR'", "o"))
+    Public Sub ReturnEditedToAnotherPartGivesTheFirstPartItsStockBack()
+        Dim st As New QuasaNoStore()
+        GoodsIn(st)
+        Assert.Equal("GIR1", st.F("updatetransactiondx", QuasaNoStore.Dx(
+            "TransactionType~_SuppCode~_DueDate~_PbsDate~_RFCNo~_SubTotal~_SalesTax~_Total~_PBSUser~_BatchID~_AdjustStock",
+            "RFC~_SUP1~_10/03/2026~_10/03/2026~_R1~_20~_2~_22~_admin~_2~_1",
+            "Part~_Desc~_Supp~_Ord~_Nett~_PreTax~_SalesTax~_UID",
+            "P1~_Part P1~_2~_2~_10~_20~_2~_0"), "RFC", st.Dir))
+        Dim huid = st.Value("select UID from Pbstrans where ID='GIR1'", "o"), luid = st.Value("select UID from Stktrans where ID='GIR1'", "o")
+        Assert.Equal("GIR1", st.F("updatetransactiondx", QuasaNoStore.Dx(
+            "TransactionType~_SuppCode~_DueDate~_PbsDate~_RFCNo~_Recall~_UID~_SubTotal~_SalesTax~_Total~_PBSUser~_BatchID~_AdjustStock",
+            "RFC~_SUP1~_10/03/2026~_10/03/2026~_1~_E~_" & huid & "~_20~_2~_22~_admin~_2~_1",
+            "Part~_Desc~_Supp~_Ord~_Nett~_PreTax~_SalesTax~_UID",
+            "P2~_Part P2~_2~_2~_10~_20~_2~_" & luid), "RFC", st.Dir))
+        Assert.Equal("5", st.Value("select InStkQty from Product where Part='P1'"))
+        Assert.Equal("1", st.Value("select InStkQty from Product where Part='P2'"))
+    End Sub
+
+    <Fact>
+    Public Sub JobCardLineEditedToAnotherQuantityReservesTheNewQuantity()
+        Dim st As New QuasaNoStore()
+        Assert.Equal("JC1", st.F("updatetransactiondx", QuasaNoStore.Dx(
+            "TransactionType~_KitPart~_KitQty~_DueDate~_PbsDate~_PBSUser", "JC~_P3~_1~_10/03/2026~_10/03/2026~_admin",
+            "Part~_Desc~_Qty~_UID", "P1~_Part P1~_2~_0"), "JC", st.Dir))
+        Assert.Equal("2", st.Value("select JCOrdQty from Product where Part='P1'"))
+        Dim luid = st.Value("select UID from Stktrans where ID='JC1' and Part='P1'", "o")
+        st.F("updatetransactiondx", QuasaNoStore.Dx(
+            "TransactionType~_KitPart~_KitQty~_DueDate~_PbsDate~_PBSUser~_UID", "JC~_P3~_1~_10/03/2026~_10/03/2026~_admin~_" & luid,
+            "Part~_Desc~_Qty~_UID", "P1~_Part P1~_3~_" & luid), "JC", st.Dir)
+        Assert.Equal("3", st.Value("select JCOrdQty from Product where Part='P1'"))
     End Sub
 
 End Class
