@@ -378,4 +378,16 @@ Public Class QuasaNoPostingTests
         Assert.Equal("3", st.Value("select JCOrdQty from Product where Part='P1'"))
     End Sub
 
+    <Fact>
+    Public Sub ImportedGoodsAreOwedWithoutTheirLandedCosts()
+        Dim st As New QuasaNoStore()
+        st.Sql("update PBSInfo set GLImportGI=true")
+        st.F("updatetransactiondx", QuasaNoStore.Dx(
+            "TransactionType~_SuppCode~_DueDate~_PbsDate~_InvNo~_Reference~_Total~_Duty~_Freight~_FOBTotal~_PBSUser~_BatchID",
+            "GIM~_SUP1~_10/03/2026~_10/03/2026~_INV7~_R7~_150~_20~_30~_100~_admin~_1",
+            "Part~_Desc~_Supp~_Nett~_FOB~_UID", "P1~_Part P1~_10~_150~_100~_0"), "GIM", st.Dir)
+        Assert.Equal("100", st.Value("select Unpaid from Pbstrans where TrnType='GI'", "o"))
+        Assert.Equal("100", st.Value("select Amount from InvPmt"))
+    End Sub
+
 End Class
