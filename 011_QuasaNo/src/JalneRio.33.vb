@@ -153,7 +153,7 @@ Partial Public Class JalneRio
                             row("Price6") = Val(rst2.Fields("PriceF").Value & "")
 
                             row("CurrCost") = Val(rst2.Fields("Cost").Value & "")
-                            row("Brand") = Val(rst2.Fields("Brand").Value & "")
+                            row("Brand") = Trim(rst2.Fields("Brand").Value & "")
                             row("F8Price") = 0
 
                             Dim strPrice As String = Trim(cp.getPrice(row) & "")
