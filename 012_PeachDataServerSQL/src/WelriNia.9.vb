@@ -228,7 +228,7 @@ Partial Public Class WelriNia
                             dr("Price5") = Val("" & RP.Fields!PriceE.Value)
                             dr("Price6") = Val("" & RP.Fields!PriceF.Value)
                             dr("CurrCost") = Val("" & RP.Fields!Cost.Value)
-                            dr("Brand") = Val("" & RP.Fields!Brand.Value)
+                            dr("Brand") = Trim("" & RP.Fields!Brand.Value)
 
                             Dim CPrice As String = Trim(CP.getPrice(dr) & "")
 
