@@ -232,15 +232,15 @@ Partial Public Class WelriNia
             ' This gathers special-price rows for the customer itself, for the PriceAs and
             ' PriceAs2 accounts, and for the promo code. All of these are mixed together for
             ' matching.
-            SQL &= "WHERE (CustCode = '" & Trim(dtCust.Rows(0)("CustCode") & "'")
+            SQL &= "WHERE (CustCode = '" & Replace(Trim(dtCust.Rows(0)("CustCode") & ""), "'", "''") & "'"
             If Trim(dtCust.Rows(0)("PriceAs") & "") <> "" Then
-                SQL &= " or CustCode = '" & Trim(dtCust.Rows(0)("PriceAs") & "'")
+                SQL &= " or CustCode = '" & Replace(Trim(dtCust.Rows(0)("PriceAs") & ""), "'", "''") & "'"
             End If
             If Trim(dtCust.Rows(0)("PriceAs2") & "") <> "" Then
-                SQL &= " or CustCode = '" & Trim(dtCust.Rows(0)("PriceAs2") & "'")
+                SQL &= " or CustCode = '" & Replace(Trim(dtCust.Rows(0)("PriceAs2") & ""), "'", "''") & "'"
             End If
             If Trim(dtCust.Rows(0)("PromoAs") & "") <> "" Then
-                SQL &= " or PromoCode = '" & Trim(dtCust.Rows(0)("PromoAS") & "'")
+                SQL &= " or PromoCode = '" & Replace(Trim(dtCust.Rows(0)("PromoAS") & ""), "'", "''") & "'"
             End If
             SQL &= ")"
 
@@ -397,25 +397,25 @@ Partial Public Class WelriNia
                                         If Part > "" Then
                                             Part &= " or "
                                         End If
-                                        Part &= "part = '" & dr("Part") & "'"
+                                        Part &= "part = '" & Replace(dr("Part") & "", "'", "''") & "'"
                                     End If
                                     If drFound4 >= 0 Then
                                         If Part > "" Then
                                             Part &= " or "
                                         End If
-                                        Part &= "group = '" & BestPriceLvl & "'"
+                                        Part &= "group = '" & Replace(BestPriceLvl, "'", "''") & "'"
                                     End If
                                     If drFound5 >= 0 Then
                                         If Part > "" Then
                                             Part &= " or "
                                         End If
-                                        Part &= "subgroup = '" & dr("SubGroup") & "'"
+                                        Part &= "subgroup = '" & Replace(dr("SubGroup") & "", "'", "''") & "'"
                                     End If
                                     If drFound6 >= 0 Then
                                         If Part > "" Then
                                             Part &= " or "
                                         End If
-                                        Part &= "brand = '" & dr("brand") & "'"
+                                        Part &= "brand = '" & Replace(dr("brand") & "", "'", "''") & "'"
                                     End If
                                     If Part > "" Then
                                         dv2.RowFilter = Part
@@ -434,7 +434,7 @@ Partial Public Class WelriNia
                                         ' With several non-blank values, the last one in the
                                         ' query's sort order wins.
                                         If drFound3 >= 0 Then
-                                            dv2.RowFilter = "part = '" & dr("Part") & "'"
+                                            dv2.RowFilter = "part = '" & Replace(dr("Part") & "", "'", "''") & "'"
                                             For ii = 0 To dv2.Count - 1
                                                 If Trim(dv2(ii)("CustPart") & "") > "" Then
                                                     CustPart = Trim(dv2(ii)("CustPart") & "")
@@ -500,6 +500,8 @@ Partial Public Class WelriNia
                         Else
                             PriceRet = 0
                             CustPart = ""
+                            PrefPrice1 = 0
+                            QtyPriceLevels = ""
                         End If
                         dtProduct.Rows(i)("CustomerPrice") = PriceRet
                         ' This is whatever the pricing calls left in QtyPriceLevels for this
