@@ -75,7 +75,7 @@ Partial Public Class JalneRio
             Return "!" & folderLocation & " - Doesn't Exist"
         Catch ex As Exception
             PBS.LogError(Me.GetType().Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
-            Return ex.Message
+            Return "!" & ex.Message
         End Try
     End Function
 
@@ -124,6 +124,8 @@ Partial Public Class JalneRio
                 controlFields &= ", accountsemail, salesemail, caryear,dob, carmake, carmodel, pin, weburl, emailinvbillto, hidden,rewards,loyaltypoints"
                 customercontrolfields = customercontrolfields.Replace("[customercontrolfields]", " " & controlFields & " ")
             End If
+            Dim dbs As Microsoft.Office.Interop.Access.Dao.Database = Nothing
+            Dim rs As Microsoft.Office.Interop.Access.Dao.Recordset = Nothing
             Try
                 If DBLocation = "." Then DBLocation = System.AppDomain.CurrentDomain.BaseDirectory
                 If Left(DBLocation, 2) = "./" Then
@@ -136,7 +138,7 @@ Partial Public Class JalneRio
                 End If
                 If DBLocation = "" Then DBLocation = "c:\pbsvb"
                 If Not (Right(DBLocation, 1) = "\") Then DBLocation &= "\"
-                Dim dbs As Microsoft.Office.Interop.Access.Dao.Database = DBEngine.OpenDatabase(DBLocation & db, False, True, ";pwd=" & dbPwd)
+                dbs = DBEngine.OpenDatabase(DBLocation & db, False, True, ";pwd=" & dbPwd)
                 Dim infoRs As Microsoft.Office.Interop.Access.Dao.Recordset = dbs.OpenRecordset("Info")
                 pbsDate = CDate(infoRs.Fields("PbsDate").Value)
                 csgnYN = CBool(infoRs.Fields("CsgnYN").Value)
@@ -158,7 +160,7 @@ Partial Public Class JalneRio
                 If navigate = 4 Then
                     sql = "select top " & Str(bufferRecords) & " " & customercontrolfields & " from customer where custcode> '.'" & filterSQL & " order by custcode DESC"
                 End If
-                Dim rs As Microsoft.Office.Interop.Access.Dao.Recordset = dbs.OpenRecordset(sql)
+                rs = dbs.OpenRecordset(sql)
                 Dim specFile As String = ""
                 If rs.RecordCount > 0 Then
                     rs.MoveFirst()
@@ -220,12 +222,12 @@ Partial Public Class JalneRio
                     contactsData = CreateTypedDXFromRecordset(rs, 0, "", 0, "")
                     rs.Close()
 
-                    sql = "Select count(*) as vehicleCount from Vehicle where BillTo >= '" & lastSql & "' and BillTo <= '" & firstSql & "'"
+                    sql = "Select count(*) as vehicleCount from Vehicle where BillTo >= '" & If(UCase(lastCode) >= UCase(firstCode), firstSql, lastSql) & "' and BillTo <= '" & If(UCase(lastCode) >= UCase(firstCode), lastSql, firstSql) & "'"
                     rs = dbs.OpenRecordset(sql)
                     vehicleData = CreateTypedDXFromRecordset(rs, 0, "", 0, "")
                     rs.Close()
 
-                    sql = "Select count(*) as polUsersCount from PolUsers where CustCode >= '" & lastSql & "' and CustCode <= '" & firstSql & "'"
+                    sql = "Select count(*) as polUsersCount from PolUsers where CustCode >= '" & If(UCase(lastCode) >= UCase(firstCode), firstSql, lastSql) & "' and CustCode <= '" & If(UCase(lastCode) >= UCase(firstCode), lastSql, firstSql) & "'"
                     rs = dbs.OpenRecordset(sql)
                     polUsersData = CreateTypedDXFromRecordset(rs, 0, "", 0, "")
                     rs.Close()
@@ -239,6 +241,8 @@ Partial Public Class JalneRio
                 Return result
             Catch ex As Exception
                 PBS.LogError(Me.GetType().Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
+                closeRS(rs)
+                closeDB(dbs)
                 Return "!" & ex.Message
             End Try
         End If
