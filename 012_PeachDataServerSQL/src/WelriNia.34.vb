@@ -219,7 +219,7 @@ Partial Public Class WelriNia
             End If
         Catch ex As Exception
             PBS.LogError(Me.GetType().Name + " : " + MethodBase.GetCurrentMethod().Name, ex.Message)
-            Return ex.Message
+            Return "!" & ex.Message
         End Try
     End Function
 
