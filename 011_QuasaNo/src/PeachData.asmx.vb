@@ -139,8 +139,9 @@ exitSpin:
         DeleteAllFound = fnTrue(getO(RFC, 1, "DeleteAll"))
         UpdateQtyGood = fnTrue(getO(RFC, 1, "UpdateQty"))
         ValidLcn = fnTrue(getO(RFC, 1, "ValidLcn"))
+        Dim PBSDatabase As Database = Nothing
         Try
-            Dim PBSDatabase As Database = DBEngine.OpenDatabase(dbLocation & "\pbs.mdb", False, False, ";pwd=" & dbPwd)
+            PBSDatabase = DBEngine.OpenDatabase(dbLocation & "\pbs.mdb", False, False, ";pwd=" & dbPwd)
             Dim InfoTable As Recordset = PBSDatabase.OpenRecordset("Info")
             Dim BusInfoTable As Recordset = PBSDatabase.OpenRecordset("BusInfo")
             Dim ProdLcnTable As Recordset = PBSDatabase.OpenRecordset("ProdLcn")
@@ -292,6 +293,7 @@ exitSpin:
 
         Catch ex As Exception
             LogError(Me.GetType.Name & " : " & MethodBase.GetCurrentMethod.Name, ex.Message)
+            closeDB(PBSDatabase)
             Dim msg As String = "!" & ex.Message
             Return msg
         End Try
