@@ -5,6 +5,7 @@ Imports System.Data
 Imports System.Data.OleDb
 Imports System.Data.Odbc
 Imports System.Data.SqlClient
+Imports System.Text.RegularExpressions
 Imports System.Threading
 
 
@@ -74,10 +75,9 @@ Module PBS
     End Function
     Friend Function getOledbD(strSQL As String, SQLConnectionString As String) As DataSet
         Dim rtnDS As New DataSet
-        ' This replaces every occurrence of "true" and "false" in any case, including those inside
-        ' quoted text and longer words.
-        strSQL = Replace(strSQL, "true", "1", 1, -1, vbTextCompare)
-        strSQL = Replace(strSQL, "false", "0", 1, -1, vbTextCompare)
+        ' This replaces every occurrence of "true" and "false" in any case outside quoted text,
+        ' including those inside longer words.
+        strSQL = Regex.Replace(strSQL, "'[^']*'|true|false", Function(m) If(m.Value.StartsWith("'"), m.Value, If(LCase(m.Value) = "true", "1", "0")), RegexOptions.IgnoreCase)
         ' Access "*" wildcards at the edges of quoted text become "%" for LIKE. Only a "*"
         ' directly next to a quote is converted.
         strSQL = strSQL.Replace("*'", "%'")
@@ -166,8 +166,7 @@ Module PBS
     End Function
     Friend Function getSQLServerD(strSQL As String, SQLConnectionString As String) As DataSet
         Dim rtnDS As New DataSet
-        strSQL = Replace(strSQL, "true", "1", 1, -1, vbTextCompare)
-        strSQL = Replace(strSQL, "false", "0", 1, -1, vbTextCompare)
+        strSQL = Regex.Replace(strSQL, "'[^']*'|true|false", Function(m) If(m.Value.StartsWith("'"), m.Value, If(LCase(m.Value) = "true", "1", "0")), RegexOptions.IgnoreCase)
         strSQL = strSQL.Replace("*'", "%'")
         strSQL = strSQL.Replace("'*", "'%")
         ' The datevalue wrapper has to be removed before the general "#" replacement below, or
@@ -177,8 +176,8 @@ Module PBS
             strSQL = strSQL.Replace("(#", "'")
             strSQL = strSQL.Replace("#)", "'")
         End If
-        ' Every remaining "#" becomes a quote, including any "#" inside string literals.
-        strSQL = strSQL.Replace("#", "'")
+        ' Every remaining "#" outside string literals becomes a quote.
+        strSQL = Regex.Replace(strSQL, "'[^']*'|#", Function(m) If(m.Value = "#", "'", m.Value))
         strSQL = strSQL.Replace("first(", "min(")
         strSQL = Replace(strSQL, "pbo.", "", 1, -1, vbTextCompare)
         strSQL = Replace(strSQL, "pbs.", "", 1, -1, vbTextCompare)
@@ -244,8 +243,7 @@ Module PBS
     End Function
     Friend Function getmySqlD(strSQL As String, SQLConnectionString As String) As DataSet
         Dim rtnDS As New DataSet
-        strSQL = Replace(strSQL, "true", "1", 1, -1, vbTextCompare)
-        strSQL = Replace(strSQL, "false", "0", 1, -1, vbTextCompare)
+        strSQL = Regex.Replace(strSQL, "'[^']*'|true|false", Function(m) If(m.Value.StartsWith("'"), m.Value, If(LCase(m.Value) = "true", "1", "0")), RegexOptions.IgnoreCase)
         strSQL = strSQL.Replace("*'", "%'")
         strSQL = strSQL.Replace("'*", "'%")
         strSQL = Replace(strSQL, "isnull(", "ifnull(", 1, -1, vbTextCompare)
@@ -396,7 +394,7 @@ Module PBS
             strSQL = Replace(strSQL, ",current,", ",[current],", 1, -1, vbTextCompare)
             strSQL = Replace(strSQL, ", current,", ", [current],", 1, -1, vbTextCompare)
             strSQL = Replace(strSQL, " as current,", " as [current],", 1, -1, vbTextCompare)
-            strSQL = Replace(strSQL, ",value", ",[value]", 1, -1, vbTextCompare)
+            strSQL = Regex.Replace(strSQL, ",value\b", ",[value]", RegexOptions.IgnoreCase)
             strSQL = Replace(strSQL, ", value,", ", [value],", 1, -1, vbTextCompare)
             strSQL = Replace(strSQL, "GETDATE()", "NOW()", 1, -1, vbTextCompare)
             strSQL = strSQL.Replace(" primary,", " [primary], ")      'field name is a reserved word
@@ -404,11 +402,9 @@ Module PBS
             Dim cmdText As String = strSQL
             cmdText = cmdText.Replace("~~", Chr(179))
             ' Besides "~~", this path also splits on ";" and on line breaks, so each line runs as
-            ' its own statement. A ";" or line break inside a quoted value splits there too. Blank
+            ' its own statement. A ";" or line break inside a quoted value does not split. Blank
             ' pieces are skipped.
-            cmdText = cmdText.Replace(";" & vbCrLf, Chr(179))
-            cmdText = cmdText.Replace(";", Chr(179))
-            cmdText = cmdText.Replace(vbCrLf, Chr(179))
+            cmdText = Regex.Replace(cmdText, "'[^']*'|;\r\n|;|\r\n", Function(m) If(m.Value.StartsWith("'"), m.Value, Chr(179).ToString()))
             cmds = cmdText.Split(Chr(179))
             Using DBMYSQLConnection As New OleDbConnection(SQLConnectionString)
                 DBMYSQLConnection.Open()
@@ -454,8 +450,8 @@ Module PBS
             strSQL = Replace(strSQL, ",current,", ",[current],", 1, -1, vbTextCompare)
             strSQL = Replace(strSQL, ", current,", ", [current],", 1, -1, vbTextCompare)
             strSQL = Replace(strSQL, " as current,", " as [current],", 1, -1, vbTextCompare)
-            strSQL = Replace(strSQL, ",value", ",[value]", 1, -1, vbTextCompare)
-            strSQL = Replace(strSQL, ", value", ", [value]", 1, -1, vbTextCompare)
+            strSQL = Regex.Replace(strSQL, ",value\b", ",[value]", RegexOptions.IgnoreCase)
+            strSQL = Regex.Replace(strSQL, ", value\b", ", [value]", RegexOptions.IgnoreCase)
             strSQL = Replace(strSQL, "NOW()", "GETDATE()", 1, -1, vbTextCompare)
             strSQL = strSQL.Replace(" primary,", " [primary], ")      'field name is a reserved word
             Dim cmds() As String
@@ -778,7 +774,7 @@ Module PBS
             'Consignment field not set-- old PBS software
             ds = getD("Select InStkQty from Product  where Part='" & Replace(CGPart, "'", "''") _
                         & "'", DBLocation)
-            If ds.Tables(0).Rows.Count > 0 Then
+            If ds.Tables.Count > 0 AndAlso ds.Tables(0).Rows.Count > 0 Then
                 InStkQty = CSng(ds.Tables(0).Rows(0)("InStkQty"))
             End If
         ElseIf Area = "ALL" Then
@@ -786,7 +782,7 @@ Module PBS
             'non-consigned stock which will have stkcode=1 (Host area) 
             ds = getD("Select InStkQty,Area from ProdCsgn  where Part='" & Replace(CGPart, "'", "''") _
                     & "' and Area Not Like '*#*'", DBLocation)
-            If ds.Tables(0).Rows.Count > 0 Then
+            If ds.Tables.Count > 0 AndAlso ds.Tables(0).Rows.Count > 0 Then
                 For i = 0 To ds.Tables(0).Rows.Count - 1
                     ' The loop checks for "#" again, so areas containing "#" are left out of the
                     ' sum whatever the LIKE matched.
@@ -798,7 +794,7 @@ Module PBS
         ElseIf Area > "" Then
             ds = getD("Select InStkQty,Area from ProdCsgn  where Part='" & Replace(CGPart, "'", "''") _
                    & "' and Area = '" & Replace(Area, "'", "''") & "'", DBLocation)
-            If ds.Tables(0).Rows.Count > 0 Then
+            If ds.Tables.Count > 0 AndAlso ds.Tables(0).Rows.Count > 0 Then
                 InStkQty = CSng(ds.Tables(0).Rows(0)("InStkQty"))
             End If
         End If
