@@ -1,5 +1,6 @@
 Imports System.Data.OleDb
 Imports System.Data.SqlClient
+Imports System.Text.RegularExpressions
 
 Public Class SQLDBConn
     Implements IDisposable
@@ -165,8 +166,7 @@ Public Class SQLDBConn
         Dim gSQL As String = strSQL
         If testOnly Then strSQL = replaceC(strSQL, "#tmpdb_", "tmpdb_")
 
-        strSQL = replaceC(strSQL, "true", "1")
-        strSQL = replaceC(strSQL, "false", "0")
+        strSQL = Regex.Replace(strSQL, "'[^']*'|true|false", Function(m) If(m.Value.StartsWith("'"), m.Value, If(LCase(m.Value) = "true", "1", "0")), RegexOptions.IgnoreCase)
         strSQL = strSQL.Replace("'*'", "'^'") '9/10/16 in case a user wants to do a find on a * ==> this can be tricky
         strSQL = strSQL.Replace("*'", "%'")
         strSQL = strSQL.Replace("'*", "'%")
@@ -176,7 +176,7 @@ Public Class SQLDBConn
             strSQL = strSQL.Replace("(#", "'")
             strSQL = strSQL.Replace("#)", "'")
         End If
-        If InStr(LCase(strSQL), "#tmpdb_TrnList") = 0 And InStr(LCase(strSQL), "#tmp") = 0 Then strSQL = strSQL.Replace("#", "'")   'this is to protct #tmpdb_*** from being converted to normal SQL apostrope used to identify dates in MDB
+        If InStr(LCase(strSQL), "#tmpdb_TrnList") = 0 And InStr(LCase(strSQL), "#tmp") = 0 Then strSQL = Regex.Replace(strSQL, "'[^']*'|#", Function(m) If(m.Value = "#", "'", m.Value))   'this is to protct #tmpdb_*** from being converted to normal SQL apostrope used to identify dates in MDB
         strSQL = replaceC(strSQL, "first(", "min(")
         strSQL = replaceC(strSQL, "distinctrow", "distinct")
         strSQL = replaceC(strSQL, "pbo.", "")
@@ -255,8 +255,7 @@ Public Class SQLDBConn
 
     Friend Function getmySqlData(strSQL As String, Optional strParameter As String = "") As DataSet
         Dim ds As New DataSet
-        strSQL = replaceC(strSQL, "true", "1")
-        strSQL = replaceC(strSQL, "false", "0")
+        strSQL = Regex.Replace(strSQL, "'[^']*'|true|false", Function(m) If(m.Value.StartsWith("'"), m.Value, If(LCase(m.Value) = "true", "1", "0")), RegexOptions.IgnoreCase)
         strSQL = strSQL.Replace("*'", "%'")
         strSQL = strSQL.Replace("'*", "'%")
         strSQL = replaceC(strSQL, "isnull(", "ifnull(")
@@ -339,8 +338,7 @@ Public Class SQLDBConn
 
     Friend Function getOledbData(strSQL As String, Optional strParameter As String = "") As DataSet
         Dim ds As New DataSet
-        strSQL = replaceC(strSQL, "true", "1")
-        strSQL = replaceC(strSQL, "false", "0")
+        strSQL = Regex.Replace(strSQL, "'[^']*'|true|false", Function(m) If(m.Value.StartsWith("'"), m.Value, If(LCase(m.Value) = "true", "1", "0")), RegexOptions.IgnoreCase)
         strSQL = strSQL.Replace("*'", "%'")
         strSQL = strSQL.Replace("'*", "'%")
         strSQL = strSQL.Replace("first(", "min(")
@@ -440,7 +438,7 @@ Public Class SQLDBConn
             strSQL = replaceC(strSQL, ",current,", ",[current],")
             strSQL = replaceC(strSQL, ", current,", ", [current],")
             strSQL = replaceC(strSQL, " as current,", " as [current],")
-            strSQL = replaceC(strSQL, ",value", ",[value]")
+            strSQL = Regex.Replace(strSQL, ",value\b", ",[value]", RegexOptions.IgnoreCase)
             strSQL = replaceC(strSQL, ", value,", ", [value],")
             strSQL = replaceC(strSQL, "GETDATE()", "NOW()")
             strSQL = strSQL.Replace(" primary,", " [primary], ")
@@ -448,9 +446,7 @@ Public Class SQLDBConn
             Dim recs As Integer
             Dim ss As String = strSQL
             ss = ss.Replace("~~", Chr(179))
-            ss = ss.Replace(";" & vbCrLf, Chr(179))
-            ss = ss.Replace(";", Chr(179))
-            ss = ss.Replace(vbCrLf, Chr(179))
+            ss = Regex.Replace(ss, "'[^']*'|;\r\n|;|\r\n", Function(m) If(m.Value.StartsWith("'"), m.Value, Chr(179).ToString()))
 
             Dim arrSQL() As String = ss.Split(Chr(179))
 
@@ -522,12 +518,12 @@ Public Class SQLDBConn
             strSQL = replaceC(strSQL, "(group ", "([group] ")
             strSQL = replaceC(strSQL, "by group,", "by [group],")
 
-            strSQL = replaceC(strSQL, ",value", ",[value]")
-            strSQL = replaceC(strSQL, ", value", ", [value]")
+            strSQL = Regex.Replace(strSQL, ",value\b", ",[value]", RegexOptions.IgnoreCase)
+            strSQL = Regex.Replace(strSQL, ", value\b", ", [value]", RegexOptions.IgnoreCase)
             strSQL = replaceC(strSQL, "NOW()", "GETDATE()")
             strSQL = strSQL.Replace(" primary,", " [primary], ")
 
-            If InStr(LCase(strSQL), "#tmpdb_TrnList") = 0 And InStr(LCase(strSQL), "#tmp") = 0 Then strSQL = strSQL.Replace("#", "'")
+            If InStr(LCase(strSQL), "#tmpdb_TrnList") = 0 And InStr(LCase(strSQL), "#tmp") = 0 Then strSQL = Regex.Replace(strSQL, "'[^']*'|#", Function(m) If(m.Value = "#", "'", m.Value))
             Dim ss As String = strSQL
             If keepSQL Then ss = ss.Replace(";" & vbCrLf, ";" & Chr(179))
             Dim arrSQL() As String = ss.Split(Chr(179))
