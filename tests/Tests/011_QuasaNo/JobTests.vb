@@ -591,6 +591,19 @@ Public Class QuasaNoJobTests
         Dim st As New QuasaNoStore()
         Assert.StartsWith("recordcount~_part~_price1~_price2~_price3~_price4~_price5~_price6~_uid~_customerprice~|1~_P1~_25~_0~_",
                           st.F("getcalculatedpricesdx", "P1", "10", "ZZ", "true", "false", "false", "25", "", "", "", "", "", "", st.Dir))
+    Public Sub CustomerPageCountsTheVehiclesOfItsCustomers()
+        Dim st As New QuasaNoStore()
+        st.Sql("insert into Vehicle (BillTo) values ('C1')")
+        Dim parts() As String = st.F("getcustomerdatadx", "custcode, specfile", "", "1", "10", st.Dir, "p", "", "").Split({"~~"}, StringSplitOptions.None)
+        Assert.EndsWith("~_1", parts(6))
+    End Sub
+
+    <Fact>
+    Public Sub UnknownPartGetsNoSpecialPriceOfThePartBeforeIt()
+        Dim st As New QuasaNoStore()
+        st.Sql("insert into CustPrce (CustCode, Part, Price) values ('C1', 'P1', 15)")
+        Dim r As String = st.F("getcustomerpricingdx", "x~_Part~_Price1~|1~_P1~_20~|2~_ZZ~_20", st.Dir, "C1", "false", "false")
+        Assert.Contains("~|2~_ZZ~_20~_0~_0~_", r)
     End Sub
 
 End Class
