@@ -60,11 +60,11 @@ Public Class CustomerPricing
             If dtCustomer.Rows.Count = 0 Then Return "! Customer not found"
 
             strSQL = "SELECT CustCode,Group,SubGroup,Disc,GrpPrice,Part,Price,QtyPrice,RefPrice,StartDate,EndDate,PromoCode,Note,Brand FROM CustPrce "
-            strSQL = strSQL & "WHERE (CustCode = '" & Trim(dtCustomer.Rows(0)("CustCode") & "'")
-            If Trim(dtCustomer.Rows(0)("PriceAs") & "") > "" Then strSQL = strSQL & " or CustCode = '" & Trim(dtCustomer.Rows(0)("PriceAs") & "'")
-            If Trim(dtCustomer.Rows(0)("PriceAs2") & "") > "" Then strSQL = strSQL & " or CustCode = '" & Trim(dtCustomer.Rows(0)("PriceAs2") & "'")
+            strSQL = strSQL & "WHERE (CustCode = '" & Replace(Trim(dtCustomer.Rows(0)("CustCode") & ""), "'", "''") & "'"
+            If Trim(dtCustomer.Rows(0)("PriceAs") & "") > "" Then strSQL = strSQL & " or CustCode = '" & Replace(Trim(dtCustomer.Rows(0)("PriceAs") & ""), "'", "''") & "'"
+            If Trim(dtCustomer.Rows(0)("PriceAs2") & "") > "" Then strSQL = strSQL & " or CustCode = '" & Replace(Trim(dtCustomer.Rows(0)("PriceAs2") & ""), "'", "''") & "'"
             ' Promotion rows are matched on PromoCode, not CustCode.
-            If Trim(dtCustomer.Rows(0)("PromoAs") & "") > "" Then strSQL = strSQL & " or PromoCode = '" & Trim(dtCustomer.Rows(0)("PromoAS") & "'")
+            If Trim(dtCustomer.Rows(0)("PromoAs") & "") > "" Then strSQL = strSQL & " or PromoCode = '" & Replace(Trim(dtCustomer.Rows(0)("PromoAS") & ""), "'", "''") & "'"
             strSQL = strSQL & ")"
             ' This order, with QtyPrice sorted as a number, is the order in which
             ' getCustomerRefPriceArray walks the rules.
