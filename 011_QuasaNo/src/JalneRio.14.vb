@@ -329,11 +329,11 @@ Partial Public Class JalneRio
             rsOpt.Close()
 
             strSQLAlt = "SELECT CustCode,Group,SubGroup,Disc,GrpPrice,Part,Price,QtyPrice,RefPrice,StartDate,EndDate,PromoCode,Brand FROM CustPrce "
-            strSQLAlt = strSQLAlt & "WHERE ((CustCode = '" & Trim(rssc.Rows(0).Item("Custcode") & "") & "'"
-            If Trim(rssc.Rows(0).Item("PriceAs") & "") > "" Then strSQLAlt = strSQLAlt & " or CustCode = '" & rssc.Rows(0).Item("PriceAs") & "'"
-            If Trim(rssc.Rows(0).Item("PriceAs2") & "") > "" Then strSQLAlt = strSQLAlt & " or CustCode = '" & rssc.Rows(0).Item("PriceAs2") & "'"
+            strSQLAlt = strSQLAlt & "WHERE ((CustCode = '" & Replace(Trim(rssc.Rows(0).Item("Custcode") & ""), "'", "''") & "'"
+            If Trim(rssc.Rows(0).Item("PriceAs") & "") > "" Then strSQLAlt = strSQLAlt & " or CustCode = '" & Replace(rssc.Rows(0).Item("PriceAs") & "", "'", "''") & "'"
+            If Trim(rssc.Rows(0).Item("PriceAs2") & "") > "" Then strSQLAlt = strSQLAlt & " or CustCode = '" & Replace(rssc.Rows(0).Item("PriceAs2") & "", "'", "''") & "'"
             If Trim(rssc.Rows(0).Item("PromoAs") & "") > "" Then
-                strSQLAlt = strSQLAlt & " or PromoCode = '" & Trim(rssc.Rows(0).Item("PromoAS") & "'")
+                strSQLAlt = strSQLAlt & " or PromoCode = '" & Replace(Trim(rssc.Rows(0).Item("PromoAS") & ""), "'", "''") & "'"
             End If
             strSQLAlt = strSQLAlt & "))"
             strSQLAlt = strSQLAlt & " ORDER BY  Part, [Group] ASC, SubGroup,Brand, val(QtyPrice & '') ASC"
