@@ -122,10 +122,10 @@ Partial Public Class WelriNia
                 'Get the SpecPriceTable(CustDetail)
                 If dtCustDetails.Rows.Count > 0 Then
                     sStr = "SELECT CustCode,[Group],SubGroup,Disc,GrpPrice,Part,Price,QtyPrice,RefPrice,StartDate,EndDate,PromoCode,CustPart FROM CustPrce "
-                    sStr &= "WHERE (CustCode = '" & Trim(dtCustDetails.Rows(0)("Custcode") & "") & "'"
-                    If Trim(dtCustDetails.Rows(0)("PriceAs") & "") > "" Then sStr &= " or CustCode = '" & dtCustDetails.Rows(0)("PriceAs") & "'"
-                    If Trim(dtCustDetails.Rows(0)("PriceAs2") & "") > "" Then sStr &= " or CustCode = '" & dtCustDetails.Rows(0)("PriceAs2") & "'"
-                    If Trim(dtCustDetails.Rows(0)("PromoAs") & "") > "" Then sStr &= " or PromoCode = '" & Trim(dtCustDetails.Rows(0)("PromoAS") & "'")
+                    sStr &= "WHERE (CustCode = '" & Replace(Trim(dtCustDetails.Rows(0)("Custcode") & ""), "'", "''") & "'"
+                    If Trim(dtCustDetails.Rows(0)("PriceAs") & "") > "" Then sStr &= " or CustCode = '" & Replace(dtCustDetails.Rows(0)("PriceAs") & "", "'", "''") & "'"
+                    If Trim(dtCustDetails.Rows(0)("PriceAs2") & "") > "" Then sStr &= " or CustCode = '" & Replace(dtCustDetails.Rows(0)("PriceAs2") & "", "'", "''") & "'"
+                    If Trim(dtCustDetails.Rows(0)("PromoAs") & "") > "" Then sStr &= " or PromoCode = '" & Replace(Trim(dtCustDetails.Rows(0)("PromoAS") & ""), "'", "''") & "'"
                     sStr &= ")"
                     sStr &= " ORDER BY  Part, [Group] ASC, SubGroup, val(qtyprice & '') ASC"
                     dtCustSpec = sqldb.getData(sStr, "").Tables(0)
