@@ -276,10 +276,10 @@ Partial Public Class WelriNia
 
             'get the customers custprce
             CustSQLString = "SELECT CustCode,[Group],SubGroup,Disc,GrpPrice,Part,Price,QtyPrice,RefPrice,StartDate,EndDate,PromoCode FROM CustPrce "
-            CustSQLString = CustSQLString & "WHERE ((CustCode = '" & Trim(cust.Rows(0).Item("Custcode") & "") & "'"
-            If Trim(cust.Rows(0).Item("PriceAs") & "") > "" Then CustSQLString = CustSQLString & " or CustCode = '" & cust.Rows(0).Item("PriceAs") & "'"
-            If Trim(cust.Rows(0).Item("PriceAs2") & "") > "" Then CustSQLString = CustSQLString & " or CustCode = '" & cust.Rows(0).Item("PriceAs2") & "'"
-            If Trim(cust.Rows(0).Item("PromoAs") & "") > "" Then CustSQLString = CustSQLString & " or PromoCode = '" & Trim(cust.Rows(0).Item("PromoAS") & "'")
+            CustSQLString = CustSQLString & "WHERE ((CustCode = '" & Replace(Trim(cust.Rows(0).Item("Custcode") & ""), "'", "''") & "'"
+            If Trim(cust.Rows(0).Item("PriceAs") & "") > "" Then CustSQLString = CustSQLString & " or CustCode = '" & Replace(cust.Rows(0).Item("PriceAs") & "", "'", "''") & "'"
+            If Trim(cust.Rows(0).Item("PriceAs2") & "") > "" Then CustSQLString = CustSQLString & " or CustCode = '" & Replace(cust.Rows(0).Item("PriceAs2") & "", "'", "''") & "'"
+            If Trim(cust.Rows(0).Item("PromoAs") & "") > "" Then CustSQLString = CustSQLString & " or PromoCode = '" & Replace(Trim(cust.Rows(0).Item("PromoAS") & ""), "'", "''") & "'"
             CustSQLString = CustSQLString & "))"
             CustSQLString = CustSQLString & " ORDER BY  Part, [Group] ASC, SubGroup, val(QtyPrice & '') ASC"
             custprce = sqldb.getData(CustSQLString, "CustPrce").Tables(0)
