@@ -293,15 +293,15 @@ Partial Public Class WelriNia
 
 
                         SQLSelect = "SELECT CustCode,Group,SubGroup,Disc,GrpPrice,Part,Price,QtyPrice,RefPrice,StartDate,EndDate,PromoCode FROM CustPrce "
-                        SQLSelect = SQLSelect & "WHERE ((CustCode = '" & Trim$(rsCust.Fields("Custcode").Value & "") & "'"
+                        SQLSelect = SQLSelect & "WHERE ((CustCode = '" & Replace(Trim$(rsCust.Fields("Custcode").Value & ""), "'", "''") & "'"
                         If Trim$(rsCust.Fields("PriceAs").Value & "") > "" Then
-                            SQLSelect = SQLSelect & " or CustCode = '" & rsCust.Fields("PriceAs").Value & "'"
+                            SQLSelect = SQLSelect & " or CustCode = '" & Replace(rsCust.Fields("PriceAs").Value & "", "'", "''") & "'"
                         End If
                         If Trim$(rsCust.Fields("PriceAs2").Value & "") > "" Then
-                            SQLSelect = SQLSelect & " or CustCode = '" & rsCust.Fields("PriceAs2").Value & "'"
+                            SQLSelect = SQLSelect & " or CustCode = '" & Replace(rsCust.Fields("PriceAs2").Value & "", "'", "''") & "'"
                         End If
                         If Trim$(rsCust.Fields("PromoAS").Value & "") > "" Then
-                            SQLSelect = SQLSelect & " or PromoCode = '" & rsCust.Fields("PromoAS").Value & "'"
+                            SQLSelect = SQLSelect & " or PromoCode = '" & Replace(rsCust.Fields("PromoAS").Value & "", "'", "''") & "'"
                         End If
                         SQLSelect = SQLSelect & ")"
 
