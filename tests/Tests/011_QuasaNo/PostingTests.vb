@@ -388,6 +388,52 @@ Public Class QuasaNoPostingTests
             "Part~_Desc~_Supp~_Nett~_FOB~_UID", "P1~_Part P1~_10~_150~_100~_0"), "GIM", st.Dir)
         Assert.Equal("100", st.Value("select Unpaid from Pbstrans where TrnType='GI'", "o"))
         Assert.Equal("100", st.Value("select Amount from InvPmt"))
+    Public Sub GLPostWithABatchOfOnePostsOneRow()
+        Dim st As New QuasaNoStore()
+        st.Sql("update GLInfo set GLDate=#10/Mar/2026#, SalesCtrl='4000', CustCtrl='1100'")
+        st.Sql("insert into GLType (GLType, Debit, BS) values ('INC', false, false)")
+        st.Sql("insert into GLType (GLType, Debit, BS) values ('CA', true, true)")
+        st.Sql("insert into GLedger (GLCode, [Name], Type) values ('4000', 'Sales', 'INC')")
+        st.Sql("insert into GLedger (GLCode, [Name], Type) values ('1100', 'Debtors', 'CA')")
+        For Each id In {"JN1", "JN2"}
+            st.Sql("insert into Pbstrans (ID, TrnType, GLStatus, DueDate, [Date], Total) values ('" & id & "', 'JN', 'PBS', #10/Mar/2026#, #10/Mar/2026#, 50)", "o")
+        Next
+        Assert.Equal("Success:PostAgain", st.F("updateglpost", st.Dir, "", "1"))
+        Assert.Equal("1", st.Value("select count(*) from Pbstrans where GLStatus='GLC'", "o"))
+    End Sub
+
+    <Fact>
+    Public Sub CashBasisBatchLeavesUnreachedReceiptsToPost()
+        Dim st As New QuasaNoStore()
+        st.Sql("update PBSInfo set GLCashBasis=true, TaxRateG=10")
+        st.Sql("update GLInfo set GLDate=#10/Mar/2026#, SalesCtrl='4000', BankCtrl5='1000', GSTPayableCtrl='2200'")
+        st.Sql("insert into GLType (GLType, Debit, BS) values ('INC', false, false)")
+        st.Sql("insert into GLType (GLType, Debit, BS) values ('CA', true, true)")
+        st.Sql("insert into GLedger (GLCode, [Name], Type) values ('4000', 'Sales', 'INC')")
+        st.Sql("insert into GLedger (GLCode, [Name], Type) values ('1000', 'Bank', 'CA')")
+        st.Sql("insert into GLedger (GLCode, [Name], Type) values ('2200', 'GST', 'CA')")
+        For Each id In {"CR1", "CR2"}
+            st.Sql("insert into Pbstrans (ID, TrnType, GLStatus, CustCode, DueDate, [Date], Received, PmtMethod, EnteredFrom, Reference) values ('" & id & "', 'CR', 'PBS', 'C1', #10/Mar/2026#, #10/Mar/2026#, 110, '1', 'CR', 'Receipt')", "o")
+        Next
+        Assert.Equal("Success:PostAgain", st.F("updateglpost", st.Dir, "", "1"))
+        Assert.Equal("PBS", st.Value("select GLStatus from Pbstrans where ID='CR2'", "o"))
+    End Sub
+
+    <Fact>
+    Public Sub CashBasisReceiptFromGstExemptCustomerHasNoGst()
+        Dim st As New QuasaNoStore()
+        st.Sql("update PBSInfo set GLCashBasis=true, TaxRateG=10")
+        st.Sql("update Customer set GSTExempt=true where CustCode='C2'")
+        st.Sql("update GLInfo set GLDate=#10/Mar/2026#, SalesCtrl='4000', BankCtrl5='1000', GSTPayableCtrl='2200'")
+        st.Sql("insert into GLType (GLType, Debit, BS) values ('INC', false, false)")
+        st.Sql("insert into GLType (GLType, Debit, BS) values ('CA', true, true)")
+        st.Sql("insert into GLedger (GLCode, [Name], Type) values ('4000', 'Sales', 'INC')")
+        st.Sql("insert into GLedger (GLCode, [Name], Type) values ('1000', 'Bank', 'CA')")
+        st.Sql("insert into GLedger (GLCode, [Name], Type) values ('2200', 'GST', 'CA')")
+        st.Sql("insert into Pbstrans (ID, TrnType, GLStatus, CustCode, DueDate, [Date], Received, PmtMethod, EnteredFrom, Reference) values ('CR1', 'CR', 'PBS', 'C2', #10/Mar/2026#, #10/Mar/2026#, 110, '1', 'CR', 'Receipt')", "o")
+        Assert.Equal("Success", st.F("updateglpost", st.Dir, "CR1"))
+        Assert.Equal("110", st.Value("select Credit from GLTrn where GLCode='4000'"))
+        Assert.Equal("0", st.Value("select Credit from GLTrn where GLCode='2200'"))
     End Sub
 
 End Class
