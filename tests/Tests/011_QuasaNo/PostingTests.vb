@@ -436,4 +436,20 @@ Public Class QuasaNoPostingTests
         Assert.Equal("0", st.Value("select Credit from GLTrn where GLCode='2200'"))
     End Sub
 
+    <Fact>
+    Public Sub InvoiceSalesGraphMatchesTheSalesCredit()
+        Dim st As New QuasaNoStore()
+        st.Sql("update GLInfo set GLDate=#10/Mar/2026#, SalesCtrl='4000', CustCtrl='1100', GSTPayableCtrl='2200', LabourCtrl='4100'")
+        st.Sql("insert into GLType (GLType, Debit, BS) values ('INC', false, false)")
+        st.Sql("insert into GLType (GLType, Debit, BS) values ('CA', true, true)")
+        st.Sql("insert into GLedger (GLCode, [Name], Type) values ('4000', 'Sales', 'INC')")
+        st.Sql("insert into GLedger (GLCode, [Name], Type) values ('4100', 'Labour', 'INC')")
+        st.Sql("insert into GLedger (GLCode, [Name], Type) values ('1100', 'Debtors', 'CA')")
+        st.Sql("insert into GLedger (GLCode, [Name], Type) values ('2200', 'GST', 'CA')")
+        st.Sql("insert into Pbstrans (ID, TrnType, GLStatus, CustCode, DueDate, [Date], Total, GST, AgentCost, EnteredFrom) values ('IE1', 'IE', 'PBS', 'C1', #10/Mar/2026#, #10/Mar/2026#, 110, 10, 20, 'IE')", "o")
+        Assert.Equal("Success", st.F("updateglpost", st.Dir, "IE1"))
+        Assert.Equal("80", st.Value("select Credit from GLTrn where GLCode='4000'"))
+        Assert.Equal("80", st.Value("select Jnl from GLGrph where GLCode='4000'"))
+    End Sub
+
 End Class
