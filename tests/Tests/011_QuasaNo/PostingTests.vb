@@ -452,4 +452,16 @@ Public Class QuasaNoPostingTests
         Assert.Equal("80", st.Value("select Jnl from GLGrph where GLCode='4000'"))
     End Sub
 
+    <Fact>
+    Public Sub SalesRepostOverTwoMonthsCountsTheSecondMonthOnce()
+        Dim st As New QuasaNoStore()
+        st.Sql("update GLInfo set GLDate=#10/Mar/2026#")
+        st.Sql("insert into GLType (GLType, Debit, BS) values ('INC', false, false)")
+        st.Sql("insert into GLedger (GLCode, [Name], Type) values ('4000', 'Sales', 'INC')")
+        st.Sql("insert into GLTrn (ID, GLCode, TrnType, DueDate, Credit, GLStatus) values ('GJJ100326', '4000', 'GJ', #10/Mar/2026#, 50, 'GLC')")
+        st.Sql("insert into GLGrph (GLCode, [Month], [Year], Jnl, Nett) values ('4000', 3, 2026, 50, 50)")
+        Assert.Equal("Success", st.F("glreposttrading", st.Dir, "01/Feb/2026", "31/Mar/2026"))
+        Assert.Equal("50", st.Value("select Jnl from GLGrph where GLCode='4000' and [Month]=3"))
+    End Sub
+
 End Class
