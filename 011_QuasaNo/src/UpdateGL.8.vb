@@ -662,9 +662,8 @@ Partial Friend Class UpdateGL
             If trnid > "" Then
                 Dim DateChanged As Boolean
                 DateChanged = False
-                ' Only the month numbers of the posting date and the due date are compared; the
-                ' year is not.
-                If Month(PBSDateDT) <> Month(PbsSet.Fields("DueDate").Value) Then
+                ' The month and year of the posting date and the due date are compared.
+                If Month(PBSDateDT) <> Month(PbsSet.Fields("DueDate").Value) Or Year(PBSDateDT) <> Year(PbsSet.Fields("DueDate").Value) Then
                     DateChanged = True
                 End If
                 GLBalance(dbLocation, PostedGL, DateChanged)
