@@ -298,10 +298,10 @@ Partial Friend Class UpdateGL
       ' finished
       '       finished updating GL Database
 
-      DBBeginTrans = False
-      ' The flag is cleared first, so any failure after this point returns an error without a
-      ' rollback. The posting stays committed.
+      ' The flag is cleared after the commit, so a failed commit is rolled back, and any failure
+      ' after it returns an error without a rollback. The posting stays committed.
       DBEngine.CommitTrans()
+      DBBeginTrans = False
 
       ' call routine to update GL balances/values
       If trnid > "" Then
