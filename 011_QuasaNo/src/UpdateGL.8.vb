@@ -651,10 +651,10 @@ Partial Friend Class UpdateGL
                 Throw New Exception(errorMessage)
             End If
 
-            ' The flag is cleared before committing, so the catch block never calls Rollback once
-            ' the commit has been attempted.
-            DBBeginTrans = False
+            ' The flag is cleared after committing, so the catch block rolls back a failed commit
+            ' but never a committed posting.
             DBEngine.CommitTrans()
+            DBBeginTrans = False
 
             ' Balances are refreshed only when trnid is given, and outside the transaction. If
             ' GLBalance fails, the method returns an error even though the posting is already
