@@ -637,8 +637,8 @@ Partial Friend Class UpdateGL
             If UpdateRec(PbsSet) = False Then Throw New Exception(errorMessage)
             sw.Stop()
             ' =====================================
-            DBBeginTrans = False
             DBEngine.CommitTrans()
+            DBBeginTrans = False
 
             ' Balances are refreshed only when trnID is given, and only after the commit. It
             ' covers the accounts collected in accountsPostedTo.
