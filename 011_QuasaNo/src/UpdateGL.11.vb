@@ -189,10 +189,10 @@ Partial Class UpdateGL
                     If UpdateRec(CreditSet) = False Then Throw New System.Exception(errorMessage)
                     CreditSet.MoveNext()
                 End While
-                ' After this point the catch block no longer rolls back. An error in Close or
-                ' GLBalance still returns the "!" message.
-                DBBeginTrans = False
+                ' After a successful commit the catch block no longer rolls back. An error in Close
+                ' or GLBalance still returns the "!" message.
                 DBEngine.CommitTrans()
+                DBBeginTrans = False
                 CreditSet.Close()
                 CreditSet = Nothing
                 ' Balances are recalculated only when a trnid is supplied.
