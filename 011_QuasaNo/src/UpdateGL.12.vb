@@ -209,10 +209,10 @@ Partial Friend Class UpdateGL
             PbsSet.Fields("GLStatus").Value = "GLC"
             PbsSet.Fields("GLBatch").Value = GLBatchNo
             If UpdateRec(PbsSet) = False Then Throw New Exception(CStr(errorMessage))
-            ' The flag is cleared before CommitTrans, so the catch block rolls back only while the
-            ' transaction is still open.
-            DBBeginTrans = False
+            ' The flag is cleared after CommitTrans, so the catch block rolls back only while the
+            ' transaction is still open, a failed commit included.
             DBEngine.CommitTrans()
+            DBBeginTrans = False
             ' Balances are refreshed only when trnid is given. This happens after the commit, so
             ' an error here returns "!" while the postings stay in place.
             If trnid > "" Then
