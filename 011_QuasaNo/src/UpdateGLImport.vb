@@ -249,10 +249,10 @@ Partial Class UpdateGL
 
             If UpdateRec(PbsSet) = False Then Throw New Exception(errorMessage)
 
-            ' The flag is cleared before the commit, so an error in the recalculation below does
-            ' not call Rollback on a transaction that has already ended.
-            DBBeginTrans = False
+            ' The flag is cleared after the commit, so a failed commit is rolled back and an error
+            ' in the recalculation below does not call Rollback on a transaction that has ended.
             DBEngine.CommitTrans()
+            DBBeginTrans = False
 
 
             'recalc
