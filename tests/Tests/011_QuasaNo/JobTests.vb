@@ -591,6 +591,9 @@ Public Class QuasaNoJobTests
         Dim st As New QuasaNoStore()
         Assert.StartsWith("recordcount~_part~_price1~_price2~_price3~_price4~_price5~_price6~_uid~_customerprice~|1~_P1~_25~_0~_",
                           st.F("getcalculatedpricesdx", "P1", "10", "ZZ", "true", "false", "false", "25", "", "", "", "", "", "", st.Dir))
+    End Sub
+
+    <Fact>
     Public Sub CustomerPageCountsTheVehiclesOfItsCustomers()
         Dim st As New QuasaNoStore()
         st.Sql("insert into Vehicle (BillTo) values ('C1')")

@@ -346,6 +346,9 @@ Public Class QuasaNoPostingTests
             "TransactionType~_CustCode~_DueDate~_PbsDate~_Received~_Discount~_PmtType~_PBSUser~_BatchID",
             "CR~_C2~_10/03/2026~_10/03/2026~_30~_0~_1~_admin~_3", "ID~_Amount~_Apply~_UID", "~_0~_30~_0"), "CR", st.Dir))
         Assert.Equal("", st.Value("select GLCode from Pbstrans where TrnType='CR'", "o"))
+    End Sub
+
+    <Fact>
     Public Sub ReturnEditedToAnotherPartGivesTheFirstPartItsStockBack()
         Dim st As New QuasaNoStore()
         GoodsIn(st)
@@ -388,6 +391,9 @@ Public Class QuasaNoPostingTests
             "Part~_Desc~_Supp~_Nett~_FOB~_UID", "P1~_Part P1~_10~_150~_100~_0"), "GIM", st.Dir)
         Assert.Equal("100", st.Value("select Unpaid from Pbstrans where TrnType='GI'", "o"))
         Assert.Equal("100", st.Value("select Amount from InvPmt"))
+    End Sub
+
+    <Fact>
     Public Sub GLPostWithABatchOfOnePostsOneRow()
         Dim st As New QuasaNoStore()
         st.Sql("update GLInfo set GLDate=#10/Mar/2026#, SalesCtrl='4000', CustCtrl='1100'")
@@ -462,6 +468,21 @@ Public Class QuasaNoPostingTests
         st.Sql("insert into GLGrph (GLCode, [Month], [Year], Jnl, Nett) values ('4000', 3, 2026, 50, 50)")
         Assert.Equal("Success", st.F("glreposttrading", st.Dir, "01/Feb/2026", "31/Mar/2026"))
         Assert.Equal("50", st.Value("select Jnl from GLGrph where GLCode='4000' and [Month]=3"))
+    End Sub
+
+    <Fact>
+    Public Sub SalesRepostCreditsGstBesideAnExportedGstLine()
+        Dim st As New QuasaNoStore()
+        st.Sql("update GLInfo set GLDate=#10/Mar/2026#, SalesCtrl='4000', CustCtrl='1100', GSTPayableCtrl='2200'")
+        st.Sql("insert into GLType (GLType, Debit, BS) values ('INC', false, false)")
+        st.Sql("insert into GLType (GLType, Debit, BS) values ('CA', true, true)")
+        st.Sql("insert into GLedger (GLCode, [Name], Type) values ('4000', 'Sales', 'INC')")
+        st.Sql("insert into GLedger (GLCode, [Name], Type) values ('1100', 'Debtors', 'CA')")
+        st.Sql("insert into GLedger (GLCode, [Name], Type) values ('2200', 'GST', 'CA')")
+        st.Sql("insert into GLTrn (ID, GLCode, TrnType, DueDate, Credit, GLStatus, Reference, Exported) values ('GJI100326', '2200', 'GJ', #10/Mar/2026#, 10, 'GLC', 'Daily Sales', true)")
+        st.Sql("insert into Pbstrans (ID, TrnType, GLStatus, CustCode, DueDate, [Date], Total, GST) values ('IE1', 'IE', 'GLC', 'C1', #10/Mar/2026#, #10/Mar/2026#, 110, 10)", "o")
+        Assert.Equal("Success", st.F("glreposttrading", st.Dir, "01/Mar/2026", "31/Mar/2026"))
+        Assert.Equal("1", st.Value("select count(*) from GLTrn where GLCode='2200' and Exported=false and Credit=10"))
     End Sub
 
 End Class
