@@ -188,11 +188,10 @@ Class UpdateCashOpen
     ''' through Status, with a leading "!" on failure.
     ''' </summary>
     Public Sub ProcessTransaction() ' This process the class and is to be called externally
+        Dim CD As String = CurDir()
         Try
-            Dim CD As String
             Dim TheseTables() As String
             Dim dxTranLocal As String = _dxTransaction
-            CD = CurDir()
             ChDir(dbLocation) 'First change to the drive/directory
             ' ChDir does not change the current drive, so a path with a drive letter also needs
             ' ChDrive.
@@ -224,6 +223,11 @@ Class UpdateCashOpen
         Catch ex As Exception
             PBS.LogError(Me.GetType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
             Status = "!" & ex.Message
+            Try
+                If Mid(CD, 2, 1) = ":" Then ChDrive(Mid(CD, 1, 1))
+                ChDir(CD)
+            Catch
+            End Try
         End Try
     End Sub
     ''' <summary>
@@ -313,7 +317,7 @@ Class UpdateCashOpen
             Else
                 Businfoset.Fields("LastPostingUID").Value = _PostingUID
             End If
-            UpdateRec(Businfoset)
+            If UpdateRec(Businfoset) = False Then Throw New System.Exception("Error UpdateRec BusInfo - " & PBS.errorMessage)
             Status = "Finalising Update ..."
             ' Cleared before CommitTrans, so an error after this point does not call Rollback.
             ' Errors from here on set a "!" status, but the receipt stays committed.
@@ -321,7 +325,7 @@ Class UpdateCashOpen
             DBEngine.CommitTrans()
             ' This bit of code decides whether to flag transactions for GL update
             Dim blnGLLoad As Boolean = False
-            Dim rsTranType As DAO.Recordset = Pbsdb.OpenRecordset("Select GLDirectUpdate from GLInfo'")
+            Dim rsTranType As DAO.Recordset = Pbsdb.OpenRecordset("Select GLDirectUpdate from GLInfo")
             If rsTranType.RecordCount > 0 Then
                 rsTranType.MoveFirst()
                 blnGLLoad = CBool(rsTranType.Fields("GLDirectUpdate").Value)
@@ -397,23 +401,23 @@ Class UpdateCashOpen
         Businfoset.MoveFirst()
     End Sub
     ''' <summary>
-    ''' Stops at the first Close that fails and returns False with PBS.errorMessage set.
+    ''' Closes every recordset and both databases, carrying on past any Close that fails.
     ''' </summary>
     Private Function CloseRecordsets() As Boolean
         Try
-            Infoset.Close()
-            Pbsinfoset.Close()
-            Businfoset.Close()
-            CustSet.Close()
-            pbsset.Close()
-            StkSet.Close()
-            InvPmtSet.Close()
-            CGrphSet.Close()
-            csgnareaset.Close()
-            GLInfoSet.Close()
-            GLSet.Close()
-            Pbsdb.Close()
-            Pbodb.Close()
+            closeRS(Infoset)
+            closeRS(Pbsinfoset)
+            closeRS(Businfoset)
+            closeRS(CustSet)
+            closeRS(pbsset)
+            closeRS(StkSet)
+            closeRS(InvPmtSet)
+            closeRS(CGrphSet)
+            closeRS(csgnareaset)
+            closeRS(GLInfoSet)
+            closeRS(GLSet)
+            closeDB(Pbsdb)
+            closeDB(Pbodb)
             Return True
         Catch ex As Exception
             PBS.LogError(Me.GetType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
@@ -718,6 +722,7 @@ Class UpdateCashOpen
             If Trim(PBS.getO(pbsO, 1, "ExternalGUID")) > "" Then pbsset.Fields("Note1").Value = Trim(PBS.getO(pbsO, 1, "ExternalGUID"))
             If Trim(PBS.getO(pbsO, 1, "ExportBatchID")) > "" Then pbsset.Fields("StockID").Value = Trim(PBS.getO(pbsO, 1, "ExportBatchID")) ' Used to identify the batch when exporting data to the GL
             If CsgnYN Then ' If Consignment is active
+                CustSet.Seek("=", CustomerCode)
                 If Trim(CustSet.Fields("MktCode").Value & "") > "" Then
                     Dim csgnareaset As DAO.Recordset = Pbsdb.OpenRecordset("CsgnArea")
                     csgnareaset.Index = "Area"
@@ -909,7 +914,7 @@ Class UpdateCashOpen
             pbsset.Fields("TaxC").Value = 0
             pbsset.Fields("TaxD").Value = 0
             pbsset.Fields("TaxE").Value = 0
-            pbsset.Fields("TaxF").Value = 0
+            If CustSet.Fields("GSTExempt").Value = False Then pbsset.Fields("TaxF").Value = 0
             pbsset.Fields("ShiftNo").Value = Val(Infoset.Fields("ShiftNo").Value & "") + 1
             If PBSUser > "" Then pbsset.Fields("UserID").Value = Left(PBSUser, pbsset.Fields("UserID").Size)
             pbsset.Fields("Enteredfrom").Value = "CR"

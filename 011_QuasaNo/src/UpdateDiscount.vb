@@ -202,15 +202,14 @@ Friend Class UpdateDiscount
     End Sub
 
     Public Sub ProcessTransaction()
+        Dim pCurDir As String = CurDir()
         Try
             ' Decode transaction Info
             Dim dxO() As String
             Dim dxLine As String
-            Dim pCurDir As String
 
             dxLine = _dxTransaction
 
-            pCurDir = CurDir()
             ' The working directory is switched to the data folder. If the path starts with a
             ' drive letter such as "D:", the drive is switched too.
             ChDir(dbLocation)
@@ -244,6 +243,11 @@ Friend Class UpdateDiscount
         Catch ex As Exception
             PBS.LogError(Me.GetType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
             Status = "!" & ex.Message
+            Try
+                If Mid(pCurDir, 2, 1) = ":" Then ChDrive(Mid(pCurDir, 1, 1))
+                ChDir(pCurDir)
+            Catch
+            End Try
         End Try
 
     End Sub
@@ -288,7 +292,7 @@ Friend Class UpdateDiscount
             Else
                 Businfoset.Fields("LastPostingUID").Value = _PostingUID
             End If
-            UpdateRec(Businfoset)
+            If UpdateRec(Businfoset) = False Then Throw New System.Exception("Error UpdateRec BusInfo - " & PBS.errorMessage)
             Status = "Finalising Update ..."
             ' Cleared before commit so that failures after this point (reading the GL flag,
             ' closing, GL posting) never call Rollback.
@@ -296,7 +300,7 @@ Friend Class UpdateDiscount
             DBEngine.CommitTrans(0)
             Dim bGLUpdate As Boolean = False
             Dim GLInfoSet As DAO.Recordset
-            GLInfoSet = Pbsdb.OpenRecordset("Select GLDirectUpdate from GLInfo'")
+            GLInfoSet = Pbsdb.OpenRecordset("Select GLDirectUpdate from GLInfo")
             If GLInfoSet.RecordCount > 0 Then
                 GLInfoSet.MoveFirst()
                 bGLUpdate = GLInfoSet.Fields("GLDirectUpdate").Value
@@ -378,8 +382,8 @@ Friend Class UpdateDiscount
     End Sub
 
     ''' <summary>
-    ''' Closing stops at the first failure, and anything after it is left open. closeRS and closeDB
-    ''' swallow errors instead.
+    ''' Closing stops at the first failure, and recordsets after it are left open, but both databases
+    ''' are then closed. closeRS and closeDB swallow errors instead.
     ''' </summary>
     Private Function CloseRecordsets() As Boolean
         Try
@@ -400,6 +404,8 @@ Friend Class UpdateDiscount
         Catch ex As Exception
             PBS.LogError(Me.GetType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
             PBS.errorMessage = ex.Message
+            closeDB(Pbsdb)
+            closeDB(Pbodb)
             Return False
         End Try
 
@@ -501,7 +507,7 @@ Friend Class UpdateDiscount
             ' disabled.
             If Pbsinfoset.Fields("GLSalesYN").Value = True And Pbsinfoset.Fields("NoReceiptIntegration").Value = False Then PbsSet.Fields("GLStatus").Value = "PBS"
 
-            UpdateRec(PbsSet)
+            If UpdateRec(PbsSet) = False Then Throw New System.Exception("Error UpdateRec PbsTrans - " & PBS.errorMessage)
             AddNewRec(StkSet)
             StkSet.Fields("Duedate").Value = DueDateDT
             StkSet.Fields("Reference").Value = Trim(PBS.getO(pbsO, 1, "CustCode"))
@@ -550,6 +556,7 @@ Friend Class UpdateDiscount
             CsgnIEGI = PBS.getO(pbsO, 1, "CsgnGI")
             CsgnList = PBS.getO(pbsO, 1, "CsgnGI")
             CsgnFrom = PBS.getO(pbsO, 1, "CsgnGI")
+            PBSUser = PBS.getO(pbsO, 1, "PBSUser")
             ' CsgnIEGI must be set before this call, because it picks the batch counter. The
             ' record ID is built from this batch number.
             recBatchNo = NextBatchNo(True)
@@ -566,6 +573,7 @@ Friend Class UpdateDiscount
             ' "GI57".
             PbsSet.Fields("ID").Value = "GI" & Trim(Str(recBatchNo))
             PostingID = PbsSet.Fields("Id").Value
+            _TransactionID = PbsSet.Fields("Id").Value
             PbsSet.Fields("InvNo").Value = "Disc"
             PbsSet.Fields("TrnType").Value = "GI"
             PbsSet.Fields("GLCode").Value = Trim(GLInfoSet.Fields("DiscRecCtrl").Value & "")
@@ -715,7 +723,7 @@ Friend Class UpdateDiscount
                     End If
                     recBatchNo = Val(CsgnAreaSet.Fields("Batchno").Value & "") + 1
                     CsgnAreaSet.Fields("Batchno").Value = recBatchNo
-                    UpdateRec(CsgnAreaSet)
+                    If UpdateRec(CsgnAreaSet) = False Then Throw New System.Exception("Error UpdateRec CsgnArea - " & PBS.errorMessage)
                 Else
                     If QOI = "I" Then NextNo = Val(CsgnAreaSet.Fields("InvoiceNo").Value & "") + 1
                     If QOI = "C" Then NextNo = Val(CsgnAreaSet.Fields("CreditNo").Value & "") + 1

@@ -209,17 +209,17 @@ Partial Friend Class UpdateGL
             PbsSet.Fields("GLStatus").Value = "GLC"
             PbsSet.Fields("GLBatch").Value = GLBatchNo
             If UpdateRec(PbsSet) = False Then Throw New Exception(CStr(errorMessage))
-            ' The flag is cleared before CommitTrans, so the catch block rolls back only while the
-            ' transaction is still open.
-            DBBeginTrans = False
+            ' The flag is cleared after CommitTrans, so the catch block rolls back only while the
+            ' transaction is still open, a failed commit included.
             DBEngine.CommitTrans()
+            DBBeginTrans = False
             ' Balances are refreshed only when trnid is given. This happens after the commit, so
             ' an error here returns "!" while the postings stay in place.
             If trnid > "" Then
                 Dim M0 As Boolean = False
-                ' Only the month numbers are compared, not the years. The same month in different
-                ' years gives False.
-                If Month(PBSDateDT) <> Month(PbsSet.Fields("DueDate").Value) Then M0 = True
+                ' The months and the years are compared. The same month in different years gives
+                ' True.
+                If Month(PBSDateDT) <> Month(PbsSet.Fields("DueDate").Value) Or Year(PBSDateDT) <> Year(PbsSet.Fields("DueDate").Value) Then M0 = True
                 GLBalance(dbLocation, PostGL, M0)
             End If
             PostStr = "Success"

@@ -347,6 +347,7 @@ Partial Friend Class UpdateGL
                 GLTrnSet.Fields("Reference").Value = "Daily Transfer"
                 GLTrnSet.Fields("Debit").Value = Val(GLTrnSet.Fields("Debit").Value & "") + (Val(PbsSet.Fields("COGS").Value & "") - Val(PbsSet.Fields("NSCOGS").Value & "")) * exrate
                 GLTrnSet.Fields("GLStatus").Value = "GLC"
+                GLTrnSet.Fields("ExchangeRate").Value = exrate
                 GLTrnSet.Fields("Batch").Value = GLBatchNo
                 GLTrnSet.Fields("TransID").Value = transid
                 If UpdateRec(GLTrnSet) = False Then
@@ -393,6 +394,7 @@ Partial Friend Class UpdateGL
                 ' under "GJT".
                 GLTrnSet.Fields("Credit").Value = Val(GLTrnSet.Fields("Credit").Value & "") + Val(PbsSet.Fields("NSCOGS").Value & "") * exrate
                 GLTrnSet.Fields("GLStatus").Value = "GLC"
+                GLTrnSet.Fields("ExchangeRate").Value = exrate
                 GLTrnSet.Fields("Batch").Value = GLBatchNo
                 GLTrnSet.Fields("TransID").Value = transid
                 If UpdateRec(GLTrnSet) = False Then
@@ -550,10 +552,10 @@ Partial Friend Class UpdateGL
             ' although the postings above are already committed.
             If trnid > "" Then
                 postvariance = False
-                ' Only the month numbers of the posting date and the due date are compared. A
+                ' The months and years of the posting date and the due date are compared. A
                 ' transfer posted in a different month from its due date asks GLBalance to post
                 ' the variance.
-                If Month(PBSDateDT) <> Month(PbsSet.Fields("DueDate").Value) Then
+                If Month(PBSDateDT) <> Month(PbsSet.Fields("DueDate").Value) Or Year(PBSDateDT) <> Year(PbsSet.Fields("DueDate").Value) Then
                     postvariance = True
                 End If
                 GLBalance(dbLocation, GLAutoPost, postvariance)

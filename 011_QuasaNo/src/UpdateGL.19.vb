@@ -59,10 +59,10 @@ Partial Class UpdateGL
 			' Total. For example, Total 1150, Freight 50, Labour 200 and GST 100 give 800. With
 			' the customer debit of 1150, the credits 800 + 200 + 100 + 50 balance the batch.
 			GLTrnSet.Fields("Credit").Value = Val(GLTrnSet.Fields("Credit").Value & "") _
-			  + Val(PbsSet.Fields("Total").Value & "") _
+			  + (Val(PbsSet.Fields("Total").Value & "") _
 			- Val(PbsSet.Fields("Freight").Value & "") _
 			- Val(PbsSet.Fields("Labour").Value & "") _
-			- Val(PbsSet.Fields("GST").Value & "")
+			- Val(PbsSet.Fields("GST").Value & "")) * exrate
 			GLTrnSet.Fields("GLStatus").Value = "GLC"
 			GLTrnSet.Fields("ExchangeRate").Value = exrate
 			GLTrnSet.Fields("Batch").Value = GLBatchNo
@@ -313,9 +313,9 @@ Partial Class UpdateGL
 			' Rebalancing runs only when a trnid is passed, and only after the commit.
 			If trnid > "" Then
 				incompleteGL = False
-				' The posting is flagged as incomplete when the month of the posting date differs
-				' from the month of the due date.
-				If Month(PBSDateDT) <> Month(PbsSet.Fields("DueDate").Value) Then incompleteGL = True
+				' The posting is flagged as incomplete when the month or year of the posting date
+				' differs from that of the due date.
+				If Month(PBSDateDT) <> Month(PbsSet.Fields("DueDate").Value) Or Year(PBSDateDT) <> Year(PbsSet.Fields("DueDate").Value) Then incompleteGL = True
 				GLBalance(dbLocation, pglcode, incompleteGL)
 			End If
 			IEInternalUpdate = "Success"

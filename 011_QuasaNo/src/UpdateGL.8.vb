@@ -285,7 +285,7 @@ Partial Friend Class UpdateGL
 
                 ' Floor plan cost is taken out of stock cost because it is posted to its own pair
                 ' of accounts below.
-                If Trim(GLInfoSet.Fields("FloorPlanCtrl").Value & "") > "" And Trim(GLInfoSet.Fields("FloorPlanStockCtrl").Value & "") > "" Then
+                If Trim(GLCTRLInfoSet.Fields("FloorPlanCtrl").Value & "") > "" And Trim(GLCTRLInfoSet.Fields("FloorPlanStockCtrl").Value & "") > "" Then
                     StockCost = StockCost - Val(PbsSet.Fields("FloorPlanCost").Value & "")
                 End If
 
@@ -651,10 +651,10 @@ Partial Friend Class UpdateGL
                 Throw New Exception(errorMessage)
             End If
 
-            ' The flag is cleared before committing, so the catch block never calls Rollback once
-            ' the commit has been attempted.
-            DBBeginTrans = False
+            ' The flag is cleared after committing, so the catch block rolls back a failed commit
+            ' but never a committed posting.
             DBEngine.CommitTrans()
+            DBBeginTrans = False
 
             ' Balances are refreshed only when trnid is given, and outside the transaction. If
             ' GLBalance fails, the method returns an error even though the posting is already
@@ -662,9 +662,8 @@ Partial Friend Class UpdateGL
             If trnid > "" Then
                 Dim DateChanged As Boolean
                 DateChanged = False
-                ' Only the month numbers of the posting date and the due date are compared; the
-                ' year is not.
-                If Month(PBSDateDT) <> Month(PbsSet.Fields("DueDate").Value) Then
+                ' The month and year of the posting date and the due date are compared.
+                If Month(PBSDateDT) <> Month(PbsSet.Fields("DueDate").Value) Or Year(PBSDateDT) <> Year(PbsSet.Fields("DueDate").Value) Then
                     DateChanged = True
                 End If
                 GLBalance(dbLocation, PostedGL, DateChanged)

@@ -249,18 +249,18 @@ Partial Class UpdateGL
 
             If UpdateRec(PbsSet) = False Then Throw New Exception(errorMessage)
 
-            ' The flag is cleared before the commit, so an error in the recalculation below does
-            ' not call Rollback on a transaction that has already ended.
-            DBBeginTrans = False
+            ' The flag is cleared after the commit, so a failed commit is rolled back and an error
+            ' in the recalculation below does not call Rollback on a transaction that has ended.
             DBEngine.CommitTrans()
+            DBBeginTrans = False
 
 
             'recalc
 
             If trnid > "" Then
                 Dim anotherTeller As Boolean = False
-                ' Only the month numbers of the posting date and the due date are compared.
-                If Month(PBSDateDT) <> Month(PbsSet.Fields("DueDate").Value) Then anotherTeller = True
+                ' The months and years of the posting date and the due date are compared.
+                If Month(PBSDateDT) <> Month(PbsSet.Fields("DueDate").Value) Or Year(PBSDateDT) <> Year(PbsSet.Fields("DueDate").Value) Then anotherTeller = True
 
                 GLBalance(dbLocation, GLPostedStr, anotherTeller)
             End If

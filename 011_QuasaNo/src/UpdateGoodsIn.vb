@@ -143,7 +143,7 @@ Partial Friend Class UpdateGoodsin
 
             'CS323 Update Businfo Last updated
             Status = "Finalising Update ..."
-            EditRec(Businfoset)
+            If EditRec(Businfoset) = False Then Throw New Exception("Error EditRec BusInfo - " & PBS.errorMessage)
             ' A new posting takes the next number, e.g. 41 becomes 42. A re-post writes its own
             ' UID back. This runs inside the transaction, so a rollback also undoes the increment.
             If _PostingUID = 0 Then
@@ -152,7 +152,7 @@ Partial Friend Class UpdateGoodsin
             Else
                 Businfoset.Fields("LastPostingUID").Value = _PostingUID
             End If
-            UpdateRec(Businfoset)
+            If UpdateRec(Businfoset) = False Then Throw New Exception("Error UpdateRec BusInfo - " & PBS.errorMessage)
 
             'CS323
             Status = "Finalising Update ..."
@@ -193,7 +193,7 @@ Partial Friend Class UpdateGoodsin
 
             Dim GLPost As Boolean = False
             ' The flag comes from the first GLInfo row; with no rows, no GL posting happens.
-            Dim GLrs As DAO.Recordset = Pbsdb.OpenRecordset("Select GLDirectUpdate from GLInfo'")
+            Dim GLrs As DAO.Recordset = Pbsdb.OpenRecordset("Select GLDirectUpdate from GLInfo")
             If GLrs.RecordCount > 0 Then
                 GLrs.MoveFirst()
                 GLPost = GLrs.Fields("GLDirectUpdate").Value
@@ -319,6 +319,8 @@ Partial Friend Class UpdateGoodsin
             Return True
 
         Catch ex As Exception
+            closeDB(Pbsdb)
+            closeDB(Pbodb)
             PBS.LogError(Me.GetType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod.Name, ex.Message)
             PBS.errorMessage = ex.Message
             Return False

@@ -9,6 +9,8 @@ Partial Class UpdateGoodsin
         ' For each goods-in line whose part is a kit with a non-zero quantity, this posts each
         ' component out and then re-costs the kit. Any failure throws to the Catch, which stops
         ' all remaining lines and returns False.
+        Dim CsgnRst As Dao.Recordset = Nothing
+        Dim KitQry As Dao.QueryDef = Nothing
         Try
             Dim PSupp As Single
             Dim LineCst As Double
@@ -20,8 +22,6 @@ Partial Class UpdateGoodsin
             Dim KitAvCst, TotAvCst As Double
             Dim OldEx As Double
             Dim OldStk As Double
-            Dim CsgnRst As Dao.Recordset
-            Dim KitQry As Dao.QueryDef
             Dim Part As String
             Dim KPart As String
             Dim KQty As Single
@@ -141,6 +141,7 @@ Partial Class UpdateGoodsin
                                                         ' The negative quantity takes the components out of
                                                         ' the chosen location.
                                                         rc = updateLcnDAO(KPart, Csgn, CsgnLoc, -KQty * PSupp * UseSign)
+                                                        If rc = False Then Throw New System.Exception("Error UpdateKits " & errorMessage)
                                                     End If
                                                 End If
                                                 ' The area record is saved here because the Seek
@@ -165,6 +166,7 @@ Partial Class UpdateGoodsin
                                                         If Trim(Prodset.Fields("Location").Value & "") = "" Then Prodset.Fields("Location").Value = "TBA"
                                                         If CsgnLoc = "" Then CsgnLoc = Trim(Prodset.Fields("Location").Value & "")
                                                         rc = updateLcnDAO(KPart, "", CsgnLoc, -KQty * PSupp * UseSign)
+                                                        If rc = False Then Throw New System.Exception("Error UpdateKits " & errorMessage)
                                                     End If
                                                 End If
                                                 ' Outside area mode, the product quantity is
@@ -350,6 +352,7 @@ Partial Class UpdateGoodsin
                                                 ' A positive quantity adds the received kits to the
                                                 ' location.
                                                 rc = updateLcnDAO(Part, Csgn, CsgnLoc, PSupp * UseSign)
+                                                If rc = False Then Throw New System.Exception("Error UpdateKits " & errorMessage)
                                             End If
                                             If UpdateRec(CsgnSet) = False Then Throw New System.Exception("Error UpdateKits " & errorMessage)
                                             ' Now update the warehouse
@@ -368,6 +371,7 @@ Partial Class UpdateGoodsin
                                                 If Trim(Prodset.Fields("Location").Value & "") = "" Then Prodset.Fields("Location").Value = "TBA"
                                                 If CsgnLoc = "" Then CsgnLoc = Trim(Prodset.Fields("Location").Value & "")
                                                 rc = updateLcnDAO(Part, "", CsgnLoc, PSupp * UseSign)
+                                                If rc = False Then Throw New System.Exception("Error UpdateKits " & errorMessage)
                                             End If
                                             CsgnQty = Val(Prodset.Fields("InstkQty").Value & "")
                                         End If
@@ -379,6 +383,9 @@ Partial Class UpdateGoodsin
                                     End If
                                 End If
                                 CsgnRst.Close()
+                                CsgnRst = Nothing
+                                KitQry.Close()
+                                KitQry = Nothing
                             End If
                         End If
                     End If
@@ -391,6 +398,9 @@ Partial Class UpdateGoodsin
             LogError(Me.GetType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod.Name, ex.Message)
             errorMessage = ex.Message
             Return False
+        Finally
+            If CsgnRst IsNot Nothing Then CsgnRst.Close()
+            If KitQry IsNot Nothing Then KitQry.Close()
         End Try
     End Function
 

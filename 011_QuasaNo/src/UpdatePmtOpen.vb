@@ -143,12 +143,12 @@ Friend Class UpdatePmtOpen
     End Sub
 
     Public Sub ProcessTransaction()
+        Dim tempOut As String = CurDir()
         Try
-            Dim tempOut, Transaction As String
+            Dim Transaction As String
             Dim tempArr() As String
 
             Transaction = _dxTransaction
-            tempOut = CurDir()
 
             ' The working directory and drive switch to the database folder for the run.
             ChDir(dbLocation)
@@ -187,6 +187,11 @@ Friend Class UpdatePmtOpen
         Catch ex As Exception
             PBS.LogError(Me.GetType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod.Name, ex.Message)
             Status = "!" + ex.Message
+            Try
+                If Mid(tempOut, 2, 1) = ":" Then ChDrive(Mid(tempOut, 1, 1))
+                ChDir(tempOut)
+            Catch
+            End Try
 
         End Try
     End Sub
@@ -390,6 +395,8 @@ Friend Class UpdatePmtOpen
         Catch ex As Exception
             PBS.LogError(Me.GetType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod.Name, ex.Message)
             PBS.errorMessage = ex.Message
+            closeDB(Pbsdb)
+            closeDB(Pbodb)
             Return False
         End Try
     End Function
@@ -630,6 +637,10 @@ Friend Class UpdatePmtOpen
                 PbsSet.Fields("Received").Value = Val(PBS.getO(pbsO, 1, "Received"))
                 If Val(PBS.getO(pbsO, 1, "Discount")) = 0 Then
                     PbsSet.Fields("Discount").Value = 0
+                    SuppSet.Seek("=", Bill2Supp)
+                    If SuppSet.NoMatch Then
+                        Throw New Exception("ErrorUpdate No Matching Supplier Code: " & Bill2Supp)
+                    End If
                 Else
                     Dim DiscGST As Double = 0
                     SuppSet.Seek("=", Bill2Supp)
@@ -800,8 +811,8 @@ Friend Class UpdatePmtOpen
             End If
             ArInvSet.Close()
 
-            ' This seek is repeated because SuppSet was positioned above only when a discount was
-            ' present.
+            ' This seek is repeated because SuppSet was positioned above only when an SP header was
+            ' written.
             SuppSet.Seek("=", Bill2Supp)
             If SuppSet.NoMatch Then
                 Throw New Exception("ErrorUpdate No Matching Supplier Code: " & Bill2Supp)

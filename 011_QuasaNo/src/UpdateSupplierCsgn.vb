@@ -442,14 +442,14 @@ Class UpdateSupplierCsgn
             Status = "Finalising Update ..."
             ' A new posting increments LastPostingUID and takes the result as its UID. A repost
             ' writes its own UID back into the counter.
-            EditRec(Businfoset)
+            If EditRec(Businfoset) = False Then Throw New Exception("Error EditRec BusInfo - " & PBS.errorMessage)
             If _PostingUID = 0 Then
                 Businfoset.Fields("LastPostingUID").Value = Val(Businfoset.Fields("LastPostingUID").Value & "") + 1
                 _PostingUID = Businfoset.Fields("LastPostingUID").Value
             Else
                 Businfoset.Fields("LastPostingUID").Value = _PostingUID
             End If
-            UpdateRec(Businfoset)
+            If UpdateRec(Businfoset) = False Then Throw New Exception("Error UpdateRec BusInfo - " & PBS.errorMessage)
 
             Status = "Finalising Update ..."
 
@@ -1395,7 +1395,7 @@ Class UpdateSupplierCsgn
     ''' <summary>
     ''' Returns the product quantity when not in consignment mode. With "ALL", it sums the part's
     ''' area rows, skipping areas whose name contains "#", areas flagged Exclude, and areas missing
-    ''' from CsgnArea. With a named area, it positions with Seek "&gt;=". Either way CsgnSet moves,
+    ''' from CsgnArea. With a named area, it seeks that area's row. Either way CsgnSet moves,
     ''' so callers must save CsgnSet edits first.
     ''' </summary>
     Function getInStkQtyDAO(CGPart As String, Area As String, CsgnYN As Boolean) As Single
@@ -1423,7 +1423,7 @@ Class UpdateSupplierCsgn
                     Loop
                 End If
             ElseIf Area > "" Then
-                CsgnSet.Seek(">=", CGPart, Area)
+                CsgnSet.Seek("=", CGPart, Area)
                 If Not CsgnSet.NoMatch Then getInStkQtyDAO = Val(CsgnSet.Fields("InStkQty").Value & "")
             End If
         End If
@@ -1451,7 +1451,7 @@ Class UpdateSupplierCsgn
                                     If Trim(StkOrderSet.Fields("Reference").Value & "") = Trim(PBS.getO(pbsO, 1, "SuppCode")) Then
                                         Part = Trim(StkOrderSet.Fields("Part").Value & "")
                                         Prodset.Seek("=", Part)
-                                        If Trim(StkOrderSet.Fields("FromArea").Value & "") > "" Then suppcsgn = Trim(StkOrderSet.Fields("FromArea").Value & "")
+                                        If Trim(StkOrderSet.Fields("FromArea").Value & "") > "" Then suppcsgn = Trim(StkOrderSet.Fields("FromArea").Value & "") Else suppcsgn = CsgnList
                                         If Not Prodset.NoMatch Then
                                             If EditRec(Prodset) = False Then Throw New Exception("Error StkUpdate " & PBS.errorMessage)
                                             Prodset.Fields("SuppOrdQty").Value = Val(Prodset.Fields("SuppOrdQty").Value & "") - Val(StkOrderSet.Fields("Ord").Value & "")

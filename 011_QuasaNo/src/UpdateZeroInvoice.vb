@@ -229,7 +229,7 @@ Class UpdateZeroInvoice
             End If
             Status = "Finalising Update ..."
 
-            EditRec(Businfoset)
+            If EditRec(Businfoset) = False Then Throw New Exception("Error EditRec BusInfo - " & PBS.errorMessage)
             ' A zero PostingUID means none was supplied, so the stored LastPostingUID is
             ' incremented and adopted: 41 becomes 42, and PostingUID is 42. A non-zero value is
             ' written back as the new LastPostingUID exactly as given.
@@ -240,7 +240,7 @@ Class UpdateZeroInvoice
             Else
                 Businfoset.Fields("LastPostingUID").Value = _PostingUID
             End If
-            UpdateRec(Businfoset)
+            If UpdateRec(Businfoset) = False Then Throw New Exception("Error UpdateRec BusInfo - " & PBS.errorMessage)
             Status = "Finalising Update ..."
 
             ' The flag is cleared before CommitTrans so that, if anything later in this method
@@ -250,7 +250,7 @@ Class UpdateZeroInvoice
             DBEngine.CommitTrans()
             Dim GLDir As Boolean = False
             Dim InfoSet4 As Microsoft.Office.Interop.Access.Dao.Recordset
-            InfoSet4 = Pbsdb.OpenRecordset("Select GLDirectUpdate from GLInfo'", ,)
+            InfoSet4 = Pbsdb.OpenRecordset("Select GLDirectUpdate from GLInfo", ,)
             If InfoSet4.RecordCount > 0 Then
                 InfoSet4.MoveFirst()
                 GLDir = InfoSet4.Fields("GLDirectUpdate").Value

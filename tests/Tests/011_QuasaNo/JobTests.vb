@@ -572,4 +572,41 @@ Public Class QuasaNoJobTests
         Assert.Equal(4, rows.Length)
     End Sub
 
+    <Fact>
+    Public Sub MailGoesFromAnAddressWithAPlainSenderName()
+        Dim st As New QuasaNoStore(), mail As String = IO.Path.Combine(st.Dir, "mail")
+        st.Sql("update Info set EmailHost='127.0.0.1', EmailFrom='shop@acme.example', EmailName='Acme Parts'")
+        Dim sink As Process = Process.Start("mono", IO.Path.Combine(st.Root, "stubs/SmtpSink/bin/Debug/SmtpSink.exe") & " " & New Net.Mail.SmtpClient().Port & " " & mail)
+        Try
+            Threading.Thread.Sleep(1500)
+            Assert.Equal("Success", st.F("emaildx", ".", "", st.Dir, "jo@example.com", "", "Thanks"))
+            Assert.Contains("Subject: Message from Acme Parts", IO.File.ReadAllText(IO.Directory.GetFiles(mail, "*.eml").Single()))
+        Finally
+            sink.Kill()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub CalculatedPricesIgnoreAnUnknownMarkupCode()
+        Dim st As New QuasaNoStore()
+        Assert.StartsWith("recordcount~_part~_price1~_price2~_price3~_price4~_price5~_price6~_uid~_customerprice~|1~_P1~_25~_0~_",
+                          st.F("getcalculatedpricesdx", "P1", "10", "ZZ", "true", "false", "false", "25", "", "", "", "", "", "", st.Dir))
+    End Sub
+
+    <Fact>
+    Public Sub CustomerPageCountsTheVehiclesOfItsCustomers()
+        Dim st As New QuasaNoStore()
+        st.Sql("insert into Vehicle (BillTo) values ('C1')")
+        Dim parts() As String = st.F("getcustomerdatadx", "custcode, specfile", "", "1", "10", st.Dir, "p", "", "").Split({"~~"}, StringSplitOptions.None)
+        Assert.EndsWith("~_1", parts(6))
+    End Sub
+
+    <Fact>
+    Public Sub UnknownPartGetsNoSpecialPriceOfThePartBeforeIt()
+        Dim st As New QuasaNoStore()
+        st.Sql("insert into CustPrce (CustCode, Part, Price) values ('C1', 'P1', 15)")
+        Dim r As String = st.F("getcustomerpricingdx", "x~_Part~_Price1~|1~_P1~_20~|2~_ZZ~_20", st.Dir, "C1", "false", "false")
+        Assert.Contains("~|2~_ZZ~_20~_0~_0~_", r)
+    End Sub
+
 End Class

@@ -208,4 +208,281 @@ Public Class QuasaNoPostingTests
         Assert.Equal("2", backup.Value("select JCOrdQty from Product where Part='P2'"))
     End Sub
 
+    <Fact>
+    Public Sub LedgerJournalRebalancesACodeThatIsPartOfAnother()
+        Dim st As New QuasaNoStore()
+        st.Sql("update GLInfo set GLDate=#10/Mar/2026#, YearStartDate=#01/Jul/2025#, YearEndDate=#30/Jun/2026#, DateLocked=#28/Feb/2026#, YearNo=2026, PeriodNo=3")
+        st.Sql("insert into GLType (GLType, Debit) values ('A', true)")
+        st.Sql("insert into GLedger (GLCode, [Name], Type) values ('1000', 'Stock', 'A')")
+        st.Sql("insert into GLedger (GLCode, [Name], Type) values ('100', 'Bank', 'A')")
+        Assert.Equal("1", st.F("updatetransactiondx", "GLCode~_Debit~_Credit~_DueDate~_Reference~_GLID~|" &
+                               "1000~_10~_0~_10/03/2026~_J1~_1~|100~_0~_10~_10/03/2026~_J1~_1", "GLJ", st.Dir))
+        Assert.Equal("10", st.Value("select JnlMtd from GLedger where GLCode='1000'"))
+        Assert.Equal("-10", st.Value("select JnlMtd from GLedger where GLCode='100'"))
+    End Sub
+
+    <Fact>
+    Public Sub CashBasisPaymentClaimsNoGSTFromASupplierNotEligible()
+        Dim st As New QuasaNoStore()
+        st.Sql("update GLInfo set GLDate=#10/Mar/2026#, YearStartDate=#01/Jul/2025#, YearEndDate=#30/Jun/2026#, DateLocked=#28/Feb/2026#, PurchCtrl='400', BankCtrl1='100', GSTInputCtrl='420'")
+        st.Sql("update PBSInfo set GLCashBasis=true, TaxRateG=15")
+        st.Sql("update Supplier set GstEligible=false where SuppCode='SUP1'")
+        st.Sql("insert into Pbstrans (ID, TrnType, SuppCode, [Name], Received, ChequeNo, DueDate, [Date], GLStatus, Suspended) values ('SP1', 'SP', 'SUP1', 'Parts Wholesale', 115, '5', #10/Mar/2026#, #10/Mar/2026#, 'PBS', false)", "o")
+        Assert.Equal("Success", st.F("updateglpost", st.Dir, "SP1"))
+        Assert.Equal("115", st.Value("select Debit from GLTrn where GLCode='400'"))
+        Assert.Equal("0", st.Value("select Debit from GLTrn where GLCode='420'"))
+    End Sub
+
+    <Fact>
+    Public Sub PointOfSaleCreditSplitsPartsFromLabour()
+        Dim st As New QuasaNoStore()
+        Assert.Equal("IE1", st.F("updatetransactiondx", QuasaNoStore.Dx(
+            "TransactionType~_CustCode~_DueDate~_PbsDate~_SubTotal~_SalesTax~_Total~_UserID~_BatchID~_Paymethod~_InvPaid~_Tendered~_POSLabour~_InvType~_QOIType",
+            "POS~_C2~_10/03/2026~_10/03/2026~_30~_0~_30~_admin~_9~_1~_30~_30~_10~_C~_C",
+            "Part~_Desc~_Supp~_Ord~_Nett~_Price~_UnitCost~_TaxCode~_UID",
+            "P2~_Part P2~_1~_1~_30~_30~_10~_G~_0"), "POS", st.Dir))
+        Assert.Equal("-10", st.Value("select Labour from Pbstrans where ID='IE1'", "o"))
+        Assert.Equal("-20", st.Value("select Parts from Pbstrans where ID='IE1'", "o"))
+    End Sub
+
+    <Fact>
+    Public Sub LayByOrderShipsAfterTheLayByWeeks()
+        Dim st As New QuasaNoStore()
+        st.Sql("update Info set LayByWks=2")
+        st.Sql("update PBSInfo set POSOrders=true")
+        Assert.Equal("CO1", st.F("updatetransactiondx", QuasaNoStore.Dx(
+            "TransactionType~_CustCode~_DueDate~_PbsDate~_SubTotal~_SalesTax~_Total~_OrderTotal~_UserID~_BatchID~_Paymethod~_InvPaid~_QOIType",
+            "POS~_C2~_10/03/2026~_10/03/2026~_0~_0~_0~_22~_admin~_9~_1~_0~_I",
+            "Part~_Desc~_Supp~_Ord~_BOrd~_Nett~_Price~_UnitCost~_TaxCode~_UID",
+            "P2~_Part P2~_0~_1~_1~_20~_20~_10~_G~_0"), "POS", st.Dir))
+        Assert.Equal("24/03/2026", CDate(st.Value("select ShipDate from Pbstrans where ID='CO1'", "o")).ToString("dd/MM/yyyy"))
+    End Sub
+
+    <Fact>
+    Public Sub CustomerOrderRepostTakesOffTheOldLinesValue()
+        Dim st As New QuasaNoStore()
+        st.Sql("insert into Stktrans (ID, Part, TrnType, Supp, Price) values ('IE9', 'P2', 'IE', 1, 99)", "o")
+        Dim co = Function(slip As String, uid As String) st.F("updatecustomerorderdx", QuasaNoStore.Dx(
+            "UID~_CustCode~_BillTo~_DelName~_DelAd1~_DelAd2~_DelAd3~_PackSlip~_OrderNo~_DueDate~_Reference~_SalesMan~_Courier~_ConNote~_Cartons~_Weight~_Message~_Freight~_Area~_Status~_UserID~_Paid~_Tendered~_Change~_InvoicedBy~_PackedBy~_CheckedBy~_CashDiscRate~_CashDiscAmount~_CommRate~_CommAmount~_PayDays~_PayDate~_DeptCode~_GLCode",
+            "0~_C1~_C1~_~_~_~_~_" & slip & "~_ORD1~_10/03/2026~_~_~_~_~_~_~_~_0~_~_Final~_admin~_0~_0~_0~_~_~_~_~_~_~_~_~_~_~_",
+            "RecordCount~_Part~_RefPart~_Description~_Status~_Ord~_Supp~_RefPrice~_Disc~_Price~_Total~_UID",
+            "1~_P1~_~_Part P1~_ORD~_2~_2~_20~_~_20~_40~_" & uid), st.Dir)
+        Dim slipNo As String = co("", "0")
+        Assert.Equal("40", st.Value("select CustOrdVal from Product where Part='P1'"))
+        Assert.Equal(slipNo, co(slipNo, st.Value("select UID from Stktrans where ID='CO" & slipNo & "'", "o")))
+        Assert.Equal("40", st.Value("select CustOrdVal from Product where Part='P1'"))
+    End Sub
+
+    <Fact>
+    Public Sub CustomerConsignmentAddsToTheProductsConsignedQuantity()
+        Dim st As New QuasaNoStore()
+        For Each slip In {"A101", "A102"}
+            Assert.StartsWith("CC", st.F("updatetransactiondx", QuasaNoStore.Dx(
+                "TransactionType~_CustCode~_BillTo~_DueDate~_PbsDate~_PackSlip~_SubTotal~_SalesTax~_Total~_PbsUser~_BatchID~_InvType~_Paymethod~_InvPaid~_AdjustStock",
+                "IE~_C1~_C1~_10/03/2026~_10/03/2026~_" & slip & "~_40~_4~_44~_admin~_7~_Z~_0~_0~_1",
+                "Part~_Desc~_Supp~_Ord~_Nett~_Price~_UnitCost~_TaxCode~_UID",
+                "P1~_Part P1~_2~_2~_40~_20~_10~_G~_0"), "IE", st.Dir))
+        Next
+        Assert.Equal("4", st.Value("select CustCsgnQty from Product where Part='P1'"))
+    End Sub
+
+    <Fact>
+    Public Sub InvoiceWithoutStockAdjustmentKeepsTheLocalQuantityOfAnOrderedPart()
+        Dim st As New QuasaNoStore()
+        st.Sql("update Product set InStkQty=5, CustOrdQty=2 where Part='P1'")
+        st.Sql("insert into Stktrans (ID, TrnType, Reference, Part, Ord, Price) values ('CO5', 'CO', 'C1', 'P1', 2, 20)", "o")
+        Dim uid As String = st.Value("select UID from Stktrans where ID='CO5'", "o")
+        Assert.Equal("IE1", st.F("updatetransactiondx", QuasaNoStore.Dx(
+            "TransactionType~_CustCode~_BillTo~_DueDate~_PbsDate~_PackSlip~_SubTotal~_SalesTax~_Total~_PbsUser~_BatchID~_InvType~_Paymethod~_InvPaid~_AdjustStock",
+            "IE~_C1~_C1~_10/03/2026~_10/03/2026~_A100~_40~_4~_44~_admin~_7~_I~_0~_0~_0",
+            "Part~_Desc~_Supp~_Ord~_Nett~_Price~_UnitCost~_TaxCode~_UID",
+            "P1~_Part P1~_2~_2~_40~_20~_10~_G~_" & uid), "IE", st.Dir))
+        Assert.Equal("5", st.Value("select LocalQty from Product where Part='P1'"))
+    End Sub
+
+    <Fact>
+    Public Sub SupplierPaymentWithoutDiscountTakesNoOtherSuppliersBank()
+        Dim st As New QuasaNoStore()
+        st.Sql("insert into Supplier (SuppCode, [Name], BSBNo, AcctNo) values ('ABC', 'Other Supplies', '062-000', '1234')")
+        GoodsIn(st)
+        Assert.Equal("SP2", st.F("updatetransactiondx", QuasaNoStore.Dx(
+            "TransactionType~_SuppCode~_DueDate~_PbsDate~_Received~_Discount~_Presented~_PBSUser~_BatchID",
+            "SP~_SUP1~_10/03/2026~_10/03/2026~_30~_0~_0~_admin~_3", "ID~_Amount~_Apply~_UID", "GI1~_0~_30~_1"), "SP", st.Dir))
+        Assert.Equal("", st.Value("select Bank from Pbstrans where ID='SP2'", "o"))
+    End Sub
+
+    <Fact>
+    Public Sub BranchTransferResavedInTransitPutsTheOldQuantityBackInTheBin()
+        Dim st As New QuasaNoStore()
+        st.Sql("update BusInfo set SyncLocationQty=true")
+        Dim header = "TransactionType~_FromArea~_ToArea~_Status~_DueDate~_PbsDate~_UserID~_UID", lineHeader = "Part~_Desc~_Qty~_Lne~_UID~_idline"
+        Assert.Equal("BT1", st.F("updatetransactiondx", QuasaNoStore.Dx(header, "BT~_A~_B~_T~_10/03/2026~_10/03/2026~_admin~_0",
+                                 lineHeader, "P1~_Part P1~_2~_1~_0~_"), "BT", st.Dir).Trim())
+        Dim lineUid = st.Value("select UID from Stktrans where ID='BT1'", "o"), uid = st.Value("select UID from Pbstrans where ID='BT1'", "o")
+        Assert.Equal("BT1", st.F("updatetransactiondx", QuasaNoStore.Dx(header, "BT~_A~_B~_T~_10/03/2026~_10/03/2026~_admin~_" & uid,
+                                 lineHeader, "P1~_Part P1~_3~_1~_" & lineUid & "~_BT1:BT:0"), "BT", st.Dir).Trim())
+        Assert.Equal("-3", st.Value("select sum(InStkQty) from ProdLcn where Part='P1' and CsgnArea='A'"))
+    End Sub
+
+    <Fact>
+    Public Sub CreditNoteOfAGstExemptCustomerKeepsItsGstFreeAmount()
+        Dim st As New QuasaNoStore()
+        st.Sql("update Customer set GSTExempt=true where CustCode='C2'")
+        Assert.DoesNotMatch("^!", st.F("updatetransactiondx", QuasaNoStore.Dx(
+            "TransactionType~_CustCode~_DueDate~_PbsDate~_Received~_Discount~_PmtType~_PBSUser~_BatchID",
+            "CR~_C2~_10/03/2026~_10/03/2026~_10~_0~_1~_admin~_3", "ID~_Amount~_Apply~_UID", "~_10~_0~_0"), "CR", st.Dir))
+        Assert.Equal("10", st.Value("select TaxF from Pbstrans where TrnType='IE'", "o"))
+    End Sub
+
+    <Fact>
+    Public Sub ConsignmentReceiptTakesTheAreaOfItsOwnCustomer()
+        Dim st As New QuasaNoStore()
+        st.Sql("update Info set CsgnYN=true")
+        st.Sql("update GLInfo set CustCtrl='1200-00'")
+        st.Sql("insert into GLedger (GLCode, [Name]) values ('1200-05', 'Debtors North')")
+        st.Sql("insert into CsgnArea (Area, GLDiv) values ('N', '05')")
+        st.Sql("update Customer set MktCode='N' where CustCode='C1'")
+        Assert.DoesNotMatch("^!", st.F("updatetransactiondx", QuasaNoStore.Dx(
+            "TransactionType~_CustCode~_DueDate~_PbsDate~_Received~_Discount~_PmtType~_PBSUser~_BatchID",
+            "CR~_C2~_10/03/2026~_10/03/2026~_30~_0~_1~_admin~_3", "ID~_Amount~_Apply~_UID", "~_0~_30~_0"), "CR", st.Dir))
+        Assert.Equal("", st.Value("select GLCode from Pbstrans where TrnType='CR'", "o"))
+    End Sub
+
+    <Fact>
+    Public Sub ReturnEditedToAnotherPartGivesTheFirstPartItsStockBack()
+        Dim st As New QuasaNoStore()
+        GoodsIn(st)
+        Assert.Equal("GIR1", st.F("updatetransactiondx", QuasaNoStore.Dx(
+            "TransactionType~_SuppCode~_DueDate~_PbsDate~_RFCNo~_SubTotal~_SalesTax~_Total~_PBSUser~_BatchID~_AdjustStock",
+            "RFC~_SUP1~_10/03/2026~_10/03/2026~_R1~_20~_2~_22~_admin~_2~_1",
+            "Part~_Desc~_Supp~_Ord~_Nett~_PreTax~_SalesTax~_UID",
+            "P1~_Part P1~_2~_2~_10~_20~_2~_0"), "RFC", st.Dir))
+        Dim huid = st.Value("select UID from Pbstrans where ID='GIR1'", "o"), luid = st.Value("select UID from Stktrans where ID='GIR1'", "o")
+        Assert.Equal("GIR1", st.F("updatetransactiondx", QuasaNoStore.Dx(
+            "TransactionType~_SuppCode~_DueDate~_PbsDate~_RFCNo~_Recall~_UID~_SubTotal~_SalesTax~_Total~_PBSUser~_BatchID~_AdjustStock",
+            "RFC~_SUP1~_10/03/2026~_10/03/2026~_1~_E~_" & huid & "~_20~_2~_22~_admin~_2~_1",
+            "Part~_Desc~_Supp~_Ord~_Nett~_PreTax~_SalesTax~_UID",
+            "P2~_Part P2~_2~_2~_10~_20~_2~_" & luid), "RFC", st.Dir))
+        Assert.Equal("5", st.Value("select InStkQty from Product where Part='P1'"))
+        Assert.Equal("1", st.Value("select InStkQty from Product where Part='P2'"))
+    End Sub
+
+    <Fact>
+    Public Sub JobCardLineEditedToAnotherQuantityReservesTheNewQuantity()
+        Dim st As New QuasaNoStore()
+        Assert.Equal("JC1", st.F("updatetransactiondx", QuasaNoStore.Dx(
+            "TransactionType~_KitPart~_KitQty~_DueDate~_PbsDate~_PBSUser", "JC~_P3~_1~_10/03/2026~_10/03/2026~_admin",
+            "Part~_Desc~_Qty~_UID", "P1~_Part P1~_2~_0"), "JC", st.Dir))
+        Assert.Equal("2", st.Value("select JCOrdQty from Product where Part='P1'"))
+        Dim luid = st.Value("select UID from Stktrans where ID='JC1' and Part='P1'", "o")
+        st.F("updatetransactiondx", QuasaNoStore.Dx(
+            "TransactionType~_KitPart~_KitQty~_DueDate~_PbsDate~_PBSUser~_UID", "JC~_P3~_1~_10/03/2026~_10/03/2026~_admin~_" & luid,
+            "Part~_Desc~_Qty~_UID", "P1~_Part P1~_3~_" & luid), "JC", st.Dir)
+        Assert.Equal("3", st.Value("select JCOrdQty from Product where Part='P1'"))
+    End Sub
+
+    <Fact>
+    Public Sub ImportedGoodsAreOwedWithoutTheirLandedCosts()
+        Dim st As New QuasaNoStore()
+        st.Sql("update PBSInfo set GLImportGI=true")
+        st.F("updatetransactiondx", QuasaNoStore.Dx(
+            "TransactionType~_SuppCode~_DueDate~_PbsDate~_InvNo~_Reference~_Total~_Duty~_Freight~_FOBTotal~_PBSUser~_BatchID",
+            "GIM~_SUP1~_10/03/2026~_10/03/2026~_INV7~_R7~_150~_20~_30~_100~_admin~_1",
+            "Part~_Desc~_Supp~_Nett~_FOB~_UID", "P1~_Part P1~_10~_150~_100~_0"), "GIM", st.Dir)
+        Assert.Equal("100", st.Value("select Unpaid from Pbstrans where TrnType='GI'", "o"))
+        Assert.Equal("100", st.Value("select Amount from InvPmt"))
+    End Sub
+
+    <Fact>
+    Public Sub GLPostWithABatchOfOnePostsOneRow()
+        Dim st As New QuasaNoStore()
+        st.Sql("update GLInfo set GLDate=#10/Mar/2026#, SalesCtrl='4000', CustCtrl='1100'")
+        st.Sql("insert into GLType (GLType, Debit, BS) values ('INC', false, false)")
+        st.Sql("insert into GLType (GLType, Debit, BS) values ('CA', true, true)")
+        st.Sql("insert into GLedger (GLCode, [Name], Type) values ('4000', 'Sales', 'INC')")
+        st.Sql("insert into GLedger (GLCode, [Name], Type) values ('1100', 'Debtors', 'CA')")
+        For Each id In {"JN1", "JN2"}
+            st.Sql("insert into Pbstrans (ID, TrnType, GLStatus, DueDate, [Date], Total) values ('" & id & "', 'JN', 'PBS', #10/Mar/2026#, #10/Mar/2026#, 50)", "o")
+        Next
+        Assert.Equal("Success:PostAgain", st.F("updateglpost", st.Dir, "", "1"))
+        Assert.Equal("1", st.Value("select count(*) from Pbstrans where GLStatus='GLC'", "o"))
+    End Sub
+
+    <Fact>
+    Public Sub CashBasisBatchLeavesUnreachedReceiptsToPost()
+        Dim st As New QuasaNoStore()
+        st.Sql("update PBSInfo set GLCashBasis=true, TaxRateG=10")
+        st.Sql("update GLInfo set GLDate=#10/Mar/2026#, SalesCtrl='4000', BankCtrl5='1000', GSTPayableCtrl='2200'")
+        st.Sql("insert into GLType (GLType, Debit, BS) values ('INC', false, false)")
+        st.Sql("insert into GLType (GLType, Debit, BS) values ('CA', true, true)")
+        st.Sql("insert into GLedger (GLCode, [Name], Type) values ('4000', 'Sales', 'INC')")
+        st.Sql("insert into GLedger (GLCode, [Name], Type) values ('1000', 'Bank', 'CA')")
+        st.Sql("insert into GLedger (GLCode, [Name], Type) values ('2200', 'GST', 'CA')")
+        For Each id In {"CR1", "CR2"}
+            st.Sql("insert into Pbstrans (ID, TrnType, GLStatus, CustCode, DueDate, [Date], Received, PmtMethod, EnteredFrom, Reference) values ('" & id & "', 'CR', 'PBS', 'C1', #10/Mar/2026#, #10/Mar/2026#, 110, '1', 'CR', 'Receipt')", "o")
+        Next
+        Assert.Equal("Success:PostAgain", st.F("updateglpost", st.Dir, "", "1"))
+        Assert.Equal("PBS", st.Value("select GLStatus from Pbstrans where ID='CR2'", "o"))
+    End Sub
+
+    <Fact>
+    Public Sub CashBasisReceiptFromGstExemptCustomerHasNoGst()
+        Dim st As New QuasaNoStore()
+        st.Sql("update PBSInfo set GLCashBasis=true, TaxRateG=10")
+        st.Sql("update Customer set GSTExempt=true where CustCode='C2'")
+        st.Sql("update GLInfo set GLDate=#10/Mar/2026#, SalesCtrl='4000', BankCtrl5='1000', GSTPayableCtrl='2200'")
+        st.Sql("insert into GLType (GLType, Debit, BS) values ('INC', false, false)")
+        st.Sql("insert into GLType (GLType, Debit, BS) values ('CA', true, true)")
+        st.Sql("insert into GLedger (GLCode, [Name], Type) values ('4000', 'Sales', 'INC')")
+        st.Sql("insert into GLedger (GLCode, [Name], Type) values ('1000', 'Bank', 'CA')")
+        st.Sql("insert into GLedger (GLCode, [Name], Type) values ('2200', 'GST', 'CA')")
+        st.Sql("insert into Pbstrans (ID, TrnType, GLStatus, CustCode, DueDate, [Date], Received, PmtMethod, EnteredFrom, Reference) values ('CR1', 'CR', 'PBS', 'C2', #10/Mar/2026#, #10/Mar/2026#, 110, '1', 'CR', 'Receipt')", "o")
+        Assert.Equal("Success", st.F("updateglpost", st.Dir, "CR1"))
+        Assert.Equal("110", st.Value("select Credit from GLTrn where GLCode='4000'"))
+        Assert.Equal("0", st.Value("select Credit from GLTrn where GLCode='2200'"))
+    End Sub
+
+    <Fact>
+    Public Sub InvoiceSalesGraphMatchesTheSalesCredit()
+        Dim st As New QuasaNoStore()
+        st.Sql("update GLInfo set GLDate=#10/Mar/2026#, SalesCtrl='4000', CustCtrl='1100', GSTPayableCtrl='2200', LabourCtrl='4100'")
+        st.Sql("insert into GLType (GLType, Debit, BS) values ('INC', false, false)")
+        st.Sql("insert into GLType (GLType, Debit, BS) values ('CA', true, true)")
+        st.Sql("insert into GLedger (GLCode, [Name], Type) values ('4000', 'Sales', 'INC')")
+        st.Sql("insert into GLedger (GLCode, [Name], Type) values ('4100', 'Labour', 'INC')")
+        st.Sql("insert into GLedger (GLCode, [Name], Type) values ('1100', 'Debtors', 'CA')")
+        st.Sql("insert into GLedger (GLCode, [Name], Type) values ('2200', 'GST', 'CA')")
+        st.Sql("insert into Pbstrans (ID, TrnType, GLStatus, CustCode, DueDate, [Date], Total, GST, AgentCost, EnteredFrom) values ('IE1', 'IE', 'PBS', 'C1', #10/Mar/2026#, #10/Mar/2026#, 110, 10, 20, 'IE')", "o")
+        Assert.Equal("Success", st.F("updateglpost", st.Dir, "IE1"))
+        Assert.Equal("80", st.Value("select Credit from GLTrn where GLCode='4000'"))
+        Assert.Equal("80", st.Value("select Jnl from GLGrph where GLCode='4000'"))
+    End Sub
+
+    <Fact>
+    Public Sub SalesRepostOverTwoMonthsCountsTheSecondMonthOnce()
+        Dim st As New QuasaNoStore()
+        st.Sql("update GLInfo set GLDate=#10/Mar/2026#")
+        st.Sql("insert into GLType (GLType, Debit, BS) values ('INC', false, false)")
+        st.Sql("insert into GLedger (GLCode, [Name], Type) values ('4000', 'Sales', 'INC')")
+        st.Sql("insert into GLTrn (ID, GLCode, TrnType, DueDate, Credit, GLStatus) values ('GJJ100326', '4000', 'GJ', #10/Mar/2026#, 50, 'GLC')")
+        st.Sql("insert into GLGrph (GLCode, [Month], [Year], Jnl, Nett) values ('4000', 3, 2026, 50, 50)")
+        Assert.Equal("Success", st.F("glreposttrading", st.Dir, "01/Feb/2026", "31/Mar/2026"))
+        Assert.Equal("50", st.Value("select Jnl from GLGrph where GLCode='4000' and [Month]=3"))
+    End Sub
+
+    <Fact>
+    Public Sub SalesRepostCreditsGstBesideAnExportedGstLine()
+        Dim st As New QuasaNoStore()
+        st.Sql("update GLInfo set GLDate=#10/Mar/2026#, SalesCtrl='4000', CustCtrl='1100', GSTPayableCtrl='2200'")
+        st.Sql("insert into GLType (GLType, Debit, BS) values ('INC', false, false)")
+        st.Sql("insert into GLType (GLType, Debit, BS) values ('CA', true, true)")
+        st.Sql("insert into GLedger (GLCode, [Name], Type) values ('4000', 'Sales', 'INC')")
+        st.Sql("insert into GLedger (GLCode, [Name], Type) values ('1100', 'Debtors', 'CA')")
+        st.Sql("insert into GLedger (GLCode, [Name], Type) values ('2200', 'GST', 'CA')")
+        st.Sql("insert into GLTrn (ID, GLCode, TrnType, DueDate, Credit, GLStatus, Reference, Exported) values ('GJI100326', '2200', 'GJ', #10/Mar/2026#, 10, 'GLC', 'Daily Sales', true)")
+        st.Sql("insert into Pbstrans (ID, TrnType, GLStatus, CustCode, DueDate, [Date], Total, GST) values ('IE1', 'IE', 'GLC', 'C1', #10/Mar/2026#, #10/Mar/2026#, 110, 10)", "o")
+        Assert.Equal("Success", st.F("glreposttrading", st.Dir, "01/Mar/2026", "31/Mar/2026"))
+        Assert.Equal("1", st.Value("select count(*) from GLTrn where GLCode='2200' and Exported=false and Credit=10"))
+    End Sub
+
 End Class
