@@ -73,11 +73,16 @@ Module PBS
         rtnDS.DataSetName = "!No Connection Specified"
         Return rtnDS
     End Function
+    ' Replaces what the pattern matches (in any case) in SQL text, leaving quoted literals as they are.
+    Friend Function replaceOutsideQuotes(strSQL As String, pattern As String, replacement As String) As String
+        Return Regex.Replace(strSQL, "'[^']*'|" & pattern, Function(m) If(m.Value.StartsWith("'"), m.Value, replacement), RegexOptions.IgnoreCase)
+    End Function
     Friend Function getOledbD(strSQL As String, SQLConnectionString As String) As DataSet
         Dim rtnDS As New DataSet
         ' This replaces every occurrence of "true" and "false" in any case outside quoted text,
         ' including those inside longer words.
-        strSQL = Regex.Replace(strSQL, "'[^']*'|true|false", Function(m) If(m.Value.StartsWith("'"), m.Value, If(LCase(m.Value) = "true", "1", "0")), RegexOptions.IgnoreCase)
+        strSQL = replaceOutsideQuotes(strSQL, "true", "1")
+        strSQL = replaceOutsideQuotes(strSQL, "false", "0")
         ' Access "*" wildcards at the edges of quoted text become "%" for LIKE. Only a "*"
         ' directly next to a quote is converted.
         strSQL = strSQL.Replace("*'", "%'")
@@ -166,7 +171,8 @@ Module PBS
     End Function
     Friend Function getSQLServerD(strSQL As String, SQLConnectionString As String) As DataSet
         Dim rtnDS As New DataSet
-        strSQL = Regex.Replace(strSQL, "'[^']*'|true|false", Function(m) If(m.Value.StartsWith("'"), m.Value, If(LCase(m.Value) = "true", "1", "0")), RegexOptions.IgnoreCase)
+        strSQL = replaceOutsideQuotes(strSQL, "true", "1")
+        strSQL = replaceOutsideQuotes(strSQL, "false", "0")
         strSQL = strSQL.Replace("*'", "%'")
         strSQL = strSQL.Replace("'*", "'%")
         ' The datevalue wrapper has to be removed before the general "#" replacement below, or
@@ -177,7 +183,7 @@ Module PBS
             strSQL = strSQL.Replace("#)", "'")
         End If
         ' Every remaining "#" outside string literals becomes a quote.
-        strSQL = Regex.Replace(strSQL, "'[^']*'|#", Function(m) If(m.Value = "#", "'", m.Value))
+        strSQL = replaceOutsideQuotes(strSQL, "#", "'")
         strSQL = strSQL.Replace("first(", "min(")
         strSQL = Replace(strSQL, "pbo.", "", 1, -1, vbTextCompare)
         strSQL = Replace(strSQL, "pbs.", "", 1, -1, vbTextCompare)
@@ -243,7 +249,8 @@ Module PBS
     End Function
     Friend Function getmySqlD(strSQL As String, SQLConnectionString As String) As DataSet
         Dim rtnDS As New DataSet
-        strSQL = Regex.Replace(strSQL, "'[^']*'|true|false", Function(m) If(m.Value.StartsWith("'"), m.Value, If(LCase(m.Value) = "true", "1", "0")), RegexOptions.IgnoreCase)
+        strSQL = replaceOutsideQuotes(strSQL, "true", "1")
+        strSQL = replaceOutsideQuotes(strSQL, "false", "0")
         strSQL = strSQL.Replace("*'", "%'")
         strSQL = strSQL.Replace("'*", "'%")
         strSQL = Replace(strSQL, "isnull(", "ifnull(", 1, -1, vbTextCompare)
@@ -404,7 +411,7 @@ Module PBS
             ' Besides "~~", this path also splits on ";" and on line breaks, so each line runs as
             ' its own statement. A ";" or line break inside a quoted value does not split. Blank
             ' pieces are skipped.
-            cmdText = Regex.Replace(cmdText, "'[^']*'|;\r\n|;|\r\n", Function(m) If(m.Value.StartsWith("'"), m.Value, Chr(179).ToString()))
+            cmdText = replaceOutsideQuotes(cmdText, ";\r\n|;|\r\n", Chr(179))
             cmds = cmdText.Split(Chr(179))
             Using DBMYSQLConnection As New OleDbConnection(SQLConnectionString)
                 DBMYSQLConnection.Open()

@@ -166,7 +166,8 @@ Public Class SQLDBConn
         Dim gSQL As String = strSQL
         If testOnly Then strSQL = replaceC(strSQL, "#tmpdb_", "tmpdb_")
 
-        strSQL = Regex.Replace(strSQL, "'[^']*'|true|false", Function(m) If(m.Value.StartsWith("'"), m.Value, If(LCase(m.Value) = "true", "1", "0")), RegexOptions.IgnoreCase)
+        strSQL = replaceOutsideQuotes(strSQL, "true", "1")
+        strSQL = replaceOutsideQuotes(strSQL, "false", "0")
         strSQL = strSQL.Replace("'*'", "'^'") '9/10/16 in case a user wants to do a find on a * ==> this can be tricky
         strSQL = strSQL.Replace("*'", "%'")
         strSQL = strSQL.Replace("'*", "'%")
@@ -176,7 +177,7 @@ Public Class SQLDBConn
             strSQL = strSQL.Replace("(#", "'")
             strSQL = strSQL.Replace("#)", "'")
         End If
-        If InStr(LCase(strSQL), "#tmpdb_TrnList") = 0 And InStr(LCase(strSQL), "#tmp") = 0 Then strSQL = Regex.Replace(strSQL, "'[^']*'|#", Function(m) If(m.Value = "#", "'", m.Value))   'this is to protct #tmpdb_*** from being converted to normal SQL apostrope used to identify dates in MDB
+        If InStr(LCase(strSQL), "#tmpdb_TrnList") = 0 And InStr(LCase(strSQL), "#tmp") = 0 Then strSQL = replaceOutsideQuotes(strSQL, "#", "'")   'this is to protct #tmpdb_*** from being converted to normal SQL apostrope used to identify dates in MDB
         strSQL = replaceC(strSQL, "first(", "min(")
         strSQL = replaceC(strSQL, "distinctrow", "distinct")
         strSQL = replaceC(strSQL, "pbo.", "")
@@ -255,7 +256,8 @@ Public Class SQLDBConn
 
     Friend Function getmySqlData(strSQL As String, Optional strParameter As String = "") As DataSet
         Dim ds As New DataSet
-        strSQL = Regex.Replace(strSQL, "'[^']*'|true|false", Function(m) If(m.Value.StartsWith("'"), m.Value, If(LCase(m.Value) = "true", "1", "0")), RegexOptions.IgnoreCase)
+        strSQL = replaceOutsideQuotes(strSQL, "true", "1")
+        strSQL = replaceOutsideQuotes(strSQL, "false", "0")
         strSQL = strSQL.Replace("*'", "%'")
         strSQL = strSQL.Replace("'*", "'%")
         strSQL = replaceC(strSQL, "isnull(", "ifnull(")
@@ -338,7 +340,8 @@ Public Class SQLDBConn
 
     Friend Function getOledbData(strSQL As String, Optional strParameter As String = "") As DataSet
         Dim ds As New DataSet
-        strSQL = Regex.Replace(strSQL, "'[^']*'|true|false", Function(m) If(m.Value.StartsWith("'"), m.Value, If(LCase(m.Value) = "true", "1", "0")), RegexOptions.IgnoreCase)
+        strSQL = replaceOutsideQuotes(strSQL, "true", "1")
+        strSQL = replaceOutsideQuotes(strSQL, "false", "0")
         strSQL = strSQL.Replace("*'", "%'")
         strSQL = strSQL.Replace("'*", "'%")
         strSQL = strSQL.Replace("first(", "min(")
@@ -446,7 +449,7 @@ Public Class SQLDBConn
             Dim recs As Integer
             Dim ss As String = strSQL
             ss = ss.Replace("~~", Chr(179))
-            ss = Regex.Replace(ss, "'[^']*'|;\r\n|;|\r\n", Function(m) If(m.Value.StartsWith("'"), m.Value, Chr(179).ToString()))
+            ss = replaceOutsideQuotes(ss, ";\r\n|;|\r\n", Chr(179))
 
             Dim arrSQL() As String = ss.Split(Chr(179))
 
@@ -523,7 +526,7 @@ Public Class SQLDBConn
             strSQL = replaceC(strSQL, "NOW()", "GETDATE()")
             strSQL = strSQL.Replace(" primary,", " [primary], ")
 
-            If InStr(LCase(strSQL), "#tmpdb_TrnList") = 0 And InStr(LCase(strSQL), "#tmp") = 0 Then strSQL = Regex.Replace(strSQL, "'[^']*'|#", Function(m) If(m.Value = "#", "'", m.Value))
+            If InStr(LCase(strSQL), "#tmpdb_TrnList") = 0 And InStr(LCase(strSQL), "#tmp") = 0 Then strSQL = replaceOutsideQuotes(strSQL, "#", "'")
             Dim ss As String = strSQL
             If keepSQL Then ss = ss.Replace(";" & vbCrLf, ";" & Chr(179))
             Dim arrSQL() As String = ss.Split(Chr(179))
