@@ -103,7 +103,6 @@ Partial Public Class JalneRio
             PBSBusInfo.Close()
 
             PBS.Close()
-            PBS = Nothing
 
             If processingPBSPostLog = False Then
                 ' Str adds a leading sign space, and RSet right-aligns in 10 characters. UID 42
@@ -120,7 +119,7 @@ Partial Public Class JalneRio
 
         Catch ex As Exception
             LogError(Me.GetType.Name & " : " & MethodInfo.GetCurrentMethod.Name, ex.Message)
-            If PBS IsNot Nothing Then PBS.Close()
+            closeDB(PBS)
             Return "!" & ex.Message
         End Try
     End Function
@@ -232,15 +231,13 @@ Partial Public Class JalneRio
 
             ProductSet.Close()
             PBS.Close()
-            PBS = Nothing
             PBO.Close()
-            PBO = Nothing
             Return NxtPart
 
         Catch ex As Exception
             LogError(Me.GetType.Name & " : " & MethodInfo.GetCurrentMethod.Name, ex.Message)
-            If PBS IsNot Nothing Then PBS.Close()
-            If PBO IsNot Nothing Then PBO.Close()
+            closeDB(PBS)
+            closeDB(PBO)
             Return "!" & ex.Message
         End Try
     End Function

@@ -268,7 +268,7 @@ Partial Friend Class UpdateGL
             PBS.LogError(Me.GetType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
             If DBBeginTrans Then DBEngine.Rollback()
             DBBeginTrans = False
-            If rs IsNot Nothing Then rs.Close()
+            closeRS(rs)
             errorMessage = ex.Message
             ' Errors come back as the message prefixed with "!", after the rollback.
             Return "!" & errorMessage

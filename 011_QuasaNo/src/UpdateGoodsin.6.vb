@@ -399,7 +399,7 @@ Partial Class UpdateGoodsin
             errorMessage = ex.Message
             Return False
         Finally
-            If CsgnRst IsNot Nothing Then CsgnRst.Close()
+            closeRS(CsgnRst)
             If KitQry IsNot Nothing Then KitQry.Close()
         End Try
     End Function

@@ -34,7 +34,7 @@ Partial Class UpdateInvoice
         Catch ex As Exception
             LogError(Me.GetType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod.Name, ex.Message)
             errorMessage = ex.Message
-            closeRs(rs)
+            closeRS(rs)
             Return False
         End Try
     End Function
@@ -242,15 +242,15 @@ Partial Class UpdateInvoice
             ' No transaction wraps the loop, so lines written before a failure stay written and
             ' stay marked InterCo; a rerun copies only the unmarked ones.
             errorMessage = "!The primary invoice has updated but the TI transaction was not processed..." & ex.Message
-            closeRs(rec)
-            closeRs(ptmp)
-            closeRs(stmp)
-            closeRs(csgntmp)
-            closeRs(prodtmp)
-            closeDb(fromdb)
-            closeDb(staff)
-            closeDb(todb)
-            closeDb(staffto)
+            closeRS(rec)
+            closeRS(ptmp)
+            closeRS(stmp)
+            closeRS(csgntmp)
+            closeRS(prodtmp)
+            closeDB(fromdb)
+            closeDB(staff)
+            closeDB(todb)
+            closeDB(staffto)
             Return False
         End Try
     End Function

@@ -167,8 +167,8 @@ Partial Friend Class UpdateInvoice
 
         Catch generalException As Exception
 
-            If rst IsNot Nothing Then closeRS(rst)
-            If dbs IsNot Nothing Then closeDB(dbs)
+            closeRS(rst)
+            closeDB(dbs)
             Dim strError = generalException.Message
             LogError("DataAccess : " & System.Reflection.MethodBase.GetCurrentMethod().Name, generalException.Message & " " & strSQL)
             dsPBS.DataSetName = "!" & Mid(strError, 1, 250)

@@ -136,7 +136,7 @@ Partial Friend Class UpdatePOS
             LcnSet.Close()
             Return True
         Catch ex As Exception
-            If LcnSet IsNot Nothing Then closeRS(LcnSet)
+            closeRS(LcnSet)
             PBS.LogError(Me.GetType().Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
             PBS.errorMessage = ex.Message
             Return False

@@ -149,7 +149,7 @@ Partial Class UpdatePOS
             errorMessage = ex.Message
             Return False
         Finally
-            If rs IsNot Nothing Then rs.Close()
+            closeRS(rs)
         End Try
     End Function
     Private Function ProdReverse(Suspended As Integer) As Boolean
@@ -223,7 +223,7 @@ Partial Class UpdatePOS
             errorMessage = ex.Message
             Return False
         Finally
-            If rs IsNot Nothing Then rs.Close()
+            closeRS(rs)
         End Try
     End Function
 End Class

@@ -629,8 +629,8 @@ Partial Friend Class UpdatePOS
             ' saved by this method are not undone here.
             LogError(Me.GetType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
             errorMessage = ex.Message
-            If kitrs IsNot Nothing Then kitrs.Close()
-            If bf IsNot Nothing Then bf.Close()
+            closeRS(kitrs)
+            closeRS(bf)
             Return False
         End Try
 

@@ -434,8 +434,8 @@ Partial Friend Class UpdatePOS
             ' UpdateRec calls are not undone here.
             LogError(Me.GetType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod.Name, ex.Message)
             errorMessage = ex.Message
-            If rpSet IsNot Nothing Then rpSet.Close()
-            If sRecord IsNot Nothing Then sRecord.Close()
+            closeRS(rpSet)
+            closeRS(sRecord)
             Return False
         End Try
     End Function

@@ -327,7 +327,7 @@ Partial Friend Class UpdatePOS
             PBS.LogError(Me.GetType().Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod.Name, ex.Message)
             PBS.errorMessage = ex.Message
             ok = False
-            If setrec IsNot Nothing Then setrec.Close()
+            closeRS(setrec)
         End Try
         ' IDLinerec is closed on both the success and the error path.
         IDLinerec.Close()
