@@ -217,17 +217,19 @@ Partial Public Class JalneRio
                     collectData = CreateTypedDXFromRecordset(rs, 0, "", 0, "")
                     rs.Close()
 
-                    sql = "Select count(*) as contactsCount from Contacts where CustCode >= '" & If(UCase(lastCode) >= UCase(firstCode), firstSql, lastSql) & "' and CustCode <= '" & If(UCase(lastCode) >= UCase(firstCode), lastSql, firstSql) & "'"
+                    Dim lowSql As String = If(UCase(lastCode) >= UCase(firstCode), firstSql, lastSql)
+                    Dim highSql As String = If(UCase(lastCode) >= UCase(firstCode), lastSql, firstSql)
+                    sql = "Select count(*) as contactsCount from Contacts where CustCode >= '" & lowSql & "' and CustCode <= '" & highSql & "'"
                     rs = dbs.OpenRecordset(sql)
                     contactsData = CreateTypedDXFromRecordset(rs, 0, "", 0, "")
                     rs.Close()
 
-                    sql = "Select count(*) as vehicleCount from Vehicle where BillTo >= '" & If(UCase(lastCode) >= UCase(firstCode), firstSql, lastSql) & "' and BillTo <= '" & If(UCase(lastCode) >= UCase(firstCode), lastSql, firstSql) & "'"
+                    sql = "Select count(*) as vehicleCount from Vehicle where BillTo >= '" & lowSql & "' and BillTo <= '" & highSql & "'"
                     rs = dbs.OpenRecordset(sql)
                     vehicleData = CreateTypedDXFromRecordset(rs, 0, "", 0, "")
                     rs.Close()
 
-                    sql = "Select count(*) as polUsersCount from PolUsers where CustCode >= '" & If(UCase(lastCode) >= UCase(firstCode), firstSql, lastSql) & "' and CustCode <= '" & If(UCase(lastCode) >= UCase(firstCode), lastSql, firstSql) & "'"
+                    sql = "Select count(*) as polUsersCount from PolUsers where CustCode >= '" & lowSql & "' and CustCode <= '" & highSql & "'"
                     rs = dbs.OpenRecordset(sql)
                     polUsersData = CreateTypedDXFromRecordset(rs, 0, "", 0, "")
                     rs.Close()

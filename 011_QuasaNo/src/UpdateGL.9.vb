@@ -114,15 +114,13 @@ Partial Friend Class UpdateGL
             ' own account below. Example: Total 1100, Freight 50, Labour 100, GST 100 and the
             ' others 0 give 850 times exrate. A new row's empty Credit reads as 0 through Val(...
             ' & ""), so the same addition works for new and existing rows.
-            GLTrnSet.Fields("Credit").Value = Val(GLTrnSet.Fields("Credit").Value & "") + ((Val(PbsSet.Fields("Total").Value & "") - Val(PbsSet.Fields("Freight").Value & "") - Val(PbsSet.Fields("Labour").Value & "") - Val(PbsSet.Fields("GST").Value & "") - Val(PbsSet.Fields("AgentCost").Value & "") - Val(PbsSet.Fields("OtherCost").Value & "") - Val(PbsSet.Fields("Duty").Value & "")) * exrate)
+            ' cogsValue is the net sales amount, credited below and sent to the sales account graph.
+            cogsValue = (Val(PbsSet.Fields("Total").Value & "") - Val(PbsSet.Fields("Freight").Value & "") - Val(PbsSet.Fields("Labour").Value & "") - Val(PbsSet.Fields("GST").Value & "") - Val(PbsSet.Fields("AgentCost").Value & "") - Val(PbsSet.Fields("OtherCost").Value & "") - Val(PbsSet.Fields("Duty").Value & "")) * exrate
+            GLTrnSet.Fields("Credit").Value = Val(GLTrnSet.Fields("Credit").Value & "") + cogsValue
             GLTrnSet.Fields("GLStatus").Value = "GLC"
             GLTrnSet.Fields("ExchangeRate").Value = exrate
             GLTrnSet.Fields("Batch").Value = GLBatchNo
             GLTrnSet.Fields("TransID").Value = glTransID
-            ' cogsValue is the amount sent to the sales account graph. It subtracts the same
-            ' charges as the credit above, so the graph gets the credited amount. For example,
-            ' with AgentCost 20 the credit and the graph are both 830.
-            cogsValue = (Val(PbsSet.Fields("Total").Value & "") - Val(PbsSet.Fields("Freight").Value & "") - Val(PbsSet.Fields("Labour").Value & "") - Val(PbsSet.Fields("GST").Value & "") - Val(PbsSet.Fields("AgentCost").Value & "") - Val(PbsSet.Fields("OtherCost").Value & "") - Val(PbsSet.Fields("Duty").Value & "")) * exrate
             If UpdateRec(GLTrnSet) = False Then Throw New Exception(errorMessage)
             ' Credit lines pass 0 and debit lines pass -1 as the last PostGraph argument.
             If DontPostGraph = False Then
