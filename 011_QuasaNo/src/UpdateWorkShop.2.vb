@@ -70,13 +70,17 @@ Partial Class UpdateWorkShop
 
             PBSDateDT = Infoset.Fields("PbsDate").Value
 
+            Dim custGSTExempt As Boolean = False
+            Custset.Seek("=", Trim(getO(pbsO, 1, "CustCode")))
+            If Not Custset.NoMatch Then custGSTExempt = Custset.Fields("GSTExempt").Value
+
             partTotal = Val(getO(pbsO, 1, "SubTotal"))
             partSalestax = 0
             partSubtotal = partTotal
-            ' The tax split uses whatever record Custset is currently on. A GST-exempt customer or
+            ' The tax split uses the posting customer's exempt flag. A GST-exempt customer or
             ' a zero amount leaves subtotal equal to total with zero tax. Labour and freight below
             ' follow the same rule.
-            If partSubtotal <> 0 And Custset.Fields("GSTExempt").Value = False Then
+            If partSubtotal <> 0 And custGSTExempt = False Then
                 ' GSTInvPrice is an Integer, so comparing it with True matches only -1, which is
                 ' how VB converts True. Any other non-zero value is treated as tax-exclusive. For
                 ' example, at 15%, inclusive 115 splits into 100 subtotal and 15 tax; exclusive
@@ -93,7 +97,7 @@ Partial Class UpdateWorkShop
             labourTotal = Val(getO(pbsO, 1, "Labour"))
             laboursalestax = 0
             laboursubtotal = labourTotal
-            If laboursubtotal <> 0 And Custset.Fields("GSTExempt").Value = False Then
+            If laboursubtotal <> 0 And custGSTExempt = False Then
                 If GSTInvPrice = True Then
                     laboursubtotal = labourTotal / ((100 + PrimaryGSTRate) / 100)
                     laboursalestax = labourTotal / ((100 + PrimaryGSTRate) / 100) * PrimaryGSTRate / 100
@@ -106,7 +110,7 @@ Partial Class UpdateWorkShop
             freightTotal = Val(getO(pbsO, 1, "Freight"))
             freightSalestax = 0
             freightSubtotal = freightTotal
-            If freightSubtotal <> 0 And Custset.Fields("GSTExempt").Value = False Then
+            If freightSubtotal <> 0 And custGSTExempt = False Then
                 If GSTInvPrice = True Then
                     freightSubtotal = freightTotal / ((100 + PrimaryGSTRate) / 100)
                     freightSalestax = freightTotal / ((100 + PrimaryGSTRate) / 100) * PrimaryGSTRate / 100
@@ -403,33 +407,32 @@ Partial Class UpdateWorkShop
 
     Private Function CloseRecordsets() As Boolean
         Try
-            ' Closing stops at the first failure, so later recordsets and databases stay open. The
-            ' error text goes to errorMessage.
-            Infoset.Close()
-            Pbsinfoset.Close()
-            Businfoset.Close()
-            Prodset.Close()
-            PbsSet.Close()
-            StkSet.Close()
-            Custset.Close()
-            PGrphSet.Close()
-            CustGrpGrphSet.Close()
-            CsgnSet.Close()
-            CsgnGrphSet.Close()
-            CGrphset.Close()
-            PrceSet.Close()
-            PboSet.Close()
-            InvPmtSet.Close()
-            COInvSet.Close()
-            BOSet.Close()
-            KitInvset.Close()
-            LcnSet.Close()
-            COrderSet.Close()
-            CsgnAreaSet.Close()
-            VehicleSet.Close()
-            MechanicSet.Close()
-            Pbsdb.Close()
-            Pbodb.Close()
+            ' Each close is attempted even if an earlier one fails.
+            closeRS(Infoset)
+            closeRS(Pbsinfoset)
+            closeRS(Businfoset)
+            closeRS(Prodset)
+            closeRS(PbsSet)
+            closeRS(StkSet)
+            closeRS(Custset)
+            closeRS(PGrphSet)
+            closeRS(CustGrpGrphSet)
+            closeRS(CsgnSet)
+            closeRS(CsgnGrphSet)
+            closeRS(CGrphset)
+            closeRS(PrceSet)
+            closeRS(PboSet)
+            closeRS(InvPmtSet)
+            closeRS(COInvSet)
+            closeRS(BOSet)
+            closeRS(KitInvset)
+            closeRS(LcnSet)
+            closeRS(COrderSet)
+            closeRS(CsgnAreaSet)
+            closeRS(VehicleSet)
+            closeRS(MechanicSet)
+            closeDB(Pbsdb)
+            closeDB(Pbodb)
             Return True
         Catch ex As Exception
             LogError(Me.GetType.Name + " : " + System.Reflection.MethodBase.GetCurrentMethod.Name, ex.Message)
