@@ -72,7 +72,7 @@ Partial Class UpdateWorkShop
                     MechanicSet.Fields("TotalHours").Value = TotalMechHours * mult
                     MechanicSet.Fields("InvNo").Value = InvoiceNo
                     MechanicSet.Fields("DueDate").Value = DueDateDT.ToString("dd/MMM/yyyy")
-                    MechanicSet.Fields("TotalHoursCharged").Value = totalHoursCharged
+                    MechanicSet.Fields("TotalHoursCharged").Value = totalHoursCharged * mult
                     ' The value is cut to the field's size so the write fits.
                     If getO(pbsO, 1, "CurrentDept") > "" Then MechanicSet.Fields("DeptCode").Value = Left(Trim(getO(pbsO, 1, "CurrentDept")), MechanicSet.Fields("DeptCode").Size)
 
@@ -100,6 +100,7 @@ Partial Class UpdateWorkShop
     ''' Reverses and deletes the stock transactions of a job card or quote.
     ''' </summary>
     Private Function UndoJCQTDAO(JCQTID As String) As Boolean
+        Dim stkset As Access.Dao.Recordset = Nothing
         Try
             Dim sql As String
             ' Activated999 picks the PBO or PBS table. Quotes are doubled so the ID stays one
@@ -110,7 +111,7 @@ Partial Class UpdateWorkShop
                 sql = "Select * from PBS.stktrans where ID= '" & Replace(JCQTID, "'", "''") & "'"
             End If
             sql = setDBOpenString(sql, dbLocation)
-            Dim stkset As Access.Dao.Recordset = Pbsdb.CreateDynaset(sql)
+            stkset = Pbsdb.CreateDynaset(sql)
             ' With no rows nothing changes, and the call still succeeds.
             If stkset.RecordCount > 0 Then
                 stkset.MoveFirst()
@@ -136,7 +137,7 @@ Partial Class UpdateWorkShop
                                 End If
                                 CsgnSet.Fields("JCOrdQty").Value = Val(CsgnSet.Fields("JCOrdQty").Value & "") - (stkset.Fields("Supp").Value & "")
                                 CsgnSet.Fields("JCOrdVal").Value = Val(CsgnSet.Fields("JCOrdVal").Value & "") - (stkset.Fields("Nett").Value & "")
-                                UpdateRec(CsgnSet)
+                                If UpdateRec(CsgnSet) = False Then Throw New Exception("Error Consignment " & errorMessage)
                             End If
 
                             ' This must run after JCOrdQty is reduced above. For example, instock
@@ -145,7 +146,7 @@ Partial Class UpdateWorkShop
                             ' This uses the LocalQty just written, so it must come after it.
                             Prodset.Fields("LocalVal").Value = Val(Prodset.Fields("LocalQty").Value & "") * Val(Prodset.Fields("AveCost").Value & "")
                             Prodset.Fields("LastModified").Value = PBSDateDT.ToString("dd/MMM/yyyy")
-                            UpdateRec(Prodset)
+                            If UpdateRec(Prodset) = False Then Throw New Exception("Error Product " & errorMessage)
                         End If
                     End If
                     ' Each row is deleted even when its part is not found in the product table.
@@ -158,6 +159,7 @@ Partial Class UpdateWorkShop
         Catch ex As Exception
             LogError(Me.GetType().Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
             errorMessage = ex.Message
+            closeRS(stkset)
             Return False
         End Try
     End Function
