@@ -102,7 +102,7 @@ Partial Class UpdateWorkShop
             End If
 
             If Custset.NoMatch Then
-                Throw New Exception("Customer " & Trim(PBS.getO(pbsO, 1, "CustCode")) & " not Found...")
+                Throw New Exception("Customer " & Trim(PBS.getO(pbsO, 1, "BillTo")) & " not Found...")
             End If
             ' Text fields are trimmed and cut to the column Size, so long input is truncated
             ' rather than failing the update. Most fields are written only when non-blank, so on
@@ -362,9 +362,9 @@ Partial Class UpdateWorkShop
             End If
             If Trim(Custset.Fields("ABN").Value & "") > "" Then PbsSet.Fields("ABN").Value = Trim(Left(Custset.Fields("ABN").Value & "", PbsSet.Fields("ABN").Size))
 
-            ' A non-blank AuthCode replaces the SalesMan written earlier and is not cut to the
+            ' A non-blank AuthCode replaces the SalesMan written earlier and is cut to the
             ' column size.
-            If Trim(PBS.getO(pbsO, 1, "AuthCode")) > "" Then PbsSet.Fields("SalesMan").Value = Trim(PBS.getO(pbsO, 1, "AuthCode"))
+            If Trim(PBS.getO(pbsO, 1, "AuthCode")) > "" Then PbsSet.Fields("SalesMan").Value = Left(Trim(PBS.getO(pbsO, 1, "AuthCode")), PbsSet.Fields("SalesMan").Size)
 
             If Trim(PBS.getO(pbsO, 1, "MechCode1")) > "" Then PbsSet.Fields("Mech1").Value = Left(Trim(PBS.getO(pbsO, 1, "MechCode1")), PbsSet.Fields("Mech1").Size)
             If Trim(PBS.getO(pbsO, 1, "MechHours1")) > "" Then PbsSet.Fields("MechHr1").Value = Left(Trim(PBS.getO(pbsO, 1, "MechHours1")), PbsSet.Fields("MechHr1").Size)
