@@ -369,7 +369,7 @@ Partial Friend Class UpdateWorkShop
                                 PBS.putO(stkO, Item, "Profit", profit)
                                 partgt = partnet - univatamt
                             End If
-                            If Prodset.Fields("ZeroStock").Value = True Then NSCOGS = NSCOGS + pqty * unitcost
+                            If Not Prodset.NoMatch AndAlso Prodset.Fields("ZeroStock").Value = True Then NSCOGS = NSCOGS + pqty * unitcost
                             COGS = COGS + pqty * unitcost
                         End If
                     End If
