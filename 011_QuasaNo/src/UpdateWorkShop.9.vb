@@ -36,7 +36,7 @@ Partial Friend Class UpdateWorkShop
                         Case "I"
                             ' Invoice Numbers.
                             If Val(CsgnAreaSet.Fields("InvoiceNo").Value & "") > 0 Then
-                                EditRec(CsgnAreaSet)
+                                If EditRec(CsgnAreaSet) = False Then Throw New Exception("Error EditRec CsgnArea - " & PBS.errorMessage)
                                 CsgnAreaSet.Fields("InvoiceNo").Value = Val(CsgnAreaSet.Fields("InvoiceNo").Value & "") + 1
                                 snumber = Val(CsgnAreaSet.Fields("InvoiceNo").Value & "")
                                 ' This path advances the area's own Batchno, even when the number
@@ -67,7 +67,7 @@ Partial Friend Class UpdateWorkShop
                                         snumber = snumberi
                                     End If
                                 End If
-                                UpdateRec(CsgnAreaSet)
+                                If UpdateRec(CsgnAreaSet) = False Then Throw New Exception("Error UpdateRec CsgnArea - " & PBS.errorMessage)
                             Else
                                 ' Failures to edit or save the main record throw, with
                                 ' PBS.errorMessage attached.
