@@ -16,8 +16,9 @@ Partial Public Class JalneRio
     ''' is the part count. On any error it returns "!" followed by the message.
     ''' </summary>
     Private Function getProductMatchesFromReferenceDX(ByVal dbLocation As String, ByVal PartList As String, ByVal optionsDX As String) As String
+        Dim db As Microsoft.Office.Interop.Access.Dao.Database = Nothing
+        Dim dbref As Microsoft.Office.Interop.Access.Dao.Database = Nothing
         Try
-            Dim db, dbref As Microsoft.Office.Interop.Access.Dao.Database
             Dim rs, rsinfo, rsdb, rsref As Microsoft.Office.Interop.Access.Dao.Recordset
 
             db = DBEngine.OpenDatabase(dbLocation & "\pbs.mdb", False, False, ";pwd=" & dbPwd)
@@ -232,7 +233,7 @@ Partial Public Class JalneRio
                                 ' costs. For example, cost 12 vs refCost 10 gives 2 / 11 * 100 =
                                 ' 18.2, which passes a spread of 20. Rows with a null Cost make
                                 ' the expression null and are excluded.
-                                srefsql = srefsql & " and abs((val(Cost &'')- " & refCost & ") / ((Cost+ " & refCost & ")/2) * 100) <= " & altPriceSpread
+                                srefsql = srefsql & " and abs((val(Cost &'')- " & Str(refCost) & ") / ((Cost+ " & Str(refCost) & ")/2) * 100) <= " & Str(altPriceSpread)
                                 rsref2 = dbref.OpenRecordset(srefsql)
                                 If rsref2.RecordCount > 0 Then
                                     rsref2.MoveFirst()
@@ -304,6 +305,9 @@ Partial Public Class JalneRio
             getProductMatchesFromReferenceDX = output
         Catch e As Exception
             PBS.LogError(Me.GetType().Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod.Name, e.Message)
+            ' Closing a database also closes the recordsets opened from it.
+            closeDB(dbref)
+            closeDB(db)
             getProductMatchesFromReferenceDX = "!" & e.Message
         End Try
     End Function
