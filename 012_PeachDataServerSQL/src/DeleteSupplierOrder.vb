@@ -150,9 +150,9 @@ Class DeleteSupplierOrder
             If Not sqldb.UpdateData(strUpdate) Then Throw New Exception(sqldb.ErrorMessage)
 
             If isSQLServer Then
-                sqldb.UpdateData("COMMIT TRANSACTION")
+                If Not sqldb.UpdateData("COMMIT TRANSACTION") Then Throw New Exception(sqldb.ErrorMessage)
             ElseIf isMYSQL Then
-                sqldb.UpdateData("COMMIT TRANSACTION")
+                If Not sqldb.UpdateData("COMMIT") Then Throw New Exception(sqldb.ErrorMessage)
             End If
             DBBeginTrans = False
 
