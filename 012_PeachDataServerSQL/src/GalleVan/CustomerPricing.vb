@@ -76,7 +76,7 @@ Public Class CustomerPricing
             'since pricing is associated with a promo the pricing can only
             'apply for a duration of the promo so dates are checked as well.
 
-            strSQL = "SELECT CustCode,Group,SubGroup,Disc,GrpPrice,Part,Price,QtyPrice,RefPrice,StartDate,EndDate,PromoCode,Note,Brand FROM CustPrce "
+            strSQL = "SELECT CustCode,[Group],SubGroup,Disc,GrpPrice,Part,Price,QtyPrice,RefPrice,StartDate,EndDate,PromoCode,Note,Brand FROM CustPrce "
             ' Quotes are doubled so codes containing an apostrophe stay inside the SQL literal.
             ' Rows for the customer, both linked accounts and the promotion come back together in
             ' one table.
