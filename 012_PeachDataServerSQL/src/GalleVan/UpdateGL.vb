@@ -33,6 +33,10 @@ Partial Friend Class UpdateGL
         Dim Debitbal As Boolean
         Dim BalSheet As Boolean
         Dim GLIDType As String
+        Dim GLStatusDropped As Boolean = False
+        Dim SqlList As New List(Of String)
+        Dim SQL2List As New List(Of String)
+        Dim idxr As Integer = 0
 
         ' When SalesOnly is set, the whole job goes to GLRepostTrading, so everything below runs
         ' with SalesOnly False.
@@ -98,6 +102,7 @@ Partial Friend Class UpdateGL
                     DB.Execute(Sql)
 
                 End If
+                GLStatusDropped = True
 
                 If GLToDate > "" Then
                     ' With an end date both bounds are inclusive. Without one, only dates strictly
@@ -122,7 +127,11 @@ Partial Friend Class UpdateGL
                     End If
                 Else
                     Sql = "Update Pbstrans Set GLStatus = 'PBS', GLBatch=0 Where Duedate>" & DateLiteral(GLFromDate) & " and GLSTATUS = 'GLC' "
-                    DB.Execute(Sql)
+                    If Activated999 Then
+                        DB999.Execute(Sql)
+                    Else
+                        DB.Execute(Sql)
+                    End If
 
                     Sql = "UPDATE Stktrans Set GLSTATUS = 'PBS', Reference = 'STOCKTAKE+' where (Reference = 'STOCKTAKE' and GLSTATUS='GLC' and Duedate>" & DateLiteral(GLFromDate) & ")"
                     If Activated999 Then
@@ -144,8 +153,7 @@ Partial Friend Class UpdateGL
                 End If
 
 
-                Dim SqlList As New List(Of String)
-                Dim SQL2List As New List(Of String)
+                GLStatusDropped = False
                 Dim SqlE As String = ""
 
                 If Not SalesOnly Then
@@ -182,7 +190,7 @@ Partial Friend Class UpdateGL
                 DB.Execute(Sql)
 
                 If Not SalesOnly Then
-                    Dim idxr As Integer = 0
+                    idxr = 0
 
                     For Each Ix As String In SqlList
                         ' idxr pairs each index name with the field list saved at the same
@@ -206,10 +214,10 @@ Partial Friend Class UpdateGL
             'calculate and store the open balances
 
             If GLToDate > "" Then
-                Sql = "Select * from GLTRN where Duedate >= " & DateLiteral(GLFromDate)
-                Sql = Sql & " and DueDate <= " & DateLiteral(GLToDate)
+                Sql = "Select * from GLTRN where (Year(DueDate)*12+Month(DueDate)) >= " & Year(CDate(GLFromDate)) * 12 + Month(CDate(GLFromDate))
+                Sql = Sql & " and (Year(DueDate)*12+Month(DueDate)) <= " & Year(CDate(GLToDate)) * 12 + Month(CDate(GLToDate))
             Else
-                Sql = "Select * from GLTRN where Duedate > " & DateLiteral(GLFromDate)
+                Sql = "Select * from GLTRN where (Year(DueDate)*12+Month(DueDate)) >= " & Year(CDate(GLFromDate)) * 12 + Month(CDate(GLFromDate))
             End If
             ' Transactions are read in date order.
             Sql = Sql & " Order By DueDate"
@@ -223,8 +231,8 @@ Partial Friend Class UpdateGL
                 ' example, March 2023 gives 2023*12+3 = 24279 and January 2024 gives 24289.
                 Sql = Sql & " where (Year*12+Month) >= " & Year(CDate(GLFromDate)) * 12 + Month(CDate(GLFromDate)) & " and  (Year*12+Month) <= " & Year(CDate(GLToDate)) * 12 + Month(CDate(GLToDate))
             Else
-                ' With no end date, only months strictly after the from-date's month are zeroed.
-                Sql = Sql & " where (Year*12+Month) > " & Year(CDate(GLFromDate)) * 12 + Month(CDate(GLFromDate))
+                ' With no end date, the from-date's month and every later month are zeroed.
+                Sql = Sql & " where (Year*12+Month) >= " & Year(CDate(GLFromDate)) * 12 + Month(CDate(GLFromDate))
             End If
             DB.Execute(Sql)
 
@@ -361,6 +369,19 @@ Partial Friend Class UpdateGL
 
         Catch ex As Exception
             PBS.LogError(Me.GetType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod.Name, ex.Message)
+            ' Put back any index dropped above and release the open recordsets and databases.
+            If GLStatusDropped Then ExecQuietly(If(Activated999, DB999, DB), "CREATE Index GLStatus on Pbstrans(GLStatus)")
+            For k As Integer = idxr To SqlList.Count - 1
+                ExecQuietly(DB, "CREATE Index " & SqlList.Item(k) & " on GLTrn(" & SQL2List.Item(k) & ")")
+            Next
+            closeRS(Businfoset)
+            closeRS(GLGrphSet)
+            closeRS(GLTrnSet)
+            closeRS(GLTypeSet)
+            closeRS(GLInfoSet)
+            closeRS(GLSet)
+            closeDB(DB)
+            closeDB(DB999)
             ' Failures come back as "!" followed by the message instead of being thrown. Success
             ' returns "Success".
             Return "!" & ex.Message
@@ -378,6 +399,13 @@ Partial Friend Class UpdateGL
         End If
         Return "#" & value & "#"
     End Function
+
+    Private Shared Sub ExecQuietly(ByVal db As Microsoft.Office.Interop.Access.Dao.Database, ByVal sql As String)
+        Try
+            If db IsNot Nothing Then db.Execute(sql)
+        Catch
+        End Try
+    End Sub
 
 End Class
 End Namespace
