@@ -88,7 +88,7 @@ Partial Friend Class UpdateWorkShop
                     partSalestax = partTotal / ((100 + PrimaryGSTRate) / 100) * PrimaryGSTRate / 100
                 Else
                     partSubtotal = partTotal
-                    partSalestax = partTotal * ((100 + PrimaryGSTRate) / 100)
+                    partSalestax = partTotal * PrimaryGSTRate / 100
                 End If
             End If
 
@@ -102,7 +102,7 @@ Partial Friend Class UpdateWorkShop
                     laboursalestax = labourTotal / ((100 + PrimaryGSTRate) / 100) * PrimaryGSTRate / 100
                 Else
                     laboursubtotal = labourTotal
-                    laboursalestax = labourTotal * ((100 + PrimaryGSTRate) / 100)
+                    laboursalestax = labourTotal * PrimaryGSTRate / 100
                 End If
             End If
 
@@ -117,7 +117,7 @@ Partial Friend Class UpdateWorkShop
                     freightSalestax = freightTotal / ((100 + PrimaryGSTRate) / 100) * PrimaryGSTRate / 100
                 Else
                     freightSubtotal = freightTotal
-                    freightSalestax = freightTotal * ((100 + PrimaryGSTRate) / 100)
+                    freightSalestax = freightTotal * PrimaryGSTRate / 100
                 End If
             End If
 
