@@ -79,7 +79,8 @@ Partial Public Class WelriNia
             ' path already containing "\12" is left as it is.
             If InStr(strValue, "\12", CompareMethod.Binary) = 0 Then
                 strValue = strValue & "\12\"
-                strValue = strValue.Replace("\\", "\")
+                Dim uncPrefix As String = If(strValue.StartsWith("\\", StringComparison.Ordinal), "\", "")
+                strValue = uncPrefix & strValue.Substring(uncPrefix.Length).Replace("\\", "\")
             End If
         End If
         Return strValue
