@@ -32,6 +32,7 @@ Partial Public Class GenerateStatistics
                 If IsDate(currDate) = True Then
                     dt = currDate
                 Else
+                    sqldb.close()
                     Return "! Incorrect date format: " & currDate
                 End If
             End If
@@ -168,6 +169,7 @@ Partial Public Class GenerateStatistics
                 If IsDate(currDate) = True Then
                     dt = currDate
                 Else
+                    sqldb.close()
                     Return "! Incorrect date format: " & currDate
                 End If
             End If
@@ -307,6 +309,7 @@ Partial Public Class GenerateStatistics
                 If IsDate(currDate) = True Then
                     dt = currDate
                 Else
+                    sqldb.close()
                     Return "! Incorrect date format: " & currDate
                 End If
             End If
