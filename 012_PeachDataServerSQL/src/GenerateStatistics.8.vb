@@ -37,7 +37,7 @@ Partial Public Class GenerateStatistics
 
             'check is any data is selected
             strUpdate = "Select Part,TrnType,Ord,Supp,Price,Nett,FromArea,ToArea,Status from pbo.Stktrans " + _
-                        "where (id like 'BT*' and supp <> 0)" + _
+                        "where (id like 'BT%' and supp <> 0)" + _
                         " order by part"
             Dim Table As DataTable = sqldb.getData(strUpdate, "").Tables(0)
 
@@ -60,7 +60,7 @@ Partial Public Class GenerateStatistics
 
             strUpdate = strUpdate & " FROM stktrans inner Join product on product.part = stktrans.part"
             ' Only status 'R' counts against the sending area.
-            strUpdate = strUpdate & " where  stktrans.id  like 'BT*' and stktrans.part >=''" & " and stktrans.status='R'"
+            strUpdate = strUpdate & " where  stktrans.id  like 'BT%' and stktrans.part >=''" & " and stktrans.status='R'"
 
             strUpdate = strUpdate & " GROUP BY stktrans.part, stktrans.fromarea"
             strUpdate = strUpdate & ") as dvdt_stktrans"
@@ -87,7 +87,7 @@ Partial Public Class GenerateStatistics
             strUpdate = strUpdate & " FROM stktrans inner Join product on product.part = stktrans.part"
             ' The receiving area counts status 'R' and 'T', while the sending area counts only
             ' 'R'.
-            strUpdate = strUpdate & " where  stktrans.id  like 'BT*' and stktrans.part >=''" & " and (stktrans.status='R' or stktrans.status='T')"
+            strUpdate = strUpdate & " where  stktrans.id  like 'BT%' and stktrans.part >=''" & " and (stktrans.status='R' or stktrans.status='T')"
 
             strUpdate = strUpdate & " GROUP BY stktrans.part, stktrans.toarea"
             strUpdate = strUpdate & ") as dvdt_stktrans"
@@ -252,7 +252,7 @@ Partial Public Class GenerateStatistics
             strUpdate = strUpdate & " select custcode," & Month(PbsDate) & " as [month], " & Year(PbsDate) & " as [year]"
             strUpdate = strUpdate & " from customer"
             strUpdate = strUpdate & " where not exists"
-            strUpdate = strUpdate & " (select custgrph.custcode from customer inner join custgrph on customer.custcode = custgrph.custcode"
+            strUpdate = strUpdate & " (select custgrph.custcode from custgrph where custgrph.custcode = customer.custcode"
 
             strUpdate = strUpdate & " and custgrph.[month]=" & Month(PbsDate) & " And custgrph.[year] = " & Year(PbsDate) & " )"
 
@@ -381,7 +381,7 @@ Partial Public Class GenerateStatistics
             strUpdate = strUpdate & " select suppcode," & Month(PbsDate) & " as [month], " & Year(PbsDate) & " as [year]"
             strUpdate = strUpdate & " from supplier"
             strUpdate = strUpdate & " where not exists"
-            strUpdate = strUpdate & " (select suppgrph.suppcode from supplier inner join suppgrph on supplier.suppcode = suppgrph.suppcode"
+            strUpdate = strUpdate & " (select suppgrph.suppcode from suppgrph where suppgrph.suppcode = supplier.suppcode"
 
             strUpdate = strUpdate & " and suppgrph.[month]=" & Month(PbsDate) & " and suppgrph.[year] = " & Year(PbsDate) & " )"
 
@@ -502,7 +502,7 @@ Partial Public Class GenerateStatistics
 
 
             'set openbal=openqty*avecost - since we done on closing
-            strUpdate = "update product set openqty=isnull(instkqty,0), openval = openqty * isnull(avecost,0)"
+            strUpdate = "update product set openqty=isnull(instkqty,0), openval = isnull(instkqty,0) * isnull(avecost,0)"
             ' The >= bound repeats the previous batch's last part. Every step here sets values, so
             ' a repeat gives the same result.
             strUpdate = strUpdate & " where part >='" & Replace(fromProd, "'", "''") & "' and part <='" & Replace(toProd, "'", "''") & "'"
@@ -512,7 +512,7 @@ Partial Public Class GenerateStatistics
             strUpdate = strUpdate & " select product.part as part," & Month(PbsDate) & " As [month], " & Year(PbsDate) & " As [year]"
             strUpdate = strUpdate & " from product"
             strUpdate = strUpdate & " where not exists"
-            strUpdate = strUpdate & " (select prodgrph.part from product inner join prodgrph on product.part = prodgrph.part"
+            strUpdate = strUpdate & " (select prodgrph.part from prodgrph where prodgrph.part = product.part"
 
             strUpdate = strUpdate & " and prodgrph.[month]=" & Month(PbsDate) & " And prodgrph.[year] = " & Year(PbsDate) & " )"
 
