@@ -94,16 +94,18 @@ Partial Public Class WelriNia
 
             Dim intFieldCount As Integer
             Dim intDueCol As Integer
+            Dim strLayoutSQL As String = ""
             intDueCol = InStr(strSQL, " group by", CompareMethod.Binary)
             If intDueCol > 0 Then
-                strSQL = Mid(strSQL, 1, intDueCol - 1) + " and pbstrans.id = 'XTABLE'" + Mid(strSQL, intDueCol, Len(strSQL) - intDueCol + 1)
+                strLayoutSQL = Mid(strSQL, 1, intDueCol - 1) + " and pbstrans.id = 'XTABLE'" + Mid(strSQL, intDueCol, Len(strSQL) - intDueCol + 1)
             Else
                 Throw New Exception("Report must be grouped...")
             End If
 
             strSQL = setDBOpenString(strSQL, DBLocation)
+            strLayoutSQL = setDBOpenString(strLayoutSQL, DBLocation)
 
-            rs = db.OpenRecordset(strSQL, Missing.Value, Missing.Value, Missing.Value)
+            rs = db.OpenRecordset(strLayoutSQL, Missing.Value, Missing.Value, Missing.Value)
 
             intFieldCount = 0
             Dim arrMoneyCols(24) As Integer
