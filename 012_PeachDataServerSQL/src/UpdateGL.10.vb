@@ -57,10 +57,10 @@ Partial Friend Class UpdateGL
                     TransID = TransID + 1
                 Else
                     EditRec(GLTrnSet)
-                    ' Reusing a row takes TransID and BatchNo from GLInfoSet, not from the row
+                    ' Reusing a row takes TransID from GLInfoSet and BatchNo from the row
                     ' being edited.
                     TransID = Val(GLInfoSet.Fields("TransID").Value & "")
-                    GLBatchNo = Val(GLInfoSet.Fields("BatchNo").Value & "")
+                    GLBatchNo = Val(GLTrnSet.Fields("Batch").Value & "")
                 End If
             End If
             GLTrnSet.Fields("GLCode").Value = AcDiv
@@ -121,19 +121,23 @@ Partial Friend Class UpdateGL
             PbsSet.Fields("GLStatus").Value = "GLC"
             PbsSet.Fields("GLBatch").Value = GLBatchNo
             UpdateRec(PbsSet)
-            ' The flag is cleared before the commit. Any error from the commit or from GLBalance
-            ' skips the rollback, and the result still starts with "!".
+            ' The flag is cleared before the commit. Any error from the commit skips the rollback,
+            ' and the result still starts with "!". An error from GLBalance is only logged.
             DBBeginTrans = False
             DBEngine.CommitTrans()
             ' Balances are recalculated only when a trnid is passed.
             If trnid > "" Then
                 ChangeStatus = False
-                ' Only the month numbers are compared, so the same month in different years counts
-                ' as unchanged.
-                If Month(PBSDateDT) <> Month(CDate(PbsSet.Fields("DueDate").Value)) Then
+                ' Both the month and the year are compared, so the same month in different years
+                ' counts as changed.
+                If Month(PBSDateDT) <> Month(CDate(PbsSet.Fields("DueDate").Value)) Or Year(PBSDateDT) <> Year(CDate(PbsSet.Fields("DueDate").Value)) Then
                     ChangeStatus = True
                 End If
-                GLBalance(dbLocation, glid, ChangeStatus)
+                Try
+                    GLBalance(dbLocation, glid, ChangeStatus)
+                Catch ex As Exception
+                    PBS.LogError(Me.GetType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
+                End Try
             End If
             JNUpdate = "Success"
         Catch ex As Exception
