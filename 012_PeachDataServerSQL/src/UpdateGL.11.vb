@@ -23,6 +23,7 @@ Partial Friend Class UpdateGL
         ' GL variables
         Dim GLAmount As Double = 0
         Dim PrevTransID As Double = 0
+        Dim Presultset As Recordset = Nothing
 
         Try
 
@@ -30,7 +31,6 @@ Partial Friend Class UpdateGL
             ' 'GLC' below, so a second run does not post it again.
             strSQL = "Select * from Stktrans where ID like 'KM*' and enteredfrom ='KM' and GLStatus='PBS' order by DueDate ASC"
             Activated999 = Businfoset("Activated999").Value
-            Dim Presultset As Recordset
             If Activated999 Then
                 Presultset = Pbodb.OpenRecordset(strSQL)
             Else
@@ -231,6 +231,7 @@ Partial Friend Class UpdateGL
                 DBBeginTrans = False
                 DBEngine.CommitTrans()
                 Presultset.Close()
+                Presultset = Nothing
 
                 If trnid > "" Then '  this call for individual transaction does not go via the GLTransNextNo procedure
                     GLBalance(dbLocation, PLTrnID, True)
@@ -247,6 +248,8 @@ Partial Friend Class UpdateGL
             ' Failures come back prefixed with "!" so callers can tell them apart from "Success"
             ' and "".
             Return "!" & errorMessage
+        Finally
+            If Presultset IsNot Nothing Then Presultset.Close()
         End Try
 
     End Function
