@@ -32,13 +32,13 @@ Partial Class UpdateGL
 
 
 
+        Dim STrans As Access.Dao.Recordset = Nothing
         Try
             strSQL = "Select * from Stktrans " _
             & "where Reference = 'STOCKTAKE+' and GLStatus='PBS' order by DueDate ASC"
 
             ' Activated999 decides which database holds Stktrans for this business.
             Activated999 = Businfoset.Fields("Activated999").Value
-            Dim STrans As Access.Dao.Recordset
             If Activated999 = True Then
                 STrans = Pbodb.OpenRecordset(strSQL)
             Else
@@ -103,7 +103,7 @@ Partial Class UpdateGL
                         Else
                             EditRec(GLTrnSet)
                             GLBatchNo = Val(GLInfoSet.Fields("BatchNo").Value & "")
-                            STGrnBatchNo = Val(GLInfoSet.Fields("TransID").Value & "")
+                            STGrnBatchNo = Val(GLTrnSet.Fields("TransID").Value & "")
                         End If
                     End If
 
@@ -140,7 +140,7 @@ Partial Class UpdateGL
                             STGrnBatchNo = STGrnBatchNo + 1
                         Else
                             EditRec(GLTrnSet)
-                            STGrnBatchNo = Val(GLInfoSet.Fields("TransID").Value & "")
+                            STGrnBatchNo = Val(GLTrnSet.Fields("TransID").Value & "")
                         End If
                     End If
                     GLTrnSet.Fields("GLCode").Value = STGrnGLDiv
@@ -178,7 +178,7 @@ Partial Class UpdateGL
                                     STGrnBatchNo = STGrnBatchNo + 1
                                 Else
                                     EditRec(GLTrnSet)
-                                    STGrnBatchNo = Val(GLInfoSet.Fields("TransID").Value & "")
+                                    STGrnBatchNo = Val(GLTrnSet.Fields("TransID").Value & "")
                                 End If
                             End If
                             GLTrnSet.Fields("GLCode").Value = Trim(GLCTRLInfoSet.Fields("StockVarCtrl").Value & "")
@@ -210,7 +210,7 @@ Partial Class UpdateGL
                                     STGrnBatchNo = STGrnBatchNo + 1
                                 Else
                                     EditRec(GLTrnSet)
-                                    STGrnBatchNo = Val(GLInfoSet.Fields("TransID").Value & "")
+                                    STGrnBatchNo = Val(GLTrnSet.Fields("TransID").Value & "")
                                 End If
                             End If
                             GLTrnSet.Fields("GLCode").Value = Trim(GLCTRLInfoSet.Fields("PurchCtrl").Value & "")
@@ -248,6 +248,7 @@ Partial Class UpdateGL
                 DBBeginTrans = False
                 DBEngine.CommitTrans()
                 STrans.Close()
+                STrans = Nothing
                 ' Balances are recomputed for the collected accounts only when the caller passes a
                 ' trnid.
                 If trnid > "" Then
@@ -263,8 +264,11 @@ Partial Class UpdateGL
             ' Rolls back every journal row, BatchNo change and movement status change made in this
             ' run.
             If DBBeginTrans = True Then DBEngine.Rollback()
+            DBBeginTrans = False
             errorMessage = ex.Message
             STUpdate = "!" & errorMessage
+        Finally
+            If STrans IsNot Nothing Then STrans.Close()
         End Try
 
     End Function
