@@ -35,7 +35,7 @@ Partial Friend Class UpdateGL
             End If
             ' Extracts the tax from a tax-inclusive amount, e.g. 115 received at 15 gives 115 * 15
             ' / 115 = 15 tax and 100 net.
-            GSTAmount = Val(PbsSet.Fields("Received").Value & "") * Val(Pbsinfoset.Fields("TaxRateG").Value & "") / (100 + Val(Pbsinfoset.Fields("TaxRateG").Value & ""))
+            GSTAmount = Val(PbsSet.Fields("Received").Value & "") * GSTRate / (100 + GSTRate)
 
             AddNewRec(GLTrnSet)
             ' TransID numbers the lines of this posting from 1: expense 1, bank 2, tax 3.
