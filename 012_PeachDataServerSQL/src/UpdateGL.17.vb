@@ -41,14 +41,14 @@ Partial Class UpdateGL
                     TransID += 1
                     EditRec(GLInfoSet)
                     ' A new batch number is taken only when a new daily row is started. A matched
-                    ' row reuses the stored BatchNo, so later receipts for that day join the same
+                    ' row keeps its own batch, so later receipts for that day join the same
                     ' batch.
                     GLBatchNo = Val(GLInfoSet.Fields("BatchNo").Value & "") + 1
                     GLInfoSet.Fields("BatchNo").Value = GLBatchNo
                     UpdateRec(GLInfoSet)
                 Else                     ' TRANSACTIONS ALREADY EXIST ON THE SAME DATE
                     EditRec(GLTrnSet)
-                    GLBatchNo = Val(GLInfoSet.Fields("BatchNo").Value & "")
+                    GLBatchNo = Val(GLTrnSet.Fields("Batch").Value & "")
                     TransID = Val(GLInfoSet.Fields("TransID").Value & "")
                 End If
             Else
@@ -138,12 +138,12 @@ Partial Class UpdateGL
             UpdateRec(GLTrnSet)
             PostGraph(FinDebitCredit, PbsSet.Fields("DueDate").Value, "Rcpt", CreditAmount, -1)
             strGLstring = AddGLPost(strGLstring, FinDebitCredit)
-            ' Balances are recalculated only when a transaction ID is passed. Only the month
-            ' numbers are compared when deciding whether the posting and due dates fall in
+            ' Balances are recalculated only when a transaction ID is passed. The month and
+            ' year are compared when deciding whether the posting and due dates fall in
             ' different months.
             If trnID > "" Then
                 Dim isDifferentMonth As Boolean = False
-                If Month(PBSDateDT) <> Month(PbsSet.Fields("DueDate").Value) Then
+                If Month(PBSDateDT) <> Month(PbsSet.Fields("DueDate").Value) OrElse Year(PBSDateDT) <> Year(PbsSet.Fields("DueDate").Value) Then
                     isDifferentMonth = True
                 End If
                 GLBalance(dbLocation, strGLstring, isDifferentMonth)
