@@ -415,8 +415,8 @@ Partial Class UpdateGL
             If trnid > "" Then
 
                 Dim NewMonth As Boolean = False
-                ' Only the month is compared, not the year.
-                If Month(PBSDateDT) <> Month(PbsSet.Fields("DueDate").Value) Then NewMonth = True
+                ' Both the month and the year are compared.
+                If Month(PBSDateDT) <> Month(PbsSet.Fields("DueDate").Value) Or Year(PBSDateDT) <> Year(PbsSet.Fields("DueDate").Value) Then NewMonth = True
 
                 GLBalance(dbLocation, GLNew, NewMonth)
             End If
