@@ -12,6 +12,7 @@ Friend Partial Class UpdateGL
             Dim sw As System.Diagnostics.Stopwatch = New System.Diagnostics.Stopwatch
             sw.Start()
             Dim out As Boolean = False
+            Dim postedIDs As New List(Of String)
             OpenRecordsets(dbLocation, True)
             ' Any non-empty trnID selects that single transaction, and maxRecords is then ignored.
             If trnID > "" Then
@@ -21,7 +22,7 @@ Friend Partial Class UpdateGL
                 If maxRecords = 0 Then
                     strSQL = "select * from PBSTRANS where (GLStatus = 'PBS' and Suspended = False and trntype<>'CG' and trntype<>'QT' and trntype<>'CO') Order By DueDate,ID"
                 Else
-                    strSQL = "select top " & Str(maxRecords) & " * from PBSTRANS where (GLStatus = 'PBS' and Suspended = False and trntype<>'CG' and trntype<>'QT' and trntype<>'CO') Order By DueDate,ID"
+                    strSQL = "select top " & Str(maxRecords + 1) & " * from PBSTRANS where (GLStatus = 'PBS' and Suspended = False and trntype<>'CG' and trntype<>'QT' and trntype<>'CO') Order By DueDate,ID"
                 End If
             End If
             ' This flag chooses which database holds PBSTRANS, both for the select here and for
@@ -41,11 +42,13 @@ Friend Partial Class UpdateGL
                 ' walked.
                 PbsSet.MoveLast()
                 PbsSet.MoveFirst()
+                cnt = 0
                 Do Until PbsSet.EOF
                     cnt = cnt + 1
-                    ' This uses the class-level cnt. Starting from 0 with maxRecords 5, rows 1 to
-                    ' 4 are posted, the fifth ends the loop, and the caller is told to post again.
-                    If trnID = "" And maxRecords > 0 And cnt >= maxRecords Then
+                    ' This uses the class-level cnt, reset before the loop. One row past maxRecords
+                    ' is selected; with maxRecords 5, rows 1 to 5 are posted, and a sixth row ends
+                    ' the loop and the caller is told to post again.
+                    If trnID = "" And maxRecords > 0 And cnt > maxRecords Then
                         out = True
                         Exit Do
                     End If
@@ -185,14 +188,22 @@ Friend Partial Class UpdateGL
 
                         End If
                     End If
+                    postedIDs.Add(PbsSet.Fields("ID").Value & "")
 
                     PbsSet.MoveNext()
                 Loop
                 ' On runs not limited to one id, cash basis clears the marker in bulk for every
-                ' row still at 'PBS' in the chosen database.
+                ' row still at 'PBS' in the chosen database; when the batch limit cut the run
+                ' short, only for the rows reached in this batch.
                 If trnID = "" Then
                     If Pbsinfoset.Fields("GLCashBasis").Value = True Then
-                        If Activated999 Then
+                        If out Then
+                            Dim clearQd As Microsoft.Office.Interop.Access.Dao.QueryDef = If(Activated999, Pbodb, Pbsdb).CreateQueryDef("", "PARAMETERS pID Text ( 255 ); Update pbstrans set GLStatus = Null where GLStatus ='PBS' and id = pID")
+                            For Each postedID As String In postedIDs
+                                clearQd.Parameters("pID").Value = postedID
+                                clearQd.Execute()
+                            Next
+                        ElseIf Activated999 Then
                             Pbodb.Execute("Update pbstrans set GLStatus = Null where GLStatus ='PBS'")
                         Else
                             Pbsdb.Execute("Update pbstrans set GLStatus = Null where GLStatus ='PBS'")
@@ -245,6 +256,11 @@ Friend Partial Class UpdateGL
             ' as returned.
             PBS.LogError(Me.GetType().Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name, exp.Message)
             errorMessage = exp.Message
+            Try
+                If PbsSet IsNot Nothing Then PbsSet.Close()
+            Catch
+            End Try
+            closeRecordSets(True)
             Return "!" & errorMessage
         End Try
     End Function
