@@ -358,9 +358,9 @@ Partial Class UpdateGL
             If trnid > "" Then
                 Dim recalcVing As Boolean = False
 
-                ' Only the month numbers are compared, not the years. Posting in a different month
+                ' Both the month and the year are compared. Posting in a different month
                 ' from the due date sets the recalculation flag.
-                If Month(PBSDateDT) <> Month(PbsSet.Fields("DueDate").Value) Then
+                If Month(PBSDateDT) <> Month(PbsSet.Fields("DueDate").Value) OrElse Year(PBSDateDT) <> Year(PbsSet.Fields("DueDate").Value) Then
                     recalcVing = True
                 End If
                 GLBalance(dbLocation, tmpmodule, recalcVing)
