@@ -316,6 +316,7 @@ Partial Class UpdateGL
     Private Function UpdateGLJournals(ByVal exrate As Single, Optional ByVal trnid As String = "") As Boolean
         Dim PayId As String, Reference As String, GLCode As String
         Dim debit As Double, credit As Double, batch As Double, DueDate As Date, PostDate As Date
+        Dim LateCycle As Boolean = False
         Dim TransID As Double = 0
         Dim GLList As String = ""
         DBEngine.BeginTrans()
@@ -340,6 +341,7 @@ Partial Class UpdateGL
                 Reference = Trim(getO(stkO, i, "Reference"))
                 GLCode = Trim(getO(stkO, i, "GLCode"))
                 DueDate = getO(stkO, i, "DueDate")
+                If Month(DueDate) <> Month(PostDate) Or Year(DueDate) <> Year(PostDate) Then LateCycle = True
                 debit = Val(getO(stkO, i, "Debit"))
                 credit = Val(getO(stkO, i, "Credit"))
                 If (debit <> 0 Or credit <> 0) And GLCode > "" Then
@@ -386,10 +388,8 @@ Partial Class UpdateGL
             DBEngine.CommitTrans()
 
             'do all the graph and extfin work here..
-            Dim LateCycle As Boolean = False
-            ' LateCycle here uses only the DueDate left from the last row read, and compares the
-            ' month alone, not the year as payments and receipts do.
-            If Month(DueDate) <> Month(PostDate) Then LateCycle = True
+            ' LateCycle was set in the loop when any row falls outside the month and year of the
+            ' GL date, as payments and receipts do.
             GLBalance(dbLocation, GLList, LateCycle)
             _TransactionID = Trim(Str(batch))
             UpdateGLJournals = True
