@@ -44,6 +44,7 @@ Partial Friend Class UpdateGL
         Catch ex As Exception
             LogError(Me.GetType().Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod().Name, ex.Message)
             errorMessage = ex.Message
+            closeRS(GL)
             Return False
         End Try
 
@@ -77,6 +78,7 @@ Partial Friend Class UpdateGL
         Catch ex As Exception
             LogError(Me.GetType().Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod().Name, ex.Message)
             errorMessage = ex.Message
+            closeRS(GL)
             GLRecUndo = False
         End Try
 
@@ -111,6 +113,7 @@ Partial Friend Class UpdateGL
         Catch ex As Exception
             LogError(Me.GetType().Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod().Name, ex.Message)
             errorMessage = ex.Message
+            closeRS(GL)
             GLJnlUndo = False
         End Try
     End Function
