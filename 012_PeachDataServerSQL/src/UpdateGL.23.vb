@@ -11,9 +11,10 @@ Partial Class UpdateGL
     Friend Function GLBalance(ByVal DBLocation As String, ByVal GLCode As String, Optional ByVal globyn As Boolean = False) As String
         ' SQL connections are handed off entirely; nothing below runs for them.
         If PBS.isSQLConnection(DBLocation, "") Then Return GLBalanceSQL(DBLocation, GLCode)
+        Dim ThisAccSet As DAO.Recordset = Nothing
+        Dim tmpSet As DAO.Recordset = Nothing
+        Dim tmpTrnSet As DAO.Recordset = Nothing
         Try
-            Dim ThisAccSet As DAO.Recordset = Nothing
-            Dim tmpSet As DAO.Recordset = Nothing
             Dim Codes = GLCode.Split(","c)
             Dim OPos As Integer = 0
             Dim ExcludeLY As Double = 0
@@ -199,7 +200,7 @@ Partial Class UpdateGL
                     tStr += " and Month(DueDate)= " & Month(StartDate)
                     tStr += " and Year(DueDate)= " & Year(StartDate)
                     tStr = tStr & " and GLCode ='" & Replace(ThisAccSet.Fields("GLCode").Value & "", "'", "''") & "'"
-                    Dim tmpTrnSet = Pbsdb.OpenRecordset(tStr)
+                    tmpTrnSet = Pbsdb.OpenRecordset(tStr)
                     If tmpTrnSet.RecordCount > 0 Then
                         tmpTrnSet.MoveFirst()
 
@@ -428,7 +429,7 @@ Partial Class UpdateGL
                 Next
                 '
                 'write the Account Recordset
-                UpdateRec(ThisAccSet)
+                If UpdateRec(ThisAccSet) = False Then Throw New Exception("Error UpdateRec GLedger - " & errorMessage)
                 ThisAccSet.MoveNext()
             Loop
 
@@ -479,6 +480,9 @@ Partial Class UpdateGL
             Return "Success"
 
         Catch ex As Exception
+            closeRS(tmpTrnSet)
+            closeRS(tmpSet)
+            closeRS(ThisAccSet)
             PBS.LogError(Me.GetType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
             Return "!" & ex.Message
 
