@@ -15,6 +15,7 @@ Partial Friend Class UpdateGL
         Dim u As Integer
         Dim glcodes As String() = GLCode.Split(","c)
         'GLCode: "6079,781,1212,6094,2079,8001,8850' - code is comma seperated list 
+        Dim GLSet1 As Microsoft.Office.Interop.Access.Dao.Recordset = Nothing
         Try
             Dim GLbal As Double
             ' The literal "ALL" or a list of more than 10 codes reads the whole ledger. Otherwise
@@ -36,7 +37,6 @@ Partial Friend Class UpdateGL
                 sql = "(" & sql & ")"
                 strSQL = "Select * from GLedger where " & sql
             End If
-            Dim GLSet1 As Microsoft.Office.Interop.Access.Dao.Recordset
             GLSet1 = Pbsdb.OpenRecordset(strSQL)
             Dim balbf As Double = 0
             While Not GLSet1.EOF
@@ -121,7 +121,7 @@ Partial Friend Class UpdateGL
                 GLSet1.MoveNext()
             End While
             ' Rewind to walk the same ledger rows again for the prior financial year.
-            GLSet1.MoveFirst()
+            If GLSet1.RecordCount > 0 Then GLSet1.MoveFirst()
             'REPEAT for last year
             While Not GLSet1.EOF
                 ' The prior year starts from OBalLY and one year earlier, and otherwise repeats
@@ -190,6 +190,7 @@ Partial Friend Class UpdateGL
             LogError(Me.GetType().Name + " : " + System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
             ' Errors are returned rather than thrown. Callers recognise a failure by the leading
             ' "!".
+            closeRS(GLSet1)
             Return "!" & ex.Message
         End Try
     End Function
@@ -204,6 +205,7 @@ Partial Friend Class UpdateGL
             DBLocation = System.AppDomain.CurrentDomain.BaseDirectory & Mid(DBLocation, 3, Len(DBLocation) - 2)
             DBLocation = DBLocation.Replace("/", "\")
         End If
+        Dim GLTrnSet1 As Microsoft.Office.Interop.Access.Dao.Recordset = Nothing
         Try
             OpenRecordsets(DBLocation, False)
             GLSet.Seek("=", GLCode)
@@ -237,7 +239,6 @@ Partial Friend Class UpdateGL
             If IncludeDay Then
                 'this calculation takes day into account by adding/deduceting transactions prior to entered date
                 'This date is used on the GL Financial Statements, account reports
-                Dim GLTrnSet1 As Microsoft.Office.Interop.Access.Dao.Recordset
                 Dim strSQL As String = ""
                 ' This covers the first of the date's month through the date itself, inclusive.
                 ' The "01" in the format string is copied literally.
@@ -265,7 +266,9 @@ Partial Friend Class UpdateGL
             Return FinalGLbal
         Catch ex As Exception
             LogError(Me.GetType().Name + " : " + System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
-            Return "!" & ex.Message
+            closeRS(GLTrnSet1)
+            closeRecordSets(False)
+            Throw
         End Try
 
     End Function
