@@ -28,6 +28,8 @@ Partial Friend Class UpdateGL
         ' GLSet and GLGrphSet. It runs before the Try, so a failure here is not caught or logged
         ' by this method.
         OpenRecordsets(DBLocation, True)
+        Dim tmpPBSSet As Microsoft.Office.Interop.Access.Dao.Recordset = Nothing
+        Dim tmpSet As Microsoft.Office.Interop.Access.Dao.Recordset = Nothing
 
         Try
             ' Both dates are concatenated into Access SQL between # delimiters and later passed to
@@ -36,15 +38,14 @@ Partial Friend Class UpdateGL
                 Throw New System.ArgumentException("Invalid date range: " & GLFromDate & " - " & GLTodate)
             End If
             Activated999 = Businfoset("Activated999").Value
-            ' Zeroes the GJI daily lines in the range instead of deleting them, so the Seek calls
+            ' Zeroes the GJI and GJN daily lines in the range instead of deleting them, so the Seek calls
             ' below find the same rows and rebuild their amounts from zero. Without this, a repost
             ' would add each invoice on top of the amounts already posted.
             tmpSQLstring = "Update GLTrn set debit=0,credit=0 where Duedate>=#" & GLFromDate & "# and DueDate <=#" & GLTodate & "# and GLSTATUS= 'GLC' "
-            tmpSQLstring = tmpSQLstring & " and ID like 'GJI*' and (Reference = 'Daily Sales' or Reference = 'Daily COGS'  or Reference = 'Daily NSCOGS')"
+            tmpSQLstring = tmpSQLstring & " and (ID like 'GJI*' or ID like 'GJN*') and (Reference = 'Daily Sales' or Reference = 'Daily COGS'  or Reference = 'Daily NSCOGS')"
             Pbsdb.Execute(tmpSQLstring)
 
             tmpSQLstring = "Select * from pbstrans where Duedate>=#" & GLFromDate & "# and duedate <=#" & GLTodate & "# and ID Like 'IE*' and GLSTATUS = 'GLC' "
-            Dim tmpPBSSet As Microsoft.Office.Interop.Access.Dao.Recordset
             ' Activated999 only chooses which database the invoice rows are read from. GLTrn,
             ' GLGrph and all the seeks always use the sets opened on Pbsdb.
             If Not Activated999 Then
@@ -188,6 +189,18 @@ Partial Friend Class UpdateGL
                             If GLTrnSet("Exported").Value = True Then
                                 AddNewRec(GLTrnSet)
                                 TransID += 1
+                                GLTrnSet("GLCode").Value = GLCode
+                                GLTrnSet("DueDate").Value = tmpPBSSet("DueDate").Value
+                                GLTrnSet("FromArea").Value = tmpPBSSet("Area").Value & ""
+                                GLTrnSet("Date").Value = tmpPBSSet("Date").Value
+                                GLTrnSet("ID").Value = "GJI" & Format(GLTrnSet("DueDate").Value, "ddMMyy")
+                                GLTrnSet("TrnType").Value = "GJ"
+                                GLTrnSet("Reference").Value = "Daily Sales"
+                                GLTrnSet("Credit").Value = (Val(GLTrnSet("Credit").Value & "") + Val(tmpPBSSet("GST").Value & "") * DocAdj)
+                                GLTrnSet("GLStatus").Value = "GLC"
+                                GLTrnSet("ExchangeRate").Value = DocAdj
+                                GLTrnSet("Batch").Value = GLBatchNo
+                                GLTrnSet("TransID").Value = TransID
                             Else
                                 EditRec(GLTrnSet)
                                 GLTrnSet("Credit").Value = (Val(GLTrnSet("Credit").Value & "") + Val(tmpPBSSet("GST").Value & "") * DocAdj)
@@ -204,6 +217,18 @@ Partial Friend Class UpdateGL
                         If GLTrnSet.NoMatch Then
                             AddNewRec(GLTrnSet)
                             TransID += 1
+                            GLTrnSet("GLCode").Value = GLCode
+                            GLTrnSet("DueDate").Value = tmpPBSSet("DueDate").Value
+                            GLTrnSet("FromArea").Value = tmpPBSSet("Area").Value & ""
+                            GLTrnSet("Date").Value = tmpPBSSet("Date").Value
+                            GLTrnSet("ID").Value = "GJI" & Format(GLTrnSet("DueDate").Value, "ddMMyy")
+                            GLTrnSet("TrnType").Value = "GJ"
+                            GLTrnSet("Reference").Value = "Daily Sales"
+                            GLTrnSet("Credit").Value = (Val(GLTrnSet("Credit").Value & "") + Val(tmpPBSSet("Freight").Value & "") * DocAdj)
+                            GLTrnSet("GLStatus").Value = "GLC"
+                            GLTrnSet("ExchangeRate").Value = DocAdj
+                            GLTrnSet("Batch").Value = GLBatchNo
+                            GLTrnSet("TransID").Value = TransID
                         Else
                             If GLTrnSet("Exported").Value = True Then
                                 AddNewRec(GLTrnSet)
@@ -401,9 +426,9 @@ Partial Friend Class UpdateGL
             ' All seven summary columns are reset, so the loop below rebuilds them by
             ' accumulation.
             tmpSQLstring = "Update GLGrph Set pmt=0,inv=0,rcpt=0,jnl=0,nett=0,openbal=0,balance=0"
-            ' Only the month and year of GLFromDate are cleared. Rows in other months are added
-            ' onto whatever those GLGrph rows already hold.
-            tmpSQLstring = tmpSQLstring & " where Month=" & Month(CDate(GLFromDate)) & " And Year = " & Year(CDate(GLFromDate))
+            ' Every month from GLFromDate through GLTodate is cleared, so each month in the range
+            ' is rebuilt from zero.
+            tmpSQLstring = tmpSQLstring & " where ([Year]*12+[Month])>=" & (Year(CDate(GLFromDate)) * 12 + Month(CDate(GLFromDate))) & " And ([Year]*12+[Month])<=" & (Year(CDate(GLTodate)) * 12 + Month(CDate(GLTodate)))
             Pbsdb.Execute(tmpSQLstring)
 
             Dim newGLGRPH As Integer = 0
@@ -414,7 +439,6 @@ Partial Friend Class UpdateGL
             tmpSQLstring = "Select * from GLTRN where Duedate>=#" & GLFromDate & "# and DueDate <=#" & GLTodate & "# and GLCode>'.'"
             tmpSQLstring = tmpSQLstring & " Order By DueDate"
 
-            Dim tmpSet As Microsoft.Office.Interop.Access.Dao.Recordset
             tmpSet = Pbsdb.OpenRecordset(tmpSQLstring)
 
             If Not tmpSet.EOF Then
@@ -531,6 +555,9 @@ Partial Friend Class UpdateGL
         Catch ex As Exception
 
             PBS.LogError(Me.GetType().Name + " : " + System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
+            closeRS(tmpPBSSet)
+            closeRS(tmpSet)
+            closeRecordSets(True)
             ' Errors are logged and returned as text rather than rethrown, so callers must check
             ' for the leading "!".
             GLRepostTrading = "!" + ex.Message
