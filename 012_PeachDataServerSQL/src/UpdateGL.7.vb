@@ -55,8 +55,8 @@ Partial Class UpdateGL
 			'This is entered as type 7 and user selects direct
 
 			pmtType = Val(PbsSet.Fields("pmtmethod").Value & "")
-			' Values outside 1 to 8 match none of these tests, so pmtMethod keeps the value it
-			' held from the previous call.
+			' Values outside 1 to 8 match none of these tests, so pmtMethod stays empty.
+			pmtMethod = ""
 			If pmtType = 1 Or pmtType = 8 Then pmtMethod = "-C"
 			If pmtType > 1 And pmtType < 7 Then pmtMethod = "-E"
 			If pmtType = 7 Then pmtMethod = "-D"
@@ -103,8 +103,8 @@ Partial Class UpdateGL
 				Amount = Val(PbsSet.Fields("Received").Value & "")
 				' Receipts are GST-inclusive, so GST is the tax fraction of the total. For
 				' example, 115 received at 15% gives 115*15/115 = 15 GST and a 100 sales credit.
-				' This uses TaxRateG directly, so the GstExempt check does not change it.
-				GST = Val(PbsSet.Fields("Received").Value & "") * Val(Pbsinfoset.Fields("TaxRateG").Value & "") / (100 + Val(Pbsinfoset.Fields("TaxRateG").Value & ""))
+				' This uses GSTRate, so a GstExempt customer gives no GST.
+				GST = Val(PbsSet.Fields("Received").Value & "") * GSTRate / (100 + GSTRate)
 			Else
 				Amount = Val(PbsSet.Fields("Total").Value & "")
 				GST = Val(PbsSet.Fields("GST").Value & "")
@@ -224,9 +224,9 @@ Partial Class UpdateGL
 
 			If trnid > "" Then
 				Dim grpByMonth As Boolean = False
-				' Month compares only the month number, so the same month in different years does
-				' not set grouping.
-				If Month(PBSDateDT) <> Month(PbsSet.Fields("DueDate").Value) Then grpByMonth = True
+				' Both the month and the year are compared, so the same month in different years
+				' sets grouping.
+				If Month(PBSDateDT) <> Month(PbsSet.Fields("DueDate").Value) Or Year(PBSDateDT) <> Year(PbsSet.Fields("DueDate").Value) Then grpByMonth = True
 				GLBalance(dbLocation, bSQL, grpByMonth)
 			End If
 
