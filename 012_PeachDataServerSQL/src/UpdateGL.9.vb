@@ -431,7 +431,7 @@ Partial Class UpdateGL
             GLTrnSet.Fields("TrnType").Value = "GJ"
 
             GLTrnSet.Fields("Reference").Value = "Daily Sales"
-            If Val(PbsSet.Fields("PriorPayments").Value & "") > 0 Then
+            If Val(PbsSet.Fields("PriorPayments").Value & "") > 0 And Trim(GLCTRLInfoSet.Fields("DepositCtrl").Value & "") > "" Then
                 If Trim(GLCTRLInfoSet.Fields("DepositCtrl").Value & "") > "" Then
                     GLTrnSet.Fields("Debit").Value = Val(GLTrnSet.Fields("Debit").Value & "") + (Val(PbsSet.Fields("Total").Value & "") * exrate)
                 End If
