@@ -241,9 +241,11 @@ Partial Friend Class UpdateGL
     End Sub
 
     Private Sub UpdateGLTransaction()
+        Dim rsOpen As Boolean = False
 
         Try
             If Not OpenRecordsets(dbLocation, False) Then Throw New Exception("Error-Closing Recordsets " & errorMessage)
+            rsOpen = True
             ' GLInfoSet must be open before GLDate is read, so OpenRecordsets has to succeed
             ' first.
             PBSDateDT = GLInfoSet.Fields("GLDate").Value
@@ -264,9 +266,11 @@ Partial Friend Class UpdateGL
                 If Not UpdateGLJournals(1, "") Then Throw New Exception("Error-GL Journals " & errorMessage)
             End If
 
+            rsOpen = False
             If Not closeRecordSets(False) Then Throw New Exception("Error-Closing Recordsets " & errorMessage)
             Status = "Completed..."
         Catch ex As Exception
+            If rsOpen Then closeRecordSets(False)
             PBS.LogError(Me.GetType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
             Status = "!" & ex.Message
         End Try
