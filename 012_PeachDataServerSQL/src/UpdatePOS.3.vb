@@ -8,9 +8,9 @@ Partial Friend Class UpdatePOS
     ''' returns False.
     ''' </summary>
     Private Function Pbsupdate() As Boolean
+        Dim Pbsset As Microsoft.Office.Interop.Access.Dao.Recordset = Nothing
         Try
 
-            Dim Pbsset As Microsoft.Office.Interop.Access.Dao.Recordset
             Dim SalesTaxA, SalesTaxB, SalesTaxC, SalesTaxD, SalesTaxE As Double
             Dim SalesTaxF, SalesTaxG, SalesTaxH As Double
             Dim Prepaid As Double
@@ -156,7 +156,9 @@ Partial Friend Class UpdatePOS
                 EditRec(Businfoset)
                 ' This reads the UID the new record received from AddNewRec, before it is updated.
                 Businfoset.Fields("LastUID").Value = Val(Pbsset.Fields("UID").Value & "")
-                UpdateRec(Businfoset)
+                If UpdateRec(Businfoset) = False Then
+                    Throw New Exception("Error PBSUpdate " & PBS.errorMessage)
+                End If
             Else
                 If QOIType = "O" Then
                     Pbsset.Fields("ID").Value = "CO" & Trim(PackSlipNo)
@@ -168,8 +170,9 @@ Partial Friend Class UpdatePOS
                             Ddt = DateAdd("ww", Val(Infoset.Fields("LayByWks").Value & ""), Ddt)
                             Pbsset.Fields("ShipDate").Value = Ddt
                         End If
+                    Else
+                        Pbsset.Fields("ShipDate").Value = DueDateDT.ToString("dd/MMM/yyyy")
                     End If
-                    Pbsset.Fields("ShipDate").Value = DueDateDT.ToString("dd/MMM/yyyy")
                 Else
                     If QOIType = "Q" Then
                         Pbsset.Fields("ID").Value = "QT" & Trim(QuoteNo)
@@ -246,7 +249,7 @@ Partial Friend Class UpdatePOS
                 Pbsset.Fields("Rounding").Value = Val(PBS.getO(pbsO, 1, "Rounding")) * Sign
                 Pbsset.Fields("SalesTax").Value = Val(SalesTax) * Sign
                 Pbsset.Fields("GST").Value = Val(SalesTax) * Sign
-                Pbsset.Fields("Freight").Value = FrtNett
+                Pbsset.Fields("Freight").Value = FrtNett * Sign
                 Pbsset.Fields("Total").Value = Val(Total) * Sign
 
                 If Trim(PBS.getO(pbsO, 1, "PayMethod")) > "" Then Pbsset.Fields("PmtMethod").Value = Left(Trim(PBS.getO(pbsO, 1, "PayMethod")), 1)
@@ -338,6 +341,7 @@ Partial Friend Class UpdatePOS
             ' be told apart.
             PBS.LogError(Me.GetType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
             PBS.errorMessage = ex.Message
+            closeRS(Pbsset)
             Return False
 
         End Try
