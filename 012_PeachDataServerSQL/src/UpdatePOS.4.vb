@@ -33,7 +33,7 @@ Partial Friend Class UpdatePOS
                     recBatchNo = Val(RecWorkSet("BatchNo") & "")
                     Suspended = RecWorkSet("Suspended")
                     Pbodb.Execute("Delete * from Pbstrans where ID ='CO" + Replace(Trim(PackSlipNo), "'", "''") + "'")
-                    ProdReverse(Suspended)
+                    If Not ProdReverse(Suspended) Then Throw New Exception("Error-ProdReverse " & errorMessage)
                 End If
                 RecWorkSet.Close()
             Else
@@ -58,7 +58,7 @@ Partial Friend Class UpdatePOS
         End Try
     End Function
     Private Function UpdateReceipt() As Boolean
-        Dim RecWorkSet As Recordset
+        Dim RecWorkSet As Recordset = Nothing
         Try
             ' Activated999 decides which database receives the receipt.
             If Not Activated999 Then
@@ -98,7 +98,7 @@ Partial Friend Class UpdatePOS
                 If Trim(getO(pbsO, 1, "Bankreference")) > "" Then RecWorkSet.Fields("Reference").Value = Microsoft.VisualBasic.Left(Trim(getO(pbsO, 1, "Bankreference")), RecWorkSet.Fields("Reference").Size)
             End If
             RecWorkSet.Fields("PackSlip").Value = PackSlipNo
-            RecWorkSet.Fields("Reference").Value = PackSlipNo
+            If Trim(RecWorkSet.Fields("Reference").Value & "") = "" Then RecWorkSet.Fields("Reference").Value = PackSlipNo
             RecWorkSet.Fields("EnteredFrom").Value = "POS"
             RecWorkSet.Fields("Source").Value = "v12"
 
@@ -119,6 +119,8 @@ Partial Friend Class UpdatePOS
             LogError(Me.GetType().Name + " : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
             errorMessage = ex.Message
             Return False
+        Finally
+            closeRS(RecWorkSet)
         End Try
     End Function
     ''' <summary>
@@ -126,7 +128,7 @@ Partial Friend Class UpdatePOS
     ''' later recall cannot reverse it twice.
     ''' </summary>
     Private Function ProdReverse(Suspended As Integer) As Boolean
-        Dim RecWorkSet As Recordset
+        Dim RecWorkSet As Recordset = Nothing
         Try
             Dim querystr As String = ""
             If Trim(getO(pbsO, 1, "QuoteNo")) > "" Then
@@ -193,6 +195,8 @@ Partial Friend Class UpdatePOS
             LogError(Me.GetType().Name + " : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
             errorMessage = ex.Message
             Return False
+        Finally
+            closeRS(RecWorkSet)
         End Try
     End Function
 
