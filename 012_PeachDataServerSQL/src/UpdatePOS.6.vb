@@ -30,6 +30,7 @@ Partial Friend Class UpdatePOS
             ' Seek only works on a table-type recordset with an Index set, so the table is opened
             ' by name and the Area index chosen before seeking.
             areaRS = Pbsdb.OpenRecordset("CsgnArea")
+            Try
             areaRS.Index = "Area"
             areaRS.Seek("=", CsgnIE)
             If areaRS.NoMatch = False Then
@@ -39,7 +40,7 @@ Partial Friend Class UpdatePOS
                         ' or Null (Val of "" is 0) falls back to the shared counter on Infoset,
                         ' and the batch number then comes from Infoset's Recbatchno as well.
                         If Val(areaRS.Fields("InvoiceNo").Value & "") > 0 Then
-                            EditRec(areaRS)
+                            If EditRec(areaRS) = False Then Throw New Exception("Error EditRec CsgnArea - " & errorMessage) ' RecLock not possible
                             areaRS.Fields("InvoiceNo").Value = Val(areaRS.Fields("InvoiceNo").Value & "") + 1
                             dbl = Val(areaRS.Fields("InvoiceNo").Value & "")
                             'Change 06/06/2016
@@ -76,7 +77,7 @@ Partial Friend Class UpdatePOS
                                     dbl = NewInvoiceNUmber
                                 End If
                             End If
-                            UpdateRec(areaRS)
+                            If UpdateRec(areaRS) = False Then Throw New Exception("Error UpdateRec CsgnArea - " & errorMessage) 'Rollback in case of error
                         Else
                             If EditRec(Infoset) = False Then Throw New Exception("Error EditRec Info - " & errorMessage) ' RecLock not possible
                             Infoset.Fields("InvoiceNo").Value = Val(Infoset.Fields("InvoiceNo").Value & "") + 1
@@ -100,7 +101,7 @@ Partial Friend Class UpdatePOS
                     End If
                     If QOI = "C" Then
                         If Val(areaRS.Fields("CreditNo").Value & "") > 0 Then
-                            EditRec(areaRS)
+                            If EditRec(areaRS) = False Then Throw New Exception("Error EditRec CsgnArea - " & errorMessage) ' RecLock not possible
                             areaRS.Fields("CreditNo").Value = Val(areaRS.Fields("CreditNo").Value & "") + 1
                             dbl = Val(areaRS.Fields("CreditNo").Value & "")
                             'Change 06/06/2016
@@ -117,7 +118,7 @@ Partial Friend Class UpdatePOS
                                     dbl = NewInvoiceNUmber
                                 End If
                             End If
-                            UpdateRec(areaRS)
+                            If UpdateRec(areaRS) = False Then Throw New Exception("Error UpdateRec CsgnArea - " & errorMessage) 'Rollback in case of error
                         Else
                             If EditRec(Infoset) = False Then Throw New Exception("Error EditRec Info - " & errorMessage) ' RecLock not possible
                             Infoset.Fields("CreditNo").Value = Val(Infoset.Fields("CreditNo").Value & "") + 1
@@ -141,7 +142,7 @@ Partial Friend Class UpdatePOS
                     End If
                     If QOI = "O" Then
                         If Val(areaRS.Fields("PackSlipNo").Value & "") > 0 Then
-                            EditRec(areaRS)
+                            If EditRec(areaRS) = False Then Throw New Exception("Error EditRec CsgnArea - " & errorMessage) ' RecLock not possible
                             areaRS.Fields("PackSlipNo").Value = Val(areaRS.Fields("PackSlipNo").Value & "") + 1
                             dbl = Val(areaRS.Fields("PackSlipNo").Value & "")
                             'Change 06/06/2016
@@ -158,7 +159,7 @@ Partial Friend Class UpdatePOS
                                     dbl = NewInvoiceNUmber
                                 End If
                             End If
-                            UpdateRec(areaRS)
+                            If UpdateRec(areaRS) = False Then Throw New Exception("Error UpdateRec CsgnArea - " & errorMessage) 'Rollback in case of error
                         Else
                             If EditRec(Infoset) = False Then Throw New Exception("Error EditRec Info - " & errorMessage) ' RecLock not possible
                             Infoset.Fields("PackSlipNo").Value = Val(Infoset.Fields("PackSlipNo").Value & "") + 1
@@ -182,7 +183,7 @@ Partial Friend Class UpdatePOS
                     End If
                     If QOI = "Q" Then
                         If Val(areaRS.Fields("QuoteNo").Value & "") > 0 Then
-                            EditRec(areaRS)
+                            If EditRec(areaRS) = False Then Throw New Exception("Error EditRec CsgnArea - " & errorMessage) ' RecLock not possible
                             areaRS.Fields("QuoteNo").Value = Val(areaRS.Fields("QuoteNo").Value & "") + 1
                             dbl = Val(areaRS.Fields("QuoteNo").Value & "")
                             'Change 06/06/2016
@@ -199,7 +200,7 @@ Partial Friend Class UpdatePOS
                                     dbl = NewInvoiceNUmber
                                 End If
                             End If
-                            UpdateRec(areaRS)
+                            If UpdateRec(areaRS) = False Then Throw New Exception("Error UpdateRec CsgnArea - " & errorMessage) 'Rollback in case of error
                         Else
                             If EditRec(Infoset) = False Then Throw New Exception("Error EditRec Info - " & errorMessage) ' RecLock not possible
                             Infoset.Fields("QuoteNo").Value = Val(Infoset.Fields("QuoteNo").Value & "") + 1
@@ -269,7 +270,9 @@ Partial Friend Class UpdatePOS
             End If
             ' Reached on both the found and not-found paths; only the area recordset is closed,
             ' Infoset stays open.
-            areaRS.Close()
+            Finally
+                areaRS.Close()
+            End Try
         Else
             ' Consignment numbering is off or there is no area, so every document type uses the
             ' shared Infoset counters.
