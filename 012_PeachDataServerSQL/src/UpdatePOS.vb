@@ -248,9 +248,9 @@ Partial Friend Class UpdatePOS
         ' reaches the caller instead of returning False.
         PbsGrph = Pbodb.OpenRecordset("Stktrans")
         PbsGrph.Index = "IDLine"
-
+        Dim stktrans As Microsoft.Office.Interop.Access.Dao.Recordset = Nothing
         Try
-            Dim stktrans As Microsoft.Office.Interop.Access.Dao.Recordset = Pbodb.OpenRecordset("Stktrans")
+            stktrans = Pbodb.OpenRecordset("Stktrans")
             stktrans.Index = "UID"
             For I = 1 To stkO.Length - 1
                 UID = Val(PBS.getO(stkO, I, "uid"))
@@ -297,6 +297,7 @@ Partial Friend Class UpdatePOS
             PBS.LogError(Me.GetType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
             PBS.errorMessage = ex.Message
             rV = False
+            closeRS(stktrans)
         End Try
         PbsGrph.Close()
         Return rV
