@@ -86,8 +86,8 @@ Partial Class UpdateSupplierCsgn
 
     End Sub
     ''' <summary>
-    ''' Recordsets are closed before the databases that own them. If any Close fails, the rest are
-    ''' skipped, the error is logged and False is returned.
+    ''' Recordsets are closed before the databases that own them. If any Close fails, the remaining
+    ''' recordsets are skipped, both databases are still closed, the error is logged and False is returned.
     ''' </summary>
     Private Function CloseRecordsets() As Boolean
 
@@ -134,6 +134,15 @@ Partial Class UpdateSupplierCsgn
 
             PBS.LogError(Me.GetType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod.Name, ex.Message)
             PBS.errorMessage = ex.Message
+            ' Closing a database also closes any of its recordsets that are still open.
+            Try
+                Pbsdb.Close()
+            Catch
+            End Try
+            Try
+                Pbodb.Close()
+            Catch
+            End Try
             Return False
 
         End Try
