@@ -49,7 +49,7 @@ Partial Friend Class UpdateSupplierCsgn
             s = s & ",TrnType = 'SC'"
 
             s = s & ",SuppCode ='" & SqlStr(Trim(SupplierCode)) & "'"
-            s = s & ",BillTo ='" & SqlStr(Trim(PBS.getO(pbsO, 1, "BillTo"))) & "'"
+            s = s & ",BillTo ='" & SqlStr(If(Trim(PBS.getO(pbsO, 1, "BillTo")) > "", Trim(PBS.getO(pbsO, 1, "BillTo")), Trim(SupplierCode))) & "'"
             s = s & ",Name ='" & SqlStr(Trim(PBS.getO(pbsO, 1, "Name"))) & "'"
             s = s & ",Address1 ='" & SqlStr(Trim(PBS.getO(pbsO, 1, "Address1"))) & "'"
             s = s & ",Address2 ='" & SqlStr(Trim(PBS.getO(pbsO, 1, "Address2"))) & "'"
@@ -133,10 +133,10 @@ Partial Friend Class UpdateSupplierCsgn
 
             ' The payment entry is written only for non-docket transactions.
             If DelDocket = 0 Then
-                s = "Insert into InvPmt (TrnDate, ApplyDate, CustSupp,Reference,InvNo,GST,Batch,GLCode) Values ("
+                s = "Insert into InvPmt (TrnDate, ApplyDate, CustSupp,Reference,Amount,GST,Batch,GLCode) Values ("
                 s = s & "'" & DueDateDT.ToString("dd/MMM/yyyy") & "'"
                 s = s & ",'" & DueDateDT.ToString("dd/MMM/yyyy") & "'"
-                s = s & ",'" & SqlStr(PBS.getO(pbsO, 1, "BillTo")) & "'"
+                s = s & ",'" & SqlStr(If(Trim(PBS.getO(pbsO, 1, "BillTo")) > "", Trim(PBS.getO(pbsO, 1, "BillTo")), Trim(SupplierCode))) & "'"
                 s = s & ",'SC" & SqlStr(SupplierCode) & "-" & SqlStr(Trim(PBS.getO(pbsO, 1, "InvNo"))) & "'"
                 s = s & "," & Val(PBS.getO(pbsO, 1, "Total"))
                 s = s & "," & Val(PBS.getO(pbsO, 1, "SalesTax"))
