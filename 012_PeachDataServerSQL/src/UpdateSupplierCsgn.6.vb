@@ -35,15 +35,15 @@ Partial Class UpdateSupplierCsgn
                 ' The month row must exist first, because the UPDATE below joins ProdGrph with an
                 ' inner join and skips parts without a row for this year and month.
                 sqlUpdate = "Insert Into ProdGrph (Part, Year, Month) Select TrnList.Part, " & Year(DueDateDT) & ", " & Month(DueDateDT) & " from TrnList where TrnList.id ='" & SqlStr(trnID) & "'"
-                sqlUpdate += " and not exists (Select ProdGrph.Part from TrnList  inner Join ProdGrph on ProdGrph.Part = TrnList.Part "
-                sqlUpdate += " where TrnList.id ='" & SqlStr(trnID) & "' and TrnList.Part >'.'"
+                sqlUpdate += " and not exists (Select ProdGrph.Part from ProdGrph where ProdGrph.Part = TrnList.Part "
+                sqlUpdate += " and TrnList.Part >'.'"
                 sqlUpdate += " and ProdGrph.Year = " & Year(DueDateDT) & " And ProdGrph.Month = " & Month(DueDateDT) & ")"
                 If Not writeD(sqlUpdate) Then Throw New Exception("ProdCsgn Update:" & PBS.errorMessage)
 
                 sqlFields = ""
                 sqlFields += " ProdGrph.PurchQty = IsNull(ProdGrph.PurchQty,0) - Stktrans.Supp"
                 sqlFields += ", ProdGrph.PurchVal = IsNull(ProdGrph.PurchVal,0) - Stktrans.Nett"
-                sqlUpdate = "Update ProdGrph set  " & sqlFields & " from TrnList inner Join ProdGrph on ProdGrph.Part = TrnList.Part " _
+                sqlUpdate = "Update ProdGrph set  " & sqlFields & " from TrnList inner Join Stktrans on Stktrans.UID = TrnList.StktransUID inner Join ProdGrph on ProdGrph.Part = TrnList.Part " _
                               & " where TrnList.id ='" & SqlStr(trnID) & "' and ProdGrph.Year = " & Year(DueDateDT) & " and ProdGrph.Month = " & Month(DueDateDT)
                 If Not writeD(sqlUpdate) Then Throw New Exception("ProdCsgn Update:" & PBS.errorMessage)
                 ' Consignment stock is posted only when the transaction is consigned and an area
@@ -62,23 +62,23 @@ Partial Class UpdateSupplierCsgn
                     sqlFields += "  ,ProdCsgn.PurValMtd = IsNull(ProdCsgn.PurValMtd,0) - Stktrans.Nett"
                     sqlFields += "  ,ProdCsgn.PurValYtd = IsNull(ProdCsgn.PurValYtd,0)  - Stktrans.Nett"
                     sqlFields += "  ,ProdCsgn.InStkVal = IsNull(ProdCsgn.InStkQty,0) * Product.AveCost"
-                    sqlUpdate = "Update ProdCsgn set " & sqlFields & " from TrnList inner Join ProdCsgn on ProdCsgn.Part = TrnList.Part inner Join Product on Product.Part = ProdCsgn.Part"
+                    sqlUpdate = "Update ProdCsgn set " & sqlFields & " from TrnList inner Join Stktrans on Stktrans.UID = TrnList.StktransUID inner Join ProdCsgn on ProdCsgn.Part = TrnList.Part inner Join Product on Product.Part = ProdCsgn.Part"
                     sqlUpdate += " where TrnList.id ='" & SqlStr(trnID) & "' and TrnList.Part >'.' and Area ='" & SqlStr(CsgnList) & "'"
                     If Not writeD(sqlUpdate) Then Throw New Exception("TrnList Update:" & PBS.errorMessage)
 
 
                     sqlUpdate = "Insert Into CsgnGrph (Part, Area, Year, Month) Select TrnList.Part, '" & SqlStr(CsgnList) & "'," & Year(DueDateDT) & ", " & Month(DueDateDT)
-                    sqlUpdate += " from TrnList inner Join CsgnGrph on CsgnGrph.Part = TrnList.Part"
+                    sqlUpdate += " from TrnList"
                     sqlUpdate += " where TrnList.id ='" & SqlStr(trnID) & "'"
-                    sqlUpdate += " and  not exists (Select CsgnGrph.Part from TrnList inner Join CsgnGrph on (CsgnGrph.Part = TrnList.Part  and Area ='" & SqlStr(CsgnList) & "')"
-                    sqlUpdate += " where TrnList.id ='" & SqlStr(trnID) & "' and CsgnGrph.Year = " & Year(DueDateDT) & " and CsgnGrph.Month = " & Month(DueDateDT) & ")"
+                    sqlUpdate += " and  not exists (Select CsgnGrph.Part from CsgnGrph where (CsgnGrph.Part = TrnList.Part  and Area ='" & SqlStr(CsgnList) & "')"
+                    sqlUpdate += " and CsgnGrph.Year = " & Year(DueDateDT) & " and CsgnGrph.Month = " & Month(DueDateDT) & ")"
                     If Not writeD(sqlUpdate) Then Throw New Exception("CsgnGrph Update:" & PBS.errorMessage)
 
 
                     sqlFields = ""
                     sqlFields += " CsgnGrph.PurchQty = IsNull(CsgnGrph.PurchQty,0)  - Stktrans.Supp"
                     sqlFields += ", CsgnGrph.PurchVal = IsNull(CsgnGrph.PurchVal,0) - Stktrans.Nett"
-                    sqlUpdate = "Update CsgnGrph set  " & sqlFields & " from TrnList inner Join CsgnGrph on (CsgnGrph.Part = TrnList.Part  and  Area ='" & SqlStr(CsgnList) & "')"
+                    sqlUpdate = "Update CsgnGrph set  " & sqlFields & " from TrnList inner Join Stktrans on Stktrans.UID = TrnList.StktransUID inner Join CsgnGrph on (CsgnGrph.Part = TrnList.Part  and  Area ='" & SqlStr(CsgnList) & "')"
                     sqlUpdate += " where TrnList.id ='" & SqlStr(trnID) & "' and CsgnGrph.Year = " & Year(DueDateDT) & " and CsgnGrph.Month = " & Month(DueDateDT)
                     If Not writeD(sqlUpdate) Then Throw New Exception("ProdCsgn Update:" & PBS.errorMessage)
                 End If
@@ -105,16 +105,16 @@ Partial Class UpdateSupplierCsgn
                         sqlFields += ",Product.CurrCost = CASE WHEN (TrnList.Supp>0 and (Product.PrefSupp='" & SqlStr(SupplierCode) & "' or (Product.PrefSupp Is NULL or Product.PrefSupp =''))  ) THEN TrnList.PreTaxPrice END"
                     End If
                 End If
-                ' A missing or non-positive AveCost, or a stored quantity not above Supp, takes
-                ' the new price outright. This also keeps the divisor in the ELSE branch above
-                ' zero.
-                sqlFields += ",Product.AveCost = CASE WHEN (isnull(Product.AveCost,0) <=0 or isnull(Product.InStkQty,0) <=0 or isnull(Product.InStkQty,0)-TrnList.Supp <=0 ) "
+                ' A missing or non-positive AveCost or stored quantity, or a stored quantity plus
+                ' Supp not above zero, takes the new price outright. This also keeps the divisor
+                ' in the ELSE branch above zero.
+                sqlFields += ",Product.AveCost = CASE WHEN (isnull(Product.AveCost,0) <=0 or isnull(Product.InStkQty,0) <=0 or isnull(Product.InStkQty,0)+TrnList.Supp <=0 ) "
                 sqlFields += " THEN TrnList.PreTaxPrice "
                 ' SQL Server evaluates every SET expression against the row as stored before this
                 ' statement, so Product.InStkQty here is the quantity before TrnList.Supp is
                 ' added. With InStkQty 10, Supp 4, AveCost 5 and PreTaxPrice 8, the new AveCost is
-                ' (6*5 + 4*8)/10 = 6.2.
-                sqlFields += " ELSE ( (isnull(Product.InStkQty,0)-TrnList.Supp) * isnull(Product.AveCost,0) + TrnList.Supp*TrnList.PreTaxPrice) / Product.InStkQty"
+                ' (10*5 + 4*8)/14, about 5.86.
+                sqlFields += " ELSE ( isnull(Product.InStkQty,0) * isnull(Product.AveCost,0) + TrnList.Supp*TrnList.PreTaxPrice) / (Product.InStkQty+TrnList.Supp)"
                 sqlFields += " END"
                 ' This uses the stored InStkQty and AveCost, not the values this same statement
                 ' sets.
@@ -155,8 +155,8 @@ Partial Class UpdateSupplierCsgn
             ' This creates the month row before the UPDATE below, whose inner join would skip a
             ' part with no row for this year and month.
             sqlUpdate = "Insert Into ProdGrph (Part, Year, Month) Select TrnList.Part, " & Year(DueDateDT) & ", " & Month(DueDateDT) & " from TrnList where TrnList.id ='" & SqlStr(trnID) & "'"
-            sqlUpdate += " and  not exists (Select ProdGrph.Part from TrnList  inner Join ProdGrph on ProdGrph.Part = TrnList.Part "
-            sqlUpdate += " where TrnList.id ='" & SqlStr(trnID) & "' and TrnList.Part >'.' and ProdGrph.Year = " & Year(DueDateDT) & " and ProdGrph.Month = " & Month(DueDateDT) & ")"
+            sqlUpdate += " and  not exists (Select ProdGrph.Part from ProdGrph where ProdGrph.Part = TrnList.Part "
+            sqlUpdate += " and TrnList.Part >'.' and ProdGrph.Year = " & Year(DueDateDT) & " and ProdGrph.Month = " & Month(DueDateDT) & ")"
             If Not writeD(sqlUpdate) Then Throw New Exception("ProdCsgn Update:" & PBS.errorMessage)
 
             sqlFields = ""
@@ -183,7 +183,7 @@ Partial Class UpdateSupplierCsgn
                 sqlFields += "  ,ProdCsgn.PurValYtd = IsNull(ProdCsgn.PurValYtd,0) + TrnList.PreTaxPrice*TrnList.Supp"
                 sqlFields += "  ,ProdCsgn.InStkVal = IsNull(ProdCsgn.InStkQty,0) * Product.AveCost"
                 sqlFields += "  ,ProdCsgn.LPurDate = '" & DueDateDT.ToString("dd/MMM/yyyy") & "'"
-                sqlFields += "  ,ProdCsgn.FPurDate = CASE WHEN (isDate(ProdCsgn.FPurDate)= 0) THEN  '" & DueDateDT.ToString("dd/MMM/yyyy") & "'  END"
+                sqlFields += "  ,ProdCsgn.FPurDate = CASE WHEN (isDate(ProdCsgn.FPurDate)= 0) THEN  '" & DueDateDT.ToString("dd/MMM/yyyy") & "' ELSE ProdCsgn.FPurDate END"
                 sqlUpdate = "Update ProdCsgn set " & sqlFields & " from TrnList inner Join ProdCsgn on ProdCsgn.Part = TrnList.Part"
                 sqlUpdate += " inner Join Product on (Product.Part = ProdCsgn.Part and Area ='" & SqlStr(CsgnList) & "')"
                 sqlUpdate += " where TrnList.id ='" & SqlStr(trnID) & "' and TrnList.Part >'.' "
@@ -191,10 +191,10 @@ Partial Class UpdateSupplierCsgn
 
 
                 sqlUpdate = "Insert Into CsgnGrph (Part, Area, Year, Month) Select TrnList.Part, '" & SqlStr(CsgnList) & "'," & Year(DueDateDT) & ", " & Month(DueDateDT)
-                sqlUpdate += " from TrnList inner Join CsgnGrph on CsgnGrph.Part = TrnList.Part"
+                sqlUpdate += " from TrnList"
                 sqlUpdate += " where TrnList.id ='" & SqlStr(trnID) & "'"
-                sqlUpdate += " and  not exists (Select CsgnGrph.Part from TrnList inner Join CsgnGrph on CsgnGrph.Part = TrnList.Part"
-                sqlUpdate += " where TrnList.id ='" & SqlStr(trnID) & "' and CsgnGrph.Year = " & Year(DueDateDT) & " and CsgnGrph.Month = " & Month(DueDateDT) & " and Area ='" & SqlStr(CsgnList) & "')"
+                sqlUpdate += " and  not exists (Select CsgnGrph.Part from CsgnGrph where CsgnGrph.Part = TrnList.Part"
+                sqlUpdate += " and CsgnGrph.Year = " & Year(DueDateDT) & " and CsgnGrph.Month = " & Month(DueDateDT) & " and Area ='" & SqlStr(CsgnList) & "')"
                 If Not writeD(sqlUpdate) Then Throw New Exception("CsgnGrph Update:" & PBS.errorMessage)
 
                 sqlFields = ""
@@ -210,7 +210,7 @@ Partial Class UpdateSupplierCsgn
             ' earlier batches keep their recorded balances.
             If Recall = "R" Then
                 'a recall transaction updates stktrans SOH quantities directly from product table value, so batchNo not used. 
-                sqlUpdate = "Update Stktrans set Stktrans.InStkQty = Product.InStkQty from Stktrans inner Join Product on Stktrans.Part = Product.Part where Stktrans.id ='" & SqlStr(trnID) & "' "
+                sqlUpdate = "Update Stktrans set Stktrans.InStkQty = Product.InStkQty from Stktrans inner Join Product on Stktrans.Part = Product.Part inner Join TrnList on (TrnList.id = Stktrans.id and TrnList.Part = Stktrans.Part) where Stktrans.id ='" & SqlStr(trnID) & "' "
                 sqlUpdate += " and TrnList.StktransUID = 0"
             Else
                 sqlUpdate = "Update Stktrans set Stktrans.InStkQty = Product.InStkQty from Stktrans inner Join Product on Stktrans.Part = Product.Part where Stktrans.id ='" & SqlStr(trnID) & "' "
@@ -219,7 +219,7 @@ Partial Class UpdateSupplierCsgn
             If Not writeD(sqlUpdate) Then Throw New Exception("Stktrans.InStkQty:" & PBS.errorMessage)
             If CsgnYN Then
                 If Recall = "R" Then
-                    sqlUpdate = "Update Stktrans set Stktrans.WHQty = ProdCsgn.inStkQty from Stktrans inner Join ProdCsgn on (Stktrans.Part = ProdCsgn.Part  and ProdCsgn.Area = '" & SqlStr(CsgnList) & "')"
+                    sqlUpdate = "Update Stktrans set Stktrans.WHQty = ProdCsgn.inStkQty from Stktrans inner Join ProdCsgn on (Stktrans.Part = ProdCsgn.Part  and ProdCsgn.Area = '" & SqlStr(CsgnList) & "') inner Join TrnList on (TrnList.id = Stktrans.id and TrnList.Part = Stktrans.Part)"
                     sqlUpdate += "  where StkTrans.id ='" & SqlStr(trnID) & "'"
                     sqlUpdate += " and TrnList.StktransUID = 0"
                 Else
@@ -240,7 +240,7 @@ Partial Class UpdateSupplierCsgn
                     sqlUpdate += " where TrnList.ID ='" & SqlStr(trnID) & "' and TrnList.Part >'.' and ProdLcn.Location = Product.Location )"
                     If Not writeD(sqlUpdate) Then Throw New Exception("Location Update:" & PBS.errorMessage)
 
-                    sqlUpdate = "Update ProdLcn set ProdLcn.InStkQty = isNull(ProdLcn.InStkQty,0) - TrnList.Supp, LastUpdated = '" & Now.Date.ToString("dd/MMM/yyyy") & "'"
+                    sqlUpdate = "Update ProdLcn set ProdLcn.InStkQty = isNull(ProdLcn.InStkQty,0) + TrnList.Supp, LastUpdated = '" & Now.Date.ToString("dd/MMM/yyyy") & "'"
                     sqlUpdate += " from Product inner Join TrnList on Product.Part=TrnList.Part inner Join ProdLcn on ProdLcn.Part = Product.Part"
                     sqlUpdate += " where TrnList.id ='" & SqlStr(trnID) & "' and ProdLcn.Location = Product.Location"
                     If Not writeD(sqlUpdate) Then Throw New Exception("Stktrans.InStkQty:" & PBS.errorMessage)
@@ -252,7 +252,7 @@ Partial Class UpdateSupplierCsgn
                     sqlUpdate += " where TrnList.ID ='" & SqlStr(trnID) & "' and TrnList.Part >'.' and ProdLcn.Location = ProdCsgn.Location )"
                     If Not writeD(sqlUpdate) Then Throw New Exception("Location Update:" & PBS.errorMessage)
 
-                    sqlUpdate = "Update ProdLcn set ProdLcn.InStkQty = isNull(ProdLcn.InStkQty,0) - TrnList.Supp, LastUpdated = '" & Now.Date.ToString("dd/MMM/yyyy") & "'"
+                    sqlUpdate = "Update ProdLcn set ProdLcn.InStkQty = isNull(ProdLcn.InStkQty,0) + TrnList.Supp, LastUpdated = '" & Now.Date.ToString("dd/MMM/yyyy") & "'"
                     sqlUpdate += " from ProdCsgn inner Join TrnList on ProdCsgn.Part=TrnList.Part"
                     sqlUpdate += " inner Join ProdLcn on (ProdLcn.Part = ProdCsgn.Part  And ProdCsgn.Area = '" & SqlStr(CsgnList) & "')"
                     sqlUpdate += " where TrnList.id ='" & SqlStr(trnID) & "' and ProdLcn.Location = ProdCsgn.Location"
