@@ -201,8 +201,8 @@ Friend Partial Class UpdateSupplierCsgn
     ''' units costing 10000 and 14000, both are set to 12000.
     ''' </summary>
     Private Function AveVehiclesCostDAO(Part As String) As Boolean
+        Dim VehicleSet As Access.Dao.Recordset = Nothing
         Try
-            Dim VehicleSet As Access.Dao.Recordset
             Dim sqlText As String
             'PreOwnedAveCost
             sqlText = "Select * from Vehicle where StockID =" & "'" & Replace(Part, "'", "''") & "'"
@@ -218,6 +218,8 @@ Friend Partial Class UpdateSupplierCsgn
                 If Make > "" And Model > "" Then
                     'Calc AveCost 
                     sqlText = "Select * from Vehicle where Make='" & Replace(Make, "'", "''") & "' and Model='" & Replace(Model, "'", "''") & "' and StockID >'0' Order By Rego"
+                    VehicleSet.Close()
+                    VehicleSet = Nothing
                     VehicleSet = Pbsdb.OpenRecordset(sqlText)
                     If VehicleSet.RecordCount > 0 Then
                         VehicleSet.MoveFirst()
@@ -257,6 +259,7 @@ Friend Partial Class UpdateSupplierCsgn
             VehicleSet.Close()
             Return True
         Catch ex As Exception
+            If VehicleSet IsNot Nothing Then VehicleSet.Close()
             LogError(Me.GetType().Name & " : " & MethodBase.GetCurrentMethod().Name, ex.Message)
             errorMessage = ex.Message
             Return False
@@ -306,7 +309,7 @@ Friend Partial Class UpdateSupplierCsgn
                                 dprd = getD("Select Part, InStkQty, AveCost from Product where Part='" & Replace(Trim(ds2.Tables(0).Rows(rw)("StockID") & ""), "'", "''") & "'", dbLocation)
                                 If dprd.Tables(0).Rows.Count > 0 Then
                                     If Val(dprd.Tables(0).Rows(0)("InStkQty") & "") = 1 Then
-                                        writeD("Update Product Set AveCost = " & AveCost / Qty & " where Part='" & Replace(Trim(ds2.Tables(0).Rows(rw)("StockID") & ""), "'", "''") & "'")
+                                        If writeD("Update Product Set AveCost = " & AveCost / Qty & " where Part='" & Replace(Trim(ds2.Tables(0).Rows(rw)("StockID") & ""), "'", "''") & "'") = False Then Throw New Exception("Error AveVehicleCosts " & errorMessage)
                                     End If
                                 End If
                             Next
