@@ -27,6 +27,7 @@ Partial Friend Class UpdateSupplierCsgn
                 d = c & "'SO" & QuoteText(Trim(PBS.getO(pbsO, 1, "OrderNo"))) & "' and Ord > 0 "
                 Dim Boset As Microsoft.Office.Interop.Access.Dao.Recordset, Borec As Single
                 Boset = Pbodb.OpenRecordset(d)
+                Try
                 If Boset.RecordCount > 0 Then
                     Boset.MoveFirst()
                     Do Until Boset.EOF
@@ -65,7 +66,9 @@ Partial Friend Class UpdateSupplierCsgn
                         Boset.MoveNext()
                     Loop
                 End If
-                Boset.Close()
+                Finally
+                    Boset.Close()
+                End Try
 
                 ' Releases BO and CO lines tied to this order and supplier. The '*' wildcard is
                 ' Access syntax, not the SQL Server '%'.
@@ -130,12 +133,12 @@ Partial Friend Class UpdateSupplierCsgn
                 End If
                 If UpdateCounter = -1 Then
                     If Val(csgnareaset!Batchno & "") > 0 Then
-                        EditRec(csgnareaset)
+                        If EditRec(csgnareaset) = False Then Throw New Exception("Error EditRec CsgnArea - " & PBS.errorMessage)
                         ' The number is read again after EditRec so the stored value is the one
                         ' that was locked for the edit.
                         recBatchNo = Val(csgnareaset!Batchno & "") + 1
                         csgnareaset!Batchno = recBatchNo
-                        UpdateRec(csgnareaset)
+                        If UpdateRec(csgnareaset) = False Then Throw New Exception("Error UpdateRec CsgnArea - " & PBS.errorMessage)
                     Else
                         If EditRec(Infoset) = False Then Throw New Exception("Error EditRec Info - " & PBS.errorMessage)
                         recBatchNo = Val(Infoset!RecBatchno & "") + 1
@@ -201,8 +204,7 @@ Partial Friend Class UpdateSupplierCsgn
             If Recall = "R" And Val(PBS.getO(pbsO, 1, "DelDkt")) = 2 Then
                 c = "SELECT * FROM stktrans in " & trn999DB & " WHERE ID = 'GI" & QuoteText(Trim(PBS.getO(pbsO, 1, "RecBatchNo"))) & "' order by lne asc"
                 Ostkset = Pbsdb.OpenRecordset(c)
-            End If
-            If Recall = "E" Then
+            ElseIf Recall = "E" Then
                 c = "SELECT * FROM stktrans WHERE ID = 'SO" & QuoteText(Trim(PBS.getO(pbsO, 1, "OrderNo"))) & "' order by lne asc"
                 Ostkset = Pbodb.OpenRecordset(c)
             Else
