@@ -203,12 +203,12 @@ Partial Friend Class UpdateSupplierCsgn
     ' ---------------------------------------------
 
     Public Sub ProcessTransaction()
+        Dim logO As String = CurDir()
         Try
             Dim pbsa As String = Me._dxTransaction
             Dim ainfo() As String
             ' The working directory and drive are switched to the database folder for the posting
             ' and restored afterwards.
-            Dim logO As String = CurDir()
             ChDir(Me.dbLocation)
             ' A second character of ":" marks a drive-letter path such as "D:\Data", so the drive
             ' is changed as well as the directory.
@@ -241,14 +241,14 @@ Partial Friend Class UpdateSupplierCsgn
                 Me.Status = "Empty dxTransaction ..."
             End If
 
+        Catch ex As Exception
+            PBS.LogError(Me.GetType.Name & " : " & MethodBase.GetCurrentMethod.Name, ex.Message)
+            Me.Status = "!" & ex.Message
+        Finally
             If Mid(logO, 2, 1) = ":" Then
                 ChDrive(Mid(logO, 1, 1))
             End If
             ChDir(logO)
-
-        Catch ex As Exception
-            PBS.LogError(Me.GetType.Name & " : " & MethodBase.GetCurrentMethod.Name, ex.Message)
-            Me.Status = "!" & ex.Message
         End Try
     End Sub
     ''' <summary>
