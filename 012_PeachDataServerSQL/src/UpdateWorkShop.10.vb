@@ -75,15 +75,14 @@ Partial Friend Class UpdateWorkShop
 
             'Monthly Product Graph update
 
-            sqlUpdate = "Insert Into ProdGrph (Part, Year, Month) Select TrnList.Part, " &
+            sqlUpdate = "Insert Into ProdGrph (Part, Year, Month) Select Distinct TrnList.Part, " &
                 Year(DueDateDT) & ", " & Month(DueDateDT) & " from TrnList" &
                 " where TrnList.id ='" & TrnListID & "'"
 
             sqlUpdate &= " and  not exists " _
                 & "(Select ProdGrph.Part " _
-                & "from TrnList " _
-                & " inner Join ProdGrph on ProdGrph.Part = TrnList.Part  " _
-                & "where TrnList.id ='" & TrnListID & "' and TrnList.Part >'.' and ProdGrph.Year = " &
+                & "from ProdGrph " _
+                & "where ProdGrph.Part = TrnList.Part and ProdGrph.Year = " &
                 Year(DueDateDT) & " and ProdGrph.Month = " & Month(DueDateDT) & ")"
             If writeD(sqlUpdate) = False Then
                 Throw New Exception("ProdCsgn Update:" & PBS.errorMessage)
@@ -107,17 +106,15 @@ Partial Friend Class UpdateWorkShop
             End If
 
             'OK here is where we will put the CustGrp update details
-            sqlUpdate = "Insert Into CustGrp (CustCode, GrpCode, Year, Month) Select '" & CustCode &
+            sqlUpdate = "Insert Into CustGrp (CustCode, GrpCode, Year, Month) Select Distinct '" & CustCode &
                 "',Product.Grpcode ," & Year(DueDateDT) & ", " & Month(DueDateDT)
             sqlUpdate &= " from TrnList" _
                 & " inner Join Product on Product.Part = TrnList.Part" _
                 & " where TrnList.id ='" & TrnListID & "'"
 
             sqlUpdate &= " and not exists " _
-                & "(Select CustGrp.CustCode, CustGrp.GrpCode from TrnList " _
-                & " inner Join Product on Product.Part = TrnList.Part " _
-                & " inner join CustGrp on CustGrp.GrpCode=Product.GrpCode" _
-                & " where TrnList.id ='" & TrnListID & "' and CustGrp.CustCode ='" & CustCode & "'"
+                & "(Select CustGrp.CustCode, CustGrp.GrpCode from CustGrp " _
+                & " where CustGrp.GrpCode=Product.GrpCode and CustGrp.CustCode ='" & CustCode & "'"
 
             sqlUpdate &= " and CustGrp.Year = " & Year(DueDateDT) & " and CustGrp.Month = " & Month(DueDateDT) & " )"
 
@@ -142,11 +139,11 @@ Partial Friend Class UpdateWorkShop
             End If
             'The next bit writes to the ProdCsgn file, but only when consignment is enabled and an area is set
             If CsgnYN = True And CsgnList > "" Then
-                sqlUpdate = "Insert Into ProdCsgn (Part, Area) Select TrnList.Part, '" & CsgnArea &
+                sqlUpdate = "Insert Into ProdCsgn (Part, Area) Select Distinct TrnList.Part, '" & CsgnArea &
                     "' from TrnList inner Join Product on Product.Part = TrnList.Part where TrnList.id ='" & TrnListID & "'"
-                sqlUpdate &= " and not exists (Select ProdCsgn.Part from TrnList" &
-                    " inner Join ProdCsgn on (ProdCsgn.Part = TrnList.Part " & " and prodCsgn.Area ='" & CsgnArea & "')"
-                sqlUpdate &= " where TrnList.id ='" & TrnListID & "' and TrnList.Part >'.' )"
+                sqlUpdate &= " and not exists (Select ProdCsgn.Part from ProdCsgn" &
+                    " where (ProdCsgn.Part = TrnList.Part " & " and prodCsgn.Area ='" & CsgnArea & "')"
+                sqlUpdate &= " )"
                 If writeD(sqlUpdate) = False Then
                     Throw New Exception("ProdCsgn Update:" & PBS.errorMessage)
                 End If
@@ -183,15 +180,15 @@ Partial Friend Class UpdateWorkShop
                 End If
 
                 'csgn month
-                sqlUpdate = "Insert Into CsgnGrph (Part, Area, Year, Month) Select TrnList.Part, '" & CsgnArea & "'," &
+                sqlUpdate = "Insert Into CsgnGrph (Part, Area, Year, Month) Select Distinct TrnList.Part, '" & CsgnArea & "'," &
                     Year(DueDateDT) & ", " & Month(DueDateDT)
                 sqlUpdate &= " from TrnList inner Join Product on Product.Part = TrnList.Part" _
                     & " where TrnList.id ='" & TrnListID & "'"
 
                 sqlUpdate &= " and  not exists " _
-                    & "(Select CsgnGrph.Part from TrnList" _
-                    & " inner Join CsgnGrph on (CsgnGrph.Part = TrnList.Part and CsgnGrph.Area ='" & CsgnArea & "')" _
-                    & " where TrnList.id ='" & TrnListID & "' and CsgnGrph.Year = " &
+                    & "(Select CsgnGrph.Part from CsgnGrph" _
+                    & " where (CsgnGrph.Part = TrnList.Part and CsgnGrph.Area ='" & CsgnArea & "')" _
+                    & " and CsgnGrph.Year = " &
                     Year(DueDateDT) & " and CsgnGrph.Month = " & Month(DueDateDT) & ")"
                 If writeD(sqlUpdate) = False Then
                     Throw New Exception("CsgnGrph Update:" & PBS.errorMessage)
@@ -240,10 +237,8 @@ Partial Friend Class UpdateWorkShop
                     sqlUpdate = "Insert Into ProdLcn (Part, Location) Select Distinct TrnList.Part, Product.Location from TrnList inner join Product On Product.Part=TrnList.Part "
                     sqlUpdate &= " where TrnList.ID ='" & TrnListID & "'"
                     sqlUpdate &= " and not exists " _
-                                & "(Select ProdLcn.Part from Product" _
-                                & " inner Join TrnList on Product.Part=TrnList.Part" _
-                                & " inner Join ProdLcn on ProdLcn.Part = Product.Part" _
-                                & " where TrnList.ID ='" & TrnListID & "' and TrnList.Part >'.' and ProdLcn.Location = Product.Location )"
+                                & "(Select ProdLcn.Part from ProdLcn" _
+                                & " where ProdLcn.Part = Product.Part and ProdLcn.Location = Product.Location )"
                     If writeD(sqlUpdate) = False Then
                         Throw New Exception("Location Update:" & PBS.errorMessage)
                     End If
@@ -256,13 +251,11 @@ Partial Friend Class UpdateWorkShop
                         Throw New Exception("Stktrans.InStkQty:" & PBS.errorMessage)
                     End If
                 Else
-                    sqlUpdate = "Insert Into ProdLcn (Part, Area, Location) Select Distinct TrnList.Part, '" & CsgnFromArea & "', ProdCsgn.Location from TrnList inner join ProdCsgn On ProdCsgn.Part=TrnList.Part "
+                    sqlUpdate = "Insert Into ProdLcn (Part, Area, Location) Select Distinct TrnList.Part, '" & CsgnArea & "', ProdCsgn.Location from TrnList inner join ProdCsgn On ProdCsgn.Part=TrnList.Part and ProdCsgn.Area = '" & CsgnArea & "' "
                     sqlUpdate &= " where TrnList.ID ='" & TrnListID & "'"
                     sqlUpdate &= " and not exists " _
-                                & "(Select ProdLcn.Part from ProdCsgn" _
-                                & " inner Join TrnList on ProdCsgn.Part=TrnList.Part" _
-                                & " inner Join ProdLcn on ProdLcn.Part = ProdCsgn.Part" _
-                                & " where TrnList.ID ='" & TrnListID & "' and TrnList.Part >'.' and ProdLcn.Location = ProdCsgn.Location and ProdCsgn.Area = '" & CsgnArea & "'  )"
+                                & "(Select ProdLcn.Part from ProdLcn" _
+                                & " where ProdLcn.Part = ProdCsgn.Part and ProdLcn.Location = ProdCsgn.Location and ProdLcn.Area = '" & CsgnArea & "'  )"
                     If writeD(sqlUpdate) = False Then
                         Throw New Exception("Location Update:" & PBS.errorMessage)
                     End If
@@ -270,7 +263,7 @@ Partial Friend Class UpdateWorkShop
                     sqlUpdate = "Update ProdLcn inner Join ProdCsgn on ProdLcn.Part = ProdCsgn.Part" _
                         & " inner Join TrnList on ProdCsgn.Part=TrnList.Part" _
                         & " set ProdLcn.InStkQty = isNull(ProdLcn.InStkQty,0) - TrnList.Supp, LastUpdated = '" & Now.Date.ToString(PBS.dateFormat) & "'"
-                    sqlUpdate &= " where TrnList.id ='" & TrnListID & "' and ProdLcn.Location = ProdCsgn.Location and ProdCsgn.Area = '" & CsgnArea & "'"
+                    sqlUpdate &= " where TrnList.id ='" & TrnListID & "' and ProdLcn.Location = ProdCsgn.Location and ProdCsgn.Area = '" & CsgnArea & "' and ProdLcn.Area = '" & CsgnArea & "'"
                     If writeD(sqlUpdate) = False Then
                         Throw New Exception("Stktrans.InStkQty:" & PBS.errorMessage)
                     End If
