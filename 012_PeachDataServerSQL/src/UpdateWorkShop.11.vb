@@ -20,10 +20,10 @@ Partial Class UpdateWorkShop
                     sqlFields = ""
                     sqlFields &= "  ProdCsgn.CustOrdQty = IsNull(ProdCsgn.CustOrdQty,0) - Stktrans.Ord + TrnList.BkOrd"
                     sqlFields &= "  ,ProdCsgn.CustOrdVal = IsNull(ProdCsgn.CustOrdVal,0) - Stktrans.Ord*Stktrans.Price + TrnList.BkOrd*TrnList.Price"
-                    sqlUpdate = "Update ProdCsgn inner join TrnList on ProdCsgn.Part = TrnList.Part inner Join Stktrans on Stktrans.UID = TrnList.StktransUID set " & sqlFields
-                    sqlUpdate &= " inner Join ProdCsgn on (ProdCsgn.Part = Stktrans.Part and ProdCsgn.Area ='" & Replace(CsgnList, "'", "''") & "')"
-                    sqlUpdate &= " inner Join Product on Product.Part =ProdCsgn.Part"
+                    sqlUpdate = "Update ProdCsgn inner join TrnList on ProdCsgn.Part = TrnList.Part inner Join Stktrans on Stktrans.UID = TrnList.StktransUID"
+                    sqlUpdate &= " inner Join Product on Product.Part =ProdCsgn.Part set " & sqlFields
                     sqlUpdate &= " where TrnList.id ='" & Replace(trnID, "'", "''") & "' and TrnList.StktransUID >0 "
+                    sqlUpdate &= " and ProdCsgn.Area ='" & Replace(CsgnList, "'", "''") & "'"
                     If Not writeD(sqlUpdate) Then Throw New Exception("Order Csgn Update:" & PBS.errorMessage)
                 End If
                 ' This must run after the Product and ProdCsgn updates, because they read the old
@@ -51,10 +51,10 @@ Partial Class UpdateWorkShop
                 If Not writeD(sqlUpdate) Then Throw New Exception("BackOrder Stktrans:" & PBS.errorMessage)
 
                 sqlFields = ""
-                ' This must run before the Stktrans delete further down, because it reads
-                ' Stktrans.BkOrd from the order lines that the delete removes.
-                sqlFields &= " Product.BkOrdQty = IsNull(Product.BkOrdQty,0) + Stktrans.BkOrd"
-                sqlFields &= "  ,Product.BkOrdVal = IsNull(Product.BkOrdVal,0) + Stktrans.BkOrd*Stktrans.Price"
+                ' This must run before the Stktrans delete further down, because it joins
+                ' the order lines that the delete removes.
+                sqlFields &= " Product.BkOrdQty = IsNull(Product.BkOrdQty,0) + TrnList.BkOrd"
+                sqlFields &= "  ,Product.BkOrdVal = IsNull(Product.BkOrdVal,0) + TrnList.BkOrd*TrnList.Price"
                 sqlUpdate = "Update Product  inner Join TrnList on Product.Part = TrnList.Part inner Join Stktrans on Stktrans.UID = TrnList.StktransUID set " & sqlFields
                 sqlUpdate &= " where TrnList.id ='" & Replace(trnID, "'", "''") & "' and TrnList.BkOrd >0"
                 If Not writeD(sqlUpdate) Then Throw New Exception("Order Update:" & PBS.errorMessage)
@@ -62,8 +62,8 @@ Partial Class UpdateWorkShop
                     sqlFields = ""
                     sqlFields &= "  ProdCsgn.CustOrdQty = IsNull(ProdCsgn.CustOrdQty,0) - Stktrans.Ord"
                     sqlFields &= "  ,ProdCsgn.CustOrdVal = IsNull(ProdCsgn.CustOrdVal,0) - Stktrans.Ord*Stktrans.Price"
-                    sqlFields &= "  ,ProdCsgn.BkOrdQty = IsNull(ProdCsgn.BkOrdQty,0) + Stktrans.BkOrd"
-                    sqlFields &= "  ,ProdCsgn.BkOrdVal =IsNull( ProdCsgn.BkOrdVal,0) + Stktrans.BkOrd*Stktrans.Price"
+                    sqlFields &= "  ,ProdCsgn.BkOrdQty = IsNull(ProdCsgn.BkOrdQty,0) + TrnList.BkOrd"
+                    sqlFields &= "  ,ProdCsgn.BkOrdVal =IsNull( ProdCsgn.BkOrdVal,0) + TrnList.BkOrd*TrnList.Price"
                     sqlUpdate = "Update ProdCsgn  inner Join TrnList on ProdCsgn.Part = TrnList.Part inner Join Stktrans on Stktrans.UID = TrnList.StktransUID set " & sqlFields
                     sqlUpdate &= " where TrnList.id ='" & Replace(trnID, "'", "''") & "' and TrnList.StktransUID >0 and Area ='" & Replace(CsgnList, "'", "''") & "'"
                     If Not writeD(sqlUpdate) Then Throw New Exception("Order Csgn Update:" & PBS.errorMessage)
