@@ -58,7 +58,7 @@ Partial Class UpdateWorkShop
             s = s & "`CsgnGrphUID` int(11) ,"
             s = s & "PRIMARY KEY (uid)"
             s = s & ");"
-            Dim Stotal As String
+            Dim Stotal As String = s
 
             ' Columns in TrnList
 
@@ -135,18 +135,22 @@ Partial Class UpdateWorkShop
                 ' 100 at Tax 15 gives Ntax 15, and Prc 10 gives PrftPCEx 11.5.
                 If GSTInvPrice = 0 Then
                     Ntax = ExtNet * Tax / 100 * PerInv
+                    If Trim(getO(pbsO, 1, "TaxNumber")) = "EXEMPT" Then Ntax = 0
                     Prft = Sup * (Prc - Csd) * PerInv
                     PrftPC = Prc
                     PrftPCEx = Prc * (100 + Tax) / 100
+                    If Trim(getO(pbsO, 1, "TaxNumber")) = "EXEMPT" Then PrftPCEx = Prc
                     TotalNetM = ExtNet
                 Else
                     ' Here prices include tax, so tax is taken out. Example: ExtNet 115 at Tax 15
                     ' gives 115 / 1.15 * 0.15 = 15 tax and TotalNetM 100, and Prc 11.5 gives
                     ' PrftPC 10.
-                    Ntax = ExtNet / ((100 + Tax) / 100) * Tax / 100 * PerInv
+                    Ntax = ExtNet / ((100 + Tax) / 100) * Tax / 100
+                    If Trim(getO(pbsO, 1, "TaxNumber")) = "EXEMPT" Then Ntax = 0
                     Prft = (Sup * (Prc - Csd) - Ntax) * PerInv
                     PrftPC = Prc / ((100 + Tax) / 100)
                     PrftPCEx = Prc
+                    If Trim(getO(pbsO, 1, "TaxNumber")) = "EXEMPT" Then PrftPC = Prc
                     TotalNetM = ExtNet - Ntax
                 End If
                 s = s & fnDlm(trnID, False) & ","
@@ -185,7 +189,7 @@ Partial Class UpdateWorkShop
                 s = s & Val(getO(stkO, cnt, "Price4") & "") & ","
                 s = s & Val(getO(stkO, cnt, "Price5") & "") & ","
                 s = s & Val(getO(stkO, cnt, "Price6") & "") & ","
-                s = s & "`KitCost`,"
+                s = s & -1 & ","
                 s = s & fnDlm(getO(stkO, cnt, "PkSize") & "", False) & ","
                 s = s & fnDlm(getO(stkO, cnt, "PackSlip") & "", False) & ","
                 ' StktransUID takes the line's UID. The six zeros that follow fill ProductUID
@@ -199,6 +203,7 @@ Partial Class UpdateWorkShop
                 s = s & 0 & ""
                 s = s & ")"
             Next
+            If stkO.Length < 2 Then s = Stotal
             UpdatedRecords = updateD(s, dbLocation)
             ' updateD returning -1 is treated as failure, and errorMessage is added to the thrown
             ' text.
@@ -282,7 +287,7 @@ Partial Class UpdateWorkShop
                     TotalNetM = ExtNet
 
                 Else
-                    Ntax = ExtNet / ((100 + Tax) / 100) * Tax / 100 * PerInv
+                    Ntax = ExtNet / ((100 + Tax) / 100) * Tax / 100
                     ' With Ntax zeroed for exempt customers, the profit below is not reduced by
                     ' tax.
                     If Trim(getO(pbsO, 1, "TaxNumber")) = "EXEMPT" Then Ntax = 0
