@@ -37,7 +37,7 @@ Partial Friend Class UpdateWorkShop
                 If UpdateCounter = -1 Then
                     If QOI = "I" Then
                         If Val(CsgnAreaSet.Fields("InvoiceNo").Value & "") > 0 Then
-                            EditRec(CsgnAreaSet)
+                            If EditRec(CsgnAreaSet) = False Then Throw New Exception("Error EditRec Csgn - " & errorMessage)
                             CsgnAreaSet.Fields("InvoiceNo").Value = Val(CsgnAreaSet.Fields("InvoiceNo").Value & "") + 1
                             Invmax = Val(CsgnAreaSet.Fields("InvoiceNo").Value & "")
                             recBatchNo = Val(CsgnAreaSet.Fields("Batchno").Value & "") + 1
@@ -51,18 +51,17 @@ Partial Friend Class UpdateWorkShop
                                 Else
                                     TransX = CDbl(Val(Mid(_TransactionID, 3, 10).Replace(Trim(Businfoset.Fields("Prefix").Value & ""), "")))
                                 End If
-                                ' The stored counter is moved to the transaction number only when
-                                ' the two are fewer than 100 apart. Example: the counter becomes
+                                ' The transaction number is taken only when the two are fewer than 100
+                                ' apart, and the counter keeps the higher of it and its old value. Example: the counter becomes
                                 ' 1001 and TransX is 1050, so 1050 is saved and returned. With
                                 ' TransX 1101 the gap is exactly 100, so 1001 stays.
                                 If Abs(TransX - Invmax) < 100 Then
-                                    CsgnAreaSet.Fields("InvoiceNo").Value = TransX
-                                    ' Invmax follows the stored value so the returned number
-                                    ' always equals what was written.
+                                    CsgnAreaSet.Fields("InvoiceNo").Value = Math.Max(TransX, Invmax - 1)
+                                    ' Invmax takes the transaction's own number, which is returned.
                                     Invmax = TransX
                                 End If
                             End If
-                            UpdateRec(CsgnAreaSet)
+                            If UpdateRec(CsgnAreaSet) = False Then Throw New Exception("Error UpdateRec Csgn - " & errorMessage)
                         Else
                             ' Infoset edits throw with errorMessage on failure, so a failed commit
                             ' never returns a number.
@@ -78,7 +77,7 @@ Partial Friend Class UpdateWorkShop
                                     TransX = CDbl(Val(Mid(_TransactionID, 3, 10).Replace(Trim(Businfoset.Fields("Prefix").Value & ""), "")))
                                 End If
                                 If Abs(TransX - Invmax) < 100 Then
-                                    Infoset.Fields("InvoiceNo").Value = TransX
+                                    Infoset.Fields("InvoiceNo").Value = Math.Max(TransX, Invmax - 1)
                                     Invmax = TransX
                                 End If
                             End If
@@ -88,7 +87,7 @@ Partial Friend Class UpdateWorkShop
 
                     If QOI = "C" Then
                         If Val(CsgnAreaSet.Fields("CreditNo").Value & "") > 0 Then
-                            EditRec(CsgnAreaSet)
+                            If EditRec(CsgnAreaSet) = False Then Throw New Exception("Error EditRec Csgn - " & errorMessage)
                             CsgnAreaSet.Fields("CreditNo").Value = Val(CsgnAreaSet.Fields("CreditNo").Value & "") + 1
                             Invmax = Val(CsgnAreaSet.Fields("CreditNo").Value & "")
                             recBatchNo = Val(CsgnAreaSet.Fields("Batchno").Value & "") + 1
@@ -100,11 +99,11 @@ Partial Friend Class UpdateWorkShop
                                     TransX = CDbl(Val(Mid(_TransactionID, 3, 10).Replace(Trim(Businfoset.Fields("Prefix").Value & ""), "")))
                                 End If
                                 If Abs(TransX - Invmax) < 100 Then
-                                    CsgnAreaSet.Fields("CreditNo").Value = TransX
+                                    CsgnAreaSet.Fields("CreditNo").Value = Math.Max(TransX, Invmax - 1)
                                     Invmax = TransX
                                 End If
                             End If
-                            UpdateRec(CsgnAreaSet)
+                            If UpdateRec(CsgnAreaSet) = False Then Throw New Exception("Error UpdateRec Csgn - " & errorMessage)
                         Else
                             If EditRec(Infoset) = False Then Throw New Exception("Error EditRec Info - " & errorMessage)
                             Infoset.Fields("CreditNo").Value = Val(Infoset.Fields("CreditNo").Value & "") + 1
@@ -118,7 +117,7 @@ Partial Friend Class UpdateWorkShop
                                     TransX = CDbl(Val(Mid(_TransactionID, 3, 10).Replace(Trim(Businfoset.Fields("Prefix").Value & ""), "")))
                                 End If
                                 If Abs(TransX - Invmax) < 100 Then
-                                    Infoset.Fields("CreditNo").Value = TransX
+                                    Infoset.Fields("CreditNo").Value = Math.Max(TransX, Invmax - 1)
                                     Invmax = TransX
                                 End If
                             End If
@@ -128,7 +127,7 @@ Partial Friend Class UpdateWorkShop
 
                     If QOI = "Q" Then
                         If Val(CsgnAreaSet.Fields("QuoteNo").Value & "") > 0 Then
-                            EditRec(CsgnAreaSet)
+                            If EditRec(CsgnAreaSet) = False Then Throw New Exception("Error EditRec Csgn - " & errorMessage)
                             CsgnAreaSet.Fields("QuoteNo").Value = Val(CsgnAreaSet.Fields("QuoteNo").Value & "") + 1
                             Invmax = Val(CsgnAreaSet.Fields("QuoteNo").Value & "")
                             recBatchNo = Val(CsgnAreaSet.Fields("Batchno").Value & "") + 1
@@ -140,11 +139,11 @@ Partial Friend Class UpdateWorkShop
                                     TransX = CDbl(Val(Mid(_TransactionID, 3, 10).Replace(Trim(Businfoset.Fields("Prefix").Value & ""), "")))
                                 End If
                                 If Abs(TransX - Invmax) < 100 Then
-                                    CsgnAreaSet.Fields("QuoteNo").Value = TransX
+                                    CsgnAreaSet.Fields("QuoteNo").Value = Math.Max(TransX, Invmax - 1)
                                     Invmax = TransX
                                 End If
                             End If
-                            UpdateRec(CsgnAreaSet)
+                            If UpdateRec(CsgnAreaSet) = False Then Throw New Exception("Error UpdateRec Csgn - " & errorMessage)
                         Else
                             If EditRec(Infoset) = False Then Throw New Exception("Error EditRec Info - " & errorMessage)
                             Infoset.Fields("QuoteNo").Value = Val(Infoset.Fields("QuoteNo").Value & "") + 1
@@ -158,7 +157,7 @@ Partial Friend Class UpdateWorkShop
                                     TransX = CDbl(Val(Mid(_TransactionID, 3, 10).Replace(Trim(Businfoset.Fields("Prefix").Value & ""), "")))
                                 End If
                                 If Abs(TransX - Invmax) < 100 Then
-                                    Infoset.Fields("QuoteNo").Value = TransX
+                                    Infoset.Fields("QuoteNo").Value = Math.Max(TransX, Invmax - 1)
                                     Invmax = TransX
                                 End If
                             End If
@@ -168,7 +167,7 @@ Partial Friend Class UpdateWorkShop
 
                     If QOI = "J" Then
                         If Val(CsgnAreaSet.Fields("JobNo").Value & "") > 0 Then
-                            EditRec(CsgnAreaSet)
+                            If EditRec(CsgnAreaSet) = False Then Throw New Exception("Error EditRec Csgn - " & errorMessage)
                             CsgnAreaSet.Fields("JobNo").Value = Val(CsgnAreaSet.Fields("JobNo").Value & "") + 1
                             Invmax = Val(CsgnAreaSet.Fields("JobNo").Value & "")
                             recBatchNo = Val(CsgnAreaSet.Fields("Batchno").Value & "") + 1
@@ -180,11 +179,11 @@ Partial Friend Class UpdateWorkShop
                                     TransX = CDbl(Val(Mid(_TransactionID, 3, 10).Replace(Trim(Businfoset.Fields("Prefix").Value & ""), "")))
                                 End If
                                 If Abs(TransX - Invmax) < 100 Then
-                                    CsgnAreaSet.Fields("JobNo").Value = TransX
+                                    CsgnAreaSet.Fields("JobNo").Value = Math.Max(TransX, Invmax - 1)
                                     Invmax = TransX
                                 End If
                             End If
-                            UpdateRec(CsgnAreaSet)
+                            If UpdateRec(CsgnAreaSet) = False Then Throw New Exception("Error UpdateRec Csgn - " & errorMessage)
                         Else
                             If EditRec(Infoset) = False Then Throw New Exception("Error EditRec Info - " & errorMessage)
                             Infoset.Fields("JobNo").Value = Val(Infoset.Fields("JobNo").Value & "") + 1
@@ -198,7 +197,7 @@ Partial Friend Class UpdateWorkShop
                                     TransX = CDbl(Val(Mid(_TransactionID, 3, 10).Replace(Trim(Businfoset.Fields("Prefix").Value & ""), "")))
                                 End If
                                 If Abs(TransX - Invmax) < 100 Then
-                                    Infoset.Fields("JobNo").Value = TransX
+                                    Infoset.Fields("JobNo").Value = Math.Max(TransX, Invmax - 1)
                                     Invmax = TransX
                                 End If
                             End If
@@ -271,7 +270,7 @@ Partial Friend Class UpdateWorkShop
                             ' Same under-100 rule as the branch path. Example: the counter goes to
                             ' 500 and TransX is 560, so 560 is stored and returned.
                             If Abs(TransX - Invmax) < 100 Then
-                                Infoset.Fields("InvoiceNo").Value = TransX
+                                Infoset.Fields("InvoiceNo").Value = Math.Max(TransX, Invmax - 1)
                                 Invmax = TransX
                             End If
                         End If
@@ -289,7 +288,7 @@ Partial Friend Class UpdateWorkShop
                         End If
                         If TransX <> Invmax Then
                             If Abs(TransX - Invmax) < 100 Then
-                                Infoset.Fields("CreditNo").Value = TransX
+                                Infoset.Fields("CreditNo").Value = Math.Max(TransX, Invmax - 1)
                                 Invmax = TransX
                             End If
                         End If
@@ -307,7 +306,7 @@ Partial Friend Class UpdateWorkShop
                         End If
                         If TransX <> Invmax Then
                             If Abs(TransX - Invmax) < 100 Then
-                                Infoset.Fields("QuoteNo").Value = TransX
+                                Infoset.Fields("QuoteNo").Value = Math.Max(TransX, Invmax - 1)
                                 Invmax = TransX
                             End If
                         End If
@@ -325,7 +324,7 @@ Partial Friend Class UpdateWorkShop
                         End If
                         If TransX <> Invmax Then
                             If Abs(TransX - Invmax) < 100 Then
-                                Infoset.Fields("JobNo").Value = TransX
+                                Infoset.Fields("JobNo").Value = Math.Max(TransX, Invmax - 1)
                                 Invmax = TransX
                             End If
                         End If
