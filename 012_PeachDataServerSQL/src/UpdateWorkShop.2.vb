@@ -71,6 +71,8 @@ Partial Friend Class UpdateWorkShop
                                         ' taken from CsgnList.
                                         If Trim(COrderSet.Fields("FromArea").Value & "") > "" Then
                                             MyFrom = Trim(COrderSet.Fields("FromArea").Value & "")
+                                        Else
+                                            MyFrom = CsgnList
                                         End If
 
                                         If Not Prodset.NoMatch Then
