@@ -53,7 +53,7 @@ Partial Class UpdateWorkShop
                 Custset.Fields("LastModified").Value = PBSDateDT.ToString("dd/MMM/yyyy")
                 Custset.Fields("BatchNo").Value = recBatchNo
                 If LastROInvoice > "" Then Custset.Fields("LastROInvoice").Value = Val(LastROInvoice) + 1
-                If IsDate(LastRODate) Then Custset.Fields("LastRODate").Value = Val(LastRODate)
+                If IsDate(LastRODate) Then Custset.Fields("LastRODate").Value = CDate(LastRODate).ToString("dd/MMM/yyyy")
                 UpdateRec(Custset)
                 'Update SDPCustGrph.dbf
                 Yr = DueDateDT.Year
