@@ -70,6 +70,7 @@ Partial Friend Class UpdateWorkShop
         End Try
     End Function
     Private Function UndoJCQTDAO(ByVal JCQTID As String) As Boolean
+        Dim STset As Microsoft.Office.Interop.Access.Dao.Recordset = Nothing
         Try
             Dim sq As String
             ' Activated999 chooses whether the PBO or the PBS transaction table is read.
@@ -79,7 +80,6 @@ Partial Friend Class UpdateWorkShop
                 sq = "Select * from PBS.stktrans where ID= '" & Replace(JCQTID & "", "'", "''") & "'"
             End If
             sq = setDBOpenString(sq, dbLocation)
-            Dim STset As Microsoft.Office.Interop.Access.Dao.Recordset
             STset = Pbsdb.CreateDynaset(sq)
             If STset.RecordCount > 0 Then
                 STset.MoveFirst()
@@ -126,6 +126,7 @@ Partial Friend Class UpdateWorkShop
             STset.Close()
             Return True
         Catch ex As Exception
+            If STset IsNot Nothing Then STset.Close()
             LogError(Me.GetType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
             errorMessage = ex.Message
             Return False
