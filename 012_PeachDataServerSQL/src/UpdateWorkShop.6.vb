@@ -142,7 +142,7 @@ Partial Friend Class UpdateWorkShop
                 sl = sl & ",LastPaid='" & PBSDateDT.ToString(PBS.dateFormat) & "'"
             End If
             If AllowCashDisc = 0 Then sl = sl & ",Disputed ='N'"
-            sl = sl & ",Arrival ='" & Mid(Trim(CustomerDS.Tables(0).Rows(0).Item("Fax") & ""), 1, 10) & "'"
+            sl = sl & ",Arrival ='" & Replace(Mid(Trim(CustomerDS.Tables(0).Rows(0).Item("Fax") & ""), 1, 10), "'", "''") & "'"
             sl = sl & ",JobStatus ='" & Trim(CustomerDS.Tables(0).Rows(0).Item("ID") & "") & "'"
             If Paymethod = 9 Then sl = sl & ",RefNote ='Account'"
             If Paymethod = 8 Then sl = sl & ",RefNote ='Cheque'"
@@ -173,11 +173,11 @@ Partial Friend Class UpdateWorkShop
             'Wrkshop Update
             sl = sl & ",PbsTime = GETDATE()"
             If trnSource > "" Then sl = sl & ",Source =  'v12'"
-            If PBS.fnVal(PBS.getO(pbsO, 1, "CashDiscRate")) > 0 And PBS.fnVal(PBS.getO(pbsO, 1, "CashDiscRate")) > 0 Then
+            If PBS.fnVal(PBS.getO(pbsO, 1, "CashDiscRate")) > 0 And PBS.fnVal(PBS.getO(pbsO, 1, "CashDiscAmount")) > 0 Then
                 Dim cr As String = "A " & Trim(PBS.fnVal(PBS.getO(pbsO, 1, "CashDiscRate"))) & "% discount of " & Format(PBS.Rounding(PBS.fnVal(PBS.getO(pbsO, 1, "CashDiscAmount")), RoundTo), "$####0.#0") & " "
                 cr = cr & "applies if paid by " & PBS.getO(pbsO, 1, "PayDate") & "."
-                sl = sl & ",Note4='" & cr & "'"
-                sl = sl & ",Note3='" & Trim(PBS.fnVal(PBS.getO(pbsO, 1, "CashDiscRate"))) & "% disc-" & Format(PBS.Rounding(PBS.fnVal(PBS.getO(pbsO, 1, "CashDiscAmount")), RoundTo), "$####0.#0") & " Due " & PBS.getO(pbsO, 1, "PayDate") & "'"
+                sl = sl & ",Note4='" & Replace(cr, "'", "''") & "'"
+                sl = sl & ",Note3='" & Trim(PBS.fnVal(PBS.getO(pbsO, 1, "CashDiscRate"))) & "% disc-" & Format(PBS.Rounding(PBS.fnVal(PBS.getO(pbsO, 1, "CashDiscAmount")), RoundTo), "$####0.#0") & " Due " & Replace(PBS.getO(pbsO, 1, "PayDate"), "'", "''") & "'"
             End If
             sl = sl & ",Area='" & Trim(CsgnList) & "'"
             If InvType = "X" Then
@@ -239,7 +239,7 @@ Partial Friend Class UpdateWorkShop
                     c = c & " Paid = Paid - " & Val(Total)
                     c = c & ",UnPaid = UnPaid + " & Val(Total)
                     c = c & ",TrnDate ='" & DueDateDT.ToString(PBS.dateFormat) & "'"
-                    c = c & " where ID='IE" & Replace(Trim(ApplyInvoiceNo), "'", "''") & "' and CustCode ='" & Replace(Trim(PBS.getO(pbsO, 1, "CustCode")), "'", "''") & "'"
+                    c = c & " where ID='IE" & Trim(InvoiceNo) & "' and CustCode ='" & Replace(Trim(PBS.getO(pbsO, 1, "CustCode")), "'", "''") & "'"
                     If writeD(c) = False Then Throw New Exception("Pbstrans Update:" & PBS.errorMessage)
                     'InvPmt
                     c = "Insert Into InvPmt"
