@@ -89,6 +89,7 @@ Partial Class UpdateWorkShop
                                 ' SQL literal.
                                 stmt = "SELECT * FROM Kit Where KitCode = '" & Replace(KitPart, "'", "''") & "'"
                                 ktset = Pbsdb.OpenRecordset(stmt)
+                                Try
                                 If ktset.RecordCount > 0 Then
                                     ' MoveLast then MoveFirst leaves the cursor on the first
                                     ' component before the loop.
@@ -280,7 +281,7 @@ Partial Class UpdateWorkShop
                                                 ' plus the invoice number, and TrnType "KM".
                                                 Qtrn(StkSet, "ID", "KM" & Trim(InvoiceNo))
                                                 Qtrn(StkSet, "Reference", Trim(PBS.getO(pbsO, 1, "CustCode")))
-                                                Qtrn(StkSet, "OrderNo", Trim(PBS.getO(pbsO, 1, "OrderNumber")))
+                                                Qtrn(StkSet, "OrderNo", Trim(PBS.getO(pbsO, 1, "OrderNo")))
                                                 Qtrn(StkSet, "InvNo", InvoiceNo)
                                                 Qtrn(StkSet, "DueDate", DueDateDT.ToString("dd/MMM/yyyy"))
 
@@ -312,7 +313,9 @@ Partial Class UpdateWorkShop
                                         ktset.MoveNext()
                                     Loop
                                 End If
+                                Finally
                                 ktset.Close()
+                                End Try
                                 ' Update kit part
                                 Mult = 1
                                 If InvType = "C" Then Mult = -1
