@@ -82,6 +82,7 @@ Partial Public Class WelriNia
         Catch ex As Exception
             LogError(Me.GetType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod.Name, ex.Message)
             updateuserlogSQL = "!" & ex.Message
+            sqldb.close()
         End Try
     End Function
 
