@@ -233,7 +233,7 @@ Public Class SQLDBConn
                         If strParameter > "" Then
                         End If
                         Using sa As New SqlClient.SqlDataAdapter(cmd)
-                            sw.Start()
+                            sw.Restart()
                             Dim Tds As New DataSet
                             objtypes = objtypes + 1
                             sa.Fill(Tds, "Items" & Trim(Str(objtypes)))
@@ -241,7 +241,7 @@ Public Class SQLDBConn
                             ds.DataSetName = "PBSData"
                             sw.Stop()
                             Dim sLapse As String = Format(sw.ElapsedMilliseconds, "#,###,##0")
-                            If testOnly Then Call LogSQL(sq, ds.Tables(0).Rows.Count, sw.ElapsedMilliseconds)
+                            If testOnly Then Call LogSQL(sq, ds.Tables(ds.Tables.Count - 1).Rows.Count, sw.ElapsedMilliseconds)
                         End Using
                     End Using
                 End If
@@ -449,7 +449,8 @@ Public Class SQLDBConn
             Dim recs As Integer
             Dim ss As String = strSQL
             ss = ss.Replace("~~", Chr(179))
-            ss = replaceOutsideQuotes(ss, ";\r\n|;|\r\n", Chr(179))
+            ss = replaceOutsideQuotes(ss, ";", Chr(179))
+            ss = replaceOutsideQuotes(ss, "\r\n", " ")
 
             Dim arrSQL() As String = ss.Split(Chr(179))
 
@@ -619,6 +620,6 @@ Public Class SQLDBConn
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
-
+        If isOpen Then close()
     End Sub
 End Class
