@@ -408,10 +408,11 @@ Module PBS
             Dim cmds() As String
             Dim cmdText As String = strSQL
             cmdText = cmdText.Replace("~~", Chr(179))
-            ' Besides "~~", this path also splits on ";" and on line breaks, so each line runs as
-            ' its own statement. A ";" or line break inside a quoted value does not split. Blank
+            ' Besides "~~", this path also splits on ";"; a line break is a space, so a statement may
+            ' run over several lines. A ";" or line break inside a quoted value is kept. Blank
             ' pieces are skipped.
-            cmdText = replaceOutsideQuotes(cmdText, ";\r\n|;|\r\n", Chr(179))
+            cmdText = replaceOutsideQuotes(cmdText, ";", Chr(179))
+            cmdText = replaceOutsideQuotes(cmdText, "\r\n", " ")
             cmds = cmdText.Split(Chr(179))
             Using DBMYSQLConnection As New OleDbConnection(SQLConnectionString)
                 DBMYSQLConnection.Open()
