@@ -53,8 +53,8 @@ Partial Public Class WelriNia
                 sqlstr.Append("PRIMARY KEY (uid)")
                 sqlstr.Append(")" & cmdSep)
             ElseIf isMYSQL Then
-                sqlstr.Append("DROP Table IF  EXISTS #tmpdb_PartList;")
-                sqlstr.Append("CREATE TEMPORARY Table #tmpdb_PartList (")
+                sqlstr.Append("DROP Table IF  EXISTS `#tmpdb_PartList`;")
+                sqlstr.Append("CREATE TEMPORARY Table `#tmpdb_PartList` (")
                 sqlstr.Append("uid INT AUTO_INCREMENT ,")
                 sqlstr.Append("Lne int null ,")
                 sqlstr.Append("Part varchar(20) null ,")
@@ -72,7 +72,7 @@ Partial Public Class WelriNia
             ' separate call.
             If Not sqldb.UpdateData(strUpdate) Then Throw New Exception(sqldb.ErrorMessage)
 
-            sqlstr.Append("Insert into #tmpdb_PartList (")
+            sqlstr.Append("Insert into " & If(isMYSQL, "`#tmpdb_PartList`", "#tmpdb_PartList") & " (")
             sqlstr.Append("Lne,")
             sqlstr.Append("Part,")
             sqlstr.Append("RefPart,")
@@ -149,8 +149,8 @@ Partial Public Class WelriNia
                 sqlstr.Append("PRIMARY KEY (uid)")
                 sqlstr.Append(")" & cmdSep)
             ElseIf isMYSQL Then
-                sqlstr.Append("DROP Table IF  EXISTS #tmpdb_ProductList;")
-                sqlstr.Append("CREATE TEMPORARY Table #tmpdb_ProductList (")
+                sqlstr.Append("DROP Table IF  EXISTS `#tmpdb_ProductList`;")
+                sqlstr.Append("CREATE TEMPORARY Table `#tmpdb_ProductList` (")
                 sqlstr.Append("uid INT AUTO_INCREMENT ,")
                 sqlstr.Append("ProductLne int ,")
                 sqlstr.Append("ProductPart varchar(20) null ,")
@@ -162,14 +162,18 @@ Partial Public Class WelriNia
             sqlstr.Clear()
             If Not sqldb.UpdateData(strUpdate) Then Throw New Exception(sqldb.ErrorMessage)
 
-            sqlstr.Append("Insert into #tmpdb_ProductList (")
+            sqlstr.Append("Insert into " & If(isMYSQL, "`#tmpdb_ProductList`", "#tmpdb_ProductList") & " (")
             sqlstr.Append("ProductLne,")
             sqlstr.Append("ProductPart,")
             sqlstr.Append("ProductUID")
             sqlstr.Append(") VALUES (")
 
             For i = 0 To dtProduct.Rows.Count - 1
-                If i > 0 Then sqlstr.Append(",(")
+                If i > 0 And i Mod 1000 = 0 Then
+                    sqlstr.Append("; Insert into " & If(isMYSQL, "`#tmpdb_ProductList`", "#tmpdb_ProductList") & " (ProductLne,ProductPart,ProductUID) VALUES (")
+                ElseIf i > 0 Then
+                    sqlstr.Append(",(")
+                End If
                 ' Str adds a leading space for non-negative numbers, and Trim removes it. Str(3)
                 ' gives " 3", stored as 3.
                 sqlstr.Append(Trim(Str(i)) & ",")
@@ -209,8 +213,8 @@ Partial Public Class WelriNia
                 sqlstr.Append("PRIMARY KEY (uid)")
                 sqlstr.Append(")" & cmdSep)
             ElseIf isMYSQL Then
-                sqlstr.Append("DROP Table IF  EXISTS #tmpdb_RefPartList;")
-                sqlstr.Append("CREATE TEMPORARY Table #tmpdb_RefPartList (")
+                sqlstr.Append("DROP Table IF  EXISTS `#tmpdb_RefPartList`;")
+                sqlstr.Append("CREATE TEMPORARY Table `#tmpdb_RefPartList` (")
                 sqlstr.Append("uid INT AUTO_INCREMENT ,")
                 sqlstr.Append("Lne int ,")
                 sqlstr.Append("Part varchar(20) null ,")
@@ -225,7 +229,7 @@ Partial Public Class WelriNia
             sqlstr.Clear()
             If Not sqldb.UpdateData(strUpdate) Then Throw New Exception(sqldb.ErrorMessage)
 
-            sqlstr.Append("Insert into #tmpdb_RefPartList (")
+            sqlstr.Append("Insert into " & If(isMYSQL, "`#tmpdb_RefPartList`", "#tmpdb_RefPartList") & " (")
             sqlstr.Append("Lne,")
             sqlstr.Append("Part,")
             sqlstr.Append("AAPI,")
@@ -287,18 +291,18 @@ Partial Public Class WelriNia
         Dim dbBase As Access.Dao.Database
         Dim rsProduct, rsStktrans, rsBuffer As Access.Dao.Recordset
         dbBase = DBEngine.OpenDatabase(dbLocation & "pbs.mdb", False, False, ";pwd=" & dbPwd)
-        rsBuffer = dbBase.OpenRecordset("Select Activated999 from Businfo")
-        ' Activated999 selects which Stktrans source is read: PBO when set, PBS otherwise.
-        Dim is999 As Boolean = rsBuffer.Fields("Activated999").Value
-        rsBuffer.Close()
-        rsProduct = dbBase.OpenRecordset("Product")
-        ' Seek needs the table-type recordset to have an Index set. Transactions are matched on
-        ' Part.
-        rsProduct.Index = "Part"
-
-        Dim dx As Date
-        Dim srchstr As String
         Try
+            rsBuffer = dbBase.OpenRecordset("Select Activated999 from Businfo")
+            ' Activated999 selects which Stktrans source is read: PBO when set, PBS otherwise.
+            Dim is999 As Boolean = rsBuffer.Fields("Activated999").Value
+            rsBuffer.Close()
+            rsProduct = dbBase.OpenRecordset("Product")
+            ' Seek needs the table-type recordset to have an Index set. Transactions are matched on
+            ' Part.
+            rsProduct.Index = "Part"
+
+            Dim dx As Date
+            Dim srchstr As String
             dx = CDate(dxDate)
             If is999 Then
                 srchstr = "Select * from PBO.Stktrans"
