@@ -34,14 +34,14 @@ Partial Public Class JalneRio
         If dbLocation = "" Then dbLocation = "c:\pbsvb"
         If Right(dbLocation, 1) <> "\" Then dbLocation = dbLocation & "\"
         DBs = DBEngine.OpenDatabase(dbLocation & "pbs.mdb", False, False, ";pwd=" & dbPwd)
-        Dim Activated999 As Boolean
-        tbl1 = DBs.OpenRecordset("Select Activated999 from Businfo")
-        Activated999 = tbl1.Fields("Activated999").Value
-        tbl1.Close()
-        'clear the balances...
-        rsDelDoc = DBs.OpenRecordset("Product")
-        rsDelDoc.Index = "Part"
         Try
+            Dim Activated999 As Boolean
+            tbl1 = DBs.OpenRecordset("Select Activated999 from Businfo")
+            Activated999 = tbl1.Fields("Activated999").Value
+            tbl1.Close()
+            'clear the balances...
+            rsDelDoc = DBs.OpenRecordset("Product")
+            rsDelDoc.Index = "Part"
             ADate = CDate(dxDate)
             If Activated999 Then
                 sTrans = "Select * from PBO.Stktrans"
