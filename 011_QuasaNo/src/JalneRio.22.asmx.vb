@@ -98,17 +98,18 @@ RptDate = "17/08/2017"
 
 
             Dim gp As Integer = InStr(strSQL, " group by")
+            Dim layoutSQL As String = ""
 
 
             If gp > 0 Then
-                strSQL = Mid(strSQL, 1, gp - 1) & " and pbstrans.id = 'XTABLE'" & Mid(strSQL, gp, Len(strSQL) - gp + 1)
+                layoutSQL = Mid(strSQL, 1, gp - 1) & " and pbstrans.id = 'XTABLE'" & Mid(strSQL, gp, Len(strSQL) - gp + 1)
             Else
                 Throw New System.Exception("Report must be grouped...")
             End If
 
             strSQL = PBS.setDBOpenString(strSQL, DBLocation)
 
-            RS = DB_.OpenRecordset(strSQL)
+            RS = DB_.OpenRecordset(PBS.setDBOpenString(layoutSQL, DBLocation))
 
             '----------------------------------------------------
             'establish columns in DT from strSQL
