@@ -205,6 +205,11 @@ Class UpdateZeroInvoice
         Catch ex As Exception
             PBS.LogError(Me.GetType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod.Name, ex.Message)
             Status = "!" & ex.Message
+            Try
+                If Mid(MyDir, 2, 1) = ":" Then ChDrive(Mid(MyDir, 1, 1))
+                ChDir(MyDir)
+            Catch
+            End Try
         End Try
     End Sub
 
@@ -283,6 +288,8 @@ Class UpdateZeroInvoice
                 DBEngine.Rollback()
             End If
             CloseRecordsets()
+            closeDB(Pbsdb)
+            closeDB(Pbodb)
             Status = "!" & ex.Message
         End Try
     End Sub
@@ -437,7 +444,7 @@ Class UpdateZeroInvoice
 
             If Trim(PBS.getO(pbsO, 1, "SalesMan")) > "" Then PbsSet.Fields("SalesMan").Value = Left(Trim(PBS.getO(pbsO, 1, "SalesMan")), PbsSet.Fields("SalesMan").Size)
 
-            UpdateRec(PbsSet)
+            If UpdateRec(PbsSet) = False Then Throw New Exception("Error UpdateRec PbsTrans - " & PBS.errorMessage)
             Return True
         Catch ex As Exception
             PBS.LogError(Me.GetType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod.Name, ex.Message)
@@ -464,9 +471,9 @@ Class UpdateZeroInvoice
                 ' Any value other than -1 only previews the next number without storing it.
                 If UpdateCounter = -1 Then
                     'Update Batchno
-                    EditRec(CsgnAreaSet)
+                    If EditRec(CsgnAreaSet) = False Then Throw New Exception("Error EditRec CsgnArea - " & PBS.errorMessage)
                     CsgnAreaSet.Fields("Batchno").Value = recBatchNo
-                    UpdateRec(CsgnAreaSet)
+                    If UpdateRec(CsgnAreaSet) = False Then Throw New Exception("Error UpdateRec CsgnArea - " & PBS.errorMessage)
                 End If
             Else
                 recBatchNo = 0
