@@ -59,7 +59,7 @@ Public Class CustomerPricing
 
             If dtCustomer.Rows.Count = 0 Then Return "! Customer not found"
 
-            strSQL = "SELECT CustCode,Group,SubGroup,Disc,GrpPrice,Part,Price,QtyPrice,RefPrice,StartDate,EndDate,PromoCode,Note,Brand FROM CustPrce "
+            strSQL = "SELECT CustCode,[Group],SubGroup,Disc,GrpPrice,Part,Price,QtyPrice,RefPrice,StartDate,EndDate,PromoCode,Note,Brand FROM CustPrce "
             strSQL = strSQL & "WHERE (CustCode = '" & Replace(Trim(dtCustomer.Rows(0)("CustCode") & ""), "'", "''") & "'"
             If Trim(dtCustomer.Rows(0)("PriceAs") & "") > "" Then strSQL = strSQL & " or CustCode = '" & Replace(Trim(dtCustomer.Rows(0)("PriceAs") & ""), "'", "''") & "'"
             If Trim(dtCustomer.Rows(0)("PriceAs2") & "") > "" Then strSQL = strSQL & " or CustCode = '" & Replace(Trim(dtCustomer.Rows(0)("PriceAs2") & ""), "'", "''") & "'"
