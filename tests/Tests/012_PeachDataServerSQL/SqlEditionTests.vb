@@ -132,4 +132,17 @@ Public Class SqlEditionTests
         Assert.Equal("1", st.Value("select count(*) from Product where Part='P1'"))
     End Sub
 
+    <Fact>
+    Public Sub MonthlySalesReportHoldsTheMonthsSales()
+        Dim st As New SqlEditionStore()
+        st.Sql("update BusInfo set Activated999=false")
+        st.Sql("insert into PbsTrans (ID, DueDate) values ('IE1', #10/Mar/2026#)")
+        st.Sql("insert into Stktrans (ID, Part, Supp) values ('IE1', 'P1', 5)")
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-GB")
+        Dim ds As DataSet = New PeachDataServerSQL.WelriNia().GetDataByMonth("select stktrans.part, product.descr as name, product.grpcode, product.subgroup,0 as m1,0 as m2 from stktrans, pbstrans, product" &
+            " where stktrans.id = pbstrans.id and stktrans.part = product.part and pbstrans.duedate >= #01/Apr/2025# and pbstrans.duedate <= #31/Mar/2026#" &
+            " group by stktrans.part, product.descr, product.grpcode, product.subgroup", st.Dir, "", "qty sold", "part", "")
+        Assert.Equal("5", ds.Tables(0).Rows(0)("m1").ToString())
+    End Sub
+
 End Class
