@@ -153,9 +153,9 @@ Friend Class DeleteBranchTransfer
         End Try
     End Sub
     Public Sub ProcessTransaction()
+        Dim CurDirname As String = CurDir()
         Try
             Dim dxT As String = _dxTransaction
-            Dim CurDirname As String = CurDir()
             ' ChDir does not switch drives, so the drive is changed too when the path starts with
             ' a drive letter. The saved directory and drive are restored afterwards.
             ChDir(dbLocation)
@@ -176,6 +176,11 @@ Friend Class DeleteBranchTransfer
             LogError(Me.GetType.Name & " : " & Reflection.MethodInfo.GetCurrentMethod().Name, ex.Message)
             ' A leading "!" in Status marks a failure for listeners.
             Status = "!" & ex.Message
+            Try
+                If Mid(CurDirname, 2, 1) = ":" Then ChDrive(Mid(CurDirname, 1, 1))
+                ChDir(CurDirname)
+            Catch
+            End Try
         End Try
     End Sub
     Private Sub DeleteBranchTransferDAO(ByVal dxID As Object)
