@@ -229,9 +229,9 @@ Class UpdateSupplierCsgn
         End Try
     End Sub
     Sub ProcessTransaction()
+        Dim c As String = CurDir()
         Try
             Dim s As String = _dxTransaction
-            Dim c As String = CurDir()
             ChDir(dbLocation)
             ' Only paths starting with a drive letter, such as "D:\...", change drive. UNC paths
             ' rely on ChDir alone.
@@ -260,6 +260,11 @@ Class UpdateSupplierCsgn
         Catch ex As Exception
             PBS.LogError(Me.GetType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod.Name, ex.Message)
             Status = "!" & ex.Message
+            Try
+                If Mid(c, 2, 1) = ":" Then ChDrive(Mid(c, 1, 1))
+                ChDir(c)
+            Catch
+            End Try
         End Try
     End Sub
     ''' <summary>
