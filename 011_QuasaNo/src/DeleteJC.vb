@@ -183,10 +183,10 @@ Friend Class DeleteJC
 
     Public Sub ProcessTransaction()
 
+        Dim CurrentDir As String = CurDir()
         Try
             Dim dx As String = _dxTransaction
             ' This to ensure that when 2 Servers running on the same PC they will not keep swapping context
-            Dim CurrentDir As String = CurDir()
 
             If LCase(dbLocation) <> "sqlserver" Then ChDir(dbLocation) ' Protection against two spds on 1 computer !
             ' The drive is switched only for paths such as "C:\...". UNC paths skip this step.
@@ -210,6 +210,11 @@ Friend Class DeleteJC
         Catch ex As Exception
             LogError(Me.GetType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
             Status = "!" & ex.Message
+            Try
+                If Mid(CurrentDir, 2, 1) = ":" Then ChDrive(Mid(CurrentDir, 1, 1))
+                ChDir(CurrentDir)
+            Catch
+            End Try
         End Try
     End Sub
 
