@@ -177,10 +177,10 @@ Class UpdateCashOut
 
     Public Sub ProcessTransaction()
 
+        Dim CurDir As String
         Try
             Dim StkArray() As String
             Dim tmpLocation As String
-            Dim CurDir As String
 
             tmpLocation = _dxTransaction
             CurDir = FileSystem.CurDir
@@ -215,6 +215,11 @@ Class UpdateCashOut
         Catch ex As Exception
             LogError(Me.GetType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod.Name, ex.Message)
             Status = "!" & ex.Message
+            Try
+                If Mid(CurDir, 2, 1) = ":" Then FileSystem.ChDrive(Mid(CurDir, 1, 1))
+                FileSystem.ChDir(CurDir)
+            Catch
+            End Try
         End Try
 
 
