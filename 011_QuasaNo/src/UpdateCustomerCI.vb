@@ -165,10 +165,10 @@ Class UpdateCustomerCI
     End Property
 
     Public Sub ProcessTransaction()
+        Dim PrevDir As String = CurDir()
         Try
             Dim dxTables() As String
             Dim tempTrans As String = _dxTransaction
-            Dim PrevDir As String = CurDir()
 
             ' The working drive and directory are switched to the database folder for the run and
             ' restored afterwards.
@@ -195,6 +195,11 @@ Class UpdateCustomerCI
         Catch ex As Exception
             LogError(Me.GetType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
             Status = "!" & ex.Message
+            Try
+                If Mid(PrevDir, 2, 1) = ":" Then ChDrive(Mid(PrevDir, 1, 1))
+                ChDir(PrevDir)
+            Catch
+            End Try
         End Try
     End Sub
     Private Sub UpdateBatchCustomerInvoice()
