@@ -268,6 +268,11 @@ Friend Class DeleteSupplierOrder
         Catch ex As Exception
             PBS.LogError(Me.GetType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod.Name, ex.Message)
             Status = "!" & ex.Message
+            Try
+                If Mid(myDir, 2, 1) = ":" Then ChDrive(Mid(myDir, 1, 1))
+                ChDir(myDir)
+            Catch
+            End Try
         End Try
     End Sub
 
