@@ -250,6 +250,11 @@ Friend Class UpdateRFC
         Catch ex As Exception
             PBS.LogError(Me.GetType.Name & " : " & MethodBase.GetCurrentMethod.Name, ex.Message)
             Status = "!" + ex.Message
+            Try
+                If Mid(cwd, 2, 1) = ":" Then ChDrive(Mid(cwd, 1, 1))
+                ChDir(cwd)
+            Catch
+            End Try
         End Try
     End Sub
     ''' <summary>
