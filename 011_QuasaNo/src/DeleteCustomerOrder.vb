@@ -199,6 +199,11 @@ Class DeleteCustomerOrder
         Catch e As Exception
             PBS.LogError(Me.GetType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name, e.Message)
             Status = "!" & e.Message
+            Try
+                If Mid(currentDir, 2, 1) = ":" Then ChDrive(Mid(currentDir, 1, 1))
+                ChDir(currentDir)
+            Catch
+            End Try
         End Try
     End Sub
     Private Sub DeleteCustomerOrderDAO(ByVal dxID)
