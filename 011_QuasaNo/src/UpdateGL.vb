@@ -199,6 +199,11 @@ Partial Class UpdateGL
             PBS.LogError(Me.GetType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod.Name, ex.Message)
             ' A leading "!" in Status marks failure. Callers test the first character.
             Status = "!" & ex.Message
+            Try
+                If Mid(dbPath, 2, 1) = ":" Then ChDrive(Mid(dbPath, 1, 1))
+                ChDir(dbPath)
+            Catch
+            End Try
         End Try
     End Sub
 
