@@ -144,6 +144,11 @@ Class DeleteRFC
         Catch ex As Exception
             LogError(Me.GetType().Name + " : " + MethodInfo.GetCurrentMethod().Name, ex.Message)
             Status = "!" + ex.Message
+            Try
+                If Mid(currentDir, 2, 1) = ":" Then ChDrive(Mid(currentDir, 1, 1))
+                ChDir(currentDir)
+            Catch
+            End Try
         End Try
     End Sub
     ''' <summary>
