@@ -36,6 +36,7 @@ Partial Public Class GenerateStatistics
                 If IsDate(currDate) Then
                     todayperiod = CDate(currDate)
                 Else
+                    sqldb.close()
                     Return "! Incorrect date format: " + currDate
                 End If
             End If
@@ -196,6 +197,7 @@ Partial Public Class GenerateStatistics
                 If IsDate(currDate) Then
                     todayperiod = CDate(currDate)
                 Else
+                    sqldb.close()
                     Return "! Incorrect date format: " + currDate
                 End If
             End If
