@@ -45,6 +45,10 @@ Partial Public Class GenerateStatistics
                     toPart = dtItems.Rows(dtItems.Rows.Count - 2).Item("Part")
                     completedYN = False
                 Else
+                    If dtItems.Rows.Count = 0 Then
+                        sqldb.close()
+                        Return ""
+                    End If
                     toPart = dtItems.Rows(dtItems.Rows.Count - 1).Item("Part")
                     completedYN = True
                 End If
@@ -274,6 +278,7 @@ Partial Public Class GenerateStatistics
         Catch ex As Exception
             PBS.LogError("DataAccess : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
             PBS.errorMessage = "!" & ex.Message
+            CloseQuietly(db, rs, rs2)
             Return "!" & ex.Message
         End Try
     End Function
@@ -281,8 +286,8 @@ Partial Public Class GenerateStatistics
     ''' Moves the period on one month and records the highest stock transaction UID as lastmthuid.
     ''' </summary>
     Public Function SetNewPeriod(dblocation As String)
+        Dim dbPBS As Database, dbPBO As Database
         Try
-            Dim dbPBS As Database, dbPBO As Database
             Dim rsInfo As Recordset
             Dim rsBUS As Recordset
 
@@ -331,6 +336,8 @@ Partial Public Class GenerateStatistics
         Catch ex As Exception
             PBS.LogError("DataAccess : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
             PBS.errorMessage = "!" & ex.Message
+            CloseQuietly(dbPBS)
+            CloseQuietly(dbPBO)
             Return "!" & ex.Message
         End Try
 
