@@ -27,6 +27,7 @@ Partial Public Class GenerateStatistics
                 If IsDate(currDate) Then
                     pbsDate = currDate
                 Else
+                    sqldb.close()
                     Return "! Incorrect date format: " & currDate
                 End If
             End If
