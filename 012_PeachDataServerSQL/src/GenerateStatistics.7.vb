@@ -26,18 +26,20 @@ Partial Public Class GenerateStatistics
             tmp = sqldb.getData(sqlQuery, "")
             ' A DataSetName starting with "!" is treated as a failed query.
             If Mid(tmp.DataSetName, 1, 1) = "!" Then Throw New System.Exception(tmp.DataSetName)
-            ' An empty stktrans has no row 0, so this fails and returns an error string after
-            ' PbsDate has already moved on.
-            Dim currentID As Double = CType(tmp.Tables(0).Rows(0)("UID"), Double)
-            ' Str puts a leading space before a positive number; Trim removes it before it goes
-            ' into the SQL.
-            strUpdate = "Update BusInfo set lastmthuid = " & Trim(Str(currentID))
-            If sqldb.UpdateData(strUpdate) = False Then Throw New System.Exception(sqldb.ErrorMessage)
+            ' An empty stktrans has no uid to record, so lastmthuid is left as it is.
+            If tmp.Tables(0).Rows.Count > 0 Then
+                Dim currentID As Double = CType(tmp.Tables(0).Rows(0)("UID"), Double)
+                ' Str puts a leading space before a positive number; Trim removes it before it goes
+                ' into the SQL.
+                strUpdate = "Update BusInfo set lastmthuid = " & Trim(Str(currentID))
+                If sqldb.UpdateData(strUpdate) = False Then Throw New System.Exception(sqldb.ErrorMessage)
+            End If
             sqldb.close()
             Return "Success"
         Catch ex As System.Exception
             LogError("DataAccess : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
             errorMessage = "!" & ex.Message
+            If sqldb.isOpen = True Then sqldb.close()
             Return "!" & ex.Message
         End Try
     End Function
@@ -74,6 +76,7 @@ Partial Public Class GenerateStatistics
                 If IsDate(currDate) Then
                     PbsDate = CType(currDate, Date)
                 Else
+                    sqldb.close()
                     Return "! Incorrect date format: " & currDate
                 End If
             End If
@@ -260,6 +263,7 @@ Partial Public Class GenerateStatistics
                 If IsDate(currDate) Then
                     pbsdate = CType(currDate, Date)
                 Else
+                    sqldb.close()
                     Return "! Incorrect date format: " & currDate
                 End If
             End If
@@ -362,6 +366,10 @@ Partial Public Class GenerateStatistics
             Dim ConsolidateMaxMins As Boolean = False
 
             stpwatch.Start()
+            ' GenerateProductStatisticsSQL calls this on its own open connection; a call from the
+            ' service opens one here and closes it at the end.
+            Dim opened As Boolean = Not sqldb.isOpen
+            If opened AndAlso sqldb.open(dbLocation, "") = False Then Throw New System.Exception(sqldb.ErrorMessage)
             Dim ci As DataRow = sqldb.getData("Select pbsdate, activated999,CsgnYN,ConsolidateMinMax from info,businfo", "").Tables(0).Rows(0)
             Dim PbsDate As Date = CType(ci("PbsDate"), Date)
             If NewPeriodYN Then
@@ -371,6 +379,7 @@ Partial Public Class GenerateStatistics
                 If IsDate(currDate) Then
                     PbsDate = CType(currDate, Date)
                 Else
+                    If opened Then sqldb.close()
                     Return "! Incorrect date format: " & currDate
                 End If
             End If
@@ -442,6 +451,7 @@ Partial Public Class GenerateStatistics
 
             stpwatch.Stop()
             If endofFile = True Then tItem = ""
+            If opened Then sqldb.close()
             Return tItem
         Catch ex As System.Exception
             LogError("DataAccess : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
