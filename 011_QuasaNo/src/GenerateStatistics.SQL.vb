@@ -29,18 +29,20 @@ Partial Public Class GenerateStatistics
             tmp = sqldb.getData(sqlQuery, "")
             ' A DataSetName starting with "!" is treated as a failed query.
             If Mid(tmp.DataSetName, 1, 1) = "!" Then Throw New System.Exception(tmp.DataSetName)
-            ' An empty stktrans has no row 0, so this fails and returns an error string after
-            ' PbsDate has already moved on.
-            Dim currentID As Double = CType(tmp.Tables(0).Rows(0)("UID"), Double)
-            ' Str puts a leading space before a positive number; Trim removes it before it goes
-            ' into the SQL.
-            strUpdate = "Update BusInfo set lastmthuid = " & Trim(Str(currentID))
-            If sqldb.UpdateData(strUpdate) = False Then Throw New System.Exception(sqldb.ErrorMessage)
+            ' An empty stktrans has no uid to record, so lastmthuid is left as it is.
+            If tmp.Tables(0).Rows.Count > 0 Then
+                Dim currentID As Double = CType(tmp.Tables(0).Rows(0)("UID"), Double)
+                ' Str puts a leading space before a positive number; Trim removes it before it goes
+                ' into the SQL.
+                strUpdate = "Update BusInfo set lastmthuid = " & Trim(Str(currentID))
+                If sqldb.UpdateData(strUpdate) = False Then Throw New System.Exception(sqldb.ErrorMessage)
+            End If
             sqldb.close()
             Return "Success"
         Catch ex As System.Exception
             LogError("DataAccess : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
             errorMessage = "!" & ex.Message
+            If sqldb.isOpen = True Then sqldb.close()
             Return "!" & ex.Message
         End Try
     End Function
