@@ -108,7 +108,7 @@ Partial Public Class GenerateStatistics
             End If
 
             ' Null stock or cost counts as 0.
-            dbCmd = "update product set openqty= iif(isnull(instkqty),0,instkqty), openval = openqty * iif(isnull(avecost),0,avecost)"
+            dbCmd = "update product set openqty= iif(isnull(instkqty),0,instkqty), openval = iif(isnull(instkqty),0,instkqty) * iif(isnull(avecost),0,avecost)"
             dbCmd = dbCmd & " where part >='" & fromPrd.Replace("'", "''") & "' and part <='" & toPrd.Replace("'", "''") & "'"
 
             If UpdateSQL(dbCmd, dbLocation, "pbs.mdb", "", True, "") <> "Success" Then Return PBS.errorMessage
