@@ -424,7 +424,7 @@ Partial Public Class GenerateStatistics
 
             ' The opening value here is quantity times average cost, while GenerateProdCsgnEOM
             ' copies instkval.
-            dbCmd = "update prodcsgn set openqty= iif(isnull(instkqty),0,instkqty), openval = openqty * iif(isnull(avecost),0,avecost)"
+            dbCmd = "update prodcsgn set openqty= iif(isnull(instkqty),0,instkqty), openval = iif(isnull(instkqty),0,instkqty) * iif(isnull(avecost),0,avecost)"
             dbCmd = dbCmd & " where part >='" & fromPrd.Replace("'", "''") & "' and part <='" & toPrd.Replace("'", "''") & "'"
 
             If UpdateSQL(dbCmd, dbLocation, "pbs.mdb", "", True, "") <> "Success" Then Return PBS.errorMessage
