@@ -81,7 +81,7 @@ Partial Public Class GenerateStatistics
 
             'check is any data is selected
             strUpdate = "Select Part,TrnType,Ord,Supp,Price,Nett,FromArea,ToArea,Status from pbo.Stktrans " + _
-                        "where (id like 'BT*' and supp <> 0)" + _
+                        "where (id like 'BT%' and supp <> 0)" + _
                         " order by part"
             Dim Table As DataTable = sqldb.getData(strUpdate, "").Tables(0)
 
@@ -104,7 +104,7 @@ Partial Public Class GenerateStatistics
 
             strUpdate = strUpdate & " FROM stktrans inner Join product on product.part = stktrans.part"
             ' Only status 'R' counts against the sending area.
-            strUpdate = strUpdate & " where  stktrans.id  like 'BT*' and stktrans.part >=''" & " and stktrans.status='R'"
+            strUpdate = strUpdate & " where  stktrans.id  like 'BT%' and stktrans.part >=''" & " and stktrans.status='R'"
 
             strUpdate = strUpdate & " GROUP BY stktrans.part, stktrans.fromarea"
             strUpdate = strUpdate & ") as dvdt_stktrans"
@@ -131,7 +131,7 @@ Partial Public Class GenerateStatistics
             strUpdate = strUpdate & " FROM stktrans inner Join product on product.part = stktrans.part"
             ' The receiving area counts status 'R' and 'T', while the sending area counts only
             ' 'R'.
-            strUpdate = strUpdate & " where  stktrans.id  like 'BT*' and stktrans.part >=''" & " and (stktrans.status='R' or stktrans.status='T')"
+            strUpdate = strUpdate & " where  stktrans.id  like 'BT%' and stktrans.part >=''" & " and (stktrans.status='R' or stktrans.status='T')"
 
             strUpdate = strUpdate & " GROUP BY stktrans.part, stktrans.toarea"
             strUpdate = strUpdate & ") as dvdt_stktrans"
