@@ -90,8 +90,8 @@ Partial Public Class GenerateStatistics
                 PeriodLastMonth = CurrYear - 1
             End If
             ' In SQL Server the openqty on the right-hand side is the value from before this
-            ' update. So openval is priced from the previous opening quantity.
-            strUpdate = "update prodcsgn set openqty=isnull(instkqty,0), openval = openqty * isnull(avecost,0)"
+            ' update. So openval is priced from instkqty, the new opening quantity.
+            strUpdate = "update prodcsgn set openqty=isnull(instkqty,0), openval = isnull(instkqty,0) * isnull(avecost,0)"
             ' Bounds are inclusive, so fromItem is touched again. That is harmless because these
             ' statements can be rerun.
             strUpdate &= " where part >='" & Replace(FromPart, "'", "''") & "' and part <='" & Replace(ToPart, "'", "''") & "'"
@@ -102,7 +102,7 @@ Partial Public Class GenerateStatistics
             strUpdate &= " select prodcsgn.part as part, prodcsgn.area as area," & Month(PeriodFirstMonth) & " As [month], " & Year(PeriodFirstMonth) & " As [year]"
             strUpdate &= " from prodcsgn"
             strUpdate &= " where not exists"
-            strUpdate &= " (select prodcsgn.part from prodcsgn inner join csgngrph on prodcsgn.part = csgngrph.part and prodcsgn.area=csgngrph.area"
+            strUpdate &= " (select csgngrph.part from csgngrph where prodcsgn.part = csgngrph.part and prodcsgn.area=csgngrph.area"
             strUpdate &= " and csgngrph.[month]=" & Month(PeriodFirstMonth) & " And csgngrph.[year] = " & Year(PeriodFirstMonth) & " )"
             strUpdate &= " and prodcsgn.part >='" & Replace(FromPart, "'", "''") & "' and prodcsgn.part <='" & Replace(ToPart, "'", "''") & "'"
             strUpdate &= " and prodcsgn.instkqty<>0 and prodcsgn.instkqty IS NOT NULL"
