@@ -209,6 +209,7 @@ Partial Public Class GenerateStatistics
             Return toVal
         Catch ex As Exception
             PBS.LogError("DataAccess : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
+            CloseQuietly(oDB, rs)
             PBS.errorMessage = "!" & ex.Message
             Return "!" & ex.Message
         End Try
