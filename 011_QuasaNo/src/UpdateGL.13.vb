@@ -103,10 +103,10 @@ Partial Friend Class UpdateGL
                             If UpdateRec(GLInfoSet) = False Then Throw New Exception(errorMessage)
                         Else
                             If EditRec(GLTrnSet) = False Then Throw New Exception(errorMessage)
-                            ' Extending an unexported line keeps the current BatchNo and takes
-                            ' TransID from GLInfoSet rather than increasing either.
+                            ' Extending an unexported line keeps the current BatchNo and the line's
+                            ' own TransID rather than increasing either.
                             GLBatchNo = Val(GLInfoSet.Fields("BatchNo").Value & "")
-                            stRecs = Val(GLInfoSet.Fields("TransID").Value & "")
+                            stRecs = Val(GLTrnSet.Fields("TransID").Value & "")
                         End If
 
                     End If
@@ -141,7 +141,7 @@ Partial Friend Class UpdateGL
                             stRecs += 1
                         Else
                             If EditRec(GLTrnSet) = False Then Throw New Exception(errorMessage)
-                            stRecs = Val(GLInfoSet.Fields("TransID").Value & "")
+                            stRecs = Val(GLTrnSet.Fields("TransID").Value & "")
                         End If
                     End If
                     GLTrnSet.Fields("GLCode").Value = uid
@@ -176,7 +176,7 @@ Partial Friend Class UpdateGL
                                     stRecs += 1
                                 Else
                                     If EditRec(GLTrnSet) = False Then Throw New Exception(errorMessage)
-                                    stRecs = Val(GLInfoSet.Fields("TransID").Value & "")
+                                    stRecs = Val(GLTrnSet.Fields("TransID").Value & "")
                                 End If
                             End If
                             GLTrnSet.Fields("GLCode").Value = Trim(GLCTRLInfoSet.Fields("StockVarCtrl").Value & "")
@@ -205,7 +205,7 @@ Partial Friend Class UpdateGL
                                     stRecs += 1
                                 Else
                                     If EditRec(GLTrnSet) = False Then Throw New Exception(errorMessage)
-                                    stRecs = Val(GLInfoSet.Fields("TransID").Value & "")
+                                    stRecs = Val(GLTrnSet.Fields("TransID").Value & "")
                                 End If
                             End If
 
