@@ -49,10 +49,10 @@ Partial Friend Class UpdateGL
                     NewTransId = NewTransId + 1
                 Else
                     If EditRec(GLTrnSet) = False Then Throw New System.Exception(errorMessage)
-                    ' When adding to an unexported line, the TransID and batch come from
-                    ' GLInfoSet, not from the line itself.
+                    ' When adding to an unexported line, the TransID comes from GLInfoSet and
+                    ' the batch from the line itself.
                     NewTransId = Val(GLInfoSet.Fields("TransID").Value & "")
-                    GLBatchNo = Val(GLInfoSet.Fields("BatchNo").Value & "")
+                    GLBatchNo = Val(GLTrnSet.Fields("Batch").Value & "")
                 End If
             End If
 
