@@ -103,9 +103,9 @@ Partial Class UpdateGL
 
                     End If
 
-                    ' A matched row keeps to the current batch and TransID, so no batch number is
-                    ' used up.
-                    GLBatchNo = Val(GLInfoSet("BatchNo").Value & "")
+                    ' A matched row keeps to its own batch and the current TransID, so no batch
+                    ' number is used up.
+                    GLBatchNo = Val(GLTrnSet("Batch").Value & "")
 
                     stransID = Val(GLInfoSet("TransID").Value & "")
 
