@@ -200,12 +200,9 @@ Partial Friend Class UpdateGL
                 ' GLInfo must hold at least one row, because MoveFirst on an empty recordset
                 ' raises an error that ends the rebuild.
                 GLInfoSet.MoveFirst()
-                If GLToDate > "" Then
-                    SQLString = "Select * from GLTRN where Duedate >= #" & GLFromDate & "#"
-                    SQLString &= " and DueDate <= #" & GLToDate & "#"
-                Else
-                    SQLString = "Select * from GLTRN where Duedate > #" & GLFromDate & "#"
-                End If
+                ' Whole months are read, as whole months are zeroed below.
+                SQLString = "Select * from GLTRN where (Year(DueDate)*12+Month(DueDate)) >= " & CStr(Year(CDate(GLFromDate)) * 12 + Month(CDate(GLFromDate)))
+                If GLToDate > "" Then SQLString &= " and (Year(DueDate)*12+Month(DueDate)) <= " & CStr(Year(CDate(GLToDate)) * 12 + Month(CDate(GLToDate)))
                 ' Lines are read in date order so that each month's rows are visited together.
                 SQLString &= " Order By DueDate"
 
@@ -221,7 +218,7 @@ Partial Friend Class UpdateGL
                     SQLString &= " where (Year*12+Month) >= " & CStr(Year(CDate(GLFromDate)) * 12 + Month(CDate(GLFromDate)))
                     SQLString &= " and  (Year*12+Month) <= " & CStr(Year(CDate(GLToDate)) * 12 + Month(CDate(GLToDate)))
                 Else
-                    SQLString &= " where (Year*12+Month) > " & CStr(Year(CDate(GLFromDate)) * 12 + Month(CDate(GLFromDate)))
+                    SQLString &= " where (Year*12+Month) >= " & CStr(Year(CDate(GLFromDate)) * 12 + Month(CDate(GLFromDate)))
                 End If
                 Pbsdb.Execute(SQLString)
 
