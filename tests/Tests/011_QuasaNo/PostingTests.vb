@@ -485,4 +485,44 @@ Public Class QuasaNoPostingTests
         Assert.Equal("1", st.Value("select count(*) from GLTrn where GLCode='2200' and Exported=false and Credit=10"))
     End Sub
 
+    Private Shared Sub TwoMarchSalesLines(st As QuasaNoStore)
+        st.Sql("update GLInfo set GLDate=#10/Mar/2026#")
+        st.Sql("insert into GLType (GLType, Debit, BS) values ('INC', false, false)")
+        st.Sql("insert into GLedger (GLCode, [Name], Type) values ('4000', 'Sales', 'INC')")
+        st.Sql("insert into GLTrn (ID, GLCode, TrnType, DueDate, Credit, GLStatus) values ('GJJ050326', '4000', 'GJ', #05/Mar/2026#, 30, 'GLC')")
+        st.Sql("insert into GLTrn (ID, GLCode, TrnType, DueDate, Credit, GLStatus) values ('GJJ200326', '4000', 'GJ', #20/Mar/2026#, 50, 'GLC')")
+        st.Sql("insert into GLGrph (GLCode, [Month], [Year], Jnl, Nett) values ('4000', 3, 2026, 80, 80)")
+    End Sub
+
+    <Fact>
+    Public Sub LedgerRebuildFromMidMonthKeepsTheMonthsEarlierLines()
+        Dim st As New QuasaNoStore()
+        TwoMarchSalesLines(st)
+        Assert.Equal("Success", st.F("glrebuild", st.Dir, "15/Mar/2026", "false", "31/Mar/2026"))
+        Assert.Equal("80", st.Value("select Jnl from GLGrph where GLCode='4000' and [Month]=3"))
+    End Sub
+
+    <Fact>
+    Public Sub LedgerRebuildFromMidMonthWithNoEndCountsTheMonthOnce()
+        Dim st As New QuasaNoStore()
+        TwoMarchSalesLines(st)
+        Assert.Equal("Success", st.F("glrebuild", st.Dir, "15/Mar/2026"))
+        Assert.Equal("80", st.Value("select Jnl from GLGrph where GLCode='4000' and [Month]=3"))
+    End Sub
+
+    <Fact>
+    Public Sub JournalAddedToTheDaysLineKeepsTheLinesBatch()
+        Dim st As New QuasaNoStore()
+        st.Sql("update GLInfo set GLDate=#10/Mar/2026#, SalesCtrl='4000', CustCtrl='1100', BatchNo=7")
+        st.Sql("insert into GLType (GLType, Debit, BS) values ('INC', false, false)")
+        st.Sql("insert into GLType (GLType, Debit, BS) values ('CA', true, true)")
+        st.Sql("insert into GLedger (GLCode, [Name], Type) values ('4000', 'Sales', 'INC')")
+        st.Sql("insert into GLedger (GLCode, [Name], Type) values ('1100', 'Debtors', 'CA')")
+        st.Sql("insert into GLTrn (ID, GLCode, TrnType, DueDate, Credit, GLStatus, Batch, Exported) values ('GJJ100326', '4000', 'GJ', #10/Mar/2026#, 50, 'GLC', 5, false)")
+        st.Sql("insert into Pbstrans (ID, TrnType, GLStatus, DueDate, [Date], Total) values ('JN1', 'JN', 'PBS', #10/Mar/2026#, #10/Mar/2026#, 20)", "o")
+        Assert.Equal("Success", st.F("updateglpost", st.Dir, "JN1"))
+        Assert.Equal("5", st.Value("select Batch from GLTrn where GLCode='4000'"))
+        Assert.Equal("5", st.Value("select GLBatch from Pbstrans where ID='JN1'", "o"))
+    End Sub
+
 End Class
