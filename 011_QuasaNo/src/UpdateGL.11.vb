@@ -63,7 +63,7 @@ Partial Class UpdateGL
                             ' An unexported row for the same day and account is edited in place,
                             ' and the batch counter is not advanced.
                             If EditRec(GLTrnSet) = False Then Throw New System.Exception(errorMessage)
-                            GLBatchNo = Val(GLInfoSet.Fields("BatchNo").Value & "")
+                            GLBatchNo = Val(GLTrnSet.Fields("Batch").Value & "")
                             TrnNo = Val(GLInfoSet.Fields("TransID").Value & "")
                         End If
                     End If
