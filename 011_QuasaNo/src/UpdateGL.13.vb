@@ -103,9 +103,9 @@ Partial Friend Class UpdateGL
                             If UpdateRec(GLInfoSet) = False Then Throw New Exception(errorMessage)
                         Else
                             If EditRec(GLTrnSet) = False Then Throw New Exception(errorMessage)
-                            ' Extending an unexported line keeps the current BatchNo and the line's
-                            ' own TransID rather than increasing either.
-                            GLBatchNo = Val(GLInfoSet.Fields("BatchNo").Value & "")
+                            ' Extending an unexported line keeps the line's own batch and TransID
+                            ' rather than increasing either.
+                            GLBatchNo = Val(GLTrnSet.Fields("Batch").Value & "")
                             stRecs = Val(GLTrnSet.Fields("TransID").Value & "")
                         End If
 
