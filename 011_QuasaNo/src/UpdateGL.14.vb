@@ -64,9 +64,9 @@ Partial Friend Class UpdateGL
                     If EditRec(GLTrnSet) = False Then
                         Throw New System.Exception(errorMessage)
                     End If
-                    ' When an unexported line for the day is extended, it keeps the current batch
+                    ' When an unexported line for the day is extended, it keeps its own batch
                     ' number and takes TransID from GLInfoSet rather than counting up.
-                    GLBatchNo = Val(GLInfoSet.Fields("BatchNo").Value & "")
+                    GLBatchNo = Val(GLTrnSet.Fields("Batch").Value & "")
                     transid = Val(GLInfoSet.Fields("TransID").Value & "")
                 End If
             End If
