@@ -97,10 +97,10 @@ Partial Friend Class UpdateGL
                         GLInfoSet.Fields("BatchNo").Value = GLBatchNo
                         If UpdateRec(GLInfoSet) = False Then Throw New Exception(errorMessage)
                     Else
-                        ' Appending to an open daily line keeps the current batch number, and
+                        ' Appending to an open daily line keeps the line's own batch number, and
                         ' TransID is read from GLInfoSet instead of incremented.
                         If EditRec(GLTrnSet) = False Then Throw New Exception(errorMessage)
-                        GLBatchNo = Val(GLInfoSet.Fields("BatchNo").Value & "")
+                        GLBatchNo = Val(GLTrnSet.Fields("Batch").Value & "")
                         trnno = Val(GLInfoSet.Fields("TransID").Value & "")
                     End If
                 End If
