@@ -115,9 +115,9 @@ Partial Friend Class UpdateGL
 
           If EditRec(GLTrnSet) = False Then Throw New Exception(errorMessage)
 
-          ' When an open row is reused, it keeps the current batch and TransID from GLInfoSet
+          ' When an open row is reused, it keeps its own batch, and TransID from GLInfoSet,
           ' rather than starting new ones.
-          GLBatchNo = Val(GLInfoSet.Fields("BatchNo").Value & "")
+          GLBatchNo = Val(GLTrnSet.Fields("Batch").Value & "")
 
           myTransID = Val(GLInfoSet.Fields("TransID").Value & "")
 
