@@ -93,9 +93,9 @@ Partial Friend Class UpdateGL
                     If UpdateRec(GLInfoSet) = False Then Throw New Exception(errorMessage)
                 Else
                     ' An unexported row for the day is edited and accumulated. The batch number is
-                    ' not raised; the current BatchNo and TransID are read from GLInfoSet.
+                    ' not raised; the row keeps its own batch and TransID is read from GLInfoSet.
                     If EditRec(GLTrnSet) = False Then Throw New Exception(errorMessage)
-                    GLBatchNo = Val(GLInfoSet.Fields("BatchNo").Value & "")
+                    GLBatchNo = Val(GLTrnSet.Fields("Batch").Value & "")
                     glTransID = Val(GLInfoSet.Fields("TransID").Value & "")
                 End If
             End If
