@@ -84,8 +84,8 @@ Partial Friend Class UpdateGL
                             UpdateRec(GLInfoSet)
                         Else
                             EditRec(GLTrnSet)
-                            ' Appending to an unexported line keeps the current batch number.
-                            GLBatchNo = Val(GLInfoSet("BatchNo").Value & "") ' record this batch number if in cache
+                            ' Appending to an unexported line keeps the line's own batch number.
+                            GLBatchNo = Val(GLTrnSet("Batch").Value & "") ' record this batch number if in cache
                             ' When an existing line is reused, its TransID comes from GLInfoSet
                             ' rather than from the running count.
                             PrevTransID = Val(GLInfoSet("TransID").Value & "")
