@@ -102,7 +102,7 @@ Partial Class UpdateGL
                             UpdateRec(GLInfoSet)
                         Else
                             EditRec(GLTrnSet)
-                            GLBatchNo = Val(GLInfoSet.Fields("BatchNo").Value & "")
+                            GLBatchNo = Val(GLTrnSet.Fields("Batch").Value & "")
                             STGrnBatchNo = Val(GLTrnSet.Fields("TransID").Value & "")
                         End If
                     End If
