@@ -138,10 +138,10 @@ Partial Class UpdateGL
                         UpdateRec(GLInfoSet)
 
                     Else
-                        ' Reused row: the amount is added to it, and batch and TransID come from
-                        ' GLInfoSet.
+                        ' Reused row: the amount is added to it, the batch is the row's own and
+                        ' TransID comes from GLInfoSet.
                         EditRec(GLTrnSet)
-                        GLBatchNo = Val(GLInfoSet.Fields("BatchNo").Value & "")
+                        GLBatchNo = Val(GLTrnSet.Fields("Batch").Value & "")
                         TranId = Val(GLInfoSet.Fields("TransID").Value & "")
 
                     End If
