@@ -308,7 +308,7 @@ Partial Friend Class UpdatePOS
     End Sub
 
     ''' <summary>
-    ''' The first Close that fails stops the rest; the caller gets False and errorMessage.
+    ''' The first Close that fails stops the rest, though both databases are still closed; the caller gets False and errorMessage.
     ''' </summary>
     Private Function CloseRecordsets() As Boolean
         Try
@@ -321,6 +321,8 @@ Partial Friend Class UpdatePOS
         Catch ex As Exception
             LogError(Me.GetType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod.Name, ex.Message)
             errorMessage = ex.Message
+            closeDB(Pbsdb)
+            closeDB(Pbodb)
             Return False
         End Try
     End Function
