@@ -23,6 +23,8 @@ Partial Class UpdateGL
         TrnType = ""
 
         OpenRecordsets(DBLocation, True)
+        Dim pbsrst As Recordset = Nothing
+        Dim GLTrnRst As Recordset = Nothing ''Snapshot ''Dynaset
         Try
             Activated999 = Businfoset.Fields("Activated999").Value
 
@@ -32,11 +34,10 @@ Partial Class UpdateGL
 
             Dim SQL As String
             SQL = "Update GLTrn set debit=0,credit=0 where Duedate>=#" & GLFromDate & "# and DueDate <=#" & GLTodate & "# and GLSTATUS= 'GLC' "
-            SQL = SQL & " and ID like 'GJI*' and (Reference = 'Daily Sales' or Reference = 'Daily COGS'  or Reference = 'Daily NSCOGS')"
+            SQL = SQL & " and (ID like 'GJI*' or ID like 'GJN*') and (Reference = 'Daily Sales' or Reference = 'Daily COGS'  or Reference = 'Daily NSCOGS')"
 
             Pbsdb.Execute(SQL)
 
-            Dim pbsrst As Recordset
             SQL = "Select * from pbstrans where Duedate>=#" & GLFromDate & "# and duedate <=#" & GLTodate & "# and ID Like 'IE*' and GLSTATUS = 'GLC' " ' only completed invoices are reposted
             If Not Activated999 Then
                 pbsrst = Pbsdb.OpenRecordset(SQL)
@@ -324,7 +325,6 @@ Partial Class UpdateGL
             SQL = SQL & " where ([Year]*100+[Month]) >= " & (Year(GLFromDate) * 100 + Month(GLFromDate)) & " And ([Year]*100+[Month]) <= " & (Year(GLTodate) * 100 + Month(GLTodate))
             Pbsdb.Execute(SQL)
 
-            Dim GLTrnRst As Recordset ''Snapshot ''Dynaset
             Dim GLGrphAdded As Integer
             Dim GLGrphEdited As Integer
             GLGrphAdded = 0
@@ -401,6 +401,8 @@ Partial Class UpdateGL
             Return "Success"
         Catch ex As Exception
             PBS.LogError(Me.GetType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod.Name, ex.Message)
+            closeRS(pbsrst)
+            closeRS(GLTrnRst)
             closeRecordSets(True)
             Return "!" & ex.Message
         End Try
