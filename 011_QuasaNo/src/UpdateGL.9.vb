@@ -388,11 +388,10 @@ Partial Friend Class UpdateGL
             GLTrnSet.Fields("TrnType").Value = "GJ"
             GLTrnSet.Fields("Reference").Value = "Daily Sales"
 
-            ' The receivables debit is Total times exrate. It is added unless PriorPayments is
-            ' positive and DepositCtrl is blank. When every non-zero component is posted, this
-            ' debit equals the sum of the credits above. For example, Total 1100, Freight 50,
-            ' Labour 100 and GST 100 credit 850 + 100 + 100 + 50 = 1100.
-            If Val(PbsSet.Fields("PriorPayments").Value & "") > 0 Then
+            ' The receivables debit is Total times exrate. When every non-zero component is
+            ' posted, this debit equals the sum of the credits above. For example, Total 1100,
+            ' Freight 50, Labour 100 and GST 100 credit 850 + 100 + 100 + 50 = 1100.
+            If Val(PbsSet.Fields("PriorPayments").Value & "") > 0 And Trim(GLCTRLInfoSet.Fields("DepositCtrl").Value & "") > "" Then
                 If Trim(GLCTRLInfoSet.Fields("DepositCtrl").Value & "") > "" Then
                     GLTrnSet.Fields("Debit").Value = Val(GLTrnSet.Fields("Debit").Value & "") + (Val(PbsSet.Fields("Total").Value & "") * exrate)
                 End If
