@@ -196,7 +196,7 @@ Partial Class UpdateGL
                         GLTrnSet.Fields("ID").Value = "GJI" & Format(GLTrnSet.Fields("DueDate").Value, "ddMMyy")
                         GLTrnSet.Fields("TrnType").Value = "GJ"
                         GLTrnSet.Fields("Reference").Value = "Daily Sales"
-                        If Val("" & pbsrst.Fields("PriorPayments").Value) > 0.0 Then
+                        If Val("" & pbsrst.Fields("PriorPayments").Value) > 0.0 And Trim("" & GLCTRLInfoSet.Fields("DepositCtrl").Value) > "" Then
                             If Trim("" & GLCTRLInfoSet.Fields("DepositCtrl").Value) > "" Then
                                 GLTrnSet.Fields("Debit").Value = Val("" & GLTrnSet.Fields("Debit").Value) + Val("" & pbsrst.Fields("Total").Value) * Exch
                             End If
@@ -210,7 +210,7 @@ Partial Class UpdateGL
                     Else
                         If EditRec(GLTrnSet) = False Then Throw New Exception(errorMessage)
                         TransID = Val("" & GLInfoSet.Fields("TransID").Value)
-                        If Val("" & pbsrst.Fields("PriorPayments").Value) > 0.0 Then
+                        If Val("" & pbsrst.Fields("PriorPayments").Value) > 0.0 And Trim("" & GLCTRLInfoSet.Fields("DepositCtrl").Value) > "" Then
                             If Trim("" & GLCTRLInfoSet.Fields("DepositCtrl").Value) > "" Then
                                 GLTrnSet.Fields("Debit").Value = Val("" & GLTrnSet.Fields("Debit").Value) + Val("" & pbsrst.Fields("Total").Value) * Exch
                             End If
