@@ -277,11 +277,9 @@ Partial Friend Class UpdateGL
                         GLTrnSet("ID").Value = "GJI" & Format(GLTrnSet("DueDate").Value, "ddMMyy")
                         GLTrnSet("TrnType").Value = "GJ"
                         GLTrnSet("Reference").Value = "Daily Sales"
-                        ' The invoice total is debited only when there are no prior payments, or
-                        ' when there are prior payments and a deposit account is set. With prior
-                        ' payments and no deposit account, the customer line is created or kept
-                        ' but nothing is added to it.
-                        If Val(tmpPBSSet("PriorPayments").Value & "") > 0 Then
+                        ' The invoice total is debited to the line, whether or not there are prior
+                        ' payments or a deposit account.
+                        If Val(tmpPBSSet("PriorPayments").Value & "") > 0 And Trim(GLCtrlInfoSet("DepositCtrl").Value & "") > "" Then
                             If Trim(GLCtrlInfoSet("DepositCtrl").Value & "") > "" Then
                                 GLTrnSet("Debit").Value = (Val(GLTrnSet("Debit").Value & "") + Val(tmpPBSSet("Total").Value & "") * DocAdj)
                             End If
@@ -295,7 +293,7 @@ Partial Friend Class UpdateGL
                     Else
                         EditRec(GLTrnSet)
                         TransID = Val(GLInfoSet("TransID").Value & "")
-                        If Val(tmpPBSSet("PriorPayments").Value & "") > 0 Then
+                        If Val(tmpPBSSet("PriorPayments").Value & "") > 0 And Trim(GLCtrlInfoSet("DepositCtrl").Value & "") > "" Then
                             If Trim(GLCtrlInfoSet("DepositCtrl").Value & "") > "" Then
                                 GLTrnSet("Debit").Value = (Val(GLTrnSet("Debit").Value & "") + Val(tmpPBSSet("Total").Value & "") * DocAdj)
                             End If
