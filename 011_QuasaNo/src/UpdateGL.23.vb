@@ -294,7 +294,7 @@ Partial Class UpdateGL
             closeRS(glrs)
             closeRecordSets(False)
             PBS.LogError(Me.GetType().Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
-            calcGLBalance = "!" & ex.Message
+            Throw
         End Try
 
 
