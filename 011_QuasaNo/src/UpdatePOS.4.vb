@@ -7,8 +7,8 @@ Partial Class UpdatePOS
     ''' error, sets errorMessage and returns False rather than throwing.
     ''' </summary>
     Private Function Pbsupdate() As Boolean
+        Dim DB As DAO.Recordset = Nothing
         Try
-            Dim DB As DAO.Recordset
             ' Invoices and credit notes go to the Pbsdb PbsTrans unless Activated999 is set.
             ' Orders, quotes and suspended sales always go to Pbodb.
             If QOIType = "I" Or QOIType = "C" Then
@@ -172,7 +172,7 @@ Partial Class UpdatePOS
                 EditRec(Businfoset)
                 ' Takes the UID of the new row as it stands after AddNew, before the row is saved.
                 Businfoset.Fields("LastUID").Value = Val(DB.Fields("UID").Value & "")
-                UpdateRec(Businfoset)
+                If UpdateRec(Businfoset) = False Then Throw New Exception("Error PBSUpdate " & errorMessage)
             ElseIf QOIType = "O" Then
                 DB.Fields("ID").Value = "CO" & Trim(PackSlipNo)
                 DB.Fields("PackSlip").Value = PackSlipNo
@@ -419,6 +419,7 @@ Partial Class UpdatePOS
         Catch ex As Exception
             LogError(Me.GetType().Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
             errorMessage = ex.Message
+            closeRS(DB)
             Pbsupdate = False
         End Try
     End Function
