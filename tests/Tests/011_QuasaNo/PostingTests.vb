@@ -514,6 +514,25 @@ Public Class QuasaNoPostingTests
     Public Sub JournalAddedToTheDaysLineKeepsTheLinesBatch()
         Dim st As New QuasaNoStore()
         st.Sql("update GLInfo set GLDate=#10/Mar/2026#, SalesCtrl='4000', CustCtrl='1100', BatchNo=7")
+    <Fact>
+    Public Sub SalesRepostCountsTheNonStockCostOnce()
+        Dim st As New QuasaNoStore()
+        st.Sql("update GLInfo set GLDate=#10/Mar/2026#, SalesCtrl='4000', CustCtrl='1100', NSCOGSCtrl='5100', StockVarCtrl='5200'")
+        st.Sql("insert into GLType (GLType, Debit, BS) values ('INC', false, false)")
+        st.Sql("insert into GLType (GLType, Debit, BS) values ('CA', true, true)")
+        For Each c In {"4000", "1100", "5100", "5200"}
+            st.Sql("insert into GLedger (GLCode, [Name], Type) values ('" & c & "', 'Account " & c & "', '" & If(c = "4000", "INC", "CA") & "')")
+        Next
+        st.Sql("insert into GLTrn (ID, GLCode, TrnType, DueDate, Credit, GLStatus, Reference) values ('GJN100326', '5100', 'GJ', #10/Mar/2026#, 20, 'GLC', 'Daily NSCOGS')")
+        st.Sql("insert into Pbstrans (ID, TrnType, GLStatus, CustCode, DueDate, [Date], Total, COGS, NSCOGS) values ('IE1', 'IE', 'GLC', 'C1', #10/Mar/2026#, #10/Mar/2026#, 110, 20, 20)", "o")
+        Assert.Equal("Success", st.F("glreposttrading", st.Dir, "01/Mar/2026", "31/Mar/2026"))
+        Assert.Equal("20", st.Value("select Credit from GLTrn where GLCode='5100'"))
+    End Sub
+
+    <Fact>
+    Public Sub InvoiceWithPriorPaymentsAndNoDepositAccountDebitsTheCustomer()
+        Dim st As New QuasaNoStore()
+        st.Sql("update GLInfo set GLDate=#10/Mar/2026#, SalesCtrl='4000', CustCtrl='1100'")
         st.Sql("insert into GLType (GLType, Debit, BS) values ('INC', false, false)")
         st.Sql("insert into GLType (GLType, Debit, BS) values ('CA', true, true)")
         st.Sql("insert into GLedger (GLCode, [Name], Type) values ('4000', 'Sales', 'INC')")
@@ -523,6 +542,9 @@ Public Class QuasaNoPostingTests
         Assert.Equal("Success", st.F("updateglpost", st.Dir, "JN1"))
         Assert.Equal("5", st.Value("select Batch from GLTrn where GLCode='4000'"))
         Assert.Equal("5", st.Value("select GLBatch from Pbstrans where ID='JN1'", "o"))
+        st.Sql("insert into Pbstrans (ID, TrnType, GLStatus, CustCode, DueDate, [Date], Total, PriorPayments, EnteredFrom) values ('IE1', 'IE', 'PBS', 'C1', #10/Mar/2026#, #10/Mar/2026#, 110, 50, 'IE')", "o")
+        Assert.Equal("Success", st.F("updateglpost", st.Dir, "IE1"))
+        Assert.Equal("110", st.Value("select Debit from GLTrn where GLCode='1100'"))
     End Sub
 
 End Class
