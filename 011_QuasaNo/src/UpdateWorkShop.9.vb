@@ -58,12 +58,12 @@ Partial Friend Class UpdateWorkShop
                                         snumberi = Val(Mid(_TransactionID, 3, 10).Replace(Trim(Businfoset.Fields("Prefix").Value & ""), ""))
                                     End If
                                     ' Adopt the transaction's number only when it lies within 100
-                                    ' of the freshly incremented value, so the stored counter can
-                                    ' move backwards as well as forwards. Example: a counter of
-                                    ' 500 gives 501; a transaction number of 498 stores and
-                                    ' returns 498, while 650 is ignored and 501 is kept.
+                                    ' of the freshly incremented value; the stored counter keeps
+                                    ' the higher of it and its old value. Example: a counter of
+                                    ' 500 gives 501; a transaction number of 498 returns 498 and
+                                    ' keeps 500, while 650 is ignored and 501 is kept.
                                     If Math.Abs(snumberi - snumber) < 100 Then
-                                        CsgnAreaSet.Fields("InvoiceNo").Value = snumberi
+                                        CsgnAreaSet.Fields("InvoiceNo").Value = Math.Max(snumberi, snumber - 1)
                                         snumber = snumberi
                                     End If
                                 End If
@@ -83,7 +83,7 @@ Partial Friend Class UpdateWorkShop
                                         snumberi = Val(Mid(_TransactionID, 3, 10).Replace(Trim(Businfoset.Fields("Prefix").Value & ""), ""))
                                     End If
                                     If Math.Abs(snumberi - snumber) < 100 Then
-                                        Infoset.Fields("InvoiceNo").Value = snumberi
+                                        Infoset.Fields("InvoiceNo").Value = Math.Max(snumberi, snumber - 1)
                                         snumber = snumberi
                                     End If
                                 End If
@@ -94,7 +94,7 @@ Partial Friend Class UpdateWorkShop
                         Case "C"
                             ' Credit Numbers.
                             If Val(CsgnAreaSet.Fields("CreditNo").Value & "") > 0 Then
-                                EditRec(CsgnAreaSet)
+                                If EditRec(CsgnAreaSet) = False Then Throw New Exception("Error EditRec CsgnArea - " & PBS.errorMessage)
                                 CsgnAreaSet.Fields("CreditNo").Value = Val(CsgnAreaSet.Fields("CreditNo").Value & "") + 1
                                 snumber = Val(CsgnAreaSet.Fields("CreditNo").Value & "")
                                 recBatchNo = Val(CsgnAreaSet.Fields("Batchno").Value & "") + 1
@@ -106,11 +106,11 @@ Partial Friend Class UpdateWorkShop
                                         snumberi = Val(Mid(_TransactionID, 3, 10).Replace(Trim(Businfoset.Fields("Prefix").Value & ""), ""))
                                     End If
                                     If Math.Abs(snumberi - snumber) < 100 Then
-                                        CsgnAreaSet.Fields("CreditNo").Value = snumberi
+                                        CsgnAreaSet.Fields("CreditNo").Value = Math.Max(snumberi, snumber - 1)
                                         snumber = snumberi
                                     End If
                                 End If
-                                UpdateRec(CsgnAreaSet)
+                                If UpdateRec(CsgnAreaSet) = False Then Throw New Exception("Error UpdateRec CsgnArea - " & PBS.errorMessage)
                             Else
                                 If EditRec(Infoset) = False Then Throw New Exception("Error EditRec Info - " & PBS.errorMessage)
                                 Infoset.Fields("CreditNo").Value = Val(Infoset.Fields("CreditNo").Value & "") + 1
@@ -124,7 +124,7 @@ Partial Friend Class UpdateWorkShop
                                         snumberi = Val(Mid(_TransactionID, 3, 10).Replace(Trim(Businfoset.Fields("Prefix").Value & ""), ""))
                                     End If
                                     If Math.Abs(snumberi - snumber) < 100 Then
-                                        Infoset.Fields("CreditNo").Value = snumberi
+                                        Infoset.Fields("CreditNo").Value = Math.Max(snumberi, snumber - 1)
                                         snumber = snumberi
                                     End If
                                 End If
@@ -135,7 +135,7 @@ Partial Friend Class UpdateWorkShop
                         Case "Q"
                             ' Quote Numbers.
                             If Val(CsgnAreaSet.Fields("QuoteNo").Value & "") > 0 Then
-                                EditRec(CsgnAreaSet)
+                                If EditRec(CsgnAreaSet) = False Then Throw New Exception("Error EditRec CsgnArea - " & PBS.errorMessage)
                                 CsgnAreaSet.Fields("QuoteNo").Value = Val(CsgnAreaSet.Fields("QuoteNo").Value & "") + 1
                                 snumber = Val(CsgnAreaSet.Fields("QuoteNo").Value & "")
                                 recBatchNo = Val(CsgnAreaSet.Fields("Batchno").Value & "") + 1
@@ -147,11 +147,11 @@ Partial Friend Class UpdateWorkShop
                                         snumberi = Val(Mid(_TransactionID, 3, 10).Replace(Trim(Businfoset.Fields("Prefix").Value & ""), ""))
                                     End If
                                     If Math.Abs(snumberi - snumber) < 100 Then
-                                        CsgnAreaSet.Fields("QuoteNo").Value = snumberi
+                                        CsgnAreaSet.Fields("QuoteNo").Value = Math.Max(snumberi, snumber - 1)
                                         snumber = snumberi
                                     End If
                                 End If
-                                UpdateRec(CsgnAreaSet)
+                                If UpdateRec(CsgnAreaSet) = False Then Throw New Exception("Error UpdateRec CsgnArea - " & PBS.errorMessage)
                             Else
                                 If EditRec(Infoset) = False Then Throw New Exception("Error EditRec Info - " & PBS.errorMessage)
                                 Infoset.Fields("QuoteNo").Value = Val(Infoset.Fields("QuoteNo").Value & "") + 1
@@ -165,7 +165,7 @@ Partial Friend Class UpdateWorkShop
                                         snumberi = Val(Mid(_TransactionID, 3, 10).Replace(Trim(Businfoset.Fields("Prefix").Value & ""), ""))
                                     End If
                                     If Math.Abs(snumberi - snumber) < 100 Then
-                                        Infoset.Fields("QuoteNo").Value = snumberi
+                                        Infoset.Fields("QuoteNo").Value = Math.Max(snumberi, snumber - 1)
                                         snumber = snumberi
                                     End If
                                 End If
@@ -176,7 +176,7 @@ Partial Friend Class UpdateWorkShop
                         Case "J"
                             ' Job Numbers.
                             If Val(CsgnAreaSet.Fields("JobNo").Value & "") > 0 Then
-                                EditRec(CsgnAreaSet)
+                                If EditRec(CsgnAreaSet) = False Then Throw New Exception("Error EditRec CsgnArea - " & PBS.errorMessage)
                                 CsgnAreaSet.Fields("JobNo").Value = Val(CsgnAreaSet.Fields("JobNo").Value & "") + 1
                                 snumber = Val(CsgnAreaSet.Fields("JobNo").Value & "")
                                 recBatchNo = Val(CsgnAreaSet.Fields("Batchno").Value & "") + 1
@@ -188,11 +188,11 @@ Partial Friend Class UpdateWorkShop
                                         snumberi = Val(Mid(_TransactionID, 3, 10).Replace(Trim(Businfoset.Fields("Prefix").Value & ""), ""))
                                     End If
                                     If Math.Abs(snumberi - snumber) < 100 Then
-                                        CsgnAreaSet.Fields("JobNo").Value = snumberi
+                                        CsgnAreaSet.Fields("JobNo").Value = Math.Max(snumberi, snumber - 1)
                                         snumber = snumberi
                                     End If
                                 End If
-                                UpdateRec(CsgnAreaSet)
+                                If UpdateRec(CsgnAreaSet) = False Then Throw New Exception("Error UpdateRec CsgnArea - " & PBS.errorMessage)
                             Else
                                 If EditRec(Infoset) = False Then Throw New Exception("Error EditRec Info - " & PBS.errorMessage)
                                 Infoset.Fields("JobNo").Value = Val(Infoset.Fields("JobNo").Value & "") + 1
@@ -206,7 +206,7 @@ Partial Friend Class UpdateWorkShop
                                         snumberi = Val(Mid(_TransactionID, 3, 10).Replace(Trim(Businfoset.Fields("Prefix").Value & ""), ""))
                                     End If
                                     If Math.Abs(snumberi - snumber) < 100 Then
-                                        Infoset.Fields("JobNo").Value = snumberi
+                                        Infoset.Fields("JobNo").Value = Math.Max(snumberi, snumber - 1)
                                         snumber = snumberi
                                     End If
                                 End If
@@ -280,7 +280,7 @@ Partial Friend Class UpdateWorkShop
                             ' Equal values leave the field as incremented.
                             If snumberi <> snumber Then
                                 If Math.Abs(snumberi - snumber) < 100 Then
-                                    Infoset.Fields("InvoiceNo").Value = snumberi
+                                    Infoset.Fields("InvoiceNo").Value = Math.Max(snumberi, snumber - 1)
                                     snumber = snumberi
                                 End If
                             End If
@@ -298,7 +298,7 @@ Partial Friend Class UpdateWorkShop
                             End If
                             If snumberi <> snumber Then
                                 If Math.Abs(snumberi - snumber) < 100 Then
-                                    Infoset.Fields("CreditNo").Value = snumberi
+                                    Infoset.Fields("CreditNo").Value = Math.Max(snumberi, snumber - 1)
                                     snumber = snumberi
                                 End If
                             End If
@@ -316,7 +316,7 @@ Partial Friend Class UpdateWorkShop
                             End If
                             If snumberi <> snumber Then
                                 If Math.Abs(snumberi - snumber) < 100 Then
-                                    Infoset.Fields("QuoteNo").Value = snumberi
+                                    Infoset.Fields("QuoteNo").Value = Math.Max(snumberi, snumber - 1)
                                     snumber = snumberi
                                 End If
                             End If
@@ -334,7 +334,7 @@ Partial Friend Class UpdateWorkShop
                             End If
                             If snumberi <> snumber Then
                                 If Math.Abs(snumberi - snumber) < 100 Then
-                                    Infoset.Fields("JobNo").Value = snumberi
+                                    Infoset.Fields("JobNo").Value = Math.Max(snumberi, snumber - 1)
                                     snumber = snumberi
                                 End If
                             End If
