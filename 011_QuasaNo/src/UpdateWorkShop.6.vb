@@ -489,6 +489,7 @@ Partial Friend Class UpdateWorkShop
             ' then receives False.
             PBS.LogError(Me.GetType.Name & " : " & Reflection.MethodBase.GetCurrentMethod.Name, ex.Message)
             PBS.errorMessage = ex.Message
+            closeRS(KitRecs)
             Return False
         End Try
 
