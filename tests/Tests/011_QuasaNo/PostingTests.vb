@@ -545,6 +545,20 @@ Public Class QuasaNoPostingTests
         st.Sql("insert into Pbstrans (ID, TrnType, GLStatus, CustCode, DueDate, [Date], Total, PriorPayments, EnteredFrom) values ('IE1', 'IE', 'PBS', 'C1', #10/Mar/2026#, #10/Mar/2026#, 110, 50, 'IE')", "o")
         Assert.Equal("Success", st.F("updateglpost", st.Dir, "IE1"))
         Assert.Equal("110", st.Value("select Debit from GLTrn where GLCode='1100'"))
+    <Fact>
+    Public Sub WorkshopInvoiceReplayedBehindTheCounterKeepsTheCounter()
+        Dim st As New QuasaNoStore(), backup As New QuasaNoStore()
+        st.Sql("insert into Vehicle (Rego, Billto) values ('C1', 'C1')")
+        backup.Sql("insert into Vehicle (Rego, Billto) values ('C1', 'C1')")
+        Assert.Equal("IE1", st.F("updatetransactiondx", QuasaNoStore.Dx(
+            "TransactionType~_CustCode~_BillTo~_DueDate~_PbsDate~_SubTotal~_SalesTax~_Total~_PbsUser~_BatchID~_InvType",
+            "WT~_C1~_C1~_10/03/2026~_10/03/2026~_40~_4~_44~_admin~_8~_I",
+            "Part~_Desc~_Supp~_Ord~_Nett~_Price~_UnitCost~_TaxCode~_PartsLabour~_UID",
+            "P2~_Part P2~_2~_2~_40~_20~_10~_G~_P~_0"), "WT", st.Dir))
+        backup.Sql("update Info set InvoiceNo=5")
+        Assert.Equal("Success: 1", st.F("appendpbspostdata", "", st.Dir, backup.Dir, "100"))
+        Assert.StartsWith("Processed: 1:Errors: 0", backup.F("processpbspost", backup.Dir, "100"))
+        Assert.Equal("6", backup.Value("select InvoiceNo from Info"))
     End Sub
 
 End Class
