@@ -302,7 +302,7 @@ Friend Class DeleteBranchTransfer
                 Businfoset.Fields.Item("LastPostingUID").Value = Val(Businfoset.Fields.Item("LastPostingUID").Value & "") + 1
                 _PostingUID = Businfoset.Fields.Item("LastPostingUID").Value
             Else
-                Businfoset.Fields.Item("LastPostingUID").Value = _PostingUID
+                If _PostingUID > Val(Businfoset.Fields.Item("LastPostingUID").Value & "") Then Businfoset.Fields.Item("LastPostingUID").Value = _PostingUID
             End If
 
             If UpdateRec(Businfoset) = False Then Throw New Exception("Error Updating BusInfo " & errorMessage)
