@@ -244,7 +244,7 @@ Friend Class DeleteJC
                 Businfoset.Fields("LastPostingUID").Value = Val(Businfoset.Fields("LastPostingUID").Value & "") + 1
                 PostingUID = Businfoset.Fields("LastPostingUID").Value
             Else
-                Businfoset.Fields("LastPostingUID").Value = PostingUID
+                If PostingUID > Val(Businfoset.Fields("LastPostingUID").Value & "") Then Businfoset.Fields("LastPostingUID").Value = PostingUID
             End If
             If Not UpdateRec(Businfoset) Then
                 PostingUID = OldPostingUID
