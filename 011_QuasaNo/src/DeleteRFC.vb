@@ -179,7 +179,7 @@ Class DeleteRFC
                 Businfoset.Fields("LastPostingUID").Value = Val(Businfoset.Fields("LastPostingUID").Value & "") + 1
                 PostingUID = Businfoset.Fields("LastPostingUID").Value
             Else
-                Businfoset.Fields("LastPostingUID").Value = PostingUID
+                If PostingUID > Val(Businfoset.Fields("LastPostingUID").Value & "") Then Businfoset.Fields("LastPostingUID").Value = PostingUID
             End If
             If UpdateRec(Businfoset) = False Then Throw New Exception("Error Updating BusInfo " + errorMessage)
             Status = "Finalising Update ..."
