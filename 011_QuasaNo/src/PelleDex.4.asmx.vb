@@ -698,7 +698,7 @@ Partial Public Class JalneRio
                 rstCOInfo.Fields("LastPostingUID").Value = Val(rstCOInfo.Fields("LastPostingUID").Value & "") + 1
                 _postingUID = rstCOInfo.Fields("LastPostingUID").Value
             Else
-                rstCOInfo.Fields("LastPostingUID").Value = _postingUID
+                If _postingUID > Val(rstCOInfo.Fields("LastPostingUID").Value & "") Then rstCOInfo.Fields("LastPostingUID").Value = _postingUID
             End If
             If UpdateRec(rstCOInfo) = False Then Throw New Exception("Error-Update " + rstCOInfo.Name + "-" + errorMessage)
 
