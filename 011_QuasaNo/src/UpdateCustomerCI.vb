@@ -242,12 +242,12 @@ Class UpdateCustomerCI
             Status = "Finalising Update ..."
             EditRec(Businfoset)
             ' A new posting takes the next LastPostingUID. A repost writes its own UID back as
-            ' LastPostingUID.
+            ' LastPostingUID when it is higher.
             If _PostingUID = 0 Then
                 Businfoset.Fields("LastPostingUID").Value = Val(Businfoset.Fields("LastPostingUID").Value & "") + 1
                 _PostingUID = Businfoset.Fields("LastPostingUID").Value
             Else
-                Businfoset.Fields("LastPostingUID").Value = _PostingUID
+                If _PostingUID > Val(Businfoset.Fields("LastPostingUID").Value & "") Then Businfoset.Fields("LastPostingUID").Value = _PostingUID
             End If
             If UpdateRec(Businfoset) = False Then Throw New Exception("Error UpdateRec BusInfo - " & errorMessage)
             Status = "Finalising Update ..."
