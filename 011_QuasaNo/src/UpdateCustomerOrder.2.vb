@@ -136,12 +136,12 @@ Partial Class UpdateCustomerOrder
             If EditRec(Businfoset) = False Then Throw New Exception("Error EditRec BusInfo - " & errorMessage)
 
             ' A new posting takes the next number, so a LastPostingUID of 41 gives 42. A
-            ' re-posting writes its own UID back as LastPostingUID.
+            ' re-posting writes a higher UID back as LastPostingUID.
             If _PostingUID = 0 Then
                 Businfoset.Fields("LastPostingUID").Value = Val(Businfoset.Fields("LastPostingUID").Value & "") + 1
                 _PostingUID = Businfoset.Fields("LastPostingUID").Value
             Else
-                Businfoset.Fields("LastPostingUID").Value = _PostingUID
+                If _PostingUID > Val(Businfoset.Fields("LastPostingUID").Value & "") Then Businfoset.Fields("LastPostingUID").Value = _PostingUID
             End If
 
             If UpdateRec(Businfoset) = False Then Throw New Exception("Error UpdateRec BusInfo - " & errorMessage)
