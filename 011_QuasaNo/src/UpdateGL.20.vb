@@ -181,12 +181,12 @@ Partial Friend Class UpdateGL
             'Update the LastPostingUID
             If EditRec(Businfoset) = False Then Throw New Exception(errorMessage)
             ' A zero _PostingUID takes LastPostingUID plus one and keeps it, so later calls on
-            ' this instance write the same UID back.
+            ' this instance reuse that UID.
             If _PostingUID = 0 Then
                 Businfoset.Fields("LastPostingUID").Value = Val(Businfoset.Fields("LastPostingUID").Value & "") + 1
                 _PostingUID = CType(Businfoset.Fields("LastPostingUID").Value, Double)
             Else
-                Businfoset.Fields("LastPostingUID").Value = _PostingUID
+                If _PostingUID > Val(Businfoset.Fields("LastPostingUID").Value & "") Then Businfoset.Fields("LastPostingUID").Value = _PostingUID
             End If
             If UpdateRec(Businfoset) = False Then Throw New Exception(errorMessage)
 
@@ -371,7 +371,7 @@ Partial Friend Class UpdateGL
                 Businfoset.Fields("LastPostingUID").Value = Val(Businfoset.Fields("LastPostingUID").Value & "") + 1
                 _PostingUID = CType(Businfoset.Fields("LastPostingUID").Value, Double)
             Else
-                Businfoset.Fields("LastPostingUID").Value = _PostingUID
+                If _PostingUID > Val(Businfoset.Fields("LastPostingUID").Value & "") Then Businfoset.Fields("LastPostingUID").Value = _PostingUID
             End If
             If UpdateRec(Businfoset) = False Then Throw New Exception(errorMessage)
 
