@@ -145,12 +145,12 @@ Partial Friend Class UpdateGoodsin
             Status = "Finalising Update ..."
             If EditRec(Businfoset) = False Then Throw New Exception("Error EditRec BusInfo - " & PBS.errorMessage)
             ' A new posting takes the next number, e.g. 41 becomes 42. A re-post writes its own
-            ' UID back. This runs inside the transaction, so a rollback also undoes the increment.
+            ' UID back when higher. This runs inside the transaction, so a rollback also undoes the increment.
             If _PostingUID = 0 Then
                 Businfoset.Fields("LastPostingUID").Value = Val("" & Businfoset.Fields("LastPostingUID").Value) + 1
                 _PostingUID = Businfoset.Fields("LastPostingUID").Value
             Else
-                Businfoset.Fields("LastPostingUID").Value = _PostingUID
+                If _PostingUID > Val(Businfoset.Fields("LastPostingUID").Value & "") Then Businfoset.Fields("LastPostingUID").Value = _PostingUID
             End If
             If UpdateRec(Businfoset) = False Then Throw New Exception("Error UpdateRec BusInfo - " & PBS.errorMessage)
 
