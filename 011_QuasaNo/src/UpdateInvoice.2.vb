@@ -212,12 +212,12 @@ Partial Class UpdateInvoice
             Status = "Finalising Update ..."
             EditRec(Businfoset)
             ' New postings take the next LastPostingUID. For example, 41 becomes 42, and
-            ' _PostingUID becomes 42. Re-postings write their own UID back unchanged.
+            ' _PostingUID becomes 42. Re-postings write their own UID back when higher.
             If _PostingUID = 0 Then
                 Businfoset.Fields("LastPostingUID").Value = Val(Businfoset.Fields("LastPostingUID").Value & "") + 1
                 _PostingUID = Businfoset.Fields("LastPostingUID").Value
             Else
-                Businfoset.Fields("LastPostingUID").Value = _PostingUID
+                If _PostingUID > Val(Businfoset.Fields("LastPostingUID").Value & "") Then Businfoset.Fields("LastPostingUID").Value = _PostingUID
             End If
             UpdateRec(Businfoset)
             ' Cleared before CommitTrans so that the catch block never calls Rollback once the
