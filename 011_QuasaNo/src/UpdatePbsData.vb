@@ -267,7 +267,7 @@ Class UpdatePbsData
                 bInfoRecords.Fields("LastPostingUID").Value = Val(bInfoRecords.Fields("LastPostingUID").Value & "") + 1
                 _PostingUID = bInfoRecords.Fields("LastPostingUID").Value
             Else
-                bInfoRecords.Fields("LastPostingUID").Value = _PostingUID
+                If _PostingUID > Val(bInfoRecords.Fields("LastPostingUID").Value & "") Then bInfoRecords.Fields("LastPostingUID").Value = _PostingUID
             End If
             If UpdateRec(bInfoRecords) = False Then Throw New Exception("Error-Update " & bInfoRecords.Name & "-" & errorMessage)
 
