@@ -278,12 +278,12 @@ Friend Class UpdatePmtOpen
 
             Call EditRec(Businfoset) 'Update Business Info Last Posting UID
             If _PostingUID = 0 Then
-                ' A new posting takes the next LastPostingUID. A repost writes its own UID back.
+                ' A new posting takes the next LastPostingUID. A repost writes its own UID back when higher.
                 ' Both happen inside the journal transaction.
                 Businfoset.Fields("LastPostingUID").Value = Val(Businfoset.Fields("LastPostingUID").Value & "") + 1
                 _PostingUID = Businfoset.Fields("LastPostingUID").Value
             Else
-                Businfoset.Fields("LastPostingUID").Value = _PostingUID
+                If _PostingUID > Val(Businfoset.Fields("LastPostingUID").Value & "") Then Businfoset.Fields("LastPostingUID").Value = _PostingUID
             End If
             Call UpdateRec(Businfoset)
 
