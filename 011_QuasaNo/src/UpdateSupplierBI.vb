@@ -210,12 +210,12 @@ Friend Class UpdateSupplierBI
             End If
             If EditRec(Businfoset) = False Then Throw New Exception("ErrorUpdate " & errorMessage)
             ' A fresh posting takes the next LastPostingUID (17 becomes 18) and keeps it in
-            ' PostingUID. A repost writes its given UID back as the last one.
+            ' PostingUID. A repost writes a higher given UID back as the last one.
             If _PostingUID = 0 Then
                 Businfoset.Fields("LastPostingUID").Value = Val(Businfoset.Fields("LastPostingUID").Value & "") + 1
                 _PostingUID = Businfoset.Fields("LastPostingUID").Value
             Else
-                Businfoset.Fields("LastPostingUID").Value = _PostingUID
+                If _PostingUID > Val(Businfoset.Fields("LastPostingUID").Value & "") Then Businfoset.Fields("LastPostingUID").Value = _PostingUID
             End If
 
             If UpdateRec(Businfoset) = False Then Throw New Exception("ErrorUpdate " & errorMessage)
