@@ -418,12 +418,12 @@ Class UpdateSupplierOrder
             Status = "Finalising Update ..."
             If EditRec(Businfoset) = False Then Throw New Exception("Error EditRec BusInfo - " & PBS.errorMessage)
             ' A new posting takes the next LastPostingUID inside the same transaction. A repost
-            ' writes its own UID back.
+            ' writes its own UID back when it is higher.
             If _PostingUID = 0 Then
                 Businfoset!LastPostingUID = Val(Businfoset!LastPostingUID & "") + 1
                 _PostingUID = Businfoset!LastPostingUID
             Else
-                Businfoset!LastPostingUID = _PostingUID
+                If _PostingUID > Val(Businfoset!LastPostingUID & "") Then Businfoset!LastPostingUID = _PostingUID
             End If
             If UpdateRec(Businfoset) = False Then Throw New Exception("Error UpdateRec BusInfo - " & PBS.errorMessage)
             Status = "Finalising Update ..."
