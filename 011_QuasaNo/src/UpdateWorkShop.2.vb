@@ -275,13 +275,13 @@ Partial Class UpdateWorkShop
 
             Status = "Finalising Update ..."
             If EditRec(Businfoset) = False Then Throw New Exception("Error EditRec BusInfo - " & errorMessage)
-            ' A new posting takes LastPostingUID + 1. A repost writes its own UID back. This
+            ' A new posting takes LastPostingUID + 1. A repost writes its own UID back when higher. This
             ' happens inside the transaction, so a failure rolls the counter back too.
             If _PostingUID = 0 Then
                 Businfoset.Fields("LastPostingUID").Value = Val(Businfoset.Fields("LastPostingUID").Value & "") + 1
                 _PostingUID = Businfoset.Fields("LastPostingUID").Value
             Else
-                Businfoset.Fields("LastPostingUID").Value = _PostingUID
+                If _PostingUID > Val(Businfoset.Fields("LastPostingUID").Value & "") Then Businfoset.Fields("LastPostingUID").Value = _PostingUID
             End If
             If UpdateRec(Businfoset) = False Then Throw New Exception("Error UpdateRec BusInfo - " & errorMessage)
 
