@@ -200,12 +200,12 @@ Partial Friend Class UpdatePOS
             EditRec(Businfoset)
             ' This runs inside the transaction, so a failed posting does not use up a UID. For
             ' example, a counter of 41 gives this posting 42. A reposting writes its own UID into
-            ' the counter.
+            ' the counter when it is higher.
             If _PostingUID = 0 Then
                 Businfoset.Fields("LastPostingUID").Value = Val(Businfoset.Fields("LastPostingUID").Value & vbNullString) + 1
                 _PostingUID = Businfoset.Fields("LastPostingUID").Value
             Else
-                Businfoset.Fields("LastPostingUID").Value = _PostingUID
+                If _PostingUID > Val(Businfoset.Fields("LastPostingUID").Value & "") Then Businfoset.Fields("LastPostingUID").Value = _PostingUID
             End If
             UpdateRec(Businfoset)
 
