@@ -138,12 +138,12 @@ Partial Class UpdateSupplierCsgn
 
             EditRec(Businfoset)
             ' A new posting takes the next LastPostingUID. A transfer keeps its own UID and writes
-            ' it back as the last one.
+            ' it back as the last one when higher.
             If _PostingUID = 0 Then
                 Businfoset.Fields("LastPostingUID").Value = Val(Businfoset.Fields("LastPostingUID").Value & "") + 1
                 _PostingUID = Businfoset.Fields("LastPostingUID").Value
             Else
-                Businfoset.Fields("LastPostingUID").Value = _PostingUID
+                If _PostingUID > Val(Businfoset.Fields("LastPostingUID").Value & "") Then Businfoset.Fields("LastPostingUID").Value = _PostingUID
             End If
             UpdateRec(Businfoset)
 
