@@ -258,7 +258,7 @@ Partial Friend Class UpdateWorkShop
         Businfoset.Fields("LastPostingUID").Value = Val(Businfoset.Fields("LastPostingUID").Value & "") + 1
         _PostingUID = Businfoset.Fields("LastPostingUID").Value
       Else
-        Businfoset.Fields("LastPostingUID").Value = _PostingUID
+        If _PostingUID > Val(Businfoset.Fields("LastPostingUID").Value & "") Then Businfoset.Fields("LastPostingUID").Value = _PostingUID
       End If
       UpdateRec(Businfoset)
       DBBeginTrans = 0
