@@ -538,7 +538,7 @@ skip1:
                 RS1.Fields("LastPostingUID").Value = Val(RS1.Fields("LastPostingUID").Value & "") + 1 '49h
                 _postingUID = RS1.Fields("LastPostingUID").Value '49h
             Else
-                RS1.Fields("LastPostingUID").Value = _postingUID '49h
+                If _postingUID > Val(RS1.Fields("LastPostingUID").Value & "") Then RS1.Fields("LastPostingUID").Value = _postingUID '49h
             End If
             If UpdateRec(RS1) = False Then Throw New Exception("Error-Update " & RS1.Name & "-" & errorMessage) '49h#10
             DBEngine.CommitTrans() : e = 0
