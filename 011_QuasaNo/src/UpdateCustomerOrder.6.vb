@@ -56,7 +56,7 @@ Partial Class UpdateCustomerOrder
 
                                 'set the transaction id only if it is within 99 of our existing number
                                 If Math.Abs(newNo - NextNumber) < 100 Then
-                                    CsgnAreaSet.Fields("PackSlipNo").Value = newNo
+                                    CsgnAreaSet.Fields("PackSlipNo").Value = Math.Max(newNo, NextNumber - 1)
                                     NextNumber = newNo
                                 End If
                                 'end setting the transaction id in preference to next auto-number
@@ -80,7 +80,7 @@ Partial Class UpdateCustomerOrder
 
                                 'set the transaction id only if it is within 99 of our existing number
                                 If Math.Abs(newNo - NextNumber) < 100 Then
-                                    Infoset.Fields("PackSlipNo").Value = newNo
+                                    Infoset.Fields("PackSlipNo").Value = Math.Max(newNo, NextNumber - 1)
                                     NextNumber = newNo
                                 End If
                                 'end setting the transaction id in preference to next auto-number
@@ -106,7 +106,7 @@ Partial Class UpdateCustomerOrder
                                 End If
                                 'set the transaction id only if it is within 99 of our existing number
                                 If Math.Abs(newNo - NextNumber) < 100 Then
-                                    CsgnAreaSet.Fields("QuoteNo").Value = newNo
+                                    CsgnAreaSet.Fields("QuoteNo").Value = Math.Max(newNo, NextNumber - 1)
                                     NextNumber = newNo
                                 End If
                                 'end setting the transaction id in preference to next auto-number
@@ -129,7 +129,7 @@ Partial Class UpdateCustomerOrder
 
                                 'set the transaction id only if it is within 99 of our existing number
                                 If Math.Abs(newNo - NextNumber) < 100 Then
-                                    Infoset.Fields("QuoteNo").Value = newNo
+                                    Infoset.Fields("QuoteNo").Value = Math.Max(newNo, NextNumber - 1)
                                     NextNumber = newNo
                                 End If
                                 'end setting the transaction id in preference to next auto-number
@@ -181,7 +181,7 @@ Partial Class UpdateCustomerOrder
 
                         'set the transaction id only if it is within 99 of our existing number
                         If Math.Abs(newNo - NextNumber) < 100 Then
-                            Infoset.Fields("PackSlipNo").Value = newNo
+                            Infoset.Fields("PackSlipNo").Value = Math.Max(newNo, NextNumber - 1)
                             NextNumber = newNo
                         End If
                         'end setting the transaction id in preference to next auto-number
@@ -201,7 +201,7 @@ Partial Class UpdateCustomerOrder
 
                         'set the transaction id only if it is within 99 of our existing number
                         If Math.Abs(newNo - NextNumber) < 100 Then
-                            Infoset.Fields("QuoteNo").Value = newNo
+                            Infoset.Fields("QuoteNo").Value = Math.Max(newNo, NextNumber - 1)
                             NextNumber = newNo
                         End If
                         'end setting the transaction id in preference to next auto-number
