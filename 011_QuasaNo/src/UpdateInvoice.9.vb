@@ -53,12 +53,12 @@ Partial Class UpdateInvoice
                                     NewNumber = Val(Mid(_TransactionID, 3, 10).Replace(Trim(Businfoset.Fields("Prefix").Value & ""), ""))
                                 End If
                                 ' The transaction number is adopted only when it is within 99 of
-                                ' the incremented counter, in either direction, and it is written
-                                ' back as the new counter. For example, counter 1000 becomes 1001
+                                ' the incremented counter, in either direction. The counter keeps
+                                ' the higher of it and its old value. For example, counter 1000 becomes 1001
                                 ' and a transaction number of 1045 is used, so the next invoice is
                                 ' 1046. A transaction number of 1200 is ignored and 1001 stands.
                                 If Abs(NewNumber - InvNumber) < 100 Then
-                                    CsgnAreaSet.Fields("InvoiceNo").Value = NewNumber
+                                    CsgnAreaSet.Fields("InvoiceNo").Value = Math.Max(NewNumber, InvNumber - 1)
                                     InvNumber = NewNumber
                                 End If
                             End If
@@ -76,7 +76,7 @@ Partial Class UpdateInvoice
                                     NewNumber = Val(Mid(_TransactionID, 3, 10).Replace(Trim(Businfoset.Fields("Prefix").Value & ""), ""))
                                 End If
                                 If Abs(NewNumber - InvNumber) < 100 Then
-                                    Infoset.Fields("InvoiceNo").Value = NewNumber
+                                    Infoset.Fields("InvoiceNo").Value = Math.Max(NewNumber, InvNumber - 1)
                                     InvNumber = NewNumber
                                 End If
                             End If
@@ -97,7 +97,7 @@ Partial Class UpdateInvoice
                                     NewNumber = Val(Mid(_TransactionID, 3, 10).Replace(Trim(Businfoset.Fields("Prefix").Value & ""), ""))
                                 End If
                                 If Abs(NewNumber - InvNumber) < 100 Then
-                                    CsgnAreaSet.Fields("CreditNo").Value = NewNumber
+                                    CsgnAreaSet.Fields("CreditNo").Value = Math.Max(NewNumber, InvNumber - 1)
                                     InvNumber = NewNumber
                                 End If
                             End If
@@ -115,7 +115,7 @@ Partial Class UpdateInvoice
                                     NewNumber = Val(Mid(_TransactionID, 3, 10).Replace(Trim(Businfoset.Fields("Prefix").Value & ""), ""))
                                 End If
                                 If Abs(NewNumber - InvNumber) < 100 Then
-                                    Infoset.Fields("CreditNo").Value = NewNumber
+                                    Infoset.Fields("CreditNo").Value = Math.Max(NewNumber, InvNumber - 1)
                                     InvNumber = NewNumber
                                 End If
                             End If
@@ -190,7 +190,7 @@ Partial Class UpdateInvoice
                         End If
                         If NewNumber <> InvNumber Then
                             If Abs(NewNumber - InvNumber) < 100 Then
-                                Infoset.Fields("InvoiceNo").Value = NewNumber
+                                Infoset.Fields("InvoiceNo").Value = Math.Max(NewNumber, InvNumber - 1)
                                 InvNumber = NewNumber
                             End If
                         End If
@@ -207,7 +207,7 @@ Partial Class UpdateInvoice
                         End If
                         If NewNumber <> InvNumber Then
                             If Abs(NewNumber - InvNumber) < 100 Then
-                                Infoset.Fields("CreditNo").Value = NewNumber
+                                Infoset.Fields("CreditNo").Value = Math.Max(NewNumber, InvNumber - 1)
                                 InvNumber = NewNumber
                             End If
                         End If
