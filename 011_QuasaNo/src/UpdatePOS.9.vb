@@ -43,8 +43,8 @@ Partial Class UpdatePOS
                                 ' before Val. Example: prefix "INV", counter 1041 becomes 1042,
                                 ' transaction "P1INV1050" gives 1050. The difference is 8, so the
                                 ' counter is set to 1050 and "INV1050" is returned. Because the
-                                ' test uses Abs, a lower number within range also replaces the
-                                ' counter.
+                                ' test uses Abs, a lower number within range is also returned, but
+                                ' the counter keeps its old value.
                                 If _PostingUID > 0 And _TransactionID > "" Then
                                     Dim AA As Double
                                     If Trim(Businfoset.Fields("Prefix").Value & "") = "" Then
@@ -56,7 +56,7 @@ Partial Class UpdatePOS
                                     ' id with no leading digits after the prefix gives 0, which is
                                     ' adopted only while the counter is below 100.
                                     If Math.Abs(AA - RecNo) < 100 Then
-                                        Csgnrs.Fields("InvoiceNo").Value = AA
+                                        Csgnrs.Fields("InvoiceNo").Value = Math.Max(AA, RecNo - 1)
                                         RecNo = AA
                                     End If
                                 End If
@@ -80,7 +80,7 @@ Partial Class UpdatePOS
                                         AA = Val(Mid(_TransactionID, 3, 10).Replace(Trim(Businfoset.Fields("Prefix").Value & ""), ""))
                                     End If
                                     If Math.Abs(AA - RecNo) < 100 Then
-                                        Infoset.Fields("InvoiceNo").Value = AA
+                                        Infoset.Fields("InvoiceNo").Value = Math.Max(AA, RecNo - 1)
                                         RecNo = AA
                                     End If
                                 End If
@@ -105,7 +105,7 @@ Partial Class UpdatePOS
                                         AA = Val(Mid(_TransactionID, 3, 10).Replace(Trim(Businfoset.Fields("Prefix").Value & ""), ""))
                                     End If
                                     If Math.Abs(AA - RecNo) < 100 Then
-                                        Csgnrs.Fields("CreditNo").Value = AA
+                                        Csgnrs.Fields("CreditNo").Value = Math.Max(AA, RecNo - 1)
                                         RecNo = AA
                                     End If
                                 End If
@@ -127,7 +127,7 @@ Partial Class UpdatePOS
                                         AA = Val(Mid(_TransactionID, 3, 10).Replace(Trim(Businfoset.Fields("Prefix").Value & ""), ""))
                                     End If
                                     If Math.Abs(AA - RecNo) < 100 Then
-                                        Infoset.Fields("CreditNo").Value = AA
+                                        Infoset.Fields("CreditNo").Value = Math.Max(AA, RecNo - 1)
                                         RecNo = AA
                                     End If
                                 End If
@@ -151,7 +151,7 @@ Partial Class UpdatePOS
                                         AA = Val(Mid(_TransactionID, 3, 10).Replace(Trim(Businfoset.Fields("Prefix").Value & ""), ""))
                                     End If
                                     If Math.Abs(AA - RecNo) < 100 Then
-                                        Csgnrs.Fields("PackSlipNo").Value = AA
+                                        Csgnrs.Fields("PackSlipNo").Value = Math.Max(AA, RecNo - 1)
                                         RecNo = AA
                                     End If
                                 End If
@@ -174,7 +174,7 @@ Partial Class UpdatePOS
                                         AA = Val(Mid(_TransactionID, 3, 10).Replace(Trim(Businfoset.Fields("Prefix").Value & ""), ""))
                                     End If
                                     If Math.Abs(AA - RecNo) < 100 Then
-                                        Infoset.Fields("PackSlipNo").Value = AA
+                                        Infoset.Fields("PackSlipNo").Value = Math.Max(AA, RecNo - 1)
                                         RecNo = AA
                                     End If
                                 End If
@@ -198,7 +198,7 @@ Partial Class UpdatePOS
                                         AA = Val(Mid(_TransactionID, 3, 10).Replace(Trim(Businfoset.Fields("Prefix").Value & ""), ""))
                                     End If
                                     If Math.Abs(AA - RecNo) < 100 Then
-                                        Csgnrs.Fields("QuoteNo").Value = AA
+                                        Csgnrs.Fields("QuoteNo").Value = Math.Max(AA, RecNo - 1)
                                         RecNo = AA
                                     End If
                                 End If
@@ -217,7 +217,7 @@ Partial Class UpdatePOS
                                         AA = Val(Mid(_TransactionID, 3, 10).Replace(Trim(Businfoset.Fields("Prefix").Value & ""), ""))
                                     End If
                                     If Math.Abs(AA - RecNo) < 100 Then
-                                        Infoset.Fields("QuoteNo").Value = AA
+                                        Infoset.Fields("QuoteNo").Value = Math.Max(AA, RecNo - 1)
                                         RecNo = AA
                                     End If
                                 End If
@@ -310,7 +310,7 @@ Partial Class UpdatePOS
                                 AA = Val(Mid(_TransactionID, 3, 10).Replace(Trim(Businfoset.Fields("Prefix").Value & ""), ""))
                             End If
                             If Math.Abs(AA - RecNo) < 100 Then
-                                Infoset.Fields("InvoiceNo").Value = AA
+                                Infoset.Fields("InvoiceNo").Value = Math.Max(AA, RecNo - 1)
                                 RecNo = AA
                             End If
                         End If
@@ -328,7 +328,7 @@ Partial Class UpdatePOS
                                 AA = Val(Mid(_TransactionID, 3, 10).Replace(Trim(Businfoset.Fields("Prefix").Value & ""), ""))
                             End If
                             If Math.Abs(AA - RecNo) < 100 Then
-                                Infoset.Fields("CreditNo").Value = AA
+                                Infoset.Fields("CreditNo").Value = Math.Max(AA, RecNo - 1)
                                 RecNo = AA
                             End If
                         End If
@@ -346,7 +346,7 @@ Partial Class UpdatePOS
                                 AA = Val(Mid(_TransactionID, 3, 10).Replace(Trim(Businfoset.Fields("Prefix").Value & ""), ""))
                             End If
                             If Math.Abs(AA - RecNo) < 100 Then
-                                Infoset.Fields("PackSlipNo").Value = AA
+                                Infoset.Fields("PackSlipNo").Value = Math.Max(AA, RecNo - 1)
                                 RecNo = AA
                             End If
                         End If
@@ -372,7 +372,7 @@ Partial Class UpdatePOS
                             AA = Val(Mid(_TransactionID, 3, 10).Replace(Trim(Businfoset.Fields("Prefix").Value & ""), ""))
                         End If
                         If Math.Abs(AA - RecNo) < 100 Then
-                            Infoset.Fields("QuoteNo").Value = AA
+                            Infoset.Fields("QuoteNo").Value = Math.Max(AA, RecNo - 1)
                             RecNo = AA
                         End If
                     End If
