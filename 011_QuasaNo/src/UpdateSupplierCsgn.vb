@@ -254,17 +254,13 @@ Class UpdateSupplierCsgn
             Else
                 Status = "Empty dxTransaction ..."
             End If
-            If Mid(c, 2, 1) = ":" Then ChDrive(Mid(c, 1, 1))
-            ChDir(c)
 
         Catch ex As Exception
             PBS.LogError(Me.GetType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod.Name, ex.Message)
             Status = "!" & ex.Message
-            Try
-                If Mid(c, 2, 1) = ":" Then ChDrive(Mid(c, 1, 1))
-                ChDir(c)
-            Catch
-            End Try
+        Finally
+            If Mid(c, 2, 1) = ":" Then ChDrive(Mid(c, 1, 1))
+            ChDir(c)
         End Try
     End Sub
     ''' <summary>
@@ -394,7 +390,7 @@ Class UpdateSupplierCsgn
                     Throw New Exception("Server Date: " & PBSDateDT.ToString("dd/MMM/yyyy") & " is different to the Menu Date: " & MenuDate.ToString("dd/MMM/yyyy"))
                 End If
             End If
-            ' Duplicate guard, applied to new postings only. It takes the most recent GI row for
+            ' Duplicate guard, applied to new postings only. It takes the most recent SC row for
             ' this supplier and due date and rejects the receipt if that row has the same BatchID.
             ' The BatchID test is a string comparison: "" and "0" skip the guard, while "00" or
             ' "12" apply it.
@@ -405,7 +401,7 @@ Class UpdateSupplierCsgn
                 ' dbLocation. The date literal uses a month name so the # literal cannot be read
                 ' with day and month swapped.
                 sSql = "Select top 1 SuppCode, PackSlip,OrderNo,Total,PbsTime,BatchID from Pbstrans in " & trn999DB & " where duedate = #" & DueDateDT.ToString("dd/MMM/yyyy") & "# "
-                sSql = sSql & "and SuppCode ='" & SqlQuote(PBS.getO(pbsO, 1, "SuppCode")) & "' and trntype = 'GI' order By UID Desc"
+                sSql = sSql & "and SuppCode ='" & SqlQuote(PBS.getO(pbsO, 1, "SuppCode")) & "' and trntype = 'SC' order By UID Desc"
                 Dim RSPbstrn As Recordset = Pbsdb.OpenRecordset(sSql)
                 If RSPbstrn.RecordCount > 0 Then
                     If Trim(RSPbstrn.Fields("SuppCode").Value & "") = Trim(PBS.getO(pbsO, 1, "SuppCode")) Then
@@ -446,12 +442,12 @@ Class UpdateSupplierCsgn
 
             Status = "Finalising Update ..."
             ' A new posting increments LastPostingUID and takes the result as its UID. A repost
-            ' writes its own UID back into the counter.
+            ' raises the counter to its own UID only when that UID is higher.
             If EditRec(Businfoset) = False Then Throw New Exception("Error EditRec BusInfo - " & PBS.errorMessage)
             If _PostingUID = 0 Then
                 Businfoset.Fields("LastPostingUID").Value = Val(Businfoset.Fields("LastPostingUID").Value & "") + 1
                 _PostingUID = Businfoset.Fields("LastPostingUID").Value
-            Else
+            ElseIf _PostingUID > Val(Businfoset.Fields("LastPostingUID").Value & "") Then
                 Businfoset.Fields("LastPostingUID").Value = _PostingUID
             End If
             If UpdateRec(Businfoset) = False Then Throw New Exception("Error UpdateRec BusInfo - " & PBS.errorMessage)
@@ -576,8 +572,9 @@ Class UpdateSupplierCsgn
         GLTypeSet.Index = "GLType"
     End Sub
     ''' <summary>
-    ''' Closes everything in a fixed order and stops at the first failure. It is also called from
-    ''' the catch block, so after a partial open it returns False instead of throwing.
+    ''' Closes everything in a fixed order and stops at the first failure, but both databases are
+    ''' always closed. It is also called from the catch block, so after a partial open it returns
+    ''' False instead of throwing.
     ''' </summary>
     Private Function CloseRecordsets() As Boolean
         Try
@@ -612,6 +609,9 @@ Class UpdateSupplierCsgn
             PBS.LogError(Me.GetType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod.Name, ex.Message)
             PBS.errorMessage = ex.Message
             Return False
+        Finally
+            closeDB(Pbsdb)
+            closeDB(Pbodb)
         End Try
     End Function
     Private Function InfoUpdateDAO() As Boolean
@@ -871,6 +871,7 @@ Class UpdateSupplierCsgn
                         ' after freight has been added when the cost block ran.
                         suppcsgnset.Fields("InStkVal").Value = Val(suppcsgnset.Fields("InStkVal").Value & "") + ((suppadjust - SuppOldQty) * NewCurCost)
                         If UpdateRec(suppcsgnset) = False Then Throw New Exception("Error SuppCsgn " & PBS.errorMessage)
+                        Dim OldPrefSupp As String = Trim(Prodset.Fields("PrefSupp").Value & "")
                         Prodset.Fields("PrefSupp").Value = SupplierCode
 
                         ' Costs, markup and prices are updated only when the receipt is neither a
@@ -887,10 +888,9 @@ Class UpdateSupplierCsgn
                             If suppadjust > 0 Then trnFreight = Val(PBS.getO(stkO, tt, "Freight")) / suppadjust Else trnFreight = 0
                             If suppadjust > 0 Then Prodset.Fields("LastCost").Value = NewCurCost + trnFreight
                             If UpdateCurrentCost And suppadjust > 0 Then
-                                ' PrefSupp was set to SupplierCode just above, so this test reads
-                                ' that new value rather than the product's earlier preferred
-                                ' supplier.
-                                If Businfoset.Fields("CurrCostOnlyPrefSupp").Value = False Or UCase(Trim(Prodset.Fields("PrefSupp").Value & "")) = SupplierCode Or Trim(Prodset.Fields("PrefSupp").Value & "") = "" Then
+                                ' This test reads the product's earlier preferred supplier, saved
+                                ' before PrefSupp was set to SupplierCode above.
+                                If Businfoset.Fields("CurrCostOnlyPrefSupp").Value = False Or UCase(OldPrefSupp) = SupplierCode Or OldPrefSupp = "" Then
                                     ' When MarkupHigherOnly is set, CurrCost only ever rises. A
                                     ' lower supplier cost leaves it unchanged.
                                     If NewCurCost > Val(Prodset.Fields("CurrCost").Value & "") Or Pbsinfoset.Fields("MarkupHigherOnly").Value = False Then Prodset.Fields("CurrCost").Value = NewCurCost
@@ -1347,8 +1347,7 @@ Class UpdateSupplierCsgn
             If Recall = "R" And Val(PBS.getO(pbsO, 1, "DelDkt")) = 2 Then
                 sSql = "SELECT * FROM stktrans in " & trn999DB & " WHERE ID = 'GI" & SqlQuote(Trim(PBS.getO(pbsO, 1, "RecBatchNo"))) & "' order by lne asc"
                 RSdb = Pbsdb.OpenRecordset(sSql)
-            End If
-            If Recall = "E" Then
+            ElseIf Recall = "E" Then
                 sSql = "SELECT * FROM stktrans WHERE ID = 'SO" & SqlQuote(Trim(PBS.getO(pbsO, 1, "OrderNo"))) & "' order by lne asc"
                 RSdb = Pbodb.OpenRecordset(sSql)
             ElseIf Pbsinfoset.Fields("GIReduceSO").Value = False Then
@@ -1475,7 +1474,7 @@ Class UpdateSupplierCsgn
                                                 If UpdateRec(CsgnSet) = False Then Throw New Exception("Error StkUpdate " & PBS.errorMessage)
                                             End If
                                         End If
-                                        DeleteRec(StkOrderSet)
+                                        If DeleteRec(StkOrderSet) = False Then Throw New Exception("Error StkUpdate " & PBS.errorMessage)
 
                                     End If
                                 End If
@@ -1506,16 +1505,16 @@ Class UpdateSupplierCsgn
             RSProdLcn.Index = "Part"
             RSProdLcn.Seek("=", Part, Area, lcn)
             If Not RSProdLcn.NoMatch Then
-                EditRec(RSProdLcn)
+                If EditRec(RSProdLcn) = False Then Throw New Exception("Error updateLcn " & PBS.errorMessage)
             Else
-                AddNewRec(RSProdLcn)
+                If AddNewRec(RSProdLcn) = False Then Throw New Exception("Error updateLcn " & PBS.errorMessage)
                 RSProdLcn.Fields("Part").Value = Part
                 RSProdLcn.Fields("CsgnArea").Value = Area
                 RSProdLcn.Fields("Location").Value = lcn
             End If
             RSProdLcn.Fields("InStkQty").Value = Val(RSProdLcn.Fields("InStkQty").Value & "") + qty
             RSProdLcn.Fields("LastUpdated").Value = Now.Date.ToString("dd/MMM/yyyy")
-            UpdateRec(RSProdLcn)
+            If UpdateRec(RSProdLcn) = False Then Throw New Exception("Error updateLcn " & PBS.errorMessage)
             RSProdLcn.Close()
             Return True
         Catch ex As Exception
