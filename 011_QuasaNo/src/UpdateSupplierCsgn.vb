@@ -1158,13 +1158,14 @@ Class UpdateSupplierCsgn
     End Function
 
     Private Function AveVehiclesCostDAO(Part As String) As Boolean
+        Dim RSvehicle As Recordset = Nothing
         Try
             Dim Make As String
             Dim Model As String
             Dim VehQty As Integer
             Dim CurAve As Double
             Dim sSQL As String = "Select * from Vehicle where StockID ='" & SqlQuote(Part) & "'"
-            Dim RSvehicle As Recordset = Pbsdb.OpenRecordset(sSQL)
+            RSvehicle = Pbsdb.OpenRecordset(sSQL)
             If RSvehicle.RecordCount > 0 Then
                 Make = Trim(RSvehicle.Fields("Make").Value & "")
                 Model = Trim(RSvehicle.Fields("Model").Value & "")
@@ -1172,6 +1173,7 @@ Class UpdateSupplierCsgn
                 VehQty = 0
                 If Make > "" And Model > "" Then
                     sSQL = "Select * from Vehicle where Make='" & SqlQuote(Make) & "' and Model='" & SqlQuote(Model) & "' and StockID >'0' Order By Rego"
+                    closeRS(RSvehicle)
                     RSvehicle = Pbsdb.OpenRecordset(sSQL)
                     If RSvehicle.RecordCount > 0 Then
                         RSvehicle.MoveFirst()
@@ -1207,6 +1209,7 @@ Class UpdateSupplierCsgn
             RSvehicle.Close()
             Return True
         Catch ex As Exception
+            closeRS(RSvehicle)
             PBS.LogError(Me.GetType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod.Name, ex.Message)
             PBS.errorMessage = ex.Message
             Return False
