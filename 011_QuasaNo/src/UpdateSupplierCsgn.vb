@@ -1226,12 +1226,13 @@ Class UpdateSupplierCsgn
 
         Dim BOord As Single
         Dim suppcsgn As String
+        Dim RSSdb As Recordset = Nothing
         Try
             If BackOrders = 1 Then Return True
             suppcsgn = CsgnList
             If Val(PBS.getO(pbsO, 1, "OrderNo")) > 0 Then
                 Dim sSql As String = "SELECT * FROM stktrans WHERE ID = 'SO" & SqlQuote(Trim(PBS.getO(pbsO, 1, "OrderNo"))) & "' and Ord > 0 "
-                Dim RSSdb As Recordset = Pbodb.OpenRecordset(sSql)
+                RSSdb = Pbodb.OpenRecordset(sSql)
                 If RSSdb.RecordCount > 0 Then
                     RSSdb.MoveFirst()
                     Do Until RSSdb.EOF = True
@@ -1284,6 +1285,7 @@ Class UpdateSupplierCsgn
 
             Return True
         Catch ex As Exception
+            closeRS(RSSdb)
             PBS.LogError(Me.GetType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod.Name, ex.Message)
             PBS.errorMessage = ex.Message
             Return False
@@ -1315,10 +1317,10 @@ Class UpdateSupplierCsgn
                 End If
                 If UpdateCounter = -1 Then
                     If Val(csgnareaset.Fields("Batchno").Value & "") > 0 Then
-                        EditRec(csgnareaset)
+                        If EditRec(csgnareaset) = False Then Throw New Exception("Error EditRec CsgnArea - " & PBS.errorMessage)
                         recBatchNo = Val(csgnareaset.Fields("Batchno").Value & "") + 1
                         csgnareaset.Fields("Batchno").Value = recBatchNo
-                        UpdateRec(csgnareaset)
+                        If UpdateRec(csgnareaset) = False Then Throw New Exception("Error UpdateRec CsgnArea - " & PBS.errorMessage)
                     Else
                         If EditRec(Infoset) = False Then Throw New Exception("Error EditRec Info - " & PBS.errorMessage)
                         recBatchNo = Val(Infoset.Fields("RecBatchno").Value & "") + 1
