@@ -263,10 +263,9 @@ Class UpdateSupplierOrder
                                 End If
                                 If pbt.NoMatch Then
                                     PBS.putO(stkO, ln, "uid", 0)
-                                    ' An unmatched line gets UID 0 so it is added as new. The loop
-                                    ' stops here, and later lines keep the UIDs they were sent
-                                    ' with.
-                                    Exit For
+                                    ' An unmatched line gets UID 0 so it is added as new. Matching
+                                    ' goes on with the next line.
+                                    Continue For
                                 Else   'found ID Line match
                                     PBS.putO(stkO, ln, "uid", Val(pbt!uid & ""))
                                 End If
@@ -281,7 +280,7 @@ Class UpdateSupplierOrder
                                     End If
                                     If pbt.NoMatch Then
                                         PBS.putO(stkO, ln, "uid", 0)
-                                        Exit For
+                                        Continue For
                                     Else
                                         PBS.putO(stkO, ln, "uid", Val(pbt!uid & ""))
                                     End If
@@ -500,19 +499,19 @@ Class UpdateSupplierOrder
     End Sub
     Private Function CloseRecordsets() As Boolean
         Try
-            Infoset.Close()
-            Pbsinfoset.Close()
-            Businfoset.Close()
-            Suppset.Close()
-            Prodset.Close()
-            Altset.Close()
-            ProdCsgnSet.Close()
-            SOInvSet.Close()
-            PboSet.Close()
-            StkOrderSet.Close()
-            csgnareaset.Close()
-            Pbsdb.Close()
-            Pbodb.Close()
+            closeRS(Infoset)
+            closeRS(Pbsinfoset)
+            closeRS(Businfoset)
+            closeRS(Suppset)
+            closeRS(Prodset)
+            closeRS(Altset)
+            closeRS(ProdCsgnSet)
+            closeRS(SOInvSet)
+            closeRS(PboSet)
+            closeRS(StkOrderSet)
+            closeRS(csgnareaset)
+            closeDB(Pbsdb)
+            closeDB(Pbodb)
             Return True
         Catch ex As Exception
             PBS.LogError(Me.GetType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod.Name, ex.Message)
@@ -611,6 +610,7 @@ Class UpdateSupplierOrder
                                         Prodset.Seek("=", Part)
                                         ' A row's own FromArea takes precedence for the area
                                         ' adjustment.
+                                        mcsgnList = CsgnList
                                         If Trim(StkOrderSet!FromArea & "") > "" Then
                                             mcsgnList = Trim(StkOrderSet!FromArea & "")
                                         End If
@@ -1060,9 +1060,9 @@ Class UpdateSupplierOrder
                         strsql &= " LaybyRef = '" & Replace(SupplierCode, "'", "''") & "' where part = '" & Replace(Part, "'", "''") & "'"
                         strsql &= " and (isnull(status) or status <= 'O') and id like 'JC*'"
 
-                        ' This update runs on PBS.Mdb, while the CO and BO updates run on PBO.Mdb.
-                        ' All of them are inside the open DBEngine transaction.
-                        Pbsdb.Execute(strsql)
+                        ' This update runs where job card lines are kept: PBO.Mdb when Activated999
+                        ' is set, else PBS.Mdb. All of them are inside the open DBEngine transaction.
+                        If Businfoset!Activated999 = True Then Pbodb.Execute(strsql) Else Pbsdb.Execute(strsql)
                     End If
                     If Ord > 0 And InStr(Trim(PBS.getO(stkO, ln, "Reference")), "BO") > 0 Then
                         strsql = "Update stktrans set status = 'O*', Laybyord= '" & Replace(SupplierOrdNo, "'", "''") & "' , "
@@ -1073,16 +1073,12 @@ Class UpdateSupplierOrder
                     End If
                 Else
                     ' For a blank-part row, a non-empty description makes it a text line. A row
-                    ' with an existing UID is only re-saved; without one, a new SO row is filled
-                    ' in.
+                    ' with an existing UID is only re-saved; without one, or when that UID is gone,
+                    ' a new SO row is filled in.
                     If UOM > Space(40) Then
-                        If Val(PBS.getO(stkO, ln, "UID")) > 0 Then
-                            StkOrderSet.Seek("=", Val(PBS.getO(stkO, ln, "UID")))
-                            If StkOrderSet.NoMatch = False Then
-                                If EditRec(StkOrderSet) = False Then Throw New Exception("Error StkUpdate " & PBS.errorMessage)
-                            Else
-                                If AddNewRec(StkOrderSet) = False Then Throw New Exception("Error StkUpdate " & PBS.errorMessage)
-                            End If
+                        If Val(PBS.getO(stkO, ln, "UID")) > 0 Then StkOrderSet.Seek("=", Val(PBS.getO(stkO, ln, "UID")))
+                        If Val(PBS.getO(stkO, ln, "UID")) > 0 AndAlso StkOrderSet.NoMatch = False Then
+                            If EditRec(StkOrderSet) = False Then Throw New Exception("Error StkUpdate " & PBS.errorMessage)
                         Else
                             If AddNewRec(StkOrderSet) = False Then Throw New Exception("Error StkUpdate " & PBS.errorMessage)
                             StkOrderSet!Id = "SO" + Trim(SupplierOrdNo)
@@ -1247,7 +1243,7 @@ Class UpdateSupplierOrder
                 If UpdateCounter = -1 Then
                     If QOI = "O" Then
                         If Val(csgnareaset!SuppOrdNo & "") > 0 Then
-                            EditRec(csgnareaset)
+                            If EditRec(csgnareaset) = False Then Throw New Exception("Error EditRec CsgnArea - " & PBS.errorMessage)
                             csgnareaset!SuppOrdNo = Val(csgnareaset!SuppOrdNo & "") + 1
                             NextNo = Val(csgnareaset!SuppOrdNo & "")
                             recBatchNo = Val(csgnareaset!Batchno & "") + 1
@@ -1270,7 +1266,7 @@ Class UpdateSupplierOrder
                                     NextNo = ThisNo
                                 End If
                             End If
-                            UpdateRec(csgnareaset)
+                            If UpdateRec(csgnareaset) = False Then Throw New Exception("Error UpdateRec CsgnArea - " & PBS.errorMessage)
                         Else
                             If EditRec(Infoset) = False Then Throw New Exception("Error EditRec Info - " & PBS.errorMessage)
                             Infoset!SuppOrdNo = Val(Infoset!SuppOrdNo & "") + 1
