@@ -638,7 +638,7 @@ Class UpdateSupplierOrder
                                         ' The deleted parts were collected above so that
                                         ' RefreshShipDatesDAO can still recompute their dates
                                         ' after the rows are gone.
-                                        DeleteRec(StkOrderSet)
+                                        If DeleteRec(StkOrderSet) = False Then Throw New Exception("Error StkUpdate " & PBS.errorMessage)
                                     End If
                                 End If
                             End If
