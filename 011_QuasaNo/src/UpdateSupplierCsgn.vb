@@ -1266,8 +1266,8 @@ Class UpdateSupplierCsgn
                     Loop
                 End If
                 RSSdb.Close()
-                ' BO and CO lines live in PBO.Mdb and JC lines in PBS.Mdb, hence the two
-                ' statements against different databases.
+                ' BO and CO lines live in PBO.Mdb, JC lines in PBO.Mdb when Activated999 is set
+                ' and in PBS.Mdb otherwise, hence the two statements.
                 sSql = "Update stktrans set Status = null, LaybyOrd= null , LayByRef = null"
                 sSql = sSql & " where (id like 'BO*' or id like 'CO*')"
                 sSql = sSql & " and LaybyOrd= '" & SqlQuote(Trim(PBS.getO(pbsO, 1, "OrderNo"))) & "'"
@@ -1279,7 +1279,7 @@ Class UpdateSupplierCsgn
                 sSql = sSql & " and LaybyOrd= '" & SqlQuote(Trim(PBS.getO(pbsO, 1, "OrderNo"))) & "'"
                 sSql = sSql & " and LaybyRef= '" & SqlQuote(Trim(PBS.getO(pbsO, 1, "SuppCode"))) & "'"
                 sSql = sSql & " and Status = 'O*' "
-                Pbsdb.Execute(sSql)
+                If Activated999 Then Pbodb.Execute(sSql) Else Pbsdb.Execute(sSql)
             End If
 
 
