@@ -366,14 +366,14 @@ Partial Class UpdateGoodsin
                 qryStr &= " and Status = 'O*' "
                 Pbodb.Execute(qryStr)
 
-                ' Job card lines are in Pbsdb, while the BO and CO lines above are in Pbodb, so
-                ' the same unlink runs against each database.
+                ' Job card lines are in Pbodb when Activated999 is set and in Pbsdb otherwise,
+                ' while the BO and CO lines above are in Pbodb.
                 qryStr = "Update stktrans set Status = null, LaybyOrd= null , LayByRef = null"
                 qryStr &= " where id like 'JC*'"
                 qryStr &= " and LaybyOrd= '" & Replace(Trim(getO(pbsO, 1, "OrderNo")), "'", "''") & "'"
                 qryStr &= " and LaybyRef= '" & Replace(Trim(getO(pbsO, 1, "SuppCode")), "'", "''") & "'"
                 qryStr &= " and Status = 'O*' "
-                Pbsdb.Execute(qryStr)
+                If Activated999 Then Pbodb.Execute(qryStr) Else Pbsdb.Execute(qryStr)
                 Return True
             End If
             Return True
