@@ -151,9 +151,9 @@ Class DeleteCustomerOrder
 
             'do the final step before committing the complete transaction.
             If isSQLServer Then
-                sqldb.UpdateData("COMMIT TRANSACTION")
+                If Not sqldb.UpdateData("COMMIT TRANSACTION") Then Throw New Exception(sqldb.ErrorMessage)
             ElseIf isMYSQL Then
-                sqldb.UpdateData("COMMIT TRANSACTION")
+                If Not sqldb.UpdateData("COMMIT") Then Throw New Exception(sqldb.ErrorMessage)
             End If
             DBBeginTrans = False
             'all Done
