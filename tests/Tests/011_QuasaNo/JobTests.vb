@@ -620,6 +620,9 @@ Public Class QuasaNoJobTests
             " where stktrans.id = pbstrans.id and stktrans.part = product.part and pbstrans.duedate >= #01/Apr/2025# and pbstrans.duedate <= #31/Mar/2026#" &
             " group by stktrans.part, product.descr, product.grpcode, product.subgroup", st.Dir, "", "qty sold", "part", "")
         Assert.Equal("5", ds.Tables(0).Rows(0)("m1").ToString())
+    End Sub
+
+    <Fact>
     Public Sub MonthEndOpeningValueIsPricedFromTheNewOpeningQuantity()
         Dim st As New QuasaNoStore()
         st.Sql("update Product set InStkQty=5, AveCost=10, OpenQty=2, OpenVal=20 where Part='P1'")

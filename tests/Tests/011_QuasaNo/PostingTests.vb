@@ -514,6 +514,8 @@ Public Class QuasaNoPostingTests
     Public Sub JournalAddedToTheDaysLineKeepsTheLinesBatch()
         Dim st As New QuasaNoStore()
         st.Sql("update GLInfo set GLDate=#10/Mar/2026#, SalesCtrl='4000', CustCtrl='1100', BatchNo=7")
+    End Sub
+
     <Fact>
     Public Sub SalesRepostCountsTheNonStockCostOnce()
         Dim st As New QuasaNoStore()
@@ -545,6 +547,8 @@ Public Class QuasaNoPostingTests
         st.Sql("insert into Pbstrans (ID, TrnType, GLStatus, CustCode, DueDate, [Date], Total, PriorPayments, EnteredFrom) values ('IE1', 'IE', 'PBS', 'C1', #10/Mar/2026#, #10/Mar/2026#, 110, 50, 'IE')", "o")
         Assert.Equal("Success", st.F("updateglpost", st.Dir, "IE1"))
         Assert.Equal("110", st.Value("select Debit from GLTrn where GLCode='1100'"))
+    End Sub
+
     <Fact>
     Public Sub WorkshopInvoiceReplayedBehindTheCounterKeepsTheCounter()
         Dim st As New QuasaNoStore(), backup As New QuasaNoStore()
@@ -559,6 +563,41 @@ Public Class QuasaNoPostingTests
         Assert.Equal("Success: 1", st.F("appendpbspostdata", "", st.Dir, backup.Dir, "100"))
         Assert.StartsWith("Processed: 1:Errors: 0", backup.F("processpbspost", backup.Dir, "100"))
         Assert.Equal("6", backup.Value("select InvoiceNo from Info"))
+    End Sub
+
+    <Fact>
+    Public Sub ConsignmentReceiptSentTwiceIsPostedOnce()
+        Dim st As New QuasaNoStore()
+        Dim dx = QuasaNoStore.Dx(
+            "TransactionType~_SuppCode~_DueDate~_PbsDate~_InvNo~_SubTotal~_SalesTax~_Total~_PBSUser~_BatchID",
+            "SC~_SUP1~_10/03/2026~_10/03/2026~_INV9~_10~_1~_11~_admin~_14",
+            "Part~_Desc~_Supp~_Ord~_Nett~_PreTax~_SalesTax~_UID", "P1~_Part P1~_1~_1~_10~_10~_1~_0")
+        Assert.Equal("SC1", st.F("updatetransactiondx", dx, "SC", st.Dir))
+        Assert.StartsWith("!Duplicate", st.F("updatetransactiondx", dx, "SC", st.Dir))
+        Assert.Equal("1", st.Value("select InStkQty from Product where Part='P1'"))
+    End Sub
+
+    <Fact>
+    Public Sub ConsignmentReceiptFromAnotherSupplierKeepsThePreferredSuppliersCost()
+        Dim st As New QuasaNoStore()
+        st.Sql("update BusInfo set CurrCostOnlyPrefSupp=true")
+        st.Sql("update Product set PrefSupp='SUP2' where Part='P1'")
+        Assert.Equal("SC1", st.F("updatetransactiondx", QuasaNoStore.Dx(
+            "TransactionType~_SuppCode~_DueDate~_PbsDate~_InvNo~_SubTotal~_SalesTax~_Total~_PBSUser~_BatchID~_UpdateCurrentCost",
+            "SC~_SUP1~_10/03/2026~_10/03/2026~_INV9~_12~_1~_13~_admin~_14~_1",
+            "Part~_Desc~_Supp~_Ord~_Nett~_PreTax~_SalesTax~_UID", "P1~_Part P1~_1~_1~_12~_12~_1~_0"), "SC", st.Dir))
+        Assert.Equal("10", st.Value("select CurrCost from Product where Part='P1'"))
+    End Sub
+
+    <Fact>
+    Public Sub SupplierOrderForAJobCardLineMarksTheJobLineOrdered()
+        Dim st As New QuasaNoStore()
+        st.Sql("insert into Stktrans (ID, TrnType, Part, Ord) values ('JC5', 'JC', 'P2', 2)", "o")
+        Assert.Equal("SO1", st.F("updatetransactiondx", QuasaNoStore.Dx(
+            "TransactionType~_SuppCode~_DueDate~_PbsDate~_SubTotal~_SalesTax~_Total~_PBSUser~_BatchID",
+            "SO~_SUP1~_10/03/2026~_10/03/2026~_40~_4~_44~_admin~_12",
+            "Part~_Desc~_Supp~_Ord~_Nett~_Reference~_UID", "P2~_Part P2~_2~_2~_40~_JC5~_0"), "SO", st.Dir))
+        Assert.Equal("O*", st.Value("select Status from Stktrans where ID='JC5'", "o"))
     End Sub
 
 End Class

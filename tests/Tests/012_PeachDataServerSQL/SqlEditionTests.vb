@@ -143,6 +143,9 @@ Public Class SqlEditionTests
             " where stktrans.id = pbstrans.id and stktrans.part = product.part and pbstrans.duedate >= #01/Apr/2025# and pbstrans.duedate <= #31/Mar/2026#" &
             " group by stktrans.part, product.descr, product.grpcode, product.subgroup", st.Dir, "", "qty sold", "part", "")
         Assert.Equal("5", ds.Tables(0).Rows(0)("m1").ToString())
+    End Sub
+
+    <Fact>
     Public Sub NewPeriodWithoutTransactionsMovesOneMonth()
         Dim st As New SqlEditionStore()
         Assert.Equal("Success", st.S("setnewperiod", st.Dir))
