@@ -1250,8 +1250,8 @@ Class UpdateSupplierOrder
                             csgnareaset!Batchno = recBatchNo
                             ' On a repost, the number already in _TransactionID is reused when it
                             ' is within 100 of the counter. Example: counter 1240 gives 1241, and
-                            ' TransactionID "SO1234" gives 1234; the difference is 7, so the
-                            ' counter is set to 1234 and 1234 is returned.
+                            ' TransactionID "SO1234" gives 1234; the difference is 7, so 1234 is
+                            ' returned and the counter keeps the higher 1240.
                             If _PostingUID > 0 And _TransactionID > "" Then
                                 If Trim(Businfoset!Prefix & "") = "" Then
                                     ' Mid(…, 3, 10) drops the two-character "SO" prefix. Any
@@ -1262,7 +1262,7 @@ Class UpdateSupplierOrder
                                     ThisNo = Val(Mid(_TransactionID, 3, 10).Replace(Trim(Businfoset!Prefix & ""), ""))
                                 End If
                                 If Math.Abs(ThisNo - NextNo) < 100 Then
-                                    csgnareaset!SuppOrdNo = ThisNo
+                                    csgnareaset!SuppOrdNo = Math.Max(ThisNo, NextNo - 1)
                                     NextNo = ThisNo
                                 End If
                             End If
@@ -1280,7 +1280,7 @@ Class UpdateSupplierOrder
                                     ThisNo = Val(Mid(_TransactionID, 3, 10).Replace(Trim(Businfoset!Prefix & ""), ""))
                                 End If
                                 If Math.Abs(ThisNo - NextNo) < 100 Then
-                                    Infoset!SuppOrdNo = ThisNo
+                                    Infoset!SuppOrdNo = Math.Max(ThisNo, NextNo - 1)
                                     NextNo = ThisNo
                                 End If
                             End If
@@ -1315,7 +1315,7 @@ Class UpdateSupplierOrder
                             ThisNo = Val(Mid(_TransactionID, 3, 10).Replace(Trim(Businfoset!Prefix & ""), ""))
                         End If
                         If Math.Abs(ThisNo - NextNo) < 100 Then
-                            Infoset!SuppOrdNo = ThisNo
+                            Infoset!SuppOrdNo = Math.Max(ThisNo, NextNo - 1)
                             NextNo = ThisNo
                         End If
                     End If
