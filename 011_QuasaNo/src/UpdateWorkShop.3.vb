@@ -133,7 +133,7 @@ Partial Class UpdateWorkShop
             Dim BillTo As String = Trim(getO(pbsO, 1, "BillTo"))
             '* Update customer header details which are independent of the invoice 
 
-            Custset.Seek("=", BillTo)
+            Custset.Seek("=", CustCode)
             If Not Custset.NoMatch Then
                 EditRec(Custset)
 
@@ -184,8 +184,8 @@ Partial Class UpdateWorkShop
                 Custset.Fields("LastModified").Value = PBSDateDT.ToString("dd/MMM/yyyy")
                 Custset.Fields("BatchNo").Value = recBatchNo
                 If LastROInvoice > "" Then Custset.Fields("LastROInvoice").Value = Val(LastROInvoice) + 1
-                If IsDate(LastRODate) Then Custset.Fields("LastRODate").Value = Val(LastRODate)
-                UpdateRec(Custset)
+                If IsDate(LastRODate) Then Custset.Fields("LastRODate").Value = CDate(LastRODate).ToString("dd/MMM/yyyy")
+                If UpdateRec(Custset) = False Then Throw New Exception("Error CustomerUpdate " & errorMessage)
                 Yr = Year(DueDateDT)
                 Mth = Month(DueDateDT)
 
