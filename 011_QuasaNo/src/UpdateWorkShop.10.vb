@@ -99,6 +99,7 @@ Partial Friend Class UpdateWorkShop
                         ' remain under its ID.
                         If Lines.RecordCount = 0 Then
                             If DeleteRec(PboSet) = False Then
+                                closeRS(Lines)
                                 ' Throwing sends the failure through the catch, so it is logged
                                 ' and False is returned.
                                 Throw New Exception("Error PbsDelete " + PBS.errorMessage)
@@ -135,7 +136,7 @@ Partial Friend Class UpdateWorkShop
                     While Trim(CsgnSet.Fields("Part").Value & "") = Trim(CGPart)
                         ' Areas containing "#" are skipped. So are areas not found in CsgnAreaSet
                         ' or marked Exclude.
-                        If InStr(CsgnSet.Fields("Area").Value, "#") = 0 Then
+                        If InStr(CsgnSet.Fields("Area").Value & "", "#") = 0 Then
                             CsgnAreaSet.Seek("=", CsgnSet.Fields("Area").Value)
                             If Not CsgnAreaSet.NoMatch Then
                                 If CsgnAreaSet.Fields("Exclude").Value = False Then getInStkQtyDAO = getInStkQtyDAO + Val(CsgnSet.Fields("InStkQty").Value & "")
@@ -156,7 +157,7 @@ Partial Friend Class UpdateWorkShop
 
     Public Function updateLcnDAO(ByVal Part As String, ByVal Area As String, ByVal lcn As String, ByVal qty As Single) As Boolean
         updateLcnDAO = False
-        Dim ProdLcn As Recordset
+        Dim ProdLcn As Recordset = Nothing
 
         Try
             ' A blank location changes nothing and still reports success.
@@ -186,11 +187,14 @@ Partial Friend Class UpdateWorkShop
                 ' Stored as text in day/short month/year form.
                 .Fields("LastUpdated").Value = Now().Date.ToString("dd/MMM/yyyy")
             End With
-            UpdateRec(ProdLcn)
+            If UpdateRec(ProdLcn) = False Then
+                Throw New Exception("Error updateLcn " + PBS.errorMessage)
+            End If
             ProdLcn.Close()
             Return True
 
         Catch ex As Exception
+            closeRS(ProdLcn)
             PBS.LogError(Me.GetType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod.Name, ex.Message)
             PBS.errorMessage = ex.Message
             Return False
