@@ -487,6 +487,7 @@ Partial Friend Class UpdateWorkShop
         Catch ex As Exception
             ' Any failure is logged and its message kept in PBS.errorMessage for the caller, which
             ' then receives False.
+            closeRS(KitRecs)
             PBS.LogError(Me.GetType.Name & " : " & Reflection.MethodBase.GetCurrentMethod.Name, ex.Message)
             PBS.errorMessage = ex.Message
             closeRS(KitRecs)
