@@ -514,6 +514,15 @@ Public Class QuasaNoPostingTests
     Public Sub JournalAddedToTheDaysLineKeepsTheLinesBatch()
         Dim st As New QuasaNoStore()
         st.Sql("update GLInfo set GLDate=#10/Mar/2026#, SalesCtrl='4000', CustCtrl='1100', BatchNo=7")
+        st.Sql("insert into GLType (GLType, Debit, BS) values ('INC', false, false)")
+        st.Sql("insert into GLType (GLType, Debit, BS) values ('CA', true, true)")
+        st.Sql("insert into GLedger (GLCode, [Name], Type) values ('4000', 'Sales', 'INC')")
+        st.Sql("insert into GLedger (GLCode, [Name], Type) values ('1100', 'Debtors', 'CA')")
+        st.Sql("insert into GLTrn (ID, GLCode, TrnType, DueDate, Credit, GLStatus, Batch, Exported) values ('GJJ100326', '4000', 'GJ', #10/Mar/2026#, 50, 'GLC', 5, false)")
+        st.Sql("insert into Pbstrans (ID, TrnType, GLStatus, DueDate, [Date], Total) values ('JN1', 'JN', 'PBS', #10/Mar/2026#, #10/Mar/2026#, 20)", "o")
+        Assert.Equal("Success", st.F("updateglpost", st.Dir, "JN1"))
+        Assert.Equal("5", st.Value("select Batch from GLTrn where GLCode='4000'"))
+        Assert.Equal("5", st.Value("select GLBatch from Pbstrans where ID='JN1'", "o"))
     End Sub
 
     <Fact>
@@ -539,18 +548,13 @@ Public Class QuasaNoPostingTests
         st.Sql("insert into GLType (GLType, Debit, BS) values ('CA', true, true)")
         st.Sql("insert into GLedger (GLCode, [Name], Type) values ('4000', 'Sales', 'INC')")
         st.Sql("insert into GLedger (GLCode, [Name], Type) values ('1100', 'Debtors', 'CA')")
-        st.Sql("insert into GLTrn (ID, GLCode, TrnType, DueDate, Credit, GLStatus, Batch, Exported) values ('GJJ100326', '4000', 'GJ', #10/Mar/2026#, 50, 'GLC', 5, false)")
-        st.Sql("insert into Pbstrans (ID, TrnType, GLStatus, DueDate, [Date], Total) values ('JN1', 'JN', 'PBS', #10/Mar/2026#, #10/Mar/2026#, 20)", "o")
-        Assert.Equal("Success", st.F("updateglpost", st.Dir, "JN1"))
-        Assert.Equal("5", st.Value("select Batch from GLTrn where GLCode='4000'"))
-        Assert.Equal("5", st.Value("select GLBatch from Pbstrans where ID='JN1'", "o"))
         st.Sql("insert into Pbstrans (ID, TrnType, GLStatus, CustCode, DueDate, [Date], Total, PriorPayments, EnteredFrom) values ('IE1', 'IE', 'PBS', 'C1', #10/Mar/2026#, #10/Mar/2026#, 110, 50, 'IE')", "o")
         Assert.Equal("Success", st.F("updateglpost", st.Dir, "IE1"))
         Assert.Equal("110", st.Value("select Debit from GLTrn where GLCode='1100'"))
     End Sub
 
     <Fact>
-    Public Sub WorkshopInvoiceReplayedBehindTheCounterKeepsTheCounter()
+    Public Sub WorkshopInvoiceReplayedBehindTheCounterKeepsItsNumberAndTheCounter()
         Dim st As New QuasaNoStore(), backup As New QuasaNoStore()
         st.Sql("insert into Vehicle (Rego, Billto) values ('C1', 'C1')")
         backup.Sql("insert into Vehicle (Rego, Billto) values ('C1', 'C1')")
@@ -562,7 +566,8 @@ Public Class QuasaNoPostingTests
         backup.Sql("update Info set InvoiceNo=5")
         Assert.Equal("Success: 1", st.F("appendpbspostdata", "", st.Dir, backup.Dir, "100"))
         Assert.StartsWith("Processed: 1:Errors: 0", backup.F("processpbspost", backup.Dir, "100"))
-        Assert.Equal("6", backup.Value("select InvoiceNo from Info"))
+        Assert.Equal("5", backup.Value("select InvoiceNo from Info"))
+        Assert.Equal("1", backup.Value("select count(*) from Pbstrans where ID='IE1'", "o"))
     End Sub
 
     <Fact>
@@ -598,6 +603,32 @@ Public Class QuasaNoPostingTests
             "SO~_SUP1~_10/03/2026~_10/03/2026~_40~_4~_44~_admin~_12",
             "Part~_Desc~_Supp~_Ord~_Nett~_Reference~_UID", "P2~_Part P2~_2~_2~_40~_JC5~_0"), "SO", st.Dir))
         Assert.Equal("O*", st.Value("select Status from Stktrans where ID='JC5'", "o"))
+    End Sub
+
+    <Fact>
+    Public Sub WorkshopSalesCountForTheCustomerAndTheBalanceForTheBillTo()
+        Dim st As New QuasaNoStore()
+        st.Sql("insert into Vehicle (Rego, Billto) values ('C1', 'C2')")
+        Assert.DoesNotMatch("^!", st.F("updatetransactiondx", QuasaNoStore.Dx(
+            "TransactionType~_CustCode~_BillTo~_DueDate~_PbsDate~_SubTotal~_SalesTax~_Total~_PbsUser~_BatchID~_InvType",
+            "WT~_C1~_C2~_10/03/2026~_10/03/2026~_44~_0~_44~_admin~_8~_I",
+            "Part~_Desc~_Supp~_Ord~_Nett~_Price~_UnitCost~_TaxCode~_PartsLabour~_UID",
+            "P2~_Part P2~_2~_2~_44~_22~_10~_G~_P~_0"), "WT", st.Dir))
+        Assert.Equal("44", st.Value("select SalValYtd from Customer where CustCode='C1'"))
+        Assert.Equal("44", st.Value("select Total from Customer where CustCode='C2'"))
+    End Sub
+
+    <Fact>
+    Public Sub WorkshopCreditTakesTheHoursChargedOffTheMechanic()
+        Dim st As New QuasaNoStore()
+        st.Sql("insert into Vehicle (Rego, Billto) values ('C1', 'C1')")
+        Assert.DoesNotMatch("^!", st.F("updatetransactiondx", QuasaNoStore.Dx(
+            "TransactionType~_CustCode~_BillTo~_DueDate~_PbsDate~_SubTotal~_Labour~_SalesTax~_Total~_PbsUser~_BatchID~_InvType~_MechCode1~_MechHours1",
+            "WT~_C1~_C1~_10/03/2026~_10/03/2026~_0~_50~_0~_50~_admin~_8~_C~_M1~_2",
+            "Part~_Desc~_Supp~_Ord~_Nett~_Price~_UnitCost~_TaxCode~_PartsLabour~_UID",
+            "LAB~_Labour~_2~_2~_50~_25~_0~_G~_L~_0"), "WT", st.Dir))
+        Assert.Equal("-2", st.Value("select Hours from MechPerf where Code='M1'"))
+        Assert.Equal("-2", st.Value("select TotalHoursCharged from MechPerf where Code='M1'"))
     End Sub
 
 End Class
