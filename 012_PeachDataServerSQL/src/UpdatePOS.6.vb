@@ -67,13 +67,13 @@ Partial Friend Class UpdatePOS
                                     ' the prefix, not only the leading one.
                                     NewInvoiceNUmber = Val(Mid(_TransactionID, 3, 10).Replace(Trim(Businfoset.Fields("Prefix").Value & ""), ""))
                                 End If
-                                ' The counter snaps to the number carried in the transaction only
-                                ' when the two are within 99 of each other, in either direction.
+                                ' The number carried in the transaction is taken only when the two
+                                ' are within 99 of each other; the counter keeps the higher of the two.
                                 ' With the counter just raised to 1001, a transaction number of
                                 ' 1050 stores and returns 1050, while 1200 is ignored and 1001
                                 ' stays.
                                 If (Math.Abs(NewInvoiceNUmber - dbl)) < 100 Then
-                                    areaRS.Fields("InvoiceNo").Value = NewInvoiceNUmber
+                                    areaRS.Fields("InvoiceNo").Value = Math.Max(NewInvoiceNUmber, dbl - 1)
                                     dbl = NewInvoiceNUmber
                                 End If
                             End If
@@ -92,7 +92,7 @@ Partial Friend Class UpdatePOS
                                     NewInvoiceNUmber = Val(Mid(_TransactionID, 3, 10).Replace(Trim(Businfoset.Fields("Prefix").Value & ""), ""))
                                 End If
                                 If (Math.Abs(NewInvoiceNUmber - dbl)) < 100 Then
-                                    Infoset.Fields("InvoiceNo").Value = NewInvoiceNUmber
+                                    Infoset.Fields("InvoiceNo").Value = Math.Max(NewInvoiceNUmber, dbl - 1)
                                     dbl = NewInvoiceNUmber
                                 End If
                             End If
@@ -114,7 +114,7 @@ Partial Friend Class UpdatePOS
                                     NewInvoiceNUmber = Val(Mid(_TransactionID, 3, 10).Replace(Trim(Businfoset.Fields("Prefix").Value & ""), ""))
                                 End If
                                 If (Math.Abs(NewInvoiceNUmber - dbl)) < 100 Then
-                                    areaRS.Fields("CreditNo").Value = NewInvoiceNUmber
+                                    areaRS.Fields("CreditNo").Value = Math.Max(NewInvoiceNUmber, dbl - 1)
                                     dbl = NewInvoiceNUmber
                                 End If
                             End If
@@ -133,7 +133,7 @@ Partial Friend Class UpdatePOS
                                     NewInvoiceNUmber = Val(Mid(_TransactionID, 3, 10).Replace(Trim(Businfoset.Fields("Prefix").Value & ""), ""))
                                 End If
                                 If (Math.Abs(NewInvoiceNUmber - dbl)) < 100 Then
-                                    Infoset.Fields("CreditNo").Value = NewInvoiceNUmber
+                                    Infoset.Fields("CreditNo").Value = Math.Max(NewInvoiceNUmber, dbl - 1)
                                     dbl = NewInvoiceNUmber
                                 End If
                             End If
@@ -155,7 +155,7 @@ Partial Friend Class UpdatePOS
                                     NewInvoiceNUmber = Val(Mid(_TransactionID, 3, 10).Replace(Trim(Businfoset.Fields("Prefix").Value & ""), ""))
                                 End If
                                 If (Math.Abs(NewInvoiceNUmber - dbl)) < 100 Then
-                                    areaRS.Fields("PackSlipNo").Value = NewInvoiceNUmber
+                                    areaRS.Fields("PackSlipNo").Value = Math.Max(NewInvoiceNUmber, dbl - 1)
                                     dbl = NewInvoiceNUmber
                                 End If
                             End If
@@ -174,7 +174,7 @@ Partial Friend Class UpdatePOS
                                     NewInvoiceNUmber = Val(Mid(_TransactionID, 3, 10).Replace(Trim(Businfoset.Fields("Prefix").Value & ""), ""))
                                 End If
                                 If (Math.Abs(NewInvoiceNUmber - dbl)) < 100 Then
-                                    Infoset.Fields("PackSlipNo").Value = NewInvoiceNUmber
+                                    Infoset.Fields("PackSlipNo").Value = Math.Max(NewInvoiceNUmber, dbl - 1)
                                     dbl = NewInvoiceNUmber
                                 End If
                             End If
@@ -196,7 +196,7 @@ Partial Friend Class UpdatePOS
                                     NewInvoiceNUmber = Val(Mid(_TransactionID, 3, 10).Replace(Trim(Businfoset.Fields("Prefix").Value & ""), ""))
                                 End If
                                 If (Math.Abs(NewInvoiceNUmber - dbl)) < 100 Then
-                                    areaRS.Fields("QuoteNo").Value = NewInvoiceNUmber
+                                    areaRS.Fields("QuoteNo").Value = Math.Max(NewInvoiceNUmber, dbl - 1)
                                     dbl = NewInvoiceNUmber
                                 End If
                             End If
@@ -214,7 +214,7 @@ Partial Friend Class UpdatePOS
                                     NewInvoiceNUmber = Val(Mid(_TransactionID, 3, 10).Replace(Trim(Businfoset.Fields("Prefix").Value & ""), ""))
                                 End If
                                 If (Math.Abs(NewInvoiceNUmber - dbl)) < 100 Then
-                                    Infoset.Fields("QuoteNo").Value = NewInvoiceNUmber
+                                    Infoset.Fields("QuoteNo").Value = Math.Max(NewInvoiceNUmber, dbl - 1)
                                     dbl = NewInvoiceNUmber
                                 End If
                             End If
@@ -290,7 +290,7 @@ Partial Friend Class UpdatePOS
                             NewInvoiceNUmber = Val(Mid(_TransactionID, 3, 10).Replace(Trim(Businfoset.Fields("Prefix").Value & ""), ""))
                         End If
                         If (Math.Abs(NewInvoiceNUmber - dbl)) < 100 Then
-                            Infoset.Fields("InvoiceNo").Value = NewInvoiceNUmber
+                            Infoset.Fields("InvoiceNo").Value = Math.Max(NewInvoiceNUmber, dbl - 1)
                             dbl = NewInvoiceNUmber
                         End If
                     End If
@@ -305,7 +305,7 @@ Partial Friend Class UpdatePOS
                             NewInvoiceNUmber = Val(Mid(_TransactionID, 3, 10).Replace(Trim(Businfoset.Fields("Prefix").Value & ""), ""))
                         End If
                         If (Math.Abs(NewInvoiceNUmber - dbl)) < 100 Then
-                            Infoset.Fields("CreditNo").Value = NewInvoiceNUmber
+                            Infoset.Fields("CreditNo").Value = Math.Max(NewInvoiceNUmber, dbl - 1)
                             dbl = NewInvoiceNUmber
                         End If
                     End If
@@ -320,7 +320,7 @@ Partial Friend Class UpdatePOS
                             NewInvoiceNUmber = Val(Mid(_TransactionID, 3, 10).Replace(Trim(Businfoset.Fields("Prefix").Value & ""), ""))
                         End If
                         If (Math.Abs(NewInvoiceNUmber - dbl)) < 100 Then
-                            Infoset.Fields("PackSlipNo").Value = NewInvoiceNUmber
+                            Infoset.Fields("PackSlipNo").Value = Math.Max(NewInvoiceNUmber, dbl - 1)
                             dbl = NewInvoiceNUmber
                         End If
                     End If
@@ -344,7 +344,7 @@ Partial Friend Class UpdatePOS
                         NewInvoiceNUmber = Val(Mid(_TransactionID, 3, 10).Replace(Trim(Businfoset.Fields("Prefix").Value & ""), ""))
                     End If
                     If (Math.Abs(NewInvoiceNUmber - dbl)) < 100 Then
-                        Infoset.Fields("QuoteNo").Value = NewInvoiceNUmber
+                        Infoset.Fields("QuoteNo").Value = Math.Max(NewInvoiceNUmber, dbl - 1)
                         dbl = NewInvoiceNUmber
                     End If
                 End If
