@@ -199,6 +199,11 @@ Class DeleteCustomerOrder
         Catch e As Exception
             PBS.LogError(Me.GetType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name, e.Message)
             Status = "!" & e.Message
+            Try
+                If Mid(currentDir, 2, 1) = ":" Then ChDrive(Mid(currentDir, 1, 1))
+                ChDir(currentDir)
+            Catch
+            End Try
         End Try
     End Sub
     Private Sub DeleteCustomerOrderDAO(ByVal dxID)
@@ -335,7 +340,7 @@ Class DeleteCustomerOrder
                 Businfoset.Fields("LastPostingUID").Value = Val(Businfoset.Fields("LastPostingUID").Value & "") + 1
                 _PostingUID = Businfoset.Fields("LastPostingUID").Value
             Else
-                Businfoset.Fields("LastPostingUID").Value = _PostingUID
+                If _PostingUID > Val(Businfoset.Fields("LastPostingUID").Value & "") Then Businfoset.Fields("LastPostingUID").Value = _PostingUID
             End If
             If UpdateRec(Businfoset) = False Then Throw New Exception("Error Updating BusInfo " & PBS.errorMessage)
 

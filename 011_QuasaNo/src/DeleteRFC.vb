@@ -144,6 +144,11 @@ Class DeleteRFC
         Catch ex As Exception
             LogError(Me.GetType().Name + " : " + MethodInfo.GetCurrentMethod().Name, ex.Message)
             Status = "!" + ex.Message
+            Try
+                If Mid(currentDir, 2, 1) = ":" Then ChDrive(Mid(currentDir, 1, 1))
+                ChDir(currentDir)
+            Catch
+            End Try
         End Try
     End Sub
     ''' <summary>
@@ -174,7 +179,7 @@ Class DeleteRFC
                 Businfoset.Fields("LastPostingUID").Value = Val(Businfoset.Fields("LastPostingUID").Value & "") + 1
                 PostingUID = Businfoset.Fields("LastPostingUID").Value
             Else
-                Businfoset.Fields("LastPostingUID").Value = PostingUID
+                If PostingUID > Val(Businfoset.Fields("LastPostingUID").Value & "") Then Businfoset.Fields("LastPostingUID").Value = PostingUID
             End If
             If UpdateRec(Businfoset) = False Then Throw New Exception("Error Updating BusInfo " + errorMessage)
             Status = "Finalising Update ..."

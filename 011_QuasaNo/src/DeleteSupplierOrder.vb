@@ -268,6 +268,11 @@ Friend Class DeleteSupplierOrder
         Catch ex As Exception
             PBS.LogError(Me.GetType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod.Name, ex.Message)
             Status = "!" & ex.Message
+            Try
+                If Mid(myDir, 2, 1) = ":" Then ChDrive(Mid(myDir, 1, 1))
+                ChDir(myDir)
+            Catch
+            End Try
         End Try
     End Sub
 
@@ -420,7 +425,7 @@ Friend Class DeleteSupplierOrder
                 Businfoset.Fields("LastPostingUID").Value = Val(Businfoset.Fields("LastPostingUID").Value & "") + 1
                 _PostingUID = Businfoset.Fields("LastPostingUID").Value
             Else
-                Businfoset.Fields("LastPostingUID").Value = _PostingUID
+                If _PostingUID > Val(Businfoset.Fields("LastPostingUID").Value & "") Then Businfoset.Fields("LastPostingUID").Value = _PostingUID
             End If
             If UpdateRec(Businfoset) = False Then Throw New Exception("Error Updating BusInfo " & PBS.errorMessage)
 

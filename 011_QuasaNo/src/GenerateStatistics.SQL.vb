@@ -29,18 +29,20 @@ Partial Public Class GenerateStatistics
             tmp = sqldb.getData(sqlQuery, "")
             ' A DataSetName starting with "!" is treated as a failed query.
             If Mid(tmp.DataSetName, 1, 1) = "!" Then Throw New System.Exception(tmp.DataSetName)
-            ' An empty stktrans has no row 0, so this fails and returns an error string after
-            ' PbsDate has already moved on.
-            Dim currentID As Double = CType(tmp.Tables(0).Rows(0)("UID"), Double)
-            ' Str puts a leading space before a positive number; Trim removes it before it goes
-            ' into the SQL.
-            strUpdate = "Update BusInfo set lastmthuid = " & Trim(Str(currentID))
-            If sqldb.UpdateData(strUpdate) = False Then Throw New System.Exception(sqldb.ErrorMessage)
+            ' An empty stktrans has no uid to record, so lastmthuid is left as it is.
+            If tmp.Tables(0).Rows.Count > 0 Then
+                Dim currentID As Double = CType(tmp.Tables(0).Rows(0)("UID"), Double)
+                ' Str puts a leading space before a positive number; Trim removes it before it goes
+                ' into the SQL.
+                strUpdate = "Update BusInfo set lastmthuid = " & Trim(Str(currentID))
+                If sqldb.UpdateData(strUpdate) = False Then Throw New System.Exception(sqldb.ErrorMessage)
+            End If
             sqldb.close()
             Return "Success"
         Catch ex As System.Exception
             LogError("DataAccess : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
             errorMessage = "!" & ex.Message
+            If sqldb.isOpen = True Then sqldb.close()
             Return "!" & ex.Message
         End Try
     End Function
@@ -79,7 +81,7 @@ Partial Public Class GenerateStatistics
 
             'check is any data is selected
             strUpdate = "Select Part,TrnType,Ord,Supp,Price,Nett,FromArea,ToArea,Status from pbo.Stktrans " + _
-                        "where (id like 'BT*' and supp <> 0)" + _
+                        "where (id like 'BT%' and supp <> 0)" + _
                         " order by part"
             Dim Table As DataTable = sqldb.getData(strUpdate, "").Tables(0)
 
@@ -102,7 +104,7 @@ Partial Public Class GenerateStatistics
 
             strUpdate = strUpdate & " FROM stktrans inner Join product on product.part = stktrans.part"
             ' Only status 'R' counts against the sending area.
-            strUpdate = strUpdate & " where  stktrans.id  like 'BT*' and stktrans.part >=''" & " and stktrans.status='R'"
+            strUpdate = strUpdate & " where  stktrans.id  like 'BT%' and stktrans.part >=''" & " and stktrans.status='R'"
 
             strUpdate = strUpdate & " GROUP BY stktrans.part, stktrans.fromarea"
             strUpdate = strUpdate & ") as dvdt_stktrans"
@@ -129,7 +131,7 @@ Partial Public Class GenerateStatistics
             strUpdate = strUpdate & " FROM stktrans inner Join product on product.part = stktrans.part"
             ' The receiving area counts status 'R' and 'T', while the sending area counts only
             ' 'R'.
-            strUpdate = strUpdate & " where  stktrans.id  like 'BT*' and stktrans.part >=''" & " and (stktrans.status='R' or stktrans.status='T')"
+            strUpdate = strUpdate & " where  stktrans.id  like 'BT%' and stktrans.part >=''" & " and (stktrans.status='R' or stktrans.status='T')"
 
             strUpdate = strUpdate & " GROUP BY stktrans.part, stktrans.toarea"
             strUpdate = strUpdate & ") as dvdt_stktrans"

@@ -165,10 +165,10 @@ Class UpdateCustomerCI
     End Property
 
     Public Sub ProcessTransaction()
+        Dim PrevDir As String = CurDir()
         Try
             Dim dxTables() As String
             Dim tempTrans As String = _dxTransaction
-            Dim PrevDir As String = CurDir()
 
             ' The working drive and directory are switched to the database folder for the run and
             ' restored afterwards.
@@ -195,6 +195,11 @@ Class UpdateCustomerCI
         Catch ex As Exception
             LogError(Me.GetType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
             Status = "!" & ex.Message
+            Try
+                If Mid(PrevDir, 2, 1) = ":" Then ChDrive(Mid(PrevDir, 1, 1))
+                ChDir(PrevDir)
+            Catch
+            End Try
         End Try
     End Sub
     Private Sub UpdateBatchCustomerInvoice()
@@ -237,12 +242,12 @@ Class UpdateCustomerCI
             Status = "Finalising Update ..."
             EditRec(Businfoset)
             ' A new posting takes the next LastPostingUID. A repost writes its own UID back as
-            ' LastPostingUID.
+            ' LastPostingUID when it is higher.
             If _PostingUID = 0 Then
                 Businfoset.Fields("LastPostingUID").Value = Val(Businfoset.Fields("LastPostingUID").Value & "") + 1
                 _PostingUID = Businfoset.Fields("LastPostingUID").Value
             Else
-                Businfoset.Fields("LastPostingUID").Value = _PostingUID
+                If _PostingUID > Val(Businfoset.Fields("LastPostingUID").Value & "") Then Businfoset.Fields("LastPostingUID").Value = _PostingUID
             End If
             If UpdateRec(Businfoset) = False Then Throw New Exception("Error UpdateRec BusInfo - " & errorMessage)
             Status = "Finalising Update ..."

@@ -229,9 +229,9 @@ Class UpdateSupplierCsgn
         End Try
     End Sub
     Sub ProcessTransaction()
+        Dim c As String = CurDir()
         Try
             Dim s As String = _dxTransaction
-            Dim c As String = CurDir()
             ChDir(dbLocation)
             ' Only paths starting with a drive letter, such as "D:\...", change drive. UNC paths
             ' rely on ChDir alone.
@@ -254,12 +254,13 @@ Class UpdateSupplierCsgn
             Else
                 Status = "Empty dxTransaction ..."
             End If
-            If Mid(c, 2, 1) = ":" Then ChDrive(Mid(c, 1, 1))
-            ChDir(c)
 
         Catch ex As Exception
             PBS.LogError(Me.GetType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod.Name, ex.Message)
             Status = "!" & ex.Message
+        Finally
+            If Mid(c, 2, 1) = ":" Then ChDrive(Mid(c, 1, 1))
+            ChDir(c)
         End Try
     End Sub
     ''' <summary>
@@ -389,7 +390,7 @@ Class UpdateSupplierCsgn
                     Throw New Exception("Server Date: " & PBSDateDT.ToString("dd/MMM/yyyy") & " is different to the Menu Date: " & MenuDate.ToString("dd/MMM/yyyy"))
                 End If
             End If
-            ' Duplicate guard, applied to new postings only. It takes the most recent GI row for
+            ' Duplicate guard, applied to new postings only. It takes the most recent SC row for
             ' this supplier and due date and rejects the receipt if that row has the same BatchID.
             ' The BatchID test is a string comparison: "" and "0" skip the guard, while "00" or
             ' "12" apply it.
@@ -400,7 +401,7 @@ Class UpdateSupplierCsgn
                 ' dbLocation. The date literal uses a month name so the # literal cannot be read
                 ' with day and month swapped.
                 sSql = "Select top 1 SuppCode, PackSlip,OrderNo,Total,PbsTime,BatchID from Pbstrans in " & trn999DB & " where duedate = #" & DueDateDT.ToString("dd/MMM/yyyy") & "# "
-                sSql = sSql & "and SuppCode ='" & SqlQuote(PBS.getO(pbsO, 1, "SuppCode")) & "' and trntype = 'GI' order By UID Desc"
+                sSql = sSql & "and SuppCode ='" & SqlQuote(PBS.getO(pbsO, 1, "SuppCode")) & "' and trntype = 'SC' order By UID Desc"
                 Dim RSPbstrn As Recordset = Pbsdb.OpenRecordset(sSql)
                 If RSPbstrn.RecordCount > 0 Then
                     If Trim(RSPbstrn.Fields("SuppCode").Value & "") = Trim(PBS.getO(pbsO, 1, "SuppCode")) Then
@@ -441,12 +442,12 @@ Class UpdateSupplierCsgn
 
             Status = "Finalising Update ..."
             ' A new posting increments LastPostingUID and takes the result as its UID. A repost
-            ' writes its own UID back into the counter.
+            ' raises the counter to its own UID only when that UID is higher.
             If EditRec(Businfoset) = False Then Throw New Exception("Error EditRec BusInfo - " & PBS.errorMessage)
             If _PostingUID = 0 Then
                 Businfoset.Fields("LastPostingUID").Value = Val(Businfoset.Fields("LastPostingUID").Value & "") + 1
                 _PostingUID = Businfoset.Fields("LastPostingUID").Value
-            Else
+            ElseIf _PostingUID > Val(Businfoset.Fields("LastPostingUID").Value & "") Then
                 Businfoset.Fields("LastPostingUID").Value = _PostingUID
             End If
             If UpdateRec(Businfoset) = False Then Throw New Exception("Error UpdateRec BusInfo - " & PBS.errorMessage)
@@ -571,8 +572,9 @@ Class UpdateSupplierCsgn
         GLTypeSet.Index = "GLType"
     End Sub
     ''' <summary>
-    ''' Closes everything in a fixed order and stops at the first failure. It is also called from
-    ''' the catch block, so after a partial open it returns False instead of throwing.
+    ''' Closes everything in a fixed order and stops at the first failure, but both databases are
+    ''' always closed. It is also called from the catch block, so after a partial open it returns
+    ''' False instead of throwing.
     ''' </summary>
     Private Function CloseRecordsets() As Boolean
         Try
@@ -607,6 +609,9 @@ Class UpdateSupplierCsgn
             PBS.LogError(Me.GetType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod.Name, ex.Message)
             PBS.errorMessage = ex.Message
             Return False
+        Finally
+            closeDB(Pbsdb)
+            closeDB(Pbodb)
         End Try
     End Function
     Private Function InfoUpdateDAO() As Boolean
@@ -866,6 +871,7 @@ Class UpdateSupplierCsgn
                         ' after freight has been added when the cost block ran.
                         suppcsgnset.Fields("InStkVal").Value = Val(suppcsgnset.Fields("InStkVal").Value & "") + ((suppadjust - SuppOldQty) * NewCurCost)
                         If UpdateRec(suppcsgnset) = False Then Throw New Exception("Error SuppCsgn " & PBS.errorMessage)
+                        Dim OldPrefSupp As String = Trim(Prodset.Fields("PrefSupp").Value & "")
                         Prodset.Fields("PrefSupp").Value = SupplierCode
 
                         ' Costs, markup and prices are updated only when the receipt is neither a
@@ -882,10 +888,9 @@ Class UpdateSupplierCsgn
                             If suppadjust > 0 Then trnFreight = Val(PBS.getO(stkO, tt, "Freight")) / suppadjust Else trnFreight = 0
                             If suppadjust > 0 Then Prodset.Fields("LastCost").Value = NewCurCost + trnFreight
                             If UpdateCurrentCost And suppadjust > 0 Then
-                                ' PrefSupp was set to SupplierCode just above, so this test reads
-                                ' that new value rather than the product's earlier preferred
-                                ' supplier.
-                                If Businfoset.Fields("CurrCostOnlyPrefSupp").Value = False Or UCase(Trim(Prodset.Fields("PrefSupp").Value & "")) = SupplierCode Or Trim(Prodset.Fields("PrefSupp").Value & "") = "" Then
+                                ' This test reads the product's earlier preferred supplier, saved
+                                ' before PrefSupp was set to SupplierCode above.
+                                If Businfoset.Fields("CurrCostOnlyPrefSupp").Value = False Or UCase(OldPrefSupp) = SupplierCode Or OldPrefSupp = "" Then
                                     ' When MarkupHigherOnly is set, CurrCost only ever rises. A
                                     ' lower supplier cost leaves it unchanged.
                                     If NewCurCost > Val(Prodset.Fields("CurrCost").Value & "") Or Pbsinfoset.Fields("MarkupHigherOnly").Value = False Then Prodset.Fields("CurrCost").Value = NewCurCost
@@ -1153,13 +1158,14 @@ Class UpdateSupplierCsgn
     End Function
 
     Private Function AveVehiclesCostDAO(Part As String) As Boolean
+        Dim RSvehicle As Recordset = Nothing
         Try
             Dim Make As String
             Dim Model As String
             Dim VehQty As Integer
             Dim CurAve As Double
             Dim sSQL As String = "Select * from Vehicle where StockID ='" & SqlQuote(Part) & "'"
-            Dim RSvehicle As Recordset = Pbsdb.OpenRecordset(sSQL)
+            RSvehicle = Pbsdb.OpenRecordset(sSQL)
             If RSvehicle.RecordCount > 0 Then
                 Make = Trim(RSvehicle.Fields("Make").Value & "")
                 Model = Trim(RSvehicle.Fields("Model").Value & "")
@@ -1167,6 +1173,7 @@ Class UpdateSupplierCsgn
                 VehQty = 0
                 If Make > "" And Model > "" Then
                     sSQL = "Select * from Vehicle where Make='" & SqlQuote(Make) & "' and Model='" & SqlQuote(Model) & "' and StockID >'0' Order By Rego"
+                    closeRS(RSvehicle)
                     RSvehicle = Pbsdb.OpenRecordset(sSQL)
                     If RSvehicle.RecordCount > 0 Then
                         RSvehicle.MoveFirst()
@@ -1202,6 +1209,7 @@ Class UpdateSupplierCsgn
             RSvehicle.Close()
             Return True
         Catch ex As Exception
+            closeRS(RSvehicle)
             PBS.LogError(Me.GetType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod.Name, ex.Message)
             PBS.errorMessage = ex.Message
             Return False
@@ -1218,12 +1226,13 @@ Class UpdateSupplierCsgn
 
         Dim BOord As Single
         Dim suppcsgn As String
+        Dim RSSdb As Recordset = Nothing
         Try
             If BackOrders = 1 Then Return True
             suppcsgn = CsgnList
             If Val(PBS.getO(pbsO, 1, "OrderNo")) > 0 Then
                 Dim sSql As String = "SELECT * FROM stktrans WHERE ID = 'SO" & SqlQuote(Trim(PBS.getO(pbsO, 1, "OrderNo"))) & "' and Ord > 0 "
-                Dim RSSdb As Recordset = Pbodb.OpenRecordset(sSql)
+                RSSdb = Pbodb.OpenRecordset(sSql)
                 If RSSdb.RecordCount > 0 Then
                     RSSdb.MoveFirst()
                     Do Until RSSdb.EOF = True
@@ -1257,8 +1266,8 @@ Class UpdateSupplierCsgn
                     Loop
                 End If
                 RSSdb.Close()
-                ' BO and CO lines live in PBO.Mdb and JC lines in PBS.Mdb, hence the two
-                ' statements against different databases.
+                ' BO and CO lines live in PBO.Mdb, JC lines in PBO.Mdb when Activated999 is set
+                ' and in PBS.Mdb otherwise, hence the two statements.
                 sSql = "Update stktrans set Status = null, LaybyOrd= null , LayByRef = null"
                 sSql = sSql & " where (id like 'BO*' or id like 'CO*')"
                 sSql = sSql & " and LaybyOrd= '" & SqlQuote(Trim(PBS.getO(pbsO, 1, "OrderNo"))) & "'"
@@ -1270,12 +1279,13 @@ Class UpdateSupplierCsgn
                 sSql = sSql & " and LaybyOrd= '" & SqlQuote(Trim(PBS.getO(pbsO, 1, "OrderNo"))) & "'"
                 sSql = sSql & " and LaybyRef= '" & SqlQuote(Trim(PBS.getO(pbsO, 1, "SuppCode"))) & "'"
                 sSql = sSql & " and Status = 'O*' "
-                Pbsdb.Execute(sSql)
+                If Activated999 Then Pbodb.Execute(sSql) Else Pbsdb.Execute(sSql)
             End If
 
 
             Return True
         Catch ex As Exception
+            closeRS(RSSdb)
             PBS.LogError(Me.GetType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod.Name, ex.Message)
             PBS.errorMessage = ex.Message
             Return False
@@ -1307,10 +1317,10 @@ Class UpdateSupplierCsgn
                 End If
                 If UpdateCounter = -1 Then
                     If Val(csgnareaset.Fields("Batchno").Value & "") > 0 Then
-                        EditRec(csgnareaset)
+                        If EditRec(csgnareaset) = False Then Throw New Exception("Error EditRec CsgnArea - " & PBS.errorMessage)
                         recBatchNo = Val(csgnareaset.Fields("Batchno").Value & "") + 1
                         csgnareaset.Fields("Batchno").Value = recBatchNo
-                        UpdateRec(csgnareaset)
+                        If UpdateRec(csgnareaset) = False Then Throw New Exception("Error UpdateRec CsgnArea - " & PBS.errorMessage)
                     Else
                         If EditRec(Infoset) = False Then Throw New Exception("Error EditRec Info - " & PBS.errorMessage)
                         recBatchNo = Val(Infoset.Fields("RecBatchno").Value & "") + 1
@@ -1342,8 +1352,7 @@ Class UpdateSupplierCsgn
             If Recall = "R" And Val(PBS.getO(pbsO, 1, "DelDkt")) = 2 Then
                 sSql = "SELECT * FROM stktrans in " & trn999DB & " WHERE ID = 'GI" & SqlQuote(Trim(PBS.getO(pbsO, 1, "RecBatchNo"))) & "' order by lne asc"
                 RSdb = Pbsdb.OpenRecordset(sSql)
-            End If
-            If Recall = "E" Then
+            ElseIf Recall = "E" Then
                 sSql = "SELECT * FROM stktrans WHERE ID = 'SO" & SqlQuote(Trim(PBS.getO(pbsO, 1, "OrderNo"))) & "' order by lne asc"
                 RSdb = Pbodb.OpenRecordset(sSql)
             ElseIf Pbsinfoset.Fields("GIReduceSO").Value = False Then
@@ -1470,7 +1479,7 @@ Class UpdateSupplierCsgn
                                                 If UpdateRec(CsgnSet) = False Then Throw New Exception("Error StkUpdate " & PBS.errorMessage)
                                             End If
                                         End If
-                                        DeleteRec(StkOrderSet)
+                                        If DeleteRec(StkOrderSet) = False Then Throw New Exception("Error StkUpdate " & PBS.errorMessage)
 
                                     End If
                                 End If
@@ -1501,16 +1510,16 @@ Class UpdateSupplierCsgn
             RSProdLcn.Index = "Part"
             RSProdLcn.Seek("=", Part, Area, lcn)
             If Not RSProdLcn.NoMatch Then
-                EditRec(RSProdLcn)
+                If EditRec(RSProdLcn) = False Then Throw New Exception("Error updateLcn " & PBS.errorMessage)
             Else
-                AddNewRec(RSProdLcn)
+                If AddNewRec(RSProdLcn) = False Then Throw New Exception("Error updateLcn " & PBS.errorMessage)
                 RSProdLcn.Fields("Part").Value = Part
                 RSProdLcn.Fields("CsgnArea").Value = Area
                 RSProdLcn.Fields("Location").Value = lcn
             End If
             RSProdLcn.Fields("InStkQty").Value = Val(RSProdLcn.Fields("InStkQty").Value & "") + qty
             RSProdLcn.Fields("LastUpdated").Value = Now.Date.ToString("dd/MMM/yyyy")
-            UpdateRec(RSProdLcn)
+            If UpdateRec(RSProdLcn) = False Then Throw New Exception("Error updateLcn " & PBS.errorMessage)
             RSProdLcn.Close()
             Return True
         Catch ex As Exception

@@ -138,10 +138,10 @@ Partial Class UpdateGL
                         UpdateRec(GLInfoSet)
 
                     Else
-                        ' Reused row: the amount is added to it, and batch and TransID come from
-                        ' GLInfoSet.
+                        ' Reused row: the amount is added to it, the batch is the row's own and
+                        ' TransID comes from GLInfoSet.
                         EditRec(GLTrnSet)
-                        GLBatchNo = Val(GLInfoSet.Fields("BatchNo").Value & "")
+                        GLBatchNo = Val(GLTrnSet.Fields("Batch").Value & "")
                         TranId = Val(GLInfoSet.Fields("TransID").Value & "")
 
                     End If
@@ -415,8 +415,8 @@ Partial Class UpdateGL
             If trnid > "" Then
 
                 Dim NewMonth As Boolean = False
-                ' Only the month is compared, not the year.
-                If Month(PBSDateDT) <> Month(PbsSet.Fields("DueDate").Value) Then NewMonth = True
+                ' Both the month and the year are compared.
+                If Month(PBSDateDT) <> Month(PbsSet.Fields("DueDate").Value) Or Year(PBSDateDT) <> Year(PbsSet.Fields("DueDate").Value) Then NewMonth = True
 
                 GLBalance(dbLocation, GLNew, NewMonth)
             End If

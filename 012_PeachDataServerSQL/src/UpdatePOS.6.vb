@@ -30,6 +30,7 @@ Partial Friend Class UpdatePOS
             ' Seek only works on a table-type recordset with an Index set, so the table is opened
             ' by name and the Area index chosen before seeking.
             areaRS = Pbsdb.OpenRecordset("CsgnArea")
+            Try
             areaRS.Index = "Area"
             areaRS.Seek("=", CsgnIE)
             If areaRS.NoMatch = False Then
@@ -39,7 +40,7 @@ Partial Friend Class UpdatePOS
                         ' or Null (Val of "" is 0) falls back to the shared counter on Infoset,
                         ' and the batch number then comes from Infoset's Recbatchno as well.
                         If Val(areaRS.Fields("InvoiceNo").Value & "") > 0 Then
-                            EditRec(areaRS)
+                            If EditRec(areaRS) = False Then Throw New Exception("Error EditRec CsgnArea - " & errorMessage) ' RecLock not possible
                             areaRS.Fields("InvoiceNo").Value = Val(areaRS.Fields("InvoiceNo").Value & "") + 1
                             dbl = Val(areaRS.Fields("InvoiceNo").Value & "")
                             'Change 06/06/2016
@@ -66,17 +67,17 @@ Partial Friend Class UpdatePOS
                                     ' the prefix, not only the leading one.
                                     NewInvoiceNUmber = Val(Mid(_TransactionID, 3, 10).Replace(Trim(Businfoset.Fields("Prefix").Value & ""), ""))
                                 End If
-                                ' The counter snaps to the number carried in the transaction only
-                                ' when the two are within 99 of each other, in either direction.
+                                ' The number carried in the transaction is taken only when the two
+                                ' are within 99 of each other; the counter keeps the higher of the two.
                                 ' With the counter just raised to 1001, a transaction number of
                                 ' 1050 stores and returns 1050, while 1200 is ignored and 1001
                                 ' stays.
                                 If (Math.Abs(NewInvoiceNUmber - dbl)) < 100 Then
-                                    areaRS.Fields("InvoiceNo").Value = NewInvoiceNUmber
+                                    areaRS.Fields("InvoiceNo").Value = Math.Max(NewInvoiceNUmber, dbl - 1)
                                     dbl = NewInvoiceNUmber
                                 End If
                             End If
-                            UpdateRec(areaRS)
+                            If UpdateRec(areaRS) = False Then Throw New Exception("Error UpdateRec CsgnArea - " & errorMessage) 'Rollback in case of error
                         Else
                             If EditRec(Infoset) = False Then Throw New Exception("Error EditRec Info - " & errorMessage) ' RecLock not possible
                             Infoset.Fields("InvoiceNo").Value = Val(Infoset.Fields("InvoiceNo").Value & "") + 1
@@ -91,7 +92,7 @@ Partial Friend Class UpdatePOS
                                     NewInvoiceNUmber = Val(Mid(_TransactionID, 3, 10).Replace(Trim(Businfoset.Fields("Prefix").Value & ""), ""))
                                 End If
                                 If (Math.Abs(NewInvoiceNUmber - dbl)) < 100 Then
-                                    Infoset.Fields("InvoiceNo").Value = NewInvoiceNUmber
+                                    Infoset.Fields("InvoiceNo").Value = Math.Max(NewInvoiceNUmber, dbl - 1)
                                     dbl = NewInvoiceNUmber
                                 End If
                             End If
@@ -100,7 +101,7 @@ Partial Friend Class UpdatePOS
                     End If
                     If QOI = "C" Then
                         If Val(areaRS.Fields("CreditNo").Value & "") > 0 Then
-                            EditRec(areaRS)
+                            If EditRec(areaRS) = False Then Throw New Exception("Error EditRec CsgnArea - " & errorMessage) ' RecLock not possible
                             areaRS.Fields("CreditNo").Value = Val(areaRS.Fields("CreditNo").Value & "") + 1
                             dbl = Val(areaRS.Fields("CreditNo").Value & "")
                             'Change 06/06/2016
@@ -113,11 +114,11 @@ Partial Friend Class UpdatePOS
                                     NewInvoiceNUmber = Val(Mid(_TransactionID, 3, 10).Replace(Trim(Businfoset.Fields("Prefix").Value & ""), ""))
                                 End If
                                 If (Math.Abs(NewInvoiceNUmber - dbl)) < 100 Then
-                                    areaRS.Fields("CreditNo").Value = NewInvoiceNUmber
+                                    areaRS.Fields("CreditNo").Value = Math.Max(NewInvoiceNUmber, dbl - 1)
                                     dbl = NewInvoiceNUmber
                                 End If
                             End If
-                            UpdateRec(areaRS)
+                            If UpdateRec(areaRS) = False Then Throw New Exception("Error UpdateRec CsgnArea - " & errorMessage) 'Rollback in case of error
                         Else
                             If EditRec(Infoset) = False Then Throw New Exception("Error EditRec Info - " & errorMessage) ' RecLock not possible
                             Infoset.Fields("CreditNo").Value = Val(Infoset.Fields("CreditNo").Value & "") + 1
@@ -132,7 +133,7 @@ Partial Friend Class UpdatePOS
                                     NewInvoiceNUmber = Val(Mid(_TransactionID, 3, 10).Replace(Trim(Businfoset.Fields("Prefix").Value & ""), ""))
                                 End If
                                 If (Math.Abs(NewInvoiceNUmber - dbl)) < 100 Then
-                                    Infoset.Fields("CreditNo").Value = NewInvoiceNUmber
+                                    Infoset.Fields("CreditNo").Value = Math.Max(NewInvoiceNUmber, dbl - 1)
                                     dbl = NewInvoiceNUmber
                                 End If
                             End If
@@ -141,7 +142,7 @@ Partial Friend Class UpdatePOS
                     End If
                     If QOI = "O" Then
                         If Val(areaRS.Fields("PackSlipNo").Value & "") > 0 Then
-                            EditRec(areaRS)
+                            If EditRec(areaRS) = False Then Throw New Exception("Error EditRec CsgnArea - " & errorMessage) ' RecLock not possible
                             areaRS.Fields("PackSlipNo").Value = Val(areaRS.Fields("PackSlipNo").Value & "") + 1
                             dbl = Val(areaRS.Fields("PackSlipNo").Value & "")
                             'Change 06/06/2016
@@ -154,11 +155,11 @@ Partial Friend Class UpdatePOS
                                     NewInvoiceNUmber = Val(Mid(_TransactionID, 3, 10).Replace(Trim(Businfoset.Fields("Prefix").Value & ""), ""))
                                 End If
                                 If (Math.Abs(NewInvoiceNUmber - dbl)) < 100 Then
-                                    areaRS.Fields("PackSlipNo").Value = NewInvoiceNUmber
+                                    areaRS.Fields("PackSlipNo").Value = Math.Max(NewInvoiceNUmber, dbl - 1)
                                     dbl = NewInvoiceNUmber
                                 End If
                             End If
-                            UpdateRec(areaRS)
+                            If UpdateRec(areaRS) = False Then Throw New Exception("Error UpdateRec CsgnArea - " & errorMessage) 'Rollback in case of error
                         Else
                             If EditRec(Infoset) = False Then Throw New Exception("Error EditRec Info - " & errorMessage) ' RecLock not possible
                             Infoset.Fields("PackSlipNo").Value = Val(Infoset.Fields("PackSlipNo").Value & "") + 1
@@ -173,7 +174,7 @@ Partial Friend Class UpdatePOS
                                     NewInvoiceNUmber = Val(Mid(_TransactionID, 3, 10).Replace(Trim(Businfoset.Fields("Prefix").Value & ""), ""))
                                 End If
                                 If (Math.Abs(NewInvoiceNUmber - dbl)) < 100 Then
-                                    Infoset.Fields("PackSlipNo").Value = NewInvoiceNUmber
+                                    Infoset.Fields("PackSlipNo").Value = Math.Max(NewInvoiceNUmber, dbl - 1)
                                     dbl = NewInvoiceNUmber
                                 End If
                             End If
@@ -182,7 +183,7 @@ Partial Friend Class UpdatePOS
                     End If
                     If QOI = "Q" Then
                         If Val(areaRS.Fields("QuoteNo").Value & "") > 0 Then
-                            EditRec(areaRS)
+                            If EditRec(areaRS) = False Then Throw New Exception("Error EditRec CsgnArea - " & errorMessage) ' RecLock not possible
                             areaRS.Fields("QuoteNo").Value = Val(areaRS.Fields("QuoteNo").Value & "") + 1
                             dbl = Val(areaRS.Fields("QuoteNo").Value & "")
                             'Change 06/06/2016
@@ -195,11 +196,11 @@ Partial Friend Class UpdatePOS
                                     NewInvoiceNUmber = Val(Mid(_TransactionID, 3, 10).Replace(Trim(Businfoset.Fields("Prefix").Value & ""), ""))
                                 End If
                                 If (Math.Abs(NewInvoiceNUmber - dbl)) < 100 Then
-                                    areaRS.Fields("QuoteNo").Value = NewInvoiceNUmber
+                                    areaRS.Fields("QuoteNo").Value = Math.Max(NewInvoiceNUmber, dbl - 1)
                                     dbl = NewInvoiceNUmber
                                 End If
                             End If
-                            UpdateRec(areaRS)
+                            If UpdateRec(areaRS) = False Then Throw New Exception("Error UpdateRec CsgnArea - " & errorMessage) 'Rollback in case of error
                         Else
                             If EditRec(Infoset) = False Then Throw New Exception("Error EditRec Info - " & errorMessage) ' RecLock not possible
                             Infoset.Fields("QuoteNo").Value = Val(Infoset.Fields("QuoteNo").Value & "") + 1
@@ -213,7 +214,7 @@ Partial Friend Class UpdatePOS
                                     NewInvoiceNUmber = Val(Mid(_TransactionID, 3, 10).Replace(Trim(Businfoset.Fields("Prefix").Value & ""), ""))
                                 End If
                                 If (Math.Abs(NewInvoiceNUmber - dbl)) < 100 Then
-                                    Infoset.Fields("QuoteNo").Value = NewInvoiceNUmber
+                                    Infoset.Fields("QuoteNo").Value = Math.Max(NewInvoiceNUmber, dbl - 1)
                                     dbl = NewInvoiceNUmber
                                 End If
                             End If
@@ -269,7 +270,9 @@ Partial Friend Class UpdatePOS
             End If
             ' Reached on both the found and not-found paths; only the area recordset is closed,
             ' Infoset stays open.
-            areaRS.Close()
+            Finally
+                areaRS.Close()
+            End Try
         Else
             ' Consignment numbering is off or there is no area, so every document type uses the
             ' shared Infoset counters.
@@ -287,7 +290,7 @@ Partial Friend Class UpdatePOS
                             NewInvoiceNUmber = Val(Mid(_TransactionID, 3, 10).Replace(Trim(Businfoset.Fields("Prefix").Value & ""), ""))
                         End If
                         If (Math.Abs(NewInvoiceNUmber - dbl)) < 100 Then
-                            Infoset.Fields("InvoiceNo").Value = NewInvoiceNUmber
+                            Infoset.Fields("InvoiceNo").Value = Math.Max(NewInvoiceNUmber, dbl - 1)
                             dbl = NewInvoiceNUmber
                         End If
                     End If
@@ -302,7 +305,7 @@ Partial Friend Class UpdatePOS
                             NewInvoiceNUmber = Val(Mid(_TransactionID, 3, 10).Replace(Trim(Businfoset.Fields("Prefix").Value & ""), ""))
                         End If
                         If (Math.Abs(NewInvoiceNUmber - dbl)) < 100 Then
-                            Infoset.Fields("CreditNo").Value = NewInvoiceNUmber
+                            Infoset.Fields("CreditNo").Value = Math.Max(NewInvoiceNUmber, dbl - 1)
                             dbl = NewInvoiceNUmber
                         End If
                     End If
@@ -317,7 +320,7 @@ Partial Friend Class UpdatePOS
                             NewInvoiceNUmber = Val(Mid(_TransactionID, 3, 10).Replace(Trim(Businfoset.Fields("Prefix").Value & ""), ""))
                         End If
                         If (Math.Abs(NewInvoiceNUmber - dbl)) < 100 Then
-                            Infoset.Fields("PackSlipNo").Value = NewInvoiceNUmber
+                            Infoset.Fields("PackSlipNo").Value = Math.Max(NewInvoiceNUmber, dbl - 1)
                             dbl = NewInvoiceNUmber
                         End If
                     End If
@@ -341,7 +344,7 @@ Partial Friend Class UpdatePOS
                         NewInvoiceNUmber = Val(Mid(_TransactionID, 3, 10).Replace(Trim(Businfoset.Fields("Prefix").Value & ""), ""))
                     End If
                     If (Math.Abs(NewInvoiceNUmber - dbl)) < 100 Then
-                        Infoset.Fields("QuoteNo").Value = NewInvoiceNUmber
+                        Infoset.Fields("QuoteNo").Value = Math.Max(NewInvoiceNUmber, dbl - 1)
                         dbl = NewInvoiceNUmber
                     End If
                 End If
