@@ -196,13 +196,7 @@ Partial Class UpdateGL
                         GLTrnSet.Fields("ID").Value = "GJI" & Format(GLTrnSet.Fields("DueDate").Value, "ddMMyy")
                         GLTrnSet.Fields("TrnType").Value = "GJ"
                         GLTrnSet.Fields("Reference").Value = "Daily Sales"
-                        If Val("" & pbsrst.Fields("PriorPayments").Value) > 0.0 And Trim("" & GLCTRLInfoSet.Fields("DepositCtrl").Value) > "" Then
-                            If Trim("" & GLCTRLInfoSet.Fields("DepositCtrl").Value) > "" Then
-                                GLTrnSet.Fields("Debit").Value = Val("" & GLTrnSet.Fields("Debit").Value) + Val("" & pbsrst.Fields("Total").Value) * Exch
-                            End If
-                        Else
-                            GLTrnSet.Fields("Debit").Value = Val("" & GLTrnSet.Fields("Debit").Value) + Val("" & pbsrst.Fields("Total").Value) * Exch
-                        End If
+                        GLTrnSet.Fields("Debit").Value = Val("" & GLTrnSet.Fields("Debit").Value) + Val("" & pbsrst.Fields("Total").Value) * Exch
                         GLTrnSet.Fields("GLStatus").Value = "GLC"
                         GLTrnSet.Fields("ExchangeRate").Value = Exch
                         GLTrnSet.Fields("Batch").Value = GLBatchNo
@@ -210,13 +204,7 @@ Partial Class UpdateGL
                     Else
                         If EditRec(GLTrnSet) = False Then Throw New Exception(errorMessage)
                         TransID = Val("" & GLInfoSet.Fields("TransID").Value)
-                        If Val("" & pbsrst.Fields("PriorPayments").Value) > 0.0 And Trim("" & GLCTRLInfoSet.Fields("DepositCtrl").Value) > "" Then
-                            If Trim("" & GLCTRLInfoSet.Fields("DepositCtrl").Value) > "" Then
-                                GLTrnSet.Fields("Debit").Value = Val("" & GLTrnSet.Fields("Debit").Value) + Val("" & pbsrst.Fields("Total").Value) * Exch
-                            End If
-                        Else
-                            GLTrnSet.Fields("Debit").Value = Val("" & GLTrnSet.Fields("Debit").Value) + Val("" & pbsrst.Fields("Total").Value) * Exch
-                        End If
+                        GLTrnSet.Fields("Debit").Value = Val("" & GLTrnSet.Fields("Debit").Value) + Val("" & pbsrst.Fields("Total").Value) * Exch
                     End If
                     If UpdateRec(GLTrnSet) = False Then Throw New Exception(errorMessage)
                     If Val("" & pbsrst.Fields("COGS").Value) - Val("" & pbsrst.Fields("NSCOGS").Value) <> 0 Then

@@ -391,13 +391,7 @@ Partial Friend Class UpdateGL
             ' The receivables debit is Total times exrate. When every non-zero component is
             ' posted, this debit equals the sum of the credits above. For example, Total 1100,
             ' Freight 50, Labour 100 and GST 100 credit 850 + 100 + 100 + 50 = 1100.
-            If Val(PbsSet.Fields("PriorPayments").Value & "") > 0 And Trim(GLCTRLInfoSet.Fields("DepositCtrl").Value & "") > "" Then
-                If Trim(GLCTRLInfoSet.Fields("DepositCtrl").Value & "") > "" Then
-                    GLTrnSet.Fields("Debit").Value = Val(GLTrnSet.Fields("Debit").Value & "") + (Val(PbsSet.Fields("Total").Value & "") * exrate)
-                End If
-            Else
-                GLTrnSet.Fields("Debit").Value = Val(GLTrnSet.Fields("Debit").Value & "") + (Val(PbsSet.Fields("Total").Value & "") * exrate)
-            End If
+            GLTrnSet.Fields("Debit").Value = Val(GLTrnSet.Fields("Debit").Value & "") + (Val(PbsSet.Fields("Total").Value & "") * exrate)
 
             GLTrnSet.Fields("GLStatus").Value = "GLC"
             GLTrnSet.Fields("ExchangeRate").Value = exrate

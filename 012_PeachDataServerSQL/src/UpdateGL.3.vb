@@ -279,13 +279,7 @@ Partial Friend Class UpdateGL
                         GLTrnSet("Reference").Value = "Daily Sales"
                         ' The invoice total is debited to the line, whether or not there are prior
                         ' payments or a deposit account.
-                        If Val(tmpPBSSet("PriorPayments").Value & "") > 0 And Trim(GLCtrlInfoSet("DepositCtrl").Value & "") > "" Then
-                            If Trim(GLCtrlInfoSet("DepositCtrl").Value & "") > "" Then
-                                GLTrnSet("Debit").Value = (Val(GLTrnSet("Debit").Value & "") + Val(tmpPBSSet("Total").Value & "") * DocAdj)
-                            End If
-                        Else
-                            GLTrnSet("Debit").Value = (Val(GLTrnSet("Debit").Value & "") + Val(tmpPBSSet("Total").Value & "") * DocAdj)
-                        End If
+                        GLTrnSet("Debit").Value = (Val(GLTrnSet("Debit").Value & "") + Val(tmpPBSSet("Total").Value & "") * DocAdj)
                         GLTrnSet("GLStatus").Value = "GLC"
                         GLTrnSet("ExchangeRate").Value = DocAdj
                         GLTrnSet("Batch").Value = GLBatchNo
@@ -293,13 +287,7 @@ Partial Friend Class UpdateGL
                     Else
                         EditRec(GLTrnSet)
                         TransID = Val(GLInfoSet("TransID").Value & "")
-                        If Val(tmpPBSSet("PriorPayments").Value & "") > 0 And Trim(GLCtrlInfoSet("DepositCtrl").Value & "") > "" Then
-                            If Trim(GLCtrlInfoSet("DepositCtrl").Value & "") > "" Then
-                                GLTrnSet("Debit").Value = (Val(GLTrnSet("Debit").Value & "") + Val(tmpPBSSet("Total").Value & "") * DocAdj)
-                            End If
-                        Else
-                            GLTrnSet("Debit").Value = (Val(GLTrnSet("Debit").Value & "") + Val(tmpPBSSet("Total").Value & "") * DocAdj)
-                        End If
+                        GLTrnSet("Debit").Value = (Val(GLTrnSet("Debit").Value & "") + Val(tmpPBSSet("Total").Value & "") * DocAdj)
                     End If
 
                     UpdateRec(GLTrnSet)

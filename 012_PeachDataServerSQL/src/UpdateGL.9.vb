@@ -431,16 +431,10 @@ Partial Class UpdateGL
             GLTrnSet.Fields("TrnType").Value = "GJ"
 
             GLTrnSet.Fields("Reference").Value = "Daily Sales"
-            If Val(PbsSet.Fields("PriorPayments").Value & "") > 0 And Trim(GLCTRLInfoSet.Fields("DepositCtrl").Value & "") > "" Then
-                If Trim(GLCTRLInfoSet.Fields("DepositCtrl").Value & "") > "" Then
-                    GLTrnSet.Fields("Debit").Value = Val(GLTrnSet.Fields("Debit").Value & "") + (Val(PbsSet.Fields("Total").Value & "") * exrate)
-                End If
-            Else
-                ' Debit the full total. The sales, labour, GST, freight, other, agent and duty
-                ' credits add up to Total * exrate, so this line balances them. In the sales
-                ' example, 850 + 100 + 150 + 50 = 1150.
-                GLTrnSet.Fields("Debit").Value = Val(GLTrnSet.Fields("Debit").Value & "") + (Val(PbsSet.Fields("Total").Value & "") * exrate)
-            End If
+            ' Debit the full total. The sales, labour, GST, freight, other, agent and duty
+            ' credits add up to Total * exrate, so this line balances them. In the sales
+            ' example, 850 + 100 + 150 + 50 = 1150.
+            GLTrnSet.Fields("Debit").Value = Val(GLTrnSet.Fields("Debit").Value & "") + (Val(PbsSet.Fields("Total").Value & "") * exrate)
 
             GLTrnSet.Fields("GLStatus").Value = "GLC"
             GLTrnSet.Fields("ExchangeRate").Value = exrate
