@@ -37,20 +37,22 @@ Partial Class UpdateWorkShop
                 sqlFields &= ",Product.SalQtyMtd = Product.SalQtyMtd + TrnList.Supp * Kit.KitQty "
                 sqlFields &= ",Product.SalQtyYtd = Product.SalQtyYtd + TrnList.Supp * Kit.KitQty "
             End If
-            sqlFields &= ", Product.InStkVal = Product.InStkQty*Product.AveCost"
+            sqlFields &= ", Product.InStkVal = (Product.InStkQty - TrnList.Supp * Kit.KitQty)*Product.AveCost"
             sqlFields &= ", Product.LastModified = '" & PBSDateDT.ToString(PBS.dateFormat) & "'"
             ' Active here is the Product column, since Product is the update target.
             If PbsinfoDS.Tables(0).Rows(0)("ActivePartsOnly") = True Then
                 sqlFields &= ",Active = 1"
             End If
-            sqlUpdate = "Update Product set " & sqlFields & " from TrnList inner Join Kit on TrnList.Part = Kit.KitCode inner join Product on Product.Part = Kit.KitPart where TrnList.id ='" & SqlText(trnID) & "'"
+            ' Kit lines are summed per component first, so TrnList.Supp holds the total taken out
+            ' of each component and Kit.KitQty is 1.
+            sqlUpdate = "Update Product set " & sqlFields & " from (Select Kit.KitPart, SUM(TrnList.Supp * Kit.KitQty) as Supp from TrnList inner Join Kit on TrnList.Part = Kit.KitCode where TrnList.id ='" & SqlText(trnID) & "' group by Kit.KitPart) TrnList cross join (Select 1 as KitQty) Kit inner join Product on Product.Part = TrnList.KitPart"
             If writeD(sqlUpdate) = False Then Throw New Exception("Kit Update:" & PBS.errorMessage)
 
             'update prodgrph
-            sqlUpdate = "Insert Into ProdGrph (Part, Year, Month) Select TrnList.Part, " & Year(DueDateDT) & ", " & Month(DueDateDT) & " from TrnList where TrnList.id ='" & SqlText(trnID) & "'"
+            sqlUpdate = "Insert Into ProdGrph (Part, Year, Month) Select distinct Kit.KitPart, " & Year(DueDateDT) & ", " & Month(DueDateDT) & " from TrnList inner Join Kit on TrnList.Part = Kit.KitCode where TrnList.id ='" & SqlText(trnID) & "'"
             ' The month row is inserted first because the update below uses an inner join and
             ' changes nothing where no row exists yet.
-            sqlUpdate &= " and not exists (Select ProdGrph.Part from TrnList inner Join Kit on TrnList.Part = Kit.KitCode inner join ProdGrph on ProdGrph.Part = Kit.KitPart where TrnList.id ='" & SqlText(trnID) & "' and TrnList.Part >'.' and ProdGrph.Year = " & Year(DueDateDT) & " and ProdGrph.Month = " & Month(DueDateDT) & ")"
+            sqlUpdate &= " and TrnList.Part >'.' and not exists (Select ProdGrph.Part from ProdGrph where ProdGrph.Part = Kit.KitPart and ProdGrph.Year = " & Year(DueDateDT) & " and ProdGrph.Month = " & Month(DueDateDT) & ")"
             If writeD(sqlUpdate) = False Then Throw New Exception("ProdCsgn Update:" & PBS.errorMessage)
             sqlFields = ""
             sqlFields &= " ProdGrph.UsageQty = ProdGrph.UsageQty + TrnList.Supp * Kit.KitQty"
@@ -58,15 +60,15 @@ Partial Class UpdateWorkShop
                 sqlFields &= ", ProdGrph.SalesQty = ProdGrph.SalesQty + TrnList.Supp * Kit.KitQty"
             End If
             ' Lines whose Part sorts at or below '.', including an empty Part, are left out.
-            sqlUpdate = "Update ProdGrph set  " & sqlFields & " from TrnList inner Join Kit on TrnList.Part = Kit.KitCode inner join ProdGrph on ProdGrph.Part = Kit.KitPart where TrnList.id ='" & SqlText(trnID) & "' and TrnList.Part >'.' and ProdGrph.Year = " & Year(DueDateDT) & " and ProdGrph.Month = " & Month(DueDateDT)
+            sqlUpdate = "Update ProdGrph set  " & sqlFields & " from (Select Kit.KitPart, SUM(TrnList.Supp * Kit.KitQty) as Supp from TrnList inner Join Kit on TrnList.Part = Kit.KitCode where TrnList.id ='" & SqlText(trnID) & "' and TrnList.Part >'.' group by Kit.KitPart) TrnList cross join (Select 1 as KitQty) Kit inner join ProdGrph on ProdGrph.Part = TrnList.KitPart where ProdGrph.Year = " & Year(DueDateDT) & " and ProdGrph.Month = " & Month(DueDateDT)
             If writeD(sqlUpdate) = False Then Throw New Exception("ProdGrph Update:" & PBS.errorMessage)
 
             ''update prodCsgn
             If CsgnYN = True Then
                 ' The consignment row for area CsgnList is created first so the update below has a
                 ' row to join.
-                sqlUpdate = "Insert Into ProdCsgn (Part, Area) Select TrnList.Part, '" & SqlText(CsgnList) & "' from TrnList where TrnList.id ='" & SqlText(trnID) & "'"
-                sqlUpdate &= " and not exists (Select ProdCsgn.Part from TrnList inner Join Kit on TrnList.Part = Kit.KitCode inner join ProdCsgn on (ProdCsgn.Part = Kit.KitPart and ProdCsgn.Area = '" & SqlText(CsgnList) & "') where TrnList.id ='" & SqlText(trnID) & "' )"
+                sqlUpdate = "Insert Into ProdCsgn (Part, Area) Select distinct Kit.KitPart, '" & SqlText(CsgnList) & "' from TrnList inner Join Kit on TrnList.Part = Kit.KitCode where TrnList.id ='" & SqlText(trnID) & "'"
+                sqlUpdate &= " and not exists (Select ProdCsgn.Part from ProdCsgn where ProdCsgn.Part = Kit.KitPart and ProdCsgn.Area = '" & SqlText(CsgnList) & "')"
                 If writeD(sqlUpdate) = False Then Throw New Exception("ProdCsgn Update:" & PBS.errorMessage)
                 sqlFields = ""
                 sqlFields &= " ProdCsgn.InstkQty = ProdCsgn.InStkQty -TrnList.Supp * Kit.KitQty "
@@ -76,22 +78,21 @@ Partial Class UpdateWorkShop
                     sqlFields &= ",ProdCsgn.SalQtyMtd = ProdCsgn.SalQtyMtd + TrnList.Supp * Kit.KitQty "
                     sqlFields &= ",ProdCsgn.SalQtyYtd = ProdCsgn.SalQtyYtd + TrnList.Supp * Kit.KitQty "
                 End If
-                sqlFields &= ", ProdCsgn.InStkVal = ProdCsgn.InStkQty*Product.AveCost"
-                sqlUpdate = "Update ProdCsgn set " & sqlFields & " from TrnList inner Join Kit on TrnList.Part = Kit.KitCode inner join ProdCsgn on (ProdCsgn.Part = Kit.KitPart and ProdCsgn.Area = '" & SqlText(CsgnList) & "')"
+                sqlFields &= ", ProdCsgn.InStkVal = (ProdCsgn.InStkQty -TrnList.Supp * Kit.KitQty)*Product.AveCost"
+                sqlUpdate = "Update ProdCsgn set " & sqlFields & " from (Select Kit.KitPart, SUM(TrnList.Supp * Kit.KitQty) as Supp from TrnList inner Join Kit on TrnList.Part = Kit.KitCode where TrnList.id ='" & SqlText(trnID) & "' group by Kit.KitPart) TrnList cross join (Select 1 as KitQty) Kit inner join ProdCsgn on (ProdCsgn.Part = TrnList.KitPart and ProdCsgn.Area = '" & SqlText(CsgnList) & "')"
                 sqlUpdate &= " inner join Product on Product.Part = prodCsgn.Part"
-                sqlUpdate &= " where TrnList.id ='" & SqlText(trnID) & "'"
                 If writeD(sqlUpdate) = False Then Throw New Exception("Kit Update:" & PBS.errorMessage)
 
                 'update CsgnGrph
-                sqlUpdate = "Insert Into CsgnGrph (Part, Year, Month) Select TrnList.Part, " & Year(DueDateDT) & ", " & Month(DueDateDT) & " from TrnList inner Join Kit on TrnList.Part = Kit.KitCode where TrnList.id ='" & SqlText(trnID) & "'"
-                sqlUpdate &= " and not exists (Select CsgnGrph.Part from TrnList inner Join Kit on TrnList.Part = Kit.KitCode inner join CsgnGrph on CsgnGrph.Part = Kit.KitPart where TrnList.id ='" & SqlText(trnID) & "' and TrnList.Part >'.' and CsgnGrph.Year = " & Year(DueDateDT) & " and CsgnGrph.Month = " & Month(DueDateDT) & " and Area ='" & SqlText(CsgnList) & "')"
+                sqlUpdate = "Insert Into CsgnGrph (Part, Area, Year, Month) Select distinct Kit.KitPart, '" & SqlText(CsgnList) & "', " & Year(DueDateDT) & ", " & Month(DueDateDT) & " from TrnList inner Join Kit on TrnList.Part = Kit.KitCode where TrnList.id ='" & SqlText(trnID) & "'"
+                sqlUpdate &= " and not exists (Select CsgnGrph.Part from CsgnGrph where CsgnGrph.Part = Kit.KitPart and CsgnGrph.Year = " & Year(DueDateDT) & " and CsgnGrph.Month = " & Month(DueDateDT) & " and CsgnGrph.Area ='" & SqlText(CsgnList) & "')"
                 If writeD(sqlUpdate) = False Then Throw New Exception("ProdCsgn Update:" & PBS.errorMessage)
                 sqlFields = ""
                 sqlFields &= " CsgnGrph.UsageQty = CsgnGrph.UsageQty  + TrnList.Supp * Kit.KitQty"
                 If BusinfoDS.Tables(0).Rows(0)("SalesIncludeUsage") = True Then
                     sqlFields &= ", CsgnGrph.SalesQty = CsgnGrph.SalesQty  + TrnList.Supp * Kit.KitQty"
                 End If
-                sqlUpdate = "Update CsgnGrph set  " & sqlFields & " from TrnList inner Join Kit on TrnList.Part = Kit.KitCode  inner Join CsgnGrph on CsgnGrph.Part = TrnList.Part  where TrnList.id ='" & SqlText(trnID) & "' and CsgnGrph.Year = " & Year(DueDateDT) & " and CsgnGrph.Month = " & Month(DueDateDT) & " and Area ='" & SqlText(CsgnList) & "'"
+                sqlUpdate = "Update CsgnGrph set  " & sqlFields & " from (Select Kit.KitPart, SUM(TrnList.Supp * Kit.KitQty) as Supp from TrnList inner Join Kit on TrnList.Part = Kit.KitCode where TrnList.id ='" & SqlText(trnID) & "' group by Kit.KitPart) TrnList cross join (Select 1 as KitQty) Kit  inner Join CsgnGrph on CsgnGrph.Part = TrnList.KitPart  where CsgnGrph.Year = " & Year(DueDateDT) & " and CsgnGrph.Month = " & Month(DueDateDT) & " and Area ='" & SqlText(CsgnList) & "'"
                 If writeD(sqlUpdate) = False Then Throw New Exception("CsgnGrph Update:" & PBS.errorMessage)
             End If
 
@@ -131,10 +132,10 @@ Partial Class UpdateWorkShop
             sqlFields &= " ,Product.CurrCost = TrnList.KitCost"
             sqlFields &= " ,Product.LastCost = TrnList.KitCost"
             ' Weighted average over the kit part's own stock. It falls back to KitCost when the
-            ' current average is zero or less, or when the quantity term is below 1. Example:
-            ' InStkQty 10, Supp 2, AveCost 4 and KitCost 6 give (8*4 + 2*6)/10 = 4.4.
-            sqlFields &= " ,Product.AveCost = CASE WHEN (Product.AveCost<=0 or (Product.InStkQty-TrnList.Supp) <1) THEN TrnList.KitCost ELSE ((Product.InStkQty-TrnList.Supp)*Product.AveCost + TrnList.Supp*KitCost)/Product.InStkQty  END"
-            sqlFields &= ", Product.InStkVal = Product.InStkQty*Product.AveCost"
+            ' current average is zero or less, or when the stock before or after restocking is below 1. Example:
+            ' InStkQty 8 before restocking, Supp 2, AveCost 4 and KitCost 6 give (8*4 + 2*6)/10 = 4.4.
+            sqlFields &= " ,Product.AveCost = CASE WHEN (Product.AveCost<=0 or Product.InStkQty <1 or (Product.InStkQty+TrnList.Supp) <1) THEN TrnList.KitCost ELSE (Product.InStkQty*Product.AveCost + TrnList.Supp*KitCost)/(Product.InStkQty+TrnList.Supp)  END"
+            sqlFields &= ", Product.InStkVal = CASE WHEN (Product.AveCost<=0 or Product.InStkQty <1 or (Product.InStkQty+TrnList.Supp) <1) THEN (Product.InStkQty+TrnList.Supp)*TrnList.KitCost ELSE Product.InStkQty*Product.AveCost + TrnList.Supp*TrnList.KitCost END"
             sqlFields &= ", Product.LastModified = '" & PBSDateDT.ToString(PBS.dateFormat) & "'"
             If PbsinfoDS.Tables(0).Rows(0)("ActivePartsOnly") = True Then
                 sqlFields &= ",Active = 1"
@@ -147,17 +148,17 @@ Partial Class UpdateWorkShop
             If writeD(sqlUpdate) = False Then Throw New Exception("Kit Update:" & PBS.errorMessage)
             If CsgnYN = True Then
                 sqlUpdate = "Insert Into ProdCsgn (Part, Area) Select TrnList.Part, '" & SqlText(CsgnList) & "' from TrnList where TrnList.id ='" & SqlText(trnID) & "' and TrnList.KitCost > -1"
-                sqlUpdate &= " and not exists (Select ProdCsgn.Part from TrnList inner Join ProdCsgn on ProdCsgn.Part = TrnList.Part"
+                sqlUpdate &= " and not exists (Select ProdCsgn.Part from ProdCsgn where ProdCsgn.Part = TrnList.Part"
                 ' The area literal here has a trailing space. SQL Server ignores trailing spaces
                 ' when comparing strings with =, so it still matches the area without the space.
-                sqlUpdate &= " where ProdCsgn.Area = '" & SqlText(CsgnList) & " ' and TrnList.id ='" & SqlText(trnID) & "' and TrnList.KitCost > -1 )"
+                sqlUpdate &= " and ProdCsgn.Area = '" & SqlText(CsgnList) & " ')"
                 If writeD(sqlUpdate) = False Then Throw New Exception("ProdCsgn Update:" & PBS.errorMessage)
                 sqlFields = ""
                 sqlFields &= " ProdCsgn.InstkQty = ProdCsgn.InStkQty + TrnList.Supp "
                 sqlFields &= " ,ProdCsgn.CurrCost = TrnList.KitCost"
                 sqlFields &= " ,ProdCsgn.LastCost = TrnList.KitCost"
-                sqlFields &= " ,ProdCsgn.AveCost = CASE WHEN (ProdCsgn.AveCost<=0 or ProdCsgn.InStkQty <=1) THEN TrnList.KitCost ELSE ((ProdCsgn.InStkQty-TrnList.Supp)*ProdCsgn.AveCost + TrnList.Supp*KitCost)/ProdCsgn.InStkQty  END"
-                sqlFields &= ", ProdCsgn.InStkVal = Product.InStkQty*Product.AveCost"
+                sqlFields &= " ,ProdCsgn.AveCost = CASE WHEN (ProdCsgn.AveCost<=0 or ProdCsgn.InStkQty <=1 or (ProdCsgn.InStkQty+TrnList.Supp) <1) THEN TrnList.KitCost ELSE (ProdCsgn.InStkQty*ProdCsgn.AveCost + TrnList.Supp*KitCost)/(ProdCsgn.InStkQty+TrnList.Supp)  END"
+                sqlFields &= ", ProdCsgn.InStkVal = (ProdCsgn.InStkQty+TrnList.Supp)*Product.AveCost"
                 sqlUpdate = "Update ProdCsgn set " & sqlFields & " from TrnList inner Join Product on Product.Part = TrnList.Part  "
                 sqlUpdate &= " inner Join ProdCsgn on (ProdCsgn.Part = TrnList.Part and ProdCsgn.Area = '" & SqlText(CsgnList) & " ')"
                 sqlUpdate &= " where TrnList.id ='" & SqlText(trnID) & "' and TrnList.KitCost > -1 "
