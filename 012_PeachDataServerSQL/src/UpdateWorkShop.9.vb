@@ -249,6 +249,7 @@ Partial Friend Class UpdateWorkShop
                                     Prodset.Fields("InStkQty").Value = getInStkQtyDAO(aPart, "ALL", CsgnYN)
                                 Else
                                     Prodset.Fields("InStkQty").Value = Val(Prodset.Fields("InStkQty").Value & "") - rpQty * plus
+                                    rpSaleNN = Val(Prodset.Fields("InStkQty").Value & "")
                                     If Businfoset.Fields("SyncLocationQty").Value = True Then
                                         If Trim(Prodset.Fields("Location").Value & "") = "" Then Prodset.Fields("Location").Value = "TBA"
                                         rc = CInt(updateLcnDAO(aPart, "", Trim(Prodset.Fields("Location").Value & ""), -rpQty * plus))
@@ -410,7 +411,7 @@ Partial Friend Class UpdateWorkShop
                             End If
 
 
-                            If Prodset.Fields("ZeroStock").Value = True Then NSCOGS = NSCOGS + rpQty * rpCost
+                            If Prodset.NoMatch = False AndAlso Prodset.Fields("ZeroStock").Value = True Then NSCOGS = NSCOGS + rpQty * rpCost
                             COGS = COGS + rpQty * rpCost
 
                         End If
