@@ -40,9 +40,9 @@ Partial Public Class WelriNia
             Return lockstat
         End If
 
-        Dim dbs As Microsoft.Office.Interop.Access.Dao.Database
-        Dim rstT1 As Microsoft.Office.Interop.Access.Dao.Recordset
-        Dim rstT2 As Microsoft.Office.Interop.Access.Dao.Recordset
+        Dim dbs As Microsoft.Office.Interop.Access.Dao.Database = Nothing
+        Dim rstT1 As Microsoft.Office.Interop.Access.Dao.Recordset = Nothing
+        Dim rstT2 As Microsoft.Office.Interop.Access.Dao.Recordset = Nothing
         Dim whereSEL As String
 
         Dim NextPart As String = ""
@@ -198,6 +198,9 @@ Partial Public Class WelriNia
             Return NextPart
         Catch ex As Exception
             PBS.LogError(Me.GetType().Name & " : " & MethodBase.GetCurrentMethod().Name, ex.Message)
+            closeRS(rstT1)
+            closeRS(rstT2)
+            closeDB(dbs)
             Return "!" & ex.Message
         End Try
 
