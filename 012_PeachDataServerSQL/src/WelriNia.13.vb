@@ -267,7 +267,7 @@ Partial Public Class WelriNia
 
                         lNo = lNo + 1
                         If lNo > UBound(LOrow) Then ReDim Preserve LOrow(lNo)
-                        If lNo > SearchRecords Then Exit While
+                        If SearchRecords > 0 And lNo > SearchRecords Then Exit While
                         alloc(1) = fnPad(LocalProd.Fields("Part").Value & "")  'Part
                         alloc(2) = fnPad(LocalProd.Fields("Descr").Value & "")  'Descr
                         alloc(3) = fnPad(LocalProd.Fields("GrpCode").Value & "")   'GrpCode
@@ -545,6 +545,8 @@ Partial Public Class WelriNia
                             LocalProdSpec.Seek("=", Trim(LocalProd.Fields("Part").Value))
                             If LocalProdSpec.NoMatch = False Then
                                 alloc(14) = LocalProdSpec.Fields("Specs").Value & ""
+                            Else
+                                alloc(14) = ""
                             End If
                         Else
                             alloc(14) = LocalProd.Fields("Notes").Value & ""
@@ -591,6 +593,7 @@ Partial Public Class WelriNia
             Return HardBuffer
         Catch ex As Exception
             LogError(Me.GetType.Name + " : " + System.Reflection.MethodBase.GetCurrentMethod.Name, ex.Message & " " & SrchProductSQL)
+            CloseDB(LocalDB)
             Return "!" & ex.Message
         End Try
 
