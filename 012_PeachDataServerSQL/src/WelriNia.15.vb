@@ -243,6 +243,13 @@ Partial Public Class WelriNia
 
         Catch e As Exception
             LogError(Me.GetType().Name & " : " & System.Reflection.MethodBase.GetCurrentMethod.Name, e.Message & " " & srchPart)
+            closeRS(Customer)
+            closeRS(Info)
+            closeRS(PBSInfo)
+            closeRS(BusInfo)
+            closeRS(ProdCsgnB)
+            closeRS(Product)
+            closeDB(db)
             Return "!" & e.Message
         End Try
 
