@@ -30,8 +30,8 @@ Partial Public Class WelriNia
         For i = 0 To dtProduct.Rows.Count - 1
             j = dv.Find(dtProduct.Rows(i)("Part"))
             If j > -1 Then
-                dtProduct.Rows(i)("SupplierPart") = dv(j)("SuppFOB")
-                dtProduct.Rows(i)("SupplierCost") = dv(j)("SuppFOB")
+                dtProduct.Rows(i)("SupplierPart") = dv(j)("SuppPart")
+                dtProduct.Rows(i)("SupplierCost") = dv(j)("SuppCost")
                 dtProduct.Rows(i)("SupplierFOB") = dv(j)("SuppFOB")
             End If
         Next
