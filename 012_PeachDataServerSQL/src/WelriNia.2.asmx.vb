@@ -112,7 +112,7 @@ Partial Public Class WelriNia
         dxInitialise = dxInitialise.Replace("~_", optionList)
         dxInitialise = dxInitialise.Replace("~|", csList)
         Dim dxParam = dxInitialise.Split(csList)
-        Dim d As Database
+        Dim d As Database = Nothing
         Dim ct As Integer = 0
         '* Extract options defined by user
         Dim isValidLcn As Boolean
@@ -120,6 +120,7 @@ Partial Public Class WelriNia
         Dim deleteAll As Boolean = PBS.fnTrue(PBS.getO(dxParam, 1, "DeleteAll"))
         Dim UpdateQty As Boolean = PBS.fnTrue(PBS.getO(dxParam, 1, "UpdateQty"))
         Dim validLcn As Boolean = PBS.fnTrue(PBS.getO(dxParam, 1, "ValidLcn"))
+        If PBS.getO(dxParam, 1, "ValidLcn") & "" > "" Then ValidateLocation = validLcn
         Try
             '* Do Overall check against the limits set ie., Min/Max Location, FixedLengthLocation
             '* Do the control cards logic - Validate each newly stored record
@@ -259,6 +260,7 @@ Partial Public Class WelriNia
         Catch ex As Exception
             PBS.LogError([GetType].Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
             Dim strError = "!" & ex.Message
+            closeDB(d)
             Return strError
         End Try
     End Function
