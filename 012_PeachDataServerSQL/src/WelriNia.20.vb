@@ -34,6 +34,7 @@ Partial Public Class WelriNia
         Dim OrigCost As Double = 0.0
         Dim TaxOnPile As Single = 1.0
         Dim Rate1 As Single = 0.0
+        Dim [MyBase] As Access.Database = Nothing
         Try
             If Left$(DBLocation, 2) = "./" Then
                 DBLocation = System.AppDomain.CurrentDomain.BaseDirectory & Mid$(DBLocation, 3, Len(DBLocation) - 2)
@@ -46,7 +47,7 @@ Partial Public Class WelriNia
                 Next
             End If
             If DBLocation = "" Then DBLocation = "c:\pbsvb"
-            Dim [MyBase] As Access.Database = DBEngine.OpenDatabase(DBLocation & "\PBS.Mdb", False, True, ";pwd=" & dbPwd)
+            [MyBase] = DBEngine.OpenDatabase(DBLocation & "\PBS.Mdb", False, True, ";pwd=" & dbPwd)
             MySite = [MyBase].OpenRecordset("Info")
             MyPBS = [MyBase].OpenRecordset("PBSInfo")
             MyBus = [MyBase].OpenRecordset("BusInfo")
@@ -226,6 +227,7 @@ Partial Public Class WelriNia
             Return DX
         Catch ex As Exception
             PBS.LogError(Me.GetType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod.Name, ex.Message)
+            closeDB([MyBase])
             Return "!" & ex.Message
         End Try
     End Function
