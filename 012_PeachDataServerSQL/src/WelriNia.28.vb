@@ -13,25 +13,25 @@ Partial Public Class WelriNia
         If vArr.Length = 0 Then
             Return "!No Order UID's to delete..."
         End If
+        Dim PBSdb As Microsoft.Office.Interop.Access.Dao.Database = Nothing
+        Dim PBOdb As Microsoft.Office.Interop.Access.Dao.Database = Nothing
+        Dim DefRs As Microsoft.Office.Interop.Access.Dao.Recordset = Nothing
+        Dim ProdRs As Microsoft.Office.Interop.Access.Dao.Recordset = Nothing
+        Dim AltRs As Microsoft.Office.Interop.Access.Dao.Recordset = Nothing
+        Dim OHdrRs As Microsoft.Office.Interop.Access.Dao.Recordset = Nothing
+        Dim OLinesRs As Microsoft.Office.Interop.Access.Dao.Recordset = Nothing
+        Dim COInvRs As Microsoft.Office.Interop.Access.Dao.Recordset = Nothing
+        Dim SOInvRs As Microsoft.Office.Interop.Access.Dao.Recordset = Nothing
         Try
-            Dim PBSdb As Microsoft.Office.Interop.Access.Dao.Database
             PBSdb = DBEngine.OpenDatabase(DBLocation & "\PBS.Mdb", False, False, ";pwd=" & Me.dbPwd)
-            Dim PBOdb As Microsoft.Office.Interop.Access.Dao.Database
             PBOdb = DBEngine.OpenDatabase(DBLocation & "\PBO.Mdb", False, False, ";pwd=" & Me.dbPwd)
 
-            Dim DefRs As Microsoft.Office.Interop.Access.Dao.Recordset
             DefRs = PBSdb.OpenRecordset("Info")
-            Dim ProdRs As Microsoft.Office.Interop.Access.Dao.Recordset
             ProdRs = PBSdb.OpenRecordset("Product")
-            Dim AltRs As Microsoft.Office.Interop.Access.Dao.Recordset
             AltRs = PBSdb.OpenRecordset("ProdCsgn")
-            Dim OHdrRs As Microsoft.Office.Interop.Access.Dao.Recordset
             OHdrRs = PBOdb.OpenRecordset("PbsTrans")
-            Dim OLinesRs As Microsoft.Office.Interop.Access.Dao.Recordset
             OLinesRs = PBOdb.OpenRecordset("StkTrans")
-            Dim COInvRs As Microsoft.Office.Interop.Access.Dao.Recordset
             COInvRs = PBSdb.OpenRecordset("COInv")
-            Dim SOInvRs As Microsoft.Office.Interop.Access.Dao.Recordset
             SOInvRs = PBSdb.OpenRecordset("SOInv")
 
             ' DAO Seek needs these indexes set first. Each Seek below passes keys in the order of
@@ -227,6 +227,15 @@ Partial Public Class WelriNia
         Catch ex As Exception
             ' Callers read a leading "!" as failure. This matches the earlier empty-list return.
             PBS.LogError(Me.GetType.Name & " : " & MethodInfo.GetCurrentMethod.Name, ex.Message)
+            closeRS(DefRs)
+            closeRS(ProdRs)
+            closeRS(AltRs)
+            closeRS(OHdrRs)
+            closeRS(OLinesRs)
+            closeRS(COInvRs)
+            closeRS(SOInvRs)
+            closeDB(PBSdb)
+            closeDB(PBOdb)
             Return "!" & ex.Message
         End Try
     End Function
