@@ -42,9 +42,9 @@ Partial Public Class WelriNia
                                 BCCAddress = Trim(ds.Tables(0).Rows(0).Item("EmailBCC") & "")
                             End If
 
+                            Dim mm As New System.Net.Mail.MailMessage
+                            Dim mySmtpClient As System.Net.Mail.SmtpClient = Nothing
                             Try
-                                Dim mm As New System.Net.Mail.MailMessage
-                                Dim mySmtpClient As System.Net.Mail.SmtpClient
                                 Dim basicAuthenticationInfo As System.Net.NetworkCredential
                                 If InStr(eEmailTo, ",") > 0 Then
                                     If eEmailTo.Split(",").Length > 1 Then
@@ -111,6 +111,9 @@ Partial Public Class WelriNia
                                 Return "Success"
                             Catch ex As Exception
                                 Return "!Error in Email:" & ex.Message
+                            Finally
+                                mm.Dispose()
+                                If mySmtpClient IsNot Nothing Then mySmtpClient.Dispose()
                             End Try
                         End If
                     End If
@@ -205,7 +208,7 @@ Partial Public Class WelriNia
                 fullFileName = fullFileName & ".rdl"
             End If
 
-            Dim fs As New FileStream(fullFileName, FileMode.Open)
+            Dim fs As New FileStream(fullFileName, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
             Dim sr As New StreamReader(fs)
             Dim ReportText As String
 
