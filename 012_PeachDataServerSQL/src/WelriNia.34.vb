@@ -28,7 +28,7 @@ Partial Public Class WelriNia
         End If
         Dim ret As String
         ' Declare and create a new database object.
-        Dim db0 As Microsoft.Office.Interop.Access.Dao.Database, strArrayRS As Microsoft.Office.Interop.Access.Dao.Recordset, _
+        Dim db0 As Microsoft.Office.Interop.Access.Dao.Database, strArrayRS As Microsoft.Office.Interop.Access.Dao.Recordset = Nothing, _
         barcode As String = ""
         db0 = DBEngine.OpenDatabase(dbLocation & db, CType(False, Object), CType(False, Object), ";pwd=" & dbPwd)
         Try
@@ -107,6 +107,7 @@ Partial Public Class WelriNia
             Return ret
         Catch ex As Exception
             PBS.LogError(Me.GetType().Name + " : " + MethodBase.GetCurrentMethod().Name, ex.Message)
+            closeRS(strArrayRS)
             closeDB(db0)
             Return "!" & ex.Message
         End Try
