@@ -69,18 +69,18 @@ Partial Public Class WelriNia
 
             If suppFirst > "" Then
                 grfFields = "suppcode, year, month, purchval, purchfob, paidval, balance "
-                If UCase(suppLast) = UCase(suppFirst) Then sql = "Select " & grfFields & " from SuppGrph where suppcode = '" & suppFirst & "'" Else If UCase(suppLast) >= UCase(suppFirst) Then sql = "Select " & grfFields & " from SuppGrph where suppcode >= '" & suppFirst & "' and suppcode <= '" & suppLast & "'" Else sql = "Select " & grfFields & " from SuppGrph where suppcode >= '" & suppLast & "' and suppcode <= '" & suppFirst & "'"
+                If UCase(suppLast) = UCase(suppFirst) Then sql = "Select " & grfFields & " from SuppGrph where suppcode = '" & Replace(suppFirst, "'", "''") & "'" Else If UCase(suppLast) >= UCase(suppFirst) Then sql = "Select " & grfFields & " from SuppGrph where suppcode >= '" & Replace(suppFirst, "'", "''") & "' and suppcode <= '" & Replace(suppLast, "'", "''") & "'" Else sql = "Select " & grfFields & " from SuppGrph where suppcode >= '" & Replace(suppLast, "'", "''") & "' and suppcode <= '" & Replace(suppFirst, "'", "''") & "'"
                 sql = sql & " and Year >= " + Trim(CStr(Year(pbsdate) - 2))
                 sql = sql & " Order By suppcode,Year DESC,Month DESC"
                 dt1 = sqldb.getData(sql, "").Tables(0)
                 StrGrph = CreateDXFromDataTable(dt1, 0)
 
-                If UCase(suppLast) >= UCase(suppFirst) Then sql = "Select count(*) as contactsCount from Contacts where SuppCode >= '" & suppFirst & "' and SuppCode <= '" & suppLast & "'" Else sql = "Select count(*) as contactsCount from Contacts where SuppCode >= '" & suppLast & "' and SuppCode <= '" & suppFirst & "'"
+                If UCase(suppLast) >= UCase(suppFirst) Then sql = "Select count(*) as contactsCount from Contacts where SuppCode >= '" & Replace(suppFirst, "'", "''") & "' and SuppCode <= '" & Replace(suppLast, "'", "''") & "'" Else sql = "Select count(*) as contactsCount from Contacts where SuppCode >= '" & Replace(suppLast, "'", "''") & "' and SuppCode <= '" & Replace(suppFirst, "'", "''") & "'"
                 Dim dt3 As DataTable = sqldb.getData(sql, "").Tables(0)
                 contactsCount = CreateDXFromDataTable(dt3, 0)
 
                 alsFields = "top 20 uid, suppprod, suppcode, supppart, active, suppbcode, suppfob, suppcost, refprice, suppdate,suppinv,suppfutcost,suppfutdate,suppchoice"
-                If UCase(suppLast) = UCase(suppFirst) Then sql = "Select " & alsFields & " from ProdAlt where SuppCode = '" & suppFirst & "'" Else If UCase(suppLast) >= UCase(suppFirst) Then sql = "Select " & alsFields & " from ProdAlt where SuppCode >= '" & suppFirst & "' and SuppCode <= '" & suppLast & "'" Else sql = "Select " & alsFields & " from ProdAlt where SuppCode >= '" & suppLast & "' and SuppCode <= '" & suppFirst & "'"
+                If UCase(suppLast) = UCase(suppFirst) Then sql = "Select " & alsFields & " from ProdAlt where SuppCode = '" & Replace(suppFirst, "'", "''") & "'" Else If UCase(suppLast) >= UCase(suppFirst) Then sql = "Select " & alsFields & " from ProdAlt where SuppCode >= '" & Replace(suppFirst, "'", "''") & "' and SuppCode <= '" & Replace(suppLast, "'", "''") & "'" Else sql = "Select " & alsFields & " from ProdAlt where SuppCode >= '" & Replace(suppLast, "'", "''") & "' and SuppCode <= '" & Replace(suppFirst, "'", "''") & "'"
                 sql = sql & " Order By SuppProd"
                 dt2 = sqldb.getData(sql, "").Tables(0)
                 strAlt = CreateDXFromDataTable(dt2, 0)
@@ -98,6 +98,7 @@ Partial Public Class WelriNia
 
             Return dirst
         Catch ex As Exception
+            sqldb.close()
             PBS.LogError(Me.GetType.Name & " : " & MethodInfo.GetCurrentMethod.Name, ex.Message)
             Dim str As String = "!" & ex.Message
             Return str
@@ -207,6 +208,7 @@ Partial Public Class WelriNia
             sw.Stop()
             Return rc
         Catch ex As Exception
+            sqldb.close()
             Dim str As String = "!" & ex.Message
             PBS.LogError(Me.GetType.Name & " : " & MethodInfo.GetCurrentMethod.Name, ex.Message & " " & sqlCmd)
             Return str
