@@ -32,6 +32,7 @@ Partial Public Class WelriNia
         Dim rstProdSpec As DAO.Recordset = Nothing
         Dim rstCatalog As DAO.Recordset = Nothing
         Dim rstPrce As DAO.Recordset = Nothing 'Customer Price
+        Dim conn As System.Data.OleDb.OleDbConnection = Nothing
 
         Dim bPriceByCustomer As String
         Dim UseThisArea As String = ""
@@ -138,7 +139,7 @@ Partial Public Class WelriNia
             Dim Qry As String
             Dim cmd As New System.Data.OleDb.OleDbCommand
             Dim ConnString As String = "Provider=Microsoft.JET.OLEDB.4.0;data source=" & DBLocation & "Catalog\" & db & ";Jet OLEDB:Database Password=<CATALOG_DB_PASSWORD>;Mode = Read;"
-            Dim conn As New System.Data.OleDb.OleDbConnection(ConnString)
+            conn = New System.Data.OleDb.OleDbConnection(ConnString)
             Dim Qry2 As String
 
             Dim k As Integer = InStr(LCase(strSQL), "from ")
@@ -167,6 +168,9 @@ Partial Public Class WelriNia
             da.Fill(ds, "tbl")
 
             ds.Tables(0).DefaultView.Sort = "PartDesc"
+            dt = ds.Tables(0).DefaultView.ToTable()
+            ds.Tables.RemoveAt(0)
+            ds.Tables.Add(dt)
 
             da.Dispose()
             conn.Dispose()
@@ -587,6 +591,17 @@ Partial Public Class WelriNia
             sw2.Stop()
 
         Catch ex As Exception
+
+            closeRS(rstPrce)
+            closeRS(rstPommg)
+            closeRS(rstBuyi)
+            closeRS(rstRet)
+            closeRS(rstCust)
+            closeRS(rstProdCsgn)
+            closeRS(rstProdSpec)
+            closeRS(rstProduct)
+            closeRS(rstCatalog)
+            If conn IsNot Nothing Then conn.Dispose()
 
             Call PBS.LogError(Me.GetType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
             closeDB(dba)
