@@ -90,7 +90,7 @@ Partial Public Class WelriNia
                                     If NewFldRow Is Nothing Then
                                     Else
                                         PBSChangeCount += 1
-                                        If LCase(NewFldRow.Item("DATA_TYPE")) = "varchar" Or LCase(NewFldRow.Item("DATA_TYPE")) = "130" Then
+                                        If LCase(NewFldRow.Item("DATA_TYPE")) = "varchar" Or LCase(NewFldRow.Item("DATA_TYPE")) = "130" Or LCase(NewFldRow.Item("DATA_TYPE")) = "nvarchar" Or LCase(NewFldRow.Item("DATA_TYPE")) = "char" Or LCase(NewFldRow.Item("DATA_TYPE")) = "nchar" Or LCase(NewFldRow.Item("DATA_TYPE")) = "text" Or LCase(NewFldRow.Item("DATA_TYPE")) = "ntext" Then
                                             dxValue = Trim(Fld(i1)).Replace("'", "''")
                                             Sp = "'"
                                         ElseIf LCase(NewFldRow.Item("DATA_TYPE")) = "datetime" Or LCase(NewFldRow.Item("DATA_TYPE")) = "7" Then
@@ -147,7 +147,7 @@ Partial Public Class WelriNia
                                     If NewFldRow Is Nothing Then
                                     Else
                                         PBSChangeCount += 1
-                                        If LCase(NewFldRow.Item("DATA_TYPE")) = "varchar" Or LCase(NewFldRow.Item("DATA_TYPE")) = "130" Then
+                                        If LCase(NewFldRow.Item("DATA_TYPE")) = "varchar" Or LCase(NewFldRow.Item("DATA_TYPE")) = "130" Or LCase(NewFldRow.Item("DATA_TYPE")) = "nvarchar" Or LCase(NewFldRow.Item("DATA_TYPE")) = "char" Or LCase(NewFldRow.Item("DATA_TYPE")) = "nchar" Or LCase(NewFldRow.Item("DATA_TYPE")) = "text" Or LCase(NewFldRow.Item("DATA_TYPE")) = "ntext" Then
                                             dxValue = Trim(Fld(i1)).Replace("'", "''")
                                             Sp = "'"
                                         Else
