@@ -401,6 +401,7 @@ Partial Public Class WelriNia
             PBS.LogError(Me.GetType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod.Name, ex.Message)
             ' The leading "!" is how a caller can tell an error from data.
             returns = "!" & ex.Message
+            sqldb.close()
 
         End Try
 
