@@ -231,6 +231,8 @@ Partial Public Class WelriNia
 
             Return result
         Catch ex As Exception
+            closeRS(rst)
+            closeDB(DBREF)
             LogError(Me.GetType.Name + " : " + System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
             Dim ReturnString As String = "!" + ex.Message
             Return ReturnString
@@ -351,6 +353,9 @@ Partial Public Class WelriNia
             GetDX = DX
 
         Catch ex As Exception
+            closeRS(CountRST)
+            closeRS(rst)
+            closeDB(DB1)
             LogError(Me.GetType.Name + " : " + System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
             Dim ReturnString As String = "!" + ex.Message
             Return ReturnString
