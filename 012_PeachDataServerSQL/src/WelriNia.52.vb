@@ -33,6 +33,7 @@ Partial Public Class WelriNia
                     ' Areas match with case and surrounding spaces ignored, so "main " equals
                     ' "MAIN".
                     If Trim(UCase(ProdCsgnset("Area").Value & "")) = Trim(UCase(WHArea)) Then
+                        If sdata <> "" Then sdata = sdata & ","
                         sdata = sdata & "{"
                         sdata = sdata & PBS.fnQ("Area") & ":" & PBS.fnQ(ProdCsgnset("Area").Value & "") & ","
                         ' Val turns a Null field into 0. It also reads only the leading number, so
