@@ -479,14 +479,14 @@ Partial Public Class WelriNia
                             printLog = processData
 
                         End If
+                    End If
 
-                        If transactionType = "PIX" Then
-                            PostCount += 1
-                            Dim processData As String = ""
-                            processData = updateInfoFields(dbLocation, strRec, "", True)
-                            printLog = processData
+                    If transactionType = "PIX" Then
+                        PostCount += 1
+                        Dim processData As String = ""
+                        processData = updateInfoFields(dbLocation, strRec, "", True)
+                        printLog = processData
 
-                        End If
                     End If
                     TotalCount += 1
                     transactionStopWatch.Stop()
