@@ -63,6 +63,7 @@ Partial Public Class WelriNia
                 dc = "Recordcount ~_Table~_Name~_Type ~_Value"
 
                 Dim fDBE = DBEngine.OpenDatabase(dbLocation & "\pbs.mdb", False, False, ";pwd=" & dbPwd)
+                Try
 
                 fDB = fDBE.OpenRecordset("Info")
                 bDB = fDBE.OpenRecordset("PbsInfo")
@@ -107,10 +108,12 @@ Partial Public Class WelriNia
                     dfDT.Rows.Add(dr)
                 Next
 
-                fDB.Close()
-                bDB.Close()
-                dbRW.Close()
+                Finally
+                If fDB IsNot Nothing Then fDB.Close()
+                If bDB IsNot Nothing Then bDB.Close()
+                If dbRW IsNot Nothing Then dbRW.Close()
                 fDBE.Close()
+                End Try
 
 
                 Dim dv As DataView = dfDT.DefaultView
@@ -247,6 +250,7 @@ Partial Public Class WelriNia
 
             DBsrc = DBEngine.OpenDatabase(setDBLcn(fromDB), False, False, ";pwd=" & dbPwd)
             DBdest = DBEngine.OpenDatabase(toDB, False, False, ";pwd=" & dbPwd)
+            Try
 
             tdCount = DBsrc.TableDefs.Count - 1
 
@@ -286,8 +290,10 @@ Partial Public Class WelriNia
                 End If
             Next
 
-            DBdest.Close()
-            DBsrc.Close()
+            Finally
+                DBdest.Close()
+                DBsrc.Close()
+            End Try
 
             Return "Success"
 
@@ -314,6 +320,7 @@ Partial Public Class WelriNia
 
             DBsrc = DBEngine.OpenDatabase(fromDB, False, False, ";pwd=" & dbPwd)
             DBdest = DBEngine.OpenDatabase(toDB, False, False, ";pwd=" & dbPwd)
+            Try
 
             Dim delim As String = Chr(149)
             Dim delim2 As String = Chr(151)
@@ -331,7 +338,7 @@ Partial Public Class WelriNia
 
                 If InStr(LCase(td), "info") = 0 Then
                     Try
-                        DBdest.Execute("CREATE INDEX UID ON " & td & " (UID)")
+                        DBdest.Execute("CREATE INDEX UID ON [" & Replace(td, "]", "") & "] (UID)")
                     Catch e As Exception
 
                     End Try
@@ -364,8 +371,10 @@ Partial Public Class WelriNia
 
             Next
 
-            DBdest.Close()
-            DBsrc.Close()
+            Finally
+                DBdest.Close()
+                DBsrc.Close()
+            End Try
 
             Return "Success"
 
@@ -386,6 +395,7 @@ Partial Public Class WelriNia
 
             DBsrc = DBEngine.OpenDatabase(fromDB, False, False, ";pwd=" & dbPwd)
             DBdest = DBEngine.OpenDatabase(toDB, False, False, ";pwd=" & dbPwd)
+            Try
 
             If UCase(indexName) = "UID" Then
                 Try
@@ -401,9 +411,10 @@ Partial Public Class WelriNia
                 DBdest.TableDefs(tableName).Indexes.Append(DBdestIdx)
             End If
 
-
-            DBdest.Close()
-            DBsrc.Close()
+            Finally
+                DBdest.Close()
+                DBsrc.Close()
+            End Try
 
             Return "Success"
 
@@ -505,7 +516,7 @@ Partial Public Class WelriNia
             For i As Integer = 1 To addedRows
                 tn = tf(i)
                 Try
-                    DBs.Execute("ALTER TABLE " & tn & " ADD COLUMN UID COUNTER ")
+                    DBs.Execute("ALTER TABLE [" & Replace(tn, "]", "") & "] ADD COLUMN UID COUNTER ")
                 Catch ex As Exception
 
                 End Try
@@ -544,7 +555,7 @@ Partial Public Class WelriNia
             For i As Integer = 1 To addedRows
                 tn = tf(i)
                 Try
-                    DBs.Execute("CREATE INDEX UID ON " & tn & " (UID)")
+                    DBs.Execute("CREATE INDEX UID ON [" & Replace(tn, "]", "") & "] (UID)")
                 Catch e As Exception
 
                 End Try
