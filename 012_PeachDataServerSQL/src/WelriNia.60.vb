@@ -27,20 +27,22 @@ Partial Public Class WelriNia
             End If
             For Each ewr As ExcelRow In ew.Rows
                 line = ""
+                Dim firstCell As Boolean = True
                 ' Example: cells A, B in one row and C in the next give "A~_B~|C".
                 For Each ewc As ExcelCell In ewr.AllocatedCells
-                    ' No separator is added while the line is still empty, so empty cells at the
-                    ' start of a row add nothing.
-                    If line > "" Then
+                    ' A separator is added before every cell except the first, so empty cells
+                    ' keep their column positions.
+                    If Not firstCell Then
                         line &= "~_"
                     End If
+                    firstCell = False
                     If ewc.ValueType <> CellValueType.Null Then
                         line &= ewc.Value
                     Else
                         line = line & ""
                     End If
                 Next
-                ' Likewise, empty rows before the first non-empty row add no row marker.
+                ' Empty rows before the first non-empty row add no row marker.
                 If DXfile > "" Then
                     DXfile &= "~|"
                 End If
