@@ -23,6 +23,7 @@ Partial Public Class WelriNia
         ' Quotes are doubled for Access SQL literals only. Seek and field assignments use the raw
         ' values.
         Dim sqlPartTo As String = partTo.Replace("'", "''")
+        Dim PBSDB As Microsoft.Office.Interop.Access.Dao.Database = Nothing
 
         Try
             Dim lockstatus As String = getLockStatus(DBLocation, "WRITE", "")
@@ -43,7 +44,7 @@ Partial Public Class WelriNia
                 DBLocation = DBLocation.Replace("/", "\")
             End If
 
-            Dim PBSDB As Microsoft.Office.Interop.Access.Dao.Database = DBEngine.OpenDatabase(DBLocation & "\" & DB, False, False, ";pwd=" & dbPwd)
+            PBSDB = DBEngine.OpenDatabase(DBLocation & "\" & DB, False, False, ";pwd=" & dbPwd)
 
             Dim tmpRS As Microsoft.Office.Interop.Access.Dao.Recordset = PBSDB.OpenRecordset("Info")
             Dim csgnActive = tmpRS.Fields("CsgnYN").Value
@@ -412,6 +413,7 @@ Partial Public Class WelriNia
             Dim MsgTest = ex.Message
             LogError("DataAccess : " & System.Reflection.MethodInfo.GetCurrentMethod.Name, ex.Message)
             myresult = "!" & ex.Message
+            closeDB(PBSDB)
         End Try
 
         Return myresult
