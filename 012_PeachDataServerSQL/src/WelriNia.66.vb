@@ -132,6 +132,7 @@ Partial Public Class WelriNia
             Return ds
 
         Catch ex As Exception
+            sqldb.close()
             Dim errText As String = "!" & ex.Message
             ds.DataSetName = errText
             PBS.LogError("DataAccess : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message & " " & sqlCmd)
