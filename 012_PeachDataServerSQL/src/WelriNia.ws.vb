@@ -387,7 +387,7 @@ Partial Public Class WelriNia
                                             ' PriceLvl03 for "D".
                                             Dim sPriceDisc As String = Trim(dsCateg.Item(iPos).Item("PriceLvl01") & "")
                                             If dtCust.Rows(0)("CustomerType") = "T" Then
-                                                sPriceDisc = Trim(dtCateg.Rows(iPos).Item("PriceLvl02") & "")
+                                                sPriceDisc = Trim(dsCateg.Item(iPos).Item("PriceLvl02") & "")
                                             End If
                                             If dtCust.Rows(0)("CustomerType") = "D" Then
                                                 sPriceDisc = Trim(dsCateg.Item(iPos).Item("PriceLvl03") & "")
