@@ -131,7 +131,7 @@ Partial Class UpdateGL
                 GLTrnSet.Fields("BankCtrl").Value = ""
                 GLTrnSet.Fields("GST").Value = Val(PbsSet.Fields("GST").Value & "") * (-1) * exrate
                 GLTrnSet.Fields("GLStatus").Value = "GLC"
-                GLTrnSet.Fields("ExchangeRate").Value = exrate * (-1) * exrate
+                GLTrnSet.Fields("ExchangeRate").Value = exrate
                 GLTrnSet.Fields("Batch").Value = GLBatchNo
                 GLTrnSet.Fields("TransID").Value = transID
                 GLTrnSet.Fields("Lne").Value = 1
@@ -204,17 +204,17 @@ Partial Class UpdateGL
             PbsSet.Fields("GLBatch").Value = GLBatchNo
             UpdateRec(PbsSet)
 
-            ' The flag is cleared before the commit. Any failure from here on, including in
+            ' The flag is cleared once the commit succeeds. Any failure after that, including in
             ' GLBalance, is not rolled back, yet the call still returns "!" while the entries stay
             ' committed.
-            DBBeginTrans = False
             DBEngine.CommitTrans(0)
+            DBBeginTrans = False
 
-            ' Rebalancing runs only when trnid is given. Only the month numbers are compared, so
-            ' the same month in different years does not trigger a full balance.
+            ' Rebalancing runs only when trnid is given. A different month or year triggers a
+            ' full balance.
             If trnid > "" Then
                 Dim doBlanaceAll As Boolean = False
-                If Month(PBSDateDT) <> Month(PbsSet.Fields("DueDate").Value) Then doBlanaceAll = True
+                If Month(PBSDateDT) <> Month(PbsSet.Fields("DueDate").Value) OrElse Year(PBSDateDT) <> Year(PbsSet.Fields("DueDate").Value) Then doBlanaceAll = True
                 GLBalance(dbLocation, posArr, doBlanaceAll)
             End If
 
