@@ -103,7 +103,7 @@ Public Class Reports
             Else
                 sql = xlsfile
             End If
-            rptFmt = xS(Request.QueryString(2))
+            If Request.QueryString.Count > 2 Then rptFmt = xS(Request.QueryString(2)) Else rptFmt = ""
             If LCase(rptName) = "backorders" Then
                 sql = " where Reference = '" & Replace(xlsfile, "'", "''") & "'"
             End If
@@ -210,7 +210,7 @@ Public Class Reports
                     PNAME = PNAME.Replace("pbs.", "")
                     PNAME = PNAME.Replace("(", "")
                     If InStr(LCase(PNAME), "info") = 0 Then sql2 = cmSQL.innerXML & " " & sql
-                    sql2 = sql2.Replace("&gt;", ">")
+                    sql2 = sql2.Replace("&gt;", ">").Replace("&lt;", "<").Replace("&amp;", "&")
                     Dim ds As DataSet = GetPBSData(sql2, PNAME, rptFmt, "")
 
                     'fullName as it appears in xml , 
@@ -328,7 +328,7 @@ Public Class Reports
             Else
                 sql = xlsfile
             End If
-            rptFmt = xS(Request.QueryString(2))
+            If Request.QueryString.Count > 2 Then rptFmt = xS(Request.QueryString(2)) Else rptFmt = ""
 
         Else
             rptName = "POLInvoice"
@@ -364,6 +364,7 @@ Public Class Reports
                 PNAME = PNAME.Replace("pbo.", "")
                 PNAME = PNAME.Replace("pbs.", "")
                 If InStr(LCase(PNAME), "info") = 0 Then sql2 = cmSQL.innerXML & " " & sql
+                sql2 = sql2.Replace("&gt;", ">").Replace("&lt;", "<").Replace("&amp;", "&")
 
                 Dim ds As DataSet = GetPBSData(sql2, PNAME, rptFmt, "")
 
