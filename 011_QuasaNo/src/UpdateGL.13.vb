@@ -238,8 +238,8 @@ Partial Friend Class UpdateGL
                     If UpdateRec(rs) = False Then Throw New Exception(errorMessage)
                     rs.MoveNext()
                 Loop
-                DBBeginTrans = False
                 DBEngine.CommitTrans()
+                DBBeginTrans = False
 
 
                 rs.Close()
