@@ -543,10 +543,10 @@ Partial Friend Class UpdateGL
                 Throw New System.Exception(errorMessage)
             End If
 
-            ' The flag is cleared before CommitTrans. From here on, the Catch block does not call
-            ' Rollback.
-            DBBeginTrans = False
+            ' The flag is cleared once CommitTrans succeeds. From there on, the Catch block does not
+            ' call Rollback.
             DBEngine.CommitTrans()
+            DBBeginTrans = False
             ' Rebalancing runs only when the caller passes a trnid, and it runs outside the
             ' transaction. An error in GLBalance is still returned as "!" plus the message,
             ' although the postings above are already committed.
