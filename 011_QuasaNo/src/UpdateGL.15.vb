@@ -184,10 +184,10 @@ Partial Class UpdateGL
             PbsSet.Fields("GLBatch").Value = GLBatchNo
             If UpdateRec(PbsSet) = False Then Throw New Exception(errorMessage)
 
-            ' The flag is cleared before the commit. Any error after this point, including from
+            ' The flag is cleared once the commit succeeds. Any error after that, including from
             ' rebalancing, then skips the rollback of work that is already committed.
-            DBBeginTrans = False
             DBEngine.CommitTrans()
+            DBBeginTrans = False
 
             ' Balances are rebuilt only when trnid is non-blank. Graph data is refreshed when the
             ' posting month or year differs from the due-date month or year.
