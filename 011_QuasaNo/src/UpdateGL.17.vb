@@ -302,10 +302,10 @@ Partial Friend Class UpdateGL
                 If Mid(Allocstr, 1, 1) = "!" Then Throw New Exception(Allocstr)
             End If
 
-            ' The flag is cleared before the commit, so a failure in GLBalance after it reaches
+            ' The flag is cleared once the commit succeeds, so a failure in GLBalance after it reaches
             ' the catch without calling Rollback on committed work.
-            DBBeginTrans = False
             DBEngine.CommitTrans(0)
+            DBBeginTrans = False
 
             ' Rebalancing runs only when trnid is given, and only after commit. Month and year are
             ' both compared, so the same month in another year is flagged.
