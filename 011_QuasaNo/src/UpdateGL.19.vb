@@ -305,11 +305,11 @@ Partial Class UpdateGL
 			PbsSet.Fields("GLBatch").Value = GLBatchNo
 			If UpdateRec(PbsSet) = False Then Throw New Exception(errorMessage)
 
-			' The flag is cleared before the commit. If GLBalance throws after this, the catch
+			' The flag is cleared once the commit succeeds. If GLBalance throws after this, the catch
 			' block logs the error and returns "!" without a rollback, and the committed posting
 			' stays in place.
-			DBBeginTrans = False
 			DBEngine.CommitTrans()
+			DBBeginTrans = False
 			' Rebalancing runs only when a trnid is passed, and only after the commit.
 			If trnid > "" Then
 				incompleteGL = False
