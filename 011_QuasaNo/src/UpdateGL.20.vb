@@ -191,8 +191,8 @@ Partial Friend Class UpdateGL
             If UpdateRec(Businfoset) = False Then Throw New Exception(errorMessage)
 
             ' GLBalance runs after the commit, so it works outside the transaction.
-            DBBeginTrans = False
             DBEngine.CommitTrans()
+            DBBeginTrans = False
             GLBalance(dbLocation, Postings, ToArchive)
 
             ' The batch number is exposed as text, for example 42 becomes "42" after Trim drops
@@ -377,8 +377,8 @@ Partial Friend Class UpdateGL
 
 
             ' GLBalance runs after the commit, so it works outside the transaction.
-            DBBeginTrans = False
             DBEngine.CommitTrans()
+            DBBeginTrans = False
             GLBalance(dbLocation, Postings, ToArchive)
 
             _TransactionID = Trim(Str(newbid))
