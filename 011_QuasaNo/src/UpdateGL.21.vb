@@ -124,8 +124,8 @@ Partial Friend Class UpdateGL
 
             If UpdateRec(Businfoset) = False Then Throw New Exception(errorMessage)
 
-            DBBeginTrans = False
             DBEngine.CommitTrans()
+            DBBeginTrans = False
 
             ' This runs after the commit, so recalculating balances is not part of the
             ' transaction.
