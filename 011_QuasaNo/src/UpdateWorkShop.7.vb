@@ -233,6 +233,7 @@ Partial Friend Class UpdateWorkShop
                                     ' directly. Zero-stock parts never change quantity.
                                     If Prodset.Fields("ZeroStock").Value = False Then 'update global InStkQty
                                         Prodset.Fields("InStkQty").Value = Val(Prodset.Fields("InStkQty").Value & "") - pqty * UnitCostMultiplier
+                                        einvqty = Val(Prodset.Fields("InStkQty").Value & "")
                                         If Businfoset.Fields("SyncLocationQty").Value = True Then
                                             If Trim(Prodset.Fields("Location").Value & "") = "" Then Prodset.Fields("Location").Value = "TBA"
                                             rc = updateLcnDAO(part, "", Trim(Prodset.Fields("Location").Value & ""), -pqty * UnitCostMultiplier)
