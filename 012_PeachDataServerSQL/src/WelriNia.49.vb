@@ -409,7 +409,7 @@ Partial Public Class WelriNia
                         sw.Close()
                     End Using
                 End If
-                theLine = Now.ToString("dd/MMM/yy") & "," & EscapeRennezaCsvField(s_userID) & "," & EscapeRennezaCsvField(regoID) & "," & EscapeRennezaCsvField(state) & "," & EscapeRennezaCsvField(retStr)
+                theLine = Now.ToString("dd/MMM/yy") & "," & EscapeRennezaCsvField(s_userID) & "," & EscapeRennezaCsvField(s_regoID) & "," & EscapeRennezaCsvField(state) & "," & EscapeRennezaCsvField(retStr)
                 Using fs As New IO.FileStream(sPath & "\" & sFile, IO.FileMode.Append, IO.FileAccess.Write, IO.FileShare.ReadWrite)
                     Dim sw As New StreamWriter(fs)
                     sw.WriteLine(theLine)
