@@ -147,9 +147,8 @@ Partial Public Class JalneRio
                     End Using
                 End If
 
-                ' The UserID column holds csg, and the Rego column holds the full regoID with its
-                ' suffix.
-                Dim str As String = Now.ToString("dd/MMM/yy") & "," & EscapeRennezaCsvField(csg) & "," & EscapeRennezaCsvField(regoID) & "," & EscapeRennezaCsvField(state) & "," & EscapeRennezaCsvField(s)
+                ' The UserID column holds csg, and the Rego column holds the plate alone.
+                Dim str As String = Now.ToString("dd/MMM/yy") & "," & EscapeRennezaCsvField(csg) & "," & EscapeRennezaCsvField(rego) & "," & EscapeRennezaCsvField(state) & "," & EscapeRennezaCsvField(s)
                 Using _FileStream As New FileStream(_CSVFilePath & "\" & _CSVFilename, FileMode.Append, FileAccess.Write, FileShare.ReadWrite)
                     Using _StreamWriter As New StreamWriter(_FileStream)
                         _StreamWriter.WriteLine(str)
