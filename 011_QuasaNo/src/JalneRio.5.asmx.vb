@@ -144,6 +144,9 @@ Partial Public Class JalneRio
 
             sqlda.Fill(Ds5, "tbl")
             Ds5.Tables(0).DefaultView.Sort = "PartDesc"
+            Dim dtSorted As DataTable = Ds5.Tables(0).DefaultView.ToTable()
+            Ds5.Tables.RemoveAt(0)
+            Ds5.Tables.Add(dtSorted)
             sqlda.Dispose()
             myConn.Dispose()
 
@@ -495,6 +498,7 @@ Partial Public Class JalneRio
         Catch ex As Exception
             LogError(Me.GetType().Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
             closeDB(In_Db)
+            If myConn IsNot Nothing Then myConn.Dispose()
             Return "!" & ex.Message
 
         End Try
