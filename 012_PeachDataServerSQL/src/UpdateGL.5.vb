@@ -237,19 +237,17 @@ Partial Friend Class UpdateGL
             PbsSet.Fields("GLBatch").Value = GLBatchNo
             UpdateRec(PbsSet)
 
-            ' The flag is cleared just before the commit, so the Catch block never rolls back
-            ' after this point.
-            DBBeginTrans = False
+            ' The flag is cleared once the commit succeeds, so the Catch block never rolls back
+            ' committed work.
             DBEngine.CommitTrans()
+            DBBeginTrans = False
 
             ' GLBalance runs after the commit. If it fails, the posting stays committed and
             ' the caller still gets a "!" message.
             If trnid > "" Then
 
                 Dim monthcheck As Boolean = False
-                ' Only the month numbers are compared, so the same month in different years
-                ' counts as no change.
-                If Month(PBSDateDT) <> Month(PbsSet.Fields("DueDate").Value) Then
+                If Month(PBSDateDT) <> Month(PbsSet.Fields("DueDate").Value) OrElse Year(PBSDateDT) <> Year(PbsSet.Fields("DueDate").Value) Then
                     monthcheck = True
                 End If
 
