@@ -217,10 +217,10 @@ Partial Class UpdateGL
 			PbsSet.Fields("GLBatch").Value = GLBatchNo
 			UpdateRec(PbsSet)
 
-			' The flag is cleared before committing, so a failure in GLBalance is not rolled back.
+			' The flag is cleared once the commit succeeds, so a failure in GLBalance is not rolled back.
 			' The posting stays, yet the method returns the "!" error.
-			DBBeginTrans = False
 			DBEngine.CommitTrans()
+			DBBeginTrans = False
 
 			If trnid > "" Then
 				Dim grpByMonth As Boolean = False
