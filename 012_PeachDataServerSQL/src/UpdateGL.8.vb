@@ -612,17 +612,15 @@ Partial Friend Class UpdateGL
             PbsSet.Fields("GLStatus").Value = "GLC"
             PbsSet.Fields("GLBatch").Value = GLBatchNo
             UpdateRec(PbsSet)
-            ' The flag is cleared before the commit, so the Catch block does not call Rollback for
-            ' anything raised from here on.
-            DBBeginTrans = False
+            ' The flag is cleared once the commit succeeds, so the Catch block does not call
+            ' Rollback for anything raised after it.
             DBEngine.CommitTrans(0)
+            DBBeginTrans = False
             ' Rebalancing runs only after the commit and outside the transaction. If it fails, the
             ' ledger lines stay committed even though the method returns "!".
             If trnid > "" Then
                 Dim Zh As Boolean = False
-                ' Only the month numbers are compared, so the same month in different years counts
-                ' as no change.
-                If Month(PBSDateDT) <> Month(PbsSet.Fields("DueDate").Value) Then
+                If Month(PBSDateDT) <> Month(PbsSet.Fields("DueDate").Value) OrElse Year(PBSDateDT) <> Year(PbsSet.Fields("DueDate").Value) Then
                     Zh = True
                 End If
                 GLBalance(dbLocation, Str2, Zh)
