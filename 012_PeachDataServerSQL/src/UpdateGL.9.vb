@@ -710,9 +710,8 @@ Partial Class UpdateGL
             ' are already committed.
             If trnID > "" Then
                 Dim CrosYear As Boolean = False
-                ' CrosYear compares months only. It is True whenever the posting month differs
-                ' from the due-date month, and False for the same month in different years.
-                If Month(PBSDateDT) <> Month(PbsSet.Fields("DueDate").Value) Then CrosYear = True
+                ' CrosYear is True whenever the posting month or year differs from the due date's.
+                If Month(PBSDateDT) <> Month(PbsSet.Fields("DueDate").Value) OrElse Year(PBSDateDT) <> Year(PbsSet.Fields("DueDate").Value) Then CrosYear = True
                 GLBalance(dbLocation, postList, CrosYear)
             End If
             Return "Success"
