@@ -121,10 +121,10 @@ Partial Friend Class UpdateGL
             PbsSet.Fields("GLStatus").Value = "GLC"
             PbsSet.Fields("GLBatch").Value = GLBatchNo
             UpdateRec(PbsSet)
-            ' The flag is cleared before the commit. Any error from the commit skips the rollback,
-            ' and the result still starts with "!". An error from GLBalance is only logged.
-            DBBeginTrans = False
+            ' The flag is cleared once the commit succeeds, so an error from the commit is rolled
+            ' back and the result starts with "!". An error from GLBalance is only logged.
             DBEngine.CommitTrans()
+            DBBeginTrans = False
             ' Balances are recalculated only when a trnid is passed.
             If trnid > "" Then
                 ChangeStatus = False
