@@ -228,8 +228,8 @@ Partial Friend Class UpdateGL
 
                 Loop
 
-                DBBeginTrans = False
                 DBEngine.CommitTrans()
+                DBBeginTrans = False
                 Presultset.Close()
                 Presultset = Nothing
 
