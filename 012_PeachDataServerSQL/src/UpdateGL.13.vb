@@ -243,10 +243,10 @@ Partial Class UpdateGL
                     STrans.MoveNext()
 
                 End While
-                ' Cleared before committing, so the error handler does not call Rollback once the
-                ' commit point is reached.
-                DBBeginTrans = False
+                ' Cleared once the commit succeeds, so the error handler does not call Rollback on
+                ' committed work.
                 DBEngine.CommitTrans()
+                DBBeginTrans = False
                 STrans.Close()
                 STrans = Nothing
                 ' Balances are recomputed for the collected accounts only when the caller passes a
