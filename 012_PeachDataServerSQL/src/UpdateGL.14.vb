@@ -445,17 +445,17 @@ Partial Class UpdateGL
             PbsSet.Fields("GLStatus").Value = "GLC"
             PbsSet.Fields("GLBatch").Value = GLBatchNo
             UpdateRec(PbsSet)
-            ' The flag is cleared before the commit. A failure after this point, such as in
+            ' The flag is cleared once the commit succeeds. A failure after that, such as in
             ' GLBalance, then does not try to roll back a transaction that has already been
             ' committed.
-            DBBeginTrans = False
             DBEngine.CommitTrans(0)
+            DBBeginTrans = False
 
             If trnid > "" Then
                 Dim mth As Boolean = False
-                ' Month compares only the month number, not the year. mth is True when the posting
-                ' date and the due date fall in different month numbers.
-                If Month(PBSDateDT) <> Month(PbsSet.Fields("DueDate").Value) Then
+                ' mth is True when the posting date and the due date fall in different months or
+                ' years.
+                If Month(PBSDateDT) <> Month(PbsSet.Fields("DueDate").Value) OrElse Year(PBSDateDT) <> Year(PbsSet.Fields("DueDate").Value) Then
                     mth = True
                 End If
                 ' The balance refresh runs after the commit and outside the transaction. An error
