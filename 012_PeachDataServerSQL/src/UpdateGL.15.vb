@@ -136,18 +136,17 @@ Partial Friend Class UpdateGL
             PbsSet.Fields("GLStatus").Value = "GLC"
             PbsSet.Fields("GLBatch").Value = GLBatchNo
             UpdateRec(PbsSet)
-            ' The flag is cleared before the commit so a later error in the catch block does not
+            ' The flag is cleared once the commit succeeds so a later error in the catch block does not
             ' roll back a committed transaction.
-            DBBeginTrans = False
             DBEngine.CommitTrans()
+            DBBeginTrans = False
 
             ' Rebalancing runs after the commit. If it fails, the posting stays committed and an
             ' error text is still returned.
             If trnid > "" Then
                 Dim GLTrnsPostListVar As Boolean = False
-                ' Compares only the month numbers of the posting date and the due date, not the
-                ' years.
-                If Month(PBSDateDT) <> Month(PbsSet.Fields("DueDate").Value) Then GLTrnsPostListVar = True
+                ' Compares the months and the years of the posting date and the due date.
+                If Month(PBSDateDT) <> Month(PbsSet.Fields("DueDate").Value) OrElse Year(PBSDateDT) <> Year(PbsSet.Fields("DueDate").Value) Then GLTrnsPostListVar = True
                 GLBalance(dbLocation, TrnsPostList, GLTrnsPostListVar)
             End If
             CashBasisSPUpdate = "Success"
