@@ -155,10 +155,10 @@ Partial Friend Class UpdateGL
             DBEngine.CommitTrans()
             DBBeginTrans = False
             ' Rebalancing runs only when a trnid is given. It is flagged cross-month when the
-            ' month of PBSDateDT differs from the month of DueDate.
+            ' month or year of PBSDateDT differs from that of DueDate.
             If trnid > "" Then
                 Dim crossmonthPost As Boolean = False
-                If Month(PBSDateDT) <> Month(PbsSet.Fields("DueDate").Value) Then crossmonthPost = True
+                If Month(PBSDateDT) <> Month(PbsSet.Fields("DueDate").Value) OrElse Year(PBSDateDT) <> Year(PbsSet.Fields("DueDate").Value) Then crossmonthPost = True
                 GLBalance(dbLocation, RecGLKey, crossmonthPost)
             End If
 
@@ -270,7 +270,7 @@ Partial Friend Class UpdateGL
             DBBeginTrans = False
             If trnid > "" Then
                 Dim crossmonthPost As Boolean = False
-                If Month(PBSDateDT) <> Month(PbsSet.Fields("DueDate").Value) Then crossmonthPost = True
+                If Month(PBSDateDT) <> Month(PbsSet.Fields("DueDate").Value) OrElse Year(PBSDateDT) <> Year(PbsSet.Fields("DueDate").Value) Then crossmonthPost = True
                 GLBalance(dbLocation, RecGLKey, crossmonthPost)
             End If
 
