@@ -32,8 +32,8 @@ Partial Class UpdateGL
                 PbsSet.Fields("GLStatus").Value = ""
                 UpdateRec(PbsSet)
                 CRUpdate = ""
-                DBBeginTrans = False
                 DBEngine.CommitTrans()
+                DBBeginTrans = False
                 ' The commit is already done, so jump past posting; the return stays "".
                 GoTo doCommit
             End If
@@ -406,10 +406,10 @@ Partial Class UpdateGL
                 End If
             End If
 
-            ' Clear the flag before committing so a later failure does not call Rollback with no
+            ' Clear the flag once the commit succeeds so a later failure does not call Rollback with no
             ' open transaction.
-            DBBeginTrans = False
             DBEngine.CommitTrans()
+            DBBeginTrans = False
             ' GLBalance runs only after the commit and only when trnid is given. If it throws, the
             ' catch returns "!" while the posting stays committed.
             If trnid > "" Then
