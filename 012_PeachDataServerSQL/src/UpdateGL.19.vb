@@ -86,9 +86,7 @@ Partial Friend Class UpdateGL
         'added to update the rollover
         If trnid > "" Then
             Dim GLYear As Boolean = False
-            ' Only the month number is compared, so dates in the same month of different years do
-            ' not set GLYear.
-            If Month(PBSDateDT) <> Month(PbsSet.Fields("DueDate").Value) Then GLYear = True
+            If Month(PBSDateDT) <> Month(PbsSet.Fields("DueDate").Value) OrElse Year(PBSDateDT) <> Year(PbsSet.Fields("DueDate").Value) Then GLYear = True
             GLBalance(dbLocation, link_Code, GLYear)
         End If
         ' The invoice is marked posted only after both rows are saved, and GLPosted gets PBSDateDT
