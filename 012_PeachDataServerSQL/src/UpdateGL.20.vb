@@ -350,8 +350,8 @@ Partial Class UpdateGL
 
             UpdateRec(PbsSet)
 
-            DBBeginTrans = False
             DBEngine.CommitTrans()
+            DBBeginTrans = False
 
             ' Balancing runs only when a trnid is passed, and only after the commit. If it fails,
             ' the entries stay posted but the caller still gets "!" and the message.
