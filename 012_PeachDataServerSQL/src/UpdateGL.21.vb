@@ -153,8 +153,8 @@ Partial Class UpdateGL
                 If _PostingUID > Val(Businfoset.Fields("LastPostingUID").Value & "") Then Businfoset.Fields("LastPostingUID").Value = _PostingUID
             End If
             UpdateRec(Businfoset)
-            DBBeginTrans = False
             DBEngine.CommitTrans()
+            DBBeginTrans = False
 
             'do all the graph and extfin work here..
             GLBalance(dbLocation, GLList, LateCycle)
@@ -295,8 +295,8 @@ Partial Class UpdateGL
                 If _PostingUID > Val(Businfoset.Fields("LastPostingUID").Value & "") Then Businfoset.Fields("LastPostingUID").Value = _PostingUID
             End If
             UpdateRec(Businfoset)
-            DBBeginTrans = False
             DBEngine.CommitTrans()
+            DBBeginTrans = False
 
             'do all the graph and extfin work here..
             GLBalance(dbLocation, GLList, LateCycle)
@@ -384,8 +384,8 @@ Partial Class UpdateGL
                 If _PostingUID > Val(Businfoset.Fields("LastPostingUID").Value & "") Then Businfoset.Fields("LastPostingUID").Value = _PostingUID
             End If
             UpdateRec(Businfoset)
-            DBBeginTrans = False
             DBEngine.CommitTrans()
+            DBBeginTrans = False
 
             'do all the graph and extfin work here..
             ' LateCycle was set in the loop when any row falls outside the month and year of the
