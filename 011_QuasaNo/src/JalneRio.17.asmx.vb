@@ -228,6 +228,7 @@ Partial Public Class JalneRio
         End If
 
         Dim ds As New DataSet
+        Dim DBX As Microsoft.Office.Interop.Access.Dao.Database
         Try
             Dim sqlString As String
             Dim DT, FT As DataTable
@@ -256,7 +257,6 @@ Partial Public Class JalneRio
 
             created = "Recordcount ~_Table~_Name~_Type ~_Value"
 
-            Dim DBX As Microsoft.Office.Interop.Access.Dao.Database
             Dim rsInfo, rsPBSInfo, rsBusInfo As Microsoft.Office.Interop.Access.Dao.Recordset
             DBX = DBEngine.OpenDatabase(dbLocation & "\pbs.mdb", False, False, ";pwd=" & dbPwd)
             rsInfo = DBX.OpenRecordset("Info")
@@ -328,6 +328,7 @@ Partial Public Class JalneRio
 
         Catch e As Exception
             PBS.LogError(Me.GetType().Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod.Name, e.Message)
+            closeDB(DBX)
             getInfoFields = "!" & e.Message
         End Try
     End Function
