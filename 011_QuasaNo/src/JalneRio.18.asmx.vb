@@ -31,13 +31,15 @@ Partial Public Class JalneRio
     'creates indices in a database based on those in a source database
     Friend Function CreatePBSIndexes(ByVal fromDB As String, ByVal toDB As String) As String
 
+        Dim catFromdb As Microsoft.Office.Interop.Access.Dao.Database
+        Dim catTodb As Microsoft.Office.Interop.Access.Dao.Database
         Try
 
             ' Tables starting with "MS" in any case are skipped, which also skips user tables such
             ' as "Msgs". A table in the source but not in the target makes TableDefs(name) throw,
             ' and the whole call returns the "!" message.
-            Dim catFromdb As Microsoft.Office.Interop.Access.Dao.Database = DBEngine.OpenDatabase(fromDB, False, False, ";pwd=" & dbPwd)
-            Dim catTodb As Microsoft.Office.Interop.Access.Dao.Database = DBEngine.OpenDatabase(toDB, False, False, ";pwd=" & dbPwd)
+            catFromdb = DBEngine.OpenDatabase(fromDB, False, False, ";pwd=" & dbPwd)
+            catTodb = DBEngine.OpenDatabase(toDB, False, False, ";pwd=" & dbPwd)
             Dim name As String
             Dim numberOftables As Integer
             Dim numberOfFields As Integer
@@ -109,6 +111,8 @@ Partial Public Class JalneRio
             PBS.LogError(Me.GetType().Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
             ' Callers tell failure from success by the leading "!". Every public path returns
             ' either "Success" or "!" followed by the message.
+            closeDB(catTodb)
+            closeDB(catFromdb)
             Return "!" & ex.Message
         Finally
         End Try
@@ -118,10 +122,12 @@ Partial Public Class JalneRio
     'creates indices for a named table
     Friend Function CreatePBSTableIndexes(ByVal fromDB As String, ByVal toDB As String, ByVal tableName As String, Optional ByVal primaryuid As Boolean = False) As String
 
+        Dim catFromdb As Microsoft.Office.Interop.Access.Dao.Database
+        Dim catTodb As Microsoft.Office.Interop.Access.Dao.Database
         Try
 
-            Dim catFromdb As Microsoft.Office.Interop.Access.Dao.Database = DBEngine.OpenDatabase(fromDB, False, False, ";pwd=" & dbPwd)
-            Dim catTodb As Microsoft.Office.Interop.Access.Dao.Database = DBEngine.OpenDatabase(toDB, False, False, ";pwd=" & dbPwd)
+            catFromdb = DBEngine.OpenDatabase(fromDB, False, False, ";pwd=" & dbPwd)
+            catTodb = DBEngine.OpenDatabase(toDB, False, False, ";pwd=" & dbPwd)
             Dim name As String
             Dim numberOftables As Integer
             Dim numberOfFields As Integer
@@ -205,6 +211,8 @@ Partial Public Class JalneRio
 
         Catch ex As Exception
             PBS.LogError(Me.GetType().Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
+            closeDB(catTodb)
+            closeDB(catFromdb)
             Return "!" & ex.Message
         Finally
         End Try
@@ -214,10 +222,12 @@ Partial Public Class JalneRio
     'creates named index for a named table
     Friend Function CreatePBSTableIndex(ByVal fromDB As String, ByVal toDB As String, ByVal tableName As String, ByVal indexName As String, Optional ByVal primaryuid As Boolean = False) As String
 
+        Dim catFromdb As Microsoft.Office.Interop.Access.Dao.Database
+        Dim catTodb As Microsoft.Office.Interop.Access.Dao.Database
         Try
 
-            Dim catFromdb As Microsoft.Office.Interop.Access.Dao.Database = DBEngine.OpenDatabase(fromDB, False, False, ";pwd=" & dbPwd)
-            Dim catTodb As Microsoft.Office.Interop.Access.Dao.Database = DBEngine.OpenDatabase(toDB, False, False, ";pwd=" & dbPwd)
+            catFromdb = DBEngine.OpenDatabase(fromDB, False, False, ";pwd=" & dbPwd)
+            catTodb = DBEngine.OpenDatabase(toDB, False, False, ";pwd=" & dbPwd)
 
             Dim idX As Microsoft.Office.Interop.Access.Dao.Index
 
@@ -257,6 +267,8 @@ Partial Public Class JalneRio
 
         Catch ex As Exception
             PBS.LogError(Me.GetType().Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
+            closeDB(catTodb)
+            closeDB(catFromdb)
             Return "!" & ex.Message
         Finally
         End Try
