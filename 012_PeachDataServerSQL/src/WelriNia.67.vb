@@ -413,6 +413,7 @@ Partial Public Class WelriNia
             If ed <> s Then
                 If Month(ed) = Month(s) And Year(ed) = Year(s) Then
                     If sqldb.UpdateData("Update Info set PBSDate = '" & s.ToString("dd/MMM/yyyy") & "'") = -1 Then Throw New Exception(PBS.errorSQLMessage)
+                    ed = s
                 End If
             End If
 
@@ -468,7 +469,7 @@ Partial Public Class WelriNia
             t = getLockStatus(DBLocation, lockTerm, lockReason)
             If Mid(t, 1, 1) = "!" Then Throw New Exception(t)
 
-            Using fs As New FileStream(DBLocation + "\Lock.PBS", FileMode.OpenOrCreate, FileAccess.Write, FileShare.ReadWrite)
+            Using fs As New FileStream(DBLocation + "\Lock.PBS", FileMode.Create, FileAccess.Write, FileShare.ReadWrite)
 
                 Dim sw As New StreamWriter(fs)
                 Dim s As String
