@@ -22,6 +22,9 @@ Partial Public Class WelriNia
 
     Friend Function GetRefProductPADX(ByVal dxPA As String, ByVal DBLocation As String, ByVal db As String, Optional ByVal CustCode As String = "", Optional ByVal maxPA As Integer = 0) As String
         If CustCode > "" Then CustCode = CustCode.Replace("^", "&").Replace("`", "<")
+        Dim DB1 As Database
+        Dim WHStock As Recordset
+        Dim RP As Recordset
 
         Try
             Dim SL As String = getLockStatus(DBLocation, "READ", "")
@@ -47,7 +50,7 @@ Partial Public Class WelriNia
                 Next pos
             End If
 
-            Dim DB1 As Database = DBEngine.OpenDatabase(DBLocation & "\" & db, False, True, ";pwd=" & dbPwd)
+            DB1 = DBEngine.OpenDatabase(DBLocation & "\" & db, False, True, ";pwd=" & dbPwd)
 
             Dim CP As New CustomerPricing
             CP.dbLocation = DBLocation
@@ -66,7 +69,6 @@ Partial Public Class WelriNia
                 End If
             Next t
 
-            Dim WHStock As Recordset
             If FoundStock Then
                 WHStock = DB1.OpenRecordset("WHStock")
                 WHStock.Index = "SKU"
@@ -74,7 +76,7 @@ Partial Public Class WelriNia
                 WHStock = Nothing
             End If
 
-            Dim RP As Recordset = DB1.OpenRecordset("RefPart")
+            RP = DB1.OpenRecordset("RefPart")
 
             Dim FoundPackUnit As Boolean = False
 
@@ -263,6 +265,9 @@ Partial Public Class WelriNia
             Return NewDX
         Catch ex As Exception
             PBS.LogError(Me.GetType().Name & " : " & MethodBase.GetCurrentMethod.Name, ex.Message)
+            closeRS(WHStock)
+            closeRS(RP)
+            closeDB(DB1)
             Return "!" & Mid(ex.Message, 1, 100)
         End Try
     End Function
