@@ -166,7 +166,9 @@ Partial Public Class PeachOnlineServer
                 Else
                     dt = CreateTypedDataTableFromDX(serverData)
                 End If
-                If fnVal(dt.TableName) > 0 Then
+                If Mid(dt.TableName, 1, 1) = "!" Then
+                    myDS.DataSetName = dt.TableName
+                ElseIf fnVal(dt.TableName) > 0 Then
                     dt.TableName = "Data:" & dt.TableName
                 Else
                     dt.TableName = "Data"
