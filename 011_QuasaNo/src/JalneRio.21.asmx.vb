@@ -282,7 +282,9 @@ Partial Public Class JalneRio
 
                 If InStr(LCase(cResult), "|datatype") = 0 Then dt = CreateDataTableFromDX(cResult) Else dt = CreateTypedDataTableFromDX(cResult)
 
-                If fnVal(dt.TableName) > 0 Then
+                If Mid(dt.TableName, 1, 1) = "!" Then
+                    resultSet.DataSetName = dt.TableName
+                ElseIf fnVal(dt.TableName) > 0 Then
                     dt.TableName = "Data:" & dt.TableName
                 Else
                     dt.TableName = "Data"
