@@ -174,4 +174,13 @@ Public Class PeachOnlineServerTests
         Assert.StartsWith("%PDF", pdf)
         Assert.Contains(id & " | Brake pad | 7", pdf)
     End Sub
+
+    <Fact>
+    Public Sub ReportsPageWithoutAFormatValueStillServesReports()
+        AddProduct()
+        Dim enc = Function(v As String) String.Concat(v.Select(Function(c) (AscW(c) - 30).ToString("00")))
+        ' a request with the report and its filter only: the format and data folder take their defaults
+        Post("Reports.aspx?rpt=" & enc("Product") & "&sql=" & enc("where Part = '" & id & "'"), "__EVENTTARGET=&__EVENTARGUMENT=")
+        Assert.StartsWith("%PDF", Post("Reports.aspx?rpt=" & enc("Product") & "&sql=" & enc("where Part = '" & id & "'") & "&lcn=" & enc("./database"), "__EVENTTARGET=&__EVENTARGUMENT="))
+    End Sub
 End Class
