@@ -180,7 +180,7 @@ Partial Public Class JalneRio
                                 Else
                                     If InStr(LCase(TDFFrom.Name), "info") = 0 Then
                                         Try
-                                            toDBSH.Execute("ALTER TABLE " & TDFFrom.Name & " ADD COLUMN UID COUNTER ")
+                                            toDBSH.Execute("ALTER TABLE [" & TDFFrom.Name & "] ADD COLUMN UID COUNTER ")
                                         Catch ex As Exception
                                             dateTime7 = ""
                                         End Try
