@@ -139,6 +139,7 @@ exitSpin:
         DeleteAllFound = fnTrue(getO(RFC, 1, "DeleteAll"))
         UpdateQtyGood = fnTrue(getO(RFC, 1, "UpdateQty"))
         ValidLcn = fnTrue(getO(RFC, 1, "ValidLcn"))
+        If getO(RFC, 1, "ValidLcn") & "" > "" Then checkLocation = ValidLcn
         Dim PBSDatabase As Database = Nothing
         Try
             PBSDatabase = DBEngine.OpenDatabase(dbLocation & "\pbs.mdb", False, False, ";pwd=" & dbPwd)
