@@ -24,7 +24,7 @@ Partial Public Class WelriNia
         If dxGenerate = "" Then
             dxGenerate = "CustCode~_PackSlip~_OrderNo~_Parts"
             dxGenerate = dxGenerate + "~|"
-            dxGenerate = dxGenerate + "BLATC~_~_ "
+            dxGenerate = dxGenerate + "BLATC~_~_~_ "
         End If
 
         dxGenerate = dxGenerate.Replace("~~", tok1)
