@@ -18,7 +18,7 @@ Partial Public Class JalneRio
         If dxGenerate = "" Then
             dxGenerate = "CustCode~_PackSlip~_OrderNo~_Parts"
             dxGenerate = dxGenerate + "~|"
-            dxGenerate = dxGenerate + "BLATC~_~_ "
+            dxGenerate = dxGenerate + "BLATC~_~_~_ "
         End If
 
         Dim sep As String = Chr(149)
