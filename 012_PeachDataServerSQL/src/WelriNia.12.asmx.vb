@@ -238,7 +238,7 @@ Partial Public Class WelriNia
         Catch ex As Exception
             PBS.LogError(Me.GetType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod.Name, ex.Message)
             Try
-                dbRecordSet.Close()
+                If dbRecordSet IsNot Nothing Then dbRecordSet.Close()
                 dbServer.Close()
             Catch
             End Try
