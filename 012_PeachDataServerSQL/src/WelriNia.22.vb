@@ -170,7 +170,7 @@ Partial Public Class WelriNia
 
             ' Only cost-based levels gain tax here. At a TaxRateG of 15, 12.50 becomes 14.375.
             If dtVELVATIXInfo.Rows(0).Item("GSTIncPrice") = True Then
-                If Not Trim(UCase(dtCustomer.Rows(0).Item("GSTExempt"))) Then
+                If Not CBool(Trim(UCase(dtCustomer.Rows(0).Item("GSTExempt")))) Then
                     If CustPriceLvl = "X" Or CustPriceLvl = "V" Or CustPriceLvl = "L" Or CustPriceLvl = "M" Then
                         Dim tempTaxCode As String = dr.Item("TaxCode") & ""
                         Dim TaxP As Double = TaxPCDR(tempTaxCode, dtVELVATIXInfo)
