@@ -209,7 +209,7 @@ Partial Public Class WelriNia
                                 If RecL1.Fields(updateField).Type = Microsoft.Office.Interop.Access.Dao.DataTypeEnum.dbBoolean Then
                                     RecL1.Fields(updateField).Value = PBS.fnTrue(newvalue)
                                 End If
-                                If RecL1.Fields(updateField).Type > Microsoft.Office.Interop.Access.Dao.DataTypeEnum.dbInteger And RecL1.Fields(updateField).Type < Microsoft.Office.Interop.Access.Dao.DataTypeEnum.dbDate Then
+                                If RecL1.Fields(updateField).Type > Microsoft.Office.Interop.Access.Dao.DataTypeEnum.dbBoolean And RecL1.Fields(updateField).Type < Microsoft.Office.Interop.Access.Dao.DataTypeEnum.dbDate Then
                                     RecL1.Fields(updateField).Value = Val(newvalue & "")
                                 End If
                                 If RecL1.Fields(updateField).Type = Microsoft.Office.Interop.Access.Dao.DataTypeEnum.dbDate Or RecL1.Fields(updateField).Type = Microsoft.Office.Interop.Access.Dao.DataTypeEnum.dbText Or RecL1.Fields(updateField).Type = Microsoft.Office.Interop.Access.Dao.DataTypeEnum.dbMemo Then
