@@ -326,13 +326,13 @@ Partial Public Class WelriNia
                             PGRs.MoveLast()
                             PGRs.MoveFirst()
 
-                            MaxRecords = PGRs.RecordCount
+                            Dim PGRecs As Integer = PGRs.RecordCount
 
                             Dim PGArr As New Object
-                            If MaxRecords > 0 Then
-                                PGArr = PGRs.GetRows(MaxRecords)
+                            If PGRecs > 0 Then
+                                PGArr = PGRs.GetRows(PGRecs)
 
-                                Dim DX4 As Double = SpecPriceArray(rsCust.Fields("PriceLvl").Value & "", GrpPrice, rsInfo, rsProd, rsCust, rsPBSInfo, rsBusInfo, PGArr, PricingQty, MaxRecords, "", False)
+                                Dim DX4 As Double = SpecPriceArray(rsCust.Fields("PriceLvl").Value & "", GrpPrice, rsInfo, rsProd, rsCust, rsPBSInfo, rsBusInfo, PGArr, PricingQty, PGRecs, "", False)
                                 If DX4 <> 0 Then
                                     GrpPrice = DX4
                                 End If
@@ -402,7 +402,6 @@ Partial Public Class WelriNia
                         Else
                             ArrRow(12) = "Y"
                         End If
-                        ArrRow(12) = Val(rsProd.Fields("InStkQty").Value & "")
 
                         PFile = ""
                         PFile = System.AppDomain.CurrentDomain.BaseDirectory & "pics\"
