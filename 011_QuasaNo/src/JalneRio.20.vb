@@ -312,7 +312,6 @@ Partial Public Class JalneRio
 
 
                         If Val(Data(11)) < 1 Then Data(12) = "N" Else Data(12) = "Y"
-                        Data(12) = Val(PartsRs.Fields("InStkQty").Value & "") 'Return Stock qty instead of Y or N string
                         Dim PictureDirectory As String = ""
                         PictureDirectory = AppDomain.CurrentDomain.BaseDirectory & "pics\"
                         If System.IO.File.Exists(PictureDirectory & Trim(PartsRs.Fields("Part").Value) & ".jpg") Then
