@@ -280,7 +280,7 @@ Partial Public Class JalneRio
                                 bulkItemRecs.Fields(fldTitle).Value = DBNull.Value
                             Else
                                 If bulkItemRecs.Fields(fldTitle).Type = 1 Then bulkItemRecs.Fields(fldTitle).Value = PBS.fnTrue(fldType)
-                                If bulkItemRecs.Fields(fldTitle).Type > 3 And bulkItemRecs.Fields(fldTitle).Type < 8 Then bulkItemRecs.Fields(fldTitle).Value = Val(fldType & "")
+                                If bulkItemRecs.Fields(fldTitle).Type > 1 And bulkItemRecs.Fields(fldTitle).Type < 8 Then bulkItemRecs.Fields(fldTitle).Value = Val(fldType & "")
                                 If bulkItemRecs.Fields(fldTitle).Type = 8 Or bulkItemRecs.Fields(fldTitle).Type = 10 Or bulkItemRecs.Fields(fldTitle).Type = 12 Then bulkItemRecs.Fields(fldTitle).Value = Trim(fldType)
                             End If
                             UpdateRec(bulkItemRecs)
