@@ -152,4 +152,12 @@ Public Class SqlEditionTests
         Assert.Equal("4", st.Value("select PeriodNo from Info"))
     End Sub
 
+    <Fact>
+    Public Sub CostPlusPriceWithTaxIncludedPricesIsCalculated()
+        Dim st As New SqlEditionStore()
+        st.Sql("update PBSInfo set GSTIncPrice=true")
+        st.Sql("update Customer set PriceLvl='X25' where CustCode='C1'")
+        Assert.Equal("12.50", Cell(st.S("getproductpricedx", "Product.Part = 'P1'", "", st.Dir, "10", "C1", "false", "1"), 1, 8))
+    End Sub
+
 End Class
