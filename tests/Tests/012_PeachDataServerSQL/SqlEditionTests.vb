@@ -160,4 +160,12 @@ Public Class SqlEditionTests
         Assert.Equal("12.50", Cell(st.S("getproductpricedx", "Product.Part = 'P1'", "", st.Dir, "10", "C1", "false", "1"), 1, 8))
     End Sub
 
+    <Fact>
+    Public Sub LocationsBuiltWithoutValidationLeaveAnEmptyLocation()
+        Dim st As New SqlEditionStore()
+        st.Sql("update Product set InStkQty=5 where Part='P1'")
+        Assert.Equal("Success", st.S("initialiseproductlocations", st.Dir, "ValidLcn~|false"))
+        Assert.Equal("", st.Value("select Location from Product where Part='P1'"))
+    End Sub
+
 End Class
