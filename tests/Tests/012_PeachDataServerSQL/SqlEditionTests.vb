@@ -168,4 +168,13 @@ Public Class SqlEditionTests
         Assert.Equal("", st.Value("select Location from Product where Part='P1'"))
     End Sub
 
+    <Fact>
+    Public Sub CatalogueSearchShowsStockStatusAndKeepsItsLimitPastASpecialPrice()
+        Dim st As New SqlEditionStore()
+        st.Sql("update Product set InStkQty=5 where Part='P1'")
+        st.Sql("insert into CustPrce (CustCode, Part, Price) values ('C1', 'P1', 15)")
+        Dim rows() As String = st.S("getcatproductpricedx", "P", "", "", "", "", "", st.Dir, "0", "C1", "false", "1").Split({"~|"}, StringSplitOptions.None)
+        Assert.Equal({"4", "Y"}, {rows.Length.ToString(), Cell(rows(1), 0, 12)})
+    End Sub
+
 End Class
