@@ -279,6 +279,7 @@ Partial Public Class WelriNia
             If Mid(data.DataSetName, 1, 1) = "!" Then
                 Throw New Exception(data.DataSetName)
             End If
+            sqldb.close()
             If data.Tables(0).Rows.Count > 0 Then
                 Return data.Tables(0).Rows(0)("name")
             End If
@@ -304,6 +305,7 @@ Partial Public Class WelriNia
             If Mid(data.DataSetName, 1, 1) = "!" Then
                 Throw New Exception(data.DataSetName)
             End If
+            sqldb.close()
             If data.Tables(0).Rows.Count > 0 Then
                 Dim r As String = ""
                 ' Split always yields at least one part. For example, "D:\Data\pbs.mdf" gives 3
