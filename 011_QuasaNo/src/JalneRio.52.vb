@@ -142,6 +142,7 @@ Partial Public Class JalneRio
                     If Trim(ProdCsgnset.Fields("Part").Value & "") <> Trim(productSet.Fields("Part").Value & "") Then Exit While
                     ' Areas match ignoring case and surrounding spaces, so " main" finds "MAIN".
                     If Trim(UCase(ProdCsgnset.Fields("Area").Value & "")) = Trim(UCase(WHArea)) Then
+                        If createAreaDetails <> "" Then createAreaDetails = createAreaDetails & ","
                         createAreaDetails = createAreaDetails & "{"
                         createAreaDetails = createAreaDetails & PBS.fnQ("Area") & ":" & PBS.fnQ(ProdCsgnset.Fields("Area").Value & "") & ","
                         createAreaDetails = createAreaDetails & PBS.fnQ("InStkQty") & ":" & formatN1(Val(ProdCsgnset.Fields("Instkqty").Value & "")) & ","
