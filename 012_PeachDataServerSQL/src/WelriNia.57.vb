@@ -12,9 +12,9 @@ Partial Public Class WelriNia
     ''' table must exist in both databases. Returns "Success", or "!" followed by the error text.
     ''' </summary>
     Friend Function AddTableFields(fromDB As String, toDB As String, tableName As String, fieldNames As String) As String
+        Dim dbf As Microsoft.Office.Interop.Access.Dao.Database = Nothing
+        Dim dbt As Microsoft.Office.Interop.Access.Dao.Database = Nothing
         Try
-            Dim dbf As Microsoft.Office.Interop.Access.Dao.Database
-            Dim dbt As Microsoft.Office.Interop.Access.Dao.Database
             Dim dbfFields As Integer
             Dim dbtFields As Integer
             Dim tfFields As Integer
@@ -73,6 +73,9 @@ Partial Public Class WelriNia
             ' Every failure, including the exceptions thrown on purpose above, ends here. Callers
             ' tell errors apart by the leading "!".
             Return "!" & ex.Message
+        Finally
+            closeDB(dbt)
+            closeDB(dbf)
         End Try
 
     End Function
