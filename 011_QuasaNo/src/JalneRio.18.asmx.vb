@@ -480,10 +480,12 @@ Partial Public Class JalneRio
     'creates fields in a database based on the fields in a source database
     Friend Function AddTableFields(ByVal fromDB As String, ByVal toDB As String, ByVal tableName As String, ByVal fieldNames As String) As String
 
+        Dim catFromdb As Microsoft.Office.Interop.Access.Dao.Database = Nothing
+        Dim catTodb As Microsoft.Office.Interop.Access.Dao.Database = Nothing
         Try
 
-            Dim catFromdb As Microsoft.Office.Interop.Access.Dao.Database = DBEngine.OpenDatabase(fromDB, False, False, ";pwd=" & dbPwd)
-            Dim catTodb As Microsoft.Office.Interop.Access.Dao.Database = DBEngine.OpenDatabase(toDB, False, False, ";pwd=" & dbPwd)
+            catFromdb = DBEngine.OpenDatabase(fromDB, False, False, ";pwd=" & dbPwd)
+            catTodb = DBEngine.OpenDatabase(toDB, False, False, ";pwd=" & dbPwd)
             Dim numberOftables As Integer
             Dim numberOfFields As Integer
             Dim aNumberOfFields As Integer
@@ -558,6 +560,8 @@ Partial Public Class JalneRio
             PBS.LogError(Me.GetType().Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
             Return "!" & ex.Message
         Finally
+            closeDB(catTodb)
+            closeDB(catFromdb)
         End Try
 
     End Function
