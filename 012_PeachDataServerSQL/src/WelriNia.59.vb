@@ -295,7 +295,7 @@ Partial Public Class WelriNia
 
                     dx = System.Text.Encoding.ASCII.GetString(responseArrray)
                 End Using
-                If Mid(dx, 1, 1) = "!" Then Return dx
+                If Mid(dx, 1, 1) = "!" Then sqldb.close() : Return dx
                 If dx > "" Then
                     Dim dt1 As New DataTable
                     dt1 = CreateDataTableFromDX(dx)
@@ -475,12 +475,12 @@ Partial Public Class WelriNia
 #End Region
 
     Private Function setDBLocation(ByVal dbLocation As String) As String
-        If Left(dbLocation, 2) = "./ " Then
+        If Left(dbLocation, 2) = "./" Then
             dbLocation = System.AppDomain.CurrentDomain.BaseDirectory & Mid(dbLocation, 3, Len(dbLocation) - 2)
-            dbLocation = dbLocation.Replace(" / ", " \ ")
+            dbLocation = dbLocation.Replace("/", "\")
         End If
         If dbLocation = "" Then dbLocation = System.AppDomain.CurrentDomain.BaseDirectory
-        If InStr(dbLocation, " \ ") = 0 Then
+        If InStr(dbLocation, "\") = 0 Then
             If InStr(dbLocation, ".") = 0 Then
                 dbLocation = "\" & dbLocation
             End If
