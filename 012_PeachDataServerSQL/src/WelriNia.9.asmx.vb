@@ -172,7 +172,7 @@ Partial Public Class WelriNia
             '20120106 - ignore user - use current date
 
             strDueDate = Now.ToString("ddMMyy")
-            strDate = Now.ToString("hhmmss")
+            strDate = Now.ToString("HHmmss")
 
             strCustCode = customerorderTbl.Rows(0).Item("CustCode")
             strOrderNo = customerorderTbl.Rows(0).Item("OrderNo")
