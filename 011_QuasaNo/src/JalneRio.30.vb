@@ -189,10 +189,8 @@ Partial Public Class JalneRio
 
             rows = Stktrans.Rows.Count
             DueDate = PBS.Rows(0)("DueDate")
-            ' "hh" is the 12-hour clock, so the same time in the morning and afternoon gives the
-            ' same ID.
             PostingDate = Now.ToString("ddMMyy")
-            TransactionID = Now.ToString("hhmmss")
+            TransactionID = Now.ToString("HHmmss")
             Reference = PBS.Rows(0)("CustCode")
             OrderID = PBS.Rows(0)("OrderNo")
             courier = PBS.Rows(0)("Courier")
