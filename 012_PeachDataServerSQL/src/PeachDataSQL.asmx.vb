@@ -105,7 +105,7 @@ Partial Public Class WelriNia
                 While Not tblRef.EOF
                     lTotalRecords = lTotalRecords + 1
                     If lTotalRecords > ResultsList.Length - 1 Then ReDim Preserve ResultsList(lTotalRecords)
-                    If lTotalRecords > SearchRecords Then Exit While
+                    If SearchRecords > 0 And lTotalRecords > SearchRecords Then Exit While
                     FieldValues(1) = fnPad(tblRef.Fields("Part").Value & "")
                     FieldValues(2) = fnPad(tblRef.Fields("Desc").Value & "")
                     FieldValues(3) = fnPad(tblRef.Fields("Group").Value & "")
