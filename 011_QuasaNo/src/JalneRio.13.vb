@@ -650,6 +650,8 @@ Partial Public Class JalneRio
                             Dbskitpt.Seek("=", Trim(Dbsprsp.Fields("Part").Value))
                             If Not Dbskitpt.NoMatch Then
                                 arruser(14) = Dbskitpt.Fields("Specs").Value & ""
+                            Else
+                                arruser(14) = ""
                             End If
                         Else
                             arruser(14) = Dbsprsp.Fields("Notes").Value & ""
