@@ -688,7 +688,7 @@ Partial Public Class JalneRio
 
                         If ProdSpecsAvail Then
                             rs.Seek("=", Trim(dr.Item("Part")))
-                            If rs.NoMatch = False Then detail(14) = rs.Fields("Specs").Value & ""
+                            If rs.NoMatch = False Then detail(14) = rs.Fields("Specs").Value & "" Else detail(14) = ""
                         Else
                             detail(14) = dr.Item("Notes") & ""
                         End If
