@@ -56,6 +56,8 @@ Public Class SqlEditionTests
         Dim st As SqlEditionStore = QuasaNoJobTests.ServerStore(New SqlEditionStore())
         Dim dx As String = st.S("getproductpricerefdx", "Part='R100'", "PER", st.Dir, "10", "", "false", "1")
         Assert.Equal({"R100", "BRI:5,MEL:0,PER:12,Total:17"}, {Cell(dx, 1, 1), Cell(dx, 1, 11)})
+        ' no count asked for: the default number of rows
+        Assert.Equal("R100", Cell(st.S("getproductpricerefdx", "Part='R100'", "PER", st.Dir, "0", "", "false", "1"), 1, 1))
     End Sub
 
     <Fact>
