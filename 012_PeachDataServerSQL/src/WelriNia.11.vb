@@ -185,16 +185,16 @@ Partial Public Class WelriNia
                                         End If
                                     End If
                                     ' A to F discount another level's price, e.g. "B10" with
-                                    ' Price2 20.00 gives 18.00. MinPerPrice becomes that source
-                                    ' price, so the change test compares against it.
+                                    ' Price2 20.00 gives 18.00. MinPerPrice keeps the target
+                                    ' level's current price for the change test.
                                     If MatrixCode >= "A" And MatrixCode <= "F" Then
-                                        If MatrixCode = "A" Then MinPerPrice = Val(Prod("Price1").Value & "")
-                                        If MatrixCode = "B" Then MinPerPrice = Val(Prod("Price2").Value & "")
-                                        If MatrixCode = "C" Then MinPerPrice = Val(Prod("Price3").Value & "")
-                                        If MatrixCode = "D" Then MinPerPrice = Val(Prod("Price4").Value & "")
-                                        If MatrixCode = "E" Then MinPerPrice = Val(Prod("Price5").Value & "")
-                                        If MatrixCode = "F" Then MinPerPrice = Val(Prod("Price6").Value & "")
-                                        NewPrice = MinPerPrice * (100 - MatrixPer) / 100
+                                        If MatrixCode = "A" Then NewPrice = Val(Prod("Price1").Value & "")
+                                        If MatrixCode = "B" Then NewPrice = Val(Prod("Price2").Value & "")
+                                        If MatrixCode = "C" Then NewPrice = Val(Prod("Price3").Value & "")
+                                        If MatrixCode = "D" Then NewPrice = Val(Prod("Price4").Value & "")
+                                        If MatrixCode = "E" Then NewPrice = Val(Prod("Price5").Value & "")
+                                        If MatrixCode = "F" Then NewPrice = Val(Prod("Price6").Value & "")
+                                        NewPrice = NewPrice * (100 - MatrixPer) / 100
                                         NewDisc = MatrixPer
                                         NewPrice = Rounding(NewPrice, 0.01)
                                     End If
@@ -259,6 +259,9 @@ Partial Public Class WelriNia
         Catch ex As Exception
             ' Errors are logged and returned with the same "!" prefix as lock failures.
             PBS.LogError(Me.GetType().Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
+            closeRS(Info)
+            closeRS(CustPrce)
+            closeRS(Prod)
             closeDB(Database)
             Return "!" & ex.Message
         End Try
