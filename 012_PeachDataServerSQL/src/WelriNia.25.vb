@@ -174,7 +174,7 @@ Partial Public Class WelriNia
                                 Dim PriceDT As Date
                                 PriceDT = StartDT
                                 If (PriceDT >= dr.Item("FutStartDT") And Month(PriceDT) = Month(dr.Item("FutStartDT")) And Year(PriceDT) = Year(dr.Item("FutStartDT"))) Then
-                                    If (PricePass < "A" Or PricePass > "F") And Val(dr.Item("Future1") & "") > 0 Then
+                                    If PricePass <> "" And (PricePass < "A" Or PricePass > "F") And Val(dr.Item("Future1") & "") > 0 Then
                                         TProceed = Val(dr.Item("Future1") & "")
                                     End If
                                     If PricePass = "A" And Val(dr.Item("Future1") & "") > 0 Then
