@@ -261,7 +261,7 @@ Partial Public Class JalneRio
                                     ' Future1 replaces the price for a level outside A to F; a
                                     ' level's own future column replaces it when that column is
                                     ' set.
-                                    If (cvtPriceLvl < "A" Or cvtPriceLvl > "F") And Val(dr("Future1") & "") > 0 Then GenPrice = Val(dr("Future1") & "")
+                                    If cvtPriceLvl <> "" And (cvtPriceLvl < "A" Or cvtPriceLvl > "F") And Val(dr("Future1") & "") > 0 Then GenPrice = Val(dr("Future1") & "")
                                     If cvtPriceLvl = "A" And Val(dr("Future1") & "") > 0 Then GenPrice = Val(dr("Future1") & "")
                                     If cvtPriceLvl = "B" And Val(dr("Future2") & "") > 0 Then GenPrice = Val(dr("Future2") & "")
                                     If cvtPriceLvl = "C" And Val(dr("Future3") & "") > 0 Then GenPrice = Val(dr("Future3") & "")
