@@ -47,6 +47,8 @@ Partial Public Class WelriNia
             Return rtn
         Catch ex As Exception
             LogError(Me.GetType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod.Name, ex.Message)
+            closeRS(rs)
+            closeDB(dbs)
             Return "!" & ex.Message
         End Try
     End Function
@@ -134,6 +136,8 @@ Partial Public Class WelriNia
             Return Trim("Success")
         Catch ex As Exception
             LogError(Me.GetType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod.Name, ex.Message)
+            closeRS(rs)
+            closeDB(dbs)
             Return "!" & ex.Message
         End Try
     End Function
@@ -160,7 +164,7 @@ Partial Public Class WelriNia
             Dim mySQL As String = "Select * from MyRpt where RptName ='" & Replace(rptName, "'", "''") & "' and rptType = '" & Replace(rptType, "'", "''") & "'"
             rs = dbs.OpenRecordset(mySQL)
 
-            If Not rs.NoMatch Then
+            If rs.RecordCount > 0 Then
                 If DeleteRec(rs) = False Then
                     Throw New Exception("Error-Deleting: Not Found:- " & rptName)
                 End If
@@ -174,6 +178,7 @@ Partial Public Class WelriNia
             Return Trim("Success")
         Catch ex As Exception
             LogError(Me.GetType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod.Name, ex.Message)
+            closeRS(rs)
             closeDB(dbs)
             Return "!" & ex.Message
         End Try
@@ -197,8 +202,8 @@ Partial Public Class WelriNia
             dbLocation = dbLocation & "\"
         End If
 
+        Dim rs As Microsoft.Office.Interop.Access.Dao.Recordset, dbs As Microsoft.Office.Interop.Access.Dao.Database
         Try
-            Dim rs As Microsoft.Office.Interop.Access.Dao.Recordset, dbs As Microsoft.Office.Interop.Access.Dao.Database
             dbs = DBEngine.OpenDatabase(dbLocation & db, False, False, ";pwd=" & dbPwd)
 
             rs = dbs.OpenRecordset(dxTable)
@@ -223,6 +228,8 @@ Partial Public Class WelriNia
             Return rtn
         Catch ex As Exception
             LogError(Me.GetType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod.Name, ex.Message)
+            closeRS(rs)
+            closeDB(dbs)
             Return "!" & ex.Message
         End Try
     End Function
