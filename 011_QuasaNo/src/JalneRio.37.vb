@@ -135,6 +135,7 @@ Partial Public Class JalneRio
             Return myrptColumns
         Catch ex As Exception
             PBS.LogError(Me.GetType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod.Name, ex.Message)
+            closeDB(dbRef)
             Return "!" & ex.Message
         End Try
     End Function
@@ -211,6 +212,7 @@ Partial Public Class JalneRio
             Return Trim("Success")
         Catch ex As Exception
             PBS.LogError(Me.GetType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod.Name, ex.Message)
+            closeDB(dbRef)
             Return "!" & ex.Message
         End Try
     End Function
@@ -237,7 +239,7 @@ Partial Public Class JalneRio
             Dim rs As Recordset
             rs = dbRef.OpenRecordset(sql)
 
-            If Not rs.NoMatch Then
+            If rs.RecordCount > 0 Then
                 If DeleteRec(rs) = False Then
                     Throw New Exception("Error-Deleting: Not Found:- " & rptName)
                 End If
@@ -325,6 +327,7 @@ Partial Public Class JalneRio
             Return dx
         Catch ex As Exception
             PBS.LogError(Me.GetType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod.Name, ex.Message)
+            closeDB(dbRef)
             Return "!" & ex.Message
         End Try
     End Function
