@@ -183,8 +183,7 @@ Partial Public Class WelriNia
 				If Not (System.IO.File.Exists(fileName)) Then
 					client.DownloadFile(serverURL, fileName)
 				Else
-					System.IO.File.Delete(fileName)
-					client.DownloadFile(serverURL, fileName)
+					System.IO.File.WriteAllBytes(fileName, client.DownloadData(serverURL))
 				End If
 			End Using
 			RetData = "Success"
