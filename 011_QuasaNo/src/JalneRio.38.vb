@@ -158,8 +158,7 @@ Partial Public Class JalneRio
                 If Not File.Exists(fileName) Then
                     client.DownloadFile(serverURL, fileName)
                 Else
-                    File.Delete(fileName)
-                    client.DownloadFile(serverURL, fileName)
+                    File.WriteAllBytes(fileName, client.DownloadData(serverURL))
                 End If
             End Using
             response = "Success"
