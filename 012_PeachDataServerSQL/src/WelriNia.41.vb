@@ -19,7 +19,7 @@ Partial Public Class WelriNia
     Friend Function GetProductRefStatus(ByVal dx As String, WHArea As String, CustCode As String, DBLocation As String, RebateYN As Boolean) As String
         ' Positions of the fields within one order line once it is split on "~_". For example, ar
         ' is the part, as1 the SKU or barcode, at the description and aw the quantity.
-        Dim ap, ar, as1, at, av, aw, ax, ay, az, ba, bb, bc, be As Object
+        Dim ap, ar, as1, at, av, aw, ax, ay, az, ba, bb, bc, bd, be As Object
         ap = 0
         ar = 1
         as1 = 2
@@ -32,7 +32,7 @@ Partial Public Class WelriNia
         ba = 9
         bb = 10
         bc = 11
-        az = 12
+        bd = 12
         be = 13
         Dim bf, bg, bh, bi, bj As Object
         bf = 14
