@@ -192,8 +192,8 @@ Partial Public Class WelriNia
                     If rs.Fields(fieldName).Type > 1 And rs.Fields(fieldName).Type < 8 Then rs.Fields(fieldName).Value = Val(fieldValue)
                     If rs.Fields(fieldName).Type = 8 Then
                         Dim d As Date
-                        If Not Date.TryParseExact(fieldValue, "dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture, System.Globalization.DateTimeStyles.None, d) Then d = CDate(fieldValue)
-                        If IsDate(d) Then
+                        If Not Date.TryParseExact(fieldValue, "dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture, System.Globalization.DateTimeStyles.None, d) And fieldValue > "" Then d = CDate(fieldValue)
+                        If fieldValue > "" Then
                             rs.Fields(fieldName).Value = d
                         Else
                             rs.Fields(fieldName).Value = dbnull.value
@@ -227,8 +227,8 @@ Partial Public Class WelriNia
                     If rsPBSInfo.Fields(fieldName).Type > 1 And rsPBSInfo.Fields(fieldName).Type < 8 Then rsPBSInfo.Fields(fieldName).Value = Val(fieldValue)
                     If rsPBSInfo.Fields(fieldName).Type = 8 Then
                         Dim d As Date
-                        d = CDate(fieldValue)
-                        If IsDate(d) Then
+                        If fieldValue > "" Then d = CDate(fieldValue)
+                        If fieldValue > "" Then
                             rsPBSInfo.Fields(fieldName).Value = d
                         Else
                             rsPBSInfo.Fields(fieldName).Value = dbnull.value
@@ -262,8 +262,8 @@ Partial Public Class WelriNia
                     If rsBusInfo.Fields(fieldName).Type > 1 And rsBusInfo.Fields(fieldName).Type < 8 Then rsBusInfo.Fields(fieldName).Value = Val(fieldValue)
                     If rsBusInfo.Fields(fieldName).Type = 8 Then
                         Dim d As Date
-                        d = CDate(fieldValue)
-                        If IsDate(d) Then
+                        If fieldValue > "" Then d = CDate(fieldValue)
+                        If fieldValue > "" Then
                             rsBusInfo.Fields(fieldName).Value = d
                         Else
                             rsBusInfo.Fields(fieldName).Value = dbnull.value
@@ -296,8 +296,8 @@ Partial Public Class WelriNia
                     If rsGLInfo.Fields(fieldName).Type > 1 And rsGLInfo.Fields(fieldName).Type < 8 Then rsGLInfo.Fields(fieldName).Value = Val(fieldValue)
                     If rsGLInfo.Fields(fieldName).Type = 8 Then
                         Dim d As Date
-                        d = CDate(fieldValue)
-                        If IsDate(d) Then
+                        If fieldValue > "" Then d = CDate(fieldValue)
+                        If fieldValue > "" Then
                             rsGLInfo.Fields(fieldName).Value = d
                         Else
                             rsGLInfo.Fields(fieldName).Value = dbnull.value
