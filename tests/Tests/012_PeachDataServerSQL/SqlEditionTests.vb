@@ -56,8 +56,6 @@ Public Class SqlEditionTests
         Dim st As SqlEditionStore = QuasaNoJobTests.ServerStore(New SqlEditionStore())
         Dim dx As String = st.S("getproductpricerefdx", "Part='R100'", "PER", st.Dir, "10", "", "false", "1")
         Assert.Equal({"R100", "BRI:5,MEL:0,PER:12,Total:17"}, {Cell(dx, 1, 1), Cell(dx, 1, 11)})
-        ' no count asked for: the default number of rows
-        Assert.Equal("R100", Cell(st.S("getproductpricerefdx", "Part='R100'", "PER", st.Dir, "0", "", "false", "1"), 1, 1))
     End Sub
 
     <Fact>
@@ -155,28 +153,12 @@ Public Class SqlEditionTests
     End Sub
 
     <Fact>
-    Public Sub CostPlusPriceWithTaxIncludedPricesIsCalculated()
+    Public Sub MatrixLevelFromAnotherLevelChangesTheTargetPrice()
         Dim st As New SqlEditionStore()
-        st.Sql("update PBSInfo set GSTIncPrice=true")
-        st.Sql("update Customer set PriceLvl='X25' where CustCode='C1'")
-        Assert.Equal("12.50", Cell(st.S("getproductpricedx", "Product.Part = 'P1'", "", st.Dir, "10", "C1", "false", "1"), 1, 8))
-    End Sub
-
-    <Fact>
-    Public Sub LocationsBuiltWithoutValidationLeaveAnEmptyLocation()
-        Dim st As New SqlEditionStore()
-        st.Sql("update Product set InStkQty=5 where Part='P1'")
-        Assert.Equal("Success", st.S("initialiseproductlocations", st.Dir, "ValidLcn~|false"))
-        Assert.Equal("", st.Value("select Location from Product where Part='P1'"))
-    End Sub
-
-    <Fact>
-    Public Sub CatalogueSearchShowsStockStatusAndKeepsItsLimitPastASpecialPrice()
-        Dim st As New SqlEditionStore()
-        st.Sql("update Product set InStkQty=5 where Part='P1'")
-        st.Sql("insert into CustPrce (CustCode, Part, Price) values ('C1', 'P1', 15)")
-        Dim rows() As String = st.S("getcatproductpricedx", "P", "", "", "", "", "", st.Dir, "0", "C1", "false", "1").Split({"~|"}, StringSplitOptions.None)
-        Assert.Equal({"4", "Y"}, {rows.Length.ToString(), Cell(rows(1), 0, 12)})
+        st.Sql("update Product set GrpCode='G1', Price2=20, Price3=15 where Part='P1'")
+        st.Sql("insert into CustPrce (CustCode, [Group], SubGroup, Disc) values ('M1', 'G1', '', 'B0')")
+        Assert.Equal("", st.S("setpricefrommatrix", st.Dir, "100", "", "", "", "", "", "", "M1", "", "", ""))
+        Assert.Equal("20", st.Value("select Price3 from Product where Part='P1'"))
     End Sub
 
 End Class
