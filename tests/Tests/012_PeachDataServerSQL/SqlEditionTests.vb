@@ -161,4 +161,11 @@ Public Class SqlEditionTests
         Assert.Equal("20", st.Value("select Price3 from Product where Part='P1'"))
     End Sub
 
+    <Fact>
+    Public Sub OrderFileLineOfTwelveColumnsIsPriced()
+        Dim st As SqlEditionStore = QuasaNoJobTests.ServerStore(New SqlEditionStore())
+        Dim dx As String = st.S("getproductrefstatus", "Lne~_Part~|1~_R100~_~_~_~_7~_7" & String.Concat(Enumerable.Repeat("~_", 5)), "BRI", "", st.Dir, "false")
+        Assert.Equal({"Ref part", "12"}, {Cell(dx, 1, 3).Trim(), Cell(dx, 1, 5)})
+    End Sub
+
 End Class
