@@ -327,9 +327,11 @@ Partial Public Class JalneRio
 
             For Each row As ExcelRow In worksheet.Rows
                 rowData = ""
+                Dim firstCell As Boolean = True
                 REM: --> Read cell value with automatic conversion.
                 For Each cell As ExcelCell In row.AllocatedCells
-                    If rowData > "" Then rowData &= "~_"
+                    If Not firstCell Then rowData &= "~_"
+                    firstCell = False
                     If Not cell.ValueType = CellValueType.Null Then
                         rowData &= cell.Value
                     Else
