@@ -428,7 +428,7 @@ Partial Public Class WelriNia
     ''' <summary>
     ''' Posts a cash receipt to the current database and logs it. When the receipt is flagged for
     ''' the prior period and falls in the previous calendar month, it is also posted to that month's
-    ''' database if the file exists.
+    ''' database if the file exists and prior transactions are enabled.
     ''' </summary>
     Private Function dxUpdateCR(ByVal dx As String, ByVal DBLocation As String, ByVal PostingUID As Double) As String
         Dim objTrn As New UpdateCashOpen
@@ -516,7 +516,7 @@ Partial Public Class WelriNia
                 ' January against 28 February gives 2, and that second case skips the prior-period
                 ' posting.
                 Dim iDateDiff As Long = DateDiff(DateInterval.Month, dtDueDate, dtCurrentPbsDate)
-                If iDateDiff = 1 Then
+                If iDateDiff = 1 And EnablePriorTransactions Then
                     Dim location As String
                     Dim locationFolder As String
                     ' Month() always yields 1 to 12 here, so the folder name is always a real
@@ -539,10 +539,10 @@ Partial Public Class WelriNia
                         objTrn.PriorPeriod = True
                         objTrn.ProcessTransaction()
                     End If
-                    ' This is appended whenever the month difference is 1. If the prior-month
-                    ' file is missing, a "!" status is reported instead of Status, which still holds
-                    ' the current-period result. Callers must split on "~PriorPeriodCR:" before
-                    ' treating the result as a transaction ID.
+                    ' This is appended whenever the month difference is 1 and prior transactions
+                    ' are enabled. If the prior-month file is missing, a "!" status is reported
+                    ' instead of Status, which still holds the current-period result. Callers must
+                    ' split on "~PriorPeriodCR:" before treating the result as a transaction ID.
                     If PeriodCheck Then returnString = returnString & "~PriorPeriodCR:" & objTrn.Status Else returnString = returnString & "~PriorPeriodCR:" & "! Prior period database not found ..."
                 End If
             End If
