@@ -297,7 +297,7 @@ Partial Public Class JalneRio
                 ' A difference of exactly 1 calendar month means the transaction falls in the
                 ' month before PbsDate. For example, 31 Jan against 1 Feb gives 1, and 1 Jan
                 ' against 28 Feb gives 2, which is not posted.
-                If DateDiff(DateInterval.Month, dttmTransDate, dttmFileDate) = 1 Then
+                If DateDiff(DateInterval.Month, dttmTransDate, dttmFileDate) = 1 And EnablePriorTransactions Then
                     If IO.File.Exists(DBLocation & "\" & getMonthName(Month(dttmTransDate)) & "\pbs.mdb") = True Then bOkay = True
                     If bOkay = True Then
                         ' The same vm is reused, pointed at the month subfolder (e.g.
