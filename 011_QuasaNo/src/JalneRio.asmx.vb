@@ -177,7 +177,7 @@ Partial Public Class JalneRio
                 ' DateDiff by month counts calendar month boundaries. A GidDate of 31 March and a
                 ' PbsDate of 1 April give 1, but the same month or two months back gives no second
                 ' posting.
-                If DateDiff(DateInterval.Month, GidDate, PbsDate) = 1 Then
+                If DateDiff(DateInterval.Month, GidDate, PbsDate) = 1 And EnablePriorTransactions Then
                     ' The prior period's database is expected at DBLocation\<month name>\pbs.mdb.
                     ' If it is absent, nothing is posted there.
                     If IO.File.Exists(DBLocation & "\" & getMonthName(Month(GidDate)) & "\pbs.mdb") Then parsed = True
