@@ -190,8 +190,8 @@ Partial Public Class WelriNia
         End Try
     End Function
     Friend Function databaseIndexCount(ByVal db As String) As String
+        Dim curdb As Microsoft.Office.Interop.Access.Dao.Database = Nothing
         Try
-            Dim curdb As Microsoft.Office.Interop.Access.Dao.Database
             Dim tdf As Microsoft.Office.Interop.Access.Dao.TableDef
             Dim Idx As Microsoft.Office.Interop.Access.Dao.Index
             Dim count As Integer
@@ -209,6 +209,7 @@ Partial Public Class WelriNia
             curdb.Close()
             Return Str(count)
         Catch ex As Exception
+            closeDB(curdb)
             Call LogError(Me.GetType().Name + " : " + System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
 
             Dim mstr As String = "!" + ex.Message
