@@ -40,6 +40,7 @@ Partial Public Class JalneRio
             db1.Close()
             Return Str(cnt)
         Catch ex As Exception
+            closeDB(db1)
             LogError(Me.GetType().Name + " : " + System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
             Return "!" & ex.Message
         End Try
