@@ -111,7 +111,7 @@ Partial Public Class WelriNia
             If DT1.Rows.Count > 0 Then
                 tPart = DT1.Rows(0)("Part")
                 lPart = DT1.Rows(DT1.Rows.Count - 1)("Part")
-                Specfile = DT1.Rows(DT1.Rows.Count - 1)("specFile") & ""
+                Specfile = DT1.Rows(0)("specFile") & ""
             End If
             Dim tPartSql As String = SqlText(tPart)
             Dim lPartSql As String = SqlText(lPart)
@@ -272,6 +272,7 @@ Partial Public Class WelriNia
 
         Catch ex As System.Exception
             PBS.LogError(Me.GetType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
+            sqldb.close()
             Dim err As String = "!" & ex.Message
             Return err
         End Try
@@ -407,13 +408,13 @@ Partial Public Class WelriNia
                 DTContact = sqldb.getData(CmdCustPrce, "").Tables(0)
                 ContactsDX = CreateDXFromDataTable(DTContact, 0)
 
-                CmdCustPrce = "Select count(*) as vehicleCount from Vehicle where BillTo >= '" & lCustSql & "' and BillTo <= '" & tCustSql & "'"
+                CmdCustPrce = "Select count(*) as vehicleCount from Vehicle where BillTo >= '" & If(UCase(lCust) >= UCase(tCust), tCustSql, lCustSql) & "' and BillTo <= '" & If(UCase(lCust) >= UCase(tCust), lCustSql, tCustSql) & "'"
                 DTVehicle = sqldb.getData(CmdCustPrce, "").Tables(0)
                 VehicleDX = CreateDXFromDataTable(DTVehicle, 0)
 
             End If
 
-            CmdCustPrce = "Select count(*) as polUsersCount from PolUsers where CustCode >= '" & lCustSql & "' and CustCode <= '" & tCustSql & "'"
+            CmdCustPrce = "Select count(*) as polUsersCount from PolUsers where CustCode >= '" & If(UCase(lCust) >= UCase(tCust), tCustSql, lCustSql) & "' and CustCode <= '" & If(UCase(lCust) >= UCase(tCust), lCustSql, tCustSql) & "'"
             DTPolUsers = sqldb.getData(CmdCustPrce, "").Tables(0)
             PolUsersDX = CreateDXFromDataTable(DTPolUsers, 0)
 
@@ -430,6 +431,7 @@ Partial Public Class WelriNia
 
         Catch ex As System.Exception
             PBS.LogError(Me.GetType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
+            sqldb.close()
             Dim err As String = "!" & ex.Message
             Return err
         End Try
