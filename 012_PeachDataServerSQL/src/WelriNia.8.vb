@@ -52,6 +52,7 @@ Partial Public Class WelriNia
         If DBLocation = "" Then DBLocation = "c:\pbsvb"
 
         db = DBEngine.OpenDatabase(DBLocation & "\PBS.Mdb", False, True, ";pwd=" & dbPwd)
+        Try
 
         Dim rsI As Microsoft.Office.Interop.Access.Dao.Recordset
         Dim rsS As Microsoft.Office.Interop.Access.Dao.Recordset
@@ -454,6 +455,10 @@ Partial Public Class WelriNia
         rsPA.Close()
         rsPC.Close()
         db.Close()
+        Catch
+            closeDB(db)
+            Throw
+        End Try
         Dim DxData As String
         DxData = CreateDXFromDataTable(dt1, 0)
         Return DxData
