@@ -471,6 +471,7 @@ Partial Public Class WelriNia
         Catch ex As Exception
 
             PBS.LogError(Me.GetType.Name & " : " & Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
+            sqldb.close()
             ' Failures come back as a message with "!" in front instead of as an exception, so
             ' callers check the first character.
             sOLD = "!" & ex.Message
