@@ -511,6 +511,7 @@ Partial Public Class WelriNia
 
             GetSpecificProductSQLDX = returnStr
         Catch e As Exception
+            sqldb.close()
             ' Failures come back as text starting with "!" instead of being thrown. A
             ' successful record always starts with the header field "1".
             GetSpecificProductSQLDX = "!" + e.Message
