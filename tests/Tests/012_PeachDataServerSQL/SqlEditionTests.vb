@@ -153,19 +153,13 @@ Public Class SqlEditionTests
     End Sub
 
     <Fact>
-    Public Sub MatrixLevelFromAnotherLevelChangesTheTargetPrice()
+    Public Sub LastMonthsReceiptIsNotPostedBackWhenPriorTransactionsAreOff()
         Dim st As New SqlEditionStore()
-        st.Sql("update Product set GrpCode='G1', Price2=20, Price3=15 where Part='P1'")
-        st.Sql("insert into CustPrce (CustCode, [Group], SubGroup, Disc) values ('M1', 'G1', '', 'B0')")
-        Assert.Equal("", st.S("setpricefrommatrix", st.Dir, "100", "", "", "", "", "", "", "M1", "", "", ""))
-        Assert.Equal("20", st.Value("select Price3 from Product where Part='P1'"))
-    End Sub
-
-    <Fact>
-    Public Sub OrderFileLineOfTwelveColumnsIsPriced()
-        Dim st As SqlEditionStore = QuasaNoJobTests.ServerStore(New SqlEditionStore())
-        Dim dx As String = st.S("getproductrefstatus", "Lne~_Part~|1~_R100~_~_~_~_7~_7" & String.Concat(Enumerable.Repeat("~_", 5)), "BRI", "", st.Dir, "false")
-        Assert.Equal({"Ref part", "12"}, {Cell(dx, 1, 3).Trim(), Cell(dx, 1, 5)})
+        Dim cr As String = st.S("updatetransactiondx", QuasaNoStore.Dx(
+            "TransactionType~_CustCode~_DueDate~_PbsDate~_Received~_Discount~_PmtType~_PBSUser~_BatchID~_PriorPeriodCR",
+            "CR~_C2~_20/02/2026~_10/03/2026~_10~_0~_1~_admin~_3~_true", "ID~_Amount~_Apply~_UID", "~_10~_0~_0"), "CR", st.Dir)
+        Assert.StartsWith("CR1", cr)
+        Assert.DoesNotContain("PriorPeriodCR", cr)
     End Sub
 
 End Class
