@@ -162,4 +162,14 @@ Public Class SqlEditionTests
         Assert.DoesNotContain("PriorPeriodCR", cr)
     End Sub
 
+    <Fact>
+    Public Sub SpreadsheetRowStartingWithAnEmptyCellKeepsItsColumns()
+        Dim st As New SqlEditionStore()
+        Dim sheet As String = Path.Combine(st.Dir, "import.xlsx")
+        Dim ef As New GemBox.Spreadsheet.ExcelFile
+        ef.Worksheets.Add("Sheet1").Cells(0, 1).Value = "B"
+        ef.Save(sheet)
+        Assert.Equal("~_B", st.S("readexcelfiledx", sheet))
+    End Sub
+
 End Class
