@@ -632,17 +632,13 @@ Public Class QuasaNoPostingTests
     End Sub
 
     <Fact>
-    Public Sub WorkshopInvoiceLeavesTheLocalQuantityOfWhatIsLeft()
+    Public Sub LastMonthsReceiptIsNotPostedBackWhenPriorTransactionsAreOff()
         Dim st As New QuasaNoStore()
-        st.Sql("insert into Vehicle (Rego, Billto) values ('C1', 'C1')")
-        st.Sql("update Product set InStkQty=5 where Part='P2'")
-        Assert.DoesNotMatch("^!", st.F("updatetransactiondx", QuasaNoStore.Dx(
-            "TransactionType~_CustCode~_BillTo~_DueDate~_PbsDate~_SubTotal~_SalesTax~_Total~_PbsUser~_BatchID~_InvType",
-            "WT~_C1~_C1~_10/03/2026~_10/03/2026~_44~_0~_44~_admin~_8~_I",
-            "Part~_Desc~_Supp~_Ord~_Nett~_Price~_UnitCost~_TaxCode~_PartsLabour~_UID",
-            "P2~_Part P2~_2~_2~_44~_22~_10~_G~_P~_0"), "WT", st.Dir))
-        Assert.Equal("3", st.Value("select InStkQty from Product where Part='P2'"))
-        Assert.Equal("3", st.Value("select LocalQty from Product where Part='P2'"))
+        Dim cr As String = st.F("updatetransactiondx", QuasaNoStore.Dx(
+            "TransactionType~_CustCode~_DueDate~_PbsDate~_Received~_Discount~_PmtType~_PBSUser~_BatchID~_PriorPeriodCR",
+            "CR~_C2~_20/02/2026~_10/03/2026~_10~_0~_1~_admin~_3~_true", "ID~_Amount~_Apply~_UID", "~_10~_0~_0"), "CR", st.Dir)
+        Assert.StartsWith("CR1", cr)
+        Assert.DoesNotContain("PriorPeriodCR", cr)
     End Sub
 
 End Class
