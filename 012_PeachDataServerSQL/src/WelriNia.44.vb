@@ -31,6 +31,7 @@ Partial Public Class WelriNia
 
         'Open connection to the database
         sqldb.open(DBLocation, "")
+        Try
         ' Get the number for the QOI
         ds = sqldb.getData("Select PbsDate,CsgnWH,CsgnYN,RoundTo,BOSystem,CutYN,PeriodNo,YearNo,COSupply,AutoKit,KitFromCsgn from Info", "")
         ds1 = sqldb.getData("Select TrackSerialNumbers,ReCostItem,SyncLocationQty,SalesIncludeUsage,TIUsage,IECOZero,RewardPointsperDollar,CsgnInvoiceNumbers,CsgnLocalCosts from BusInfo", "")
@@ -83,6 +84,10 @@ Partial Public Class WelriNia
         ' fraction. For example, prefix "INV" and stored InvoiceNo 1041 give "INV1042". A
         ' non-numeric stored value reads as 0 through Val and gives "INV1".
         Return NextNumSeries & Trim(Str(Int(newNum)))
+        Catch
+            sqldb.close()
+            Throw
+        End Try
 
     End Function
 
