@@ -278,8 +278,8 @@ Partial Public Class WelriNia
                         End If
 
                         arycols(11) = Format(Val(dtrows("Price1") & ""), "#####0.00")
-                        arycols(12) = CStr(dtrows("Notes") & "")
-                        arycols(13) = CStr(dtrows("PackSize") & "")
+                        arycols(12) = CStr(dtrows("PackSize") & "")
+                        arycols(13) = CStr(dtrows("Notes") & "")
 
                         If File.Exists(strPicBase + Trim(dtrows("Part")) + ".jpg") Then
                             arycols(14) = Trim(dtrows("Part")) + ".jpg"
