@@ -253,8 +253,8 @@ Partial Public Class JalneRio
                             values(10) = Format((Val(dv("InStkQty") & "") - Val(dv("CustOrdQty") & "") - Val(dv("JCOrdQty") & "")), "#####0")
                         End If
                         values(11) = Format(Val(dv("Price1") & ""), "#####0.00")
-                        values(12) = dv("Notes") & ""
-                        values(13) = dv("PackSize") & ""
+                        values(12) = dv("PackSize") & ""
+                        values(13) = dv("Notes") & ""
                         If File.Exists(PicturePath & Trim(dv("Part")) & ".jpg") Then
                             values(14) = Trim(dv("Part")) & ".jpg"
                         Else
