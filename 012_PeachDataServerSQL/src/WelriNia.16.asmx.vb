@@ -19,6 +19,7 @@ Partial Public Class WelriNia
 
     Friend Function UpdatePartListDX(dx As String, DBLocation As String) As String
         Dim lastOk As Integer = 0
+        Dim dbO, dbL As Microsoft.Office.Interop.Access.Dao.Database
 
         Try
             Dim cnt As Integer
@@ -30,7 +31,6 @@ Partial Public Class WelriNia
             Dim Qty As Single
             Dim price, nett, cost, RefPrice As Double
             Dim rsInfo, rsBusInfo, rsPartList, rsSource As Microsoft.Office.Interop.Access.Dao.Recordset
-            Dim dbO, dbL As Microsoft.Office.Interop.Access.Dao.Database
             Dim DxLines() As String
             Dim recDelim As String
             Dim FieldDelim As String
@@ -142,6 +142,8 @@ Partial Public Class WelriNia
         Catch ex As System.Exception
             LogError(Me.GetType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod.Name, ex.Message)
             If lastOk = -1 Then DBEngine.Rollback()
+            closeDB(dbO)
+            closeDB(dbL)
             Return "!" + ex.Message
         End Try
     End Function
@@ -257,7 +259,7 @@ Partial Public Class WelriNia
                 curUID = Val(Mid(sourceString, 22, 10))
                 If curUID >= fromUID Then
                     cnt += 1
-                    If cnt >= maxRecords Then Exit While
+                    If cnt > maxRecords Then Exit While
                     returnData.AppendLine(sourceString)
                 End If
             End While
@@ -303,7 +305,7 @@ Partial Public Class WelriNia
                     retLen = stream.Read(fileData, 0, bufferLen)
                     If compressData Then
                         If retLen < bufferLen Then
-                            retLen = fileData.Length
+                            ReDim Preserve fileData(retLen - 1)
                         End If
                         fileData = CompressByteArrayData(fileData)
                         retLen = fileData.Length
@@ -343,7 +345,7 @@ Partial Public Class WelriNia
             If serverIP > "" Then
                 Dim getDataTask As Task
                 Dim url As String = setProtocol(serverIP) & "/peachonline/peachonlineserver.aspx"
-                retStr = "f=getbinarydata&folder=" & fromFolderName & " & filename =" & fromFileName & " & startPos =" & startPos & " & bufferLen =" & bufferLen & " & compressData =" & compressData
+                retStr = "f=getbinarydata&folder=" & fromFolderName & "&filename=" & fromFileName & "&startPos=" & startPos & "&bufferLen=" & bufferLen & "&compressData=" & compressData
                 getDataTask = Task.Run(Sub()
                                            retChunkStr = ReadHTTPPostText(url, retStr)
                                            dataChunk = System.Text.Encoding.ASCII.GetBytes(retChunkStr)
@@ -399,7 +401,7 @@ Partial Public Class WelriNia
             If File.Exists(remoteFolder & "\" & zipfilename) Then File.Delete(remoteFolder & "\" & zipfilename)
             Using zip As ZipArchive = ZipFile.Open(remoteFolder & "\" & zipfilename, ZipArchiveMode.Create)
                 For Each item As String In fileEntries
-                    ZipFileExtensions.CreateEntryFromFile(zip, item, Path.GetFileName(item))
+                    If Not String.Equals(Path.GetFileName(item), zipfilename, StringComparison.OrdinalIgnoreCase) Then ZipFileExtensions.CreateEntryFromFile(zip, item, Path.GetFileName(item))
                 Next
             End Using
             zipfileData = File.ReadAllBytes(remoteFolder & "\" & zipfilename)
@@ -443,7 +445,9 @@ Partial Public Class WelriNia
             If extractYN Then
                 'extract file to output Folder
                 Using zip As ZipArchive = ZipFile.Open(LocalFolder & "\" & zipFileName, ZipArchiveMode.Read)
-                    ZipFileExtensions.ExtractToDirectory(zip, LocalFolder)
+                    For Each entry As ZipArchiveEntry In zip.Entries
+                        ZipFileExtensions.ExtractToFile(entry, LocalFolder & "\" & Path.GetFileName(entry.FullName), True)
+                    Next
                 End Using
             End If
 
