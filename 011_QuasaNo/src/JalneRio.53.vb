@@ -269,7 +269,7 @@ Partial Public Class JalneRio
                 lineUID = Val(Mid(textLine, 22, 10))
                 If lineUID >= fromUID Then
                     recCount += 1
-                    If recCount >= maxRecords Then
+                    If recCount > maxRecords Then
                         Exit Do
                     End If
                     logtext.AppendLine(textLine)
@@ -319,7 +319,7 @@ Partial Public Class JalneRio
                 byteCount = binaryStream.Read(byteData, 0, bufferLen)
                 If compressData = True Then
                     If byteCount < bufferLen Then
-                        byteCount = byteData.Length
+                        ReDim Preserve byteData(byteCount - 1)
                     End If
                     byteData = CompressByteArrayData(byteData)
                     byteCount = byteData.Length
@@ -415,7 +415,7 @@ Partial Public Class JalneRio
             Using zip As ZipArchive = ZipFile.Open(remoteFolder & "/" & zipfilename, ZipArchiveMode.Create)
                 For Each fileName As String In fileList
                     sss = "Creating:" & fileName & "-" & Path.GetFileName(fileName)
-                    zip.CreateEntryFromFile(fileName, Path.GetFileName(fileName))
+                    If Not String.Equals(Path.GetFileName(fileName), zipfilename, StringComparison.OrdinalIgnoreCase) Then zip.CreateEntryFromFile(fileName, Path.GetFileName(fileName))
                 Next
             End Using
 
@@ -468,7 +468,9 @@ Partial Public Class JalneRio
             File.WriteAllBytes(LocalFolder & "/" & zipFileName, zipContents)
             If extractYN = True Then
                 Using zip As ZipArchive = ZipFile.Open(LocalFolder & "/" & zipFileName, ZipArchiveMode.Read)
-                    zip.ExtractToDirectory(LocalFolder)
+                    For Each entry As ZipArchiveEntry In zip.Entries
+                        entry.ExtractToFile(LocalFolder & "/" & Path.GetFileName(entry.FullName), True)
+                    Next
                 End Using
             End If
             Return "Success:" & Trim(Str(zipContents.Length))
