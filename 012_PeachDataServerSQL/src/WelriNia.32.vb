@@ -50,7 +50,7 @@ Partial Public Class WelriNia
             SQLPart &= "product.part,ProductPart, ProductLne, price1,price2,price3,price4,price5,price6,avecost,lastcost,currcost"
             SQLPart &= ", grpcode,subgroup,pricelvl,taxcode,fixprice,brand,prefsupp"
             SQLPart &= ", pqty1,pqty2,pqty3,pqty4,pqty5,pqty6,promo1,promo2,promo3,promo4,promo5,promo6,prostdate,profindate"
-            SQLPart &= ", future1,future2,future3,future4,future5,future6,futstartdt"
+            SQLPart &= ", future1,future2,future3,future4,future5,future6,futstartdt,futcost"
             ' Product data is ordered by ProductLne so the view sorted on that column can find
             ' each input line.
             SQL = "Select " & SQLPart & " from #tmpdb_ProductList left join Product on #tmpdb_ProductList.ProductUID=Product.UID"
@@ -67,6 +67,7 @@ Partial Public Class WelriNia
             ' unchanged.
             If dtCust.Rows.Count = 0 Then
                 dtProduct.TableName = "! Customer not found"
+                sqldb.close()
                 Return dtProduct
             End If
             CustSpecialPriceOverPQty = False
@@ -228,7 +229,7 @@ Partial Public Class WelriNia
                     dtProduct.Columns.Add("FutCost", Type.GetType("System.Double"))
                 End If
             End If
-            SQL = "SELECT CustCode,Group,SubGroup,Disc,GrpPrice,Part,Price,QtyPrice,RefPrice,StartDate,EndDate,PromoCode,Brand,Note,CustPart FROM CustPrce "
+            SQL = "SELECT CustCode,[Group],SubGroup,Disc,GrpPrice,Part,Price,QtyPrice,RefPrice,StartDate,EndDate,PromoCode,Brand,Note,CustPart FROM CustPrce "
             ' This gathers special-price rows for the customer itself, for the PriceAs and
             ' PriceAs2 accounts, and for the promo code. All of these are mixed together for
             ' matching.
