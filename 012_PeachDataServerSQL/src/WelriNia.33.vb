@@ -93,12 +93,12 @@ Partial Public Class WelriNia
             'get all refparts
             Dim dtAllRefp As System.Data.DataTable
             Dim strSQL2 As String = ""
-            strSQL2 &= "#tmpdb_RePartList.Lne, refpart.part, refpart.pricea,refpart.priceb,refpart.pricec,refpart.priced,priceerefpart.,pricef,refpart.cost"
+            strSQL2 &= "#tmpdb_RefPartList.Lne as RefPartLne, refpart.uid, refpart.part, refpart.part as RefPartPart, refpart.pricea,refpart.priceb,refpart.pricec,refpart.priced,refpart.pricee,refpart.pricef,refpart.cost"
             strSQL2 &= ",refpart.[group],refpart.subgroup,refpart.brand,refpart.barcode,refpart.aapi"
 
-            strSQL = "Select " & strSQL2 & " from #tmpdb_RefPartList left join ProdRef on #tmpdb_RefPartList.RefPartUID=RefPart.UID"
+            strSQL = "Select " & strSQL2 & " from #tmpdb_RefPartList left join RefPart on #tmpdb_RefPartList.RefPartUID=RefPart.UID"
             strSQL &= " where #tmpdb_RefPartList.RefPartUID > 0"
-            strSQL &= " order by #tmpdb_RePartList.Lne"
+            strSQL &= " order by #tmpdb_RefPartList.Lne"
             dtAllRefp = sqldb.getData(strSQL, "").Tables(0)
 
             Dim dv As DataView = dtAllRefp.DefaultView
@@ -116,8 +116,8 @@ Partial Public Class WelriNia
                                 Dim drx = dtRefPart.DefaultView(rowIndx)
                                 drx("RefUID") = Val(dv.Item(rowIdx).Item("UID") & "")
                                 drx("RefPart") = Trim(dv.Item(rowIdx).Item("Part") & "")
-                                drx("Barcode") = Val(dv.Item(rowIdx).Item("Barcode") & "")
-                                drx("AAPI") = Val(dv.Item(rowIdx).Item("AAPI") & "")
+                                drx("Barcode") = Trim(dv.Item(rowIdx).Item("Barcode") & "")
+                                drx("AAPI") = Trim(dv.Item(rowIdx).Item("AAPI") & "")
                                 drx("GrpCode") = Trim(dv.Item(rowIdx).Item("Group") & "")
                                 drx("SubGroup") = Trim(dv.Item(rowIdx).Item("SubGroup") & "")
                                 drx("Price1") = Val(dv.Item(rowIdx).Item("PriceA") & "")
@@ -127,10 +127,10 @@ Partial Public Class WelriNia
                                 drx("Price5") = Val(dv.Item(rowIdx).Item("PriceE") & "")
                                 drx("Price6") = Val(dv.Item(rowIdx).Item("PriceF") & "")
                                 drx("CurrCost") = Val(dv.Item(rowIdx).Item("Cost") & "")
-                                drx("Brand") = Val(dv.Item(rowIdx).Item("Brand") & "")
+                                drx("Brand") = Trim(dv.Item(rowIdx).Item("Brand") & "")
                                 drx("F8Price") = F8Price
 
-                                Dim cuspce As String = Trim(cp.getPrice(dtRefPart(rowIndx)) & "")
+                                Dim cuspce As String = Trim(cp.getPrice(dtRefPart.Rows(rowIndx)) & "")
                                 If Mid(cuspce, 1, 1) = "!" Then Throw New Exception(cuspce)
                                 drx("CustomerPrice") = Val(cuspce)
                             End If
@@ -206,17 +206,17 @@ Partial Public Class WelriNia
 
             ary(0) = max
             For x = 0 To dtSchema.Rows.Count - 1
-                ary(x + 1) = LCase(Trim(dtSchema(x).Item("column_name") & ""))
+                ary(x + 1) = LCase(Trim(dtSchema.Rows(x).Item("column_name") & ""))
             Next x
 
             ary3(0) = max
             For x = 0 To dtSchema.Rows.Count - 1
-                ary3(x + 1) = LCase(Trim(dtSchema(x).Item("data_type") & ""))
+                ary3(x + 1) = LCase(Trim(dtSchema.Rows(x).Item("data_type") & ""))
             Next x
 
             ary2(0) = max
             For x = 0 To dtSchema.Rows.Count - 1
-                ary2(x + 1) = fnVal(dtSchema(x).Item("character_maximum_length") & "")
+                ary2(x + 1) = fnVal(dtSchema.Rows(x).Item("character_maximum_length") & "")
             Next x
             parts(0) = String.Join("~_", ary)
             parts(1) = String.Join("~_", ary3)
@@ -226,6 +226,7 @@ Partial Public Class WelriNia
             Return lne
 
         Catch ex As Exception
+            If sqldb.isOpen Then sqldb.close()
             LogError(Me.GetType.Name + " : " + Reflection.MethodBase.GetCurrentMethod.Name, ex.Message)
             Dim err As String = "!" + ex.Message
             Return err
