@@ -19,12 +19,12 @@ Partial Public Class WelriNia
         Dim CcCost As Double = 0
         Dim CcPC As Single = 1
         Dim CcAdd As Single = 0
+        Dim db As Microsoft.Office.Interop.Access.Dao.Database = Nothing
         Try
             If Left(DBLocation, 2) = "./" Then
                 DBLocation = AppDomain.CurrentDomain.BaseDirectory & Mid(DBLocation, 3, Len(DBLocation) - 2)
                 DBLocation = DBLocation.Replace("/", "\")
             End If
-            Dim db As Microsoft.Office.Interop.Access.Dao.Database
             Dim dBInfo, dbPBSInfo, dbBusInfo, dbProduct, dbCustPrice, dbSupplier, dbCustomer, dbMarkup, dbGroup, dbPriceLvl As Microsoft.Office.Interop.Access.Dao.Recordset
 
             If DBLocation > "" And InStr(DBLocation, "\") = 0 Then
@@ -159,7 +159,7 @@ Partial Public Class WelriNia
                 Else
                     dbPriceLvl.Index = "Code"
                 End If
-                If GrpCode > "" Then
+                If PriceLvl > "" Then
                     If dbPBSInfo.Fields("MultiPlvl").Value = True Then
                         dbPriceLvl.Seek("=", SuppCode, PriceLvl)
                     Else
@@ -243,6 +243,7 @@ Partial Public Class WelriNia
             Return PartData
         Catch ex As Exception
             PBS.LogError(Me.GetType().Name & " : " & MethodBase.GetCurrentMethod().Name, ex.Message)
+            closeDB(db)
             Return "!" & ex.Message
         End Try
     End Function
