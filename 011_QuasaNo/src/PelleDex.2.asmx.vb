@@ -186,7 +186,7 @@ Partial Public Class JalneRio
                 Else
                     recPriceLvl.Index = "Code"
                 End If
-                If GrpCode > "" Then
+                If PriceLvl > "" Then
                     If recPBSInfo!MultiPlvl = True Then
                         recPriceLvl.Seek("=", SuppCode, PriceLvl)
                     Else
