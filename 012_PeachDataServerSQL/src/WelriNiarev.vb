@@ -49,12 +49,12 @@ Partial Public Class WelriNia
                 strHTMLBody = strHTMLBody & "</tr>"
                 strHTMLBody = strHTMLBody & "<tr>"
                 strHTMLBody = strHTMLBody & "<td style='border-right:0px solid silver; padding:0px; width:590px; font-family:Arial; font-size:11pt; color:black' align='center'>"
-                strHTMLBody = strHTMLBody & Trim(dsPbstrans.Tables(0).Rows(0)("Address1") & "")
+                strHTMLBody = strHTMLBody & Trim(dsInfo.Tables(0).Rows(0)("Address1") & "")
                 strHTMLBody = strHTMLBody & "</td>"
                 strHTMLBody = strHTMLBody & "</tr>"
                 strHTMLBody = strHTMLBody & "<tr >"
                 strHTMLBody = strHTMLBody & "<td style='border-right:0px solid silver; padding:0px; width:590px; font-family:Arial; font-size:11pt; color:black' align='center'>"
-                strHTMLBody = strHTMLBody & Trim(dsPbstrans.Tables(0).Rows(0)("Address2") & "") & " " & Trim(dsPbstrans.Tables(0).Rows(0)("Address3") & "")
+                strHTMLBody = strHTMLBody & Trim(dsInfo.Tables(0).Rows(0)("Address2") & "") & " " & Trim(dsInfo.Tables(0).Rows(0)("Address3") & "")
                 strHTMLBody = strHTMLBody & "</td>"
                 strHTMLBody = strHTMLBody & "</tr>"
 
