@@ -34,13 +34,12 @@ Partial Public Class JalneRio
                 strHTML += "</tr>"
                 strHTML += "<tr>"
                 strHTML += "<td style='border-right:0px solid silver; padding:0px; width:590px; font-family:Arial; font-size:11pt; color:black' align='center'>"
-                ' The address under the company name comes from the order header, not from dsInfo.
-                strHTML += Trim(dsPbstrans.Tables(0).Rows(0).Item("Address1") & "")
+                strHTML += Trim(dsInfo.Tables(0).Rows(0).Item("Address1") & "")
                 strHTML += "</td>"
                 strHTML += "</tr>"
                 strHTML += "<tr >"
                 strHTML += "<td style='border-right:0px solid silver; padding:0px; width:590px; font-family:Arial; font-size:11pt; color:black' align='center'>"
-                strHTML += Trim(dsPbstrans.Tables(0).Rows(0).Item("Address2") & "") & " " & Trim(dsPbstrans.Tables(0).Rows(0).Item("Address3") & "")
+                strHTML += Trim(dsInfo.Tables(0).Rows(0).Item("Address2") & "") & " " & Trim(dsInfo.Tables(0).Rows(0).Item("Address3") & "")
                 strHTML += "</td>"
                 strHTML += "</tr>"
                 strHTML += "<tr >"
