@@ -95,7 +95,7 @@ Partial Public Class PeachOnlineServer
             Using zip As ZipArchive = ZipFile.Open(remoteFolder & "/" & zipfilename, ZipArchiveMode.Create)
                 For Each fl As String In filesToZipUp
                     mErrorHappened = "Creating:" & fl & "-" & Path.GetFileName(fl)
-                    zip.CreateEntryFromFile(fl, Path.GetFileName(fl))
+                    If Not String.Equals(Path.GetFileName(fl), zipfilename, StringComparison.OrdinalIgnoreCase) Then zip.CreateEntryFromFile(fl, Path.GetFileName(fl))
                 Next
 
             End Using
@@ -151,7 +151,7 @@ Partial Public Class PeachOnlineServer
                             Directory.CreateDirectory(entryPath)
                         Else
                             Directory.CreateDirectory(Path.GetDirectoryName(entryPath))
-                            entry.ExtractToFile(entryPath, False)
+                            entry.ExtractToFile(entryPath, True)
                         End If
                     Next
                 End Using
