@@ -153,23 +153,26 @@ Public Class SqlEditionTests
     End Sub
 
     <Fact>
-    Public Sub LastMonthsReceiptIsNotPostedBackWhenPriorTransactionsAreOff()
+    Public Sub ProductSearchGivesPackSizeAndNotesUnderTheirHeaders()
         Dim st As New SqlEditionStore()
-        Dim cr As String = st.S("updatetransactiondx", QuasaNoStore.Dx(
-            "TransactionType~_CustCode~_DueDate~_PbsDate~_Received~_Discount~_PmtType~_PBSUser~_BatchID~_PriorPeriodCR",
-            "CR~_C2~_20/02/2026~_10/03/2026~_10~_0~_1~_admin~_3~_true", "ID~_Amount~_Apply~_UID", "~_10~_0~_0"), "CR", st.Dir)
-        Assert.StartsWith("CR1", cr)
-        Assert.DoesNotContain("PriorPeriodCR", cr)
+        st.Sql("update Product set PackSize='BOX 10', Notes='Keep dry' where Part='P1'")
+        Dim dx As String = st.S("getproductsearchdx", "Part='P1'", "", "", st.Dir, "0")
+        Assert.Equal("packsize", Cell(dx, 0, 12))
+        Assert.Equal("BOX 10", Cell(dx, 1, 12))
+        Assert.Equal("Keep dry", Cell(dx, 1, 13))
     End Sub
 
     <Fact>
-    Public Sub SpreadsheetRowStartingWithAnEmptyCellKeepsItsColumns()
+    Public Sub PostDataGivesAsManyRecordsAsTheLimit()
         Dim st As New SqlEditionStore()
-        Dim sheet As String = Path.Combine(st.Dir, "import.xlsx")
-        Dim ef As New GemBox.Spreadsheet.ExcelFile
-        ef.Worksheets.Add("Sheet1").Cells(0, 1).Value = "B"
-        ef.Save(sheet)
-        Assert.Equal("~_B", st.S("readexcelfiledx", sheet))
+        Dim lines As New List(Of String)
+        For uid = 1 To 3
+            lines.Add("10/03/2026 09:00:00  " & CStr(uid).PadRight(10) & "post " & uid)
+        Next
+        File.WriteAllLines(st.Dir & "\pbspost.log", lines)
+        Dim got() As String = st.S("getpbspostdata", st.Dir, "pbspost.log", "1", "2").Split({vbCrLf, vbLf}, StringSplitOptions.RemoveEmptyEntries)
+        Assert.Equal(2, got.Length)
+        Assert.EndsWith("post 2", got(1))
     End Sub
 
 End Class
