@@ -265,7 +265,7 @@ Partial Public Class WelriNia
 
                 Dim enablePrior As Boolean = CBool(ds.Rows(0)("EnablePriorTransactions"))
 
-                If DateDiff(DateInterval.Month, idate, itx) = 1 Then
+                If DateDiff(DateInterval.Month, idate, itx) = 1 And enablePrior Then
                     If System.IO.File.Exists(DBLocation & "\" & getMonthName(Month(idate)) & "\pbs.mdb") Then doPrior = True
                     If doPrior Then
                         myUpdateData.dbLocation = DBLocation & "\" & getMonthName(Month(idate))
