@@ -303,7 +303,7 @@ Partial Public Class PeachOnlineServer
                     s = fs.Read(br, 0, bufferLen)
                     If compressData Then
                         If s < bufferLen Then
-                            s = br.Length
+                            ReDim Preserve br(s - 1)
                         End If
                         br = CompressByteArrayData(br)
                         s = br.Length
