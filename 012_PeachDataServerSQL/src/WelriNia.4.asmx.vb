@@ -391,6 +391,9 @@ Partial Public Class WelriNia
                     If rstProdSpec.NoMatch = 0 Then
                         CatalogStr(14) = ""
                         CatalogStr(25) = rstProdSpec.Fields("Specs").Value & ""
+                    Else
+                        CatalogStr(14) = ""
+                        CatalogStr(25) = ""
                     End If
                 End If
 
