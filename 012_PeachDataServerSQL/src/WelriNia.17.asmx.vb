@@ -133,6 +133,7 @@ Partial Public Class WelriNia
                 '                                           Edit any PriceAs fields
                 sSQL = "UPDATE Customer Set PriceAS = '" & custToSql &
                     "' WHERE PriceAS = '" & custFromSql & "' "
+                db.Execute(sSQL)
 
                 '                                           Edit any InvPmt fields
                 sSQL = "UPDATE InvPmt Set CustSupp = '" & custToSql &
