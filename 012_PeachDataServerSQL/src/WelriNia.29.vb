@@ -124,7 +124,11 @@ Partial Public Class WelriNia
 
             RS3.Seek("=", strCustCode)
 
-            If RS3.NoMatch = True Then DBEngine.Rollback() : UpdateCustomerOrder = "!Error - No Matching Customer - " & strCustCode : Exit Function
+            If RS3.NoMatch = True Then
+                DBEngine.Rollback() : RS.Close() : RS1.Close() : RS2.Close() : RS3.Close() : RS4.Close() : RS5.Close() : RS6.Close() : RS8.Close() : RS9.Close()
+                rsProdCsgn.Close() : rsCOInv.Close() : rsStkTrans.Close() : db.Close() : db1.Close()
+                UpdateCustomerOrder = "!Error - No Matching Customer - " & strCustCode : Exit Function
+            End If
 
             Dim backorderTransID$ = ""
 
@@ -134,7 +138,11 @@ Partial Public Class WelriNia
                 'search for original CO0
                 RS5.Seek("=", backorderTransID)
 
-                If RS5.NoMatch = True Then DBEngine.Rollback() : UpdateCustomerOrder = "!Error - No Matching Packing Slip - " & Trim(strPackSlip) : Exit Function
+                If RS5.NoMatch = True Then
+                    DBEngine.Rollback() : RS.Close() : RS1.Close() : RS2.Close() : RS3.Close() : RS4.Close() : RS5.Close() : RS6.Close() : RS8.Close() : RS9.Close()
+                    rsProdCsgn.Close() : rsCOInv.Close() : rsStkTrans.Close() : db.Close() : db1.Close()
+                    UpdateCustomerOrder = "!Error - No Matching Packing Slip - " & Trim(strPackSlip) : Exit Function
+                End If
 
                 RecInvNo = Val(RS5.Fields("BatchNo").Value & "") 'set batch number same as original CO0
 
@@ -180,8 +188,6 @@ Partial Public Class WelriNia
                                         rsProdCsgn.Fields("Part").Value = Part1
                                         rsProdCsgn.Fields("Area").Value = area1
                                     End If
-
-                                    If EditRec(rsProdCsgn) = False Then Throw New Exception("Error-Edit " & rsProdCsgn.Name & "-" & errorMessage)
 
                                     If Val(rsProdCsgn.Fields("AveCost").Value & "") = 0 And Val(RS4.Fields("AveCost").Value & "") > 0 Then rsProdCsgn.Fields("AveCost").Value = Val(RS4.Fields("AveCost").Value & "")
                                     If Val(rsProdCsgn.Fields("LastCost").Value & "") = 0 And Val(RS4.Fields("LastCost").Value & "") > 0 Then rsProdCsgn.Fields("LastCost").Value = Val(RS4.Fields("LastCost").Value & "")
@@ -526,7 +532,7 @@ skip1:
             If dtPbs.Rows(0).Item("GLCode") > "" Then RS5.Fields("GLCode").Value = dtPbs.Rows(0).Item("GLCode") '& (39i)
             If dtPbs.Rows(0).Item("DeptCode") > "" Then RS5.Fields("DeptCode").Value = dtPbs.Rows(0).Item("DeptCode") '& (39i)
             If dtPbs.Rows(0).Item("PayDays") > "" Then RS5.Fields("PayDays").Value = dtPbs.Rows(0).Item("PayDays") '& (39i)
-            If IsDate(dtPbs.Rows(0).Item("PayDays")) Then RS5.Fields("PayDate").Value = dtPbs.Rows(0).Item("PayDate") '& (39i)
+            If IsDate(dtPbs.Rows(0).Item("PayDate")) Then RS5.Fields("PayDate").Value = dtPbs.Rows(0).Item("PayDate") '& (39i)
             If Val(dtPbs.Rows(0).Item("CommRate")) > 0 Then RS5.Fields("CommRate").Value = dtPbs.Rows(0).Item("CommRate") '& (39i)
             If Val(dtPbs.Rows(0).Item("CommAmount")) > 0 Then RS5.Fields("CommAmount").Value = dtPbs.Rows(0).Item("CommAmount") '& (39i)
             If Val(dtPbs.Rows(0).Item("CashDiscRate")) > 0 Then RS5.Fields("CashDiscRate").Value = dtPbs.Rows(0).Item("CashDiscRate") '& (39i)
