@@ -82,7 +82,7 @@ Partial Public Class WelriNia
                 Throw New Exception(sqldb.ErrorMessage)
             End If
             strSQLupdate = "Update #tmpdb_PartList set #tmpdb_PartList.ProductUID=Product.UID"
-            strSQLupdate &= " from #tmpdb_PartList inner Join Product on #tmpdb_PartList.CompressedPart = #tmpdb_PartList.CompressedPart"
+            strSQLupdate &= " from #tmpdb_PartList inner Join Product on Product.CompressedPart = #tmpdb_PartList.CompressedPart"
             strSQLupdate &= " where #tmpdb_PartList.CompressedPart>'' and #tmpdb_PartList.ProductUID=0"
             If Not sqldb.UpdateData(strSQLupdate) Then
                 Throw New Exception(sqldb.ErrorMessage)
@@ -116,7 +116,7 @@ Partial Public Class WelriNia
             If CustCode > "" Then
 
                 sStr = ""
-                sStr = "Select CustCode, PriceLvl, PriceAs, PriceAs2, PromoAs,Rebate, GSTExempt, NoPromo, PriceLastInvoiced,OverRideF8,PrimarySupplierPriceF from Customer where Custcode = '" & CustCode.Replace("'", "''") & "'"
+                sStr = "Select CustCode, PriceLvl, PriceAs, PriceAs2, PromoAs,Rebate, GSTExempt, NoPromo, PriceLastInvoiced,OverRideF8,PrimarySupplierPriceF,EnforcePriceF from Customer where Custcode = '" & CustCode.Replace("'", "''") & "'"
                 dtCustDetails = sqldb.getData(sStr, "").Tables(0)
 
                 'Get the SpecPriceTable(CustDetail)
@@ -452,7 +452,7 @@ Partial Public Class WelriNia
                                 retResults(56) = ""  'for 3.0.5.7
                             End If
                             dvAreaQty = dtCsgnProductAreaDetails.DefaultView
-                            dvAreaQty.RowFilter = "Part = '" & Trim(thisDV("Part") & "") & "'"
+                            dvAreaQty.RowFilter = "Part = '" & Trim(thisDV("Part") & "").Replace("'", "''") & "'"
                             If dvAreaQty.Count > 0 Then
                                 retResults(53) = createAreaQtySQL(WHArea, thisDV, DBLocation, dvAreaQty)
                             Else
@@ -602,9 +602,9 @@ Partial Public Class WelriNia
                                 End If
 
                                 If fnDv > "" Then
-                                    dtSpecPrice.RowFilter = "(Part = '" & Trim(thisDV("Part") & "") & "' or Group='" & fnDv & "'  or Group= '*' ) "
+                                    dtSpecPrice.RowFilter = "(Part = '" & Trim(thisDV("Part") & "").Replace("'", "''") & "' or Group='" & fnDv.Replace("'", "''") & "'  or Group= '*' ) "
                                 Else
-                                    dtSpecPrice.RowFilter = "Part = '" & Trim(thisDV("Part") & "") & "'  or Group= '*' "
+                                    dtSpecPrice.RowFilter = "Part = '" & Trim(thisDV("Part") & "").Replace("'", "''") & "'  or Group= '*' "
                                 End If
 
                                 dblRefPriceG = SpecPriceArrayDR(dtCustDetails.Rows(0)("PriceLvl") & "", LPrice, dtBaseDetails, thisDV, dtCustDetails, dtPBSInfo, dtBusInfo, dtSpecPrice, CQty, dtSpecPrice.Count, "", False)
@@ -662,7 +662,7 @@ Partial Public Class WelriNia
                                     LPrice = LPrice * (100 - Val(dtCustDetails.Rows(0)("Rebate") & "")) / 100
                                     LPrice = Rounding(LPrice, 0.01)
                                     basePrice = CRefPrice * (100 - Val(dtCustDetails.Rows(0)("Rebate") & "")) / 100
-                                    basePrice = Rounding(CRefPrice, 0.01)
+                                    basePrice = Rounding(basePrice, 0.01)
                                     CRefPrice = CRefPrice * (100 - Val(dtCustDetails.Rows(0)("Rebate") & "")) / 100
                                     CRefPrice = Rounding(CRefPrice, 0.01)
                                 End If
@@ -718,6 +718,7 @@ Partial Public Class WelriNia
 
         Catch ex As Exception
             PBS.LogError(Me.GetType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod.Name, ex.Message)
+            sqldb.close()
             GetProductDetailsSQLDX = "! " & ex.Message
         End Try
     End Function
