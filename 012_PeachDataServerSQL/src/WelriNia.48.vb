@@ -179,6 +179,7 @@ Partial Public Class WelriNia
                         End If
                         ' Defaults are 24 months of averaging and 28 days for both min and max.
                         If curAverage = 0 Then curAverage = 24
+                        If curAverage > 24 Then curAverage = 24
                         If MinWks = 0 Then MinWks = 28
                         If MaxWks = 0 Then MaxWks = 28
 
@@ -305,6 +306,7 @@ Partial Public Class WelriNia
 
                             If IncludeMTDSales = True Then
                                 Dim pd As Integer = Day(d)
+                                If pd > 28 Then pd = 28
                                 accum = accum + Val(rsProdCsgn.Fields("SalQtyMtd").Value & "")
                                 dblAVE = accum / (curAverage * 28 + pd)
                             Else
