@@ -205,7 +205,7 @@ Partial Public Class JalneRio
             Dim rdlfile As String = reportName
             rdlfile = rdlfile.Replace("./", System.AppDomain.CurrentDomain.BaseDirectory).Replace("\", "/")
             If InStr(LCase(rdlfile), ".rdl") = 0 Then rdlfile = rdlfile & ".rdl"
-            Dim fs As New FileStream(rdlfile, FileMode.Open)
+            Dim fs As New FileStream(rdlfile, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
             Dim sr As New StreamReader(fs)
             Dim rdl As String = sr.ReadToEnd()
             sr.Close()
