@@ -291,7 +291,7 @@ Partial Public Class WelriNia
                         Dim mDiv As Integer = 0
                         BasePrice = 0
                         Dim noPromoPrice As Double = 0
-                        sqlStr = "Select CustCode, PriceLvl, PriceAs, PriceAs2,PromoAS, Rebate, GSTExempt, NoPromo, PriceLastInvoiced,OverRideF8,PrimarySupplierPriceF from Customer where Custcode = '" + Replace(CustCode, "'", "''") + "'"
+                        sqlStr = "Select CustCode, PriceLvl, PriceAs, PriceAs2,PromoAS, Rebate, GSTExempt, NoPromo, PriceLastInvoiced,OverRideF8,PrimarySupplierPriceF,EnforcePriceF from Customer where Custcode = '" + Replace(CustCode, "'", "''") + "'"
                         CustomerInfo = sqldb.getData(sqlStr, "").Tables(0).Copy
                         CRefPrice = Val(.Item("Price1") & "")
                         noPromoPrice = Val(.Item("Price1") & "")
@@ -448,7 +448,7 @@ Partial Public Class WelriNia
                                 noPromoPrice = noPromoPrice * (100 - Val(CustomerInfo.Rows(0).Item("Rebate") & "")) / 100
                                 noPromoPrice = Rounding(noPromoPrice, 0.01)
                                 BasePrice = CRefPrice * (100 - Val(CustomerInfo.Rows(0).Item("Rebate") & "")) / 100
-                                BasePrice = Rounding(CRefPrice, 0.01)
+                                BasePrice = Rounding(BasePrice, 0.01)
                                 CRefPrice = CRefPrice * (100 - Val(CustomerInfo.Rows(0).Item("Rebate") & "")) / 100
                                 CRefPrice = Rounding(CRefPrice, 0.01)
                             End If
