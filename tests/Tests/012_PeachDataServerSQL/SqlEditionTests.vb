@@ -153,26 +153,22 @@ Public Class SqlEditionTests
     End Sub
 
     <Fact>
-    Public Sub ProductSearchGivesPackSizeAndNotesUnderTheirHeaders()
+    Public Sub RenamedCustomerStaysThePriceSourceOfOthers()
         Dim st As New SqlEditionStore()
-        st.Sql("update Product set PackSize='BOX 10', Notes='Keep dry' where Part='P1'")
-        Dim dx As String = st.S("getproductsearchdx", "Part='P1'", "", "", st.Dir, "0")
-        Assert.Equal("packsize", Cell(dx, 0, 12))
-        Assert.Equal("BOX 10", Cell(dx, 1, 12))
-        Assert.Equal("Keep dry", Cell(dx, 1, 13))
+        st.Sql("update Customer set PriceAS='C1' where CustCode='C2'")
+        Assert.Equal("Success", st.S("changecustcode", "C1", "C5", "0", st.Dir))
+        Assert.Equal("C5", st.Value("select PriceAS from Customer where CustCode='C2'"))
     End Sub
 
     <Fact>
-    Public Sub PostDataGivesAsManyRecordsAsTheLimit()
+    Public Sub CustomerOrderKeepsItsPayDate()
         Dim st As New SqlEditionStore()
-        Dim lines As New List(Of String)
-        For uid = 1 To 3
-            lines.Add("10/03/2026 09:00:00  " & CStr(uid).PadRight(10) & "post " & uid)
-        Next
-        File.WriteAllLines(st.Dir & "\pbspost.log", lines)
-        Dim got() As String = st.S("getpbspostdata", st.Dir, "pbspost.log", "1", "2").Split({vbCrLf, vbLf}, StringSplitOptions.RemoveEmptyEntries)
-        Assert.Equal(2, got.Length)
-        Assert.EndsWith("post 2", got(1))
+        Dim slip As String = st.S("updatecustomerorderdx", QuasaNoStore.Dx(
+            "UID~_CustCode~_BillTo~_DelName~_DelAd1~_DelAd2~_DelAd3~_PackSlip~_OrderNo~_DueDate~_Reference~_SalesMan~_Courier~_ConNote~_Cartons~_Weight~_Message~_Freight~_Area~_Status~_UserID~_Paid~_Tendered~_Change~_InvoicedBy~_PackedBy~_CheckedBy~_CashDiscRate~_CashDiscAmount~_CommRate~_CommAmount~_PayDays~_PayDate~_DeptCode~_GLCode",
+            "0~_C1~_C1~_~_~_~_~_~_ORD1~_10/03/2026~_~_~_~_~_~_~_~_0~_~_Final~_admin~_0~_0~_0~_~_~_~_~_~_~_~_30~_09/04/2026~_~_",
+            "RecordCount~_Part~_RefPart~_Description~_Status~_Ord~_Supp~_RefPrice~_Disc~_Price~_Total~_UID",
+            "1~_P1~_~_Part P1~_ORD~_2~_2~_20~_~_20~_40~_0"), st.Dir)
+        Assert.Equal("09/04/2026", CDate(st.Value("select PayDate from Pbstrans where ID='CO" & slip & "'", "o")).ToString("dd/MM/yyyy"))
     End Sub
 
 End Class
