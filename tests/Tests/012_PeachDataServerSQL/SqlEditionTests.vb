@@ -171,4 +171,19 @@ Public Class SqlEditionTests
         Assert.Equal("09/04/2026", CDate(st.Value("select PayDate from Pbstrans where ID='CO" & slip & "'", "o")).ToString("dd/MM/yyyy"))
     End Sub
 
+    <Fact>
+    Public Sub ConsignmentBackorderRepostAddsTheMissingAreaRow()
+        Dim st As New SqlEditionStore()
+        st.Sql("update Info set CsgnYN=true, CsgnWH='MAIN'")
+        Dim co = Function(slip As String, uid As String) st.S("updatecustomerorderdx", QuasaNoStore.Dx(
+            "UID~_CustCode~_BillTo~_DelName~_DelAd1~_DelAd2~_DelAd3~_PackSlip~_OrderNo~_DueDate~_Reference~_SalesMan~_Courier~_ConNote~_Cartons~_Weight~_Message~_Freight~_Area~_Status~_UserID~_Paid~_Tendered~_Change~_InvoicedBy~_PackedBy~_CheckedBy~_CashDiscRate~_CashDiscAmount~_CommRate~_CommAmount~_PayDays~_PayDate~_DeptCode~_GLCode",
+            "0~_C1~_C1~_~_~_~_~_" & slip & "~_ORD1~_10/03/2026~_~_~_~_~_~_~_~_0~_~_Final~_admin~_0~_0~_0~_~_~_~_~_~_~_~_~_~_~_",
+            "RecordCount~_Part~_RefPart~_Description~_Status~_Ord~_Supp~_RefPrice~_Disc~_Price~_Total~_UID",
+            "1~_P1~_~_Part P1~_ORD~_2~_2~_20~_~_20~_40~_" & uid), st.Dir)
+        Dim slipNo As String = co("", "0")
+        st.Sql("delete from ProdCsgn")
+        Assert.Equal(slipNo, co(slipNo, st.Value("select UID from Stktrans where ID='CO" & slipNo & "'", "o")))
+        Assert.Equal("1", st.Value("select count(*) from ProdCsgn where Part='P1' and Area='MAIN'"))
+    End Sub
+
 End Class
