@@ -156,6 +156,7 @@ Partial Public Class JalneRio
                         End If
 
                         If AveMonths = 0 Then AveMonths = 24
+                        If AveMonths > 24 Then AveMonths = 24
                         If MinDays = 0 Then MinDays = 28
                         If MaxDays = 0 Then MaxDays = 28
                         If IncMTDSales Then AveMonths = AveMonths - 1
