@@ -186,4 +186,14 @@ Public Class SqlEditionTests
         Assert.Equal("1", st.Value("select count(*) from ProdCsgn where Part='P1' and Area='MAIN'"))
     End Sub
 
+    <Fact>
+    Public Sub MinLevelAveragesNoMoreThanTheMonthsItSums()
+        Dim st As New SqlEditionStore()
+        st.Sql("update Product set PrefSupp='SUP1', ROManual=false, Sea=false where Part='P1'")
+        st.Sql("update Supplier set Averaging=36 where SuppCode='SUP1'")
+        st.Sql("insert into ProdGrph (Part, [Year], [Month], SalesQty) values ('P1', 2025, 6, 280)")
+        Assert.Equal("", st.S("generateminmaxlevelsdx", "PrefSupp~_SalesOnly~_UsePrefSuppSettings~_MinWeeks~_MaxWeeks~|SUP1~_True~_True~_4~_8", "", st.Dir))
+        Assert.Equal("12", st.Value("select MinLvlQty from Product where Part='P1'"))
+    End Sub
+
 End Class
