@@ -631,4 +631,14 @@ Public Class QuasaNoJobTests
         Assert.Equal("50", st.Value("select OpenVal from Product where Part='P1'"))
     End Sub
 
+    <Fact>
+    Public Sub MinLevelAveragesNoMoreThanTheMonthsItSums()
+        Dim st As New QuasaNoStore()
+        st.Sql("update Product set PrefSupp='SUP1', ROManual=false, Sea=false where Part='P1'")
+        st.Sql("update Supplier set Averaging=36 where SuppCode='SUP1'")
+        st.Sql("insert into ProdGrph (Part, [Year], [Month], SalesQty) values ('P1', 2025, 6, 280)")
+        st.F("generateminmaxlevelsdx", "PrefSupp~_SalesOnly~_UsePrefSuppSettings~_MinWeeks~_MaxWeeks~|SUP1~_True~_True~_4~_8", "", st.Dir)
+        Assert.Equal("12", st.Value("select MinLvlQty from Product where Part='P1'"))
+    End Sub
+
 End Class
