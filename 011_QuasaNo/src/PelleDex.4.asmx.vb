@@ -266,10 +266,6 @@ Partial Public Class JalneRio
                                         rstProdCSGN.Fields("Area").Value = tempArea
                                     End If
 
-                                    If EditRec(rstProdCSGN) = False Then
-                                        Throw New Exception("Error-Edit " + rstProdCSGN.Name + "-" + errorMessage)
-                                    End If
-
                                     If Val(rstProdCSGN.Fields("AveCost").Value & "") = 0 And Val(rstProduct.Fields("AveCost").Value & "") > 0 Then
                                         rstProdCSGN.Fields("AveCost").Value = Val(rstProduct.Fields("AveCost").Value & "")
                                     End If
