@@ -632,6 +632,20 @@ Public Class QuasaNoPostingTests
     End Sub
 
     <Fact>
+    Public Sub WorkshopInvoiceLeavesTheLocalQuantityOfWhatIsLeft()
+        Dim st As New QuasaNoStore()
+        st.Sql("insert into Vehicle (Rego, Billto) values ('C1', 'C1')")
+        st.Sql("update Product set InStkQty=5 where Part='P2'")
+        Assert.DoesNotMatch("^!", st.F("updatetransactiondx", QuasaNoStore.Dx(
+            "TransactionType~_CustCode~_BillTo~_DueDate~_PbsDate~_SubTotal~_SalesTax~_Total~_PbsUser~_BatchID~_InvType",
+            "WT~_C1~_C1~_10/03/2026~_10/03/2026~_44~_0~_44~_admin~_8~_I",
+            "Part~_Desc~_Supp~_Ord~_Nett~_Price~_UnitCost~_TaxCode~_PartsLabour~_UID",
+            "P2~_Part P2~_2~_2~_44~_22~_10~_G~_P~_0"), "WT", st.Dir))
+        Assert.Equal("3", st.Value("select InStkQty from Product where Part='P2'"))
+        Assert.Equal("3", st.Value("select LocalQty from Product where Part='P2'"))
+    End Sub
+
+    <Fact>
     Public Sub LastMonthsReceiptIsNotPostedBackWhenPriorTransactionsAreOff()
         Dim st As New QuasaNoStore()
         Dim cr As String = st.F("updatetransactiondx", QuasaNoStore.Dx(
@@ -639,6 +653,21 @@ Public Class QuasaNoPostingTests
             "CR~_C2~_20/02/2026~_10/03/2026~_10~_0~_1~_admin~_3~_true", "ID~_Amount~_Apply~_UID", "~_10~_0~_0"), "CR", st.Dir)
         Assert.StartsWith("CR1", cr)
         Assert.DoesNotContain("PriorPeriodCR", cr)
+    End Sub
+
+    <Fact>
+    Public Sub ConsignmentBackorderRepostAddsTheMissingAreaRow()
+        Dim st As New QuasaNoStore()
+        st.Sql("update Info set CsgnYN=true, CsgnWH='MAIN'")
+        Dim co = Function(slip As String, uid As String) st.F("updatecustomerorderdx", QuasaNoStore.Dx(
+            "UID~_CustCode~_BillTo~_DelName~_DelAd1~_DelAd2~_DelAd3~_PackSlip~_OrderNo~_DueDate~_Reference~_SalesMan~_Courier~_ConNote~_Cartons~_Weight~_Message~_Freight~_Area~_Status~_UserID~_Paid~_Tendered~_Change~_InvoicedBy~_PackedBy~_CheckedBy~_CashDiscRate~_CashDiscAmount~_CommRate~_CommAmount~_PayDays~_PayDate~_DeptCode~_GLCode",
+            "0~_C1~_C1~_~_~_~_~_" & slip & "~_ORD1~_10/03/2026~_~_~_~_~_~_~_~_0~_~_Final~_admin~_0~_0~_0~_~_~_~_~_~_~_~_~_~_~_",
+            "RecordCount~_Part~_RefPart~_Description~_Status~_Ord~_Supp~_RefPrice~_Disc~_Price~_Total~_UID",
+            "1~_P1~_~_Part P1~_ORD~_2~_2~_20~_~_20~_40~_" & uid), st.Dir)
+        Dim slipNo As String = co("", "0")
+        st.Sql("delete from ProdCsgn")
+        Assert.Equal(slipNo, co(slipNo, st.Value("select UID from Stktrans where ID='CO" & slipNo & "'", "o")))
+        Assert.Equal("1", st.Value("select count(*) from ProdCsgn where Part='P1' and Area='MAIN'"))
     End Sub
 
 End Class

@@ -56,6 +56,8 @@ Public Class SqlEditionTests
         Dim st As SqlEditionStore = QuasaNoJobTests.ServerStore(New SqlEditionStore())
         Dim dx As String = st.S("getproductpricerefdx", "Part='R100'", "PER", st.Dir, "10", "", "false", "1")
         Assert.Equal({"R100", "BRI:5,MEL:0,PER:12,Total:17"}, {Cell(dx, 1, 1), Cell(dx, 1, 11)})
+        ' no count asked for: the default number of rows
+        Assert.Equal("R100", Cell(st.S("getproductpricerefdx", "Part='R100'", "PER", st.Dir, "0", "", "false", "1"), 1, 1))
     End Sub
 
     <Fact>
@@ -150,6 +152,90 @@ Public Class SqlEditionTests
         Dim st As New SqlEditionStore()
         Assert.Equal("Success", st.S("setnewperiod", st.Dir))
         Assert.Equal("4", st.Value("select PeriodNo from Info"))
+    End Sub
+
+    <Fact>
+    Public Sub CostPlusPriceWithTaxIncludedPricesIsCalculated()
+        Dim st As New SqlEditionStore()
+        st.Sql("update PBSInfo set GSTIncPrice=true")
+        st.Sql("update Customer set PriceLvl='X25' where CustCode='C1'")
+        Assert.Equal("12.50", Cell(st.S("getproductpricedx", "Product.Part = 'P1'", "", st.Dir, "10", "C1", "false", "1"), 1, 8))
+    End Sub
+
+    <Fact>
+    Public Sub LocationsBuiltWithoutValidationLeaveAnEmptyLocation()
+        Dim st As New SqlEditionStore()
+        st.Sql("update Product set InStkQty=5 where Part='P1'")
+        Assert.Equal("Success", st.S("initialiseproductlocations", st.Dir, "ValidLcn~|false"))
+        Assert.Equal("", st.Value("select Location from Product where Part='P1'"))
+    End Sub
+
+    <Fact>
+    Public Sub CatalogueSearchShowsStockStatusAndKeepsItsLimitPastASpecialPrice()
+        Dim st As New SqlEditionStore()
+        st.Sql("update Product set InStkQty=5 where Part='P1'")
+        st.Sql("insert into CustPrce (CustCode, Part, Price) values ('C1', 'P1', 15)")
+        Dim rows() As String = st.S("getcatproductpricedx", "P", "", "", "", "", "", st.Dir, "0", "C1", "false", "1").Split({"~|"}, StringSplitOptions.None)
+        Assert.Equal({"4", "Y"}, {rows.Length.ToString(), Cell(rows(1), 0, 12)})
+    End Sub
+
+    <Fact>
+    Public Sub MatrixLevelFromAnotherLevelChangesTheTargetPrice()
+        Dim st As New SqlEditionStore()
+        st.Sql("update Product set GrpCode='G1', Price2=20, Price3=15 where Part='P1'")
+        st.Sql("insert into CustPrce (CustCode, [Group], SubGroup, Disc) values ('M1', 'G1', '', 'B0')")
+        Assert.Equal("", st.S("setpricefrommatrix", st.Dir, "100", "", "", "", "", "", "", "M1", "", "", ""))
+        Assert.Equal("20", st.Value("select Price3 from Product where Part='P1'"))
+    End Sub
+
+    <Fact>
+    Public Sub OrderFileLineOfTwelveColumnsIsPriced()
+        Dim st As SqlEditionStore = QuasaNoJobTests.ServerStore(New SqlEditionStore())
+        Dim dx As String = st.S("getproductrefstatus", "Lne~_Part~|1~_R100~_~_~_~_7~_7" & String.Concat(Enumerable.Repeat("~_", 5)), "BRI", "", st.Dir, "false")
+        Assert.Equal({"Ref part", "12"}, {Cell(dx, 1, 3).Trim(), Cell(dx, 1, 5)})
+    End Sub
+
+    <Fact>
+    Public Sub LastMonthsReceiptIsNotPostedBackWhenPriorTransactionsAreOff()
+        Dim st As New SqlEditionStore()
+        Dim cr As String = st.S("updatetransactiondx", QuasaNoStore.Dx(
+            "TransactionType~_CustCode~_DueDate~_PbsDate~_Received~_Discount~_PmtType~_PBSUser~_BatchID~_PriorPeriodCR",
+            "CR~_C2~_20/02/2026~_10/03/2026~_10~_0~_1~_admin~_3~_true", "ID~_Amount~_Apply~_UID", "~_10~_0~_0"), "CR", st.Dir)
+        Assert.StartsWith("CR1", cr)
+        Assert.DoesNotContain("PriorPeriodCR", cr)
+    End Sub
+
+    <Fact>
+    Public Sub SpreadsheetRowStartingWithAnEmptyCellKeepsItsColumns()
+        Dim st As New SqlEditionStore()
+        Dim sheet As String = Path.Combine(st.Dir, "import.xlsx")
+        Dim ef As New GemBox.Spreadsheet.ExcelFile
+        ef.Worksheets.Add("Sheet1").Cells(0, 1).Value = "B"
+        ef.Save(sheet)
+        Assert.Equal("~_B", st.S("readexcelfiledx", sheet))
+    End Sub
+
+    <Fact>
+    Public Sub ProductSearchGivesPackSizeAndNotesUnderTheirHeaders()
+        Dim st As New SqlEditionStore()
+        st.Sql("update Product set PackSize='BOX 10', Notes='Keep dry' where Part='P1'")
+        Dim dx As String = st.S("getproductsearchdx", "Part='P1'", "", "", st.Dir, "0")
+        Assert.Equal("packsize", Cell(dx, 0, 12))
+        Assert.Equal("BOX 10", Cell(dx, 1, 12))
+        Assert.Equal("Keep dry", Cell(dx, 1, 13))
+    End Sub
+
+    <Fact>
+    Public Sub PostDataGivesAsManyRecordsAsTheLimit()
+        Dim st As New SqlEditionStore()
+        Dim lines As New List(Of String)
+        For uid = 1 To 3
+            lines.Add("10/03/2026 09:00:00  " & CStr(uid).PadRight(10) & "post " & uid)
+        Next
+        File.WriteAllLines(st.Dir & "\pbspost.log", lines)
+        Dim got() As String = st.S("getpbspostdata", st.Dir, "pbspost.log", "1", "2").Split({vbCrLf, vbLf}, StringSplitOptions.RemoveEmptyEntries)
+        Assert.Equal(2, got.Length)
+        Assert.EndsWith("post 2", got(1))
     End Sub
 
     <Fact>
