@@ -368,9 +368,9 @@ Partial Public Class WelriNia
                         PricingPrice = CalcPriceDR(cust.Rows(0).Item("PriceLvl") & "", PricingPrice, pbs, drv, cust, pbssysdt, pbsreg, PricingQty, "", False)
                         If pbs.Rows(0).Item("PriceLvl") = True Then PriceLvl = Trim(drv("PriceLvl") & "") Else If pbssysdt.Rows(0).Item("PriceBySupplier") = True Then PriceLvl = Trim(drv("PrefSupp") & "") Else PriceLvl = Trim(drv("GrpCode") & "")
                         If PriceLvl > "" Then
-                            custview.RowFilter = "(Part = '" & Trim(drv("Part") & "") & "' or Group='" & PriceLvl & "'  or Group= '*' ) "
+                            custview.RowFilter = "(Part = '" & Trim(drv("Part") & "").Replace("'", "''") & "' or Group='" & PriceLvl.Replace("'", "''") & "'  or Group= '*' ) "
                         Else
-                            custview.RowFilter = "Part = '" & Trim(drv("Part") & "") & "'  or Group= '*' "
+                            custview.RowFilter = "Part = '" & Trim(drv("Part") & "").Replace("'", "''") & "'  or Group= '*' "
                         End If
                         If custview.Count > 0 Then
                             SpecialPrice = SpecPriceArrayDR(cust.Rows(0).Item("PriceLvl") & "", PricingPrice, pbs, drv, cust, pbssysdt, pbsreg, custview, PricingQty, custview.Count, "", False)
