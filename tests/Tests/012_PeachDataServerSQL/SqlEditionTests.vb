@@ -56,6 +56,8 @@ Public Class SqlEditionTests
         Dim st As SqlEditionStore = QuasaNoJobTests.ServerStore(New SqlEditionStore())
         Dim dx As String = st.S("getproductpricerefdx", "Part='R100'", "PER", st.Dir, "10", "", "false", "1")
         Assert.Equal({"R100", "BRI:5,MEL:0,PER:12,Total:17"}, {Cell(dx, 1, 1), Cell(dx, 1, 11)})
+        ' no count asked for: the default number of rows
+        Assert.Equal("R100", Cell(st.S("getproductpricerefdx", "Part='R100'", "PER", st.Dir, "0", "", "false", "1"), 1, 1))
     End Sub
 
     <Fact>
@@ -150,6 +152,134 @@ Public Class SqlEditionTests
         Dim st As New SqlEditionStore()
         Assert.Equal("Success", st.S("setnewperiod", st.Dir))
         Assert.Equal("4", st.Value("select PeriodNo from Info"))
+    End Sub
+
+    <Fact>
+    Public Sub CostPlusPriceWithTaxIncludedPricesIsCalculated()
+        Dim st As New SqlEditionStore()
+        st.Sql("update PBSInfo set GSTIncPrice=true")
+        st.Sql("update Customer set PriceLvl='X25' where CustCode='C1'")
+        Assert.Equal("12.50", Cell(st.S("getproductpricedx", "Product.Part = 'P1'", "", st.Dir, "10", "C1", "false", "1"), 1, 8))
+    End Sub
+
+    <Fact>
+    Public Sub LocationsBuiltWithoutValidationLeaveAnEmptyLocation()
+        Dim st As New SqlEditionStore()
+        st.Sql("update Product set InStkQty=5 where Part='P1'")
+        Assert.Equal("Success", st.S("initialiseproductlocations", st.Dir, "ValidLcn~|false"))
+        Assert.Equal("", st.Value("select Location from Product where Part='P1'"))
+    End Sub
+
+    <Fact>
+    Public Sub CatalogueSearchShowsStockStatusAndKeepsItsLimitPastASpecialPrice()
+        Dim st As New SqlEditionStore()
+        st.Sql("update Product set InStkQty=5 where Part='P1'")
+        st.Sql("insert into CustPrce (CustCode, Part, Price) values ('C1', 'P1', 15)")
+        Dim rows() As String = st.S("getcatproductpricedx", "P", "", "", "", "", "", st.Dir, "0", "C1", "false", "1").Split({"~|"}, StringSplitOptions.None)
+        Assert.Equal({"4", "Y"}, {rows.Length.ToString(), Cell(rows(1), 0, 12)})
+    End Sub
+
+    <Fact>
+    Public Sub MatrixLevelFromAnotherLevelChangesTheTargetPrice()
+        Dim st As New SqlEditionStore()
+        st.Sql("update Product set GrpCode='G1', Price2=20, Price3=15 where Part='P1'")
+        st.Sql("insert into CustPrce (CustCode, [Group], SubGroup, Disc) values ('M1', 'G1', '', 'B0')")
+        Assert.Equal("", st.S("setpricefrommatrix", st.Dir, "100", "", "", "", "", "", "", "M1", "", "", ""))
+        Assert.Equal("20", st.Value("select Price3 from Product where Part='P1'"))
+    End Sub
+
+    <Fact>
+    Public Sub OrderFileLineOfTwelveColumnsIsPriced()
+        Dim st As SqlEditionStore = QuasaNoJobTests.ServerStore(New SqlEditionStore())
+        Dim dx As String = st.S("getproductrefstatus", "Lne~_Part~|1~_R100~_~_~_~_7~_7" & String.Concat(Enumerable.Repeat("~_", 5)), "BRI", "", st.Dir, "false")
+        Assert.Equal({"Ref part", "12"}, {Cell(dx, 1, 3).Trim(), Cell(dx, 1, 5)})
+    End Sub
+
+    <Fact>
+    Public Sub LastMonthsReceiptIsNotPostedBackWhenPriorTransactionsAreOff()
+        Dim st As New SqlEditionStore()
+        Dim cr As String = st.S("updatetransactiondx", QuasaNoStore.Dx(
+            "TransactionType~_CustCode~_DueDate~_PbsDate~_Received~_Discount~_PmtType~_PBSUser~_BatchID~_PriorPeriodCR",
+            "CR~_C2~_20/02/2026~_10/03/2026~_10~_0~_1~_admin~_3~_true", "ID~_Amount~_Apply~_UID", "~_10~_0~_0"), "CR", st.Dir)
+        Assert.StartsWith("CR1", cr)
+        Assert.DoesNotContain("PriorPeriodCR", cr)
+    End Sub
+
+    <Fact>
+    Public Sub SpreadsheetRowStartingWithAnEmptyCellKeepsItsColumns()
+        Dim st As New SqlEditionStore()
+        Dim sheet As String = Path.Combine(st.Dir, "import.xlsx")
+        Dim ef As New GemBox.Spreadsheet.ExcelFile
+        ef.Worksheets.Add("Sheet1").Cells(0, 1).Value = "B"
+        ef.Save(sheet)
+        Assert.Equal("~_B", st.S("readexcelfiledx", sheet))
+    End Sub
+
+    <Fact>
+    Public Sub ProductSearchGivesPackSizeAndNotesUnderTheirHeaders()
+        Dim st As New SqlEditionStore()
+        st.Sql("update Product set PackSize='BOX 10', Notes='Keep dry' where Part='P1'")
+        Dim dx As String = st.S("getproductsearchdx", "Part='P1'", "", "", st.Dir, "0")
+        Assert.Equal("packsize", Cell(dx, 0, 12))
+        Assert.Equal("BOX 10", Cell(dx, 1, 12))
+        Assert.Equal("Keep dry", Cell(dx, 1, 13))
+    End Sub
+
+    <Fact>
+    Public Sub PostDataGivesAsManyRecordsAsTheLimit()
+        Dim st As New SqlEditionStore()
+        Dim lines As New List(Of String)
+        For uid = 1 To 3
+            lines.Add("10/03/2026 09:00:00  " & CStr(uid).PadRight(10) & "post " & uid)
+        Next
+        File.WriteAllLines(st.Dir & "\pbspost.log", lines)
+        Dim got() As String = st.S("getpbspostdata", st.Dir, "pbspost.log", "1", "2").Split({vbCrLf, vbLf}, StringSplitOptions.RemoveEmptyEntries)
+        Assert.Equal(2, got.Length)
+        Assert.EndsWith("post 2", got(1))
+    End Sub
+
+    <Fact>
+    Public Sub RenamedCustomerStaysThePriceSourceOfOthers()
+        Dim st As New SqlEditionStore()
+        st.Sql("update Customer set PriceAS='C1' where CustCode='C2'")
+        Assert.Equal("Success", st.S("changecustcode", "C1", "C5", "0", st.Dir))
+        Assert.Equal("C5", st.Value("select PriceAS from Customer where CustCode='C2'"))
+    End Sub
+
+    <Fact>
+    Public Sub CustomerOrderKeepsItsPayDate()
+        Dim st As New SqlEditionStore()
+        Dim slip As String = st.S("updatecustomerorderdx", QuasaNoStore.Dx(
+            "UID~_CustCode~_BillTo~_DelName~_DelAd1~_DelAd2~_DelAd3~_PackSlip~_OrderNo~_DueDate~_Reference~_SalesMan~_Courier~_ConNote~_Cartons~_Weight~_Message~_Freight~_Area~_Status~_UserID~_Paid~_Tendered~_Change~_InvoicedBy~_PackedBy~_CheckedBy~_CashDiscRate~_CashDiscAmount~_CommRate~_CommAmount~_PayDays~_PayDate~_DeptCode~_GLCode",
+            "0~_C1~_C1~_~_~_~_~_~_ORD1~_10/03/2026~_~_~_~_~_~_~_~_0~_~_Final~_admin~_0~_0~_0~_~_~_~_~_~_~_~_30~_09/04/2026~_~_",
+            "RecordCount~_Part~_RefPart~_Description~_Status~_Ord~_Supp~_RefPrice~_Disc~_Price~_Total~_UID",
+            "1~_P1~_~_Part P1~_ORD~_2~_2~_20~_~_20~_40~_0"), st.Dir)
+        Assert.Equal("09/04/2026", CDate(st.Value("select PayDate from Pbstrans where ID='CO" & slip & "'", "o")).ToString("dd/MM/yyyy"))
+    End Sub
+
+    <Fact>
+    Public Sub ConsignmentBackorderRepostAddsTheMissingAreaRow()
+        Dim st As New SqlEditionStore()
+        st.Sql("update Info set CsgnYN=true, CsgnWH='MAIN'")
+        Dim co = Function(slip As String, uid As String) st.S("updatecustomerorderdx", QuasaNoStore.Dx(
+            "UID~_CustCode~_BillTo~_DelName~_DelAd1~_DelAd2~_DelAd3~_PackSlip~_OrderNo~_DueDate~_Reference~_SalesMan~_Courier~_ConNote~_Cartons~_Weight~_Message~_Freight~_Area~_Status~_UserID~_Paid~_Tendered~_Change~_InvoicedBy~_PackedBy~_CheckedBy~_CashDiscRate~_CashDiscAmount~_CommRate~_CommAmount~_PayDays~_PayDate~_DeptCode~_GLCode",
+            "0~_C1~_C1~_~_~_~_~_" & slip & "~_ORD1~_10/03/2026~_~_~_~_~_~_~_~_0~_~_Final~_admin~_0~_0~_0~_~_~_~_~_~_~_~_~_~_~_",
+            "RecordCount~_Part~_RefPart~_Description~_Status~_Ord~_Supp~_RefPrice~_Disc~_Price~_Total~_UID",
+            "1~_P1~_~_Part P1~_ORD~_2~_2~_20~_~_20~_40~_" & uid), st.Dir)
+        Dim slipNo As String = co("", "0")
+        st.Sql("delete from ProdCsgn")
+        Assert.Equal(slipNo, co(slipNo, st.Value("select UID from Stktrans where ID='CO" & slipNo & "'", "o")))
+        Assert.Equal("1", st.Value("select count(*) from ProdCsgn where Part='P1' and Area='MAIN'"))
+    End Sub
+
+    <Fact>
+    Public Sub MinLevelAveragesNoMoreThanTheMonthsItSums()
+        Dim st As New SqlEditionStore()
+        st.Sql("update Product set PrefSupp='SUP1', ROManual=false, Sea=false where Part='P1'")
+        st.Sql("update Supplier set Averaging=36 where SuppCode='SUP1'")
+        st.Sql("insert into ProdGrph (Part, [Year], [Month], SalesQty) values ('P1', 2025, 6, 280)")
+        Assert.Equal("", st.S("generateminmaxlevelsdx", "PrefSupp~_SalesOnly~_UsePrefSuppSettings~_MinWeeks~_MaxWeeks~|SUP1~_True~_True~_4~_8", "", st.Dir))
+        Assert.Equal("12", st.Value("select MinLvlQty from Product where Part='P1'"))
     End Sub
 
 End Class
