@@ -109,9 +109,9 @@ Partial Public Class WelriNia
                 Next
 
                 Finally
-                If fDB IsNot Nothing Then fDB.Close()
-                If bDB IsNot Nothing Then bDB.Close()
-                If dbRW IsNot Nothing Then dbRW.Close()
+                closeRS(fDB)
+                closeRS(bDB)
+                closeRS(dbRW)
                 fDBE.Close()
                 End Try
 
