@@ -133,7 +133,7 @@ Partial Public Class PeachOnlineServer
 
                 Dim strFn As String = LCase(spv(0))
 
-                If strFn = "getversion" Or strFn = "getfiledata" Or strFn = "getrdlfilelist" Or
+                If strFn = "getversion" Or strFn = "getrdlfilelist" Or
                                 strFn = "verifyuser" Or strFn = "verifyusersql" Or strFn = "verifyv12user" Or
                                 strFn = "getv12user" Or strFn = "getpoluser" Or strFn = "verifypoluser" Or strFn = "getusercdx" Or strFn = "getservertoken" _
                                 Or strFn = "getmobileusercdx" Or strFn = "getmobileuserpdx" Or strFn = "clearserverdatacache" Then
@@ -304,7 +304,7 @@ Partial Public Class PeachOnlineServer
                             threadResult = Me.threadResult
 
                         End If
-                        If bServerWrite And (Not bServerRead) Then
+                        If bServerWrite And (Not bServerRead) And Mid(threadResult, 1, 1) <> "!" Then
                             Cache.Insert(strCacheKey, threadResult, Nothing, DateTime.Now.AddSeconds(300), TimeSpan.Zero)
                         End If
                     End If
@@ -321,14 +321,19 @@ Partial Public Class PeachOnlineServer
 
                     Dim errorMsg As String = " "
                     Dim perfContent As String = " "
+                    Dim logContent As String = strContents
+                    If strFn = "verifyuser" Or strFn = "verifyusersql" Or strFn = "verifyv12user" Or strFn = "getv12user" Or strFn = "getpoluser" Or strFn = "verifypoluser" _
+                                Or strFn = "getmobileusercdx" Or strFn = "getmobileuserpdx" Then
+                        logContent = strFn
+                    End If
                     If stopwatch.ElapsedMilliseconds > 3000 Then
                         errorMsg = "*"
-                        perfContent = strContents
+                        perfContent = logContent
                     End If
 
                     If Mid(threadResult, 1, 1) = "!" Then
                         errorMsg = threadResult
-                        perfContent = strContents
+                        perfContent = logContent
                     End If
 
                     Dim strElapsedTime As String = (stopwatch.ElapsedMilliseconds / 1000).ToString("0.##0") & strMarker
