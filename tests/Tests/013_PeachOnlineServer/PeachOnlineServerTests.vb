@@ -63,6 +63,8 @@ Public Class PeachOnlineServerTests
         Dim run = If(Environment.GetEnvironmentVariable("PEACH_RUN"), Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../run/web"))
         Assert.Contains(File.ReadAllLines(Path.Combine(run, "sites/peachonline/UserLog.txt")), Function(l) l.Contains(",SVR,A1,127.0.0.1," & id & "_ADMIN,*****,Acme,Ann,"))
         Assert.Equal("!Invalid Username and Password", Post("peachonlineserver.aspx", "f=getmobileusercdx&u=" & id & "_BOB&pwd=pw2&type=MOB"))
+        ' the failed sign-ins are in the performance log without their passwords
+        Assert.DoesNotContain(File.ReadAllLines(Path.Combine(run, "sites/peachonline/pbsperf.log")), Function(l) l.Contains(id) And l.Contains("pw2"))
         For Each v In {"'" & id & "_BOB', 'password', 'pw1'", "'" & id & "_BOB', 'mobile_access', 'true'", "'V12Global', 'option_allowmobileaccess', 'true'"}
             Assert.Equal("Success", Keyed("f=updatesql&sql=INSERT INTO UserList (username, field, [Value]) VALUES (" & v & ")&lcn=./database&db=pbs.mdb"))
         Next
@@ -87,12 +89,18 @@ Public Class PeachOnlineServerTests
 
     <Fact>
     Public Sub CachedCallAnswersFromMemoryUntilCleared()
-        Dim q = "f=_getfiledata&folder=" & dir & "&file=a.txt"
+        VeldaLor.GlobalSettings.mToken = Post("peachonlineserver.aspx", "f=getservertoken")
+        Dim q = VeldaLor.GlobalSettings.fnKey("f=_getfiledata&folder=" & dir & "&file=a.txt")
         Assert.Equal("0123456789", Post("peachonlineserver.aspx", q))
         File.WriteAllText(Path.Combine(dir, "a.txt"), "changed")
         Assert.Equal("0123456789", Post("peachonlineserver.aspx", q))
         Assert.Equal("Success", Post("peachonlineserver.aspx", "f=clearserverdatacache"))
         Assert.Equal("changed", Post("peachonlineserver.aspx", q))
+        ' a failed call is not kept: once its database is there, the same call reads it
+        q = VeldaLor.GlobalSettings.fnKey("f=_getcdx&sql=SELECT Part FROM Product WHERE Part = 'none'&lcn=" & dir & "&db=x.mdb")
+        Assert.StartsWith("!", Post("peachonlineserver.aspx", q))
+        File.Copy(Path.Combine(data, "pbs.mdb"), Path.Combine(dir, "x.mdb"))
+        Assert.Equal("0~_Part", Post("peachonlineserver.aspx", q))
     End Sub
 
     <Fact>
@@ -107,7 +115,8 @@ Public Class PeachOnlineServerTests
 
     <Fact>
     Public Sub FileDataComesOverHttp()
-        Assert.Equal("0123456789", Post("peachonlineserver.aspx", "f=getfiledata&folder=" & dir & "&file=a.txt"))
+        Assert.Equal("0123456789", Keyed("f=getfiledata&folder=" & dir & "&file=a.txt"))
+        Assert.StartsWith("!KVE:Session Key not valid", Post("peachonlineserver.aspx", "f=getfiledata&folder=" & dir & "&file=a.txt"))
     End Sub
 
     <Fact>
