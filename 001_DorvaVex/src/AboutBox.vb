@@ -1,4 +1,4 @@
-' About box of the sync program (written from its callers: DorvaVex.3.vb sets lblVersionDate, DorvaVex.11.vb shows it).
+' About box of the sync program (written from its callers: Form1_Load sets lblVersionDate, PictureBox1_Click shows it).
 Public Class AboutBox
     Inherits System.Windows.Forms.Form
 

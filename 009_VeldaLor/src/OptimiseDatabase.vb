@@ -727,12 +727,12 @@ Public Class OptimiseDatabase
     End Function
 
     Private Async Function FileHistory(dbVersion As Integer) As Task(Of String)
-        ' The years up to the history date, each into its Pbst<year> file (OptimiseDatabase.9.vb).
+        ' The years up to the history date, each into its Pbst<year> file.
         Return Await AddHistoryTables(dbVersion)
     End Function
 
     Private Async Function FileHistoryYears(historyYear As Integer, dbVersion As Integer) As Task(Of Boolean)
-        ' One year's finished records into Pbst<year>.New (OptimiseDatabase.10.vb).
+        ' One year's finished records into Pbst<year>.New.
         Return Await DoOptimise(historyYear, dbVersion)
     End Function
 
