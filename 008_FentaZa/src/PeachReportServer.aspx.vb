@@ -224,7 +224,7 @@ Public Class PeachReportServer
             Dim RptSourceStr As IO.MemoryStream
             myRPT = New LocalReport
             ds = New DataSet
-            ds = GenRpt.bm(False, rptFile, WhereSQL, DBLocation, RptFormat, grp1, grp2, summ1, summ2, rptExtraOptions, wizardSQL)
+            ds = GenRpt.qryDataset(False, rptFile, WhereSQL, DBLocation, RptFormat, grp1, grp2, summ1, summ2, rptExtraOptions, wizardSQL)
             If (Mid(ds.DataSetName, 1, 1) = "!") Then Throw New ArgumentException(ds.DataSetName)
             RptXMLDoc = New XmlDocument()
             RptXMLDoc.XmlResolver = Nothing

@@ -543,7 +543,7 @@ Partial Public Class PeachReportService
         ' rqs (alphaX): report~where~data folder~format~group 1~group 2~summary 1~summary 2~extra options, as the RDL viewer page is asked
         Dim ia1() As String = GenXLRpt.alphaX(rqs).Split("~")
         Dim ds As DataSet
-        ds = GenRpt.bm(True, ia1.GetValue(0), ia1.GetValue(1).Replace("`", "<").Replace("^", "&"), ia1.GetValue(2), Val(ia1.GetValue(3)), ia1.GetValue(4), ia1.GetValue(5), xTrue(ia1.GetValue(6)), xTrue(ia1.GetValue(7)), ia1.GetValue(8), "")
+        ds = GenRpt.qryDataset(True, ia1.GetValue(0), ia1.GetValue(1).Replace("`", "<").Replace("^", "&"), ia1.GetValue(2), Val(ia1.GetValue(3)), ia1.GetValue(4), ia1.GetValue(5), xTrue(ia1.GetValue(6)), xTrue(ia1.GetValue(7)), ia1.GetValue(8), "")
         If Mid(ds.DataSetName, 1, 1) <> "!" Then ds = NetObj.GetPBSData(ds.DataSetName, "", ia1.GetValue(2), "", 0, False, "", "", False, "")
         If Mid(ds.DataSetName, 1, 1) = "!" Then Return ds.DataSetName
         Return Trim(Str(ds.Tables(0).Rows.Count))

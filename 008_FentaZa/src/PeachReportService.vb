@@ -32,7 +32,7 @@ Partial Public Class PeachReportService
 
             Dim PeachReport As New LocalReport
             Dim ds As New DataSet
-            ds = GenRpt.bm(False, rptFile, WhereSQL, DBLocation, RptFormat, grp1, grp2, summ1, summ2, rptExtraOptions, wizardSQL)
+            ds = GenRpt.qryDataset(False, rptFile, WhereSQL, DBLocation, RptFormat, grp1, grp2, summ1, summ2, rptExtraOptions, wizardSQL)
             If Mid(ds.DataSetName, 1, 1) = "!" Then
                 Throw New Exception(ds.DataSetName)
             End If

@@ -66,7 +66,7 @@ Partial Public Class PrintReport
         bSelectAll = tbl.GetValue(7)
         bCurrentRow = tbl.GetValue(8)
         sNav = tbl.GetValue(9)
-        ds = GenRpt.bm(False, If(IO.File.Exists(GlobalSettings.storeFolder & "\" & reportFileName), GlobalSettings.storeFolder & "\" & reportFileName, reportFileName), sTitleC, pOvr, nStudioId, sReportUrl, sPsf, bSelectAll, bCurrentRow, sNav, sTitle)
+        ds = GenRpt.qryDataset(False, If(IO.File.Exists(GlobalSettings.storeFolder & "\" & reportFileName), GlobalSettings.storeFolder & "\" & reportFileName, reportFileName), sTitleC, pOvr, nStudioId, sReportUrl, sPsf, bSelectAll, bCurrentRow, sNav, sTitle)
 
         ' A data set name starting with "!" carries an error message from the generator instead of
         ' data, so it is shown and nothing is previewed.

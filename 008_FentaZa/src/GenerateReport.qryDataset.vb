@@ -4,7 +4,7 @@ Imports Microsoft.Reporting.WebForms
 Imports System.Xml
 
 Partial Public Class GenerateReport
-    Function bm(ByVal sqlOnly As Boolean, ByVal rptFile As String, ByVal WhereSQL As String, ByVal DBLocation As String, ByVal RptFormat As Integer, ByVal grp1 As String, ByVal grp2 As String, ByVal summ1 As Boolean, summ2 As Boolean, ByVal rptExtraOptions As String, ByVal wizardSQL As String) As DataSet
+    Function qryDataset(ByVal sqlOnly As Boolean, ByVal rptFile As String, ByVal WhereSQL As String, ByVal DBLocation As String, ByVal RptFormat As Integer, ByVal grp1 As String, ByVal grp2 As String, ByVal summ1 As Boolean, summ2 As Boolean, ByVal rptExtraOptions As String, ByVal wizardSQL As String) As DataSet
         Try
             Dim CommandText As String = ""
             Dim sql As String = ""
