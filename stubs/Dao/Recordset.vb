@@ -287,7 +287,7 @@ Namespace Microsoft.Office.Interop.Access.Dao
 
         Private Sub CheckEdit()
             If _closed Then Throw New JetException(3420, "Object invalid or no longer set.")
-            _edit = 0
+            _edit = EditModeEnum.dbEditNone
         End Sub
 
         Private Sub NeedRows()
@@ -426,11 +426,11 @@ Namespace Microsoft.Office.Interop.Access.Dao
         End Sub
 
         Public Sub CancelUpdate(Optional UpdateType As Integer = 1)
-            _edit = 0
+            _edit = EditModeEnum.dbEditNone
         End Sub
 
         Public Sub Update(Optional UpdateType As Integer = 1, Optional Force As Boolean = False)
-            If _edit = 0 Then Throw New JetException(3020, "Update or CancelUpdate without AddNew or Edit.")
+            If _edit = EditModeEnum.dbEditNone Then Throw New JetException(3020, "Update or CancelUpdate without AddNew or Edit.")
             Dim cols As New List(Of String), vals As New List(Of Object)
             For i = 0 To Names.Count - 1
                 If _changed(i) Then
@@ -476,7 +476,7 @@ Namespace Microsoft.Office.Interop.Access.Dao
                 If ex.Message.Contains("UNIQUE") Then Throw New JetException(3022, "The changes you requested to the table were not successful because they would create duplicate values in the index, primary key, or relationship.", ex)
                 Throw New JetException(3000, ex.Message, ex)
             End Try
-            _edit = 0
+            _edit = EditModeEnum.dbEditNone
             c.Touch(TableRef())
             If _isTable Then _loadedAt = c.ChangeCount
         End Sub
@@ -516,14 +516,14 @@ Namespace Microsoft.Office.Interop.Access.Dao
         ' ---- field access for Field ----
 
         Friend Function GetValue(i As Integer) As Object
-            If _edit <> 0 Then Return _buffer(i)
+            If _edit <> EditModeEnum.dbEditNone Then Return _buffer(i)
             If _closed Then Throw New JetException(3420, "Object invalid or no longer set.")
             If EOF OrElse BOF Then Throw New JetException(3021, "No current record.")
             Return _rows(_pos).Values(i)
         End Function
 
         Friend Sub SetValue(i As Integer, v As Object)
-            If _edit = 0 Then Throw New JetException(3020, "Update or CancelUpdate without AddNew or Edit.")
+            If _edit = EditModeEnum.dbEditNone Then Throw New JetException(3020, "Update or CancelUpdate without AddNew or Edit.")
             If TypeOf v Is Field Then v = DirectCast(v, Field).Value
             ' convert now, as DAO does, so a wrong value fails at the assignment
             _buffer(i) = JetEngine.FromStorage(JetEngine.ForColumn(v, JetEngine.TypeOfDecl(Decls(i)), JetEngine.SizeOfDecl(Decls(i)), Names(i)), Decls(i))
