@@ -425,11 +425,11 @@ Namespace Microsoft.Office.Interop.Access.Dao
             ReDim _changed(Names.Count - 1)
         End Sub
 
-        Public Sub CancelUpdate(Optional UpdateType As Integer = 1)
+        Public Sub CancelUpdate(Optional UpdateType As Integer = UpdateTypeEnum.dbUpdateRegular)
             _edit = EditModeEnum.dbEditNone
         End Sub
 
-        Public Sub Update(Optional UpdateType As Integer = 1, Optional Force As Boolean = False)
+        Public Sub Update(Optional UpdateType As Integer = UpdateTypeEnum.dbUpdateRegular, Optional Force As Boolean = False)
             If _edit = EditModeEnum.dbEditNone Then Throw New JetException(3020, "Update or CancelUpdate without AddNew or Edit.")
             Dim cols As New List(Of String), vals As New List(Of Object)
             For i = 0 To Names.Count - 1
