@@ -154,11 +154,10 @@ Namespace Microsoft.Office.Interop.Access.Dao
         Private Sub Sort()
             If _keyCols.Count = 0 Then Return
             Dim n = _keyCols.Count
-            Dim sorted = _rows.OrderBy(Function(r) r, Comparer(Of RsRow).Create(Function(a, b)
-                                                                                   Dim r1 = CompareKeys(KeyOf(a), KeyOf(b), n)
-                                                                                   Return If(r1 <> 0, r1, a.RowId.CompareTo(b.RowId))
-                                                                               End Function)).ToList()
-            _rows = sorted
+            _rows = _rows.OrderBy(Function(r) r, Comparer(Of RsRow).Create(Function(a, b)
+                                                                              Dim r1 = CompareKeys(KeyOf(a), KeyOf(b), n)
+                                                                              Return If(r1 <> 0, r1, a.RowId.CompareTo(b.RowId))
+                                                                          End Function)).ToList()
         End Sub
 
         ' ---- DAO members ----
