@@ -190,7 +190,7 @@ Namespace Microsoft.Office.Interop.Access.Dao
         ''' <summary>Windows path to this machine's file: "\" becomes "/", ";pwd=" style suffixes are dropped and each part
         ''' of the path is found without regard to case, as on Windows.</summary>
         Public Shared Function MapPath(p As String) As String
-            p = Trim(CStr(p)).Trim(""""c, "'"c).Replace("\", "/")
+            p = Trim(p).Trim(""""c, "'"c).Replace("\", "/")
             Do While p.Contains("//")
                 p = p.Replace("//", "/")
             Loop
@@ -481,7 +481,7 @@ Namespace Microsoft.Office.Interop.Access.Dao
                     Case DataTypeEnum.dbInteger : Return CShort(NumberOf(v))
                     Case DataTypeEnum.dbByte : Return CByte(NumberOf(v))
                     Case DataTypeEnum.dbSingle : Return CSng(NumberOf(v))
-                    Case DataTypeEnum.dbDouble : Return CDbl(NumberOf(v))
+                    Case DataTypeEnum.dbDouble : Return NumberOf(v)
                     Case DataTypeEnum.dbCurrency : Return Math.Round(CDec(NumberOf(v)), 4)
                     Case DataTypeEnum.dbBoolean
                         If TypeOf v Is Boolean Then Return v
