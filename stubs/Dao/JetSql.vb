@@ -398,7 +398,6 @@ Namespace Microsoft.Office.Interop.Access.Dao
             Dim joined = spec.Any(Function(x) x.IsWord("JOIN")) OrElse spec.Any(Function(x) x.IsOp(","))
             If Not joined Then Return "UPDATE " & Text(spec) & " SET " & Text(sets) & If(where Is Nothing, "", " WHERE " & Text(where))
             ' find the target table (by the SET qualifier: a table name or its alias) in the join
-            Dim names = spec.Where(Function(x) x.Kind = "w"c OrElse x.Kind = "b"c).ToList()
             Dim refName As String = Nothing, real As String = Nothing
             For i = 0 To spec.Count - 1
                 Dim x = spec(i)
