@@ -96,10 +96,10 @@ Namespace GemBox.Spreadsheet
         End Sub
         Public Shared Function FromName(name As ColorName) As SpreadsheetColor
             Select Case CInt(name)
-                Case 8 : Return New SpreadsheetColor(Color.Black)
-                Case 9 : Return New SpreadsheetColor(Color.White)
-                Case 23 : Return New SpreadsheetColor(Color.Gray)
-                Case 22, 27 : Return New SpreadsheetColor(Color.Silver)
+                Case ColorName.Black : Return New SpreadsheetColor(Color.Black)
+                Case ColorName.White : Return New SpreadsheetColor(Color.White)
+                Case ColorName.Grey50 : Return New SpreadsheetColor(Color.Gray)
+                Case ColorName.Grey25, 27 : Return New SpreadsheetColor(Color.Silver)
                 Case 64 : Return New SpreadsheetColor(Color.Black)
                 Case Else
                     Dim p = NPOI.HSSF.Util.HSSFColor.GetIndexHash()
