@@ -772,7 +772,7 @@ Namespace GemBox.Spreadsheet
             Dim fill As Color? = If(cs?.FillPattern._color, ks?.FillPattern._color)
             Dim fName = If(cs?.Font._name, If(ks?.Font._name, If(n.Font._name, "Arial")))
             Dim fSize = Pick(chain, Function(s) s.Font._size, 200)
-            Dim fWeight = Pick(chain, Function(s) s.Font._weight, 400)
+            Dim fWeight = Pick(chain, Function(s) s.Font._weight, ExcelFont.NormalWeight)
             Dim fItalic = Pick(chain, Function(s) s.Font._italic, False)
             Dim fColor = Pick(chain, Function(s) s.Font._color, Color.Black)
             Dim b = If(cs?.Borders, New CellBorders)
