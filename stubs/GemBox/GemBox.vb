@@ -409,8 +409,7 @@ Namespace GemBox.Spreadsheet
             End Get
         End Property
         Public Function GetEnumerator() As IEnumerator(Of ExcelColumn) Implements IEnumerable(Of ExcelColumn).GetEnumerator
-            Dim n = Count
-            Return Enumerable.Range(0, n).Select(Function(i) Item(i)).GetEnumerator()
+            Return Enumerable.Range(0, Count).Select(Function(i) Item(i)).GetEnumerator()
         End Function
         Private Function GetEnumerator1() As IEnumerator Implements IEnumerable.GetEnumerator
             Return GetEnumerator()
@@ -513,8 +512,7 @@ Namespace GemBox.Spreadsheet
         Friend titleRow As Integer = -1, titleCount As Integer
         Friend printArea As CellRange
         Public Sub SetPrintTitles(row As ExcelRow, count As Integer)
-            Dim sheetRows = printRows
-            titleRow = sheetRows.list.IndexOf(row)
+            titleRow = printRows.list.IndexOf(row)
             titleCount = count
         End Sub
         Public Sub SetPrintArea(range As CellRange)
