@@ -37,7 +37,7 @@ Namespace Microsoft.Reporting
         Public Sub Refresh()
         End Sub
 
-        Protected Function Definition_() As XDocument
+        Protected Function CurrentDefinition() As XDocument
             ' The layout is read again when another report path has been set since.
             If ReportPath > "" AndAlso ReportPath <> definitionPath Then
                 definition = XDocument.Load(File.OpenRead(ReportPath))
@@ -48,7 +48,7 @@ Namespace Microsoft.Reporting
 
         ''' <summary>The title and the lines the renderer writes: per data source its name, the fields and one line per row.</summary>
         Friend Function RenderLines(sources As IEnumerable(Of DataSourceCore), ByRef title As String) As List(Of String)
-            Dim rdl = Definition_()
+            Dim rdl = CurrentDefinition()
             title = DisplayName
             If title = "" AndAlso ReportPath > "" Then title = Path.GetFileNameWithoutExtension(ReportPath)
             If title = "" Then title = "Report"
