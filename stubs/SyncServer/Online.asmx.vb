@@ -29,7 +29,7 @@ Public Class Online
         ' the file is found without regard to case, as the engine finds it
         Dim exists As Boolean = IO.Directory.Exists(dir) AndAlso IO.Directory.GetFiles(dir).Any(Function(x) String.Equals(IO.Path.GetFileName(x), IO.Path.GetFileName(file), StringComparison.OrdinalIgnoreCase))
         If isStats AndAlso Not exists Then
-            db = Engine.CreateDatabase(path, ";LANGID=0x0409;CP=1252;COUNTRY=0")
+            db = Engine.CreateDatabase(path, DAO.LanguageConstants.dbLangGeneral)
             For Each ddl As String In StatsTables
                 db.Execute(ddl)
             Next
