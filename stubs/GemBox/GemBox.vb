@@ -96,10 +96,10 @@ Namespace GemBox.Spreadsheet
         End Sub
         Public Shared Function FromName(name As ColorName) As SpreadsheetColor
             Select Case CInt(name)
-                Case 8 : Return New SpreadsheetColor(Color.Black)
-                Case 9 : Return New SpreadsheetColor(Color.White)
-                Case 23 : Return New SpreadsheetColor(Color.Gray)
-                Case 22, 27 : Return New SpreadsheetColor(Color.Silver)
+                Case ColorName.Black : Return New SpreadsheetColor(Color.Black)
+                Case ColorName.White : Return New SpreadsheetColor(Color.White)
+                Case ColorName.Grey50 : Return New SpreadsheetColor(Color.Gray)
+                Case ColorName.Grey25, 27 : Return New SpreadsheetColor(Color.Silver)
                 Case 64 : Return New SpreadsheetColor(Color.Black)
                 Case Else
                     Dim p = NPOI.HSSF.Util.HSSFColor.GetIndexHash()
@@ -409,8 +409,7 @@ Namespace GemBox.Spreadsheet
             End Get
         End Property
         Public Function GetEnumerator() As IEnumerator(Of ExcelColumn) Implements IEnumerable(Of ExcelColumn).GetEnumerator
-            Dim n = Count
-            Return Enumerable.Range(0, n).Select(Function(i) Item(i)).GetEnumerator()
+            Return Enumerable.Range(0, Count).Select(Function(i) Item(i)).GetEnumerator()
         End Function
         Private Function GetEnumerator1() As IEnumerator Implements IEnumerable.GetEnumerator
             Return GetEnumerator()
@@ -513,8 +512,7 @@ Namespace GemBox.Spreadsheet
         Friend titleRow As Integer = -1, titleCount As Integer
         Friend printArea As CellRange
         Public Sub SetPrintTitles(row As ExcelRow, count As Integer)
-            Dim sheetRows = printRows
-            titleRow = sheetRows.list.IndexOf(row)
+            titleRow = printRows.list.IndexOf(row)
             titleCount = count
         End Sub
         Public Sub SetPrintArea(range As CellRange)
@@ -772,7 +770,7 @@ Namespace GemBox.Spreadsheet
             Dim fill As Color? = If(cs?.FillPattern._color, ks?.FillPattern._color)
             Dim fName = If(cs?.Font._name, If(ks?.Font._name, If(n.Font._name, "Arial")))
             Dim fSize = Pick(chain, Function(s) s.Font._size, 200)
-            Dim fWeight = Pick(chain, Function(s) s.Font._weight, 400)
+            Dim fWeight = Pick(chain, Function(s) s.Font._weight, ExcelFont.NormalWeight)
             Dim fItalic = Pick(chain, Function(s) s.Font._italic, False)
             Dim fColor = Pick(chain, Function(s) s.Font._color, Color.Black)
             Dim b = If(cs?.Borders, New CellBorders)
