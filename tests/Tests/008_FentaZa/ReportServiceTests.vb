@@ -1,4 +1,4 @@
-' 008: the report service's jobs (issue 11) over HTTP on the web host, as 009 calls them, on made-up store data.
+' 008: the report service's jobs over HTTP on the web host, as 009 calls them, on made-up store data.
 Public Class ReportServiceTests
     Private Shared ReadOnly Store As String = MakeStore()
 

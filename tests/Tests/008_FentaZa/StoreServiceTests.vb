@@ -1,4 +1,4 @@
-' 008: the online-store, SMS and Xero jobs (issue 12) over HTTP on the web host, against the outside-server stand-ins.
+' 008: the online-store, SMS and Xero jobs over HTTP on the web host, against the outside-server stand-ins.
 Public Class StoreServiceTests
     Private Shared ReadOnly Woo As String = "http://127.0.0.1:" & ReportServiceHost.StubPort + 2 & "/wp-json/wc/v3"
     Private Shared ReadOnly Shop As String = "http://127.0.0.1:" & ReportServiceHost.StubPort + 4 & "/admin/api/2023-01"
