@@ -168,8 +168,8 @@ Namespace VeldaLorTests
 
         <Fact>
         Public Sub SmsIsSentThroughTheGateway()
-            ReportServiceHost.Stub("SmsServer", ReportServiceHost.SmtpPort + 5)
-            Dim sms As String = "sendsms~http://127.0.0.1:" & ReportServiceHost.SmtpPort + 5 & "~sms_user~sms_key~0400000001~d~ACME~Your parts are in~c~~u1"
+            ReportServiceHost.Stub("SmsServer", ReportServiceHost.StubPort + 5)
+            Dim sms As String = "sendsms~http://127.0.0.1:" & ReportServiceHost.StubPort + 5 & "~sms_user~sms_key~0400000001~d~ACME~Your parts are in~c~~u1"
             Assert.Contains("0400000001:SUCCESS", app.processFunction("sendsms", ReportServiceHost.Alpha(sms)))
         End Sub
 
