@@ -153,8 +153,8 @@ Namespace VeldaLorTests
 
         <Fact>
         Public Sub EmailReportArrivesAtTheMailServer()
-            Dim port As String = CStr(ReportServiceHost.SmtpPort)
-            ReportServiceHost.Stub("SmtpSink", CInt(port), ReportServiceHost.MailFolder)
+            Dim port As Integer = ReportServiceHost.SmtpPort
+            ReportServiceHost.Stub("SmtpSink", port, ReportServiceHost.MailFolder)
             Dim subject As String = Guid.NewGuid.ToString("N")
             Assert.Equal("Success", app.processFunction("emailreport", "msgonly~x~buyer@client.local~~~sales@store.local~Acme Parts~127.0.0.1~user~pwd~false~Your parts are in~~" & subject & "~~" & port & "~false~~~~"))
             Dim mail As String = ""
