@@ -10,7 +10,6 @@ Public Module SyncStore
         Return dir
     End Function
 
-    ' Fills the login form as its user would and connects; the main form is open afterwards when the checks pass.
     ' Closes the program's forms and starts it afresh in the store's folder.
     Public Sub Prepare(dir As String)
         WebHost.EnsureStarted()
@@ -22,6 +21,7 @@ Public Module SyncStore
         IO.Directory.CreateDirectory("\Pbsvb\ABSync\")
     End Sub
 
+    ' Fills the login form as its user would and connects; the main form is open afterwards when the checks pass.
     Public Function Login(dir As String, Optional accessPwd As String = "absync") As DorvaVex.Login
         Prepare(dir)
         Dim l As DorvaVex.Login = DorvaVex.My.MyProject.Forms.Login
