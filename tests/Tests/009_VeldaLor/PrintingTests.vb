@@ -153,8 +153,8 @@ Namespace VeldaLorTests
 
         <Fact>
         Public Sub EmailReportArrivesAtTheMailServer()
-            Dim port As String = CStr(ReportServiceHost.SmtpPort)
-            ReportServiceHost.Stub("SmtpSink", CInt(port), ReportServiceHost.MailFolder)
+            Dim port As Integer = ReportServiceHost.SmtpPort
+            ReportServiceHost.Stub("SmtpSink", port, ReportServiceHost.MailFolder)
             Dim subject As String = Guid.NewGuid.ToString("N")
             Assert.Equal("Success", app.processFunction("emailreport", "msgonly~x~buyer@client.local~~~sales@store.local~Acme Parts~127.0.0.1~user~pwd~false~Your parts are in~~" & subject & "~~" & port & "~false~~~~"))
             Dim mail As String = ""
@@ -168,8 +168,8 @@ Namespace VeldaLorTests
 
         <Fact>
         Public Sub SmsIsSentThroughTheGateway()
-            ReportServiceHost.Stub("SmsServer", ReportServiceHost.SmtpPort + 5)
-            Dim sms As String = "sendsms~http://127.0.0.1:" & ReportServiceHost.SmtpPort + 5 & "~sms_user~sms_key~0400000001~d~ACME~Your parts are in~c~~u1"
+            ReportServiceHost.Stub("SmsServer", ReportServiceHost.StubPort + 5)
+            Dim sms As String = "sendsms~http://127.0.0.1:" & ReportServiceHost.StubPort + 5 & "~sms_user~sms_key~0400000001~d~ACME~Your parts are in~c~~u1"
             Assert.Contains("0400000001:SUCCESS", app.processFunction("sendsms", ReportServiceHost.Alpha(sms)))
         End Sub
 
