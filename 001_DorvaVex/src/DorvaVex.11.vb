@@ -346,9 +346,7 @@ Partial Public Class DorvaVex
     Public Function GetDS(ByVal SrchSQL As String, ByVal db As String, ByVal SrchTbl As String) As DataSet
         Dim ds As New DataSet
         Dim DsName As String
-        ' This creates its own DAO engine through COM from the class id, separate from the form's
-        ' DBEngine field.
-        Dim ABDbEngineClass As New Guid("CD7791B9-43FD-42C5-AE42-8DD2811F0419")
+        ' This creates its own DAO engine, separate from the form's DBEngine field.
         Dim ABDBEngine As DBEngine
         ABDBEngine = New DBEngine()
 

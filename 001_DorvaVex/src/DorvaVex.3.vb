@@ -507,7 +507,6 @@ Partial Public Class DorvaVex
                     Next
                     If idxFound = False Then
                         idxCount = idxCount + 1
-                        Dim iid As New Guid("8D4F994C-EBBE-4F8D-BA4B-AE20CD36E72D")
                         idx = refnewdb.TableDefs(tTable).CreateIndex()
                         idx.Name = refdb.TableDefs(tTable).Indexes(tCnt).Name
                         idx.Fields = refdb.TableDefs(tTable).Indexes(tCnt).Fields
