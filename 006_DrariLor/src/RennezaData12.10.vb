@@ -40,7 +40,6 @@ Partial Friend Class RennezaData12
         Dim tmpCol As DataColumn
         Dim ErrMsg As String
 
-        Dim clsid As New Guid("CD7791B9-43FD-42C5-AE42-8DD2811F0419")
         Dim dbe As DAO.DBEngine = New DAO.DBEngine()
         SPBSDataTable = New DataTable("ServerMessage")
         successColumn = New DataColumn("Success", GetType(Boolean))
@@ -142,7 +141,6 @@ Partial Friend Class RennezaData12
 
     Friend Function UpdatePartList(ByVal dx As String, ByVal DBLocation As String) As String
 
-        Dim clsid As New Guid("CD7791B9-43FD-42C5-AE42-8DD2811F0419")
         Dim dbe As DAO.DBEngine = New DAO.DBEngine()
 
         Dim isTransactStarted As Boolean

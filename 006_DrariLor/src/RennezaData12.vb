@@ -176,7 +176,6 @@ Partial Friend Class RennezaData12
     If Not ValidatePwd(AccessCode) Then Return Nothing
     'Create PartList Order
 
-    Dim GuidAccess As New Guid("CD7791B9-43FD-42C5-AE42-8DD2811F0419") 'Dao.DBEngine
     Dim oDaoEngine As Dao.DBEngine = New Dao.DBEngine()
 
     Dim rs As Dao.Recordset = Nothing
