@@ -21,8 +21,8 @@ Partial Friend Class RennezaData12
         ' customer code.
         Dim BCol As Integer = 1
         Dim PrCol As Integer = 2
-        Dim CMtXio, MCol, PCol, FCol, SCCol, CCCol, UntilCol, SCol, CustNo2, DCol As Integer
-        CMtXio = 3 : MCol = 4 : PCol = 5 : FCol = 6 : SCCol = 7
+        Dim DiscCol, MCol, PCol, FCol, SCCol, CCCol, UntilCol, SCol, CustNo2, DCol As Integer
+        DiscCol = 3 : MCol = 4 : PCol = 5 : FCol = 6 : SCCol = 7
         CCCol = 8 : UntilCol = 9 : SCol = 10 : CustNo2 = 11 : DCol = 12
         Dim CP3 As Double = 0
         Dim CDis As Double : CDis = 0
@@ -83,25 +83,25 @@ Partial Friend Class RennezaData12
                 ' A brand row needs a matching DCol plus either a markup code or a fixed price.
                 ' Blank or "*" in BCol and PrCol match anything.
                 If Trim(custprceset(DCol, CQRowNO) & "") > "" _
-                    And (Trim(custprceset(CMtXio, CQRowNO) & "") > "" Or Val(custprceset(MCol, CQRowNO) & "") > 0) _
+                    And (Trim(custprceset(DiscCol, CQRowNO) & "") > "" Or Val(custprceset(MCol, CQRowNO) & "") > 0) _
                     And Trim(custprceset(DCol, CQRowNO) & "") = Trim(brnd) Then    'test brand code
 
                     If (Trim(custprceset(BCol, CQRowNO) & "") = "" Or Trim(custprceset(BCol, CQRowNO) & "") = "*" Or Trim(custprceset(BCol, CQRowNO) & "") = Trim(SplitOn)) _
                         And (Trim(custprceset(PrCol, CQRowNO) & "") = "" Or Trim(custprceset(PrCol, CQRowNO) & "") = "*" Or Trim(custprceset(PrCol, CQRowNO) & "") = Trim(SGrp)) Then
 
-                        If Trim(custprceset(CMtXio, CQRowNO) & "") > "" Then
+                        If Trim(custprceset(DiscCol, CQRowNO) & "") > "" Then
                             FoundPriceBreak = True
                             CP2 = Pric
-                            Custx = Mid(custprceset(CMtXio, CQRowNO) & "", 1, 1)
+                            Custx = Mid(custprceset(DiscCol, CQRowNO) & "", 1, 1)
                             ' The first character of the markup code is the price level letter and
                             ' the next five are the percentage. "B10" means Price2 less 10
                             ' percent.
-                            CP = Val(Mid(custprceset(CMtXio, CQRowNO) & "", 2, 6))
+                            CP = Val(Mid(custprceset(DiscCol, CQRowNO) & "", 2, 6))
                             ' When the code starts with a digit, all six characters are the
                             ' percentage and Custx holds a digit that matches no level. The base
                             ' stays Price1, so "15" gives 85 percent of Price1.
-                            If Val(Mid(custprceset(CMtXio, CQRowNO) & "", 1, 1)) > 0 Then
-                                CP = Val(Mid(custprceset(CMtXio, CQRowNO) & "", 1, 6))
+                            If Val(Mid(custprceset(DiscCol, CQRowNO) & "", 1, 1)) > 0 Then
+                                CP = Val(Mid(custprceset(DiscCol, CQRowNO) & "", 1, 6))
                             End If
                             CC = Trim(custprceset(CCCol, CQRowNO) & "")
                         End If
@@ -117,17 +117,17 @@ Partial Friend Class RennezaData12
                     End If
                 End If
 
-                If Trim(custprceset(BCol, CQRowNO) & "") > "" And Trim(custprceset(CMtXio, CQRowNO) & "") > "" _
+                If Trim(custprceset(BCol, CQRowNO) & "") > "" And Trim(custprceset(DiscCol, CQRowNO) & "") > "" _
                     And (Trim(custprceset(BCol, CQRowNO) & "") = Trim(SplitOn) Or Trim(custprceset(BCol, CQRowNO) & "") = "*") Then
                     ' Unlike the brand test, "*" in PrCol does not match here. Only a blank or the
                     ' exact sub-group does.
                     If Trim(custprceset(PrCol, CQRowNO) & "") = "" Or Trim(custprceset(PrCol, CQRowNO) & "") = Trim(SGrp) Then
                         FoundPriceBreak = True
                         CP2 = Pric
-                        Custx = Mid(custprceset(CMtXio, CQRowNO) & "", 1, 1)
-                        CP = Val(Mid(custprceset(CMtXio, CQRowNO) & "", 2, 6))
-                        If Val(Mid(custprceset(CMtXio, CQRowNO) & "", 1, 1)) > 0 Then
-                            CP = Val(Mid(custprceset(CMtXio, CQRowNO) & "", 1, 6))
+                        Custx = Mid(custprceset(DiscCol, CQRowNO) & "", 1, 1)
+                        CP = Val(Mid(custprceset(DiscCol, CQRowNO) & "", 2, 6))
+                        If Val(Mid(custprceset(DiscCol, CQRowNO) & "", 1, 1)) > 0 Then
+                            CP = Val(Mid(custprceset(DiscCol, CQRowNO) & "", 1, 6))
                         End If
                         CC = Trim(custprceset(CCCol, CQRowNO) & "")
                     End If
@@ -148,13 +148,13 @@ Partial Friend Class RennezaData12
                 'Part Price
                 '==========
                 If Trim(custprceset(PCol, CQRowNO) & "") > "" And Trim(custprceset(PCol, CQRowNO) & "") = Pac Then
-                    If Trim(custprceset(CMtXio, CQRowNO) & "") > "" Then
+                    If Trim(custprceset(DiscCol, CQRowNO) & "") > "" Then
                         FoundPriceBreak = True
                         CP2 = Pric
-                        Custx = Mid(custprceset(CMtXio, CQRowNO) & "", 1, 1)
-                        CP = Val(Mid(custprceset(CMtXio, CQRowNO) & "", 2, 6))
-                        If Val(Mid(custprceset(CMtXio, CQRowNO) & "", 1, 1)) > 0 Then
-                            CP = Val(Mid(custprceset(CMtXio, CQRowNO) & "", 1, 6))
+                        Custx = Mid(custprceset(DiscCol, CQRowNO) & "", 1, 1)
+                        CP = Val(Mid(custprceset(DiscCol, CQRowNO) & "", 2, 6))
+                        If Val(Mid(custprceset(DiscCol, CQRowNO) & "", 1, 1)) > 0 Then
+                            CP = Val(Mid(custprceset(DiscCol, CQRowNO) & "", 1, 6))
                         End If
                     End If
                     If Val(custprceset(FCol, CQRowNO) & "") > 0 Then

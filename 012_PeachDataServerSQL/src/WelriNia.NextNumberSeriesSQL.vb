@@ -76,7 +76,7 @@ Partial Public Class WelriNia
             ' series.
             If QOI = "RC" Then newNum = Val(sqldb.getData("Select RFCNo from PBSInfo", "").Tables(0).Rows(0).Item("RFCNo")) + 1          ' Increment number for Replenishment of Kits
             If QOI = "JC" Then newNum = Val(sqldb.getData("Select JobNo from Info", "").Tables(0).Rows(0).Item("JobNo")) + 1         ' Increment number for the Job Cards
-            If QOI = "JN" Then newNum = Val(sqldb.getData("Select JrnlNo from Info", "").Tables(0).Rows(0).Item("JrnlNo")) + 1         ' Increment number for the Jobnral in the Info table
+            If QOI = "JN" Then newNum = Val(sqldb.getData("Select JrnlNo from Info", "").Tables(0).Rows(0).Item("JrnlNo")) + 1         ' Increment number for the Journal in the Info table
         End If
 
         sqldb.close()
