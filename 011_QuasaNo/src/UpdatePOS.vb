@@ -169,17 +169,17 @@ Partial Friend Class UpdatePOS
     Private Sub SetACERegistryOverrideOptions()
         Try
             ' These are option ids passed to DBEngine.SetOption as they stand.
-            Dim DBVersion12 As Integer = 60
-            Dim DB2013Ver As Integer = 61
-            Dim DB2016Ver As Integer = 66
-            Dim DBImplicitTransaction As Integer = 58
-            Dim DBNextTransaction As Integer = 59
-            Dim DBLockRetryNrwksBeTransaction As Integer = 57
-            Dim DBMaxBufferSize As Integer = 6
-            Dim DBLocksAvailable As Integer = 63
+            Dim DBExclusiveAsyncDelay As Integer = 60
+            Dim DBSharedAsyncDelay As Integer = 61
+            Dim DBFlushTransactionTimeout As Integer = 66
+            Dim DBUserCommitSync As Integer = 58
+            Dim DBImplicitCommitSync As Integer = 59
+            Dim DBLockRetry As Integer = 57
+            Dim DBPageTimeout As Integer = 6
+            Dim DBLockDelay As Integer = 63
             Dim DBMaxLocksPerFile As Integer = 62
-            Dim DBLockDelayOpenDB As Integer = 65
-            Dim DBSetOption As Integer = 8
+            Dim DBRecycleLVs As Integer = 65
+            Dim DBMaxBufferSize As Integer = 8
 
 
             ' Defaults apply when DBSettings.ini is missing or lacks a key. An empty lock setting
@@ -219,9 +219,9 @@ Partial Friend Class UpdatePOS
                 End If
             End If
             'Implicit transaction (yes or no) default=no
-            If DBImplicitTransactionSetting = "yes" Or DBImplicitTransactionSetting = "no" Then DBEngine.SetOption(DBNextTransaction, DBImplicitTransactionSetting)
+            If DBImplicitTransactionSetting = "yes" Or DBImplicitTransactionSetting = "no" Then DBEngine.SetOption(DBImplicitCommitSync, DBImplicitTransactionSetting)
             'buffer size
-            If DBMaxBufferSizeSetting > "" Then DBEngine.SetOption(DBSetOption, Val(DBMaxBufferSizeSetting))
+            If DBMaxBufferSizeSetting > "" Then DBEngine.SetOption(DBMaxBufferSize, Val(DBMaxBufferSizeSetting))
             'locking
             If Val(DBMaxLocksPerFileSetting) > 9500 Then DBEngine.SetOption(DBMaxLocksPerFile, Val(DBMaxLocksPerFileSetting))
         Catch ex As Exception
