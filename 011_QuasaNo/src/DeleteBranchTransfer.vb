@@ -99,16 +99,16 @@ Friend Class DeleteBranchTransfer
     End Sub
     Private Sub SetACERegistryOverrideOptions()
         Try
-            Dim _IIF As Integer = 60
-            Dim _FINSS As Integer = 61
+            Dim _ExclusiveAsyncDelay As Integer = 60
+            Dim _SharedAsyncDelay As Integer = 61
             Dim _FlushTransTimeout As Integer = 66
-            Dim _Lck As Integer = 58
+            Dim _UserCommitSync As Integer = 58
             Dim _ImplcitSync As Integer = 59
-            Dim _BlockNotifications As Integer = 57
+            Dim _LockRetry As Integer = 57
             Dim _PageTimeout As Integer = 6
             Dim _MaxLocksPerFile As Integer = 62
-            Dim _DatesYYYBased As Integer = 63
-            Dim _Recycle As Integer = 65
+            Dim _LockDelay As Integer = 63
+            Dim _RecycleLVs As Integer = 65
             Dim _MaxBufferSize As Integer = 8
             Dim _MaxBuff As String = "4096"
             Dim _MaxLcks As String = ""
