@@ -50,16 +50,16 @@ Partial Public Class JalneRio
     End Sub
     Private Sub SetACERegistryOverrideOptions()
         Try
-            Dim JETBUFFDefault As Integer = 60
-            Dim ACCMaxLocksPerFileOption = 61
-            Dim DBIMPLICITCOMMITSYNC = 66
-            Dim DBSHORTNAMES = 58
-            Dim DBSHAREDASYNC = 59
-            Dim ACCDBBUFFDefault As Integer = 57
-            Dim ACCMaxLockperFile As Integer = 62
-            Dim JETMaxLocksPerFileOption As Integer = 63
-            Dim DBNoRecordLocks = 65
-            Dim DBNORMAL_BUFFERID = 8
+            Dim DBExclusiveAsyncDelay As Integer = 60
+            Dim DBSharedAsyncDelay = 61
+            Dim DBFlushTransactionTimeout = 66
+            Dim DBUserCommitSync = 58
+            Dim DBImplicitCommitSync = 59
+            Dim DBLockRetry As Integer = 57
+            Dim DBMaxLocksPerFile As Integer = 62
+            Dim DBLockDelay As Integer = 63
+            Dim DBRecycleLVs = 65
+            Dim DBMaxBufferSize = 8
             Dim ACEMaxBuffer As String = "4096"
             Dim ACEMaxLocks As String = ""
             Dim ACCImplicitCommitSync As String = "yes"
@@ -90,15 +90,15 @@ Partial Public Class JalneRio
             ' Only exact lowercase yes or no is passed on; any other value leaves the engine
             ' default.
             If ACCImplicitCommitSync = "yes" Or ACCImplicitCommitSync = "no" Then
-                DBEngine.SetOption(DBSHAREDASYNC, ACCImplicitCommitSync)
+                DBEngine.SetOption(DBImplicitCommitSync, ACCImplicitCommitSync)
             End If
             If ACEMaxBuffer > "" Then
                 ' Val turns non-numeric text into 0.
-                DBEngine.SetOption(DBNORMAL_BUFFERID, Val(ACEMaxBuffer))
+                DBEngine.SetOption(DBMaxBufferSize, Val(ACEMaxBuffer))
             End If
             ' A lock count is set only above 9500, so the empty default never sets it.
             If Val(ACEMaxLocks) > 9500 Then
-                DBEngine.SetOption(ACCMaxLockperFile, Val(ACEMaxLocks))
+                DBEngine.SetOption(DBMaxLocksPerFile, Val(ACEMaxLocks))
             End If
         Catch ex As Exception
             ' Failures are logged so that construction still completes.
