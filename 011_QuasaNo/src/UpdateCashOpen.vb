@@ -126,16 +126,16 @@ Class UpdateCashOpen
     ''' </summary>
     Private Sub SetACERegistryOverrideOptions()
         Try
-            Dim DB_BROWSE_UPDATABLE_SNAPSHOT As Integer = 60
-            Dim DB_EXCLUSIVE_ASYNC_DELAY As Integer = 61
-            Dim DB_RECORDSET_ASYNC_LIMIT As Integer = 66
-            Dim DB_COMMIT_ASYNCHRONOUSLY As Integer = 58
+            Dim DB_EXCLUSIVE_ASYNC_DELAY As Integer = 60
+            Dim DB_SHARED_ASYNC_DELAY As Integer = 61
+            Dim DB_FLUSH_TRANSACTION_TIMEOUT As Integer = 66
+            Dim DB_USER_COMMIT_SYNC As Integer = 58
             Dim DB_IMPLICIT_COMMIT_SYNC As Integer = 59
-            Dim DB_ASYNC_CONSUMER_LIMIT As Integer = 57
-            Dim DB_ASYNC_ENABLE_PREFETCHING As Integer = 6
-            Dim DB_LOCKS_PER_FILE As Integer = 62
-            Dim DB_PAGE_LOCKS_PER_FILE As Integer = 63
-            Dim DB_RECORDSET_ASYNC_RETRIEVAL_COUNT As Integer = 65
+            Dim DB_LOCK_RETRY As Integer = 57
+            Dim DB_PAGE_TIMEOUT As Integer = 6
+            Dim DB_MAX_LOCKS_PER_FILE As Integer = 62
+            Dim DB_LOCK_DELAY As Integer = 63
+            Dim DB_RECYCLE_LVS As Integer = 65
             Dim DB_MAX_BUFFER_SIZE As Integer = 8
             Dim maxBufferSize As String = "4096"
             Dim maxLocksPerFile As String = ""
@@ -177,7 +177,7 @@ Class UpdateCashOpen
             End If
             ' Lock counts of 9500 or less, or blank, leave the engine default.
             If Val(maxLocksPerFile) > 9500 Then
-                DBEngine.SetOption(DB_LOCKS_PER_FILE, Val(maxLocksPerFile))
+                DBEngine.SetOption(DB_MAX_LOCKS_PER_FILE, Val(maxLocksPerFile))
             End If
         Catch ex As Exception
             PBS.LogError(Me.GetType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
