@@ -116,17 +116,17 @@ Class UpdateCashOut
 
         Try
 
-            Dim dbImplicitCommitSync As Integer = 60
-            Dim dbAsyncCommit As Integer = 61          'Not used in Access
-            Dim dbExclusiveAsyncDelay As Integer = 66  'Not used in Access
-            Dim dbSharedAsyncDelay As Integer = 58     'Not used in Access
-            Dim dbSetOption As Integer = 59
-            Dim dbRecordsetOptions As Integer = 57     'Not used in Access
-            Dim dbExecuteOptions As Integer = 6        'Not used in Access
+            Dim dbExclusiveAsyncDelay As Integer = 60
+            Dim dbSharedAsyncDelay As Integer = 61         'Not used in Access
+            Dim dbFlushTransactionTimeout As Integer = 66  'Not used in Access
+            Dim dbUserCommitSync As Integer = 58           'Not used in Access
+            Dim dbImplicitCommitSync As Integer = 59
+            Dim dbLockRetry As Integer = 57                'Not used in Access
+            Dim dbPageTimeout As Integer = 6               'Not used in Access
             Dim dbMaxBufferSize As Integer = 8
             Dim dbMaxLocksPerFile As Integer = 62
             Dim dbLockDelay As Integer = 63
-            Dim dbLockRetry As Integer = 65            'Not used in Access
+            Dim dbRecycleLVs As Integer = 65               'Not used in Access
 
             Dim ACECacheSize As String = "4096"
             Dim ACEMaxLocksPerFile As String = ""
@@ -162,7 +162,7 @@ Class UpdateCashOut
 
             ' Only the exact lowercase values "yes" and "no" are applied, because the value is
             ' trimmed but not lowercased.
-            If ACEDBSetOptionValue = "yes" Or ACEDBSetOptionValue = "no" Then DBEngine.SetOption(dbSetOption, ACEDBSetOptionValue)   ' no makes it slower for transaction
+            If ACEDBSetOptionValue = "yes" Or ACEDBSetOptionValue = "no" Then DBEngine.SetOption(dbImplicitCommitSync, ACEDBSetOptionValue)   ' no makes it slower for transaction
             ' Val returns 0 for non-numeric text, so a bad buffer size is passed on as 0.
             If ACECacheSize > "" Then DBEngine.SetOption(dbMaxBufferSize, Val(ACECacheSize))
             ' A lock limit of 9500 or below, or a blank one, leaves the engine default in place.
