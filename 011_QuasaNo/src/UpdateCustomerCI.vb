@@ -63,15 +63,15 @@ Class UpdateCustomerCI
     Private Sub SetACERegistryOverrideOptions()
         Try
             Dim DBExclusiveAsyncDelay As Integer = 60
-            Dim dbPageTimeout As Integer = 61
-            Dim DBProfileLargeBuffers As Integer = 66
-            Dim DBQueryTimeout As Integer = 58
+            Dim DBSharedAsyncDelay As Integer = 61
+            Dim DBFlushTransactionTimeout As Integer = 66
+            Dim DBUserCommitSync As Integer = 58
             Dim dbImplicitCommitSync As Integer = 59
             Dim dbLockRetry As Integer = 57
-            Dim dbThreads As Integer = 6
+            Dim dbPageTimeout As Integer = 6
             Dim DBMaxLocksPerFile As Integer = 62
-            Dim DBSharedAsyncDelay As Integer = 63
-            Dim DBUserCommitSync As Integer = 65
+            Dim DBLockDelay As Integer = 63
+            Dim DBRecycleLVs As Integer = 65
             Dim dbMaxBufferSize As Integer = 8
             Dim strdbMaxBufferSize As String = "4096"
             Dim strdbMaxLocksPerFile As String = ""
