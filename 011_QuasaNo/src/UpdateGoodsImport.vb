@@ -188,16 +188,16 @@ Friend Class UpdateGoodsImport
     Private Sub SetACERegistryOverrideOptions()
         Try
 
-            Dim LockCount As Integer = 60
-            Dim DBtransactionCommitLock As Integer = 61
-            Dim CompactOnClose As Integer = 66
+            Dim ExclusiveAsyncDelay As Integer = 60
+            Dim SharedAsyncDelay As Integer = 61
+            Dim FlushTransactionTimeout As Integer = 66
             Dim UserCommitSync As Integer = 58
             Dim ImplicitCommitSync As Integer = 59
-            Dim keyAllLock As Integer = 57
-            Dim LockTo As Integer = 6
+            Dim LockRetry As Integer = 57
+            Dim PageTimeout As Integer = 6
             Dim DBMaxLocksPerFile As Integer = 62
-            Dim DBMaxOpenTable As Integer = 63
-            Dim DBTransExceeded As Integer = 65
+            Dim LockDelay As Integer = 63
+            Dim RecycleLVs As Integer = 65
 
 
             ' Defaults used when the file is absent or omits a key: buffer size 4096, implicit
