@@ -153,19 +153,19 @@ Partial Friend Class UpdateInvoice
         Try
             'Check for an INI file for the database - it defines overrides to be set in the registry.
 
-            Dim nDBMaxLocksPerFile As Integer = 60
-            Dim nDBMaxLocksPerTransaction As Integer = 61
-            Dim nDBLockDelay As Integer = 66
+            Dim nDBExclusiveAsyncDelay As Integer = 60
+            Dim nDBSharedAsyncDelay As Integer = 61
+            Dim nDBFlushTransactionTimeout As Integer = 66
 
-            Dim nDBRecycleLVs As Integer = 58
+            Dim nDBUserCommitSync As Integer = 58
             Dim nDBImplicitCommitSync As Integer = 59
-            Dim nDBMaxBufferSize As Integer = 57
-            Dim nDBLockRetry As Integer = 6
-            Dim nDBTransactionCommitOnNoChanges As Integer = 62
-            Dim nDBReadOnlySearch As Integer = 63
+            Dim nDBLockRetry As Integer = 57
+            Dim nDBPageTimeout As Integer = 6
+            Dim nDBMaxLocksPerFile As Integer = 62
+            Dim nDBLockDelay As Integer = 63
 
-            Dim nACEQueryTimeout As Integer = 65
-            Dim nDbExclusiveOpen As Integer = 8
+            Dim nDBRecycleLVs As Integer = 65
+            Dim nDBMaxBufferSize As Integer = 8
 
             Dim DBMaxBufferSize As String = "4096"
             Dim DBMaxLocksPerFile As String = ""
@@ -214,11 +214,11 @@ Partial Friend Class UpdateInvoice
                 DBEngine.SetOption(nDBImplicitCommitSync, DbImplicitCommitSync)
             End If
             If DBMaxBufferSize > "" Then
-                DBEngine.SetOption(nDbExclusiveOpen, Val(DBMaxBufferSize))
+                DBEngine.SetOption(nDBMaxBufferSize, Val(DBMaxBufferSize))
             End If
             ' Val("") is 0, so this applies only when the file gives a number above 9500.
             If Val(DBMaxLocksPerFile) > 9500 Then
-                DBEngine.SetOption(nDBTransactionCommitOnNoChanges, Val(DBMaxLocksPerFile))
+                DBEngine.SetOption(nDBMaxLocksPerFile, Val(DBMaxLocksPerFile))
             End If
 
         Catch ex As Exception
