@@ -163,8 +163,8 @@ Class UpdateKitMfg
         Try
             ' These integers are the option identifiers handed to SetOption; only three of them
             ' are used below.
-            Dim dbSharedAsyncDelay As Integer = 60
-            Dim dbExclusiveAsyncDelay As Integer = 61
+            Dim dbExclusiveAsyncDelay As Integer = 60
+            Dim dbSharedAsyncDelay As Integer = 61
             Dim dbFlushTransactionTimeout As Integer = 66
             Dim dbUserCommitSync As Integer = 58
             Dim dbImplicitCommitSync As Integer = 59
