@@ -41,16 +41,16 @@ Class UpdatePbsData
 
     Private Sub SetACERegistryOverrideOptions()
         Try
-            Dim dbMaxLocksPerFile As Integer = 60
-            Dim dbAsync As Integer = 61
-            Dim dbExclusiveAsyncDelay As Integer = 66
-            Dim dbFlushTransactionTimeout As Integer = 58
+            Dim dbExclusiveAsyncDelay As Integer = 60
+            Dim dbSharedAsyncDelay As Integer = 61
+            Dim dbFlushTransactionTimeout As Integer = 66
+            Dim dbUserCommitSync As Integer = 58
             Dim dbImplicitCommitSync As Integer = 59
-            Dim dbLockDelay As Integer = 57
+            Dim dbLockRetry As Integer = 57
             Dim dbPageTimeout As Integer = 6
-            Dim dbMaxLocksPerSession As Integer = 62
-            Dim dbRecycleLVs As Integer = 63
-            Dim dbSharedAsyncDelay As Integer = 65
+            Dim dbMaxLocksPerFile As Integer = 62
+            Dim dbLockDelay As Integer = 63
+            Dim dbRecycleLVs As Integer = 65
             Dim dbMaxBufferSize As Integer = 8
             Dim dbBuffSz As String = "4096"
             Dim dbMaxLocksTMP As String = ""
@@ -96,7 +96,7 @@ Class UpdatePbsData
             If dbBuffSz > "" Then DBEngine.SetOption(dbMaxBufferSize, Val(dbBuffSz))
             ' The value is passed as option 62, and only when it is above 9500. The default empty
             ' string gives Val 0, so nothing is set.
-            If Val(dbMaxLocksTMP) > 9500 Then DBEngine.SetOption(dbMaxLocksPerSession, Val(dbMaxLocksTMP))
+            If Val(dbMaxLocksTMP) > 9500 Then DBEngine.SetOption(dbMaxLocksPerFile, Val(dbMaxLocksTMP))
         Catch ex As Exception
             ' Errors are logged and construction continues with whatever options were already set.
             LogError(Me.GetType.Name & " : " & System.Reflection.MethodBase.GetCurrentMethod().Name, ex.Message)
