@@ -138,17 +138,17 @@ Friend Class UpdateRFC
     End Sub
     Private Sub SetACERegistryOverrideOptions()
         Try
-            Dim _DBEngineMaxLocksPerFile As Integer = 60
-            Dim _DBEngineLockRetry As Integer = 61
-            Dim _DBEngineUserCommitSync As Integer = 66
-            Dim _DBEngineImplicitTransactions As Integer = 58
-            Dim _DBEngineSharedAsyncDelay As Integer = 59
-            Dim _DBEngineMaxBufferSize As Integer = 57
-            Dim _dbExclusiveAsyncDelay As Integer = 6
-            Dim _DBEngineExclusiveAsyncDelay As Integer = 62
-            Dim _DBEngineDefaultLockEdit As Integer = 63
-            Dim _DBEnginePageTimeout As Integer = 65
-            Dim _dbMaxBufferSize As Integer = 8
+            Dim _DBEngineExclusiveAsyncDelay As Integer = 60
+            Dim _DBEngineSharedAsyncDelay As Integer = 61
+            Dim _DBEngineFlushTransactionTimeout As Integer = 66
+            Dim _DBEngineUserCommitSync As Integer = 58
+            Dim _DBEngineImplicitCommitSync As Integer = 59
+            Dim _DBEngineLockRetry As Integer = 57
+            Dim _DBEnginePageTimeout As Integer = 6
+            Dim _DBEngineMaxLocksPerFile As Integer = 62
+            Dim _DBEngineLockDelay As Integer = 63
+            Dim _DBEngineRecycleLVs As Integer = 65
+            Dim _DBEngineMaxBufferSize As Integer = 8
             Dim BufferSize As Integer = 16384
             Dim maxlocksperfile As Integer = 9500
             ' On a 32-bit system BufferSize starts at 0, so no buffer size option is set unless
@@ -185,17 +185,17 @@ Friend Class UpdateRFC
 
             ' These values are fixed. Only the two options below vary with the platform and
             ' DBSettings.ini.
-            DBEngine.SetOption(_DBEngineMaxLocksPerFile, 2000)
-            DBEngine.SetOption(_DBEngineLockRetry, 0)
-            DBEngine.SetOption(_DBEngineUserCommitSync, 500)
-            DBEngine.SetOption(_DBEngineImplicitTransactions, "yes")
-            DBEngine.SetOption(_DBEngineSharedAsyncDelay, "yes")
-            DBEngine.SetOption(_DBEngineMaxBufferSize, 20)
-            DBEngine.SetOption(_dbExclusiveAsyncDelay, 5000)
-            DBEngine.SetOption(_DBEngineDefaultLockEdit, 100)
-            DBEngine.SetOption(_DBEnginePageTimeout, 0)
-            If BufferSize > 0 Then DBEngine.SetOption(_dbMaxBufferSize, BufferSize)
-            If maxlocksperfile > 0 Then DBEngine.SetOption(_DBEngineExclusiveAsyncDelay, maxlocksperfile)
+            DBEngine.SetOption(_DBEngineExclusiveAsyncDelay, 2000)
+            DBEngine.SetOption(_DBEngineSharedAsyncDelay, 0)
+            DBEngine.SetOption(_DBEngineFlushTransactionTimeout, 500)
+            DBEngine.SetOption(_DBEngineUserCommitSync, "yes")
+            DBEngine.SetOption(_DBEngineImplicitCommitSync, "yes")
+            DBEngine.SetOption(_DBEngineLockRetry, 20)
+            DBEngine.SetOption(_DBEnginePageTimeout, 5000)
+            DBEngine.SetOption(_DBEngineLockDelay, 100)
+            DBEngine.SetOption(_DBEngineRecycleLVs, 0)
+            If BufferSize > 0 Then DBEngine.SetOption(_DBEngineMaxBufferSize, BufferSize)
+            If maxlocksperfile > 0 Then DBEngine.SetOption(_DBEngineMaxLocksPerFile, maxlocksperfile)
         Catch ex As Exception
             ' An option that fails stops the rest from being set. The error is logged and the
             ' engine keeps the values it already has.
