@@ -39,7 +39,7 @@ Partial Public Class WelriNia
         Dim dblTempPrice As Double, dblTempQtyPrice As Double, dblTempRefPrice As Double, dblTempdisc As Double
         Dim dblRefPriceG As Double = 0, dblPriceG As Double, blnAdditionalQtyLevelsG As Boolean
         Dim strPriceField As String
-        Dim QtyCol As Integer = 1, PartCol As Integer = 0, QtyCountCol As Integer = 2, additionalEvbeDorol As Integer = 3
+        Dim QtyCol As Integer = 1, PartCol As Integer = 0, QtyCountCol As Integer = 2, additionalDetailsCol As Integer = 3
         Dim dtAreaDetails As DataTable, dtAreaStr As String
         Dim dtAreaQty As DataTable, dtAreaQtyStr As String
         CustCode = CustCode.Replace("^", "&").Replace("`", "<").Replace("~", "=")
@@ -387,8 +387,8 @@ Partial Public Class WelriNia
                     retResults(cCount) = ""
                 Next cCount
 
-                If Ln.GetUpperBound(0) >= additionalEvbeDorol Then
-                    retResults(58) = Ln(additionalEvbeDorol)
+                If Ln.GetUpperBound(0) >= additionalDetailsCol Then
+                    retResults(58) = Ln(additionalDetailsCol)
                 Else
                     retResults(58) = ""
                 End If
