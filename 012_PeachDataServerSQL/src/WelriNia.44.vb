@@ -39,7 +39,7 @@ Partial Public Class WelriNia
         ' a prefix.
         Dim NextNumSeries As String = Trim(sqldb.getData("Select Prefix from BusInfo", "").Tables(0).Rows(0).Item("Prefix") & "")
 
-        'CsgnIneovicesNos is in BusInfo while CsgnWH,CsgnYN,RoundTo,BOSystem are in Info
+        'CsgnInvoiceNumbers is in BusInfo while CsgnWH,CsgnYN,RoundTo,BOSystem are in Info
         If WHArea > "" And ds1.Tables(0).Rows(0).Item("CsgnInvoiceNumbers") <> False Then
             ' Doubled quotes keep an area such as St John's inside the SQL literal.
             Dim areaSql As String = WHArea.Replace("'", "''")
