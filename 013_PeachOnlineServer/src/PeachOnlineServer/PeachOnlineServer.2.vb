@@ -196,7 +196,6 @@ Partial Public Class PeachOnlineServer
         Dim Columns() As String
         Dim ColumnNames() As String
         Dim RowData() As String
-        Dim sDel1 As String = "~~"
         Dim sDel2 As String = "~_"
         Dim sDel3 As String = "~|"
         RowData = dx.Split(New String() {sDel3}, StringSplitOptions.None)
@@ -237,7 +236,6 @@ Partial Public Class PeachOnlineServer
         Dim RowData() As String
         Try
             Dim recCount As Double = 0
-            Dim sDel1 As String = "~~"
             Dim sDel2 As String = "~_"
             Dim sDel3 As String = "~|"
             RowData = dx.Split(New String() {sDel3}, StringSplitOptions.None)
