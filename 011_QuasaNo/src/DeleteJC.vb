@@ -118,16 +118,16 @@ Friend Class DeleteJC
 
     Private Sub SetACERegistryOverrideOptions()
         Try
-            Const dbDriverCompletion = 60
-            Const dbDriverPrompt = 61
-            Const dbDBaseLangArray = 66
-            Const dbJETSHOWSCHEMAS = 58
-            Const dbImplicitCreateSync = 59
-            Const dbImpliciteCommitSync = 57
-            Const dbRefreshInterval = 6
+            Const dbExclusiveAsyncDelay = 60
+            Const dbSharedAsyncDelay = 61
+            Const dbFlushTransactionTimeout = 66
+            Const dbUserCommitSync = 58
+            Const dbImplicitCommitSync = 59
+            Const dbLockRetry = 57
+            Const dbPageTimeout = 6
             Const dbMaxLocksPerFile = 62
             Const dbLockDelay = 63
-            Const dbPageTimeout = 65
+            Const dbRecycleLVs = 65
             Const dbMaxBufferSize = 8
 
             Dim abs As String = "4096"
@@ -169,7 +169,7 @@ Friend Class DeleteJC
 
             ' Only exactly "yes" or "no" is passed on. Any other value leaves the engine setting
             ' untouched.
-            If ics = "yes" Or ics = "no" Then DBEngine.SetOption(dbImplicitCreateSync, ics)
+            If ics = "yes" Or ics = "no" Then DBEngine.SetOption(dbImplicitCommitSync, ics)
             ' The buffer size defaults to 4096, so it is set even when no settings file exists.
             If abs > "" Then DBEngine.SetOption(dbMaxBufferSize, Val(abs))
             ' A locks-per-file value of 9500 or less, or one that is not numeric (Val gives 0), is
