@@ -193,17 +193,17 @@ Friend Class DeleteSupplierOrder
     ''' </summary>
     Private Sub SetACERegistryOverrideOptions()
         Try
-            Const NEW_DB_MAX_BUFFER_SIZE = 60
-            Const NEW_DB_MAX_LOCKS_PER_FILE = 61
-            Const NEW_DB_RECORD_LOCKING_MODE = 66
-            Const NEW_DB_INTER_PROCESS_DELAY_LENGTH = 58
+            Const NEW_DB_EXCLUSIVE_ASYNC_DELAY = 60
+            Const NEW_DB_SHARED_ASYNC_DELAY = 61
+            Const NEW_DB_FLUSH_TRANSACTION_TIMEOUT = 66
+            Const NEW_DB_USER_COMMIT_SYNC = 58
             Const NEW_DB_IMPLICIT_COMMIT_SYNC = 59
-            Const NEW_DB_LOAD_UPDATE_PASSWORD = 57
-            Const NEW_DB_COMPACT_MODE = 8
-            Const NEW_DB_MAX_BUFFER_INT = 6
-            Const NEW_DB_MAX_LOCKS_PER_FILE_INT = 62
-            Const NEW_DB_RECORD_LOCKING_MODE_INT = 63
-            Const NEW_DB_COMPACT_MODE_INT = 65
+            Const NEW_DB_LOCK_RETRY = 57
+            Const NEW_DB_MAX_BUFFER_SIZE = 8
+            Const NEW_DB_PAGE_TIMEOUT = 6
+            Const NEW_DB_MAX_LOCKS_PER_FILE = 62
+            Const NEW_DB_LOCK_DELAY = 63
+            Const NEW_DB_RECYCLE_LVS = 65
             Dim DBMaxBufferSize As String = "4096"
             Dim DBMaxLocksPerFile As String = ""
             Dim DBImplicitCommitSync As String = "yes"
@@ -231,10 +231,10 @@ Friend Class DeleteSupplierOrder
             ' Applied only for exactly "yes" or "no" in lower case; any other text leaves the
             ' engine setting unchanged.
             If DBImplicitCommitSync = "yes" Or DBImplicitCommitSync = "no" Then DBEngine.SetOption(NEW_DB_IMPLICIT_COMMIT_SYNC, DBImplicitCommitSync)
-            If DBMaxBufferSize > "" Then DBEngine.SetOption(NEW_DB_COMPACT_MODE, Val(DBMaxBufferSize))
+            If DBMaxBufferSize > "" Then DBEngine.SetOption(NEW_DB_MAX_BUFFER_SIZE, Val(DBMaxBufferSize))
             ' The empty default gives Val = 0, so the lock limit is changed only when the file
             ' asks for more than 9500.
-            If Val(DBMaxLocksPerFile) > 9500 Then DBEngine.SetOption(NEW_DB_MAX_LOCKS_PER_FILE_INT, Val(DBMaxLocksPerFile))
+            If Val(DBMaxLocksPerFile) > 9500 Then DBEngine.SetOption(NEW_DB_MAX_LOCKS_PER_FILE, Val(DBMaxLocksPerFile))
         Catch ex As Exception
             PBS.LogError(Me.GetType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod.Name, ex.Message)
         End Try
