@@ -85,17 +85,17 @@ Partial Friend Class UpdateGoodsin
     Private Sub SetACERegistryOverrideOptions()
         Try
             'Make sure we are up to date with default settings.
-            Dim ace_shuttingdown As Integer = 60 ' On database close (changing like this will delete saved security settings)
-            Dim ace_showdbpassword As Integer = 61 ' Shows password on Microsoft Access Database Engine file connect/create.
-            Dim ace_databaselocking As Integer = 66 ' For 2016-2019 performance
-            Dim ace_implicittransactions As Integer = 58 'Default = 1 (enabled)
-            Dim ace_bulktransaction As Integer = 59 'Bulk Transaction Mode Default = "-1" (yes)
-            Dim ace_dbmaxmempages As Integer = 57 'Default Buffer 2000 = 8MB (4096 = 16MB) performance for large imports
-            Dim ace_dbmaxopentables As Integer = 6 ' Default = 2048
-            Dim ace_bulktableopts As Integer = 62 ' Default = 9500
-            Dim ace_dbmaxlocksperfile As Integer = 63 ' Default = 9500 (old) -now dynamic
-            Dim ace_dbmaxbuffersize As Integer = 65 ' Default read speed buffer 8192= 2x8K
-            Dim ace_fileoptions As Integer = 8 ' Default buffer sizing 19 (4096 + 8192 +19)= 8MB
+            Dim ace_exclusiveasyncdelay As Integer = 60 ' On database close (changing like this will delete saved security settings)
+            Dim ace_sharedasyncdelay As Integer = 61 ' Shows password on Microsoft Access Database Engine file connect/create.
+            Dim ace_flushtransactiontimeout As Integer = 66 ' For 2016-2019 performance
+            Dim ace_usercommitsync As Integer = 58 'Default = 1 (enabled)
+            Dim ace_implicitcommitsync As Integer = 59 'Bulk Transaction Mode Default = "-1" (yes)
+            Dim ace_lockretry As Integer = 57 'Default Buffer 2000 = 8MB (4096 = 16MB) performance for large imports
+            Dim ace_pagetimeout As Integer = 6 ' Default = 2048
+            Dim ace_maxlocksperfile As Integer = 62 ' Default = 9500
+            Dim ace_lockdelay As Integer = 63 ' Default = 9500 (old) -now dynamic
+            Dim ace_recyclelvs As Integer = 65 ' Default read speed buffer 8192= 2x8K
+            Dim ace_maxbuffersize As Integer = 8 ' Default buffer sizing 19 (4096 + 8192 +19)= 8MB
 
             Dim mpagesBuffer As String = "4096"
             Dim maxTableOpts As String = ""
@@ -130,13 +130,13 @@ Partial Friend Class UpdateGoodsin
             End If
 
             'Set Concurrency for new transaction model
-            If ImplicitCommitSync = "yes" Or ImplicitCommitSync = "no" Then DBEngine.SetOption(ace_bulktransaction, ImplicitCommitSync)
+            If ImplicitCommitSync = "yes" Or ImplicitCommitSync = "no" Then DBEngine.SetOption(ace_implicitcommitsync, ImplicitCommitSync)
 
             ' A non-numeric value gives Val 0, and 0 is still passed to the engine.
-            If mpagesBuffer > "" Then DBEngine.SetOption(ace_fileoptions, Val(mpagesBuffer))
+            If mpagesBuffer > "" Then DBEngine.SetOption(ace_maxbuffersize, Val(mpagesBuffer))
             ' Values of 9500 or less, and values that are missing or non-numeric, leave this
             ' option unchanged.
-            If Val(maxTableOpts) > 9500 Then DBEngine.SetOption(ace_bulktableopts, Val(maxTableOpts)) 'must have been set to higher value
+            If Val(maxTableOpts) > 9500 Then DBEngine.SetOption(ace_maxlocksperfile, Val(maxTableOpts)) 'must have been set to higher value
 
         Catch ex As Exception
             ' Options set before a failure stay in effect, and later ones are skipped.
