@@ -143,50 +143,50 @@ Partial Friend Class UpdateGL
     ''' Only the _Custom values are passed to SetOption. The _Default values are never applied here.
     ''' </summary>
     Private Sub SetACERegistryOverrideOptions()
-        Dim VbDBEngProfileInt = 60
-        Dim VbDBEngProfileInt_Default = 0
-        Dim VbDBEngProfileInt_Custom = 2000
-        Dim VbDBEngNumBufferInt = 61
-        Dim VbDBEngNumBufferInt_Default = 0
-        Dim VbDBEngNumBufferInt_Custom = 0
-        Dim VbDBEngBufferLockModeInt = 66
-        Dim VbDBEngBufferLockModeInt_Default = 100
-        Dim VbDBEngBufferLockModeInt_Custom = 500
-        Dim VbDBEngExclusiveAsyncDeferedWrite = 58
-        Dim VbDBEngExclusiveAsyncDeferedWrite_Default = "no"
-        Dim VbDBEngExclusiveAsyncDeferedWrite_Custom = "yes"
-        Dim VbDBEngSharedAsyncDeferedWrite = 59
-        Dim VbDBEngSharedAsyncDeferedWrite_Default = "no"
-        Dim VbDBEngSharedAsyncDeferedWrite_Custom = "yes"
-        Dim VbDBEngSharedLockRetry = 57
-        Dim VbDBEngSharedLockRetry_Default = 20
-        Dim VbDBEngSharedLockRetry_Custom = 20
-        Dim VbDBEngLockRetry = 6
+        Dim VbDBEngExclusiveAsyncDelay = 60
+        Dim VbDBEngExclusiveAsyncDelay_Default = 0
+        Dim VbDBEngExclusiveAsyncDelay_Custom = 2000
+        Dim VbDBEngSharedAsyncDelay = 61
+        Dim VbDBEngSharedAsyncDelay_Default = 0
+        Dim VbDBEngSharedAsyncDelay_Custom = 0
+        Dim VbDBEngFlushTransactionTimeout = 66
+        Dim VbDBEngFlushTransactionTimeout_Default = 100
+        Dim VbDBEngFlushTransactionTimeout_Custom = 500
+        Dim VbDBEngUserCommitSync = 58
+        Dim VbDBEngUserCommitSync_Default = "no"
+        Dim VbDBEngUserCommitSync_Custom = "yes"
+        Dim VbDBEngImplicitCommitSync = 59
+        Dim VbDBEngImplicitCommitSync_Default = "no"
+        Dim VbDBEngImplicitCommitSync_Custom = "yes"
+        Dim VbDBEngLockRetry = 57
         Dim VbDBEngLockRetry_Default = 20
-        Dim VbDBEngLockRetry_Custom = 5000
-        Dim VbDBEngRefreshInterval = 62
-        Dim VbDBEngRefreshInterval_Default = 1500
-        Dim VbDBEngRefreshInterval_Custom = 9500
-        Dim VbDBEngCommitLockRetry = 63
-        Dim VbDBEngCommitLockRetry_Default = 100
-        Dim VbDBEngCommitLockRetry_Custom = 100
-        Dim VbDBEngLockDelay = 65
+        Dim VbDBEngLockRetry_Custom = 20
+        Dim VbDBEngPageTimeout = 6
+        Dim VbDBEngPageTimeout_Default = 20
+        Dim VbDBEngPageTimeout_Custom = 5000
+        Dim VbDBEngMaxLocksPerFile = 62
+        Dim VbDBEngMaxLocksPerFile_Default = 1500
+        Dim VbDBEngMaxLocksPerFile_Custom = 9500
+        Dim VbDBEngLockDelay = 63
         Dim VbDBEngLockDelay_Default = 100
-        Dim VbDBEngLockDelay_Custom = 0
+        Dim VbDBEngLockDelay_Custom = 100
+        Dim VbDBEngRecycleLVs = 65
+        Dim VbDBEngRecycleLVs_Default = 100
+        Dim VbDBEngRecycleLVs_Custom = 0
         Dim VbDBEngMaxBufferSize = 8
         Dim VbDBEngMaxBufferSize_Default = 2048
         Dim VbDBEngMaxBufferSize_Custom = 16384
 
-        DBEngine.SetOption(VbDBEngProfileInt, VbDBEngProfileInt_Custom)
-        DBEngine.SetOption(VbDBEngNumBufferInt, VbDBEngNumBufferInt_Custom)
-        DBEngine.SetOption(VbDBEngBufferLockModeInt, VbDBEngBufferLockModeInt_Custom)
-        DBEngine.SetOption(VbDBEngExclusiveAsyncDeferedWrite, VbDBEngExclusiveAsyncDeferedWrite_Custom)
-        DBEngine.SetOption(VbDBEngSharedAsyncDeferedWrite, VbDBEngSharedAsyncDeferedWrite_Custom)
-        DBEngine.SetOption(VbDBEngSharedLockRetry, VbDBEngSharedLockRetry_Custom)
+        DBEngine.SetOption(VbDBEngExclusiveAsyncDelay, VbDBEngExclusiveAsyncDelay_Custom)
+        DBEngine.SetOption(VbDBEngSharedAsyncDelay, VbDBEngSharedAsyncDelay_Custom)
+        DBEngine.SetOption(VbDBEngFlushTransactionTimeout, VbDBEngFlushTransactionTimeout_Custom)
+        DBEngine.SetOption(VbDBEngUserCommitSync, VbDBEngUserCommitSync_Custom)
+        DBEngine.SetOption(VbDBEngImplicitCommitSync, VbDBEngImplicitCommitSync_Custom)
         DBEngine.SetOption(VbDBEngLockRetry, VbDBEngLockRetry_Custom)
-        DBEngine.SetOption(VbDBEngRefreshInterval, VbDBEngRefreshInterval_Custom)
-        DBEngine.SetOption(VbDBEngCommitLockRetry, VbDBEngCommitLockRetry_Custom)
+        DBEngine.SetOption(VbDBEngPageTimeout, VbDBEngPageTimeout_Custom)
+        DBEngine.SetOption(VbDBEngMaxLocksPerFile, VbDBEngMaxLocksPerFile_Custom)
         DBEngine.SetOption(VbDBEngLockDelay, VbDBEngLockDelay_Custom)
+        DBEngine.SetOption(VbDBEngRecycleLVs, VbDBEngRecycleLVs_Custom)
         DBEngine.SetOption(VbDBEngMaxBufferSize, VbDBEngMaxBufferSize_Custom)
     End Sub
 
