@@ -171,27 +171,27 @@ Partial Friend Class UpdatePOS
     ''' they are.
     ''' </summary>
     Private Sub SetACERegistryOverrideOptions()
-        Const dbPageTimeout As Integer = 60 'ms
-        Const dbLockDelay As Integer = 61 'ms
-        Const dbLockRetry As Integer = 66
-        Const dbRecycleLVs As Integer = 58
-        Const dbTrueNoLocking As Integer = 59
-        Const dbUserCommitSync As Integer = 57
-        Const dbExclusiveAsyncDelay As Integer = 6
-        Const dbSharedAsyncDelay As Integer = 62
-        Const dbExclusiveLockTimeout As Integer = 63
-        Const dbNoLockDelay As Integer = 65
+        Const dbExclusiveAsyncDelay As Integer = 60 'ms
+        Const dbSharedAsyncDelay As Integer = 61 'ms
+        Const dbFlushTransactionTimeout As Integer = 66
+        Const dbUserCommitSync As Integer = 58
+        Const dbImplicitCommitSync As Integer = 59
+        Const dbLockRetry As Integer = 57
+        Const dbPageTimeout As Integer = 6
+        Const dbMaxLocksPerFile As Integer = 62
+        Const dbLockDelay As Integer = 63
+        Const dbRecycleLVs As Integer = 65
         Const dbMaxBufferSize As Integer = 8
-        DBEngine.SetOption(dbPageTimeout, 2000)
-        DBEngine.SetOption(dbLockDelay, 0)
-        DBEngine.SetOption(dbLockRetry, 500)
-        DBEngine.SetOption(dbRecycleLVs, "yes")
-        DBEngine.SetOption(dbTrueNoLocking, "yes")
-        DBEngine.SetOption(dbUserCommitSync, 20)
-        DBEngine.SetOption(dbExclusiveAsyncDelay, 5000)
-        DBEngine.SetOption(dbSharedAsyncDelay, 9500)
-        DBEngine.SetOption(dbExclusiveLockTimeout, 100)
-        DBEngine.SetOption(dbNoLockDelay, 0)
+        DBEngine.SetOption(dbExclusiveAsyncDelay, 2000)
+        DBEngine.SetOption(dbSharedAsyncDelay, 0)
+        DBEngine.SetOption(dbFlushTransactionTimeout, 500)
+        DBEngine.SetOption(dbUserCommitSync, "yes")
+        DBEngine.SetOption(dbImplicitCommitSync, "yes")
+        DBEngine.SetOption(dbLockRetry, 20)
+        DBEngine.SetOption(dbPageTimeout, 5000)
+        DBEngine.SetOption(dbMaxLocksPerFile, 9500)
+        DBEngine.SetOption(dbLockDelay, 100)
+        DBEngine.SetOption(dbRecycleLVs, 0)
         ' The buffer size is in kilobytes: 2048 * 2 * 2 * 2 = 16384 KB, which is 16 MB.
         DBEngine.SetOption(dbMaxBufferSize, 2048 * 2 * 2 * 2) '<-- set to 16mb
     End Sub
