@@ -176,29 +176,29 @@ Partial Friend Class UpdateSupplierCsgn
     End Sub
     Private Sub SetACERegistryOverrideOptions()
 
-        Dim JET_providerOptions As Integer = 60
-        Dim JET_sysDB As Integer = 61
-        Dim JET_sandbox_mode As Integer = 66
-        Dim JET_open_mode As Integer = 58
-        Dim JET_user_mode As Integer = 59
-        Dim JET_subsystem_timeout As Integer = 57
+        Dim JET_exclusive_async_delay As Integer = 60
+        Dim JET_shared_async_delay As Integer = 61
+        Dim JET_flush_transaction_timeout As Integer = 66
+        Dim JET_user_commit_sync As Integer = 58
+        Dim JET_implicit_commit_sync As Integer = 59
+        Dim JET_lock_retry As Integer = 57
         Dim JET_page_timeout As Integer = 6
-        Dim JET_in_clause_compare_mode As Integer = 62
-        Dim JET_in_clause_compare_ver12 As Integer = 63
-        Dim JET_skip_warning_dialogs As Integer = 65
-        Dim JET_display_mode As Integer = 8
+        Dim JET_max_locks_per_file As Integer = 62
+        Dim JET_lock_delay As Integer = 63
+        Dim JET_recycle_lvs As Integer = 65
+        Dim JET_max_buffer_size As Integer = 8
 
-        DBEngine.SetOption(JET_providerOptions, 2000)
-        DBEngine.SetOption(JET_sysDB, 0)
-        DBEngine.SetOption(JET_sandbox_mode, 500)
-        DBEngine.SetOption(JET_open_mode, "yes")
-        DBEngine.SetOption(JET_user_mode, "yes")
-        DBEngine.SetOption(JET_subsystem_timeout, 20)
+        DBEngine.SetOption(JET_exclusive_async_delay, 2000)
+        DBEngine.SetOption(JET_shared_async_delay, 0)
+        DBEngine.SetOption(JET_flush_transaction_timeout, 500)
+        DBEngine.SetOption(JET_user_commit_sync, "yes")
+        DBEngine.SetOption(JET_implicit_commit_sync, "yes")
+        DBEngine.SetOption(JET_lock_retry, 20)
         DBEngine.SetOption(JET_page_timeout, 5000)
-        DBEngine.SetOption(JET_in_clause_compare_mode, 9500)
-        DBEngine.SetOption(JET_in_clause_compare_ver12, 100)
-        DBEngine.SetOption(JET_skip_warning_dialogs, 0)
-        DBEngine.SetOption(JET_display_mode, 16384)
+        DBEngine.SetOption(JET_max_locks_per_file, 9500)
+        DBEngine.SetOption(JET_lock_delay, 100)
+        DBEngine.SetOption(JET_recycle_lvs, 0)
+        DBEngine.SetOption(JET_max_buffer_size, 16384)
     End Sub
     ' ---------------------------------------------
 
