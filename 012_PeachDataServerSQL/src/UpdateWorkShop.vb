@@ -171,32 +171,32 @@ Partial Friend Class UpdateWorkShop
     End Sub
 
     Private Sub SetACERegistryOverrideOptions()
-        Dim DAO_DB_SFP_LOCKS As Integer = 60  '  // SFP Locks Amount
-        Dim DAO_DB_USER_COMMIT_SYNC As Integer = 61 ' // Yes | No
-        Dim DAO_DB_EXCLUSIVE_ASYNC_DELAY As Integer = 66 ' //500 (ms)
+        Dim DAO_DB_EXCLUSIVE_ASYNC_DELAY As Integer = 60  '  // SFP Locks Amount
+        Dim DAO_DB_SHARED_ASYNC_DELAY As Integer = 61 ' // Yes | No
+        Dim DAO_DB_FLUSH_TRANSACTION_TIMEOUT As Integer = 66 ' //500 (ms)
 
-        Dim DAO_DB_SNAPSHOT_ONLY As Integer = 58 'yes
-        Dim DAO_DB_COPY_ON_REPAIR As Integer = 59  'yes
-        Dim DAO_DB_FLUSH_TRANS_TIMEOUT As Integer = 57 ' //20
-        Dim DAO_DB_PAGE_LOCKS As Integer = 6 '  ' //5000
-        Dim DAO_DB_RECORD_LOCKS As Integer = 62 ' //9500
-        Dim DAO_DB_REPL_MAX_LOCKS_PER_FILE As Integer = 63 ' //100
-        Dim DAO_DB_REPL_MAX_LOCKS_PER_TRANS As Integer = 65 '//0
-        Dim DAO_DB_LOCKING_MODE As Integer = 8 '//DAO_LOCKING_EX 16384
+        Dim DAO_DB_USER_COMMIT_SYNC As Integer = 58 'yes
+        Dim DAO_DB_IMPLICIT_COMMIT_SYNC As Integer = 59  'yes
+        Dim DAO_DB_LOCK_RETRY As Integer = 57 ' //20
+        Dim DAO_DB_PAGE_TIMEOUT As Integer = 6 '  ' //5000
+        Dim DAO_DB_MAX_LOCKS_PER_FILE As Integer = 62 ' //9500
+        Dim DAO_DB_LOCK_DELAY As Integer = 63 ' //100
+        Dim DAO_DB_RECYCLE_LVS As Integer = 65 '//0
+        Dim DAO_DB_MAX_BUFFER_SIZE As Integer = 8 '//DAO_LOCKING_EX 16384
 
         ' Generally if the disk stored the file on is fast enough the
         ' OS disk caching will run rings around any setting we make here
-        DBEngine.SetOption(DAO_DB_SFP_LOCKS, 2000)
-        DBEngine.SetOption(DAO_DB_USER_COMMIT_SYNC, 0)
-        DBEngine.SetOption(DAO_DB_EXCLUSIVE_ASYNC_DELAY, 500)
-        DBEngine.SetOption(DAO_DB_SNAPSHOT_ONLY, "yes")
-        DBEngine.SetOption(DAO_DB_COPY_ON_REPAIR, "yes")
-        DBEngine.SetOption(DAO_DB_FLUSH_TRANS_TIMEOUT, 20)
-        DBEngine.SetOption(DAO_DB_PAGE_LOCKS, 5000)
-        DBEngine.SetOption(DAO_DB_RECORD_LOCKS, 9500)
-        DBEngine.SetOption(DAO_DB_REPL_MAX_LOCKS_PER_FILE, 100)
-        DBEngine.SetOption(DAO_DB_REPL_MAX_LOCKS_PER_TRANS, 0)
-        DBEngine.SetOption(DAO_DB_LOCKING_MODE, 16384) '//DAO_LOCKING_EX
+        DBEngine.SetOption(DAO_DB_EXCLUSIVE_ASYNC_DELAY, 2000)
+        DBEngine.SetOption(DAO_DB_SHARED_ASYNC_DELAY, 0)
+        DBEngine.SetOption(DAO_DB_FLUSH_TRANSACTION_TIMEOUT, 500)
+        DBEngine.SetOption(DAO_DB_USER_COMMIT_SYNC, "yes")
+        DBEngine.SetOption(DAO_DB_IMPLICIT_COMMIT_SYNC, "yes")
+        DBEngine.SetOption(DAO_DB_LOCK_RETRY, 20)
+        DBEngine.SetOption(DAO_DB_PAGE_TIMEOUT, 5000)
+        DBEngine.SetOption(DAO_DB_MAX_LOCKS_PER_FILE, 9500)
+        DBEngine.SetOption(DAO_DB_LOCK_DELAY, 100)
+        DBEngine.SetOption(DAO_DB_RECYCLE_LVS, 0)
+        DBEngine.SetOption(DAO_DB_MAX_BUFFER_SIZE, 16384) '//DAO_LOCKING_EX
     End Sub
     Private Function writeD(sql As String) As Boolean
         Try
