@@ -660,7 +660,7 @@ Namespace drarilor
     <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "4.8.4084.0"),  _
      System.Diagnostics.DebuggerStepThroughAttribute(),  _
      System.ComponentModel.DesignerCategoryAttribute("code")>  _
-    Public Class GetPartEvbeDorompletedEventArgs
+    Public Class GetPartDetailsCompletedEventArgs
         Inherits System.ComponentModel.AsyncCompletedEventArgs
 
         Private results() As Object

@@ -7,7 +7,7 @@ Namespace DrariLor
     Public Delegate Sub VehicleInfoCompletedEventHandler(ByVal sender As Object, ByVal e As VehicleInfoCompletedEventArgs)
     Public Delegate Sub VehicleInfoCCompletedEventHandler(ByVal sender As Object, ByVal e As VehicleInfoCCompletedEventArgs)
     Public Delegate Sub GetPartIdCompletedEventHandler(ByVal sender As Object, ByVal e As GetPartIdCompletedEventArgs)
-    Public Delegate Sub GetPartEvbeDorompletedEventHandler(ByVal sender As Object, ByVal e As GetPartEvbeDorompletedEventArgs)
+    Public Delegate Sub GetPartDetailsCompletedEventHandler(ByVal sender As Object, ByVal e As GetPartDetailsCompletedEventArgs)
     Public Delegate Sub PartGroupsSubsetCompletedEventHandler(ByVal sender As Object, ByVal e As PartGroupsSubsetCompletedEventArgs)
     Public Delegate Sub PartGroupsSubsetCCompletedEventHandler(ByVal sender As Object, ByVal e As PartGroupsSubsetCCompletedEventArgs)
     Public Delegate Sub PartGroupsVehicleCCompletedEventHandler(ByVal sender As Object, ByVal e As PartGroupsVehicleCCompletedEventArgs)

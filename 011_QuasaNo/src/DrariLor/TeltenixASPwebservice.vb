@@ -205,7 +205,7 @@ Namespace DrariLor
         
         Public Event GetPartIdCompleted As GetPartIdCompletedEventHandler
         
-        Public Event GetPartEvbeDorompleted As GetPartEvbeDorompletedEventHandler
+        Public Event GetPartDetailsCompleted As GetPartDetailsCompletedEventHandler
         
         Public Event PartGroupsSubsetCompleted As PartGroupsSubsetCompletedEventHandler
         
@@ -462,9 +462,9 @@ Namespace DrariLor
         End Sub
         
         Private Sub OnGetPartDetailsOperationCompleted(ByVal arg As Object)
-            If (Not (Me.GetPartEvbeDorompletedEvent) Is Nothing) Then
+            If (Not (Me.GetPartDetailsCompletedEvent) Is Nothing) Then
                 Dim invokeArgs As System.Web.Services.Protocols.InvokeCompletedEventArgs = CType(arg,System.Web.Services.Protocols.InvokeCompletedEventArgs)
-                RaiseEvent GetPartEvbeDorompleted(Me, New GetPartEvbeDorompletedEventArgs(invokeArgs.Results, invokeArgs.Error, invokeArgs.Cancelled, invokeArgs.UserState))
+                RaiseEvent GetPartDetailsCompleted(Me, New GetPartDetailsCompletedEventArgs(invokeArgs.Results, invokeArgs.Error, invokeArgs.Cancelled, invokeArgs.UserState))
             End If
         End Sub
         
