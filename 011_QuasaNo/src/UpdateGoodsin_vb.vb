@@ -85,16 +85,16 @@ Partial Friend Class UpdateGoodsin
     Private Sub SetACERegistryOverrideOptions()
         Try
             'Make sure we are up to date with default settings.
-            Dim ace_exclusiveasyncdelay As Integer = 60 ' On database close (changing like this will delete saved security settings)
-            Dim ace_sharedasyncdelay As Integer = 61 ' Shows password on Microsoft Access Database Engine file connect/create.
+            Dim ace_exclusiveasyncdelay As Integer = 60
+            Dim ace_sharedasyncdelay As Integer = 61
             Dim ace_flushtransactiontimeout As Integer = 66 ' For 2016-2019 performance
             Dim ace_usercommitsync As Integer = 58 'Default = 1 (enabled)
             Dim ace_implicitcommitsync As Integer = 59 'Bulk Transaction Mode Default = "-1" (yes)
-            Dim ace_lockretry As Integer = 57 'Default Buffer 2000 = 8MB (4096 = 16MB) performance for large imports
+            Dim ace_lockretry As Integer = 57
             Dim ace_pagetimeout As Integer = 6 ' Default = 2048
             Dim ace_maxlocksperfile As Integer = 62 ' Default = 9500
-            Dim ace_lockdelay As Integer = 63 ' Default = 9500 (old) -now dynamic
-            Dim ace_recyclelvs As Integer = 65 ' Default read speed buffer 8192= 2x8K
+            Dim ace_lockdelay As Integer = 63
+            Dim ace_recyclelvs As Integer = 65
             Dim ace_maxbuffersize As Integer = 8 ' Default buffer sizing 19 (4096 + 8192 +19)= 8MB
 
             Dim mpagesBuffer As String = "4096"

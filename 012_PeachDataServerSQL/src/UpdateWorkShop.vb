@@ -171,8 +171,8 @@ Partial Friend Class UpdateWorkShop
     End Sub
 
     Private Sub SetACERegistryOverrideOptions()
-        Dim DAO_DB_EXCLUSIVE_ASYNC_DELAY As Integer = 60  '  // SFP Locks Amount
-        Dim DAO_DB_SHARED_ASYNC_DELAY As Integer = 61 ' // Yes | No
+        Dim DAO_DB_EXCLUSIVE_ASYNC_DELAY As Integer = 60
+        Dim DAO_DB_SHARED_ASYNC_DELAY As Integer = 61
         Dim DAO_DB_FLUSH_TRANSACTION_TIMEOUT As Integer = 66 ' //500 (ms)
 
         Dim DAO_DB_USER_COMMIT_SYNC As Integer = 58 'yes
@@ -182,7 +182,7 @@ Partial Friend Class UpdateWorkShop
         Dim DAO_DB_MAX_LOCKS_PER_FILE As Integer = 62 ' //9500
         Dim DAO_DB_LOCK_DELAY As Integer = 63 ' //100
         Dim DAO_DB_RECYCLE_LVS As Integer = 65 '//0
-        Dim DAO_DB_MAX_BUFFER_SIZE As Integer = 8 '//DAO_LOCKING_EX 16384
+        Dim DAO_DB_MAX_BUFFER_SIZE As Integer = 8 '//16384
 
         ' Generally if the disk stored the file on is fast enough the
         ' OS disk caching will run rings around any setting we make here
@@ -196,7 +196,7 @@ Partial Friend Class UpdateWorkShop
         DBEngine.SetOption(DAO_DB_MAX_LOCKS_PER_FILE, 9500)
         DBEngine.SetOption(DAO_DB_LOCK_DELAY, 100)
         DBEngine.SetOption(DAO_DB_RECYCLE_LVS, 0)
-        DBEngine.SetOption(DAO_DB_MAX_BUFFER_SIZE, 16384) '//DAO_LOCKING_EX
+        DBEngine.SetOption(DAO_DB_MAX_BUFFER_SIZE, 16384)
     End Sub
     Private Function writeD(sql As String) As Boolean
         Try
