@@ -91,7 +91,7 @@ Partial Friend Class UpdateGoodsin
             Dim ace_usercommitsync As Integer = 58 'Default = 1 (enabled)
             Dim ace_implicitcommitsync As Integer = 59 'Bulk Transaction Mode Default = "-1" (yes)
             Dim ace_lockretry As Integer = 57
-            Dim ace_pagetimeout As Integer = 6 ' Default = 2048
+            Dim ace_pagetimeout As Integer = 6
             Dim ace_maxlocksperfile As Integer = 62 ' Default = 9500
             Dim ace_lockdelay As Integer = 63
             Dim ace_recyclelvs As Integer = 65
