@@ -291,10 +291,14 @@ Partial Public Class DorvaVex
         txtCurrentProcess.Text = "Extracting Products ..."
         Application.DoEvents()
 
-        If ExtractZipFile(Share.DbLocation & "\peachpro.zip", Share.DbLocation) = "Success" Then
+        Dim result As String = If(e.Error Is Nothing, ExtractZipFile(Share.DbLocation & "\peachpro.zip", Share.DbLocation), "!Downloading - " & e.Error.Message)
+        If result = "Success" Then
             Call ProcessUpdate(True)
         Else
-
+            Me.Cursor = Cursors.Default
+            txtCurrentProcess.BackColor = Color.Orange
+            txtCurrentProcess.Text = result
+            btnUpdate.Enabled = True
         End If
 
     End Sub
