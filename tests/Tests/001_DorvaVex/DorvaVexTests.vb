@@ -93,6 +93,23 @@ Public Class DorvaVexTests
     End Sub
 
     <Fact>
+    Public Sub FullSync_DownloadFails_ShowsTheErrorAndLetsTheUserTryAgain()
+        Dim dir As String = SyncStore.Make()
+        Dim f = Open(dir)
+        ' The sync server stops answering after the login.
+        DorvaVex.Share.HostIP = "127.0.0.1:1"
+        Using d As New Dialogs()
+            Click(f.btnUpdate)
+            f.chkTerms.Checked = True
+            Click(f.btnTermsUpdate)
+            Assert.True(Dialogs.Until(Function() f.txtCurrentProcess.Text.StartsWith("!"), 30), f.txtCurrentProcess.Text)
+        End Using
+        Assert.StartsWith("!Downloading - ", f.txtCurrentProcess.Text)
+        Assert.True(f.btnUpdate.Enabled)
+        f.Close()
+    End Sub
+
+    <Fact>
     Public Sub SendSales_TwoDaysArriveAtTheSyncServer()
         Dim dir As String = SyncStore.Make()
         StoreData.AddSale(dir, "IE100", "10/Mar/2024", 1, "T1", 120, 45, 2, 50)
