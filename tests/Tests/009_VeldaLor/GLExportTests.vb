@@ -51,7 +51,10 @@ Namespace VeldaLorTests
         ' The export folder of a screen's run for March 2026 (as GLExport places it), its GL codes typed in and the named boxes ticked;
         ' message boxes answered.
         Private Shared Function Exported(screen As UserControl, ParamArray ticks() As String) As String
-            Dim folder As String = Path.Combine(Path.GetTempPath(), "gl-" & Guid.NewGuid.ToString("N"))
+            Return ExportedTo(Path.Combine(Path.GetTempPath(), "gl-" & Guid.NewGuid.ToString("N")), screen, ticks)
+        End Function
+
+        Private Shared Function ExportedTo(folder As String, screen As UserControl, ParamArray ticks() As String) As String
             Directory.CreateDirectory(folder)
             Dim answer As New Timer With {.Interval = 300}
             AddHandler answer.Tick, Sub() Application.OpenForms.Cast(Of Form).Where(Function(f) f.GetType().Name = "MessageBoxForm").ToList().ForEach(Sub(f) f.Close())
@@ -151,6 +154,19 @@ Namespace VeldaLorTests
             Assert.DoesNotContain("INV-F2", purchases)
             Assert.Contains("INV-S3", sales)
             Assert.DoesNotContain("INV-S4", sales)
+        End Sub
+
+        ' Sales.csv held open by another program: the run writes no sales file, so its invoices stay for the next run.
+        <Fact>
+        Public Sub QuickBooksOnlineSalesStayForTheNextRunWhenSalesFileIsLocked()
+            Dim store As String = Trading()
+            Dim folder As String = Path.Combine(Path.GetTempPath(), "gl-" & Guid.NewGuid.ToString("N"))
+            Directory.CreateDirectory(folder)
+            Using open As New FileStream(folder & "/Sales.csv", FileMode.Create, FileAccess.ReadWrite, FileShare.None)
+                ExportedTo(folder, New GLQuickBooks("glexport~quickbooks~" & store & "~"), "radVCloud", "chkExportIESales")
+            End Using
+            Dim sales As String = File.ReadAllText(ExportedTo(folder, New GLQuickBooks("glexport~quickbooks~" & store & "~"), "radVCloud", "chkExportIESales") & "Sales.csv")
+            Assert.Contains("INV-S3", sales)
         End Sub
 
         ' A supplier name with a comma stays in its column, and the amount in the amount column.
