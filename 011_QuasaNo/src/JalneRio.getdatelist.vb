@@ -244,7 +244,7 @@ Partial Public Class JalneRio
 
 
     Friend Function verifyv12User(ByVal dbLocation As String, ByVal db As String, ByVal user As String, ByVal pwd As String) As String
-        If (Not System.IO.File.Exists(dbLocation & "\pbs.mdb")) Or (Not System.IO.File.Exists(dbLocation & "\pbo.mdb")) Then
+        If (Not System.IO.File.Exists(dbLocation & "/pbs.mdb")) Or (Not System.IO.File.Exists(dbLocation & "/pbo.mdb")) Then
             Dim res As String = Me.recoverDatabases(dbLocation)
             If Mid(res, 1, 1) = "!" Then Return res
             Return "!Database recovered from incompleted optimise. Please sign in again and advise Contoso Support."
