@@ -267,7 +267,7 @@ Partial Public Class JalneRio
         Dim DB1 As Microsoft.Office.Interop.Access.Dao.Database = Nothing
         Try
             DB1 = DBEngine.OpenDatabase(dbLocation & "\" & db, False, False, ";pwd=" & dbPwd)
-            If changeAdminUser = True AndAlso LCase(user).Split("_")(1) = "admin" Then
+            If changeAdminUser = True AndAlso LCase(user).Split("_")(1) = "admin" AndAlso Mid(Getv12User(user, pwd, False, False), 1, 1) <> "!" Then
                 Dim dbuser As String
                 r = DB1.OpenRecordset("Select * from userlist where username ='" & Replace(user, "'", "''") & "' and field = 'password' ")
                 dbuser = ""
