@@ -80,6 +80,24 @@ Public Class QuasaNoJobTests
     End Sub
 
     <Fact>
+    Public Sub AdminV12SignInTakesOnlyThePasswordOfTheUsersFile()
+        Dim st As New QuasaNoStore()
+        st.Sql("insert into userlist (username, field, [value]) values ('acme_admin', 'password', 'pw1')")
+        Assert.Equal("!Invalid Username and password ...", st.F("verifyv12user", st.Dir, "pbs.mdb", "acme_admin", "pw2"))
+        Assert.Equal("pw1", st.Value("select [value] from userlist where username='acme_admin'"))
+        ' the users file in the program's folder holds the admin's password: the store takes it on at sign-in
+        st.Sql("INSERT INTO Users (Username, [Password], DataPath, ExternalServerIP) VALUES ('ACME_ADMIN', 'pw3', 'data', '127.0.0.1')", "pbsusers.mdb")
+        Dim users As String = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "pbsusers.mdb")
+        IO.File.Copy(st.Dir & "/pbsusers.mdb", users, True)
+        Try
+            Assert.False(st.F("verifyv12user", st.Dir, "pbs.mdb", "acme_admin", "pw3").StartsWith("!"))
+            Assert.Equal("pw3", st.Value("select [value] from userlist where username='acme_admin'"))
+        Finally
+            IO.File.Delete(users)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub PriceSetByPercentOfCost()
         Dim st As New QuasaNoStore()
         Assert.Equal("Success", st.F("updatepercpricechangedx", st.Dir, "select * from Product where Part='P1'",
