@@ -165,11 +165,11 @@ Partial Public Class GenerateStatistics
             ' gives day 1 of month 3 of Y-2. The string is converted back to a Date with the
             ' current culture's month names.
             tQtrSt = "01/" & MonthName(Month(tQtrSt)) & "/" & Year(tQtrSt)
-            ' Only a full run (empty fromItem) deletes old rows. A ranged run adds onto whatever
-            ' totals are already stored.
+            ' Only a full run (empty fromItem) deletes the rows of the business date's year and before;
+            ' those in the window are built again. A ranged run adds onto whatever totals are already stored.
             If fromItem = "" Then 'only clear data when the whole file is run
                 sSQL = "Delete * from CustGrp"
-                sSQL &= " where year < " & Year(pDate) & " Or (Year = " & Year(tQtrSt) & " and month < " & Month(tQtrSt) & ")"
+                sSQL &= " where year <= " & Year(pDate) & " Or (Year = " & Year(tQtrSt) & " and month < " & Month(tQtrSt) & ")"
                 db.Execute(sSQL)
             End If
 

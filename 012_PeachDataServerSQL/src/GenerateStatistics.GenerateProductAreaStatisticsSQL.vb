@@ -220,10 +220,11 @@ Partial Public Class GenerateStatistics
             ' Pins the cut-off to the first of the month, so whole months are included. For
             ' example, 15 March 2024 gives 01/March/2022.
             yrMthMinus24 = "01/" & MonthName(Month(yrMthMinus24), False) & "/" & Year(yrMthMinus24)
-            ' Old rows are deleted only when fromItem is empty, that is, on the first batch.
+            ' Rows of the business date's year and before are deleted only when fromItem is empty, that
+            ' is, on the first batch; those from the cut-off on are built again below.
             If fromItem = "" Then
                 SQLstring = "Delete * from CustGrp"
-                SQLstring &= " where year < " & Year(pbsDate) & " Or (Year = " & Year(yrMthMinus24) & " and month < " & Month(yrMthMinus24) & ")"
+                SQLstring &= " where year <= " & Year(pbsDate) & " Or (Year = " & Year(yrMthMinus24) & " and month < " & Month(yrMthMinus24) & ")"
                 db.Execute(SQLstring)
             End If
             ' With activated999 set, the transactions are read from pbo.Stktrans. This matches
