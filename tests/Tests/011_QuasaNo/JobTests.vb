@@ -240,6 +240,18 @@ Public Class QuasaNoJobTests
     End Sub
 
     <Fact>
+    Public Sub CustomerGroupTotalsStayTheSameOnASecondFullRun()
+        Dim st As New QuasaNoStore()
+        st.Sql("insert into Stktrans (ID, Part, Reference, Supp, PreTaxPrice, DueDate) values ('IE1', 'P1', 'C1', 3, 20, #05/Mar/2026#)", "o")
+        st.Sql("insert into Stktrans (ID, Part, Reference, Supp, PreTaxPrice, DueDate) values ('IE2', 'P1', 'C1', 1, 20, #05/Mar/2025#)", "o")
+        For i As Integer = 1 To 2
+            Assert.False(st.F("generateproductstatistics", st.Dir, "false", "", "P3", "0").StartsWith("!"))
+        Next
+        Assert.Equal("60", st.Value("select SalesVal from CustGrp where CustCode='C1' and [Year]=2026"))
+        Assert.Equal("20", st.Value("select SalesVal from CustGrp where CustCode='C1' and [Year]=2025"))
+    End Sub
+
+    <Fact>
     Public Sub SalesHistoryBucketsEndAfterTheLastPart()
         Dim st As New QuasaNoStore()
         Assert.Equal("", st.F("generateprodstat24", st.Dir, "false", "P3", "", "0"))
