@@ -140,8 +140,8 @@ Partial Public Class JalneRio
 
                             row("RefUID") = Val(rst2.Fields("UID").Value & "")
                             row("RefPart") = Trim(rst2.Fields("Part").Value & "")
-                            row("Barcode") = Val(rst2.Fields("Barcode").Value & "")
-                            row("AAPI") = Val(rst2.Fields("AAPI").Value & "")
+                            row("Barcode") = Trim(rst2.Fields("Barcode").Value & "")
+                            row("AAPI") = Trim(rst2.Fields("AAPI").Value & "")
                             row("GrpCode") = Trim(rst2.Fields("Group").Value & "")
                             row("SubGroup") = Trim(rst2.Fields("SubGroup").Value & "")
 
