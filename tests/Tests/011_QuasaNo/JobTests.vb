@@ -125,6 +125,13 @@ Public Class QuasaNoJobTests
     End Sub
 
     <Fact>
+    Public Sub CustomersReferencePriceKeepsTheBarcodeAndCatalogueCode()
+        Dim st As New QuasaNoStore()
+        st.Sql("insert into RefPart (Part, Brand, AAPI, BarCode, PriceA, Cost) values ('R100', 'BOS', 'AB-77', '0712345678901', 20, 10)", "pbsref.mdb")
+        Assert.Contains("~_0712345678901~_AB-77~_BOS~_", st.F("getcustomerrefpricingdx", "1~_RefUID~|1~_1", st.Dir, "C1"))
+    End Sub
+
+    <Fact>
     Public Sub ReferencePartBecomesAProduct()
         Dim st As New QuasaNoStore()
         st.Sql("insert into RefPart (Part, [Desc]) values ('R100', 'Ref part')", "pbsref.mdb")
