@@ -112,7 +112,7 @@ Partial Friend Class UpdateGL
     Dim ExchangeRate As Single = 1.0
 
     Dim cnt As Integer = 0
-    Dim dbPwd As String = "120"
+    Dim dbPwd As String = PBS.dbPwd
     Dim GLUpdateStock As Boolean
     Dim lastDate As String = ""
     Dim GLBatchNo As Double
