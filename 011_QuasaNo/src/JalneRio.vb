@@ -23,7 +23,7 @@ Partial Public Class JalneRio
     Private CRefPrice As Double
     Private basePrice As Double = 0
     Private CustomerEmail As String = ""
-    Private dbPwd As String = "42"
+    Private dbPwd As String = PBS.dbPwd
     Private dbOpen As Boolean = False
     Private SQLServer As Boolean = False
     Dim tID As String = ""
