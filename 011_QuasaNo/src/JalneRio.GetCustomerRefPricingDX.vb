@@ -89,11 +89,11 @@ Partial Public Class JalneRio
             For x As Integer = 0 To dtRefPart.Rows.Count - 1
                 row = dtRefPart.Rows(x)
                 Dim RefUID As Double = 0
-                If row("RefUID") > 0 Then 'the record is being passed back with its Unique ID
+                If Val(row("RefUID") & "") > 0 Then 'the record is being passed back with its Unique ID
                     RefUID = row("RefUID")
-                ElseIf row("RefPart") > "" Then
+                ElseIf row("RefPart") & "" > "" Then
                     'Try to retrieve the RefUID by looking it up via the RefPart value 
-                    If RefUID = 0 And row("AAPI") > "" Then
+                    If RefUID = 0 And row("AAPI") & "" > "" Then
                         'in this scenario, First look up the RefPart by the AAPI code
                         rst2.Index = "AAPI"
                         rst2.Seek("=", row("AAPI"))
@@ -101,7 +101,7 @@ Partial Public Class JalneRio
                             RefUID = rst2.Fields("UID").Value
                         End If
                     End If
-                    If RefUID = 0 And row("RefPart") > "" And row("brand") > "" Then
+                    If RefUID = 0 And row("RefPart") & "" > "" And row("brand") & "" > "" Then
                         'in this scenario, we can use the RefPart to lookup the UID Value directly by Means of an INDEX match
                         rst2.Index = "PartBrand"
                         rst2.Seek("=", row("RefPart"), row("Brand"))
@@ -109,7 +109,7 @@ Partial Public Class JalneRio
                             RefUID = rst2.Fields("UID").Value
                         End If
                     End If
-                    If RefUID = 0 And row("Barcode") > "" And row("Brand") > "" Then
+                    If RefUID = 0 And row("Barcode") & "" > "" And row("Brand") & "" > "" Then
                         'in this scenario, we have to do a SQL query to look up the unique number in question
                         rst2.Index = "BarCode"
                         rst2.Seek("=", row("Barcode"))
