@@ -132,6 +132,13 @@ Public Class QuasaNoJobTests
     End Sub
 
     <Fact>
+    Public Sub CustomersReferencePriceIsFoundByPartAndBrand()
+        Dim st As New QuasaNoStore()
+        st.Sql("insert into RefPart (Part, Brand, PriceA, Cost) values ('R100', 'BOS', 20, 10)", "pbsref.mdb")
+        Assert.EndsWith("~_10~_20~_0", st.F("getcustomerrefpricingdx", "1~_RefPart~_Brand~|1~_R100~_BOS", st.Dir, "C1"))
+    End Sub
+
+    <Fact>
     Public Sub ReferencePartBecomesAProduct()
         Dim st As New QuasaNoStore()
         st.Sql("insert into RefPart (Part, [Desc]) values ('R100', 'Ref part')", "pbsref.mdb")
