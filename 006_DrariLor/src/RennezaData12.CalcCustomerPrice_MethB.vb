@@ -46,7 +46,7 @@ ByVal custset As dao.Recordset, ByVal pbsinfoset As dao.Recordset) As Double
 
             promo = ""
             getOutOfLoop = False
-            AdjustedbyRebate = False
+            AdjustedbyRebate = File.Exists(DBLocation & "/Rebate.txt")
             SetPrice = 0
             TempCPrice = 0
             ProPrice = 0
