@@ -10,8 +10,8 @@ Partial Class RennezaData
 
     ''' <summary>
     ''' Works out one customer's price for one product. It starts from Price1 and then applies, in
-    ''' order: last invoiced price, special prices, promotion, supplier retail price, markup and
-    ''' future cycle price. The order matters because each later step may override an earlier one.
+    ''' order: last invoiced price, special prices, promotion, supplier retail price, rebate, markup
+    ''' and future cycle price. The order matters because each later step may override an earlier one.
     ''' If an exception occurs, it returns whatever CalculatedPrice held at that point.
     ''' </summary>
     Private Function CalcCustomerPrice_MethB(ByVal DBLocation As String, ByVal PriceLvl As String, ByVal Cprice As String, _
@@ -42,7 +42,7 @@ Partial Class RennezaData
 
             PromoDate = ""
             custAccess = False
-            PromoLocal = False
+            PromoLocal = File.Exists(DBLocation & "/Rebate.txt")
             SpecPrice1 = 0
             LineDisc = 0
             PromoPrice = 0
