@@ -171,6 +171,16 @@ Public Class RennezaServiceTests
     End Sub
 
     <Fact>
+    Public Sub OnlineOrderTakesTheCustomerRebateByTheV12Method()
+        ' the store gives rebates (Rebate.txt), as the other method takes them: 5 off 20.00
+        st.Sql("insert into UserList (Field, [Value]) values ('option_POLRennezaPriceV12', 'Y')")
+        st.Sql("update Customer set Rebate=5 where CustCode='C2'")
+        File.WriteAllText(st.Dir & "/Rebate.txt", "")
+        ws.CreatePeachOnlineOrder(Code, 5, "C2", "PO-9", "Bay Garage", {"", "", ""}, Order("P1", 3), "", "PC1")
+        Assert.Equal("19", st.Value("select PriceOrdered from COInv where Part='P1'"))
+    End Sub
+
+    <Fact>
     Public Sub WrongAccessCodeIsRefused()
         Assert.Equal("!Invalid AccessCode", ws.availabilityrequest("nope", Request("P1")).DataSetName)
     End Sub
