@@ -244,7 +244,7 @@ Partial Public Class JalneRio
 
 
     Friend Function verifyv12User(ByVal dbLocation As String, ByVal db As String, ByVal user As String, ByVal pwd As String) As String
-        If (Not System.IO.File.Exists(dbLocation & "\pbs.mdb")) Or (Not System.IO.File.Exists(dbLocation & "\pbo.mdb")) Then
+        If (Not System.IO.File.Exists(dbLocation & "/pbs.mdb")) Or (Not System.IO.File.Exists(dbLocation & "/pbo.mdb")) Then
             Dim res As String = Me.recoverDatabases(dbLocation)
             If Mid(res, 1, 1) = "!" Then Return res
             Return "!Database recovered from incompleted optimise. Please sign in again and advise Contoso Support."
@@ -267,7 +267,7 @@ Partial Public Class JalneRio
         Dim DB1 As Microsoft.Office.Interop.Access.Dao.Database = Nothing
         Try
             DB1 = DBEngine.OpenDatabase(dbLocation & "\" & db, False, False, ";pwd=" & dbPwd)
-            If changeAdminUser = True AndAlso LCase(user).Split("_")(1) = "admin" Then
+            If changeAdminUser = True AndAlso LCase(user).Split("_")(1) = "admin" AndAlso Mid(Getv12User(user, pwd, False, False), 1, 1) <> "!" Then
                 Dim dbuser As String
                 r = DB1.OpenRecordset("Select * from userlist where username ='" & Replace(user, "'", "''") & "' and field = 'password' ")
                 dbuser = ""

@@ -80,6 +80,24 @@ Public Class QuasaNoJobTests
     End Sub
 
     <Fact>
+    Public Sub AdminV12SignInTakesOnlyThePasswordOfTheUsersFile()
+        Dim st As New QuasaNoStore()
+        st.Sql("insert into userlist (username, field, [value]) values ('acme_admin', 'password', 'pw1')")
+        Assert.Equal("!Invalid Username and password ...", st.F("verifyv12user", st.Dir, "pbs.mdb", "acme_admin", "pw2"))
+        Assert.Equal("pw1", st.Value("select [value] from userlist where username='acme_admin'"))
+        ' the users file in the program's folder holds the admin's password: the store takes it on at sign-in
+        st.Sql("INSERT INTO Users (Username, [Password], DataPath, ExternalServerIP) VALUES ('ACME_ADMIN', 'pw3', 'data', '127.0.0.1')", "pbsusers.mdb")
+        Dim users As String = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "pbsusers.mdb")
+        IO.File.Copy(st.Dir & "/pbsusers.mdb", users, True)
+        Try
+            Assert.False(st.F("verifyv12user", st.Dir, "pbs.mdb", "acme_admin", "pw3").StartsWith("!"))
+            Assert.Equal("pw3", st.Value("select [value] from userlist where username='acme_admin'"))
+        Finally
+            IO.File.Delete(users)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub PriceSetByPercentOfCost()
         Dim st As New QuasaNoStore()
         Assert.Equal("Success", st.F("updatepercpricechangedx", st.Dir, "select * from Product where Part='P1'",
@@ -104,6 +122,20 @@ Public Class QuasaNoJobTests
         st.Sql("insert into CustPrce (CustCode, [Group], Disc) values ('C1', 'G1', 'B10')")
         st.Sql("insert into CustPrce (CustCode, [Group], SubGroup, Disc) values ('C2', 'G1', 'S1', 'B20')")
         Assert.EndsWith("~_10~_27~_0", st.F("getcustomerrefpricingdx", "1~_RefUID~|1~_1", st.Dir, "C1"))
+    End Sub
+
+    <Fact>
+    Public Sub CustomersReferencePriceKeepsTheBarcodeAndCatalogueCode()
+        Dim st As New QuasaNoStore()
+        st.Sql("insert into RefPart (Part, Brand, AAPI, BarCode, PriceA, Cost) values ('R100', 'BOS', 'AB-77', '0712345678901', 20, 10)", "pbsref.mdb")
+        Assert.Contains("~_0712345678901~_AB-77~_BOS~_", st.F("getcustomerrefpricingdx", "1~_RefUID~|1~_1", st.Dir, "C1"))
+    End Sub
+
+    <Fact>
+    Public Sub CustomersReferencePriceIsFoundByPartAndBrand()
+        Dim st As New QuasaNoStore()
+        st.Sql("insert into RefPart (Part, Brand, PriceA, Cost) values ('R100', 'BOS', 20, 10)", "pbsref.mdb")
+        Assert.EndsWith("~_10~_20~_0", st.F("getcustomerrefpricingdx", "1~_RefPart~_Brand~|1~_R100~_BOS", st.Dir, "C1"))
     End Sub
 
     <Fact>
@@ -219,6 +251,18 @@ Public Class QuasaNoJobTests
         st.Sql("insert into Stktrans (ID, Part, TrnType, Supp, PreTaxPrice, DueDate, Suspended) values ('IE1', 'P1', 'IE', 3, 20, #05/Mar/2026#, false)", "o")
         Assert.Equal("", st.F("generateproductstatistics", st.Dir, "false", "", "", "100", "", "false", "true"))
         Assert.Equal("3", st.Value("select SalQtyMTD from Product where Part='P1'"))
+    End Sub
+
+    <Fact>
+    Public Sub CustomerGroupTotalsStayTheSameOnASecondFullRun()
+        Dim st As New QuasaNoStore()
+        st.Sql("insert into Stktrans (ID, Part, Reference, Supp, PreTaxPrice, DueDate) values ('IE1', 'P1', 'C1', 3, 20, #05/Mar/2026#)", "o")
+        st.Sql("insert into Stktrans (ID, Part, Reference, Supp, PreTaxPrice, DueDate) values ('IE2', 'P1', 'C1', 1, 20, #05/Mar/2025#)", "o")
+        For i As Integer = 1 To 2
+            Assert.False(st.F("generateproductstatistics", st.Dir, "false", "", "P3", "0").StartsWith("!"))
+        Next
+        Assert.Equal("60", st.Value("select SalesVal from CustGrp where CustCode='C1' and [Year]=2026"))
+        Assert.Equal("20", st.Value("select SalesVal from CustGrp where CustCode='C1' and [Year]=2025"))
     End Sub
 
     <Fact>
