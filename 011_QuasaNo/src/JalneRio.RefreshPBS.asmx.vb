@@ -34,8 +34,8 @@ Partial Public Class JalneRio
         Dim f As String
         If HistoryYear > 0 Then
             If Directory.Exists(toLcn) Then
-                f = RefreshDB(fromLcn & "pbz.mdb", toLcn & "\pbo.mdb")
                 Dim histFile As String = "pbst" & Trim(Str(HistoryYear)) & ".mdb"
+                f = RefreshDB(fromLcn & "pbz.mdb", toLcn & "\" & histFile)
             End If
         End If
 

@@ -115,8 +115,8 @@ Partial Public Class WelriNia
         ' copy pbzref to pbsref
         If HistoryYear > 0 Then
             If Directory.Exists(toLcn) Then
-                errMessage = RefreshDB(fromLcn & "pbz.mdb", toLcn & "\pbo.mdb")
                 hdbfileName = "pbst" & Trim(Str(HistoryYear)) & ".mdb"
+                errMessage = RefreshDB(fromLcn & "pbz.mdb", toLcn & "\" & hdbfileName)
             End If
         End If
         errMessage = RefreshDB(fromLcn & "pbz.mdb", toLcn & "\pbo.mdb")
