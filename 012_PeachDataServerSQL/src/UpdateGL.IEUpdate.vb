@@ -701,10 +701,9 @@ Partial Class UpdateGL
             UpdateRec(PbsSet)
 
             sw.Stop()
-            ' Cleared before the commit, so from here on the catch block no longer calls Rollback.
-            DBBeginTrans = False
-
+            ' Cleared once the commit succeeds, so from there on the catch block no longer calls Rollback.
             DBEngine.CommitTrans(0)
+            DBBeginTrans = False
             ' Balancing runs only when trnID is given, and only after the commit, so it is outside
             ' the transaction. An exception here still returns "!" even though the journal lines
             ' are already committed.
