@@ -44,6 +44,15 @@ Public Class QuasaNoJobTests
     End Sub
 
     <Fact>
+    Public Sub HistoryYearRefreshesThatYearsHistoryFile()
+        Dim st As New QuasaNoStore()
+        IO.File.Copy(IO.Path.Combine(st.Dir, "pbo.mdb"), IO.Path.Combine(st.Dir, "pbst2025.mdb"))
+        st.Sql("drop index Part on Stktrans", "pbst2025.mdb")
+        Assert.Equal("Success", st.F("refreshpbs", st.Dir, st.Dir, "2025"))
+        Assert.Contains("Part", st.F("getindexnames", st.Dir, "pbst2025.mdb", "Stktrans").Split(","c))
+    End Sub
+
+    <Fact>
     Public Sub EncryptedDatabaseIsUnreadableUntilDecrypted()
         Dim st As New QuasaNoStore()
         Assert.Equal("Success", st.F("encryptdatabase", st.Dir, "pbs.mdb"))
