@@ -75,6 +75,7 @@ Partial Public Class WelriNia
         RS5.Index = "ID"
         RS6.Index = "UID"
         rsStkTrans.Index = "UID"
+        rsCOInv.Index = "COPart"
         RS8.Index = "CustCode"
         RS9.Index = "Part"
 
@@ -443,8 +444,9 @@ skip1:
 
                     If Val(dtTrans.Rows(X).Item("UID")) > 0 And Val(dtPbs.Rows(0).Item("PackSlip")) > 0 Then
                         rsStkTrans.Seek("=", Val(dtTrans.Rows(X).Item("UID")))
+                        rsCOInv.Seek("=", strCustCode, Trim(Str(PackSlip)), Trim(dtTrans.Rows(X).Item("Part") & ""))
 
-                        If rsStkTrans.NoMatch = True Then
+                        If rsStkTrans.NoMatch = True Or rsCOInv.NoMatch = True Then
                             If AddNewRec(rsCOInv) = False Then Throw New Exception("Error-AddNew " & rsCOInv.Name & "-" & errorMessage)
                         Else
                             If EditRec(rsCOInv) = False Then Throw New Exception("Error-Edit " & rsCOInv.Name & "-" & errorMessage)
