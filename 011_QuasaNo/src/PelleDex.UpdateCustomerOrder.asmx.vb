@@ -126,6 +126,7 @@ Partial Public Class JalneRio
         rstPBSTrans.Index = "ID"
         rstStkTrans.Index = "UID"
         rstInvTrans.Index = "UID"
+        rstCOInv.Index = "COPart"
         rstPbsGrph.Index = "CustCode"
         rstProdGrph.Index = "Part"
         DBEngine.BeginTrans()
@@ -582,7 +583,8 @@ Partial Public Class JalneRio
 
                     If Val(dtProd.Rows(count).Item("UID")) > 0 And Val(dtCust.Rows(0).Item("PackSlip")) > 0 Then
                         rstInvTrans.Seek("=", Val(dtProd.Rows(count).Item("UID")))
-                        If rstInvTrans.NoMatch Then
+                        rstCOInv.Seek("=", tempRef, Trim(Str(TempRec)), Trim(dtProd.Rows(count).Item("Part") & ""))
+                        If rstInvTrans.NoMatch Or rstCOInv.NoMatch Then
                             If AddNewRec(rstCOInv) = False Then Throw New Exception("Error-AddNew " + rstCOInv.Name + "-" + errorMessage)
                         Else
                             If EditRec(rstCOInv) = False Then Throw New Exception("Error-Edit " + rstCOInv.Name + "-" + errorMessage)
