@@ -273,6 +273,22 @@ Public Class SqlEditionTests
     End Sub
 
     <Fact>
+    Public Sub CustomerOrderRepostUpdatesItsOwnOrderCopyRow()
+        Dim st As New SqlEditionStore()
+        Dim co = Function(part As String, slip As String, uid As String) st.S("updatecustomerorderdx", QuasaNoStore.Dx(
+            "UID~_CustCode~_BillTo~_DelName~_DelAd1~_DelAd2~_DelAd3~_PackSlip~_OrderNo~_DueDate~_Reference~_SalesMan~_Courier~_ConNote~_Cartons~_Weight~_Message~_Freight~_Area~_Status~_UserID~_Paid~_Tendered~_Change~_InvoicedBy~_PackedBy~_CheckedBy~_CashDiscRate~_CashDiscAmount~_CommRate~_CommAmount~_PayDays~_PayDate~_DeptCode~_GLCode",
+            "0~_C1~_C1~_~_~_~_~_" & slip & "~_ORD1~_10/03/2026~_~_~_~_~_~_~_~_0~_~_Final~_admin~_0~_0~_0~_~_~_~_~_~_~_~_~_~_~_",
+            "RecordCount~_Part~_RefPart~_Description~_Status~_Ord~_Supp~_RefPrice~_Disc~_Price~_Total~_UID",
+            "1~_" & part & "~_~_Part " & part & "~_ORD~_2~_2~_20~_~_20~_40~_" & uid), st.Dir)
+        co("P1", "", "0")
+        Dim slipNo As String = co("P2", "", "0")
+        Assert.Equal(slipNo, co("P2", slipNo, st.Value("select UID from Stktrans where ID='CO" & slipNo & "'", "o")))
+        ' the first order's copy row stays its own
+        Assert.Equal("1", st.Value("select count(*) from COInv where Part='P1'"))
+        Assert.Equal("1", st.Value("select count(*) from COInv where Part='P2'"))
+    End Sub
+
+    <Fact>
     Public Sub MinLevelAveragesNoMoreThanTheMonthsItSums()
         Dim st As New SqlEditionStore()
         st.Sql("update Product set PrefSupp='SUP1', ROManual=false, Sea=false where Part='P1'")
