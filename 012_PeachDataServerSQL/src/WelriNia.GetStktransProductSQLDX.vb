@@ -130,7 +130,7 @@ Partial Public Class WelriNia
                 sa = sa & " from stktrans inner join prodcsgn on prodcsgn.part=stktrans.part "
                 ' The test stktrans.part > '.' drops lines whose part is null or empty, so those
                 ' lines get no extra details.
-                sa = sa + " where id = '" & sqlID & "' and stktrans.part>'.' order by part,area"
+                sa = sa + " where id = '" & sqlID & "' and stktrans.part>'.' order by stktrans.part,area"
                 Dim stkTransAreaData As DataTable = sqldb.getData(sa, "").Tables(0)
 
                 ' Each helper returns the table used from here on. Later steps and the output loop
@@ -149,7 +149,7 @@ Partial Public Class WelriNia
                     s = s & " MinLvlQty, MaxLvlQty, AveSale, SalQtyMtd, SalQtyYtd, UseQtyMtd, UseQtyYtd, UseQtyLY, "
                     s = s & " SalQtyLY, ProdCsgn.Location, FPurDate, LPurDate, FSaleDate, LSaleDate "
                     s = s + " from stktrans inner join prodcsgn on (prodcsgn.part=stktrans.part and prodcsgn.area =  '" & sqlArea & "')"
-                    s = s + " where id = '" & sqlID & "' and stktrans.part >'.'  order by part"
+                    s = s + " where id = '" & sqlID & "' and stktrans.part >'.'  order by stktrans.part"
                     Dim stkTransAreaDetailsData As DataTable = sqldb.getData(s, "").Tables(0)
                     stkTransProdData = getStktransAreaDetailsSQL(WHArea, stkTransProdData, stkTransAreaDetailsData, DBLocation)
                 End If
@@ -159,7 +159,7 @@ Partial Public Class WelriNia
             If AreaDetailsYN Then
                 Dim sKit As String = "Select KitCode,KitPart,KitQty"
                 sKit = sKit & " from stktrans inner join Kit on kit.kitcode=stktrans.part "
-                sKit = sKit + " where id = '" & sqlID & "' and stktrans.part >'.' order by part"
+                sKit = sKit + " where id = '" & sqlID & "' and stktrans.part >'.' order by stktrans.part"
 
                 Dim stkTransKitData As DataTable = sqldb.getData(sKit, "").Tables(0)
                 stkTransProdData = getStktransKitDetailsSQL(WHArea, stkTransProdData, stkTransKitData, DBLocation)
@@ -198,7 +198,7 @@ Partial Public Class WelriNia
             If AreaDetailsYN Then
                 Dim ssn As String = "Select serialnumbers.part,serialnumbers.serialnumber"
                 ssn = ssn & " from stktrans inner join serialnumbers on (serialnumbers.part=stktrans.part) "
-                ssn = ssn + " where id = '" & sqlID & "' and stktrans.part >'.' order by part"
+                ssn = ssn + " where id = '" & sqlID & "' and stktrans.part >'.' order by stktrans.part"
                 Dim stkTransSerNoData As DataTable = sqldb.getData(ssn, "").Tables(0)
                 stkTransProdData = getStktransSerialListSQL(WHArea, stkTransProdData, stkTransSerNoData, DBLocation)
 
