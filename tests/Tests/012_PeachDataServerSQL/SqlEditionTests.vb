@@ -289,6 +289,29 @@ Public Class SqlEditionTests
     End Sub
 
     <Fact>
+    Public Sub PrimarySupplierCustomerGetsTheRetailPrice6()
+        Dim st As New SqlEditionStore()
+        st.Sql("update Customer set PrimarySupplierPriceF=true where CustCode='C1'")
+        st.Sql("update Product set Price6=15, PriceFRetail=true where Part='P1'")
+        Assert.Equal("15.00", Cell(st.S("getspecificproductdx", "P1", "", st.Dir, "C1", "", "false", "1"), 1, 44))
+    End Sub
+
+    <Fact>
+    Public Sub GoodsInLinesShowTheSuppliersPartCostAndFob()
+        Dim st As New SqlEditionStore()
+        st.Sql("update BusInfo set Activated999=false")
+        Assert.Equal("GI1", st.S("updatetransactiondx", QuasaNoStore.Dx(
+            "TransactionType~_SuppCode~_DueDate~_PbsDate~_InvNo~_SubTotal~_SalesTax~_Total~_PBSUser~_BatchID",
+            "GI~_SUP1~_10/03/2026~_10/03/2026~_INV100~_50~_5~_55~_admin~_1",
+            "Part~_Desc~_Supp~_Ord~_Nett~_PreTax~_SalesTax~_Price1~_UID",
+            "P1~_Part P1~_5~_5~_10~_50~_5~_20~_0"), "GI", st.Dir))
+        ' the supplier's row that the posting wrote, with its part code, cost and FOB
+        st.Sql("update ProdAlt set SuppPart='SP1', SuppCost=8, SuppFob=5 where SuppProd='P1' and SuppCode='SUP1'")
+        Dim gi As String = st.S("getstktransproductdx", "GI1", "", st.Dir, "true")
+        Assert.Equal({"SP1", "5.00", "8.00"}, {Cell(gi, 1, 38), Cell(gi, 1, 39), Cell(gi, 1, 40)})
+    End Sub
+
+    <Fact>
     Public Sub MinLevelAveragesNoMoreThanTheMonthsItSums()
         Dim st As New SqlEditionStore()
         st.Sql("update Product set PrefSupp='SUP1', ROManual=false, Sea=false where Part='P1'")
