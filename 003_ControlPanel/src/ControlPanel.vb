@@ -49,11 +49,11 @@ Public Class ControlPanel
         OptSetup.Left = Me.pnlMain.Width / 2 - OptSetup.Width / 2
         NewPD.Top = Me.pnlMain.Height / 2 - NewPD.Height / 2
         NewPD.Left = Me.pnlMain.Width / 2 - NewPD.Width / 2
-        ' The host passes fields separated by "~", and at least four are needed: field 1 is the
-        ' server IP, field 2 the database location and field 3 the startup view. Field 0 is
-        ' ignored. With the default empty string Split gives one element, so reading s(1) throws.
+        ' The host passes fields separated by "~": field 1 is the server IP, field 2 the database
+        ' location and field 3 the startup view. Field 0 is ignored. A missing field reads as empty
+        ' (the default empty string opens Generate Stats with no server or location).
         ' For example, "x~srv~C:\Data~eom" opens New Period.
-        Dim s() As String = Me.parentParams.Split("~"c)
+        Dim s() As String = (Me.parentParams & "~~~").Split("~"c)
         share.share_serverIP = s(1)
         share.share_dbLocation = s(2)
         Me.lblDBLcn.Text = share.share_dbLocation
