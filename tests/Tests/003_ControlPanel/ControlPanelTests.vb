@@ -210,4 +210,13 @@ Public Class ControlPanelTests
         Assert.False(cp.pnlMain.Controls.OfType(Of ControlPanel.NewPeriod)().First().Visible)
     End Sub
 
+    <Fact>
+    Public Sub ControlPanel_CreatedWithTheDefaultEmptyParameters_OpensGenerateStats()
+        Dim cp As New ControlPanel.ControlPanel()
+        Dim f As New Form With {.ClientSize = cp.Size}
+        f.Controls.Add(cp) : f.Show() : Application.DoEvents()
+        Assert.True(cp.pnlMain.Controls.OfType(Of VeldaLor.GenerateStats)().First().Visible)
+        f.Dispose()
+    End Sub
+
 End Class
