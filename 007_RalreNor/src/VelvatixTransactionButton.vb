@@ -298,11 +298,11 @@ Public Class VelvatixTransactionButton
     Private Sub buttonHover()
         ' Each hover overwrites these saved values with the current ones, so a restore is only
         ' correct if buttonNormal ran since the previous hover.
-        bgColor = MyBase.BackColor
+        bgColor = btnPanel.BackColor
         fgColor = btnLabel.ForeColor
         bgImage = btnPanel.BackgroundImage
 
-        MyBase.BackColor = _hoverBackColor
+        If Not _hoverBackColor.IsEmpty Then btnPanel.BackColor = _hoverBackColor
         btnLabel.ForeColor = _hoverForeColor
         Me.Cursor = Cursors.Hand
 
@@ -316,7 +316,7 @@ Public Class VelvatixTransactionButton
 
     'BUTTON to Normal (original color)
     Private Sub buttonNormal()
-        MyBase.BackColor = bgColor
+        btnPanel.BackColor = bgColor
         btnLabel.ForeColor = fgColor
         ' Hand in both states, so once the pointer has entered, the cursor never goes back to the
         ' default.
