@@ -77,6 +77,16 @@ Public Class RalreNorTests
     End Sub
 
     <Fact>
+    Public Sub TransactionButtonWithItsOwnColour_ShowsTheHoverColourAndGetsItsColourBack()
+        Dim b As New VelvatixTransactionButton With {._ButtonBackColor = Color.White, ._ButtonHoverBackColor = Color.LightBlue}
+        Click(b, "btnPanel_MouseEnter")
+        Assert.Equal(Color.LightBlue, b.btnPanel.BackColor)
+        Click(b, "btnPanel_MouseLeave")
+        Assert.Equal(Color.White, b.btnPanel.BackColor)
+        Assert.Equal(Color.Transparent, b.BackColor)
+    End Sub
+
+    <Fact>
     Public Sub CheckBoxTogglesOnClickUnlessDisplayOnly()
         Dim cb As New VELVATIXCheckBox()
         Dim raised As Boolean = False
