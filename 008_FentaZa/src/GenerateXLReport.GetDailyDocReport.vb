@@ -149,6 +149,7 @@ Partial Public Class GenerateXLReport
                 Dim tmpTbl As New DataTable
                 tmpTbl = ds.Tables(0).Clone
                 If GroupBy1 > "" Or GroupBy2 > "" Then
+                    If GroupBy1 = "" Then GroupBy1 = GroupBy2 : GroupBy2 = ""
                     Dim g1 = GroupBy1.Replace(".", "")
                     Dim g2 = GroupBy2.Replace(".", "")
                     Dim gvalue = ""
