@@ -100,6 +100,7 @@ Partial Public Class GenerateXLReport
             grpbyfld2a = ""
             If summaryOnly Then
                 'grpby in customer.xxxxx format- changed accodingly
+                If grpbyfld = "" Then grpbyfld = grpbyfld2 : grpbyfld2 = ""
                 If grpbyfld > "" Then
                     grpbyfldA = grpbyfld
                 End If

@@ -54,6 +54,7 @@ Partial Public Class GenerateXLReport
             Dim grpBy As String = ""
             Dim grpBy2 As String = ""
             If summaryOnly Then
+                If grpByFld = "" Then grpByFld = grpByFld2 : grpByFld2 = ""
                 If grpByFld > "" Then
                     grpBy = grpByFld
                 End If

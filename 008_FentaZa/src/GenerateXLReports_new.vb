@@ -109,6 +109,7 @@ Partial Public Class GenerateXLReport
             grpKeyFld = ""
             grpKeyFld2 = ""
             If summaryOnly Then
+                If grpByFld = "" Then grpByFld = grpByFld2 : grpByFld2 = ""
                 If grpByFld > "" Then
                     grpKeyFld = grpByFld
                 End If
