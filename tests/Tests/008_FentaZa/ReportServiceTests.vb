@@ -291,6 +291,20 @@ Public Class ReportServiceTests
     End Sub
 
     <Fact>
+    Public Sub XLReport_CustomerStatsSummary_ByTheSecondGroupFieldAlone_TotalsTheGroup()
+        Dim dir As String = ReportServiceHost.NewStore("UPDATE Info SET Name = 'Local Store', Pbsdate = #15/Mar/2024#",
+            "INSERT INTO Customer (CustCode, Name, Salesman) VALUES ('C1', 'Cash One', 'JO')", "INSERT INTO Customer (CustCode, Name, Salesman) VALUES ('C2', 'Cash Two', 'JO')",
+            "INSERT INTO CustGrph (CustCode, [Year], [Month], SalesVal) VALUES ('C1', 2024, 3, 100)", "INSERT INTO CustGrph (CustCode, [Year], [Month], SalesVal) VALUES ('C2', 2024, 3, 50)")
+        WebHost.EnsureStarted()
+        Dim sql As String = "select first(customer.salesman) as customersalesman, 0 as s24 from customer where customer.custcode > '.' group by customer.salesman"
+        Using c As New Net.WebClient
+            Dim bytes As Byte() = c.DownloadData(ReportServiceHost.PageUrl("XLReport.aspx?q=" & ReportServiceHost.Alpha("false~CustGrph Sales~" & sql & "~" & dir & "~2~~customer.salesman~true~false~~false~false~false~false~false~~~")))
+            Dim ws = GemBox.Spreadsheet.ExcelFile.Load(New IO.MemoryStream(bytes), GemBox.Spreadsheet.LoadOptions.XlsxDefault).Worksheets.Item(0)
+            Assert.Contains("150", From r In Enumerable.Range(0, 20) From k In Enumerable.Range(0, 10) Select CStr(ws.Cells(r, k).Value & ""))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub XLReport_BulkEmailReport_AfterAWrongPin_TheRightPinStillGetsTheSnapshot()
         ReportServiceHost.Snapshot(Convert.ToBase64String(Text.Encoding.ASCII.GetBytes("x~_Part~_Descr~|x~_P1~_Widget")))
         Using c As New Net.WebClient
