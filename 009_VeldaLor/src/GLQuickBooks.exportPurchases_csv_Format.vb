@@ -236,9 +236,9 @@ Partial Public Class GLQuickBooks
                     dxstr = NetObj.CreateDXFromDataSet(dsCopy)
 
                     'Export Data to csv files
-                    Dim repX As String = ""
-                    ' With radVCloud unticked, repX stays empty. No file is written, and the run
-                    ' still reports completion.
+                    ' Sales invoices are written only as the QB Cloud Sales.csv. With radVCloud
+                    ' unticked no file is written, so the run fails here and nothing is flagged.
+                    Dim repX As String = "!Sales Invoices export to QB Cloud only..."
                     If radVCloud.Checked = True Then
                         repX = exportSales_csv_Format(dsPbstrans)
                     End If
