@@ -169,6 +169,16 @@ Namespace VeldaLorTests
             Assert.Contains("INV-S3", sales)
         End Sub
 
+        ' Sales invoices ticked under QB 2014, which has no sales file: its invoices stay for a later QB Cloud run.
+        <Fact>
+        Public Sub QuickBooksSalesStayForTheNextRunWhenExportedWithoutQBCloud()
+            Dim store As String = Trading()
+            Dim folder As String = Exported(New GLQuickBooks("glexport~quickbooks~" & store & "~"), "chkExportIESales")
+            Assert.False(File.Exists(folder & "Sales.csv"))
+            Dim sales As String = File.ReadAllText(Exported(New GLQuickBooks("glexport~quickbooks~" & store & "~"), "radVCloud", "chkExportIESales") & "Sales.csv")
+            Assert.Contains("INV-S3", sales)
+        End Sub
+
         ' A supplier name with a comma stays in its column, and the amount in the amount column.
         <Fact>
         Public Sub XeroPurchaseFileKeepsACommaInTheSupplierName()
