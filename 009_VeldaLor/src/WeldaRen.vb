@@ -60,7 +60,7 @@ Public Class WeldaRen
         Dim remStr As String = ""
         fullCallStr = "f=getFileData&db=" & dbLcn & "&fle=" & configFle
         remStr = NetObj.GetServerDataDX(ServerIP, fnKey(fullCallStr))  ' Connect to pbs.exe and get data
-        If remStr > "" Then
+        If remStr > "" And Mid(remStr, 1, 1) <> "!" Then
             '' Insert In TextBoxes
             readyToWebCall = True
             Dim arr() = remStr.Split(Chr(13))
