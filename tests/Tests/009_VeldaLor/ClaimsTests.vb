@@ -43,6 +43,19 @@ Namespace VeldaLorTests
             End Using
         End Sub
 
+        ' The store's server can't be reached, so its reply is an error, not the service address: the setup tab asks for it.
+        <Fact>
+        Public Sub UnreadServiceAddressOpensTheSetupTab()
+            Dim store As String = NewStore(False)
+            Using d As New Dialogs(), claim As New Capricorn
+                claim.readCommand({"weldarenprocess", store, "False", "127.0.0.1:9", "C1", "0", ""})
+                claim.Show()
+                Assert.True(Dialogs.Until(Function() d.Texts.Count > 0))
+                Assert.Equal({"Enter both, Web Address and CAP SupplierID..."}, d.Texts)
+                Assert.Equal(1, CType(claim.Controls(0), VeldaLor.WeldaRen).TabControl1.SelectedIndex)
+            End Using
+        End Sub
+
         ' Call type 1: the invoice is authorised, the auth code kept on the transaction and the invoice with all its lines posted.
         <Fact>
         Public Sub InvoiceIsAuthorisedAndPosted()
