@@ -202,7 +202,7 @@ Partial Public Class JalneRio
                 syncCode = RSet(Str(LastPostingUID), 10)
 
                 Dim tranType As String = LSet("FX", 10)
-                Dim tranData As String = "f=changesuppcodedblocation=" & DBLocation & "&oldsuppcode=" & oldSuppCode.Replace("&", "^") & "&newsuppcode=" & newSuppCode.Replace("&", "^") & "&prefsuppyn=" & PrefSuppYN & "&prefsupyn2=" & PrefSupp2YN &
+                Dim tranData As String = "f=changesuppcode&dblocation=" & DBLocation & "&oldsuppcode=" & oldSuppCode.Replace("&", "^") & "&newsuppcode=" & newSuppCode.Replace("&", "^") & "&prefsuppyn=" & PrefSuppYN & "&prefsupyn2=" & PrefSupp2YN &
                     "&groupcode=" & groupCode & "&subgroup=" & subGroup
 
                 PBSLogSQL = Now.ToString("dd/MM/yyyy HH:mm") & " FNX " & syncCode & " " & tranType & " " & tranData.Replace(vbCr, "").Replace(vbLf, "")
