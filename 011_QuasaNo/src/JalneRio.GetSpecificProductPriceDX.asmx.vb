@@ -73,6 +73,7 @@ Partial Public Class JalneRio
                     Dim CustPartRs As Microsoft.Office.Interop.Access.Dao.Recordset = db.OpenRecordset("Select custpart from custprce where custcode ='" & Replace(CustCode, "'", "''") & "' and part ='" & Replace(Trim(ProductRs.Fields("Part").Value & ""), "'", "''") & "'")
                     If CustPartRs.RecordCount > 0 Then
                         CustPartRs.MoveFirst()
+                        If UBound(fieldList) < 51 Then ReDim Preserve fieldList(51)
                         fieldList(51) = Trim(CustPartRs.Fields("CustPart").Value & "")
                     End If
                     CustPartRs.Close()
