@@ -22,7 +22,7 @@ Partial Public Class JalneRio
     ''' Returns the best special price found, or 0 when none applies. It also sets CustomerDisc,
     ''' QtyPriceLevels, QtyPriceList and CRefPrice, so callers read those fields after the call.
     ''' </summary>
-    Private Function SpecPriceArray(PriceLvl As String, Cprice As String, Infoset As Access.Dao.Recordset, ps As Access.Dao.Recordset, custset As Access.Dao.Recordset, pbsinfoset As Access.Dao.Recordset, businfoset As Access.Dao.Recordset, custprceset As Access.Dao.Recordset, CQty As Integer, cRows As Integer, Optional PricingDate As String = "", Optional FuturePricing As Boolean = False) As Double
+    Private Function SpecPriceArray(PriceLvl As String, Cprice As String, Infoset As Access.Dao.Recordset, ps As Access.Dao.Recordset, custset As Access.Dao.Recordset, pbsinfoset As Access.Dao.Recordset, businfoset As Access.Dao.Recordset, custprceset As Object, CQty As Integer, cRows As Integer, Optional PricingDate As String = "", Optional FuturePricing As Boolean = False) As Double
         'this function also returns the qty price pairs for the item
         'QtyPriceLevels: a string in which multiple qty/price pairs are stored. Each pair is separated from the others by a comma.
         'QtyPriceList is populated with qty price objects.
