@@ -429,7 +429,7 @@ Partial Public Class JalneRio
 
         Try
             If remoteServerIP > "" And InStr(LCase(remoteServerIP), "localhost") = 0 Then
-                oData = GetPBSData(sqlCmd, "Data", DBLocation, db, maxRecords, TypedData, remoteServerIP, pageField, ownerLock, key)
+                oData = getServerData(remoteServerIP, "f=getpbsdatadx&sql=" & sqlCmd.Replace("&", "^").Replace("<", "`") & "&lcn=" & DBLocation & "&db=" & db & "&maxrecs=" & Trim(Str(maxRecords)) & "&typeData=" & CStr(TypedData) & "&serverip=" & "&pageField=" & pageField & "&ownerlock=" & ownerLock.ToString & If(key > "", "&key=" & key, ""))
                 Return oData
             End If
 
