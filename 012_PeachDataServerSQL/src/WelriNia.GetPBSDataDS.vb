@@ -10,7 +10,7 @@ Partial Public Class WelriNia
         Try
             If remoteServerIP > "" And InStr(LCase(remoteServerIP), "localhost") = 0 Then
                 ' SQLCMD should have everything in it now... 
-                ds = GetPBSData(sqlCmd, "Data", DBLocation, db, maxRecords, TypedData, remoteServerIP, pageField, ownerLock, key)
+                ds = getServerData(remoteServerIP, "f=getpbsdatadx&sql=" & sqlCmd.Replace("&", "^").Replace("<", "`") & "&lcn=" & DBLocation & "&db=" & db & "&maxrecs=" & Trim(Str(maxRecords)) & "&typeData=" & CStr(TypedData) & "&serverip=" & "&pageField=" & pageField & "&ownerlock=" & ownerLock.ToString & If(key > "", "&key=" & key, ""))
             Else
                 Dim dx As String = GetPBSDataSQLDX(sqlCmd, DBLocation, db, maxRecords, TypedData)
                 If Mid(dx, 1, 1) = "!" Then
