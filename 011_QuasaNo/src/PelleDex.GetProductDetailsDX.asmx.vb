@@ -68,6 +68,11 @@ Partial Public Class JalneRio
                 Dim rsCust As Access.Dao.Recordset = Pdb.OpenRecordset("Select top 1 [value] from userlist where field = 'option_CustSpecialPriceOverPQty'")
                 If rsCust.RecordCount > 0 Then CustSpecialPriceOverPQty = fnTrue(rsCust.Fields("Value").Value & "")
                 rsCust.Close()
+                rsCust = Pdb.OpenRecordset("Customer")
+                rsCust.Index = "CustCode"
+                rsCust.Seek("=", CustCode)
+                If rsCust.NoMatch Then CustCode = ""
+                rsCust.Close()
             End If
 
             Dim chStar As String = Microsoft.VisualBasic.Strings.Chr(149)
