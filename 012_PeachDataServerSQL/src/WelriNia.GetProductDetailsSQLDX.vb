@@ -575,7 +575,7 @@ Partial Public Class WelriNia
                         End If
 
                         CustomerDisc = "" : CustomerPLvl = "" : QtyPriceLevels = ""
-                        If CustCode > "" Then
+                        If CustCode > "" And dtCustDetails.Rows.Count > 0 Then
 
                             PriceLineLooping = 0 : basePrice = 0 : LPrice = 0
                             CRefPrice = Val(thisDV("Price1") & "")
