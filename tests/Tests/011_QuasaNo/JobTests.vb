@@ -694,4 +694,15 @@ Public Class QuasaNoJobTests
         Assert.Equal("12", st.Value("select MinLvlQty from Product where Part='P1'"))
     End Sub
 
+    <Fact>
+    Public Sub PreferredSupplierChangeReplaysFromTheLog()
+        Dim st As New QuasaNoStore()
+        st.Sql("update Product set GrpCode='BRK' where Part='P1'")
+        Assert.Equal("Success", st.F("changesuppcode", st.Dir, "", "SUP1", "true", "false", "BRK", ""))
+        st.Sql("update Product set PrefSupp='' where Part='P1'")
+        st.Sql("update BusInfo set LastPostingUID=0")
+        Assert.StartsWith("Processed: 1:Errors: 0", st.F("processpbspost", st.Dir, "100"))
+        Assert.Equal("SUP1", st.Value("select PrefSupp from Product where Part='P1'"))
+    End Sub
+
 End Class
