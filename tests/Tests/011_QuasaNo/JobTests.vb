@@ -705,4 +705,14 @@ Public Class QuasaNoJobTests
         Assert.Equal("SUP1", st.Value("select PrefSupp from Product where Part='P1'"))
     End Sub
 
+    <Fact>
+    Public Sub CustomerWithItsOwnPartNumberIsPriced()
+        Dim st As New QuasaNoStore()
+        st.Sql("update PBSInfo set CustomerPart=true")
+        st.Sql("insert into CustPrce (CustCode, Part, Price, CustPart) values ('C1', 'P1', 15, 'JS-1')")
+        Dim r As String = st.F("getspecificproductpricedx", "P1", "", st.Dir, "C1", "", "false", "1")
+        Assert.StartsWith("1~_part~_orderqty~_refprice~_price~_disc~_qtypricelevels~_customerpricelevel~|1~_P1~_1~_20~_15~_", r)
+        Assert.EndsWith("~_JS-1", r)
+    End Sub
+
 End Class
