@@ -715,4 +715,13 @@ Public Class QuasaNoJobTests
         Assert.EndsWith("~_JS-1", r)
     End Sub
 
+    <Fact>
+    Public Sub DataSetAskedOfAServerIsReadFromTheServersFolder()
+        WebHost.EnsureStarted()
+        ' ./database is the server's data folder (webhost.sh links it); this program's folder has none.
+        Dim ds As DataSet = New QuasaNo.JalneRio().GetPBSDataDS("select Name from Info", "./database", "pbs.mdb", 0, False, WebHost.Address)
+        Assert.False(ds.DataSetName.StartsWith("!"), ds.DataSetName)
+        Assert.Equal(1, ds.Tables(0).Rows.Count)
+    End Sub
+
 End Class
