@@ -724,4 +724,11 @@ Public Class QuasaNoJobTests
         Assert.Equal(1, ds.Tables(0).Rows.Count)
     End Sub
 
+    <Fact>
+    Public Sub ProductDetailsForAnUnknownCustomerGiveTheProduct()
+        Dim st As New QuasaNoStore()
+        Dim rows() As String = st.F("getproductdetailsdx", "part~_oem~_qty~|P1~_~_1", "", "C9", "", st.Dir, "false").Split({"~|"}, StringSplitOptions.None)
+        Assert.StartsWith("1~_P1~_", rows(1))
+    End Sub
+
 End Class
