@@ -28,6 +28,12 @@ Public Class SqlEditionStore
         End SyncLock
         Return engine.F(rp)
     End Function
+
+    ' The SQL edition's GetPBSDataDS, as 013's GetPBSDataDSObj calls it; the first request starts the engine.
+    Public Function DS(sql As String, lcn As String, db As String, server As String) As DataSet
+        S("getversion")
+        Return engine.DS(sql, lcn, db, server)
+    End Function
 End Class
 
 Public Class SqlEditionEngine
@@ -51,6 +57,11 @@ Public Class SqlEditionEngine
         Dim w As New PeachDataServerSQL.WelriNia()
         engines.Add(w)
         Return w.getFunction(rp)
+    End Function
+
+    Public Function DS(sql As String, lcn As String, db As String, server As String) As DataSet
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-GB")
+        Return New PeachDataServerSQL.WelriNia().GetPBSDataDS(sql, lcn, db, 0, False, server)
     End Function
 
     Public Overrides Function InitializeLifetimeService() As Object

@@ -321,4 +321,14 @@ Public Class SqlEditionTests
         Assert.Equal("12", st.Value("select MinLvlQty from Product where Part='P1'"))
     End Sub
 
+    <Fact>
+    Public Sub DataSetAskedOfAServerIsReadFromTheServersFolder()
+        WebHost.EnsureStarted()
+        Dim st As New SqlEditionStore()
+        ' ./database is the server's data folder (webhost.sh links it); the engine's application folder has none.
+        Dim ds As DataSet = st.DS("select Name from Info", "./database", "pbs.mdb", WebHost.Address)
+        Assert.False(ds.DataSetName.StartsWith("!"), ds.DataSetName)
+        Assert.Equal(1, ds.Tables(0).Rows.Count)
+    End Sub
+
 End Class
