@@ -465,7 +465,7 @@ Partial Public Class JalneRio
                         'Standard Price stuff
                         CProd_Price = CalcPrice(rsCust.Fields("PriceLvl").Value & "", CProd_Price, rsInfo, WHRSProduct, rsCust, rsPBSInfo, rsBusInfo, Qty, pricingDate, FuturePricing)
                         If rsCust.Fields("PriceLastInvoiced").Value = True Then
-                            Dim rsHist As Access.Dao.Recordset = Pdb.OpenRecordset("Select top 1 Part,RefPrice,Price from Stktrans where Reference ='" & Trim(rsCust.Fields("CustCode").Value & "") & "' and Part ='" & Replace(WHRSProduct.Fields("Part").Value & "", "'", "''") & "'  and Trntype = 'IE' and DueDate>#" & Format(DateAdd("m", -3, rsInfo.Fields("PbsDate").Value & ""), "dd/MMM/yyyy") & "# Order By DueDate Desc ")
+                            Dim rsHist As Access.Dao.Recordset = Pdb.OpenRecordset("Select top 1 Part,RefPrice,Price from Stktrans where Reference ='" & Replace(Trim(rsCust.Fields("CustCode").Value & ""), "'", "''") & "' and Part ='" & Replace(WHRSProduct.Fields("Part").Value & "", "'", "''") & "'  and Trntype = 'IE' and DueDate>#" & Format(DateAdd("m", -3, rsInfo.Fields("PbsDate").Value & ""), "dd/MMM/yyyy") & "# Order By DueDate Desc ")
                             If rsHist.RecordCount > 0 Then
                                 CRefPrice = Val(rsHist.Fields("RefPrice").Value & "")
                                 CProd_Price = Val(rsHist.Fields("Price").Value & "")
