@@ -731,4 +731,12 @@ Public Class QuasaNoJobTests
         Assert.StartsWith("1~_P1~_", rows(1))
     End Sub
 
+    <Fact>
+    Public Sub ProductDetailsPricedAsLastInvoicedForACustomerWithAnApostropheInItsCode()
+        Dim st As New QuasaNoStore()
+        st.Sql("insert into Customer (CustCode, [Name], PriceLastInvoiced) values ('O''NEIL', 'Pat O''Neil', true)")
+        Dim rows() As String = st.F("getproductdetailsdx", "part~_oem~_qty~|P1~_~_1", "", "O'NEIL", "", st.Dir, "false").Split({"~|"}, StringSplitOptions.None)
+        Assert.StartsWith("1~_P1~_", rows(1))
+    End Sub
+
 End Class
