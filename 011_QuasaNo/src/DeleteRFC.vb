@@ -720,7 +720,7 @@ Class DeleteRFC
                         ' For example, Supp -3 and Price 10 give supplied -3 and nett -30.
                         Price = Val(rs.Fields("Supp").Value & "") * Val(rs.Fields("Price").Value & "")
                         adjuststock = True
-                        If Trim((rs.Fields("Supp").Value & "")) = "RFC*" Then
+                        If Trim((rs.Fields("OrderNo").Value & "")) = "RFC*" Then
                             adjuststock = False
                         End If
                         ' updateProduct has no Try block. Its exceptions propagate to this
