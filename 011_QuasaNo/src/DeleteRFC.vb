@@ -716,8 +716,9 @@ Class DeleteRFC
                     CsgnList = Trim(rs.Fields("FromArea").Value & "")
                     If Not Prodset.NoMatch Then
                         Supp = Val(rs.Fields("Supp").Value & "")
-                        ' Nett value is the row's quantity times its price, both used as stored.
-                        ' For example, Supp -3 and Price 10 give supplied -3 and nett -30.
+                        ' Nett value is the row's quantity times its price. The stored Supp is
+                        ' negative, so both are negated to undo the return: Supp -3 and Price 10
+                        ' give supplied 3 and nett 30.
                         Price = Val(rs.Fields("Supp").Value & "") * Val(rs.Fields("Price").Value & "")
                         adjuststock = True
                         If Trim((rs.Fields("OrderNo").Value & "")) = "RFC*" Then
@@ -725,7 +726,7 @@ Class DeleteRFC
                         End If
                         ' updateProduct has no Try block. Its exceptions propagate to this
                         ' method's catch, which makes the whole delete fail.
-                        updateProduct(Part, Supp, Price, adjuststock)
+                        updateProduct(Part, -Supp, -Price, adjuststock)
                         ' For a line with a packing slip, the returned quantity is added to RfcQty
                         ' on the first GIR line with the same PackSlip and Part. Any further
                         ' matches are left unchanged.
