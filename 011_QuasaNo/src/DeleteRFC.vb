@@ -727,14 +727,14 @@ Class DeleteRFC
                         ' updateProduct has no Try block. Its exceptions propagate to this
                         ' method's catch, which makes the whole delete fail.
                         updateProduct(Part, -Supp, -Price, adjuststock)
-                        ' For a line with a packing slip, the returned quantity is added to RfcQty
-                        ' on the first GIR line with the same PackSlip and Part. Any further
-                        ' matches are left unchanged.
+                        ' For a line with a packing slip, the returned quantity comes off RfcQty
+                        ' on the goods-in line it was returned against (ID = PackSlip, same Part).
+                        ' Any further matches are left unchanged.
                         If Trim(rs.Fields("PackSlip").Value & "") > "" Then
                             If Activated999 = True Then
-                                cmdD = "Select * from PBO.Stktrans where ID like 'GIR*' and  PackSlip = '" & Replace(Trim(rs.Fields("PackSlip").Value & ""), "'", "''") & "' and Part = '" & Replace(Trim(rs.Fields("Part").Value & ""), "'", "''") & "'"
+                                cmdD = "Select * from PBO.Stktrans where ID = '" & Replace(Trim(rs.Fields("PackSlip").Value & ""), "'", "''") & "' and Part = '" & Replace(Trim(rs.Fields("Part").Value & ""), "'", "''") & "'"
                             Else
-                                cmdD = "Select * from PBS.Stktrans where ID like 'GIR*' and  PackSlip = '" & Replace(Trim(rs.Fields("PackSlip").Value & ""), "'", "''") & "' and Part = '" & Replace(Trim(rs.Fields("Part").Value & ""), "'", "''") & "'"
+                                cmdD = "Select * from PBS.Stktrans where ID = '" & Replace(Trim(rs.Fields("PackSlip").Value & ""), "'", "''") & "' and Part = '" & Replace(Trim(rs.Fields("Part").Value & ""), "'", "''") & "'"
                             End If
                             cmdD = setDBOpenString(cmdD, dbLocation)
                             rsD = Pbsdb.OpenRecordset(cmdD)
