@@ -87,6 +87,26 @@ Public Class QuasaNoPostingTests
         Assert.Equal("88", st.Value("select Total from Supplier where SuppCode='SUP1'"))
     End Sub
 
+    ' A posted return (GIR1) of two P1 against goods-in GI1, deleted by the engine's DeleteRFC.
+    Private Shared Function ReturnDeleted(st As QuasaNoStore, adjustStock As String) As String
+        GoodsIn(st)
+        Assert.Equal("GIR1", st.F("updatetransactiondx", QuasaNoStore.Dx(
+            "TransactionType~_SuppCode~_DueDate~_PbsDate~_RFCNo~_SubTotal~_SalesTax~_Total~_PBSUser~_BatchID~_AdjustStock",
+            "RFC~_SUP1~_10/03/2026~_10/03/2026~_R1~_20~_2~_22~_admin~_2~_" & adjustStock,
+            "Part~_Desc~_Supp~_Ord~_Nett~_PreTax~_SalesTax~_ApplyID~_UID",
+            "P1~_Part P1~_2~_2~_10~_20~_2~_GI1~_0"), "RFC", st.Dir))
+        Dim d As New QuasaNo.DeleteRFC With {.dbLocation = st.Dir, .dxTransaction = "GIR1"}
+        d.ProcessTransaction()
+        Return d.Status
+    End Function
+
+    <Fact>
+    Public Sub ReturnNotAdjustingStockIsDeletedWithoutTouchingTheStock()
+        Dim st As New QuasaNoStore()
+        Assert.Equal("Completed...", ReturnDeleted(st, "0"))
+        Assert.Equal("5", st.Value("select InStkQty from Product where Part='P1'"))
+    End Sub
+
     <Fact>
     Public Sub LedgerJournalDebitsOneAccountAndCreditsTheOther()
         Dim st As New QuasaNoStore()
