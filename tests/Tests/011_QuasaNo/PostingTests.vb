@@ -108,6 +108,15 @@ Public Class QuasaNoPostingTests
     End Sub
 
     <Fact>
+    Public Sub DeletedReturnPutsItsStockBackAndFreesTheGoodsInLine()
+        Dim st As New QuasaNoStore()
+        Assert.Equal("Completed...", ReturnDeleted(st, "1"))
+        Assert.Equal("5", st.Value("select InStkQty from Product where Part='P1'"))
+        Assert.Equal("0", st.Value("select RfcQty from Stktrans where ID='GI1' and Part='P1'", "o"))
+        Assert.Equal("0", st.Value("select count(*) from Stktrans where ID='GIR1'", "o"))
+    End Sub
+
+    <Fact>
     Public Sub LedgerJournalDebitsOneAccountAndCreditsTheOther()
         Dim st As New QuasaNoStore()
         st.Sql("update GLInfo set GLDate=#10/Mar/2026#, YearStartDate=#01/Jul/2025#, YearEndDate=#30/Jun/2026#, DateLocked=#28/Feb/2026#")
