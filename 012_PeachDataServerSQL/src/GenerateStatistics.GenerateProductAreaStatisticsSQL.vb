@@ -42,7 +42,7 @@ Partial Public Class GenerateStatistics
                 fromPart = fromItem
                 ' When the extra row comes back, the batch ends at the part before it and the run
                 ' is not finished.
-                If dtItems.Rows.Count > maxRecords Then
+                If dtItems.Rows.Count > maxRecords And dtItems.Rows.Count > 1 Then
                     toPart = dtItems.Rows(dtItems.Rows.Count - 2).Item("Part")
                     completedYN = False
                 Else
@@ -51,7 +51,7 @@ Partial Public Class GenerateStatistics
                         Return ""
                     End If
                     toPart = dtItems.Rows(dtItems.Rows.Count - 1).Item("Part")
-                    completedYN = True
+                    completedYN = (dtItems.Rows.Count <= maxRecords)
                 End If
             Else
                 fromPart = fromItem
