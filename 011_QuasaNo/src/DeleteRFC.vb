@@ -711,9 +711,10 @@ Class DeleteRFC
                 Do Until rs.EOF
                     Part = Trim(rs.Fields("Part").Value & "")
                     Prodset.Seek("=", Part)
-                    ' CsgnList is a class field that updateProduct reads, so it must be set from
-                    ' this row's FromArea before that call.
+                    ' CsgnList and DueDateDT are class fields that updateProduct reads, so they
+                    ' must be set from this row's FromArea and DueDate before that call.
                     CsgnList = Trim(rs.Fields("FromArea").Value & "")
+                    DueDateDT = rs.Fields("DueDate").Value
                     If Not Prodset.NoMatch Then
                         Supp = Val(rs.Fields("Supp").Value & "")
                         ' Nett value is the row's quantity times its price. The stored Supp is
