@@ -114,6 +114,9 @@ Public Class QuasaNoPostingTests
         Assert.Equal("5", st.Value("select InStkQty from Product where Part='P1'"))
         Assert.Equal("0", st.Value("select RfcQty from Stktrans where ID='GI1' and Part='P1'", "o"))
         Assert.Equal("0", st.Value("select count(*) from Stktrans where ID='GIR1'", "o"))
+        ' it comes off the purchase graph of its own month
+        Assert.Equal("5", st.Value("select PurchQty from ProdGrph where Part='P1' and [Year]=2026 and [Month]=3"))
+        Assert.Equal("1", st.Value("select count(*) from ProdGrph where Part='P1'"))
     End Sub
 
     <Fact>
