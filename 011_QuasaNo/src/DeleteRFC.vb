@@ -161,6 +161,8 @@ Class DeleteRFC
             ' recordsets never calls Rollback on a transaction that was never started.
             DBBeginTrans = 0
             OpenRecordsets()
+            CsgnYN = Infoset.Fields("CsgnYn").Value & ""
+            CsgnWH = Trim(Infoset.Fields("CsgnWH").Value & "")
             DBEngine.BeginTrans()
             DBBeginTrans = -1
 
