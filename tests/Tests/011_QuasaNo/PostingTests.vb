@@ -120,6 +120,26 @@ Public Class QuasaNoPostingTests
     End Sub
 
     <Fact>
+    Public Sub DeletedReturnPutsTheStockBackInItsConsignmentArea()
+        Dim st As New QuasaNoStore()
+        st.Sql("update Info set CsgnYN=true, CsgnWH='MAIN'")
+        st.Sql("insert into CsgnArea (Area) values ('MAIN')")
+        Assert.Equal("GI1", st.F("updatetransactiondx", QuasaNoStore.Dx(
+            "TransactionType~_SuppCode~_DueDate~_PbsDate~_InvNo~_SubTotal~_SalesTax~_Total~_PBSUser~_BatchID~_CsgnList",
+            "GI~_SUP1~_10/03/2026~_10/03/2026~_INV100~_50~_5~_55~_admin~_1~_MAIN",
+            "Part~_Desc~_Supp~_Ord~_Nett~_PreTax~_SalesTax~_Price1~_UID", "P1~_Part P1~_5~_5~_10~_50~_5~_20~_0"), "GI", st.Dir))
+        Assert.Equal("GIR1", st.F("updatetransactiondx", QuasaNoStore.Dx(
+            "TransactionType~_SuppCode~_DueDate~_PbsDate~_RFCNo~_SubTotal~_SalesTax~_Total~_PBSUser~_BatchID~_AdjustStock~_CsgnList",
+            "RFC~_SUP1~_10/03/2026~_10/03/2026~_R1~_20~_2~_22~_admin~_2~_1~_MAIN",
+            "Part~_Desc~_Supp~_Ord~_Nett~_PreTax~_SalesTax~_UID", "P1~_Part P1~_2~_2~_10~_20~_2~_0"), "RFC", st.Dir))
+        Dim d As New QuasaNo.DeleteRFC With {.dbLocation = st.Dir, .dxTransaction = "GIR1"}
+        d.ProcessTransaction()
+        Assert.Equal("Completed...", d.Status)
+        Assert.Equal("5", st.Value("select InStkQty from ProdCsgn where Part='P1' and Area='MAIN'"))
+        Assert.Equal("5", st.Value("select InStkQty from Product where Part='P1'"))
+    End Sub
+
+    <Fact>
     Public Sub LedgerJournalDebitsOneAccountAndCreditsTheOther()
         Dim st As New QuasaNoStore()
         st.Sql("update GLInfo set GLDate=#10/Mar/2026#, YearStartDate=#01/Jul/2025#, YearEndDate=#30/Jun/2026#, DateLocked=#28/Feb/2026#")
