@@ -161,6 +161,8 @@ Class DeleteRFC
             ' recordsets never calls Rollback on a transaction that was never started.
             DBBeginTrans = 0
             OpenRecordsets()
+            CsgnYN = Infoset.Fields("CsgnYn").Value & ""
+            CsgnWH = Trim(Infoset.Fields("CsgnWH").Value & "")
             DBEngine.BeginTrans()
             DBBeginTrans = -1
 
@@ -711,29 +713,31 @@ Class DeleteRFC
                 Do Until rs.EOF
                     Part = Trim(rs.Fields("Part").Value & "")
                     Prodset.Seek("=", Part)
-                    ' CsgnList is a class field that updateProduct reads, so it must be set from
-                    ' this row's FromArea before that call.
+                    ' CsgnList and DueDateDT are class fields that updateProduct reads, so they
+                    ' must be set from this row's FromArea and DueDate before that call.
                     CsgnList = Trim(rs.Fields("FromArea").Value & "")
+                    DueDateDT = rs.Fields("DueDate").Value
                     If Not Prodset.NoMatch Then
                         Supp = Val(rs.Fields("Supp").Value & "")
-                        ' Nett value is the row's quantity times its price, both used as stored.
-                        ' For example, Supp -3 and Price 10 give supplied -3 and nett -30.
+                        ' Nett value is the row's quantity times its price. The stored Supp is
+                        ' negative, so both are negated to undo the return: Supp -3 and Price 10
+                        ' give supplied 3 and nett 30.
                         Price = Val(rs.Fields("Supp").Value & "") * Val(rs.Fields("Price").Value & "")
                         adjuststock = True
-                        If Trim((rs.Fields("Supp").Value & "")) = "RFC*" Then
+                        If Trim((rs.Fields("OrderNo").Value & "")) = "RFC*" Then
                             adjuststock = False
                         End If
                         ' updateProduct has no Try block. Its exceptions propagate to this
                         ' method's catch, which makes the whole delete fail.
-                        updateProduct(Part, Supp, Price, adjuststock)
-                        ' For a line with a packing slip, the returned quantity is added to RfcQty
-                        ' on the first GIR line with the same PackSlip and Part. Any further
-                        ' matches are left unchanged.
+                        updateProduct(Part, -Supp, -Price, adjuststock)
+                        ' For a line with a packing slip, the returned quantity comes off RfcQty
+                        ' on the goods-in line it was returned against (ID = PackSlip, same Part).
+                        ' Any further matches are left unchanged.
                         If Trim(rs.Fields("PackSlip").Value & "") > "" Then
                             If Activated999 = True Then
-                                cmdD = "Select * from PBO.Stktrans where ID like 'GIR*' and  PackSlip = '" & Replace(Trim(rs.Fields("PackSlip").Value & ""), "'", "''") & "' and Part = '" & Replace(Trim(rs.Fields("Part").Value & ""), "'", "''") & "'"
+                                cmdD = "Select * from PBO.Stktrans where ID = '" & Replace(Trim(rs.Fields("PackSlip").Value & ""), "'", "''") & "' and Part = '" & Replace(Trim(rs.Fields("Part").Value & ""), "'", "''") & "'"
                             Else
-                                cmdD = "Select * from PBS.Stktrans where ID like 'GIR*' and  PackSlip = '" & Replace(Trim(rs.Fields("PackSlip").Value & ""), "'", "''") & "' and Part = '" & Replace(Trim(rs.Fields("Part").Value & ""), "'", "''") & "'"
+                                cmdD = "Select * from PBS.Stktrans where ID = '" & Replace(Trim(rs.Fields("PackSlip").Value & ""), "'", "''") & "' and Part = '" & Replace(Trim(rs.Fields("Part").Value & ""), "'", "''") & "'"
                             End If
                             cmdD = setDBOpenString(cmdD, dbLocation)
                             rsD = Pbsdb.OpenRecordset(cmdD)

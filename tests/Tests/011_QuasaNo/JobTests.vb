@@ -44,6 +44,15 @@ Public Class QuasaNoJobTests
     End Sub
 
     <Fact>
+    Public Sub HistoryYearRefreshesThatYearsHistoryFile()
+        Dim st As New QuasaNoStore()
+        IO.File.Copy(IO.Path.Combine(st.Dir, "pbo.mdb"), IO.Path.Combine(st.Dir, "pbst2025.mdb"))
+        st.Sql("drop index Part on Stktrans", "pbst2025.mdb")
+        Assert.Equal("Success", st.F("refreshpbs", st.Dir, st.Dir, "2025"))
+        Assert.Contains("Part", st.F("getindexnames", st.Dir, "pbst2025.mdb", "Stktrans").Split(","c))
+    End Sub
+
+    <Fact>
     Public Sub EncryptedDatabaseIsUnreadableUntilDecrypted()
         Dim st As New QuasaNoStore()
         Assert.Equal("Success", st.F("encryptdatabase", st.Dir, "pbs.mdb"))
@@ -683,6 +692,51 @@ Public Class QuasaNoJobTests
         st.Sql("insert into ProdGrph (Part, [Year], [Month], SalesQty) values ('P1', 2025, 6, 280)")
         st.F("generateminmaxlevelsdx", "PrefSupp~_SalesOnly~_UsePrefSuppSettings~_MinWeeks~_MaxWeeks~|SUP1~_True~_True~_4~_8", "", st.Dir)
         Assert.Equal("12", st.Value("select MinLvlQty from Product where Part='P1'"))
+    End Sub
+
+    <Fact>
+    Public Sub PreferredSupplierChangeReplaysFromTheLog()
+        Dim st As New QuasaNoStore()
+        st.Sql("update Product set GrpCode='BRK' where Part='P1'")
+        Assert.Equal("Success", st.F("changesuppcode", st.Dir, "", "SUP1", "true", "false", "BRK", ""))
+        st.Sql("update Product set PrefSupp='' where Part='P1'")
+        st.Sql("update BusInfo set LastPostingUID=0")
+        Assert.StartsWith("Processed: 1:Errors: 0", st.F("processpbspost", st.Dir, "100"))
+        Assert.Equal("SUP1", st.Value("select PrefSupp from Product where Part='P1'"))
+    End Sub
+
+    <Fact>
+    Public Sub CustomerWithItsOwnPartNumberIsPriced()
+        Dim st As New QuasaNoStore()
+        st.Sql("update PBSInfo set CustomerPart=true")
+        st.Sql("insert into CustPrce (CustCode, Part, Price, CustPart) values ('C1', 'P1', 15, 'JS-1')")
+        Dim r As String = st.F("getspecificproductpricedx", "P1", "", st.Dir, "C1", "", "false", "1")
+        Assert.StartsWith("1~_part~_orderqty~_refprice~_price~_disc~_qtypricelevels~_customerpricelevel~|1~_P1~_1~_20~_15~_", r)
+        Assert.EndsWith("~_JS-1", r)
+    End Sub
+
+    <Fact>
+    Public Sub DataSetAskedOfAServerIsReadFromTheServersFolder()
+        WebHost.EnsureStarted()
+        ' ./database is the server's data folder (webhost.sh links it); this program's folder has none.
+        Dim ds As DataSet = New QuasaNo.JalneRio().GetPBSDataDS("select Name from Info", "./database", "pbs.mdb", 0, False, WebHost.Address)
+        Assert.False(ds.DataSetName.StartsWith("!"), ds.DataSetName)
+        Assert.Equal(1, ds.Tables(0).Rows.Count)
+    End Sub
+
+    <Fact>
+    Public Sub ProductDetailsForAnUnknownCustomerGiveTheProduct()
+        Dim st As New QuasaNoStore()
+        Dim rows() As String = st.F("getproductdetailsdx", "part~_oem~_qty~|P1~_~_1", "", "C9", "", st.Dir, "false").Split({"~|"}, StringSplitOptions.None)
+        Assert.StartsWith("1~_P1~_", rows(1))
+    End Sub
+
+    <Fact>
+    Public Sub ProductDetailsPricedAsLastInvoicedForACustomerWithAnApostropheInItsCode()
+        Dim st As New QuasaNoStore()
+        st.Sql("insert into Customer (CustCode, [Name], PriceLastInvoiced) values ('O''NEIL', 'Pat O''Neil', true)")
+        Dim rows() As String = st.F("getproductdetailsdx", "part~_oem~_qty~|P1~_~_1", "", "O'NEIL", "", st.Dir, "false").Split({"~|"}, StringSplitOptions.None)
+        Assert.StartsWith("1~_P1~_", rows(1))
     End Sub
 
 End Class

@@ -87,6 +87,58 @@ Public Class QuasaNoPostingTests
         Assert.Equal("88", st.Value("select Total from Supplier where SuppCode='SUP1'"))
     End Sub
 
+    ' A posted return (GIR1) of two P1 against goods-in GI1, deleted by the engine's DeleteRFC.
+    Private Shared Function ReturnDeleted(st As QuasaNoStore, adjustStock As String) As String
+        GoodsIn(st)
+        Assert.Equal("GIR1", st.F("updatetransactiondx", QuasaNoStore.Dx(
+            "TransactionType~_SuppCode~_DueDate~_PbsDate~_RFCNo~_SubTotal~_SalesTax~_Total~_PBSUser~_BatchID~_AdjustStock",
+            "RFC~_SUP1~_10/03/2026~_10/03/2026~_R1~_20~_2~_22~_admin~_2~_" & adjustStock,
+            "Part~_Desc~_Supp~_Ord~_Nett~_PreTax~_SalesTax~_ApplyID~_UID",
+            "P1~_Part P1~_2~_2~_10~_20~_2~_GI1~_0"), "RFC", st.Dir))
+        Dim d As New QuasaNo.DeleteRFC With {.dbLocation = st.Dir, .dxTransaction = "GIR1"}
+        d.ProcessTransaction()
+        Return d.Status
+    End Function
+
+    <Fact>
+    Public Sub ReturnNotAdjustingStockIsDeletedWithoutTouchingTheStock()
+        Dim st As New QuasaNoStore()
+        Assert.Equal("Completed...", ReturnDeleted(st, "0"))
+        Assert.Equal("5", st.Value("select InStkQty from Product where Part='P1'"))
+    End Sub
+
+    <Fact>
+    Public Sub DeletedReturnPutsItsStockBackAndFreesTheGoodsInLine()
+        Dim st As New QuasaNoStore()
+        Assert.Equal("Completed...", ReturnDeleted(st, "1"))
+        Assert.Equal("5", st.Value("select InStkQty from Product where Part='P1'"))
+        Assert.Equal("0", st.Value("select RfcQty from Stktrans where ID='GI1' and Part='P1'", "o"))
+        Assert.Equal("0", st.Value("select count(*) from Stktrans where ID='GIR1'", "o"))
+        ' it comes off the purchase graph of its own month
+        Assert.Equal("5", st.Value("select PurchQty from ProdGrph where Part='P1' and [Year]=2026 and [Month]=3"))
+        Assert.Equal("1", st.Value("select count(*) from ProdGrph where Part='P1'"))
+    End Sub
+
+    <Fact>
+    Public Sub DeletedReturnPutsTheStockBackInItsConsignmentArea()
+        Dim st As New QuasaNoStore()
+        st.Sql("update Info set CsgnYN=true, CsgnWH='MAIN'")
+        st.Sql("insert into CsgnArea (Area) values ('MAIN')")
+        Assert.Equal("GI1", st.F("updatetransactiondx", QuasaNoStore.Dx(
+            "TransactionType~_SuppCode~_DueDate~_PbsDate~_InvNo~_SubTotal~_SalesTax~_Total~_PBSUser~_BatchID~_CsgnList",
+            "GI~_SUP1~_10/03/2026~_10/03/2026~_INV100~_50~_5~_55~_admin~_1~_MAIN",
+            "Part~_Desc~_Supp~_Ord~_Nett~_PreTax~_SalesTax~_Price1~_UID", "P1~_Part P1~_5~_5~_10~_50~_5~_20~_0"), "GI", st.Dir))
+        Assert.Equal("GIR1", st.F("updatetransactiondx", QuasaNoStore.Dx(
+            "TransactionType~_SuppCode~_DueDate~_PbsDate~_RFCNo~_SubTotal~_SalesTax~_Total~_PBSUser~_BatchID~_AdjustStock~_CsgnList",
+            "RFC~_SUP1~_10/03/2026~_10/03/2026~_R1~_20~_2~_22~_admin~_2~_1~_MAIN",
+            "Part~_Desc~_Supp~_Ord~_Nett~_PreTax~_SalesTax~_UID", "P1~_Part P1~_2~_2~_10~_20~_2~_0"), "RFC", st.Dir))
+        Dim d As New QuasaNo.DeleteRFC With {.dbLocation = st.Dir, .dxTransaction = "GIR1"}
+        d.ProcessTransaction()
+        Assert.Equal("Completed...", d.Status)
+        Assert.Equal("5", st.Value("select InStkQty from ProdCsgn where Part='P1' and Area='MAIN'"))
+        Assert.Equal("5", st.Value("select InStkQty from Product where Part='P1'"))
+    End Sub
+
     <Fact>
     Public Sub LedgerJournalDebitsOneAccountAndCreditsTheOther()
         Dim st As New QuasaNoStore()
@@ -271,6 +323,22 @@ Public Class QuasaNoPostingTests
         Assert.Equal("40", st.Value("select CustOrdVal from Product where Part='P1'"))
         Assert.Equal(slipNo, co(slipNo, st.Value("select UID from Stktrans where ID='CO" & slipNo & "'", "o")))
         Assert.Equal("40", st.Value("select CustOrdVal from Product where Part='P1'"))
+    End Sub
+
+    <Fact>
+    Public Sub CustomerOrderRepostUpdatesItsOwnOrderCopyRow()
+        Dim st As New QuasaNoStore()
+        Dim co = Function(part As String, slip As String, uid As String) st.F("updatecustomerorderdx", QuasaNoStore.Dx(
+            "UID~_CustCode~_BillTo~_DelName~_DelAd1~_DelAd2~_DelAd3~_PackSlip~_OrderNo~_DueDate~_Reference~_SalesMan~_Courier~_ConNote~_Cartons~_Weight~_Message~_Freight~_Area~_Status~_UserID~_Paid~_Tendered~_Change~_InvoicedBy~_PackedBy~_CheckedBy~_CashDiscRate~_CashDiscAmount~_CommRate~_CommAmount~_PayDays~_PayDate~_DeptCode~_GLCode",
+            "0~_C1~_C1~_~_~_~_~_" & slip & "~_ORD1~_10/03/2026~_~_~_~_~_~_~_~_0~_~_Final~_admin~_0~_0~_0~_~_~_~_~_~_~_~_~_~_~_",
+            "RecordCount~_Part~_RefPart~_Description~_Status~_Ord~_Supp~_RefPrice~_Disc~_Price~_Total~_UID",
+            "1~_" & part & "~_~_Part " & part & "~_ORD~_2~_2~_20~_~_20~_40~_" & uid), st.Dir)
+        co("P1", "", "0")
+        Dim slipNo As String = co("P2", "", "0")
+        Assert.Equal(slipNo, co("P2", slipNo, st.Value("select UID from Stktrans where ID='CO" & slipNo & "'", "o")))
+        ' the first order's copy row stays its own
+        Assert.Equal("1", st.Value("select count(*) from COInv where Part='P1'"))
+        Assert.Equal("1", st.Value("select count(*) from COInv where Part='P2'"))
     End Sub
 
     <Fact>

@@ -273,6 +273,45 @@ Public Class SqlEditionTests
     End Sub
 
     <Fact>
+    Public Sub CustomerOrderRepostUpdatesItsOwnOrderCopyRow()
+        Dim st As New SqlEditionStore()
+        Dim co = Function(part As String, slip As String, uid As String) st.S("updatecustomerorderdx", QuasaNoStore.Dx(
+            "UID~_CustCode~_BillTo~_DelName~_DelAd1~_DelAd2~_DelAd3~_PackSlip~_OrderNo~_DueDate~_Reference~_SalesMan~_Courier~_ConNote~_Cartons~_Weight~_Message~_Freight~_Area~_Status~_UserID~_Paid~_Tendered~_Change~_InvoicedBy~_PackedBy~_CheckedBy~_CashDiscRate~_CashDiscAmount~_CommRate~_CommAmount~_PayDays~_PayDate~_DeptCode~_GLCode",
+            "0~_C1~_C1~_~_~_~_~_" & slip & "~_ORD1~_10/03/2026~_~_~_~_~_~_~_~_0~_~_Final~_admin~_0~_0~_0~_~_~_~_~_~_~_~_~_~_~_",
+            "RecordCount~_Part~_RefPart~_Description~_Status~_Ord~_Supp~_RefPrice~_Disc~_Price~_Total~_UID",
+            "1~_" & part & "~_~_Part " & part & "~_ORD~_2~_2~_20~_~_20~_40~_" & uid), st.Dir)
+        co("P1", "", "0")
+        Dim slipNo As String = co("P2", "", "0")
+        Assert.Equal(slipNo, co("P2", slipNo, st.Value("select UID from Stktrans where ID='CO" & slipNo & "'", "o")))
+        ' the first order's copy row stays its own
+        Assert.Equal("1", st.Value("select count(*) from COInv where Part='P1'"))
+        Assert.Equal("1", st.Value("select count(*) from COInv where Part='P2'"))
+    End Sub
+
+    <Fact>
+    Public Sub PrimarySupplierCustomerGetsTheRetailPrice6()
+        Dim st As New SqlEditionStore()
+        st.Sql("update Customer set PrimarySupplierPriceF=true where CustCode='C1'")
+        st.Sql("update Product set Price6=15, PriceFRetail=true where Part='P1'")
+        Assert.Equal("15.00", Cell(st.S("getspecificproductdx", "P1", "", st.Dir, "C1", "", "false", "1"), 1, 44))
+    End Sub
+
+    <Fact>
+    Public Sub GoodsInLinesShowTheSuppliersPartCostAndFob()
+        Dim st As New SqlEditionStore()
+        st.Sql("update BusInfo set Activated999=false")
+        Assert.Equal("GI1", st.S("updatetransactiondx", QuasaNoStore.Dx(
+            "TransactionType~_SuppCode~_DueDate~_PbsDate~_InvNo~_SubTotal~_SalesTax~_Total~_PBSUser~_BatchID",
+            "GI~_SUP1~_10/03/2026~_10/03/2026~_INV100~_50~_5~_55~_admin~_1",
+            "Part~_Desc~_Supp~_Ord~_Nett~_PreTax~_SalesTax~_Price1~_UID",
+            "P1~_Part P1~_5~_5~_10~_50~_5~_20~_0"), "GI", st.Dir))
+        ' the supplier's row that the posting wrote, with its part code, cost and FOB
+        st.Sql("update ProdAlt set SuppPart='SP1', SuppCost=8, SuppFob=5 where SuppProd='P1' and SuppCode='SUP1'")
+        Dim gi As String = st.S("getstktransproductdx", "GI1", "", st.Dir, "true")
+        Assert.Equal({"SP1", "5.00", "8.00"}, {Cell(gi, 1, 38), Cell(gi, 1, 39), Cell(gi, 1, 40)})
+    End Sub
+
+    <Fact>
     Public Sub MinLevelAveragesNoMoreThanTheMonthsItSums()
         Dim st As New SqlEditionStore()
         st.Sql("update Product set PrefSupp='SUP1', ROManual=false, Sea=false where Part='P1'")
@@ -280,6 +319,16 @@ Public Class SqlEditionTests
         st.Sql("insert into ProdGrph (Part, [Year], [Month], SalesQty) values ('P1', 2025, 6, 280)")
         Assert.Equal("", st.S("generateminmaxlevelsdx", "PrefSupp~_SalesOnly~_UsePrefSuppSettings~_MinWeeks~_MaxWeeks~|SUP1~_True~_True~_4~_8", "", st.Dir))
         Assert.Equal("12", st.Value("select MinLvlQty from Product where Part='P1'"))
+    End Sub
+
+    <Fact>
+    Public Sub DataSetAskedOfAServerIsReadFromTheServersFolder()
+        WebHost.EnsureStarted()
+        Dim st As New SqlEditionStore()
+        ' ./database is the server's data folder (webhost.sh links it); the engine's application folder has none.
+        Dim ds As DataSet = st.DS("select Name from Info", "./database", "pbs.mdb", WebHost.Address)
+        Assert.False(ds.DataSetName.StartsWith("!"), ds.DataSetName)
+        Assert.Equal(1, ds.Tables(0).Rows.Count)
     End Sub
 
 End Class
