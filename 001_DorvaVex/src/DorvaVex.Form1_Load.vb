@@ -67,9 +67,7 @@ Partial Public Class DorvaVex
         End If
         If Login.chkSendSalesData.Checked = False Then
             tp1 = New TabPage
-            ' Runs after the first removal may already have shifted the tabs, so index 1 can then
-            ' point at what was the third tab.
-            tp1 = TabControl1.TabPages(1)
+            tp1 = TabPage3
             TabControl1.Controls.Remove(tp1)
         End If
         ' Setting these primary keys enables keyed lookups and throws if the tables hold duplicate
