@@ -110,6 +110,17 @@ Public Class DorvaVexTests
     End Sub
 
     <Fact>
+    Public Sub Login_WithoutSyncAndSales_OpensOnlyReportsAndAdvanced()
+        Dim dir As String = SyncStore.Make()
+        SyncStore.Prepare(dir)
+        ' The login's saved settings, both jobs unticked.
+        IO.File.WriteAllLines("\Pbsvb\ABSync\DorvaVexConnect.pbs", {dir, "AB", "S1", "Store One", WebHost.Address, dir, "False", "False", "absync"})
+        Dim f = Open(dir)
+        Assert.Equal({f.TabPage2, f.TabPage4}, f.TabControl1.TabPages.Cast(Of TabPage)())
+        f.Close()
+    End Sub
+
+    <Fact>
     Public Sub SendSales_TwoDaysArriveAtTheSyncServer()
         Dim dir As String = SyncStore.Make()
         StoreData.AddSale(dir, "IE100", "10/Mar/2024", 1, "T1", 120, 45, 2, 50)
