@@ -100,14 +100,14 @@ Partial Public Class DorvaVex
 
         Dim NeoGroups As New List(Of String)
         Dim SubNeoGroups As New List(Of String)
-        ' One Try covers the whole read loop, so the first exception on any line ends the loop.
-        ' The groups collected up to that point are still posted below.
-        Try
+        ' Each line has its own Try: after an error the user chooses whether to go on with the
+        ' next line, or to stop, which leaves the sync marker as it was.
             ' The first line is a header and is discarded.
             lineStr = SVB.ReadLine()
             Do While Valid
                 lineStr = SVB.ReadLine()
                 If lineStr Is Nothing Then Exit Do
+                Try
                 ' Each line must have at least 24 fields. A shorter line throws when a missing
                 ' index is read.
                 FldValues = lineStr.Split("|")
@@ -282,11 +282,21 @@ Partial Public Class DorvaVex
 
                 Else
                 End If
+                Catch ex As Exception
+                    If Not Share.AutoStart Then
+                        If MsgBox(Str(i) & " - " & tLoc & ex.Message & ". Continue ?", MsgBoxStyle.YesNo, "Error...") = MsgBoxResult.No Then
+                            Valid = False
+                            Application.DoEvents()
+                        End If
+                    Else
+                        Share.WriteAction(Str(i) & " - " & tLoc & " - " & ex.Message, True)
+                    End If
+                End Try
             Loop
 
             ' MaxDate starts at the minimum Date, so the marker row gets the latest Brand2 date
             ' seen, or that minimum if no line had a valid date.
-            If IsDate(MaxDate) Then
+            If IsDate(MaxDate) And Valid Then
                 tRefparts.Seek("=", "SyncDate")
                 If tRefparts.NoMatch Then
                     AddNewRec(tRefparts)
@@ -298,16 +308,6 @@ Partial Public Class DorvaVex
                 UpdateRec(tRefparts)
             End If
 
-        Catch ex As Exception
-            If Not Share.AutoStart Then
-                If MsgBox(Str(i) & " - " & tLoc & ex.Message & ". Continue ?", MsgBoxStyle.YesNo, "Error...") = MsgBoxResult.No Then
-                    Valid = False
-                    Application.DoEvents()
-                End If
-            Else
-                Share.WriteAction(Str(i) & " - " & tLoc & " - " & ex.Message, True)
-            End If
-        End Try
         Dim trefFileGR As Access.Dao.Recordset
         trefFileGR = PbsRefDb.OpenRecordset("Category")
 
