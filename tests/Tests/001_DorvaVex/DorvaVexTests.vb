@@ -110,6 +110,24 @@ Public Class DorvaVexTests
     End Sub
 
     <Fact>
+    Public Sub FullSync_ShortLineInTheReferenceFile_ContinuesWithTheNextLines()
+        Dim dir As String = SyncStore.Make()
+        ' The reference file as extracted from the download: its second line lacks the date field.
+        IO.File.WriteAllLines(dir & "/PeachPro.txt", {"MfgCode|MfgName|GroupNo|SubGroup|Category|SubCategory|Part|BarCode|Descr|Brand|Supplier|SuppCode|BuyingGroupNo|BuyingGroupName|Cost|Price|MinLevel|MaxLevel|HSC|KitPart|UnitSize|PackSize|TBATS|DateUpdated",
+                                                      "G1|GARDEN|G1|HOSE|HOSES|OEM100|HOSE-10|9300000000101|Garden hose 10m|Flora|AB SUPPLIES|AB|ABLOG|AB Logistics|12.50|24.95|1|4||||1|1",
+                                                      "G1|GARDEN|G1|HOSE|FITTINGS|OEM101|TAP-12|9300000000118|Tap fitting 12mm|Flora|AB SUPPLIES|AB|ABLOG|AB Logistics|2.10|4.95|2|10||||1|1|01/03/2024"})
+        Dim f = Open(dir)
+        Using d As New Dialogs()
+            f.ProcessUpdate(True)
+            Assert.EndsWith(". Continue ?", d.Texts(0))
+        End Using
+        Assert.Equal(" Completed...", f.txtCurrentProcess.Text)
+        Assert.Equal({"TAP-12"}, StoreData.Rows(dir & "/pbsref.mdb", "SELECT Part FROM RefPart WHERE MfgCode = 'AB'").Select(Function(r) CStr(r(0))))
+        Assert.Equal(#3/1/2024#, CDate(StoreData.Rows(dir & "/pbsref.mdb", "SELECT DateUpdated FROM RefPart WHERE OEM = 'SyncDate'")(0)(0)))
+        f.Close()
+    End Sub
+
+    <Fact>
     Public Sub Login_WithoutSyncAndSales_OpensOnlyReportsAndAdvanced()
         Dim dir As String = SyncStore.Make()
         SyncStore.Prepare(dir)
