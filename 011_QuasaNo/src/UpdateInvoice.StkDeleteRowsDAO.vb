@@ -39,10 +39,10 @@ Partial Class UpdateInvoice
                                             Trim(getO(pbsO, 1, "CustCode")) Then
                                         Product = Trim(COrderSet.Fields("Part").Value & "")
                                         Prodset.Seek("=", Product)
-                                        ' A row's FromArea replaces the consignment area and stays
-                                        ' in force for later rows that have none.
+                                        ' A row's FromArea replaces the consignment area, and a row
+                                        ' with none uses the consignment area.
                                         If Trim(COrderSet.Fields("FromArea").Value & "") > "" Then _
-                                            CsgnCode = Trim(COrderSet.Fields("FromArea").Value & "")
+                                            CsgnCode = Trim(COrderSet.Fields("FromArea").Value & "") Else CsgnCode = CsgnList
                                         ' With no product record, no stock is changed, but the row
                                         ' is still deleted.
                                         If Not Prodset.NoMatch Then
