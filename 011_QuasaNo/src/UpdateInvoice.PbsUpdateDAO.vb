@@ -442,7 +442,7 @@ Partial Friend Class UpdateInvoice
                         InvPmtSet.Fields("ChequeNo").Value = "APPLY"
                         InvPmtSet.Fields("Invno").Value = Trim(pbsrec.Fields("Invno").Value & "")
                         InvPmtSet.Fields("Batch").Value = recBatchNo
-                        UpdateRec(InvPmtSet)
+                        If UpdateRec(InvPmtSet) = False Then Throw New Exception("Error PbsUpdate:InvPmt " & errorMessage)
                         If UpdateRec(pbsrec) = False Then Throw New Exception("Error PbsUpdate:InvPmt " & errorMessage)
                         Ok2 = True
                     End If
