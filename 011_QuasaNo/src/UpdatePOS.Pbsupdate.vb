@@ -405,7 +405,7 @@ Partial Class UpdatePOS
                         InvPmtSet.Fields("ChequeNo").Value = "APPLY"
                         InvPmtSet.Fields("Invno").Value = Trim(DBX.Fields("Invno").Value & "")
                         InvPmtSet.Fields("Batch").Value = recBatchNo
-                        UpdateRec(InvPmtSet)
+                        If UpdateRec(InvPmtSet) = False Then Throw New Exception("Error PbsUpdate:InvPmt " & errorMessage)
 
                         If UpdateRec(DBX) = False Then Throw New Exception("Error PbsUpdate:InvPmt " & errorMessage)
                         InvoiceFoundIE = True
