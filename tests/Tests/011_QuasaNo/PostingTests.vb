@@ -738,4 +738,23 @@ Public Class QuasaNoPostingTests
         Assert.Equal("1", st.Value("select count(*) from ProdCsgn where Part='P1' and Area='MAIN'"))
     End Sub
 
+    <Fact>
+    Public Sub InvoiceDroppingOrderLinesTakesALineWithoutAnAreaOffTheInvoicesArea()
+        Dim st As New QuasaNoStore()
+        st.Sql("update Info set CsgnYN=true")
+        st.Sql("insert into CsgnArea (Area) values ('MAIN')")
+        st.Sql("insert into ProdCsgn (Part, Area, CustOrdQty) values ('P2', 'MAIN', 1)")
+        st.Sql("insert into ProdCsgn (Part, Area, CustOrdQty) values ('P2', 'VAN', 1)")
+        st.Sql("insert into Stktrans (ID, TrnType, Reference, Part, Ord, Price, FromArea) values ('CO5', 'CO', 'C1', 'P1', 1, 20, 'VAN')", "o")
+        st.Sql("insert into Stktrans (ID, TrnType, Reference, Part, Ord, Price) values ('CO5', 'CO', 'C1', 'P2', 1, 20)", "o")
+        Dim deleted As String = st.Value("select UID from Stktrans where Part='P1'", "o") & "," & st.Value("select UID from Stktrans where Part='P2'", "o")
+        Assert.Equal("IE1", st.F("updatetransactiondx", QuasaNoStore.Dx(
+            "TransactionType~_CustCode~_BillTo~_DueDate~_PbsDate~_PackSlip~_SubTotal~_SalesTax~_Total~_PbsUser~_BatchID~_InvType~_Paymethod~_InvPaid~_AdjustStock~_CsgnList~_DeletedRows",
+            "IE~_C1~_C1~_10/03/2026~_10/03/2026~_A100~_40~_4~_44~_admin~_7~_I~_0~_0~_1~_MAIN~_" & deleted,
+            "Part~_Desc~_Supp~_Ord~_Nett~_Price~_UnitCost~_TaxCode~_UID",
+            "P3~_Part P3~_2~_2~_40~_20~_10~_G~_0"), "IE", st.Dir))
+        Assert.Equal("0", st.Value("select CustOrdQty from ProdCsgn where Part='P2' and Area='MAIN'"))
+        Assert.Equal("1", st.Value("select CustOrdQty from ProdCsgn where Part='P2' and Area='VAN'"))
+    End Sub
+
 End Class
