@@ -344,7 +344,7 @@ Partial Public Class JalneRio
                         If LCase(fieldList) = "uid" Then
                             CurrentTableName = fieldList
                         Else
-                            CurrentTableName = Mid(fieldList, 5, Len(fieldList) - 4)
+                            CurrentTableName = fieldList
                         End If
 
                         strSQL2 = "Insert  INTO [" & PBS.fnULCase(tableNm) & "] IN '" & dbLoc & "\" & toDB & "'  Select " & CurrentTableName & " FROM [" & tableNm & "]"
