@@ -53,6 +53,15 @@ Public Class QuasaNoJobTests
     End Sub
 
     <Fact>
+    Public Sub OptimisedTableKeepsEachRowsUid()
+        Dim st As New QuasaNoStore()
+        st.Sql("delete from Customer where CustCode='C1'")
+        Assert.Equal("Success", st.F("initialisedatabases", st.Dir))
+        Assert.Equal("Success", st.F("insertmultitabledata", st.Dir & "\Optimise", "PBSold.mdb", "PBSNEW.MDB", "Customer"))
+        Assert.Equal("2", st.Value("select UID from Customer where CustCode='C2'", "Optimise\PBSNEW.MDB"))
+    End Sub
+
+    <Fact>
     Public Sub EncryptedDatabaseIsUnreadableUntilDecrypted()
         Dim st As New QuasaNoStore()
         Assert.Equal("Success", st.F("encryptdatabase", st.Dir, "pbs.mdb"))
