@@ -347,8 +347,8 @@ Partial Public Class WelriNia
                 Dim url As String = setProtocol(serverIP) & "/peachonline/peachonlineserver.aspx"
                 retStr = "f=getbinarydata&folder=" & fromFolderName & "&filename=" & fromFileName & "&startPos=" & startPos & "&bufferLen=" & bufferLen & "&compressData=" & compressData
                 getDataTask = Task.Run(Sub()
-                                           retChunkStr = ReadHTTPPostText(url, retStr)
-                                           dataChunk = System.Text.Encoding.ASCII.GetBytes(retChunkStr)
+                                           dataChunk = ReadHTTPPostBinary(url, retStr)
+                                           retChunkStr = System.Text.Encoding.ASCII.GetString(dataChunk)
                                        End Sub)
                 If getDataTask.Wait(TimeSpan.FromMilliseconds(90000)) = False Then Throw New Exception("No response from Server...")
 
