@@ -423,7 +423,7 @@ Partial Public Class WelriNia
                 postData = "f=zipcopy" & "&remoteFolder=" & remoteFolder & "&remoteFiles=" & remoteFiles &
                                            "&localFolder=" & LocalFolder & "&zipfilename=" & zipFileName
                 getDataTask = Task.Run(Sub()
-                                           returnedData = System.Text.Encoding.ASCII.GetBytes(ReadHTTPPostText(url, postData))
+                                           returnedData = ReadHTTPPostBinary(url, postData)
                                        End Sub)
                 If getDataTask.Wait(TimeSpan.FromMilliseconds(60000)) = False Then Throw New Exception("No response from Server...")
             Else
