@@ -355,22 +355,24 @@ Partial Public Class WelriNia
 
             Dim dv As DataView = tbl1.DefaultView
             Dim a As String, b As String, sqlExec As String
-            dv.RowFilter = "tablename = 'info'"
-            If dv.Count > 0 Then
-                a = "RecordCount"
-                b = "1"
-                For i = 0 To dv.Count - 1
-                    fieldName = dv(i)("FieldName") & ""
-                    fieldValue = dv(i)("FieldValue") & ""
-                    tbl = LCase(dv(i)("TableName") & "")
-                    a = a & "~_" & fieldName
-                    b = b & "~_" & fieldValue
-                Next
-                sqlExec = a & "~|" & b
-                Dim resp As String = UpdatePBSDataSQLDX(sqlExec, "info", dbLocation)
-                If Mid(resp, 1, 1) = "!" Then Throw New Exception(resp)
+            For Each infoTable As String In {"info", "pbsinfo", "businfo", "glinfo"}
+                dv.RowFilter = "tablename = '" & infoTable & "'"
+                If dv.Count > 0 Then
+                    a = "RecordCount"
+                    b = "1"
+                    For i = 0 To dv.Count - 1
+                        fieldName = dv(i)("FieldName") & ""
+                        fieldValue = dv(i)("FieldValue") & ""
+                        tbl = LCase(dv(i)("TableName") & "")
+                        a = a & "~_" & fieldName
+                        b = b & "~_" & fieldValue
+                    Next
+                    sqlExec = a & "~|" & b
+                    Dim resp As String = UpdatePBSDataSQLDX(sqlExec, infoTable, dbLocation)
+                    If Mid(resp, 1, 1) = "!" Then Throw New Exception(resp)
 
-            End If
+                End If
+            Next
 
             Return "Success"
         Catch ex As Exception
