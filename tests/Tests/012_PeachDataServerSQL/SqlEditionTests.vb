@@ -331,4 +331,11 @@ Public Class SqlEditionTests
         Assert.Equal(1, ds.Tables(0).Rows.Count)
     End Sub
 
+    <Fact>
+    Public Sub OptionsChangesReachEachInfoTable()
+        Dim st As New SqlEditionStore()
+        Assert.Equal("Success", st.S("updateinfofields", st.Dir, "Recordcount~_TableName~_FieldName~_FieldValue~|1~_info~_InvoiceNo~_41~|2~_businfo~_Prefix~_INV", ""))
+        Assert.Equal({"41", "INV"}, {st.Value("select InvoiceNo from Info"), st.Value("select Prefix from BusInfo")})
+    End Sub
+
 End Class
