@@ -338,4 +338,14 @@ Public Class SqlEditionTests
         Assert.Equal({"41", "INV"}, {st.Value("select InvoiceNo from Info"), st.Value("select Prefix from BusInfo")})
     End Sub
 
+    <Fact>
+    Public Sub DatabaseCopiedFromAServerInBlocksIsTheSame()
+        WebHost.EnsureStarted()
+        Dim st As New SqlEditionStore()
+        Dim db() As Byte = File.ReadAllBytes(Path.Combine(st.Dir, "pbs.mdb"))
+        Dim copy As String = Path.Combine(st.Dir, "copy")
+        Assert.Equal("8192", st.S("appendbinarydata", WebHost.Address, st.Dir, "pbs.mdb", copy, "pbs.mdb", "0", "8192", "false"))
+        Assert.Equal(db.Take(8192), File.ReadAllBytes(copy & "\pbs.mdb"))
+    End Sub
+
 End Class
