@@ -348,4 +348,13 @@ Public Class SqlEditionTests
         Assert.Equal(db.Take(8192), File.ReadAllBytes(copy & "\pbs.mdb"))
     End Sub
 
+    <Fact>
+    Public Sub ZipFromAServerExtractsTheSameDatabase()
+        WebHost.EnsureStarted()
+        Dim st As New SqlEditionStore()
+        Dim copy As String = Path.Combine(st.Dir, "copy")
+        Assert.StartsWith("Success:", st.S("zipcopyextract", WebHost.Address, st.Dir, "pbs.mdb", copy, "pbs.zip", "true"))
+        Assert.Equal(File.ReadAllBytes(Path.Combine(st.Dir, "pbs.mdb")), File.ReadAllBytes(copy & "\pbs.mdb"))
+    End Sub
+
 End Class
