@@ -284,7 +284,7 @@ Partial Public Class JalneRio
             sw.WriteLine(ds)
             sw.Close()
         Catch ex As Exception
-
+            PBS.LogError(Me.GetType.Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod.Name, ex.Message)
         End Try
     End Sub
 End Class

@@ -15,8 +15,8 @@ Imports System
 Partial Public Class WelriNia
 
     ''' <summary>
-    ''' This overwrites FleName. Any exception is caught and not reported, so callers cannot tell
-    ''' whether the file was written.
+    ''' This overwrites FleName. Any exception is caught and written to the error log, not returned,
+    ''' so callers cannot tell whether the file was written.
     ''' </summary>
     Private Sub StoreOrder(ByVal ds As String, ByVal FleName As String)
 
@@ -25,7 +25,8 @@ Partial Public Class WelriNia
             sw.WriteLine(ds)
             sw.Close()
             sw = Nothing
-        Catch
+        Catch ex As Exception
+            LogError(Me.GetType().Name & " : " & System.Reflection.MethodInfo.GetCurrentMethod.Name, ex.Message)
         End Try
     End Sub
 
