@@ -180,7 +180,8 @@ Partial Public Class WelriNia
                 rsgi.Close()
             End If
 
-            If LCase(getO(sNodes, 1, "GenerateType")) = "stocked" Then
+            ' With no order type chosen, no order row is touched and the count stays 0.
+            If LCase(getO(sNodes, 1, "GenerateType")) = "stocked" AndAlso (fnTrue(getO(sNodes, 1, "COBO")) OrElse fnTrue(getO(sNodes, 1, "COOnly")) OrElse fnTrue(getO(sNodes, 1, "BOOnly"))) Then
                 ' A missing or unparseable DateTo leaves this as Nothing, which means no ship date
                 ' limit.
                 Dim dDateTo As Date = Nothing
