@@ -206,7 +206,7 @@ Partial Public Class JalneRio
                 rstStk.Close()
             End If
 
-            If LCase(getO(arrString, 1, "GenerateType")) = "stocked" Then
+            If LCase(getO(arrString, 1, "GenerateType")) = "stocked" AndAlso (fnTrue(getO(arrString, 1, "COBO")) OrElse fnTrue(getO(arrString, 1, "COOnly")) OrElse fnTrue(getO(arrString, 1, "BOOnly")) OrElse fnTrue(getO(arrString, 1, "JobCards"))) Then
 
 
                 dtDueDate = Nothing
