@@ -725,6 +725,12 @@ Public Class QuasaNoJobTests
     End Sub
 
     <Fact>
+    Public Sub StockedOrderCountWithNoOrderTypeChosenIsACount()
+        Dim st As New QuasaNoStore()
+        Assert.Equal("0", st.F("generateordersavailable", "GenerateType~_Area~_COBO~_COOnly~_BOOnly~_JobCards~|stocked~_~_false~_false~_false~_false", st.Dir))
+    End Sub
+
+    <Fact>
     Public Sub DataSetAskedOfAServerIsReadFromTheServersFolder()
         WebHost.EnsureStarted()
         ' ./database is the server's data folder (webhost.sh links it); this program's folder has none.

@@ -322,6 +322,12 @@ Public Class SqlEditionTests
     End Sub
 
     <Fact>
+    Public Sub StockedOrderCountWithNoOrderTypeChosenIsACount()
+        Dim st As New SqlEditionStore()
+        Assert.Equal("0", st.S("generateordersavailable", "GenerateType~_Area~_COBO~_COOnly~_BOOnly~|stocked~_~_false~_false~_false", st.Dir))
+    End Sub
+
+    <Fact>
     Public Sub DataSetAskedOfAServerIsReadFromTheServersFolder()
         WebHost.EnsureStarted()
         Dim st As New SqlEditionStore()
