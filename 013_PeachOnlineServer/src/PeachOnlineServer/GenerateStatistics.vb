@@ -505,7 +505,7 @@ Public Class GenerateStatistics
         If isSQLConnection() Then
             'MS SQL Code
             Dim genStats As New QuasaNo.GenerateStatistics
-            Return genStats.GenerateProductStatisticsSQL(dbLocation, NewPeriodYN, fromItem, toItem, maxRecords, currDate)
+            Return genStats.GenerateProductEOMSQL(dbLocation, NewPeriodYN, fromItem, toItem, maxRecords, currDate)
         ElseIf accessVersion() = 12 Then
             Dim genStats As New QuasaNo.GenerateStatistics
             Return genStats.GenerateProductEOM(dbLocation, NewPeriodYN, fromItem, toItem, maxRecords, currDate)
