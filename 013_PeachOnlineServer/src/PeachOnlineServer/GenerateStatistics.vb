@@ -531,7 +531,7 @@ Public Class GenerateStatistics
         If isSQLConnection() Then
             'MS SQL Code
             Dim genStats As New QuasaNo.GenerateStatistics
-            Return genStats.GenerateProductStatisticsSQL(dbLocation, NewPeriodYN, fromItem, toItem, maxRecords, currDate)
+            Return genStats.GenerateProdCsgnEOMSQL(dbLocation, NewPeriodYN, fromItem, toItem, maxRecords, currDate)
         ElseIf accessVersion() = 12 Then
             Dim genStats As New QuasaNo.GenerateStatistics
             Return genStats.GenerateProdCsgnEOM(dbLocation, NewPeriodYN, fromItem, toItem, maxRecords, currDate)
