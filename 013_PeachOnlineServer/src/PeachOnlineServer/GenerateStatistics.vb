@@ -404,7 +404,7 @@ Public Class GenerateStatistics
         If isSQLConnection() Then
             'MS SQL Code
             Dim genStats As New QuasaNo.GenerateStatistics
-            Return genStats.GenerateProductStatisticsSQL(dbLocation, NewPeriodYN, fromItem, toItem, maxRecords, currDate)
+            Return genStats.GenerateProductAreaQtySQL(dbLocation, NewPeriodYN, fromItem, toItem, maxRecords, currDate)
         ElseIf accessVersion() = 12 Then
             Dim genStats As New QuasaNo.GenerateStatistics
             Return genStats.GenerateProductAreaQty(dbLocation, NewPeriodYN, fromItem, toItem, maxRecords, currDate)
