@@ -175,6 +175,32 @@ Public Class PeachOnlineServerTests
     End Sub
 
     <Fact>
+    Public Sub SqlEditionMonthEndRequestsBuildTheirOwnFigures()
+        Dim st As New QuasaNoStore()
+        Assert.Equal("Success", st.F("copyfile", st.Dir, "pbz.mdb", "pbzsql.mdb", "0"))
+        st.Sql("update Customer set Total=120 where CustCode='C1'")
+        st.Sql("update Supplier set Total=80 where SuppCode='SUP1'")
+        st.Sql("update Product set InStkQty=5, AveCost=10 where Part='P1'")
+        st.Sql("insert into ProdCsgn (Part, Area, InStkQty, AveCost) values ('P2', 'A1', 4, 10)")
+        ' the SQL edition's marker, named as the class looks for it (beside the application on a server that runs it)
+        Dim ini = AppDomain.CurrentDomain.BaseDirectory & "SQLConnection.ini"
+        File.WriteAllText(ini, "Provider=Microsoft.ACE.OLEDB.12.0;Data Source=c:\pbsvb\pbs.mdb;Persist Security Info=False;" & vbLf)
+        Try
+            Dim gs As New PeachOnlineServer.GenerateStatistics()
+            Assert.Equal("", gs.GenerateCustomerEOM(st.Dir, False))
+            Assert.Equal("120", st.Value("select OpenBal from Customer where CustCode='C1'"))
+            Assert.Equal("", gs.GenerateSupplierEOM(st.Dir, False))
+            Assert.Equal("80", st.Value("select OpenBal from Supplier where SuppCode='SUP1'"))
+            Assert.Equal("", gs.GenerateProductEOM(st.Dir, False))
+            Assert.Equal("50", st.Value("select OpenVal from Product where Part='P1'"))
+            Assert.Equal("", gs.GenerateProdCsgnEOM(st.Dir, False))
+            Assert.Equal("40", st.Value("select OpenVal from ProdCsgn where Part='P2'"))
+        Finally
+            File.Delete(ini)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub ReportsPageRendersTheProductRowsToPdf()
         AddProduct()
         ' the page reads its query values as digit pairs (two digits a character, code less 30)
