@@ -77,7 +77,7 @@ Partial Public Class GenerateReport
             For Each r As DataRow In dt.Rows
                 For Each c As DataColumn In dt.Columns
                     ' Column names follow calc_<source>_<today|wtd|mtd|ytd>_<ty|ly>. A name with
-                    ' fewer parts throws, and the catch returns dt with the rows done so far.
+                    ' fewer parts throws, and the catch passes the error on to the caller.
                     If Mid(LCase(c.ColumnName), 1, 5) = "calc_" Then
                         Dim sCols As String() = c.ColumnName.Split("_")
                         Dim sSrcCol = sCols(1), sRangeSel = sCols(2) ' eg, usage_sumwtd
@@ -123,7 +123,7 @@ Partial Public Class GenerateReport
             Next
             Return dt
         Catch ex As Exception
-            Return dt
+            Throw
         End Try
 
     End Function
