@@ -249,6 +249,14 @@ Public Class ReportServiceTests
             Assert.Contains("(IE101 | T1 | 10/02/2024", pdf) : Assert.DoesNotContain("IE100", pdf)
         End Using
     End Sub
+
+    ' 009's print preview gets the data in its own process, from a layout the store keeps in its folder.
+    <Fact>
+    Public Sub ReportData_DateRangeTotalsThatCannotBeWorkedOut_AnswerTheError()
+        Dim layout As String = Store & "\mtdsales.rdl"
+        IO.File.WriteAllText(layout, IO.File.ReadAllText(ReportServiceHost.Root & "/008_FentaZa/src/site/Reports/salesreport.rdl").Replace(" from pbstrans<", ", 0 as calc_gp, 0 as calc_subtotal_mtd_ty from pbstrans<"))
+        Assert.StartsWith("!", New FentaZa.GenerateReport().qryDataset(False, layout, "", Store, 1, "", "", False, False, "", "").DataSetName)
+    End Sub
     <Fact>
     Public Sub XLReport_MobileReport_ListsTheMonthsInvoicesWithTheirPayment()
         Using c As New Net.WebClient
