@@ -61,8 +61,8 @@ Partial Public Class GenerateReport
             ' the report month is before that month.
             ' With YearEndMth 6 and a date in March 2024, it runs from 01/07/2023 to 30/06/2024.
             ytdFD = "01/" & intFYFMth & "/" & (Year(dThisDueDate) - If(Month(dThisDueDate) >= intFYFMth, 0, 1))
-            ytdLD = DateAdd(DateInterval.Day, -1, ytdFD)
-            ytdLD = DateAdd(DateInterval.Year, 1, ytdLD)
+            ytdLD = DateAdd(DateInterval.Year, 1, ytdFD)
+            ytdLD = DateAdd(DateInterval.Day, -1, ytdLD)
 
             ' ytd last year
             Dim dLastDueDate As Date = DateAdd(DateInterval.Year, -1, dThisDueDate)
@@ -70,9 +70,9 @@ Partial Public Class GenerateReport
             lwtdFD = DateAdd(DateInterval.Year, -1, wtdFD)
             lwtdLD = DateAdd(DateInterval.Year, -1, wtdLD)
             lmtdFD = DateAdd(DateInterval.Year, -1, mtdFD)
-            lmtdLD = DateAdd(DateInterval.Year, -1, mtdLD)
+            lmtdLD = DateAdd(DateInterval.Day, -1, DateAdd(DateInterval.Month, 1, lmtdFD))
             lytdFD = DateAdd(DateInterval.Year, -1, ytdFD)
-            lytdLD = DateAdd(DateInterval.Year, -1, ytdLD)
+            lytdLD = DateAdd(DateInterval.Day, -1, ytdFD)
 
             For Each r As DataRow In dt.Rows
                 For Each c As DataColumn In dt.Columns
