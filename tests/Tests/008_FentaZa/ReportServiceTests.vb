@@ -257,6 +257,16 @@ Public Class ReportServiceTests
         IO.File.WriteAllText(layout, IO.File.ReadAllText(ReportServiceHost.Root & "/008_FentaZa/src/site/Reports/salesreport.rdl").Replace(" from pbstrans<", ", 0 as calc_gp, 0 as calc_subtotal_mtd_ty from pbstrans<"))
         Assert.StartsWith("!", New FentaZa.GenerateReport().qryDataset(False, layout, "", Store, 1, "", "", False, False, "", "").DataSetName)
     End Sub
+
+    <Fact>
+    Public Sub ReportData_LastYearsMonthAndYearTotals_TakeInTheLeapDay()
+        Dim dir As String = ReportServiceHost.NewStore("UPDATE Info SET Name = 'Local Store', Pbsdate = #15/Feb/2025#, YearEndMth = 2")
+        ReportServiceHost.Exec(dir & "/pbo.mdb", "INSERT INTO Pbstrans (ID, CustCode, DueDate, SubTotal) VALUES ('IE29', 'T1', #29/Feb/2024#, 40)")
+        IO.File.WriteAllText(dir & "\lysales.rdl", IO.File.ReadAllText(ReportServiceHost.Root & "/008_FentaZa/src/site/Reports/salesreport.rdl").Replace(" from pbstrans<", ", 0 as calc_subtotal_mtd_ly, 0 as calc_subtotal_ytd_ly from pbstrans<"))
+        Dim row As DataRow = New FentaZa.GenerateReport().qryDataset(False, dir & "\lysales.rdl", "", dir, 1, "", "", False, False, "", "").Tables("pbstrans").Rows(0)
+        Assert.Equal({40.0, 40.0}, {Val(row("calc_subtotal_mtd_ly")), Val(row("calc_subtotal_ytd_ly"))})
+    End Sub
+
     <Fact>
     Public Sub XLReport_MobileReport_ListsTheMonthsInvoicesWithTheirPayment()
         Using c As New Net.WebClient
