@@ -311,14 +311,14 @@ Partial Friend Class UpdateGL
                             If MonthNo > 12 Then MonthNo = MonthNo - 12
 
                             ' The column is counted from the year start. For example, with Y1start
-                            ' April 2023, a June 2023 row gives 6-4+1=3, so AY(3). This stays
-                            ' within 1..12 only while MthEnd is less than twelve months after
-                            ' Y1start.
+                            ' April 2023, a June 2023 row gives 6-4+1=3, so AY(3). Months after the
+                            ' year end, before the year is rolled over, give 13 or more and have no
+                            ' column.
                             MonthNo = CInt(((Val(GraphInfo.Fields("Year").Value & "") * 12) + Val(GraphInfo.Fields("Month").Value & "")) - Y1start + 1)
                             ColName = "AY(" & Trim(CStr(MonthNo)) & ")"
                             ' The value is assigned, not added, so a second row for the same year
                             ' and month replaces the first.
-                            Glinfo.Fields(ColName).Value = Val(GraphInfo.Fields("Nett").Value & "")
+                            If MonthNo <= 12 Then Glinfo.Fields(ColName).Value = Val(GraphInfo.Fields("Nett").Value & "")
 
                         End If
 

@@ -286,13 +286,13 @@ Partial Class UpdateGL
                             ' The AY position is the number of months since the start of the
                             ' financial year, plus one. Example: a February 2024 year end gives
                             ' StartDateYear 2023*12+3, and a May 2023 row gives 2023*12+5 -
-                            ' (2023*12+3) + 1 = 3, so AY(3). It stays within 1 to 12 only while
-                            ' the current period lies inside the financial year.
+                            ' (2023*12+3) + 1 = 3, so AY(3). Months after the year end, before the
+                            ' year is rolled over, give 13 or more and have no AY field.
                             xx = Val(tmpSet.Fields("Year").Value & "") * 12 + Val(tmpSet.Fields("Month").Value & "") - StartDateYear + 1
                             FieldN = "AY(" & Trim(xx) & ")"
                             ' The value is assigned rather than added, so a second GLGrph row for
                             ' the same month replaces the first.
-                            ThisAccSet.Fields(FieldN).Value = Val(tmpSet.Fields("Nett").Value & "")
+                            If xx <= 12 Then ThisAccSet.Fields(FieldN).Value = Val(tmpSet.Fields("Nett").Value & "")
 
                         End If
                         ' The prior financial year is the twelve months just before StartDateYear.
