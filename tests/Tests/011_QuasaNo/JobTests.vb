@@ -359,6 +359,17 @@ Public Class QuasaNoJobTests
     End Sub
 
     <Fact>
+    Public Sub LedgerBalanceIsRecalculatedInTheMonthsAfterTheYearEnd()
+        Dim st As New QuasaNoStore()
+        st.Sql("update GLInfo set Yearenddate=#30/Jun/2025#, YearStartDate=#01/Jul/2024#, GLDate=#10/Aug/2025#, DateLocked=#30/Jun/2024#, PeriodNo=8, YearNo=2025")
+        st.Sql("insert into GLedger (GLCode, [Name], Type) values ('100', 'Bank', 'Current Assets')")
+        st.Sql("insert into GLGrph (GLCode, [Year], [Month], Nett) values ('100', 2025, 5, 30)")
+        st.Sql("insert into GLGrph (GLCode, [Year], [Month], Nett) values ('100', 2025, 7, 20)")
+        Assert.Equal("Success", st.F("updateglbalance", st.Dir, "100"))
+        Assert.Equal("30", st.Value("select [AY(11)] from GLedger where GLCode='100'"))
+    End Sub
+
+    <Fact>
     Public Sub SpreadsheetSavedAndReadBack()
         Dim st As New QuasaNoStore(), xl As String = IO.Path.Combine(st.Dir, "x.xlsx")
         Assert.Equal("Success", st.F("saveexcelfiledx", xl, "Part~_Qty~|P1~_2", "Sheet1"))
