@@ -104,6 +104,7 @@ Partial Friend Class UpdateSupplierCsgn
                         If Not IsDate(Prodset.Fields("FPurDate").Value) Then
 
                         End If
+                        Dim OldPrefSupp As String = Trim(Prodset.Fields("PrefSupp").Value & "")
                         Prodset.Fields("PrefSupp").Value = SupplierCode
 
 
@@ -132,12 +133,11 @@ Partial Friend Class UpdateSupplierCsgn
 
                             If UpdateCurrentCost = True And SuppliedQty > 0 Then
 
-                                ' PrefSupp was set to SupplierCode just above, so the second test
-                                ' holds whenever SupplierCode is already upper case with no
-                                ' padding.
+                                ' This test reads the product's earlier preferred supplier, saved
+                                ' before PrefSupp was set to SupplierCode above.
                                 If Businfoset.Fields("CurrCostOnlyPrefSupp").Value = False _
-                                Or UCase(Trim(Prodset.Fields("PrefSupp").Value & "")) = SupplierCode _
-                                Or Trim(Prodset.Fields("PrefSupp").Value & "") = "" _
+                                Or UCase(OldPrefSupp) = SupplierCode _
+                                Or OldPrefSupp = "" _
                             Then
 
                                     'NEED TO KEEP TRACK OF HIGHER COSTS
