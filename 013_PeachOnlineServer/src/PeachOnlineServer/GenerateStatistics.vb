@@ -404,7 +404,7 @@ Public Class GenerateStatistics
         If isSQLConnection() Then
             'MS SQL Code
             Dim genStats As New QuasaNo.GenerateStatistics
-            Return genStats.GenerateProductStatisticsSQL(dbLocation, NewPeriodYN, fromItem, toItem, maxRecords, currDate)
+            Return genStats.GenerateProductAreaQtySQL(dbLocation, NewPeriodYN, fromItem, toItem, maxRecords, currDate)
         ElseIf accessVersion() = 12 Then
             Dim genStats As New QuasaNo.GenerateStatistics
             Return genStats.GenerateProductAreaQty(dbLocation, NewPeriodYN, fromItem, toItem, maxRecords, currDate)
@@ -453,7 +453,7 @@ Public Class GenerateStatistics
         If isSQLConnection() Then
             'MS SQL Code
             Dim genStats As New QuasaNo.GenerateStatistics
-            Return genStats.GenerateProductStatisticsSQL(dbLocation, NewPeriodYN, fromItem, toItem, maxRecords, currDate)
+            Return genStats.GenerateCustomerEOMSQL(dbLocation, NewPeriodYN, fromItem, toItem, maxRecords, currDate)
         ElseIf accessVersion() = 12 Then
             Dim genStats As New QuasaNo.GenerateStatistics
             Return genStats.GenerateCustomerEOM(dbLocation, NewPeriodYN, fromItem, toItem, maxRecords, currDate)
@@ -479,7 +479,7 @@ Public Class GenerateStatistics
         If isSQLConnection() Then
             'MS SQL Code
             Dim genStats As New QuasaNo.GenerateStatistics
-            Return genStats.GenerateProductStatisticsSQL(dbLocation, NewPeriodYN, fromItem, toItem, maxRecords, currDate)
+            Return genStats.GenerateSupplierEOMSQL(dbLocation, NewPeriodYN, fromItem, toItem, maxRecords, currDate)
         ElseIf accessVersion() = 12 Then
             Dim genStats As New QuasaNo.GenerateStatistics
             Return genStats.GenerateSupplierEOM(dbLocation, NewPeriodYN, fromItem, toItem, maxRecords, currDate)
@@ -505,7 +505,7 @@ Public Class GenerateStatistics
         If isSQLConnection() Then
             'MS SQL Code
             Dim genStats As New QuasaNo.GenerateStatistics
-            Return genStats.GenerateProductStatisticsSQL(dbLocation, NewPeriodYN, fromItem, toItem, maxRecords, currDate)
+            Return genStats.GenerateProductEOMSQL(dbLocation, NewPeriodYN, fromItem, toItem, maxRecords, currDate)
         ElseIf accessVersion() = 12 Then
             Dim genStats As New QuasaNo.GenerateStatistics
             Return genStats.GenerateProductEOM(dbLocation, NewPeriodYN, fromItem, toItem, maxRecords, currDate)
@@ -531,7 +531,7 @@ Public Class GenerateStatistics
         If isSQLConnection() Then
             'MS SQL Code
             Dim genStats As New QuasaNo.GenerateStatistics
-            Return genStats.GenerateProductStatisticsSQL(dbLocation, NewPeriodYN, fromItem, toItem, maxRecords, currDate)
+            Return genStats.GenerateProdCsgnEOMSQL(dbLocation, NewPeriodYN, fromItem, toItem, maxRecords, currDate)
         ElseIf accessVersion() = 12 Then
             Dim genStats As New QuasaNo.GenerateStatistics
             Return genStats.GenerateProdCsgnEOM(dbLocation, NewPeriodYN, fromItem, toItem, maxRecords, currDate)

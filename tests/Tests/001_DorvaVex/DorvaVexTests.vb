@@ -110,6 +110,35 @@ Public Class DorvaVexTests
     End Sub
 
     <Fact>
+    Public Sub FullSync_ShortLineInTheReferenceFile_ContinuesWithTheNextLines()
+        Dim dir As String = SyncStore.Make()
+        ' The reference file as extracted from the download: its second line lacks the date field.
+        IO.File.WriteAllLines(dir & "/PeachPro.txt", {"MfgCode|MfgName|GroupNo|SubGroup|Category|SubCategory|Part|BarCode|Descr|Brand|Supplier|SuppCode|BuyingGroupNo|BuyingGroupName|Cost|Price|MinLevel|MaxLevel|HSC|KitPart|UnitSize|PackSize|TBATS|DateUpdated",
+                                                      "G1|GARDEN|G1|HOSE|HOSES|OEM100|HOSE-10|9300000000101|Garden hose 10m|Flora|AB SUPPLIES|AB|ABLOG|AB Logistics|12.50|24.95|1|4||||1|1",
+                                                      "G1|GARDEN|G1|HOSE|FITTINGS|OEM101|TAP-12|9300000000118|Tap fitting 12mm|Flora|AB SUPPLIES|AB|ABLOG|AB Logistics|2.10|4.95|2|10||||1|1|01/03/2024"})
+        Dim f = Open(dir)
+        Using d As New Dialogs()
+            f.ProcessUpdate(True)
+            Assert.EndsWith(". Continue ?", d.Texts(0))
+        End Using
+        Assert.Equal(" Completed...", f.txtCurrentProcess.Text)
+        Assert.Equal({"TAP-12"}, StoreData.Rows(dir & "/pbsref.mdb", "SELECT Part FROM RefPart WHERE MfgCode = 'AB'").Select(Function(r) CStr(r(0))))
+        Assert.Equal(#3/1/2024#, CDate(StoreData.Rows(dir & "/pbsref.mdb", "SELECT DateUpdated FROM RefPart WHERE OEM = 'SyncDate'")(0)(0)))
+        f.Close()
+    End Sub
+
+    <Fact>
+    Public Sub Login_WithoutSyncAndSales_OpensOnlyReportsAndAdvanced()
+        Dim dir As String = SyncStore.Make()
+        SyncStore.Prepare(dir)
+        ' The login's saved settings, both jobs unticked.
+        IO.File.WriteAllLines("\Pbsvb\ABSync\DorvaVexConnect.pbs", {dir, "AB", "S1", "Store One", WebHost.Address, dir, "False", "False", "absync"})
+        Dim f = Open(dir)
+        Assert.Equal({f.TabPage2, f.TabPage4}, f.TabControl1.TabPages.Cast(Of TabPage)())
+        f.Close()
+    End Sub
+
+    <Fact>
     Public Sub SendSales_TwoDaysArriveAtTheSyncServer()
         Dim dir As String = SyncStore.Make()
         StoreData.AddSale(dir, "IE100", "10/Mar/2024", 1, "T1", 120, 45, 2, 50)

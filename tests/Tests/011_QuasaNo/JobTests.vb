@@ -53,6 +53,15 @@ Public Class QuasaNoJobTests
     End Sub
 
     <Fact>
+    Public Sub OptimisedTableKeepsEachRowsUid()
+        Dim st As New QuasaNoStore()
+        st.Sql("delete from Customer where CustCode='C1'")
+        Assert.Equal("Success", st.F("initialisedatabases", st.Dir))
+        Assert.Equal("Success", st.F("insertmultitabledata", st.Dir & "\Optimise", "PBSold.mdb", "PBSNEW.MDB", "Customer"))
+        Assert.Equal("2", st.Value("select UID from Customer where CustCode='C2'", "Optimise\PBSNEW.MDB"))
+    End Sub
+
+    <Fact>
     Public Sub EncryptedDatabaseIsUnreadableUntilDecrypted()
         Dim st As New QuasaNoStore()
         Assert.Equal("Success", st.F("encryptdatabase", st.Dir, "pbs.mdb"))
@@ -347,6 +356,17 @@ Public Class QuasaNoJobTests
         Assert.Equal("Success", st.F("createglob", st.Dir, ""))
         Assert.Equal("24", st.Value("select count(*) from GLGrph where GLCode='100'"))
         Assert.Equal("50", st.F("calcglbalance", st.Dir, "100", "10/03/2026", "0"))
+    End Sub
+
+    <Fact>
+    Public Sub LedgerBalanceIsRecalculatedInTheMonthsAfterTheYearEnd()
+        Dim st As New QuasaNoStore()
+        st.Sql("update GLInfo set Yearenddate=#30/Jun/2025#, YearStartDate=#01/Jul/2024#, GLDate=#10/Aug/2025#, DateLocked=#30/Jun/2024#, PeriodNo=8, YearNo=2025")
+        st.Sql("insert into GLedger (GLCode, [Name], Type) values ('100', 'Bank', 'Current Assets')")
+        st.Sql("insert into GLGrph (GLCode, [Year], [Month], Nett) values ('100', 2025, 5, 30)")
+        st.Sql("insert into GLGrph (GLCode, [Year], [Month], Nett) values ('100', 2025, 7, 20)")
+        Assert.Equal("Success", st.F("updateglbalance", st.Dir, "100"))
+        Assert.Equal("30", st.Value("select [AY(11)] from GLedger where GLCode='100'"))
     End Sub
 
     <Fact>
@@ -713,6 +733,12 @@ Public Class QuasaNoJobTests
         Dim r As String = st.F("getspecificproductpricedx", "P1", "", st.Dir, "C1", "", "false", "1")
         Assert.StartsWith("1~_part~_orderqty~_refprice~_price~_disc~_qtypricelevels~_customerpricelevel~|1~_P1~_1~_20~_15~_", r)
         Assert.EndsWith("~_JS-1", r)
+    End Sub
+
+    <Fact>
+    Public Sub StockedOrderCountWithNoOrderTypeChosenIsACount()
+        Dim st As New QuasaNoStore()
+        Assert.Equal("0", st.F("generateordersavailable", "GenerateType~_Area~_COBO~_COOnly~_BOOnly~_JobCards~|stocked~_~_false~_false~_false~_false", st.Dir))
     End Sub
 
     <Fact>

@@ -322,6 +322,12 @@ Public Class SqlEditionTests
     End Sub
 
     <Fact>
+    Public Sub StockedOrderCountWithNoOrderTypeChosenIsACount()
+        Dim st As New SqlEditionStore()
+        Assert.Equal("0", st.S("generateordersavailable", "GenerateType~_Area~_COBO~_COOnly~_BOOnly~|stocked~_~_false~_false~_false", st.Dir))
+    End Sub
+
+    <Fact>
     Public Sub DataSetAskedOfAServerIsReadFromTheServersFolder()
         WebHost.EnsureStarted()
         Dim st As New SqlEditionStore()
@@ -329,6 +335,32 @@ Public Class SqlEditionTests
         Dim ds As DataSet = st.DS("select Name from Info", "./database", "pbs.mdb", WebHost.Address)
         Assert.False(ds.DataSetName.StartsWith("!"), ds.DataSetName)
         Assert.Equal(1, ds.Tables(0).Rows.Count)
+    End Sub
+
+    <Fact>
+    Public Sub OptionsChangesReachEachInfoTable()
+        Dim st As New SqlEditionStore()
+        Assert.Equal("Success", st.S("updateinfofields", st.Dir, "Recordcount~_TableName~_FieldName~_FieldValue~|1~_info~_InvoiceNo~_41~|2~_businfo~_Prefix~_INV", ""))
+        Assert.Equal({"41", "INV"}, {st.Value("select InvoiceNo from Info"), st.Value("select Prefix from BusInfo")})
+    End Sub
+
+    <Fact>
+    Public Sub DatabaseCopiedFromAServerInBlocksIsTheSame()
+        WebHost.EnsureStarted()
+        Dim st As New SqlEditionStore()
+        Dim db() As Byte = File.ReadAllBytes(Path.Combine(st.Dir, "pbs.mdb"))
+        Dim copy As String = Path.Combine(st.Dir, "copy")
+        Assert.Equal("8192", st.S("appendbinarydata", WebHost.Address, st.Dir, "pbs.mdb", copy, "pbs.mdb", "0", "8192", "false"))
+        Assert.Equal(db.Take(8192), File.ReadAllBytes(copy & "\pbs.mdb"))
+    End Sub
+
+    <Fact>
+    Public Sub ZipFromAServerExtractsTheSameDatabase()
+        WebHost.EnsureStarted()
+        Dim st As New SqlEditionStore()
+        Dim copy As String = Path.Combine(st.Dir, "copy")
+        Assert.StartsWith("Success:", st.S("zipcopyextract", WebHost.Address, st.Dir, "pbs.mdb", copy, "pbs.zip", "true"))
+        Assert.Equal(File.ReadAllBytes(Path.Combine(st.Dir, "pbs.mdb")), File.ReadAllBytes(copy & "\pbs.mdb"))
     End Sub
 
 End Class
