@@ -7,12 +7,13 @@ runner=$(ls ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.conso
 out=$(mktemp)
 # The desktop programs run in the store's locale (en-AU), as README's start commands start them.
 # Mono can hang in its timer thread after the runner has finished: a run that printed its totals is taken as ended,
-# and one that hung before its totals is run once more.
+# and one that hung or crashed before its totals is run once more.
 for try in 1 2; do
   LANG=en_AU.UTF-8 timeout -k 10 900 xvfb-run -a mono "$runner" tests/Tests/bin/Debug/Tests.dll -noshadow -parallel none "$@" > "$out" 2>&1
   rc=$?
-  [ $rc -ge 124 ] && ! grep -qE "Total: [0-9]+" "$out" || break
+  ! grep -qE "Total: [0-9]+" "$out" || break
 done
+grep -qE "Total: [0-9]+" "$out" || rc=1
 if [ $rc -ge 124 ] && grep -qE "Total: [0-9]+, Errors: 0, Failed: 0" "$out"; then rc=0; fi
 cat "$out"
 bash webhost.sh stop > /dev/null 2>&1

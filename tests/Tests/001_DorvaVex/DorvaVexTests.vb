@@ -136,6 +136,9 @@ Public Class DorvaVexTests
         Dim f = Open(dir)
         Assert.Equal({f.TabPage2, f.TabPage4}, f.TabControl1.TabPages.Cast(Of TabPage)())
         f.Close()
+        ' The removed tabs close with the form, not later on Mono's finalizer thread, which can't free their drawing.
+        f.TabPage1.Dispose()
+        f.TabPage3.Dispose()
     End Sub
 
     <Fact>
