@@ -407,6 +407,7 @@ Partial Public Class DorvaVex
                 Copy(Share.DbLocation + "/pbsref.mdb", Share.DbLocation + "/Pbsref.cpy")
             End If
         Catch ex As Exception
+            refdb.Close()
             MsgBox(ex.Message)
             Return False
         End Try
@@ -452,6 +453,7 @@ Partial Public Class DorvaVex
                 ' PBSRef.mdb would block overwriting it.
                 refdb.Close()
                 refnewdb.Close()
+                refdb = Nothing : refnewdb = Nothing
                 txtCurrentProcess.Text = "Copying File..."
                 Application.DoEvents()
                 Copy(Share.DbLocation + "/PBSRef.NEW", Share.DbLocation + "/pbsref.mdb", True)
@@ -462,6 +464,8 @@ Partial Public Class DorvaVex
                 Return False
             End If
         Catch ex As Exception
+            If refdb IsNot Nothing Then refdb.Close()
+            If refnewdb IsNot Nothing Then refnewdb.Close()
             MsgBox(ex.Message)
             Return False
         End Try
