@@ -73,7 +73,7 @@ Partial Public Class DorvaVex
                             '//SANITY CHECKS
                             If IsDate(Table.Rows(j).Item(FieldName)) = True Then Recordset.Fields(FieldName).Value = Table.Rows(j).Item(FieldName)
                         Else
-                            If Table.Rows(j).Item(FieldName) > "" Then
+                            If Table.Rows(j).Item(FieldName) & "" > "" Then
                                 Recordset.Fields(FieldName).Value = Table.Rows(j).Item(FieldName)
                             End If
                         End If
