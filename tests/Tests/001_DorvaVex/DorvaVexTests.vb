@@ -110,6 +110,21 @@ Public Class DorvaVexTests
     End Sub
 
     <Fact>
+    Public Sub Optimise_ReferenceFileLacksATable_FailsAndLeavesTheFileClosed()
+        Dim dir As String = SyncStore.Make()
+        DataFolder.Exec(dir & "/pbsref.mdb", "DROP TABLE Category")
+        Dim f = Open(dir)
+        Using d As New Dialogs()
+            Assert.False(f.optimiseRefFile())
+        End Using
+        ' The program's open files, as the system lists them.
+        Dim p As Process = Process.Start(New ProcessStartInfo("ls", "-l /proc/" & Process.GetCurrentProcess.Id & "/fd") With {.UseShellExecute = False, .RedirectStandardOutput = True})
+        Assert.DoesNotContain(dir & "/pbsref.mdb", p.StandardOutput.ReadToEnd(), StringComparison.OrdinalIgnoreCase)
+        p.WaitForExit()
+        f.Close()
+    End Sub
+
+    <Fact>
     Public Sub FullSync_ShortLineInTheReferenceFile_ContinuesWithTheNextLines()
         Dim dir As String = SyncStore.Make()
         ' The reference file as extracted from the download: its second line lacks the date field.
@@ -339,6 +354,23 @@ Public Class DorvaVexTests
                 IO.File.Delete(Application.StartupPath & "/" & l)
             Next
         End Try
+        f.Close()
+    End Sub
+
+    <Fact>
+    Public Sub UpdateDS_NullInAYesNoColumn_UpdatesTheRow()
+        Dim dir As String = SyncStore.Make()
+        Dim f = Open(dir)
+        DataFolder.Exec(dir & "/bradezastats.mdb", "CREATE INDEX UID ON Customer (UID)")
+        Dim t As New DataTable("Customer")
+        t.Columns.Add("UID", GetType(Double))
+        t.Columns.Add("StoreName", GetType(String))
+        t.Columns.Add("PeachPro", GetType(Boolean))
+        t.Rows.Add(CDbl(StoreData.Rows(dir & "/bradezastats.mdb", "SELECT UID FROM Customer")(0)(0)), "Store Two", DBNull.Value)
+        Dim ds As New DataSet
+        ds.Tables.Add(t)
+        Assert.Equal("Success", f.UpdateDS(ds, dir & "/bradezastats.mdb"))
+        Assert.Equal("Store Two", CStr(StoreData.Rows(dir & "/bradezastats.mdb", "SELECT StoreName FROM Customer")(0)(0)))
         f.Close()
     End Sub
 End Class
