@@ -12,7 +12,7 @@ Partial Class RennezaData
     ''' Works out one customer's price for one product. It starts from Price1 and then applies, in
     ''' order: last invoiced price, special prices, promotion, supplier retail price, rebate, markup
     ''' and future cycle price. The order matters because each later step may override an earlier one.
-    ''' If an exception occurs, it returns whatever CalculatedPrice held at that point.
+    ''' An exception is passed on to the caller, once the database is closed.
     ''' </summary>
     Private Function CalcCustomerPrice_MethB(ByVal DBLocation As String, ByVal PriceLvl As String, ByVal Cprice As String, _
             ByVal Infoset As DAO.Recordset, ByVal productSet As DAO.Recordset, ByVal custset As DAO.Recordset, ByVal pbsinfoset As DAO.Recordset) As Double
@@ -252,7 +252,7 @@ Partial Class RennezaData
 
 
         Catch ex As Exception
-            CalculatedPrice = CalculatedPrice
+            Throw
         Finally
             If coy IsNot Nothing Then coy.Close()
             If DB IsNot Nothing Then DB.Close()

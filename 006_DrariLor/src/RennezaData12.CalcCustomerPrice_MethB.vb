@@ -59,8 +59,7 @@ ByVal custset As dao.Recordset, ByVal pbsinfoset As dao.Recordset) As Double
 
             CRefPrice = Val((productSet.Fields("Price1").Value & ""))
             ProPrice = Val(productSet.Fields("Price1").Value & "")
-            ' All three prices start from Price1. BasePrice is what the Catch returns, so it must
-            ' be set before any later step can throw.
+            ' All three prices start from Price1.
             BasePrice = Val((productSet.Fields("Price1").Value & ""))
             CustomerDisc = ""
             gs = ""
@@ -235,8 +234,7 @@ ByVal custset As dao.Recordset, ByVal pbsinfoset As dao.Recordset) As Double
             mydb.Close()
             CalcCustomerPrice_MethB = ProPrice
         Catch ex As Exception
-            ' Any error returns Price1, or 0 if it failed before Price1 was read.
-            CalcCustomerPrice_MethB = BasePrice
+            Throw
         End Try
 
     End Function
