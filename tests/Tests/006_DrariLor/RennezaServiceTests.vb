@@ -171,6 +171,16 @@ Public Class RennezaServiceTests
     End Sub
 
     <Fact>
+    Public Sub CustomerPricingByTheV12MethodReportsADatabaseError()
+        ' a store database without the future price column: no price is worked out, and no order is taken
+        st.Sql("insert into UserList (Field, [Value]) values ('option_POLRennezaPriceV12', 'Y')")
+        st.Sql("insert into CustPrce (CustCode, Part, Price) values ('C1', 'P3', 12.5)")
+        st.Sql("alter table Product drop column Future1")
+        Assert.StartsWith("!", ws.GetProductPriceDS("select * from Product where Part='P3'", "Product", st.Dir, "C1", 10).DataSetName)
+        Assert.StartsWith("!", ws.CreatePeachOnlineOrder(Code, 5, "C1", "PO-9", "Jo Smith", {"", "", ""}, Order("P3", 1), "", "PC1"))
+    End Sub
+
+    <Fact>
     Public Sub OnlineOrderTakesTheCustomerRebateByTheV12Method()
         ' the store gives rebates (Rebate.txt), as the other method takes them: 5 off 20.00
         st.Sql("insert into UserList (Field, [Value]) values ('option_POLRennezaPriceV12', 'Y')")
