@@ -153,22 +153,22 @@ Partial Public Class XLReport
                 End If
 
                 If QueryParams.Count > 18 Then
-                    eEmailTo = QueryParams.GetValue(17)
-                    eEmailCC = QueryParams.GetValue(18)
-                    eEmailBcc = QueryParams.GetValue(19)
-                    eReplyEmail = QueryParams.GetValue(20)
-                    eDisplayName = QueryParams.GetValue(21)
-                    eOutgoingMail = QueryParams.GetValue(22)
-                    eUsername = QueryParams.GetValue(23)
-                    ePassword = QueryParams.GetValue(24)
-                    eReadReceipt = QueryParams.GetValue(25)
-                    eBody = QueryParams.GetValue(26)
-                    eRptName = QueryParams.GetValue(27)
-                    eSubject = QueryParams.GetValue(28)
-                    ePortNo = Val(QueryParams.GetValue(29))
-                    eTLSAuth = CBool(QueryParams.GetValue(30))
-                    EmailFrom = QueryParams.GetValue(31)
-                    eTLSMode = QueryParams.GetValue(32)
+                    eEmailTo = QueryParams.GetValue(18)
+                    eEmailCC = QueryParams.GetValue(19)
+                    eEmailBcc = QueryParams.GetValue(20)
+                    eReplyEmail = QueryParams.GetValue(21)
+                    eDisplayName = QueryParams.GetValue(22)
+                    eOutgoingMail = QueryParams.GetValue(23)
+                    eUsername = QueryParams.GetValue(24)
+                    ePassword = QueryParams.GetValue(25)
+                    eReadReceipt = QueryParams.GetValue(26)
+                    eBody = QueryParams.GetValue(27)
+                    eRptName = QueryParams.GetValue(28)
+                    eSubject = QueryParams.GetValue(29)
+                    ePortNo = Val(QueryParams.GetValue(30))
+                    eTLSAuth = CBool(QueryParams.GetValue(31))
+                    EmailFrom = QueryParams.GetValue(32)
+                    eTLSMode = QueryParams.GetValue(33)
                     stmtYN = False
                     EmailReportYN = True
                 End If
