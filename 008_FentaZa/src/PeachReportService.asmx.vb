@@ -230,6 +230,9 @@ LicensedUser, PDFGo, XLGo, isAdmin, dont_use_SQLID, rptExtraCriteria, rptSchedul
                     Case 2 ' XL
                         OutRes.xEF.Save(ms, SaveOptions.XlsxDefault)
                         bAttachment = ms.ToArray()
+                    Case 0 ' XPS
+                        OutRes.xEF.Save(ms, SaveOptions.XpsDefault)
+                        bAttachment = ms.ToArray()
                 End Select
             End Using
         ElseIf xFunction = "msgonly" Then

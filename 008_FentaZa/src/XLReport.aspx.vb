@@ -339,6 +339,9 @@ Partial Public Class XLReport
                         ElseIf UCase(reportFormatExt) = "XLS" Then
                             r.xEF.Save(memory, SaveOptions.XlsxDefault)
                             bytes = memory.ToArray()
+                        ElseIf UCase(reportFormatExt) = "XPS" Then
+                            r.xEF.Save(memory, SaveOptions.XpsDefault)
+                            bytes = memory.ToArray()
                         End If
                     End Using
 

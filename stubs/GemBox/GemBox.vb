@@ -132,6 +132,7 @@ Namespace GemBox.Spreadsheet
         Public Shared ReadOnly Property XlsxDefault As New SaveOptions("xlsx")
         Public Shared ReadOnly Property XlsDefault As New SaveOptions("xls")
         Public Shared ReadOnly Property PdfDefault As New SaveOptions("pdf")
+        Public Shared ReadOnly Property XpsDefault As New SaveOptions("pdf")   ' the plain PDF writer stands in for XPS too
         Friend Shared Function ForFile(fileName As String) As SaveOptions
             Select Case LCase(Path.GetExtension(fileName & ""))
                 Case ".xls" : Return XlsDefault
