@@ -323,7 +323,7 @@ Public Class PeachReportServer
                 If (ds.Tables("product").Columns.Contains("picfilename")) Then
                     hasPics = True
                     For i = 0 To ds.Tables("product").Rows.Count - 1
-                        strX = "./peachonline/pics/" & ds.Tables("product").Rows(i)("part") & ".jpg"
+                        strX = DBName & "../peachonline/pics/" & ds.Tables("product").Rows(i)("part") & ".jpg"
                         If System.IO.File.Exists(strX) Then
 
                             ds.Tables("product").Rows(i)("picfilename") = ("http://" & siteserver & "/peachonline/pics/") & ds.Tables("product").Rows(i)("part") & ".jpg"
