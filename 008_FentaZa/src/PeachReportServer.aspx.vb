@@ -563,7 +563,7 @@ Public Class PeachReportServer
                 If (LCase(ds.Tables(i).TableName) = "stktrans" Or LCase(ds.Tables(i).TableName) = "product") AndAlso ds.Tables(i).Columns.Contains("picfilename") Then
                     myRPT.EnableExternalImages = True
                     For j = 0 To ds.Tables(i).Rows.Count - 1
-                        imageFilePath = "./peachonline/pics/" & ds.Tables(i).Rows(j)("part") & ".jpg"
+                        imageFilePath = DBName & "../peachonline/pics/" & ds.Tables(i).Rows(j)("part") & ".jpg"
                         If System.IO.File.Exists(imageFilePath) Then
 
                             ds.Tables(i).Rows(j)("picfilename") = ("http://" & machineName & "/peachonline/pics/") & ds.Tables(i).Rows(j)("part") & ".jpg"
