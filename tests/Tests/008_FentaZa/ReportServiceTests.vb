@@ -44,6 +44,18 @@ Public Class ReportServiceTests
         Return ReportServiceHost.Alpha(String.Join("~", f))
     End Function
 
+    ' The report viewer page's PDF: opened, the page posts its form back on load (a browser runs the onload) and renders then.
+    Private Shared Function ViewerPdf(request As String) As String
+        Using c As New Net.WebClient
+            Dim url As String = ReportServiceHost.PageUrl("PeachReportServer.aspx?q=" & ReportServiceHost.Alpha(request))
+            Dim page As String = c.DownloadString(url)
+            Dim action As String = Net.WebUtility.HtmlDecode(Text.RegularExpressions.Regex.Match(page, "<form [^>]*action=""([^""]*)""").Groups(1).Value)
+            Dim fields As String = String.Join("&", Text.RegularExpressions.Regex.Matches(page, "<input type=""hidden"" name=""([^""]*)"" id=""[^""]*"" value=""([^""]*)""").Cast(Of Text.RegularExpressions.Match).Select(Function(h) h.Groups(1).Value & "=" & Uri.EscapeDataString(Net.WebUtility.HtmlDecode(h.Groups(2).Value))))
+            c.Headers(Net.HttpRequestHeader.ContentType) = "application/x-www-form-urlencoded"
+            Return Text.Encoding.GetEncoding(1252).GetString(c.UploadData(New Uri(New Uri(url), action), Text.Encoding.ASCII.GetBytes(fields)))
+        End Using
+    End Function
+
     <Fact>
     Public Sub GeneratePassword_FromText_IsTheDigitsOfItsCharacters()
         Assert.Equal("210012", ReportServiceHost.Post("prs_generatepassword", "abcdef", "false"))
@@ -227,6 +239,27 @@ Public Class ReportServiceTests
             "xlsreport~false~Customer List~select custcode, name from customer~" & Store & "~2~~~false~false~~false~false~false~false~false~~~~buyer@client.local~~~sales@store.local~Local Store~127.0.0.1~u~p~false~Your report~Customers.xlsx~" & subject & "~~" & ReportServiceHost.SmtpPort & "~false~~~~")))
         Assert.Contains("filename=Customers.xlsx", MailWith("Subject: " & subject))
     End Sub
+
+    ' The Excel report page's answer to the customer list e-mailed in the format given (0 XPS, 1 PDF, 2 Excel), sorted by name.
+    Private Shared Function EmailXLReport(format As Integer, file As String, subject As String) As String
+        WebHost.EnsureStarted()
+        Using c As New Net.WebClient
+            Return c.DownloadString(ReportServiceHost.PageUrl("XLReport.aspx?q=" & ReportServiceHost.Alpha(
+                "false~Customer List~select custcode, name from customer~" & Store & "~" & format & "~~~false~false~~false~false~false~false~false~~~order by name~buyer@client.local~~~sales@store.local~Local Store~127.0.0.1~u~p~false~Your report~" & file & "~" & subject & "~" & ReportServiceHost.SmtpPort & "~false~~")))
+        End Using
+    End Function
+
+    ' Sorted by name, the page's report goes to the address given (its mail fields follow the order-by).
+    <Fact>
+    Public Sub ReportEmailedAsXps_GoesOutWithTheReportAttached()
+        Dim subject As String = Smtp()
+        Assert.StartsWith("Success", EmailXLReport(0, "Customers.xps", subject))
+        Assert.Contains("filename=Customers.xps", MailWith("Subject: " & subject))
+        subject = Smtp()
+        Assert.Equal("Success", ReportServiceHost.Post("prs_sendemail", ReportServiceHost.Alpha(
+            "xlsreport~false~Customer List~select custcode, name from customer~" & Store & "~0~~~false~false~~false~false~false~false~false~~~~buyer@client.local~~~sales@store.local~Local Store~127.0.0.1~u~p~false~Your report~Customers.xps~" & subject & "~~" & ReportServiceHost.SmtpPort & "~false~~~~")))
+        Assert.Contains("filename=Customers.xps", MailWith("Subject: " & subject))
+    End Sub
     <Fact>
     Public Sub UpdateReportDefinitions_WritesTheNamesIntoTheReportList()
         Assert.Equal("Success", ReportServiceHost.Post("prs_updatereportdx", "Sales~Stock~Debtors", "MyRpt", Store, "myrpt.mdb"))
@@ -248,6 +281,21 @@ Public Class ReportServiceTests
             Assert.StartsWith("%PDF", pdf)
             Assert.Contains("(IE101 | T1 | 10/02/2024", pdf) : Assert.DoesNotContain("IE100", pdf)
         End Using
+    End Sub
+
+    ' A picture kept in the site's peachonline/pics folder is named in a product report and on a transaction document's lines.
+    <Fact>
+    Public Sub ReportViewerPage_ProductWithAPicture_NamesItsPicture()
+        WebHost.EnsureStarted()
+        Dim sites As String = If(Environment.GetEnvironmentVariable("PEACH_RUN"), ReportServiceHost.Root & "/run/web") & "/sites/"
+        IO.Directory.CreateDirectory(sites & "peachonline/pics")
+        IO.File.WriteAllBytes(sites & "peachonline/pics/P1.jpg", {0})
+        IO.File.WriteAllText(sites & "peachreport/Reports/stockpics.rdl", IO.File.ReadAllText(sites & "peachreport/Reports/salesreport.rdl").Replace(
+            "<DataSet Name=""pbstrans""><Query><DataSourceName>pbs</DataSourceName><CommandText>select pbstrans.id, pbstrans.custcode, pbstrans.duedate, pbstrans.subtotal from pbstrans",
+            "<DataSet Name=""product""><Query><DataSourceName>pbs</DataSourceName><CommandText>select product.part, '' as picfilename from product"))
+        Assert.Contains("/peachonline/pics/P1.jpg", ViewerPdf("stockpics~~" & Store & "~1~~~false~false~"))
+        IO.File.WriteAllText(sites & "peachreport/Reports/picinvoice.rdl", IO.File.ReadAllText(sites & "peachreport/Reports/invoice.rdl").Replace("pretaxprice from stktrans", "pretaxprice, '' as picfilename from stktrans"))
+        Assert.Contains("/peachonline/pics/P1.jpg", ViewerPdf("picinvoice~IE100~T1~1~" & Store))
     End Sub
 
     ' 009's print preview gets the data in its own process, from a layout the store keeps in its folder.
