@@ -272,6 +272,11 @@ Partial Public Class Pbs2WebNew
                 ' Prices include 10% GST. Example: Total 110 gives Subtotal 100 and gst 10.
                 rw("Subtotal") = Val(rw("Total") & "") / 1.1 ' *************** gstDiv ********* '
                 rw("gst") = Val(rw("Total") & "") - Val(rw("Subtotal") & "")
+            ElseIf custRange = False Then
+                ' Prices exclude GST. Example: Total 100 gives Subtotal 100, gst 10 and Total 110.
+                rw("Subtotal") = Val(rw("Total") & "")
+                rw("Total") = Val(rw("Subtotal") & "") * 1.1
+                rw("gst") = Val(rw("Total") & "") - Val(rw("Subtotal") & "")
             End If
             ' An exempt customer overrides the GST split. The whole total is nett.
             If custRange Then

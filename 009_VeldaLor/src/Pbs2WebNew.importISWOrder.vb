@@ -254,6 +254,11 @@ Partial Public Class Pbs2WebNew
                 If gstInc Then
                     .Item("Subtotal") = (Val(.Item("Total") & "") / 1.1)
                     .Item("gst") = (Val(.Item("Total") & "") - Val(.Item("Subtotal") & ""))
+                ElseIf Not CBool(act) Then
+                    ' Prices exclude GST, so Total 100 becomes Subtotal 100, GST 10 and Total 110.
+                    .Item("Subtotal") = Val(.Item("Total") & "")
+                    .Item("Total") = (Val(.Item("Subtotal") & "") * 1.1)
+                    .Item("gst") = (Val(.Item("Total") & "") - Val(.Item("Subtotal") & ""))
                 End If
 
                 'GST exempt

@@ -313,9 +313,14 @@ Partial Public Class Pbs2WebNew
             Dim PbsHeadrow = PbstransDT.Rows(0)
 
             ' Splits out 10% GST from an inclusive total: 110 gives a subtotal of 100 and GST of
-            ' 10. When gstInc is off, Subtotal and GST are not set here.
+            ' 10. When gstInc is off, prices exclude GST: 100 gives a subtotal of 100, GST of 10
+            ' and a total of 110.
             If gstInc Then
                 PbsHeadrow("Subtotal") = Val(PbsHeadrow.Item("Total") & "") / 1.1
+                PbsHeadrow("gst") = Val(PbsHeadrow.Item("Total") & "") - Val(PbsHeadrow.Item("Subtotal") & "")
+            ElseIf AccountUseExTax = False Then
+                PbsHeadrow("Subtotal") = Val(PbsHeadrow.Item("Total") & "")
+                PbsHeadrow("Total") = Val(PbsHeadrow.Item("Subtotal") & "") * 1.1
                 PbsHeadrow("gst") = Val(PbsHeadrow.Item("Total") & "") - Val(PbsHeadrow.Item("Subtotal") & "")
             End If
 

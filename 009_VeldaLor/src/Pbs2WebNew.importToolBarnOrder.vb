@@ -276,6 +276,12 @@ Partial Public Class Pbs2WebNew
                 PbsRow("Subtotal") = Val(PbsRow("Total") & "") / 1.1
                 PbsRow("gst") = Val(PbsRow("Total") & "") - Val(PbsRow("Subtotal") & "")
 
+            ElseIf Not CBool(CheckExemptGst) Then
+                ' Prices exclude GST. For example, a total of 100.00 gives a subtotal of 100.00,
+                ' GST of 10.00 and a total of 110.00.
+                PbsRow("Subtotal") = Val(PbsRow("Total") & "")
+                PbsRow("Total") = Val(PbsRow("Subtotal") & "") * 1.1
+                PbsRow("gst") = Val(PbsRow("Total") & "") - Val(PbsRow("Subtotal") & "")
             End If
             ' An exempt order treats the whole total as subtotal and carries no GST.
             If CheckExemptGst Then
