@@ -130,6 +130,30 @@ Namespace VeldaLorTests
             Assert.Equal(77.0, total) ' 66 + freight 11, GST included in both
         End Sub
 
+        ' A shop's order file (fields quoted or not, parted by commas or bars; at the positions of order ID, customer, part,
+        ' quantity and price) for a taxable customer of a store whose prices, as the shop's, exclude GST.
+        <Theory>
+        <InlineData("4WDWeb", """", ",", 25, 7, 11, 13, 16)>
+        <InlineData("TBWeb", "", "|", 29, 7, 11, 13, 15)>
+        <InlineData("OAPWeb", "", "|", 34, 7, 11, 13, 15)>
+        <InlineData("Magento", """", ",", 28, 10, 3, 9, 6)>
+        Public Sub WebOrderWithPricesExGstGetsItsGst(orderDef As String, q As String, sep As String, count As Integer, cust As Integer, part As Integer, qty As Integer, price As Integer)
+            Dim store As String = ReportServiceHost.NewStore("insert into Product (Part, Descr, InStkQty, Price1) values ('BRK-10', 'Brake pad', 4, 60)",
+                "insert into Customer (CustCode, Name) values ('JSMITH', 'Jo Smith')", "update PBSInfo set GSTIncPrice = False, TaxRateG = 10")
+            Dim orders As String = Directory.CreateDirectory(work & "/" & orderDef).FullName
+            Dim fields As String() = Enumerable.Repeat("", count).ToArray()
+            fields(0) = "W100" : fields(6) = "Australia" : fields(cust) = "JSMITH" : fields(part) = "BRK-10" : fields(part + 1) = "Brake pad"
+            fields(qty) = "2" : fields(price) = "60"
+            File.WriteAllText(orders & "/order1.csv", q & String.Join(q & sep & q, fields) & q & vbCrLf)
+            Dim screen = OpenScreen(store)
+            screen.cboOrderDef.SelectedItem = orderDef
+            screen.txtOrderImportLocation.Text = orders
+            Using New Dialogs() : screen.btnImportOrders.PerformClick() : End Using
+            screen.FindForm().Close()
+            Dim order = StoreData.Rows(store & "/pbo.mdb", "select SubTotal, SalesTax, Total from Pbstrans where OrderNo = 'W100'")
+            Assert.Equal("120 12 132", String.Join(" ", order.Single())) ' 2 x 60, GST 10% on top
+        End Sub
+
         <Fact>
         Public Sub EbayOrderFillsTheFastwayColumns()
             Dim store As String = ReportServiceHost.NewStore("insert into Product (Part, Descr, InStkQty, Price1) values ('BRK-10', 'Brake pad', 4, 60)")
