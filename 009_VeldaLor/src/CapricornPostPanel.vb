@@ -468,7 +468,11 @@ Public Class CapricornPostPanel
 
         Dim xmlStr As String = storeStr
 
-        RetStr = cws.PostDoc(xmlStr, blnStandAloneTesting)
+        Try
+            RetStr = cws.PostDoc(xmlStr, blnStandAloneTesting)
+        Catch ex As Exception
+            RetStr = ex.Message
+        End Try
 
 
         ' Any response not starting with "1" is turned into a "!" failure.

@@ -515,12 +515,17 @@ Public Class WeldaRen
 
         End If
 
-        Dim ErrRemark As String = cws.PostDoc(paramStr, blnStandAloneTesting)
+        Dim ErrRemark As String
+        Try
+            ErrRemark = cws.PostDoc(paramStr, blnStandAloneTesting)
+        Catch ex As Exception
+            ErrRemark = ex.Message
+        End Try
 
         Auth = False
-        ' The reply must start with a digit, and "1" means accepted. The whole reply is shown
-        ' either way.
-        If CDbl(Mid(ErrRemark, 1, 1)) = 1 Then
+        ' A reply starting with "1" means accepted. The whole reply, or the failed call's
+        ' message, is shown either way.
+        If Mid(ErrRemark, 1, 1) = "1" Then
             Auth = True
         End If
         displayMsg(Auth, ErrRemark)
