@@ -26,6 +26,35 @@ Namespace VeldaLorTests
             Return store
         End Function
 
+        ' A claims service, named in the store's pbs2cap.ini, that approves every claim but answers a posting with postReply,
+        ' or, if Nothing, fails it (the server answers 503).
+        Private Function FailingPostService(store As String, Optional postReply As String = Nothing) As Net.HttpListener
+            Dim probe As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+            probe.Start() : Dim port As Integer = CType(probe.LocalEndpoint, Net.IPEndPoint).Port : probe.Stop()
+            Dim service As New Net.HttpListener
+            service.Prefixes.Add("http://127.0.0.1:" & port & "/")
+            service.Start()
+            File.WriteAllText(store & "/pbs2cap.ini", "http://127.0.0.1:" & port & "/WeldaRenViaWS.asmx" & vbCrLf & "SUP9")
+            Threading.Tasks.Task.Run(Sub()
+                                         Do While service.IsListening
+                                             Dim c = service.GetContext()
+                                             Dim body As String = New StreamReader(c.Request.InputStream).ReadToEnd()
+                                             Dim reply As String = If(body.Contains("<PreAuth "), "<PreAuthResponse xmlns=""http://ag1.example/WeldaRenServices/WeldaRenViaWS/ns/""><PreAuthResult>true</PreAuthResult></PreAuthResponse>",
+                                                 If(body.Contains("<PostDoc "), "<PostDocResponse xmlns=""http://ag1.example/WeldaRenServices/WeldaRenViaWS/ns/""><PostDocResult>" & postReply & "</PostDocResult></PostDocResponse>",
+                                                 "<AuthRequestResponse xmlns=""http://ag1.example/WeldaRenServices/WeldaRenViaWS/ns/""><AuthRequestResult>1</AuthRequestResult><strRtn>&lt;AuthCode&gt;Global=WR9&lt;/AuthCode&gt;</strRtn></AuthRequestResponse>"))
+                                             If body.Contains("<PostDoc ") AndAlso postReply Is Nothing Then
+                                                 c.Response.StatusCode = 503
+                                             Else
+                                                 c.Response.ContentType = "text/xml; charset=utf-8"
+                                                 Dim bytes = Text.Encoding.UTF8.GetBytes("<?xml version=""1.0"" encoding=""utf-8""?><soap:Envelope xmlns:soap=""http://schemas.xmlsoap.org/soap/envelope/""><soap:Body>" & reply & "</soap:Body></soap:Envelope>")
+                                                 c.Response.OutputStream.Write(bytes, 0, bytes.Length)
+                                             End If
+                                             c.Response.Close()
+                                         Loop
+                                     End Sub)
+            Return service
+        End Function
+
         Private Function JobDescription(store As String) As String
             Dim db = New Microsoft.Office.Interop.Access.Dao.DBEngine().OpenDatabase(store & "/pbs.mdb")
             Dim rs = db.OpenRecordset("select JobDescription from Pbstrans where ID = 'IE100'")
@@ -91,6 +120,38 @@ Namespace VeldaLorTests
                 Assert.Equal("Sent..", panel.dgInv.Rows(0).Cells("Status").Value)
             End Using
             Assert.Matches("^WeldaRenAuth=WR\d+$", JobDescription(store))
+        End Sub
+
+        ' Call type 1, the invoice authorised but its posting refused with a text, answered empty or failed: the screen shows
+        ' it declined; the auth is kept.
+        <Theory>
+        <InlineData("Service busy")>
+        <InlineData("")>
+        <InlineData(Nothing)>
+        Public Sub FailedPostingIsShownDeclined(postReply As String)
+            Dim store As String = NewStore(True)
+            Using service = FailingPostService(store, postReply), d As New Dialogs(), claim As New Capricorn
+                claim.readCommand({"weldarenprocess", store, "False", WebHost.Address, "IE100", "1", ""})
+                claim.Show()
+                Dim screen = CType(claim.Controls(0), VeldaLor.WeldaRen)
+                Assert.True(Dialogs.Until(Function() screen.lblStatus.Text = "Declined"), screen.lblStatus.Text)
+            End Using
+            Assert.Matches("^WeldaRenAuth=WR9$", JobDescription(store))
+        End Sub
+
+        ' The posting screen with the same service: the failure shows on the invoice's row and the run completes.
+        <Fact>
+        Public Sub FailedPostingShowsOnTheInvoice()
+            Dim store As String = NewStore(True)
+            Using service = FailingPostService(store), d As New Dialogs(), post As New CapricornPost
+                post.readCommand({"weldarenpostprocess", store, "False", WebHost.Address, "C1"})
+                post.Show()
+                Dim panel As CapricornPostPanel = post.Controls(0)
+                Assert.True(Dialogs.Until(Function() panel.dgInv.Rows.Count = 1), String.Join("|", d.Texts))
+                panel.btnSubmit.PerformClick()
+                Assert.Equal({"Completed... 0 of  1"}, d.Texts)
+                Assert.StartsWith("!", CStr(panel.dgInv.Rows(0).Cells("Status").Value))
+            End Using
         End Sub
     End Class
 End Namespace
