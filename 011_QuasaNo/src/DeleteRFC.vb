@@ -744,9 +744,9 @@ Class DeleteRFC
                             If rsD.RecordCount > 0 Then
                                 rsD.MoveLast(0)
                                 rsD.MoveFirst()
-                                EditRec(rsD)
+                                If EditRec(rsD) = False Then Throw New Exception("Error StkDelete " + errorMessage)
                                 rsD.Fields("RfcQty").Value = Val(rsD.Fields("rfcQty").Value & "") + Val(rs.Fields("Supp").Value & "")
-                                UpdateRec(rsD)
+                                If UpdateRec(rsD) = False Then Throw New Exception("Error StkDelete " + errorMessage)
                             End If
                             rsD.Close()
                         End If
