@@ -753,7 +753,7 @@ Class DeleteRFC
                     End If
                     ' The row is deleted even when its part is not in Product. After a DAO Delete
                     ' the current record is invalid, so MoveNext is needed to continue the walk.
-                    DeleteRec(rs)
+                    If DeleteRec(rs) = False Then Throw New Exception("Error StkDelete " + errorMessage)
 
                     rs.MoveNext()
                 Loop
