@@ -766,7 +766,7 @@ Class DeleteRFC
             ' success.
             PbsSet.Index = "ID"
             PbsSet.Seek("=", rfcID)
-            If Not PbsSet.NoMatch Then DeleteRec(PbsSet)
+            If Not PbsSet.NoMatch AndAlso DeleteRec(PbsSet) = False Then Throw New Exception("Error StkDelete " + errorMessage)
             Return True
         Catch ex As Exception
             LogError(Me.GetType().Name + " : " + MethodInfo.GetCurrentMethod().Name, ex.Message)
@@ -896,7 +896,7 @@ Class DeleteRFC
             lcnSet.Fields("InStkQty").Value = Val(lcnSet.Fields("InStkQty").Value & "") + qty
             ' LastUpdated takes today's date, not the posting date.
             lcnSet.Fields("LastUpdated").Value = Now.Date.ToString("dd/MMM/yyyy")
-            UpdateRec(lcnSet)
+            If UpdateRec(lcnSet) = False Then Throw New Exception("Error StkUpdate " + errorMessage)
             lcnSet.Close()
 
             Return True
