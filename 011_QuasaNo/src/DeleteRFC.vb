@@ -806,15 +806,15 @@ Class DeleteRFC
         Return recBatchNo
     End Function
     ''' <summary>
-    ''' writeD only queues SQL text in w, so the increments here run later, when that text is
-    ''' executed.
+    ''' The batch counter is moved on in the database at once and then read back; writeD only
+    ''' queues the LastPostingUID increment in w, which runs later, when that text is executed.
     ''' </summary>
     Public Function NextBatchNoSQL(ByVal UpdateCounter As Integer) As Long
         If CsgnGI > "" And BusinfoDS.Tables(0).Rows(0).Item("CsgnInvoiceNumbers") = True Then
             Dim ds As New DataSet
             If getD("Select * from CsgnArea where Area = '" + Replace(CsgnGI, "'", "''") + "'", dbLocation, "").Tables(0).Rows.Count > 0 Then
                 If UpdateCounter = -1 Then
-                    writeD("Update CsgnArea set BatchNo=BatchNo + 1 where Area = '" + Replace(CsgnGI, "'", "''") + "'")
+                    UpdateD("Update CsgnArea set BatchNo=BatchNo + 1 where Area = '" + Replace(CsgnGI, "'", "''") + "'", dbLocation, "")
                     recBatchNo = Val(getD("Select BatchNo from CsgnArea where Area = '" + Replace(CsgnGI, "'", "''") + "'", dbLocation, "").Tables(0).Rows(0).Item("BatchNo"))
                 Else
                     recBatchNo = Val(getD("Select BatchNo from CsgnArea where Area = '" + Replace(CsgnGI, "'", "''") + "'", dbLocation, "").Tables(0).Rows(0).Item("BatchNo")) + 1
@@ -824,7 +824,7 @@ Class DeleteRFC
             End If
         Else
             If UpdateCounter = -1 Then
-                writeD("Update Info set RecBatchNo=RecBatchNo + 1")
+                UpdateD("Update Info set RecBatchNo=RecBatchNo + 1", dbLocation, "")
                 writeD("Update BusInfo set LastPostingUID=LastPostingUID + 1")
                 recBatchNo = Val(getD("Select RecBatchNo from Info", dbLocation, "").Tables(0).Rows(0).Item("RecBatchNo"))
             Else
