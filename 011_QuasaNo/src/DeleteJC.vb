@@ -404,16 +404,16 @@ Friend Class DeleteJC
     End Function
 
     ''' <summary>
-    ''' An UpdateCounter of -1 queues the counter increments and returns the stored number. Any
-    ''' other value returns the stored number plus one without queuing a write. With consignment
-    ''' invoice numbering and an unknown area, the result is 0.
+    ''' An UpdateCounter of -1 moves the batch counter on in the database, queues the LastPostingUID
+    ''' increment and returns the new number. Any other value returns the stored number plus one
+    ''' without a write. With consignment invoice numbering and an unknown area, the result is 0.
     ''' </summary>
     Public Function NextBatchNoSQL(ByVal UpdateCounter As Integer) As Long
         If CsgnGI > "" And BusinfoDS.Tables(0).Rows(0)("CsgnInvoiceNumbers") = True Then
             Dim CsgnDS As New DataSet
             If getD("Select * from CsgnArea where Area = '" & Replace(CsgnGI, "'", "''") & "'", dbLocation, "").Tables(0).Rows.Count > 0 Then
                 If UpdateCounter = -1 Then
-                    writeD("Update CsgnArea set BatchNo=BatchNo + 1 where Area = '" & Replace(CsgnGI, "'", "''") & "'")
+                    UpdateD("Update CsgnArea set BatchNo=BatchNo + 1 where Area = '" & Replace(CsgnGI, "'", "''") & "'", dbLocation, "")
                     recBatchNo = Val(getD("Select BatchNo from CsgnArea where Area = '" & Replace(CsgnGI, "'", "''") & "'", dbLocation, "").Tables(0).Rows(0)("BatchNo"))
                 Else
                     recBatchNo = Val(getD("Select BatchNo from CsgnArea where Area = '" & Replace(CsgnGI, "'", "''") & "'", dbLocation, "").Tables(0).Rows(0)("BatchNo")) + 1
@@ -423,7 +423,7 @@ Friend Class DeleteJC
             End If
         Else
             If UpdateCounter = -1 Then
-                writeD("Update Info set RecBatchNo=RecBatchNo + 1")
+                UpdateD("Update Info set RecBatchNo=RecBatchNo + 1", dbLocation, "")
                 writeD("Update BusInfo set LastPostingUID=LastPostingUID + 1")
                 recBatchNo = Val(getD("Select RecBatchNo from Info", dbLocation, "").Tables(0).Rows(0)("RecBatchNo"))
             Else
