@@ -567,6 +567,13 @@ Friend Class DeleteSupplierOrder
     ''' </summary>
     Private Sub DeleteSupplierOrderSQL(ByVal dxID)
         Try
+            ' As on the DAO path, consignment figures follow Info.CsgnYN and the order's area.
+            CsgnYN = PBS.getD("Select CsgnYN from Info", dbLocation, "").Tables(0).Rows(0).Item("CsgnYN") & ""
+            Using cn As New System.Data.SqlClient.SqlConnection(PBS.getSQLConnectionString(dbLocation, "").Split("#")(1)), cmd As New System.Data.SqlClient.SqlCommand("Select Area from Pbstrans where ID = @ID", cn)
+                cmd.Parameters.AddWithValue("@ID", CStr(dxID))
+                cn.Open()
+                CsgnList = Trim(cmd.ExecuteScalar() & "")
+            End Using
             PBS.UpdateD("BEGIN TRAN T1", dbLocation, "")
             DBBeginTrans = True
             sqlUpdate = ""
