@@ -346,7 +346,7 @@ Friend Class DeleteSupplierOrder
                     If Not SOInvSet.NoMatch Then
                         Call EditRec(SOInvSet)
                         SOInvSet.Fields("Status").Value = "DEL"
-                        Call UpdateRec(SOInvSet)
+                        If UpdateRec(SOInvSet) = False Then Throw New Exception("Error StkUpdate " & PBS.errorMessage)
                     End If
 
                     pPart = Trim(stkSet.Fields("Part").Value & "")
@@ -396,7 +396,7 @@ Friend Class DeleteSupplierOrder
                                 End If
                                 orderRS.Fields("LaybyOrd").Value = DBNull.Value
                                 orderRS.Fields("LaybyRef").Value = DBNull.Value
-                                UpdateRec(orderRS)
+                                If UpdateRec(orderRS) = False Then Throw New Exception("Error StkUpdate " & PBS.errorMessage)
                                 orderRS.MoveNext()
                             End While
                         End If
