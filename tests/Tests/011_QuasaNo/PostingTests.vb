@@ -87,14 +87,20 @@ Public Class QuasaNoPostingTests
         Assert.Equal("88", st.Value("select Total from Supplier where SuppCode='SUP1'"))
     End Sub
 
+    ' Another user's lock, as the database reports it: every delete (update, insert) of a row of that table fails.
+    Private Shared Sub Lock(st As QuasaNoStore, db As String, what As String)
+        Process.Start("sqlite3", st.Dir & "/" & db & ".mdb ""create trigger lk before " & what & " begin select raise(abort, 'locked'); end""").WaitForExit()
+    End Sub
+
     ' A posted return (GIR1) of two P1 against goods-in GI1, deleted by the engine's DeleteRFC.
-    Private Shared Function ReturnDeleted(st As QuasaNoStore, adjustStock As String) As String
+    Private Shared Function ReturnDeleted(st As QuasaNoStore, adjustStock As String, Optional locked As String = "", Optional db As String = "pbo") As String
         GoodsIn(st)
         Assert.Equal("GIR1", st.F("updatetransactiondx", QuasaNoStore.Dx(
             "TransactionType~_SuppCode~_DueDate~_PbsDate~_RFCNo~_SubTotal~_SalesTax~_Total~_PBSUser~_BatchID~_AdjustStock",
             "RFC~_SUP1~_10/03/2026~_10/03/2026~_R1~_20~_2~_22~_admin~_2~_" & adjustStock,
             "Part~_Desc~_Supp~_Ord~_Nett~_PreTax~_SalesTax~_ApplyID~_UID",
             "P1~_Part P1~_2~_2~_10~_20~_2~_GI1~_0"), "RFC", st.Dir))
+        If locked > "" Then Lock(st, db, locked)
         Dim d As New QuasaNo.DeleteRFC With {.dbLocation = st.Dir, .dxTransaction = "GIR1"}
         d.ProcessTransaction()
         Return d.Status
@@ -117,6 +123,19 @@ Public Class QuasaNoPostingTests
         ' it comes off the purchase graph of its own month
         Assert.Equal("5", st.Value("select PurchQty from ProdGrph where Part='P1' and [Year]=2026 and [Month]=3"))
         Assert.Equal("1", st.Value("select count(*) from ProdGrph where Part='P1'"))
+    End Sub
+
+    <Theory>
+    <InlineData("delete on Stktrans", "pbo")>
+    <InlineData("update on Stktrans", "pbo")>
+    <InlineData("delete on Pbstrans", "pbo")>
+    <InlineData("insert on ProdLcn", "pbs")>
+    Public Sub ReturnWhoseLinesCannotBeChangedStaysWithItsStock(locked As String, db As String)
+        Dim st As New QuasaNoStore()
+        st.Sql("update BusInfo set SyncLocationQty=true")
+        Assert.StartsWith("!", ReturnDeleted(st, "1", locked, db))
+        Assert.Equal("3", st.Value("select InStkQty from Product where Part='P1'"))
+        Assert.Equal("1", st.Value("select count(*) from Stktrans where ID='GIR1'", "o"))
     End Sub
 
     <Fact>
@@ -165,6 +184,22 @@ Public Class QuasaNoPostingTests
         Assert.Equal("4", st.Value("select SuppOrdQty from Product where Part='P2'"))
         Assert.Equal("SO1", st.F("updatetransactiondx", "SO1", "SOX", st.Dir))
         Assert.Equal("0", st.Value("select SuppOrdQty from Product where Part='P2'"))
+    End Sub
+
+    <Fact>
+    Public Sub SupplierOrderWhoseCustomerLineIsLockedIsNotDeleted()
+        Dim st As New QuasaNoStore()
+        Assert.Equal("SO1", st.F("updatetransactiondx", QuasaNoStore.Dx(
+            "TransactionType~_SuppCode~_DueDate~_PbsDate~_SubTotal~_SalesTax~_Total~_PBSUser~_BatchID",
+            "SO~_SUP1~_10/03/2026~_10/03/2026~_100~_10~_110~_admin~_12", "Part~_Desc~_Supp~_Ord~_Nett~_UID", "P2~_Part P2~_4~_4~_40~_0"), "SO", st.Dir))
+        ' a customer's order line waiting on it
+        st.Sql("insert into Stktrans (ID, Part, Ord, LaybyOrd) values ('CO5', 'P2', 1, '1')", "o")
+        Lock(st, "pbo", "update on Stktrans")
+        Dim d As New QuasaNo.DeleteSupplierOrder With {.dbLocation = st.Dir, .dxTransaction = "SO1"}
+        d.ProcessTransaction()
+        Assert.StartsWith("!", d.Status)
+        Assert.Equal("4", st.Value("select SuppOrdQty from Product where Part='P2'"))
+        Assert.Equal("1", st.Value("select LaybyOrd from Stktrans where ID='CO5'", "o"))
     End Sub
 
     <Fact>
