@@ -135,7 +135,6 @@ Partial Public Class JalneRio
                     rst2.Seek("=", RefUID)
                     If Not rst2.NoMatch Then
                         'got a RefPart record.. so copy the processed fields into the target dt...
-                        If CustCode > "" Then
                             Dim cpr As Double = 0
 
                             row("RefUID") = Val(rst2.Fields("UID").Value & "")
@@ -156,6 +155,7 @@ Partial Public Class JalneRio
                             row("Brand") = Trim(rst2.Fields("Brand").Value & "")
                             row("F8Price") = 0
 
+                        If CustCode > "" Then
                             Dim strPrice As String = Trim(cp.getPrice(row) & "")
                             If Mid(strPrice, 1, 1) = "!" Then
                                 Throw New Exception(strPrice)

@@ -110,7 +110,6 @@ Partial Public Class WelriNia
                     rowIdx = dv.Find(rowIndx)
                     If rowIdx > -1 Then
                         If Trim(dtRefPart.Rows(rowIndx).Item("Part") & "") = Trim(dv.Item(rowIdx).Item("RefPartPart") & "") Then
-                            If CustCode > "" Then
                                 Dim F8Price As Double = 0
 
                                 Dim drx = dtRefPart.DefaultView(rowIndx)
@@ -130,6 +129,7 @@ Partial Public Class WelriNia
                                 drx("Brand") = Trim(dv.Item(rowIdx).Item("Brand") & "")
                                 drx("F8Price") = F8Price
 
+                            If CustCode > "" Then
                                 Dim cuspce As String = Trim(cp.getPrice(dtRefPart.Rows(rowIndx)) & "")
                                 If Mid(cuspce, 1, 1) = "!" Then Throw New Exception(cuspce)
                                 drx("CustomerPrice") = Val(cuspce)
