@@ -157,6 +157,15 @@ Public Class QuasaNoJobTests
     End Sub
 
     <Fact>
+    Public Sub ReferencePartIsFilledInWithoutACustomer()
+        Dim st As New QuasaNoStore()
+        st.Sql("insert into RefPart (Part, Brand, [Group], PriceA, Cost) values ('R100', 'BOS', 'G1', 20, 10)", "pbsref.mdb")
+        Dim r As String = st.F("getcustomerrefpricingdx", "1~_RefPart~_Brand~|1~_R100~_BOS", st.Dir, "")
+        Assert.Contains("~_G1~_", r)
+        Assert.EndsWith("~_20~_0~_0~_0~_0~_0~_10~_~_0", r)
+    End Sub
+
+    <Fact>
     Public Sub ReferencePartBecomesAProduct()
         Dim st As New QuasaNoStore()
         st.Sql("insert into RefPart (Part, [Desc]) values ('R100', 'Ref part')", "pbsref.mdb")
