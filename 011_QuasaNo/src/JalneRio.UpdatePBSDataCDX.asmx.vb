@@ -468,11 +468,11 @@ Partial Public Class JalneRio
             Dim LsYear As Int32 = Year(pbsDate) - 1
             If ThisMonth = 12 Then LsYear = ToYear
 
-            Dim mth As String = Format(DateSerial(ToYear, ThisMonth + 1, 0), "dd/MM/yyyy")
-            Dim ytd As String = Format(DateSerial(LsYear, ThisMonth + 2, 0), "dd/MM/yyyy")
+            Dim mth As String = Format(DateSerial(LsYear, (ThisMonth Mod 12) + 1, 1), "dd/MM/yyyy")
+            Dim ytd As String = Format(DateSerial(ToYear, ThisMonth + 1, 0), "dd/MM/yyyy")
 
-            Dim lmth As String = Format(DateSerial(ToYear - 1, ThisMonth + 1, 0), "dd/MM/yyyy")
-            Dim lytd As String = Format(DateSerial(LsYear - 1, ThisMonth + 2, 0), "dd/MM/yyyy")
+            Dim lmth As String = Format(DateSerial(LsYear - 1, (ThisMonth Mod 12) + 1, 1), "dd/MM/yyyy")
+            Dim lytd As String = Format(DateSerial(ToYear - 1, ThisMonth + 1, 0), "dd/MM/yyyy")
 
             rs = DBase.OpenRecordset("PbsInfo")
             rs.MoveFirst()
