@@ -77,6 +77,17 @@ Public Class QuasaNoJobTests
     End Sub
 
     <Fact>
+    Public Sub FinancialYearDatesRunFromTheYearStartToTheYearEnd()
+        Dim st As New QuasaNoStore()
+        For Each m In {"6", "12"}
+            st.Sql("update Info set YearEndMth=" & m)
+            Assert.Equal("Success", st.F("setfinancialyearstartenddates", st.Dir))
+            Assert.Equal(If(m = "6", "01/07/2025 30/06/2026 01/07/2024 30/06/2025", "01/01/2026 31/12/2026 01/01/2025 31/12/2025"),
+                String.Join(" ", {"YTDStart", "YTDEnd", "LYTDStart", "LYTDEnd"}.Select(Function(f) CDate(st.Value("select " & f & " from PbsInfo")).ToString("dd/MM/yyyy"))))
+        Next
+    End Sub
+
+    <Fact>
     Public Sub FileIsCopiedButNotOverwritten()
         Dim st As New QuasaNoStore()
         Assert.Equal("Success", st.F("copyfile", st.Dir, "pbz.mdb", "pbz2.mdb", "0"))
