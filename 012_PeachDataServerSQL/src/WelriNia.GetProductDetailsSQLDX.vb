@@ -661,7 +661,7 @@ Partial Public Class WelriNia
                                 If ((Val(dtCustDetails.Rows(0)("Rebate") & "")) <> 0 And (Trim(thisDV("PriceLvl") & "")) <> "N") Then
                                     LPrice = LPrice * (100 - Val(dtCustDetails.Rows(0)("Rebate") & "")) / 100
                                     LPrice = Rounding(LPrice, 0.01)
-                                    basePrice = CRefPrice * (100 - Val(dtCustDetails.Rows(0)("Rebate") & "")) / 100
+                                    basePrice = basePrice * (100 - Val(dtCustDetails.Rows(0)("Rebate") & "")) / 100
                                     basePrice = Rounding(basePrice, 0.01)
                                     CRefPrice = CRefPrice * (100 - Val(dtCustDetails.Rows(0)("Rebate") & "")) / 100
                                     CRefPrice = Rounding(CRefPrice, 0.01)

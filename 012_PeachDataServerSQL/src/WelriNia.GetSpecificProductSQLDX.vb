@@ -447,7 +447,7 @@ Partial Public Class WelriNia
                             If RebateYN = True And Val(CustomerInfo.Rows(0).Item("Rebate") & "") <> 0 And Trim(.Item("PriceLvl") & "") <> "N" Then
                                 noPromoPrice = noPromoPrice * (100 - Val(CustomerInfo.Rows(0).Item("Rebate") & "")) / 100
                                 noPromoPrice = Rounding(noPromoPrice, 0.01)
-                                BasePrice = CRefPrice * (100 - Val(CustomerInfo.Rows(0).Item("Rebate") & "")) / 100
+                                BasePrice = BasePrice * (100 - Val(CustomerInfo.Rows(0).Item("Rebate") & "")) / 100
                                 BasePrice = Rounding(BasePrice, 0.01)
                                 CRefPrice = CRefPrice * (100 - Val(CustomerInfo.Rows(0).Item("Rebate") & "")) / 100
                                 CRefPrice = Rounding(CRefPrice, 0.01)
