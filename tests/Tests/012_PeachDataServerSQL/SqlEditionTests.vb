@@ -297,6 +297,15 @@ Public Class SqlEditionTests
     End Sub
 
     <Fact>
+    Public Sub RebateLowersThePromotionBasePrice()
+        Dim st As New SqlEditionStore()
+        st.Sql("update Customer set Rebate=5 where CustCode='C1'")
+        st.Sql("update Product set Promo1=16, ProstDate=#01/Mar/2026#, ProFinDate=#31/Mar/2026# where Part='P1'")
+        Dim dx As String = st.S("getspecificproductdx", "P1", "", st.Dir, "C1", "", "true", "1")
+        Assert.Equal({"15.20", "True", "15.2"}, {Cell(dx, 1, 44), Cell(dx, 1, 64), Cell(dx, 1, 65)})
+    End Sub
+
+    <Fact>
     Public Sub GoodsInLinesShowTheSuppliersPartCostAndFob()
         Dim st As New SqlEditionStore()
         st.Sql("update BusInfo set Activated999=false")
