@@ -170,7 +170,8 @@ Partial Public Class JalneRio
 
             copied = 0
             If cnt > 0 Then
-                filenames = copyFileDX.Split(",")
+                ' Each entry is target_source_fallback: only a "_" that begins the next path (a drive, a slash, ./ or ../) or ends the entry parts them, so names may hold "_".
+                filenames = System.Text.RegularExpressions.Regex.Replace(copyFileDX, "_(?=[A-Za-z]:|\.{0,2}[\\/]|,|$)", "|").Split(",")
                 i = 0
                 Try
                     'step over each file
@@ -179,7 +180,7 @@ Partial Public Class JalneRio
                         tried = 0
                         Do
                             Try
-                                Microsoft.VisualBasic.FileIO.FileSystem.CopyFile(filenames(i).Split("_")(1), filenames(i).Split("_")(0), True)
+                                Microsoft.VisualBasic.FileIO.FileSystem.CopyFile(filenames(i).Split("|")(1), filenames(i).Split("|")(0), True)
                                 copied = copied + 1
                                 Exit Do
                             Catch ex As Exception
@@ -195,9 +196,9 @@ Partial Public Class JalneRio
                     Next
                 Catch ex As Exception
                     For i = 0 To copied - 1
-                        If Trim(filenames(i).Split("_")(2)) > "" Then
-                            If System.IO.File.Exists(filenames(i).Split("_")(2)) Then
-                                Microsoft.VisualBasic.FileIO.FileSystem.CopyFile(filenames(i).Split("_")(2), filenames(i).Split("_")(0), True)
+                        If Trim(filenames(i).Split("|")(2)) > "" Then
+                            If System.IO.File.Exists(filenames(i).Split("|")(2)) Then
+                                Microsoft.VisualBasic.FileIO.FileSystem.CopyFile(filenames(i).Split("|")(2), filenames(i).Split("|")(0), True)
                             End If
                         End If
                     Next

@@ -346,7 +346,8 @@ Partial Public Class WelriNia
             Dim tf As Integer = 0
 
             If tot > 0 Then
-                Dim arrFiles() As String = copyFileDX.Split(",")
+                ' Each entry is target_source_fallback: only a "_" that begins the next path (a drive, a slash, ./ or ../) or ends the entry parts them, so names may hold "_".
+                Dim arrFiles() As String = System.Text.RegularExpressions.Regex.Replace(copyFileDX, "_(?=[A-Za-z]:|\.{0,2}[\\/]|,|$)", "|").Split(",")
                 Dim idx As Integer = 0
                 Try
 
@@ -355,7 +356,7 @@ Partial Public Class WelriNia
                         While True
                             Try
 
-                                FileIO.FileSystem.CopyFile(arrFiles(idx).Split("_")(1), arrFiles(idx).Split("_")(0), True)
+                                FileIO.FileSystem.CopyFile(arrFiles(idx).Split("|")(1), arrFiles(idx).Split("|")(0), True)
                                 tf = tf + 1
                                 Exit While
                             Catch ex As Exception
@@ -371,9 +372,9 @@ Partial Public Class WelriNia
 
                 Catch ex As Exception
                     For idx = 0 To tf - 1
-                        If Trim(arrFiles(idx).Split("_")(2)) > "" Then
-                            If System.IO.File.Exists(arrFiles(idx).Split("_")(2)) Then
-                                FileIO.FileSystem.CopyFile(arrFiles(idx).Split("_")(2), arrFiles(idx).Split("_")(0), True)
+                        If Trim(arrFiles(idx).Split("|")(2)) > "" Then
+                            If System.IO.File.Exists(arrFiles(idx).Split("|")(2)) Then
+                                FileIO.FileSystem.CopyFile(arrFiles(idx).Split("|")(2), arrFiles(idx).Split("|")(0), True)
                             End If
                         End If
                     Next

@@ -64,7 +64,8 @@ Partial Public Class PeachOnlineServer
             totalFilesToBeCopied = copyFileDX.Split(",").Length
             Dim j As Integer = 0
             If totalFilesToBeCopied > 0 Then
-                Dim commandLines As String() = copyFileDX.Split(",")
+                ' Each entry is target_source_fallback: only a "_" that begins the next path (a drive, a slash, ./ or ../) or ends the entry parts them, so names may hold "_".
+                Dim commandLines As String() = System.Text.RegularExpressions.Regex.Replace(copyFileDX, "_(?=[A-Za-z]:|\.{0,2}[\\/]|,|$)", "|").Split(",")
                 Dim i As Integer = 0
                 Try
 
@@ -74,7 +75,7 @@ Partial Public Class PeachOnlineServer
                         While True
                             Try
 
-                                FileIO.FileSystem.CopyFile(commandLines(i).Split("_")(1), commandLines(i).Split("_")(0), True)
+                                FileIO.FileSystem.CopyFile(commandLines(i).Split("|")(1), commandLines(i).Split("|")(0), True)
                                 j += 1
                                 Exit While
                             Catch ex As Exception
@@ -94,9 +95,9 @@ Partial Public Class PeachOnlineServer
                     'We need to roll back to copy original files to cover the partial-copy of new files...
 
                     For i = 0 To j - 1
-                        If Trim(commandLines(i).Split("_")(2)) > "" Then
-                            If File.Exists(commandLines(i).Split("_")(2)) Then
-                                FileIO.FileSystem.CopyFile(commandLines(i).Split("_")(2), commandLines(i).Split("_")(0), True)
+                        If Trim(commandLines(i).Split("|")(2)) > "" Then
+                            If File.Exists(commandLines(i).Split("|")(2)) Then
+                                FileIO.FileSystem.CopyFile(commandLines(i).Split("|")(2), commandLines(i).Split("|")(0), True)
 
                             End If
 
