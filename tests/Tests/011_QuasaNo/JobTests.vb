@@ -96,6 +96,15 @@ Public Class QuasaNoJobTests
     End Sub
 
     <Fact>
+    Public Sub CopyWithFallbackTakesAFolderNamedWithAnUnderscore()
+        Dim st As New QuasaNoStore()
+        Dim d As String = IO.Directory.CreateDirectory(st.Dir & "/Optimise_1").FullName
+        IO.File.WriteAllText(d & "/PBSNEW.MDB", "new")
+        Assert.Equal("Success", st.F("copyfileswithfallback", d & "/pbs.mdb_" & d & "/PBSNEW.MDB_" & d & "/PBSold.mdb"))
+        Assert.Equal("new", IO.File.ReadAllText(d & "/pbs.mdb"))
+    End Sub
+
+    <Fact>
     Public Sub NoOldVersionRunning()
         Assert.Equal("False", New QuasaNoStore().F("detectv9process"))
     End Sub

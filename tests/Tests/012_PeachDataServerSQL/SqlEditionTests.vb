@@ -364,6 +364,15 @@ Public Class SqlEditionTests
     End Sub
 
     <Fact>
+    Public Sub CopyWithFallbackTakesAFolderNamedWithAnUnderscore()
+        Dim st As New SqlEditionStore()
+        Dim d As String = Directory.CreateDirectory(st.Dir & "/Optimise_1").FullName
+        File.WriteAllText(d & "/PBSNEW.MDB", "new")
+        Assert.Equal("Success", st.S("copyfileswithfallback", d & "/pbs.mdb_" & d & "/PBSNEW.MDB_" & d & "/PBSold.mdb"))
+        Assert.Equal("new", File.ReadAllText(d & "/pbs.mdb"))
+    End Sub
+
+    <Fact>
     Public Sub ZipFromAServerExtractsTheSameDatabase()
         WebHost.EnsureStarted()
         Dim st As New SqlEditionStore()

@@ -150,6 +150,14 @@ Public Class PeachOnlineServerTests
     End Sub
 
     <Fact>
+    Public Sub CopyWithFallbackTakesFoldersAndFilesNamedWithUnderscores()
+        ' each entry is target_source_fallback (003's and 009's rebuild), the fallback may be left empty
+        Dim d As String = Directory.CreateDirectory(Path.Combine(dir, "store_1")).FullName
+        Assert.Equal("Success", pol.copyfileswithfallbackOBJ({d & "/pbs.mdb_" & dir & "/a.txt_" & d & "/old.mdb," & d & "/b_copy.txt_" & dir & "/b.txt_"}))
+        Assert.Equal({"0123456789", "second"}, {File.ReadAllText(d & "/pbs.mdb"), File.ReadAllText(d & "/b_copy.txt")})
+    End Sub
+
+    <Fact>
     Public Sub FileListNamesTheFilesWithTheirSizes()
         Dim list = pol.GetFileListDXOBJ(New Object() {dir, "a.txt,b", True})
         Assert.StartsWith("2~_FileName~_FileSize~_LastModified~_LastDate~|1~_a.txt~_10~_", list)
