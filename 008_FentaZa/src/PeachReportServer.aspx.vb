@@ -323,7 +323,7 @@ Public Class PeachReportServer
                 If (ds.Tables("product").Columns.Contains("picfilename")) Then
                     hasPics = True
                     For i = 0 To ds.Tables("product").Rows.Count - 1
-                        strX = "./peachonline/pics/" & ds.Tables("product").Rows(i)("part") & ".jpg"
+                        strX = DBName & "../peachonline/pics/" & ds.Tables("product").Rows(i)("part") & ".jpg"
                         If System.IO.File.Exists(strX) Then
 
                             ds.Tables("product").Rows(i)("picfilename") = ("http://" & siteserver & "/peachonline/pics/") & ds.Tables("product").Rows(i)("part") & ".jpg"
@@ -563,7 +563,7 @@ Public Class PeachReportServer
                 If (LCase(ds.Tables(i).TableName) = "stktrans" Or LCase(ds.Tables(i).TableName) = "product") AndAlso ds.Tables(i).Columns.Contains("picfilename") Then
                     myRPT.EnableExternalImages = True
                     For j = 0 To ds.Tables(i).Rows.Count - 1
-                        imageFilePath = "./peachonline/pics/" & ds.Tables(i).Rows(j)("part") & ".jpg"
+                        imageFilePath = DBName & "../peachonline/pics/" & ds.Tables(i).Rows(j)("part") & ".jpg"
                         If System.IO.File.Exists(imageFilePath) Then
 
                             ds.Tables(i).Rows(j)("picfilename") = ("http://" & machineName & "/peachonline/pics/") & ds.Tables(i).Rows(j)("part") & ".jpg"

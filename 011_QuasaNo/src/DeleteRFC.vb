@@ -744,16 +744,16 @@ Class DeleteRFC
                             If rsD.RecordCount > 0 Then
                                 rsD.MoveLast(0)
                                 rsD.MoveFirst()
-                                EditRec(rsD)
+                                If EditRec(rsD) = False Then Throw New Exception("Error StkDelete " + errorMessage)
                                 rsD.Fields("RfcQty").Value = Val(rsD.Fields("rfcQty").Value & "") + Val(rs.Fields("Supp").Value & "")
-                                UpdateRec(rsD)
+                                If UpdateRec(rsD) = False Then Throw New Exception("Error StkDelete " + errorMessage)
                             End If
                             rsD.Close()
                         End If
                     End If
                     ' The row is deleted even when its part is not in Product. After a DAO Delete
                     ' the current record is invalid, so MoveNext is needed to continue the walk.
-                    DeleteRec(rs)
+                    If DeleteRec(rs) = False Then Throw New Exception("Error StkDelete " + errorMessage)
 
                     rs.MoveNext()
                 Loop
@@ -766,7 +766,7 @@ Class DeleteRFC
             ' success.
             PbsSet.Index = "ID"
             PbsSet.Seek("=", rfcID)
-            If Not PbsSet.NoMatch Then DeleteRec(PbsSet)
+            If Not PbsSet.NoMatch AndAlso DeleteRec(PbsSet) = False Then Throw New Exception("Error StkDelete " + errorMessage)
             Return True
         Catch ex As Exception
             LogError(Me.GetType().Name + " : " + MethodInfo.GetCurrentMethod().Name, ex.Message)
@@ -806,15 +806,15 @@ Class DeleteRFC
         Return recBatchNo
     End Function
     ''' <summary>
-    ''' writeD only queues SQL text in w, so the increments here run later, when that text is
-    ''' executed.
+    ''' The batch counter is moved on in the database at once and then read back; writeD only
+    ''' queues the LastPostingUID increment in w, which runs later, when that text is executed.
     ''' </summary>
     Public Function NextBatchNoSQL(ByVal UpdateCounter As Integer) As Long
         If CsgnGI > "" And BusinfoDS.Tables(0).Rows(0).Item("CsgnInvoiceNumbers") = True Then
             Dim ds As New DataSet
             If getD("Select * from CsgnArea where Area = '" + Replace(CsgnGI, "'", "''") + "'", dbLocation, "").Tables(0).Rows.Count > 0 Then
                 If UpdateCounter = -1 Then
-                    writeD("Update CsgnArea set BatchNo=BatchNo + 1 where Area = '" + Replace(CsgnGI, "'", "''") + "'")
+                    UpdateD("Update CsgnArea set BatchNo=BatchNo + 1 where Area = '" + Replace(CsgnGI, "'", "''") + "'", dbLocation, "")
                     recBatchNo = Val(getD("Select BatchNo from CsgnArea where Area = '" + Replace(CsgnGI, "'", "''") + "'", dbLocation, "").Tables(0).Rows(0).Item("BatchNo"))
                 Else
                     recBatchNo = Val(getD("Select BatchNo from CsgnArea where Area = '" + Replace(CsgnGI, "'", "''") + "'", dbLocation, "").Tables(0).Rows(0).Item("BatchNo")) + 1
@@ -824,7 +824,7 @@ Class DeleteRFC
             End If
         Else
             If UpdateCounter = -1 Then
-                writeD("Update Info set RecBatchNo=RecBatchNo + 1")
+                UpdateD("Update Info set RecBatchNo=RecBatchNo + 1", dbLocation, "")
                 writeD("Update BusInfo set LastPostingUID=LastPostingUID + 1")
                 recBatchNo = Val(getD("Select RecBatchNo from Info", dbLocation, "").Tables(0).Rows(0).Item("RecBatchNo"))
             Else
@@ -896,7 +896,7 @@ Class DeleteRFC
             lcnSet.Fields("InStkQty").Value = Val(lcnSet.Fields("InStkQty").Value & "") + qty
             ' LastUpdated takes today's date, not the posting date.
             lcnSet.Fields("LastUpdated").Value = Now.Date.ToString("dd/MMM/yyyy")
-            UpdateRec(lcnSet)
+            If UpdateRec(lcnSet) = False Then Throw New Exception("Error StkUpdate " + errorMessage)
             lcnSet.Close()
 
             Return True

@@ -77,11 +77,31 @@ Public Class QuasaNoJobTests
     End Sub
 
     <Fact>
+    Public Sub FinancialYearDatesRunFromTheYearStartToTheYearEnd()
+        Dim st As New QuasaNoStore()
+        For Each m In {"6", "12"}
+            st.Sql("update Info set YearEndMth=" & m)
+            Assert.Equal("Success", st.F("setfinancialyearstartenddates", st.Dir))
+            Assert.Equal(If(m = "6", "01/07/2025 30/06/2026 01/07/2024 30/06/2025", "01/01/2026 31/12/2026 01/01/2025 31/12/2025"),
+                String.Join(" ", {"YTDStart", "YTDEnd", "LYTDStart", "LYTDEnd"}.Select(Function(f) CDate(st.Value("select " & f & " from PbsInfo")).ToString("dd/MM/yyyy"))))
+        Next
+    End Sub
+
+    <Fact>
     Public Sub FileIsCopiedButNotOverwritten()
         Dim st As New QuasaNoStore()
         Assert.Equal("Success", st.F("copyfile", st.Dir, "pbz.mdb", "pbz2.mdb", "0"))
         Assert.Equal(New IO.FileInfo(IO.Path.Combine(st.Dir, "pbz.mdb")).Length.ToString(), st.F("getfilesize", st.Dir, "pbz2.mdb"))
         Assert.StartsWith("Success File ", st.F("copyfile", st.Dir, "pbs.mdb", "pbz2.mdb", "0"))
+    End Sub
+
+    <Fact>
+    Public Sub CopyWithFallbackTakesAFolderNamedWithAnUnderscore()
+        Dim st As New QuasaNoStore()
+        Dim d As String = IO.Directory.CreateDirectory(st.Dir & "/Optimise_1").FullName
+        IO.File.WriteAllText(d & "/PBSNEW.MDB", "new")
+        Assert.Equal("Success", st.F("copyfileswithfallback", d & "/pbs.mdb_" & d & "/PBSNEW.MDB_" & d & "/PBSold.mdb"))
+        Assert.Equal("new", IO.File.ReadAllText(d & "/pbs.mdb"))
     End Sub
 
     <Fact>
@@ -154,6 +174,15 @@ Public Class QuasaNoJobTests
         Dim st As New QuasaNoStore()
         st.Sql("insert into RefPart (Part, Brand, PriceA, Cost) values ('R100', 'BOS', 20, 10)", "pbsref.mdb")
         Assert.EndsWith("~_10~_20~_0", st.F("getcustomerrefpricingdx", "1~_RefPart~_Brand~|1~_R100~_BOS", st.Dir, "C1"))
+    End Sub
+
+    <Fact>
+    Public Sub ReferencePartIsFilledInWithoutACustomer()
+        Dim st As New QuasaNoStore()
+        st.Sql("insert into RefPart (Part, Brand, [Group], PriceA, Cost) values ('R100', 'BOS', 'G1', 20, 10)", "pbsref.mdb")
+        Dim r As String = st.F("getcustomerrefpricingdx", "1~_RefPart~_Brand~|1~_R100~_BOS", st.Dir, "")
+        Assert.Contains("~_G1~_", r)
+        Assert.EndsWith("~_20~_0~_0~_0~_0~_0~_10~_~_0", r)
     End Sub
 
     <Fact>
