@@ -49,6 +49,7 @@ Public Class ReportServiceTests
         Using c As New Net.WebClient
             Dim url As String = ReportServiceHost.PageUrl("PeachReportServer.aspx?q=" & ReportServiceHost.Alpha(request))
             Dim page As String = c.DownloadString(url)
+            Assert.Contains("onload=""document.forms[0].submit()""", page)
             Dim action As String = Net.WebUtility.HtmlDecode(Text.RegularExpressions.Regex.Match(page, "<form [^>]*action=""([^""]*)""").Groups(1).Value)
             Dim fields As String = String.Join("&", Text.RegularExpressions.Regex.Matches(page, "<input type=""hidden"" name=""([^""]*)"" id=""[^""]*"" value=""([^""]*)""").Cast(Of Text.RegularExpressions.Match).Select(Function(h) h.Groups(1).Value & "=" & Uri.EscapeDataString(Net.WebUtility.HtmlDecode(h.Groups(2).Value))))
             c.Headers(Net.HttpRequestHeader.ContentType) = "application/x-www-form-urlencoded"
@@ -269,18 +270,9 @@ Public Class ReportServiceTests
 
     <Fact>
     Public Sub ReportViewerPage_RendersTheSalesReportOfTheFilteredRowsAsPdf()
-        Using c As New Net.WebClient
-            Dim url As String = ReportServiceHost.PageUrl("PeachReportServer.aspx?q=" & ReportServiceHost.Alpha("salesreport~ where pbstrans.id = 'IE101'~" & Store & "~1~~~false~false~"))
-            ' opened, the page posts its form back on load (a browser runs the onload); on that post-back it renders the PDF
-            Dim page As String = c.DownloadString(url)
-            Assert.Contains("onload=""document.forms[0].submit()""", page)
-            Dim action As String = Net.WebUtility.HtmlDecode(Text.RegularExpressions.Regex.Match(page, "<form [^>]*action=""([^""]*)""").Groups(1).Value)
-            Dim fields As String = String.Join("&", Text.RegularExpressions.Regex.Matches(page, "<input type=""hidden"" name=""([^""]*)"" id=""[^""]*"" value=""([^""]*)""").Cast(Of Text.RegularExpressions.Match).Select(Function(h) h.Groups(1).Value & "=" & Uri.EscapeDataString(Net.WebUtility.HtmlDecode(h.Groups(2).Value))))
-            c.Headers(Net.HttpRequestHeader.ContentType) = "application/x-www-form-urlencoded"
-            Dim pdf As String = Text.Encoding.GetEncoding(1252).GetString(c.UploadData(New Uri(New Uri(url), action), Text.Encoding.ASCII.GetBytes(fields)))
-            Assert.StartsWith("%PDF", pdf)
-            Assert.Contains("(IE101 | T1 | 10/02/2024", pdf) : Assert.DoesNotContain("IE100", pdf)
-        End Using
+        Dim pdf As String = ViewerPdf("salesreport~ where pbstrans.id = 'IE101'~" & Store & "~1~~~false~false~")
+        Assert.StartsWith("%PDF", pdf)
+        Assert.Contains("(IE101 | T1 | 10/02/2024", pdf) : Assert.DoesNotContain("IE100", pdf)
     End Sub
 
     ' A picture kept in the site's peachonline/pics folder is named in a product report and on a transaction document's lines.
